@@ -1,0 +1,9 @@
+namespace NorroRo.Common.PDF
+{
+    /// <summary>
+    /// Internal empty class with no members.
+    /// </summary>
+    class Valores
+    {
+    }
+}

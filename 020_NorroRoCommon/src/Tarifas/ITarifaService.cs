@@ -1,0 +1,12 @@
+using Locale.Code;
+
+namespace NorroRo.Common.Tarifas
+{
+    /// <summary>
+    /// Looks up the rating data for one insured location.
+    /// </summary>
+    public interface ITarifaService
+    {
+        InformacionTarifa ObtenTarifaInciso(Localization localization);
+    }
+}

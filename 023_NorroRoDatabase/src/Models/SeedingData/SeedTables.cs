@@ -1,0 +1,16 @@
+using Microsoft.EntityFrameworkCore;
+using Newtonsoft.Json;
+using NorroRo.Common.Characteristics;
+
+namespace NorroRo.Database.Models.SeedingData
+{
+    /// <summary>
+    /// Holds nothing beyond an empty constructor.
+    /// </summary>
+    internal class SeedTables
+    {
+        public SeedTables()
+        {
+        }
+    }
+}

@@ -1,0 +1,16 @@
+Imports WELTEZO.HazardGrid
+Imports WELTEZO.Seguro
+
+<CLSCompliant(True)> Public Interface IModGeneral
+    ReadOnly Property ListaDeAmenazas() As ArrayList
+    ReadOnly Property Temporalidad() As CTempo
+    ReadOnly Property ListaDeAmenazasActivas() As ArrayList
+End Interface
+
+<CLSCompliant(True)> Public Interface IModParticular
+    ReadOnly Property Nombre() As String
+    ''' <summary>
+    ''' The building is passed ByRef, so the whole instance may be replaced.
+    ''' </summary>
+    Sub Asegunes(ByRef Ed As DatosEdificio)
+End Interface
