@@ -506,8 +506,8 @@ Public Class ComparadorEscenariosParciales
         Dim r2 As ResultadosEscenarioParciales = CType(y, ResultadosEscenarioParciales)
         ' Compara que r1 sea el mayor  
 
-        Dim v1 As Double = r1.Perdida.Item(mvarClase).Esperanza
-        Dim v2 As Double = r2.Perdida.Item(mvarClase).Esperanza
+        Dim v1 As Double = r1.Perdida.PorClase(mvarClase).Esperanza
+        Dim v2 As Double = r2.Perdida.PorClase(mvarClase).Esperanza
 
         ' MayorPerdida compares the plain expected loss; only MayorPerdidaFrecuencia weights it by
         ' frequency.
@@ -618,15 +618,8 @@ Public Class ResultadosAmenaza
     ''' <summary>
     '''  PrimaEdificio
     ''' </summary>
-    ''' <param name="index"></param>
     ''' <value></value>
-    ''' <remarks>Almacena la prima esperada por edificio.</remarks>
-    Default Public ReadOnly Property PrimaEdificio(ByVal index As Integer) As PrimaMultiple
-        Get
-            Return mvarPrimaEdificio(index)
-        End Get
-    End Property
-
+    ''' <remarks>Almacena la prima esperada por edificio; PrimaEdificio(i) es la del edificio i.</remarks>
     Public Property PrimaEdificio() As PrimaMultiple()
         Set(ByVal Value() As PrimaMultiple)
             mvarPrimaEdificio = Value
@@ -993,6 +986,12 @@ Public Enum ClaseDePerdida
     Total = 1
     Retenida = 2
     Humana = 3
+    ''' <summary>Nombres con que las otras partes llaman a las clases de arriba.</summary>
+    Bruta = Total
+    Fisica = Total
+    claseHost = Total
+    claseRetenida = Retenida
+    claseHuman = Humana
 End Enum
 
 ''' <summary>
@@ -1012,4 +1011,10 @@ Public Enum Criterio
     ''' </summary>
     ''' <remarks></remarks>
     MayorPerdidaFrecuencia = 2
+
+    ''' <summary>
+    ''' Nombres con que las otras partes piden el criterio de pérdida máxima.
+    ''' </summary>
+    Esperanza = MayorPerdida
+    normal = MayorPerdida
 End Enum

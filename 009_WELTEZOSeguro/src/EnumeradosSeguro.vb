@@ -56,6 +56,30 @@ Public Enum TiposPoliza
     ''' por ejemplo : "Cumulos"
     ''' </summary>
     Cumulos = 4
+    ''' <summary>Nombres con que las otras partes llaman a las formas de arriba.</summary>
+    Independiente = Independientes
+    Individual = Independientes
+    Flotante = Independientes
+    CapasConSuma = Independientes
+    CFacultativoTipoReaseguroFacultativoProporcional = Independientes
+    SemiAgrupada = SemiAgrupadas
+    SemiGlobal = SemiAgrupadas
+    Excedentes = SemiAgrupadas
+    PrimerRiesgo = SemiAgrupadas
+    CapasSinSuma = SemiAgrupadas
+    Colectiva = SemiAgrupadas
+    CARMixto = SemiAgrupadas
+    ExcesosSublimitesDeclaradosLmtGlobal = SemiAgrupadas
+    Agrupada = Agrupadas
+    Agrupables = Agrupadas
+    Exceso = Agrupadas
+    ConBeneficio = Agrupadas
+    ColectivaOAgrup = Agrupadas
+    Cumulo = Agrupadas
+    ExdeslindeLmtGlobalRetDedCasa = Agrupadas
+    ''' <summary>Formas que ninguna carga asigna; solo se comparan.</summary>
+    R_CartaAvio = 5
+    Riesgo_No_Valuable = 6
 End Enum
 
 ''' <summary>Detalla los diferentes tipos de rubros(Material). Edificio, Contenido y Consecuencial son rubros
@@ -76,6 +100,14 @@ Public Enum TiposRubro
     Humana = 5
     ''' <summary>Tipo de rubro. Limites combinados.</summary>
     Combinado = 6
+    ''' <summary>Nombres con que las otras partes llaman a los rubros de arriba.</summary>
+    EdificioColapso = Edificio
+    Contenido = Contenidos
+    ConsecuenciasGenerales = Consecuencial
+    ConvenioMultiplesUbicaciones = Convenio
+    Ocupantes = Humana
+    ServiciosHumanos = Humana
+    CampoVacio = Combinado
 End Enum
 
 ''' <summary>
@@ -91,4 +123,9 @@ Public Enum QuienPaga
 
     ''' <summary>Si la prima la paga el RE debe rebajarse del neto que la aseguradora recibe</summary>
     ReAsegurador = 3
+    ''' <summary>Nombres con que las otras partes llaman al asegurador.</summary>
+    Aseguradora = Asegurador
+    CIA = Asegurador
+    Cedente = Asegurador
+    Social = Asegurador
 End Enum

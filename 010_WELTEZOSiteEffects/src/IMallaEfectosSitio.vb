@@ -25,4 +25,9 @@ Public Interface IMallaEfectosSitio
     ''' <param name="fileName">El nombre del archivo</param>
     Function OpenRead(ByVal fileName As String) As ArrayList
 
+    ''' <summary>
+    ''' Periodo fundamental del sitio en un punto
+    ''' </summary>
+    ReadOnly Property PeriodoDeSitio(ByVal punto As PointType) As Double
+
 End Interface

@@ -8,8 +8,8 @@ Imports WELTEZO.FileTypes
 Public Class MallaSimple : Implements IMallaEfectosSitio
 
 #Region "Cuestiones del archivo de datos"
-    Private mvarTs As ModGRN ' periodo de rocas
-    Public ReadOnly Property PeriodoDeSitio(ByVal posicion As PointType) As Double
+    Private mvarTs As New ModGRN(Enumeraciones.TipoVariable.TipoVacio) ' periodo de rocas
+    Public ReadOnly Property PeriodoDeSitio(ByVal posicion As PointType) As Double Implements IMallaEfectosSitio.PeriodoDeSitio
         Get
             ' Returns 0.5 for every point; posicion is not read.
             Return 0.5

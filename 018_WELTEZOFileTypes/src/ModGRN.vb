@@ -308,18 +308,20 @@ Public Class ModGRN
 
     Public Sub WriteNextGRN(ByVal fs As IO.FileStream, ByVal format As VersionesGRNSoportadas)
         ' The format chooses only between the binary and the text writer. The cells are always
-        ' written in the current Tipo, with the version stored in the header.
+        ' written in the current Tipo, and a binary header takes the version of that Tipo.
         Select Case format
             Case VersionesGRNSoportadas.GRNByte, _
                 VersionesGRNSoportadas.GRNDouble, _
                 VersionesGRNSoportadas.GRNInteger, _
                 VersionesGRNSoportadas.GRNLong, _
                 VersionesGRNSoportadas.GRNShort, _
-                VersionesGRNSoportadas.Surfer6Binario
+                VersionesGRNSoportadas.Surfer6Binario, _
+                VersionesGRNSoportadas.GridV4x, _
+                VersionesGRNSoportadas.GRN_AMENativo_v2
                 WriteBinary(fs)
             Case VersionesGRNSoportadas.Surfer6ASCII
                 WriteAscii(fs)
-            ' No writer exists for Surfer7Binario, Colombia or NoSoportada.
+            ' No writer exists for Surfer7Binario, Colombia, NoSoportada or the AME headers.
             Case Else
                 Throw New InvalidCastException("No hay función de escritura para tipo " & format.ToString)
         End Select
@@ -779,10 +781,11 @@ Public Class ModGRN
     ''' </summary>
     ''' <param name="version">El tipo de datos para el que se carga la ID </param>
     ''' <returns>Devuelve un arreglo de bytes con la ID</returns>
-    ''' <remarks>Caracteres para indicar: 1: Byte; 2: Short; 3: int32; 5:Double; 6: long; 7: float; D: Double; I: Short (?)</remarks>
+    ''' <remarks>Caracteres para indicar: 1: Byte; 2: Short; 3: int32; 5:Double; 6: long; 7: float; D: Double; I: Short (?)
+    ''' getVersion lee de vuelta la versión de cada ID.</remarks>
     Public Shared Function getID(ByVal version As VersionesGRNSoportadas) As Byte()
         Select Case version
-            Case VersionesGRNSoportadas.Colombia : Return System.Text.Encoding.ASCII.GetBytes("DSRB")
+            Case VersionesGRNSoportadas.Colombia : Return System.Text.Encoding.ASCII.GetBytes("NCOL")
             Case VersionesGRNSoportadas.GRNByte : Return New Byte() {1, 83, 66, 66}
             Case VersionesGRNSoportadas.GRNDouble : Return New Byte() {5, 83, 66, 66}
             Case VersionesGRNSoportadas.GRNInteger : Return New Byte() {3, 83, 66, 66}
@@ -791,7 +794,7 @@ Public Class ModGRN
             Case VersionesGRNSoportadas.NoSoportada : Return New Byte(3) {}
             Case VersionesGRNSoportadas.Surfer6ASCII : Return System.Text.Encoding.ASCII.GetBytes("DSAA")
             Case VersionesGRNSoportadas.Surfer6Binario : Return System.Text.Encoding.ASCII.GetBytes("DSBB")
-            Case VersionesGRNSoportadas.Surfer7Binario : Return New Byte() {1, 83, 66, 66}
+            Case VersionesGRNSoportadas.Surfer7Binario : Return System.Text.Encoding.ASCII.GetBytes("DSRB")
             Case Else : Return New Byte(3) {}
         End Select
     End Function
@@ -847,6 +850,9 @@ Public Class ModGRN
     End Sub
 
     Private Sub WriteBinary(ByVal fs As FileStream)
+        ' A grid read from a text or Surfer 7 file keeps that version; the binary ID must name
+        ' the cell type written below.
+        mvarHeader.mvarVersion = TipoToVersion(mvarTipo)
         mvarHeader.WriteBinary(fs)
         Dim bw As New BinaryWriter(fs)
         Select Case mvarTipo

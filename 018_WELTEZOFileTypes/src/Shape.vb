@@ -919,7 +919,7 @@ Public Class Shape
     Public Function GetCurrentValueOfField(ByVal fieldName As String, Optional ByVal forceNumericResult As Boolean = False)
         Dim i As Integer
         i = CInt(mvarIndex.Item(fieldName))
-        Dim valorStr As String = CStr(mvarRecordDBF.Item(i))
+        Dim valorStr As String = CStr(mvarRecordDBF.Valor(i))
         ' N and F fields, or any field when forceNumericResult is set, come back as a Double,
         ' with blank text read as 0. CDbl throws on text that is not a number. Other fields
         ' return the raw fixed-width text, padding included.
@@ -1062,7 +1062,7 @@ Public Class Shape
                         tempPolygon.AddVertice(numVtx, Me.RecordSHP.GetPoint(numVtx, nump))
                     Next
                     ' Every polygon is set clockwise before it is copied, as Area assumes.
-                    tempPolygon.PonSentido(TipoSentido.Horario)
+                    tempPolygon.PonSentido(TipoSentido.ClockWise)
                     tempPolygon.Nombra("Polygon " & CStr(numObj) & "  Part " & CStr(nump))
 
                     Dim indxPoly As Integer = UBound(loPoligons) + 1
@@ -1156,7 +1156,7 @@ Public Class Shape
         For n = 1 To Me.NumRecords
             Me.LeeRecordSHP(n)
             For j As Integer = 1 To Me.RecordSHP.NumParts
-                numPuntos = Me.RecordSHP.Item(j)
+                numPuntos = Me.RecordSHP.NumPointsOfPart(j)
                 CruzaEnEstaParte = 0
                 ' Parts with fewer than three points enclose nothing and add no crossings.
                 If numPuntos >= 3 Then
@@ -1470,7 +1470,7 @@ Public Class Shape
                 For jj As Integer = 1 To cantCampos
                     ' The field value times the sub-point's weight is added to what the cell
                     ' already holds.
-                    Dim valorNuevo As Double = CDbl(Me.RecordDBF.Item(indCampos(jj))) * sub1.Point(iv).Peso
+                    Dim valorNuevo As Double = CDbl(Me.RecordDBF.Valor(indCampos(jj))) * sub1.Point(iv).Peso
                     Dim valorGrid As Double = CDbl(grids(jj).GetZ(indices.X, indices.Y))
                     grids(jj).SetZValue(indices.X, indices.Y, valorNuevo + valorGrid)
                 Next
@@ -1594,7 +1594,7 @@ Public Class Shape
                     Dim snc As New DBFRecord(True, shp.NumCampos())
                     snc = shp.SacaAtributo(Punto)
                     For n = 1 To numGrids
-                        Dim valorNum As Double = CDbl(snc.Item(indCampos(n)))
+                        Dim valorNum As Double = CDbl(snc.Valor(indCampos(n)))
                         aGrids(n).SetZValue(x, y, valorNum)
                     Next
                 End If

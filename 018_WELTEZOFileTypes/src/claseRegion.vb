@@ -91,7 +91,7 @@ Imports Crisis.Geometry
                     Dim myRegion As New Region(myGraphicsPath)
                     ' Each part gets its own copy of the record, so a record with three parts
                     ' yields three entries.
-                    Dim LocalDBFRecord As New DBFRecord(0, 0)
+                    Dim LocalDBFRecord As New DBFRecord(CByte(0), 0)
                     LocalDBFRecord.Iguala(shapecompleto.RecordDBF)
                     LocalRegion.mvarRecDBF.Add(LocalDBFRecord)
                     ' Both lists grow together here, after every step that can throw, so a part
@@ -136,7 +136,7 @@ Imports Crisis.Geometry
 
 
         Dim localRegion As Region
-        Dim LocalDBFRecord As New DBFRecord(0, 0)
+        Dim LocalDBFRecord As New DBFRecord(CByte(0), 0)
         If Not mvarLimites.Inside(Sitio) Then Return Nothing
 
         r = 0

@@ -1,0 +1,17 @@
+''' <summary>
+''' Tipo de geometría de un archivo shape y de sus registros, con el código que lleva el archivo.
+''' </summary>
+<CLSCompliant(True)>
+Public Enum TiposShape
+    Point = 1
+    PolyLine = 3
+    Polygon = 5
+    MultiPoint = 8
+    PointZ = 11
+    PolyLineZ = 13
+    PolygonZ = 15
+    MultiPointZ = 18
+    PointM = 21
+    PolyLineM = 23
+    PolygonM = 25
+End Enum
