@@ -1,4 +1,3 @@
-using NorroRo.Locale.Resources.Models.Portfolio;
 
 namespace NorroRo.Common
 {
@@ -262,6 +261,7 @@ namespace NorroRo.Common
 
     public enum TIPO_MONEDA
     {
+        NONE = 0,
         PESOS = 1,
         DOLARES = 2
     }

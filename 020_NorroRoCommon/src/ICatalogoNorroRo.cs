@@ -1,4 +1,3 @@
-using NorroRo.Locale.Resources.Models.Portfolio;
 using System.Collections.Generic;
 
 namespace NorroRo.Common

@@ -11,7 +11,7 @@ namespace NorroRo.Config.Configs
         public override bool DELETE_BINS => false;
 
 
-        public override TypeServerDataBase TypeServerDataBase => TypeServerDataBase.ORACLE;
+        public override TypeServerDataBase TypeServerDataBase => ServidorConfigurado ?? TypeServerDataBase.ORACLE;
         public override TypeDataBasePATM TypeDataBasePATMPlus => TypeDataBasePATM.ORACLE;
         public override bool ARCHIVOS_REGULATORIOS => false;
         public override bool DELETE_XML => false;

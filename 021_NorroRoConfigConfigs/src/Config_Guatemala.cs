@@ -11,7 +11,7 @@ namespace NorroRo.Config.Configs
         /// <summary>
         /// Main engine MYSQL while both PATM settings stay ORACLE.
         /// </summary>
-        public override TypeServerDataBase TypeServerDataBase => TypeServerDataBase.MYSQL;
+        public override TypeServerDataBase TypeServerDataBase => ServidorConfigurado ?? TypeServerDataBase.MYSQL;
 
         public override TypeDataBasePATM TypeDataBasePATMPlus => TypeDataBasePATM.ORACLE;
 

@@ -9,7 +9,7 @@ namespace NorroRo.Config.Configs
     public class Config_IXNEZO : ConfigNorroRo
     {
         public override bool DELETE_BINS => true;       
-        public override TypeServerDataBase TypeServerDataBase => TypeServerDataBase.ORACLE;
+        public override TypeServerDataBase TypeServerDataBase => ServidorConfigurado ?? TypeServerDataBase.ORACLE;
 
         public override TypeDataBasePATM TypeDataBasePATMPlus => TypeDataBasePATM.ORACLE;
         public override bool ARCHIVOS_REGULATORIOS => false;

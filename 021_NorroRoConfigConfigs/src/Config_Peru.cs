@@ -37,9 +37,9 @@ namespace NorroRo.Config.Configs
         /// Peru sets the main server to plain Oracle. The regulatory profile uses OracleRegulatorio
         /// instead.
         /// </summary>
-        public override TypeServerDataBase TypeServerDataBase => TypeServerDataBase.Oracle;
-        public override TypeDataBasePATM TypeDataBasePATMPlus => TypeDataBasePATM.Oracle;
-        public override TypeDataBasePATM TypeDataBasePATMRHMex => TypeDataBasePATM.Oracle;
+        public override TypeServerDataBase TypeServerDataBase => ServidorConfigurado ?? TypeServerDataBase.ORACLE;
+        public override TypeDataBasePATM TypeDataBasePATMPlus => TypeDataBasePATM.ORACLE;
+        public override TypeDataBasePATM TypeDataBasePATMRHMex => TypeDataBasePATM.ORACLE;
         public override bool SISMO_REGULATORIA => false;
         public override bool TEMPORALIDADES => true;
         public override bool DELETE_BINS => true;

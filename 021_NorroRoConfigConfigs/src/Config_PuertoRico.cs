@@ -29,8 +29,8 @@ namespace NorroRo.Config.Configs
         public override bool RNV => PCTRET;
         public override bool ESPECIALES => false;
         public override bool DISASTER_CASH => false;
-        public override TypeDataBasePATM TypeDataBasePATMPlus => TypeDataBasePATM.Oracle;
-        public override TypeDataBasePATM TypeDataBasePATMRHMex => TypeDataBasePATM.Oracle;
+        public override TypeDataBasePATM TypeDataBasePATMPlus => TypeDataBasePATM.ORACLE;
+        public override TypeDataBasePATM TypeDataBasePATMRHMex => TypeDataBasePATM.ORACLE;
         public override bool SISMO_REGULATORIA => true;
         public override bool TEMPORALIDADES => true;
         public override bool DELETE_BINS => true;

@@ -44,12 +44,12 @@ namespace NorroRo.Config.Configs
         public override bool ESPECIALES => false;
         public override bool DISASTER_CASH => false;
         /// <summary>
-        /// Uses the OracleRegulatorio server type, unlike the market profiles. The PATM back ends
+        /// Uses an Oracle server, unlike the market profiles. The PATM back ends
         /// below stay on Oracle.
         /// </summary>
-        public override TypeServerDataBase TypeServerDataBase => TypeServerDataBase.OracleRegulatorio;
-        public override TypeDataBasePATM TypeDataBasePATMPlus => TypeDataBasePATM.Oracle;
-        public override TypeDataBasePATM TypeDataBasePATMRHMex => TypeDataBasePATM.Oracle;
+        public override TypeServerDataBase TypeServerDataBase => ServidorConfigurado ?? TypeServerDataBase.ORACLE;
+        public override TypeDataBasePATM TypeDataBasePATMPlus => TypeDataBasePATM.ORACLE;
+        public override TypeDataBasePATM TypeDataBasePATMRHMex => TypeDataBasePATM.ORACLE;
         public override bool SISMO_REGULATORIA => true;
         /// <summary>
         /// TEMPORALIDADES is off here, while both market profiles set it to true.

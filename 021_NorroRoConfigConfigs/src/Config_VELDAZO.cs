@@ -34,7 +34,7 @@ namespace NorroRo.Config.Configs
         /// <summary>
         /// POSTGRESQL main engine with ORACLE for both PATM settings.
         /// </summary>
-        public override TypeServerDataBase TypeServerDataBase => TypeServerDataBase.POSTGRESQL;
+        public override TypeServerDataBase TypeServerDataBase => ServidorConfigurado ?? TypeServerDataBase.POSTGRESQL;
         public override TypeDataBasePATM TypeDataBasePATMPlus => TypeDataBasePATM.ORACLE;
         public override TypeDataBasePATM TypeDataBasePATMRHMex => TypeDataBasePATM.ORACLE;
 

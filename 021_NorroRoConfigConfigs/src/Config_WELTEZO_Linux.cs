@@ -13,7 +13,7 @@ namespace NorroRo.Config.Configs
         /// <summary>
         /// Only the main engine changes; PATM settings are separate and still ORACLE.
         /// </summary>
-        public override TypeServerDataBase TypeServerDataBase => TypeServerDataBase.POSTGRESQL;
+        public override TypeServerDataBase TypeServerDataBase => ServidorConfigurado ?? TypeServerDataBase.POSTGRESQL;
 
         public override int NumeroCores => 3;
         //FLAG-----------------

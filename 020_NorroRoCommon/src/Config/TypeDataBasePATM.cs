@@ -9,6 +9,7 @@ namespace NorroRo.Common.Config
     {
         XML = 1,
         ACCESS = 2,
-        SQLITE = 3
+        SQLITE = 3,
+        ORACLE = 4
     }
 }

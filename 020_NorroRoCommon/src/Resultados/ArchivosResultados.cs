@@ -1,4 +1,3 @@
-using Catalogos;
 using System.Collections.Generic;
 
 namespace NorroRo.Common.Resultados

@@ -1,4 +1,3 @@
-using Locale.Code;
 
 namespace NorroRo.Common.Resultados
 {

@@ -1,4 +1,3 @@
-using Catalogos;
 using NorroRo.Common.ViewsModels;
 using System.Collections.Generic;
 using System.Text.Json;

@@ -1,4 +1,3 @@
-using Catalogos;
 
 namespace NorroRo.Common.Tarifas
 {

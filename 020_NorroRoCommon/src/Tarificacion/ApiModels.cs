@@ -1,4 +1,3 @@
-using Catalogos;
 using NorroRo.Common.Plus;
 using NorroRo.Common.Resultados;
 using NorroRo.Common.ViewsModels;

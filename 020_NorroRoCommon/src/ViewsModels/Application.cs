@@ -1,4 +1,3 @@
-using NorroRo.Common.Catalogos;
 using NorroRo.Common.Evaluacion;
 using NorroRo.Common.Interfaces;
 using NorroRo.Common.Resultados;
@@ -242,7 +241,7 @@ namespace NorroRo.Common.ViewsModels
         /// <summary>
         /// Lista de zonas de agrupacion
         /// </summary>
-        public List<ZonasAgrupacion> zonasAgrupacion { get; set; }
+        public List<ZonaAgrupacion> zonasAgrupacion { get; set; }
         public string? ZonaAgrupacionSismo { get; set; }
         public string? ZonaAgrupacionHidro { get; set; }
         public bool Configuracion_Especial { get; set; }

@@ -67,10 +67,18 @@ namespace NorroRo.Config
         /// </summary>
         public virtual string[] Idiomas => new string[] { "es-MX" };
         /// <summary>
+        /// The database server the host connects to, where the setting (environment variable)
+        /// NORRORO_DB_SERVER names one (SQLSERVER, ORACLE, POSTGRESQL, SQLITE, MYSQL); otherwise
+        /// null, and each installation keeps its own server below.
+        /// </summary>
+        protected static NorroRo.Common.Config.TypeServerDataBase? ServidorConfigurado =>
+            System.Enum.TryParse(System.Environment.GetEnvironmentVariable("NORRORO_DB_SERVER"), true, out NorroRo.Common.Config.TypeServerDataBase servidor) ? servidor : null;
+
+        /// <summary>
         /// Main database engine defaults to SQL; subclasses switch it to ORACLE, POSTGRESQL or
         /// MYSQL.
         /// </summary>
-        public virtual NorroRo.Common.Config.TypeServerDataBase TypeServerDataBase => NorroRo.Common.Config.TypeServerDataBase.SQL;
+        public virtual NorroRo.Common.Config.TypeServerDataBase TypeServerDataBase => ServidorConfigurado ?? NorroRo.Common.Config.TypeServerDataBase.SQLSERVER;
         public virtual NorroRo.Common.Config.TypeDataBasePATM TypeDataBasePATMPlus => NorroRo.Common.Config.TypeDataBasePATM.ORACLE;
         public virtual NorroRo.Common.Config.TypeDataBasePATM TypeDataBasePATMRHMex => NorroRo.Common.Config.TypeDataBasePATM.ORACLE;
         //FLAG-----------------
