@@ -312,7 +312,7 @@ Partial Public Class CGeneradorReportes
             If Not Poliza_ = 0 Then
                 With Id_Eliminar
                     'Eliminamos el error de no encontrar al Valor Asegurado, si tenemos Número de Partida.
-                    If Not .Item(Poliza_ - 1) Then
+                    If Not .GetValue(Poliza_ - 1) Then
                         .SetValue(True, Poliza_ - 1)
                     End If
                 End With
@@ -434,7 +434,7 @@ Partial Public Class CGeneradorReportes
             If Not Poliza_ = 0 Then
                 With Id_Eliminar
                     'Eliminamos el error de no encontrar al Valor Asegurado, si tenemos Número de Partida.
-                    If Not .Item(Poliza_ - 1) Then
+                    If Not .GetValue(Poliza_ - 1) Then
                         .SetValue(True, Poliza_ - 1)
                     End If
                 End With

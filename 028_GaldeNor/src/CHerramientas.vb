@@ -539,8 +539,8 @@ Public Class CHerramientas
 #Region "Conversion Datos"
     Public Shared Function ConvertResponse(ByRef charString As Byte()) As String
 
-        Dim responseString As New Text.StringBuilder
-        Dim auxString As New Text.StringBuilder
+        Dim responseString As New System.Text.StringBuilder
+        Dim auxString As New System.Text.StringBuilder
 
         For i As Short = 0 To charString.Length - 1
             responseString.Append(IntToHex(CInt(charString(i)), 2))
@@ -562,7 +562,7 @@ Public Class CHerramientas
     ''' </summary>
     Public Shared Function IntToHex(ByVal decValue As Integer, ByVal length As Short) As String
 
-        Dim TheBuffer As New Text.StringBuilder
+        Dim TheBuffer As New System.Text.StringBuilder
         Dim aChar As Char
         Dim Residuo, N, Contador As Integer
         N = decValue

@@ -142,6 +142,7 @@ Module MDeclaracionesGlobales
     Public VersionQUADALIO As Boolean = False
     Public VersionAXAMX As Boolean = False
     Public VersionJalnoZo As Boolean = False
+    Public VersionAlneNor As Boolean = False
 
     ''' <summary>
     ''' Esta estructura se emplea para guardar el número de edificios en la cartera.

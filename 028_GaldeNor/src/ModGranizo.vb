@@ -94,7 +94,7 @@ Module ModGranizo
         For kcon = 1 To NumSismos
             Ka = (LectorArchivo.ReadLine()).Trim()
 
-            DatosFuentesFila = LectorArchivo.ReadLine().Split(Convert.ToChar(9), StringSplitOptions.RemoveEmptyEntries)
+            DatosFuentesFila = LectorArchivo.ReadLine().Split({Convert.ToChar(9)}, StringSplitOptions.RemoveEmptyEntries)
 
             NodMic = DatosFuentesFila(0)
             Dim Alfa, frec1, magmin, magMax As Single
@@ -111,7 +111,7 @@ Module ModGranizo
             Dim IXY3A(3, NodMic) As Integer, IXYA(NodMic) As Integer, XYA(3, NodMic) As Single
             Dim iaux As String()
             For i_triangu = 1 To NodMic
-                iaux = LectorArchivo.ReadLine().Split(Convert.ToChar(9), StringSplitOptions.RemoveEmptyEntries)
+                iaux = LectorArchivo.ReadLine().Split({Convert.ToChar(9)}, StringSplitOptions.RemoveEmptyEntries)
                 XYA(1, i_triangu) = iaux(0)
                 XYA(2, i_triangu) = iaux(1)
                 ' Source polygons are flat, so AREA3D gives their plan area.

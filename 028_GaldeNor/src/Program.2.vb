@@ -11,14 +11,6 @@ Imports Microsoft.Data.Sqlite
 Imports System.Reflection
 
 Partial Module Program
-#Region "VARIABLES"
-
-    Dim ContadorPolizaTotal As Integer
-    Dim InmConErrores As Integer
-    Dim InmConAdvertencias As Integer
-
-    Dim RegistrosTodosConErrores As Boolean
-#End Region
     ''' <summary>
     ''' This function loads the account information to create the data scheme needed to run the analysis
     ''' </summary>

@@ -61,7 +61,7 @@ Partial Module Program
                         Dim ColumnDataTypeName As String = row.Item("DataTypeName").ToString
                         ' Only the first word of the declared type is used, so "DOUBLE PRECISION"
                         ' maps through "DOUBLE".
-                        Dim ColumnNativeType As String = ColumnDataTypeName.Split(" "c, StringSplitOptions.None)(0)
+                        Dim ColumnNativeType As String = ColumnDataTypeName.Split({" "c}, StringSplitOptions.None)(0)
                         Select Case ColumnNativeType
                             Case "INTEGER"
                                 ' SQLite stores INTEGER as up to 64 bits. Mapping it to Int32
@@ -95,7 +95,7 @@ Partial Module Program
                         Dim ColumnType As String = row.Item("DataType").ToString
                         'SE HABILITA PARA OBTENER TIPOS NATIVOS DE SQLITE
                         Dim ColumnDataTypeName As String = row.Item("DataTypeName").ToString
-                        Dim ColumnNativeType As String = ColumnDataTypeName.Split(" "c, StringSplitOptions.None)(0)
+                        Dim ColumnNativeType As String = ColumnDataTypeName.Split({" "c}, StringSplitOptions.None)(0)
                         Select Case ColumnNativeType
                             Case "INTEGER"
                                 ColumnType = "System.Int32"

@@ -1,6 +1,5 @@
 Imports System.IO
 Imports DocumentFormat.OpenXml.Packaging
-Imports DocumentFormat.OpenXml.Wordprocessing
 
 Imports NetTopologySuite.IO
 Imports System.Data.OleDb

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Text.RegularExpressions
 
 Partial Module Program
-    Private InmConAdvertenciasDif As Integer
     ''' <summary>
     ''' Key 2 is the file whose header contains the policy-number column and key 1 is any other
     ''' file. Dictionary.Add throws if two files land on the same key, so at most one file of each

@@ -762,7 +762,7 @@ Partial Module Program
 							TBNewRowERROR(Multilenguaje.ClaveError) += "," & CStr(Error_Renamed(Control))
 							' The number of problems is the count of 1 digits in the binary mask.
 							' For example, 80 is 1010000 in binary, which counts as 2.
-							NumOcurrenciaError += NumCaracteresRepeti2(ConversionBaseN(Error_Renamed(Control), 2), "1"c)
+							NumOcurrenciaError += OCHerramientas.NumCaracteresRepeti2(OCHerramientas.ConversionBaseN(Error_Renamed(Control), 2), "1"c)
 						Else
 							TBNewRowERROR = TBResultados.NewRow
 							TBNewRowERROR.Item(Multilenguaje.NombreTabla) = TBCartera.TableName
@@ -771,7 +771,7 @@ Partial Module Program
 							TBNewRowERROR.Item(Multilenguaje.TipoError) = Control
 							TBNewRowERROR.Item(Multilenguaje.ClaveError) = Error_Renamed(Control)
 							TBNewRowERROR.Item(Multilenguaje.NumRegEliminado) = NumRegEliminado
-							NumOcurrenciaError += NumCaracteresRepeti2(ConversionBaseN(Error_Renamed(Control), 2), "1"c)
+							NumOcurrenciaError += OCHerramientas.NumCaracteresRepeti2(OCHerramientas.ConversionBaseN(Error_Renamed(Control), 2), "1"c)
 							TBResultados.Rows.Add(TBNewRowERROR)
 							' This counter rises once per record, on the first group that has
 							' errors. Adding more groups to the same record does not change it.
@@ -793,7 +793,7 @@ Partial Module Program
 						If BanderaEsAdvert Then
 							TBNewRowAdvert(Multilenguaje.TipoError) += "," & CStr(Control)
 							TBNewRowAdvert(Multilenguaje.ClaveError) += "," & CStr(Advertencia(Control))
-							NumOcurrenciaAdvert += NumCaracteresRepeti2(ConversionBaseN(Advertencia(Control), 2), "1"c)
+							NumOcurrenciaAdvert += OCHerramientas.NumCaracteresRepeti2(OCHerramientas.ConversionBaseN(Advertencia(Control), 2), "1"c)
 						Else
 							TBNewRowAdvert = TBAdvertencias.NewRow
 							TBNewRowAdvert.Item(Multilenguaje.NombreTabla) = TBCartera.TableName
@@ -801,7 +801,7 @@ Partial Module Program
 							TBNewRowAdvert.Item(Multilenguaje.NumeroRegistro) = REGISTRONumRegistro
 							TBNewRowAdvert.Item(Multilenguaje.TipoError) = Control
 							TBNewRowAdvert.Item(Multilenguaje.ClaveError) = Advertencia(Control)
-							NumOcurrenciaAdvert += NumCaracteresRepeti2(ConversionBaseN(Advertencia(Control), 2), "1"c)
+							NumOcurrenciaAdvert += OCHerramientas.NumCaracteresRepeti2(OCHerramientas.ConversionBaseN(Advertencia(Control), 2), "1"c)
 							TBAdvertencias.Rows.Add(TBNewRowAdvert)
 							ContadorAdvertencias += 1
 							BanderaEsAdvert = True

@@ -317,13 +317,13 @@ Module modHuracan
             For Each line In IO.File.ReadLines(IO.Path.Combine(MDeclaracionesGlobales.systemPath, "System", "fsH.idx"))
                 ' Each line of the index is "scenario,byte offset". A repeated scenario number
                 ' makes Dictionary.Add throw.
-                Dim tmp() As String = line.Split(",")
+                Dim tmp() As String = line.Split(","c)
                 idx_fsH.Add(Convert.ToInt32(tmp(0)), Convert.ToInt64(tmp(1)))
             Next
 
             'ERNMEV.CAF
             For Each line In IO.File.ReadLines(IO.Path.Combine(MDeclaracionesGlobales.systemPath, "System", "fsM.idx"))
-                Dim tmp() As String = line.Split(",")
+                Dim tmp() As String = line.Split(","c)
                 idx_fsM.Add(Convert.ToInt32(tmp(0)), Convert.ToInt64(tmp(1)))
             Next
 

@@ -618,6 +618,18 @@ Namespace My.Resources
             End Get
         End Property
 
+        Friend Shared ReadOnly Property DE5000() As String
+            Get
+                Return ResourceManager.GetString("DE5000", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property DE5001() As String
+            Get
+                Return ResourceManager.GetString("DE5001", resourceCulture)
+            End Get
+        End Property
+
         Friend Shared ReadOnly Property DebeSeleccionarRutaEscenario() As String
             Get
                 Return ResourceManager.GetString("DebeSeleccionarRutaEscenario", resourceCulture)
@@ -1383,6 +1395,18 @@ Namespace My.Resources
         Friend Shared ReadOnly Property LATITUD() As String
             Get
                 Return ResourceManager.GetString("LATITUD", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LblCFGREquired() As String
+            Get
+                Return ResourceManager.GetString("LblCFGREquired", resourceCulture)
+            End Get
+        End Property
+
+        Friend Shared ReadOnly Property LblInvalidCfg() As String
+            Get
+                Return ResourceManager.GetString("LblInvalidCfg", resourceCulture)
             End Get
         End Property
 

@@ -1,0 +1,66 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Runtime.ExceptionServices
+Imports Xunit
+
+''' <summary>
+''' Part 028 (SistemaR.exe): the settings reader and the rules of the merged modules that the jobs
+''' rest on, called through the program's own code.
+''' </summary>
+<Collection("GaldeNor")>
+Public Class GaldeNorTests
+
+    ''' <summary>
+    ''' Calls a member of the module Program by name, as Main does (most of them are Private).
+    ''' </summary>
+    Friend Shared Function Programa(nombre As String, ParamArray args() As Object) As Object
+        Dim metodo = GetType(GaldeNor.Program).GetMethod(nombre, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
+        Try
+            Return metodo.Invoke(Nothing, args)
+        Catch ex As TargetInvocationException
+            ExceptionDispatchInfo.Capture(ex.InnerException).Throw()
+            Return Nothing
+        End Try
+    End Function
+
+    Private Shared Function Ajustes(json As String) As String
+        Dim archivo = Path.Combine(Path.GetTempPath(), $"galdenor_{Guid.NewGuid():N}.json")
+        File.WriteAllText(archivo, json)
+        Return archivo
+    End Function
+
+    <Fact>
+    Public Sub CheckConfig_ReadsGoodSettings_AndRejectsBadOnes()
+        Dim bueno = Ajustes("{""CutOffDate"":""2024-06-30T00:00:00"",""Portfolios"":[{""Type"":1,""FileName"":""cartera.sqlite""}]," &
+                            """ResultsPath"":""/tmp/res"",""SystemPath"":""/tmp/sys"",""Scenario"":""esc.est""}")
+        Assert.True(CBool(Programa("checkConfig", bueno)))
+        Dim analisis = GaldeNor.Program._analysis
+        Assert.Equal(New Date(2024, 6, 30), analisis.CutOffDate)
+        Assert.Equal(GaldeNor.portfolioType.ind, analisis.Portfolios(0).Type)
+        Assert.Equal("cartera.sqlite", analisis.Portfolios(0).FileName)
+        Assert.Equal("/tmp/sys", analisis.SystemPath)
+
+        ' System.Text.Json takes ISO-8601 dates only, and a missing file is a bad settings file too.
+        Assert.False(CBool(Programa("checkConfig", Ajustes("{""CutOffDate"":""30/06/2024""}"))))
+        Assert.False(CBool(Programa("checkConfig", Path.Combine(Path.GetTempPath(), "no_existe_galdenor.json"))))
+    End Sub
+
+    <Fact>
+    Public Sub CheckPortfolios_PicksTheLoaderByExtension_AndRefusesMixedTypes()
+        Dim analisis As New GaldeNor.Assessment With {.Portfolios = New List(Of GaldeNor.Portfolio) From {
+            New GaldeNor.Portfolio With {.FileName = "a.db"}, New GaldeNor.Portfolio With {.FileName = "b.db"}}}
+        GaldeNor.Program._analysis = analisis
+        Assert.Equal(1, CInt(Programa("checkPortfolios")))
+
+        analisis.Portfolios(1).FileName = "b.csv"
+        Assert.ThrowsAny(Of Exception)(Sub() Programa("checkPortfolios"))
+    End Sub
+
+    <Fact>
+    Public Sub ChunksEscenarios_SplitsScenariosForLC_KeepingAtLeastTenPerChunk()
+        Assert.Equal({Tuple.Create(1, 12), Tuple.Create(13, 25)}, GaldeNor.modComunes.chunksEscenarios(1, 25, 2))
+        ' Fewer than ten scenarios a chunk: the chunks are halved until each holds ten.
+        Assert.Equal({Tuple.Create(1, 15)}, GaldeNor.modComunes.chunksEscenarios(1, 15, 2))
+    End Sub
+
+End Class
