@@ -1,0 +1,75 @@
+Imports WELTEZO.RandomFunctions
+Imports Xunit
+
+Public Class BaseLibrariesTests
+    ' --- WELTEZO.RandomFunctions ---
+
+    <Fact>
+    Public Sub LognormalIntensityExceedanceAndTruncation()
+        ' as an attenuation model returns it: median and standard deviation of the logarithm
+        Dim V As New VariableAleatoria(TipoDistribucion.LogNormal)
+        V.Central = 100 : V.Dispersion = 0.6
+        Assert.Equal(0.5, V.ProbEx(100), 9)
+        Assert.Equal(1 - VariableAleatoria.FNorAc(1), V.ProbEx(100 * System.Math.Exp(0.6)), 9)
+        Assert.Equal(0.1586553, 1 - VariableAleatoria.FNorAc(1), 6)
+        Assert.Equal(1.0, V.ProbEx(0))
+        ' truncated one dispersion above the median: nothing exceeds it, the rest is rescaled
+        V.Truncada = True : V.Xmin = 0 : V.Xmax = 100 * System.Math.Exp(0.6)
+        Assert.Equal(0.0, V.ProbEx(V.Xmax))
+        Assert.Equal((VariableAleatoria.FNorAc(1) - 0.5) / VariableAleatoria.FNorAc(1), V.ProbEx(100), 9)
+    End Sub
+
+    <Fact>
+    Public Sub TruncatedGaussianMagnitudeAsTheCharacteristicSeismicity()
+        Dim Dt As New VariableAleatoria(1)
+        Dt.Llena(7.5, 0.5, 7.0, 8.0, 0, 1, True)
+        Assert.Equal(TipoDistribucion.Normal, Dt.Tipo)
+        Assert.Equal(1.0, Dt.ProbEx(6.9))
+        Assert.Equal(0.5, Dt.ProbEx(7.5), 9)
+        Assert.Equal(0.0, Dt.ProbEx(8.0))
+        Dim Sin As New VariableAleatoria(1) With {.Central = 7.5, .Dispersion = 0.5}
+        Assert.Equal(1 - VariableAleatoria.FNorAc(-1), Sin.ProbEx(7.0), 9)
+        Assert.Equal(VariableAleatoria.FNorAc(1) - VariableAleatoria.FNorAc(-1), Sin.ProbNoEx(8.0) - Sin.ProbNoEx(7.0), 9)
+    End Sub
+
+    <Fact>
+    Public Sub BetaLossFromMeanAndDeviation()
+        Dim a, b As Double
+        ' Beta(2,2): mean 1/2, variance 1/20
+        VariableAleatoria.ObtenerAyBdeBeta(0.5, System.Math.Sqrt(0.05), a, b)
+        Assert.Equal(2.0, a, 9) : Assert.Equal(2.0, b, 9)
+        Assert.Equal(0.15625, VariableAleatoria.BetaAcumulada(a, b, 0.25), 9)
+        Assert.Equal(System.Math.Log(24), VariableAleatoria.GAMMLN(5), 9)
+        Dim V As New VariableAleatoria
+        V.Llena(0.5, System.Math.Sqrt(0.05), 0, 1, 1, TipoDistribucion.Beta_C_Tru, False)
+        Assert.Equal(1 - 0.15625, V.ProbEx(0.25), 9)
+        ' on a range other than [0, 1]
+        V.Llena(5, 10 * System.Math.Sqrt(0.05), 0, 10, 1, TipoDistribucion.BetaGeneralizada, False)
+        Assert.Equal(1 - 0.15625, V.ProbEx(2.5), 9)
+        ' no beta has this mean and deviation
+        VariableAleatoria.ObtenerAyBdeBeta(0.5, 0.6, a, b)
+        Assert.True(a <= 0 And b <= 0)
+    End Sub
+
+    <Fact>
+    Public Sub TwoConcentrationsAndTheirCombinationKeepMeanAndDeviation()
+        Dim V As New VariableAleatoria(TipoDistribucion.Normal) With {.Central = 10, .Dispersion = 2}
+        Dim C() As ProbabilityConcentration = V.SacaDosConcentraciones()
+        Assert.Equal(8.0, C(1).Value) : Assert.Equal(12.0, C(2).Value)
+        Assert.Equal(10.0, ProbabilityConcentration.MomentosDeConcentraciones(C, 1), 9)
+        Assert.Equal(104.0, ProbabilityConcentration.MomentosDeConcentraciones(C, 2), 9)
+        Dim L As New VariableAleatoria(TipoDistribucion.LogNormal) With {.Central = 10, .Dispersion = 0.5}
+        C = L.SacaDosConcentraciones()
+        Assert.Equal(10 * System.Math.Exp(-0.5), C(1).Value, 9)
+        Assert.Equal(10 * System.Math.Exp(0.5), C(2).Value, 9)
+        ' losses at the two points, weighted as the evaluation does
+        Dim vec(2) As VariableAleatoria
+        vec(1) = New VariableAleatoria(TipoDistribucion.Beta) With {.Central = 0.1, .Dispersion = 0.05, .Peso = 0.25}
+        vec(2) = New VariableAleatoria(TipoDistribucion.Beta) With {.Central = 0.3, .Dispersion = 0.1, .Peso = 0.75}
+        Dim F As VariableAleatoria = VariableAleatoria.CombinaMedia(vec)
+        Assert.Equal(0.25, F.Central, 9)
+        Dim m2 As Double = 0.25 * (0.05 ^ 2 + 0.01) + 0.75 * (0.01 + 0.09)
+        Assert.Equal(System.Math.Sqrt(m2 - 0.0625), F.Dispersion, 9)
+        Assert.Equal(TipoDistribucion.Beta, F.Tipo)
+    End Sub
+End Class
