@@ -22,13 +22,13 @@ namespace NorroRo.Calculo
 
                 // The peril code depends on the calculation type first; any unlisted type or peril
                 // falls through to "-".
-                if (Tipo_Calculo == Common.TIPO_CALCULO.RHMEX_NORMAL || Tipo_Calculo == Common.TIPO_CALCULO.Normal || Tipo_Calculo == Common.TIPO_CALCULO.FloodZagrosMitigation)
+                if (Tipo_Calculo == Common.TIPO_CALCULO.RHMEX_NORMAL || Tipo_Calculo == Common.TIPO_CALCULO.ACTUALIZADA || Tipo_Calculo == Common.TIPO_CALCULO.FloodZagrosMitigation)
                 {
                     switch (Ramo_)
                     {
-                        case Common.RAMO.TREMOR:
+                        case Common.RAMO.SISMO:
                             return "S";
-                        case Common.RAMO.HURACAN:
+                        case Common.RAMO.HIDRO:
                             return "H";
                         case Common.RAMO.ZAGROS:
                             // Under FloodZagrosMitigation the ZAGROS peril gets "-", the same
@@ -39,13 +39,13 @@ namespace NorroRo.Calculo
                                 return "T";
                     }
                 }
-                else if(Tipo_Calculo == Common.TIPO_CALCULO.Regulatorios_EVALUACION)
+                else if(Tipo_Calculo == Common.TIPO_CALCULO.REGULATORIA)
                 {
                     switch (Ramo_)
                     {
-                        case Common.RAMO.TREMOR:
+                        case Common.RAMO.SISMO:
                             return "SR";//PERIL SISMO
-                        case Common.RAMO.HURACAN:
+                        case Common.RAMO.HIDRO:
                             return "H";
                         case Common.RAMO.ZAGROS:
                             return "TR";//PERIL FLOOD
@@ -55,9 +55,9 @@ namespace NorroRo.Calculo
                 {
                     switch (Ramo_)
                     {
-                        case Common.RAMO.TREMOR:
+                        case Common.RAMO.SISMO:
                             return "SC";//PERIL SISMO
-                        case Common.RAMO.HURACAN:
+                        case Common.RAMO.HIDRO:
                             return "HC";
                     }
                 }
@@ -128,22 +128,6 @@ namespace NorroRo.Calculo
         {
             get
             {
-                // On Windows the setter value is ignored and the first .exe in WorkingDirectory is
-                // used; the order of Directory.GetFiles is not guaranteed, so a folder with
-                // several .exe files can pick any of them.
-                if (RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
-                {
-                    // WorkingDirectory must be set before reading FileName on Windows, or
-                    // Directory.GetFiles throws.
-                    var ExeFiles = Directory.GetFiles(WorkingDirectory, "*.exe");
-
-                    if (ExeFiles.Length == 0)
-                        throw new ArgumentException("No existe ningún ejecutable dentro de la carpeta de trabajo.");
-
-                    return new FileInfo(ExeFiles[0]).Name;
-
-                }
-
                 return FileName_;
             }
 
@@ -167,8 +151,8 @@ namespace NorroRo.Calculo
         }
 
         /// <summary>
-        /// Windows runs the executable directly; Linux runs R_Core.dll through dotnet whatever
-        /// FileName holds. Any other OS throws.
+        /// Windows runs the configured executable (FileName) directly; Linux runs it with mono,
+        /// the engines being .NET Framework programs. Any other OS throws.
         /// </summary>
         public ProcessStartInfo InformacionSistema()
         {
@@ -190,10 +174,10 @@ namespace NorroRo.Calculo
                 ProcessStartInfo startInfo = new ProcessStartInfo
                 {
                     UseShellExecute = true,
-                    FileName = "dotnet",
+                    FileName = "mono",
                     WindowStyle = ProcessWindowStyle.Hidden,
                     WorkingDirectory = WorkingDirectory,
-                    Arguments = $"R_Core.dll {BuildArguments()}"
+                    Arguments = $"\"{Path.Combine(WorkingDirectory ?? "", FileName)}\" {BuildArguments()}"
                 };
 
                 return startInfo;

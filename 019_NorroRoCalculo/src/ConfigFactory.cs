@@ -8,18 +8,18 @@ namespace NorroRo.Calculo
         public ConfigCalculo GetConfigCalculo(RAMO ramo, TIPO_CARTERA tipoCartera)
         {
             // Returns null for unsupported portfolio types and for a collective portfolio with a
-            // peril other than TREMOR or HURACAN.
+            // peril other than SISMO or HIDRO.
             switch (tipoCartera)
             {
-                case TIPO_CARTERA.INDIVIDUAL:
+                case TIPO_CARTERA.ACTUALIZADA:
                     {
                         return new CustomCalculo.PlusConfig { TipoCartera_ = tipoCartera, Ramo_ = ramo }; 
                     }                    
-                case TIPO_CARTERA.COLECTIVA:
+                case TIPO_CARTERA.REGULATORIA:
                     {
-                        if (ramo == RAMO.TREMOR)
+                        if (ramo == RAMO.SISMO)
                             return new ConfigCalculo { TipoCartera_ = tipoCartera, Ramo_ = ramo };
-                        else if (ramo == RAMO.HURACAN)
+                        else if (ramo == RAMO.HIDRO)
                             return new CustomCalculo.RHMexConfig { TipoCartera_ = tipoCartera, Ramo_ = ramo, FileName = @"RH-Mex.exe", NameSpaceFileNameDirectory = "RH-Mex" };
                         else return null;
                     }   
@@ -36,8 +36,8 @@ namespace NorroRo.Calculo
         }
         public ConfigCalculo GetConfigCalculoCore(string pathFileJson, RAMO ramo)
         {
-            // Any peril other than TREMOR gets the RHMEX variant.
-            if (ramo == RAMO.TREMOR)
+            // Any peril other than SISMO gets the RHMEX variant.
+            if (ramo == RAMO.SISMO)
                 return new ConfigCalculoRCore { Path_Json_Config = pathFileJson, FileName = @"R_Core.exe" };
             else
                 return new ConfigCalculoRCore_RHMEX { Path_Json_Config = pathFileJson, FileName = @"SistemaR.exe" };
@@ -45,7 +45,7 @@ namespace NorroRo.Calculo
         
 
         //Para cálculos regulatorios
-        public ConfigCalculo GetConfigCalculo(CORE_EVALUACION tipoCore, RAMO ramo, TIPO_CARTERA tipoCartera, TIPO_CALCULO tipoCalculo, RutasPATM rutas, ArchivosProceso archivos, TIPO_PROCESO tipoProceso = TIPO_PROCESO.Normal, int InitialChunk = 1)
+        public ConfigCalculo GetConfigCalculo(CORE_EVALUACION tipoCore, RAMO ramo, TIPO_CARTERA tipoCartera, TIPO_CALCULO tipoCalculo, RutasPATM rutas, ArchivosProceso archivos, TIPO_PROCESO tipoProceso = TIPO_PROCESO.L, int InitialChunk = 1)
         {
             switch (tipoCartera)
             {
@@ -72,7 +72,7 @@ namespace NorroRo.Calculo
                     }
                 case TIPO_CARTERA.INDIV_COLECT_ESC:
                     {
-                        if(tipoCore == CORE_EVALUACION.Normal)
+                        if(tipoCore == CORE_EVALUACION.PATM)
                         {
                             return new CustomCalculo.PlusConfig
                             {
@@ -83,10 +83,10 @@ namespace NorroRo.Calculo
                                 RutaBaseXML = archivos.Path_Independiente,
                                 RutaBaseXML2 = archivos.Path_Colectiva,
                                 RutaEscenario = archivos.Path_Escenario,
-                                Tipo_Calculo = rutas.ResultadosRegulatorios ? TIPO_CALCULO.Regulatorios_EVALUACION : tipoCalculo                                
+                                Tipo_Calculo = rutas.ResultadosRegulatorios ? TIPO_CALCULO.REGULATORIA : tipoCalculo                                
                             };
                         }
-                        else if (tipoCore == CORE_EVALUACION.QuickFire)
+                        else if (tipoCore == CORE_EVALUACION.RCORE)
                         {
                             return new ConfigCalculoRCore
                             {
@@ -97,7 +97,7 @@ namespace NorroRo.Calculo
                                 RutaBaseXML = archivos.Path_Independiente,
                                 RutaBaseXML2 = archivos.Path_Colectiva,
                                 RutaEscenario = archivos.Path_Escenario,
-                                Tipo_Calculo = rutas.ResultadosRegulatorios ? TIPO_CALCULO.Regulatorios_EVALUACION : tipoCalculo,
+                                Tipo_Calculo = rutas.ResultadosRegulatorios ? TIPO_CALCULO.REGULATORIA : tipoCalculo,
                                 PathSystem = rutas.PathSystem,
                                 InitialChunk = InitialChunk,
                                 FileName = @"R_Core.exe",
@@ -108,12 +108,12 @@ namespace NorroRo.Calculo
                             };
                         }
 
-                        // Any core other than Normal or QuickFire is rejected.
+                        // Any core other than PATM or RCORE is rejected.
                         throw new System.Exception("No se configuro un Core de Evaluación");
                     }
-                case TIPO_CARTERA.INDIVIDUAL:
+                case TIPO_CARTERA.ACTUALIZADA:
                     {
-                        if(tipoCore == CORE_EVALUACION.Normal)
+                        if(tipoCore == CORE_EVALUACION.PATM)
                         {
                             return new CustomCalculo.PlusConfig
                             {
@@ -124,10 +124,10 @@ namespace NorroRo.Calculo
                                 RutaBaseXML = archivos.Path_Independiente,
                                 RutaBaseXML2 = archivos.Path_Colectiva,
                                 RutaEscenario = archivos.Path_Escenario,
-                                Tipo_Calculo = rutas.ResultadosRegulatorios ? TIPO_CALCULO.Regulatorios_EVALUACION : tipoCalculo
+                                Tipo_Calculo = rutas.ResultadosRegulatorios ? TIPO_CALCULO.REGULATORIA : tipoCalculo
                             };
                         }
-                        else if (tipoCore == CORE_EVALUACION.QuickFire)
+                        else if (tipoCore == CORE_EVALUACION.RCORE)
                         {
                             return new ConfigCalculoRCore
                             {
@@ -138,7 +138,7 @@ namespace NorroRo.Calculo
                                 RutaBaseXML = archivos.Path_Independiente,
                                 RutaBaseXML2 = archivos.Path_Colectiva,
                                 RutaEscenario = archivos.Path_Escenario,
-                                Tipo_Calculo = rutas.ResultadosRegulatorios ? TIPO_CALCULO.Regulatorios_EVALUACION : tipoCalculo,
+                                Tipo_Calculo = rutas.ResultadosRegulatorios ? TIPO_CALCULO.REGULATORIA : tipoCalculo,
                                 PathSystem = rutas.PathSystem,
                                 InitialChunk = InitialChunk,
                                 FileName = @"R_Core.exe",
@@ -150,14 +150,14 @@ namespace NorroRo.Calculo
                         }
                         throw new System.Exception("No se configuro un Core de Evaluación");
                     }
-                case TIPO_CARTERA.COLECTIVA:
+                case TIPO_CARTERA.REGULATORIA:
                     {
-                        if (ramo == RAMO.TREMOR)
+                        if (ramo == RAMO.SISMO)
                         {
-                            if(tipoCore == CORE_EVALUACION.Normal)
+                            if(tipoCore == CORE_EVALUACION.PATM)
                             {
                                 
-                                // The collective Normal core always uses the regulatory type
+                                // The collective PATM core always uses the regulatory type
                                 // whatever tipoCalculo says, and sets no scenario path.
                                 return new ConfigCalculo
                                 {
@@ -167,10 +167,10 @@ namespace NorroRo.Calculo
                                     RutaResultados = rutas.Resultados,
                                     RutaBaseXML = archivos.Path_Independiente,
                                     RutaBaseXML2 = archivos.Path_Colectiva,
-                                    Tipo_Calculo = TIPO_CALCULO.Regulatorios_EVALUACION
+                                    Tipo_Calculo = TIPO_CALCULO.REGULATORIA
                                 };
                             }
-                            else if (tipoCore == CORE_EVALUACION.QuickFire)
+                            else if (tipoCore == CORE_EVALUACION.RCORE)
                             {
                                 // No return periods or sub-perils are passed here, so the JSON
                                 // writes them as null.
@@ -187,22 +187,22 @@ namespace NorroRo.Calculo
                                     InitialChunk = InitialChunk,
                                     FileName = @"R_Core.exe",
                                     TipoProceso = tipoProceso,
-                                    Tipo_Calculo = TIPO_CALCULO.Regulatorios_EVALUACION,
+                                    Tipo_Calculo = TIPO_CALCULO.REGULATORIA,
                                     Path_Json_Config = string.Format(rutas.FileConfig, "_" + InitialChunk.ToString())
                                 };
                             }
                             
                             throw new System.Exception("No se configuro un Core de Evaluación");
                         }
-                        else if (ramo == RAMO.HURACAN)
+                        else if (ramo == RAMO.HIDRO)
                         {
-                            if(tipoCore == CORE_EVALUACION.Normal)
+                            if(tipoCore == CORE_EVALUACION.PATM)
                             {
                                 return new CustomCalculo.RHMexConfig
                                 {
                                     FechaCorte = rutas.FechaCorte,
                                     TipoCartera_ = tipoCartera,
-                                    Tipo_Calculo = TIPO_CALCULO.Regulatorios_EVALUACION,
+                                    Tipo_Calculo = TIPO_CALCULO.REGULATORIA,
                                     Ramo_ = ramo,
                                     RutaResultados = rutas.Resultados,
                                     RutaBaseXML = archivos.Path_Independiente,
@@ -211,9 +211,9 @@ namespace NorroRo.Calculo
                                     NameSpaceFileNameDirectory = "RH-Mex"
                                 };
                             }
-                            else if (tipoCore == CORE_EVALUACION.QuickFire)
+                            else if (tipoCore == CORE_EVALUACION.RCORE)
                             {
-                                // Unlike the other QuickFire cases this one keeps the given
+                                // Unlike the other RCORE cases this one keeps the given
                                 // tipoCalculo instead of forcing the regulatory type.
                                 return new ConfigCalculoRCore_RHMEX
                                 {

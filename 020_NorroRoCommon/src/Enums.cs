@@ -20,7 +20,11 @@ namespace NorroRo.Common
         /// AMBOS covers both earthquake and flood.
         /// </summary>
         AMBOS = 3,
-        NA = 0
+        NA = 0,
+        /// <summary>
+        /// The flood peril alone (engine peril code T, or TR in regulatory runs).
+        /// </summary>
+        ZAGROS = 4
     }
 
     public enum RVALIDACION
@@ -38,6 +42,12 @@ namespace NorroRo.Common
         REGULATORIA = 2,
         CUMULOS = 3,
         RNV = 4,
+        /// <summary>
+        /// Individual and collective files evaluated with a scenario (INDIV_COLECT_ESC), or the
+        /// same run through the evaluation core (INDIV_COLECT_ESC_EVAL).
+        /// </summary>
+        INDIV_COLECT_ESC = 5,
+        INDIV_COLECT_ESC_EVAL = 6,
     }
 
     public enum TIPO_CALCULO
@@ -50,7 +60,14 @@ namespace NorroRo.Common
         PPC = 5,
         CUMULOS = 6,
         AFECTACION = 7,
-        RNV = 8
+        RNV = 8,
+        /// <summary>
+        /// Hydro runs of the RH-MEX core (one chunk), flood runs with ZAGROS mitigation, and
+        /// financing-incentive evaluations (engine peril codes SC and HC).
+        /// </summary>
+        RHMEX_NORMAL = 9,
+        FloodZagrosMitigation = 10,
+        IncentivosFinanciamiento_Evaluacion = 11
     }
 
     public enum TIPO_POLIZA

@@ -17,22 +17,26 @@ namespace NorroRo.Calculo.CustomCalculo
         public override string BuildArguments()
         {
             // Positional order for the engine; the error files go in as 02, 01, 03, not by name
-            // order.
+            // order. Paths are quoted, so a path with spaces stays one argument.
             string[] parametros = new string[]
             {
 
                                FechaCorte,
                                TipoCartera,
-                               Nombre_Resultados,
-                               Nombre_Error02,
-                               Nombre_Error01,
-                               Nombre_Error03,
-                               RutaBaseXML ,
-                               RutaBaseXML2
+                               Entrecomilla(Nombre_Resultados),
+                               Entrecomilla(Nombre_Error02),
+                               Entrecomilla(Nombre_Error01),
+                               Entrecomilla(Nombre_Error03),
+                               Entrecomilla(RutaBaseXML) ,
+                               Entrecomilla(RutaBaseXML2)
                 };
 
-            // Paths are not quoted here, so a path containing spaces splits into extra arguments.
             return String.Join(" ", parametros).Trim();
+        }
+
+        private static string Entrecomilla(string ruta)
+        {
+            return string.IsNullOrEmpty(ruta) ? ruta : $"\"{ruta}\"";
         }
     }
 }

@@ -446,7 +446,7 @@ namespace NorroRo.Calculo.Resultados
 
 
                 if (File.Exists(Path.Combine(DirResultados, $"Premiums{suffix}_Reserve_H.xml")))
-                    archivos.ReservaSismo = Path.Combine(DirResultados, $"Premiums{suffix}_Reserve_H.xml");
+                    archivos.ReservaHidro = Path.Combine(DirResultados, $"Premiums{suffix}_Reserve_H.xml");
 
                 if (File.Exists(archivos.ResultadosHidro))
                     FechaFinalizacion = File.GetCreationTime(archivos.ResultadosHidro);
@@ -460,10 +460,10 @@ namespace NorroRo.Calculo.Resultados
         /// provider, which exists only on Windows; hence the platform check. HDR=NO makes the first
         /// row of each range data, so Rows[0][0] is the top cell of the range asked for. Every cell
         /// address depends on the layout of the sheet. The regulatory layout (isRegulatorio other
-        /// than NONE) sits one row higher than the standard one. For example, the version is read
+        /// than INACTIVO) sits one row higher than the standard one. For example, the version is read
         /// from C37 in the standard layout and from C36 in the regulatory one.
         /// </summary>
-        protected void ReadExcelResultados(ResultadoEvaluacion resultado, string PathResultados,bool cumulo = false, ESTATUS isRegulatorio = ESTATUS.NONE)
+        protected void ReadExcelResultados(ResultadoEvaluacion resultado, string PathResultados,bool cumulo = false, ESTATUS isRegulatorio = ESTATUS.INACTIVO)
         {
             if (!RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
                 throw new PlatformNotSupportedException("Los resultados regulatorios sólo son soportados en Windows");
@@ -501,7 +501,7 @@ namespace NorroRo.Calculo.Resultados
 
                 resultado.FechaEvaluacion = dt.Rows[0][0].ToString();
 
-                if (isRegulatorio == ESTATUS.NONE)
+                if (isRegulatorio == ESTATUS.INACTIVO)
                 {
                     cmd = new OleDbCommand($"SELECT * FROM [{workSheet1}$C37:C37]", conn);
                 }
@@ -521,7 +521,7 @@ namespace NorroRo.Calculo.Resultados
 
                 // Two-row range: the first row is the total premium and the second the total PML.
                 // For the standard layout that means D17 for the premium and D18 for the PML.
-                if (isRegulatorio == ESTATUS.NONE)
+                if (isRegulatorio == ESTATUS.INACTIVO)
                 {
                     cmd = new OleDbCommand($"SELECT * FROM [{workSheet1}$D17:D18]", conn);
                 }
@@ -541,7 +541,7 @@ namespace NorroRo.Calculo.Resultados
                 resultado.PML_Total = Convert.ToDouble(QuitaMoneda(dt.Rows[1][0].ToString()));
 
                 // Same two rows as above, in column F, for the retained premium and retained PML.
-                if (isRegulatorio == ESTATUS.NONE)
+                if (isRegulatorio == ESTATUS.INACTIVO)
                 {
                     cmd = new OleDbCommand($"SELECT * FROM [{workSheet1}$F17:F18]", conn);
                 }
@@ -560,7 +560,7 @@ namespace NorroRo.Calculo.Resultados
                 resultado.Prima_Retenida = Convert.ToDouble(QuitaMoneda(dt.Rows[0][0].ToString()));
                 resultado.PML_Retenido = Convert.ToDouble(QuitaMoneda(dt.Rows[1][0].ToString()));
 
-                if (isRegulatorio == ESTATUS.NONE)
+                if (isRegulatorio == ESTATUS.INACTIVO)
                 {
                     cmd = new OleDbCommand($"SELECT * FROM [{workSheet1}$D16:D16]", conn);
                 }
@@ -578,7 +578,7 @@ namespace NorroRo.Calculo.Resultados
 
                 resultado.ValorAsegurado = Convert.ToDouble(QuitaMoneda(dt.Rows[0][0].ToString()));
 
-                if (isRegulatorio == ESTATUS.NONE)
+                if (isRegulatorio == ESTATUS.INACTIVO)
                 {
                     cmd = new OleDbCommand($"SELECT * FROM [{workSheet1}$F16:F16]", conn);
                 }
@@ -596,7 +596,7 @@ namespace NorroRo.Calculo.Resultados
 
                 resultado.ValorRetenido = Convert.ToDouble(QuitaMoneda(dt.Rows[0][0].ToString()));
 
-                if (isRegulatorio == ESTATUS.NONE)
+                if (isRegulatorio == ESTATUS.INACTIVO)
                 {
                     cmd = new OleDbCommand($"SELECT * FROM [{workSheet1}$D26:D26]", conn);
                 }
@@ -1011,15 +1011,15 @@ namespace NorroRo.Calculo.Resultados
                     // default.
                     if (nodo.SelectSingleNode("./Primas").InnerText == "Total")
                     {
-                        item.TipoReserva = Common.Evaluacion.TipoReserva.Total;
+                        item.TipoReserva = Common.Evaluacion.TipoReserva.TOTAL;
                     }
                     if (nodo.SelectSingleNode("./Primas").InnerText == "Devengada")
                     {
-                        item.TipoReserva = Common.Evaluacion.TipoReserva.Devengada;
+                        item.TipoReserva = Common.Evaluacion.TipoReserva.DEVENGADA;
                     }
                     if (nodo.SelectSingleNode("./Primas").InnerText == "NoDevengada")
                     {
-                        item.TipoReserva = Common.Evaluacion.TipoReserva.NoDevengada;
+                        item.TipoReserva = Common.Evaluacion.TipoReserva.NODEVENGADA;
                     }
 
                     // Parsed with the current culture, so the decimal separator in the XML must
@@ -1179,7 +1179,7 @@ namespace NorroRo.Calculo.Resultados
                 // left in the list.
                 if (resultado.Mensajes.Count == 0)
                 {
-                    resultado.Mensajes.Add(new MensajePATM() { Nivel = Common.TIPO_MENSAJE.OK, Mensaje = "No se reportan errores y/o advertencias.", Ramo = RAMO.AMBOS });
+                    resultado.Mensajes.Add(new MensajePATM() { Nivel = Common.TIPO_MENSAJE.NOTIFICACION, Mensaje = "No se reportan errores y/o advertencias.", Ramo = RAMO.AMBOS });
                 }
             }
         }

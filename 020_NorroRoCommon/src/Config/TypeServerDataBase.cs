@@ -10,6 +10,8 @@ namespace NorroRo.Common.Config
         ORACLE = 2,
         POSTGRESQL = 3,
         SQLITE = 4,
-        MYSQL = 5
+        MYSQL = 5,
+        HANA = 6,
+        HIVE = 7
     }
 }

@@ -56,8 +56,8 @@ namespace NorroRo.Database.Data
             // Providers other than SQL Server and PostgreSQL always take the generic per-row path.
             // USE_GENERIC_INSERT can force the generic path on those two as well, but it can never
             // turn it off.
-            bool generic = ConfigManager.GetConfig().TypeServerDataBase != TypeServerDataBase.SQLServer
-                && ConfigManager.GetConfig().TypeServerDataBase != TypeServerDataBase.PostgreSQL;
+            bool generic = ConfigManager.GetConfig().TypeServerDataBase != TypeServerDataBase.SQLSERVER
+                && ConfigManager.GetConfig().TypeServerDataBase != TypeServerDataBase.POSTGRESQL;
 
             if (ConfigManager.GetConfig().USE_GENERIC_INSERT)
             {
@@ -78,12 +78,12 @@ namespace NorroRo.Database.Data
                         using (DbConnection _connection = new OleDbConnection(_type.TypeFile == TYPE_FILE.MDB ? $"Provider=Microsoft.ACE.OLEDB.12.0;data source={pathFile}" : $"Provider=Microsoft.ACE.OLEDB.12.0;data source={pathFile};Extended Properties=\"Excel 12.0;HDR=YES\";"))
                         {
                             _connection.Open();
-                            if (_type.TipoCartera == TIPO_CARTERA.INDIVIDUAL || _type.TipoCartera == TIPO_CARTERA.COLECTIVA)
+                            if (_type.TipoCartera == TIPO_CARTERA.ACTUALIZADA || _type.TipoCartera == TIPO_CARTERA.REGULATORIA)
                             {
                                 // A flood collective portfolio accepts each kind of file once. The
                                 // archived zip written by SaveCopyAccess is the marker, and Capas
                                 // chooses which marker is checked.
-                                if (_type.TipoCartera == TIPO_CARTERA.COLECTIVA && _type.Ramo == RAMO.HIDRO && CheckIfExistAccess())
+                                if (_type.TipoCartera == TIPO_CARTERA.REGULATORIA && _type.Ramo == RAMO.HIDRO && CheckIfExistAccess())
                                 {
                                     return new GenericResponse(success: false, $"Ya se ha importado un archivo de tipo {(_type.Capas ? "Colectiva" : "Individual")} a la cartera con anterioridad. El archivo no se importará.");
                                 }
@@ -97,7 +97,7 @@ namespace NorroRo.Database.Data
                                     response = InsertaIndependiente(_connection, generic);
                                 }
                             }
-                            else if (_type.TipoCartera == TIPO_CARTERA.CUMULO)
+                            else if (_type.TipoCartera == TIPO_CARTERA.CUMULOS)
                             {
                                 response = InsertaCumulo(_connection, generic);
                             }
@@ -116,7 +116,7 @@ namespace NorroRo.Database.Data
                             // The copy is archived only after the rows were processed. If a marker
                             // appeared meanwhile, the import is reported as failed even though
                             // rows may already be committed.
-                            if (_type.TipoCartera == TIPO_CARTERA.COLECTIVA && _type.Ramo == RAMO.HIDRO)
+                            if (_type.TipoCartera == TIPO_CARTERA.REGULATORIA && _type.Ramo == RAMO.HIDRO)
                             {
                                 if (!SaveCopyAccess(pathFile))
                                 {
@@ -136,7 +136,7 @@ namespace NorroRo.Database.Data
                     using (DbConnection _connection = new SqliteConnection(@$"Data Source={pathFile};"))
                     {
                         _connection.Open();
-                        if (_type.TipoCartera == TIPO_CARTERA.INDIVIDUAL || _type.TipoCartera == TIPO_CARTERA.COLECTIVA)
+                        if (_type.TipoCartera == TIPO_CARTERA.ACTUALIZADA || _type.TipoCartera == TIPO_CARTERA.REGULATORIA)
                         {
                             if (_type.Capas)
                             {
@@ -147,7 +147,7 @@ namespace NorroRo.Database.Data
                                 response = InsertaIndependiente(_connection, generic);
                             }
                         }
-                        else if (_type.TipoCartera == TIPO_CARTERA.CUMULO)
+                        else if (_type.TipoCartera == TIPO_CARTERA.CUMULOS)
                         {
                             response = InsertaCumulo(_connection, generic);
                         }
@@ -702,7 +702,7 @@ namespace NorroRo.Database.Data
 
         private void ColectivaGenerico(List<TB_Poliza> tB_Polizas, List<TB_Inciso> tB_Incisos, List<TB_Capa> tB_Capas)
         {
-            if (ConfigManager.GetConfig().TypeServerDataBase == TypeServerDataBase.Oracle)
+            if (ConfigManager.GetConfig().TypeServerDataBase == TypeServerDataBase.ORACLE)
             {
                 var _query = new OracleDB_Helper();
                 // The sequence is looked up once per batch and passed with every policy insert.
@@ -725,7 +725,7 @@ namespace NorroRo.Database.Data
                     }
                 }
             }
-            else if (ConfigManager.GetConfig().TypeServerDataBase == TypeServerDataBase.MySQL)
+            else if (ConfigManager.GetConfig().TypeServerDataBase == TypeServerDataBase.MYSQL)
             {
                 var _query = new MySQLDB_Helper();
                 foreach (var poliza in tB_Polizas)
@@ -902,7 +902,7 @@ namespace NorroRo.Database.Data
 
         private void IndependienteGenerico(List<TB_Poliza> tB_Polizas, List<TB_Inciso> tB_Incisos)
         {
-            if (ConfigManager.GetConfig().TypeServerDataBase == TypeServerDataBase.Oracle)
+            if (ConfigManager.GetConfig().TypeServerDataBase == TypeServerDataBase.ORACLE)
             {
                 var _query = new OracleDB_Helper();
                 var squence = _applicationDbContext.GetOracleSquence(nameof(TB_Poliza));
@@ -916,7 +916,7 @@ namespace NorroRo.Database.Data
                     }
                 }
             }
-            else if (ConfigManager.GetConfig().TypeServerDataBase == TypeServerDataBase.MySQL)
+            else if (ConfigManager.GetConfig().TypeServerDataBase == TypeServerDataBase.MYSQL)
             {
                 var _query = new MySQLDB_Helper();
                 foreach (var poliza in tB_Polizas)

@@ -562,7 +562,7 @@ namespace NorroRo.Database.Models
                         Direction = ParameterDirection.Input
                     };
 
-                    if (ramo == RAMO.SIN_DEFINIR || ramo == RAMO.TODOS)
+                    if (ramo == RAMO.SIN_DEFINIR || ramo == RAMO.AMBOS)
                         nulVal = DBNull.Value;
                     else
                         nulVal = (int)ramo;

@@ -59,7 +59,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                 archivos.AdvertenciasErrores = Path.Combine(DirResultados, "ErroresAdvertenciasXML.xml");
             }
 
-            if (ramo == Common.RAMO.SISMO || ramo == Common.RAMO.TODOS)
+            if (ramo == Common.RAMO.SISMO || ramo == Common.RAMO.AMBOS)
             {
                 archivos.AgrupacionSismo = new List<string>();
                 // Later checks overwrite earlier ones, so when several result files exist the last
@@ -115,7 +115,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                 }
             }
 
-            if (ramo == Common.RAMO.HIDRO || ramo == Common.RAMO.TODOS)
+            if (ramo == Common.RAMO.HIDRO || ramo == Common.RAMO.AMBOS)
             {
                 archivos.AgrupacionHidro = new List<string>();
                 // Hydro keeps its XML results in a separate field, so that file never competes
@@ -191,7 +191,7 @@ namespace NorroRo.Calculo.Resultados.Plus
         /// <summary>
         /// The flag is accepted but not read. Only isRegulatorio changes which cells are used.
         /// </summary>
-        private void ReadExcelResultados(CommonCalculo.ResultadoEvaluacion resultado, string PathResultados, bool cumulo = false, Common.ESTATUS isRegulatorio = Common.ESTATUS.VIGENTE)
+        private void ReadExcelResultados(CommonCalculo.ResultadoEvaluacion resultado, string PathResultados, bool cumulo = false, Common.ESTATUS isRegulatorio = Common.ESTATUS.INACTIVO)
         {
             // The ACE OLEDB provider used below exists only on Windows, so other platforms are
             // rejected before any connection is attempted.
@@ -234,10 +234,10 @@ namespace NorroRo.Calculo.Resultados.Plus
                     }
                     resultado.FechaEvaluacion = table.Rows[0][0].ToString();
 
-                    // Non-VIGENTE workbooks have their general sheet one row higher. Every cell
+                    // Regulatory (non-INACTIVO) workbooks have their general sheet one row higher. Every cell
                     // read below is shifted up by one, for example C37 becomes C36 and D17:D18
                     // becomes D16:D17.
-                    if(isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if(isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
                         cmd = new OleDbCommand(string.Format("SELECT * FROM [{0}$C37:C37]", hojaGeneral), conn);
                     }
@@ -253,7 +253,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                     }
                     resultado.Version = table.Rows[0][0].ToString();
 
-                    if(isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if(isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
                         // This is a two-row range. Rows[0] is the total premium cell (D17) and
                         // Rows[1] is the total PML cell (D18), so the two values must stay
@@ -273,7 +273,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                     resultado.Prima_Total = Convert.ToDouble(QuitaMoneda(table.Rows[0][0].ToString()));
                     resultado.PML_Total = Convert.ToDouble(QuitaMoneda(table.Rows[1][0].ToString()));
 
-                    if(isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if(isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
 
 
@@ -295,7 +295,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                     resultado.Prima_Retenida = Convert.ToDouble(QuitaMoneda(table.Rows[0][0].ToString()));
                     resultado.PML_Retenido = Convert.ToDouble(QuitaMoneda(table.Rows[1][0].ToString()));
 
-                    if (isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if (isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
                         cmd = new OleDbCommand(string.Format("SELECT * FROM [{0}$D16:D16]", hojaGeneral), conn);
                     }
@@ -312,7 +312,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                     resultado.ValorAsegurado = Convert.ToDouble(QuitaMoneda(table.Rows[0][0].ToString()));
 
 
-                    if (isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if (isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
                         cmd = new OleDbCommand(string.Format("SELECT * FROM [{0}$F16:F16]", hojaGeneral), conn);
                     }
@@ -328,7 +328,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                     }
                     resultado.ValorRetenido = Convert.ToDouble(QuitaMoneda(table.Rows[0][0].ToString()));
 
-                    if (isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if (isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
                         cmd = new OleDbCommand(string.Format("SELECT * FROM [{0}$D26:D26]", hojaGeneral), conn);
                     }
@@ -356,7 +356,7 @@ namespace NorroRo.Calculo.Resultados.Plus
         /// Spanish ones. An English workbook therefore fails on the first query. The cumulo flag is
         /// accepted and never read.
         /// </summary>
-        private void ReadExcelResultadosPR(CommonCalculo.ResultadoEvaluacion resultado, string PathResultados, bool cumulo = false, Common.ESTATUS isRegulatorio = Common.ESTATUS.VIGENTE)
+        private void ReadExcelResultadosPR(CommonCalculo.ResultadoEvaluacion resultado, string PathResultados, bool cumulo = false, Common.ESTATUS isRegulatorio = Common.ESTATUS.INACTIVO)
         {
             if(!RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
             {
@@ -388,7 +388,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                     }
                     resultado.FechaEvaluacion = table.Rows[0][0].ToString();
 
-                    if(isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if(isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
                         cmd = new OleDbCommand("SELECT * FROM [Resultados Generales$C37:C37]", conn);
                     }
@@ -404,7 +404,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                     }
                     resultado.Version = table.Rows[0][0].ToString();
 
-                    if(isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if(isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
                         cmd = new OleDbCommand("SELECT * FROM [Resultados Generales$D17:D18]", conn);
                     }
@@ -421,7 +421,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                     resultado.Prima_Total = Convert.ToDouble(QuitaMoneda(table.Rows[0][0].ToString()));
                     resultado.PML_Total = Convert.ToDouble(QuitaMoneda(table.Rows[1][0].ToString()));
 
-                    if(isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if(isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
                         cmd = new OleDbCommand("SELECT * FROM [Resultados Generales$F17:F18]", conn);
                     }
@@ -438,7 +438,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                     resultado.Prima_Retenida = Convert.ToDouble(QuitaMoneda(table.Rows[0][0].ToString()));
                     resultado.PML_Retenido = Convert.ToDouble(QuitaMoneda(table.Rows[1][0].ToString()));
 
-                    if(isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if(isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
                         cmd = new OleDbCommand("SELECT * FROM [Resultados Generales$D16:D16]", conn);
                     }
@@ -454,7 +454,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                     }
                     resultado.ValorAsegurado = Convert.ToDouble(QuitaMoneda(table.Rows[0][0].ToString()));
 
-                    if(isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if(isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
                         cmd = new OleDbCommand("SELECT * FROM [Resultados Generales$F16:F16]", conn);
                     }
@@ -470,7 +470,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                     }
                     resultado.ValorRetenido = Convert.ToDouble(QuitaMoneda(table.Rows[0][0].ToString()));
 
-                    if(isRegulatorio == Common.ESTATUS.VIGENTE)
+                    if(isRegulatorio == Common.ESTATUS.INACTIVO)
                     {
                         cmd = new OleDbCommand("SELECT * FROM [Resultados Generales$D26:D26]", conn);
                     }
@@ -746,7 +746,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                 // The flag is true for every server type except Oracle and HANA.
                 // USE_GENERIC_INSERT set to true forces it true even for those two. When
                 // USE_GENERIC_INSERT is false, the server type decides.
-                bool inserta_bd_SSQL = ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.Oracle && ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.HANA;
+                bool inserta_bd_SSQL = ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.ORACLE && ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.HANA;
                 if (ConfigManager.GetConfig().USE_GENERIC_INSERT)
                 {
                     inserta_bd_SSQL = ConfigManager.GetConfig().USE_GENERIC_INSERT;
@@ -858,7 +858,7 @@ namespace NorroRo.Calculo.Resultados.Plus
         {
             try
             {
-                bool inserta_bd_SSQL = ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.Oracle && ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.HANA;
+                bool inserta_bd_SSQL = ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.ORACLE && ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.HANA;
                 if (ConfigManager.GetConfig().USE_GENERIC_INSERT)
                 {
                     inserta_bd_SSQL = ConfigManager.GetConfig().USE_GENERIC_INSERT;
@@ -1167,7 +1167,7 @@ namespace NorroRo.Calculo.Resultados.Plus
 
         /// <summary>
         /// Accumulations read the workbook with the regulatory status, so the row shift for
-        /// non-VIGENTE applies. Technical and reserve data are not read here.
+        /// non-INACTIVO applies. Technical and reserve data are not read here.
         /// </summary>
         public override void RecuperaCumulos(CommonCalculo.ArchivosResultados archivos, ref CommonCalculo.Resultado resultado, Common.RAMO ramo, Common.ESTATUS isRegulatorio, string suffix = "")
         {

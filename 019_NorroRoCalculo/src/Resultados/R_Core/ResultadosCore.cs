@@ -501,7 +501,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 // Generic insert defaults to on for every database server except MySql and
                 // Postgres. The configuration flag can only switch it on, never off, because the
                 // assignment runs only when the flag is true.
-                bool genericInsert =  Config.ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.MySql && Config.ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.Postgres;
+                bool genericInsert =  Config.ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.MYSQL && Config.ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.POSTGRESQL;
                 if(Config.ConfigManager.GetConfig().USE_GENERIC_INSERT)
                     genericInsert = Config.ConfigManager.GetConfig().USE_GENERIC_INSERT;
 
@@ -879,7 +879,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
         {
             try
             {
-                bool genericInsert = Config.ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.MySql && Config.ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.Postgres;
+                bool genericInsert = Config.ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.MYSQL && Config.ConfigManager.GetConfig().TypeServerDataBase != Common.Config.TypeServerDataBase.POSTGRESQL;
                 if (Config.ConfigManager.GetConfig().USE_GENERIC_INSERT)
                     genericInsert = Config.ConfigManager.GetConfig().USE_GENERIC_INSERT;
 

@@ -38,7 +38,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
         public override ArchivosResultados FixFiles(RAMO ramo, string suffix = "")
         {
             ArchivosResultados archivos = new ArchivosResultados();
-            if (ramo == RAMO.VIDA_GRUPO || ramo == RAMO.VIDA_INDIVIDUAL)
+            if (ramo == RAMO.HIDRO || ramo == RAMO.AMBOS)
             {
                 if (File.Exists(Path.Combine(this.DirResultados, "ERNFTSE.dat")))
                 {
@@ -143,7 +143,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
         public override ArchivosResultados ValidaArchivosResultados(RAMO ramo)
         {
             ArchivosResultados archivos = new ArchivosResultados();
-            if (ramo == RAMO.VIDA_GRUPO || ramo == RAMO.VIDA_INDIVIDUAL)
+            if (ramo == RAMO.HIDRO || ramo == RAMO.AMBOS)
             {
                 if (File.Exists(Path.Combine(this.DirResultados, "Results.xml")))
                 {
@@ -213,7 +213,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
             }
             // Clears the messages this method writes before adding them again; messages of other
             // branches stay.
-            resultado.Mensajes.RemoveAll(i => i.Ramo == RAMO.VIDA_GRUPO || i.Ramo == RAMO.TERREMOTO);
+            resultado.Mensajes.RemoveAll(i => i.Ramo == RAMO.HIDRO || i.Ramo == RAMO.SISMO);
 
 
             List<String> lineas = new List<string>();
@@ -231,20 +231,20 @@ namespace NorroRo.Calculo.Resultados.R_Core
             { return; }
             // Line 0 is skipped; lines 1 to 5 (or 1 and 3 to 6 when line 2 is blank) are passed on
             // as summary information.
-            resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.INFO, Mensaje = lineas[1], Ramo = RAMO.VIDA_GRUPO });
+            resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = lineas[1], Ramo = RAMO.HIDRO });
             if (String.IsNullOrEmpty(lineas[2]))
             {
-                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.INFO, Mensaje = lineas[3], Ramo = RAMO.VIDA_GRUPO });
-                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.INFO, Mensaje = lineas[4], Ramo = RAMO.VIDA_GRUPO });
-                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.INFO, Mensaje = lineas[5], Ramo = RAMO.VIDA_GRUPO });
-                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.INFO, Mensaje = lineas[6], Ramo = RAMO.VIDA_GRUPO });
+                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = lineas[3], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = lineas[4], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = lineas[5], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = lineas[6], Ramo = RAMO.HIDRO });
             }
             else
             {
-                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.INFO, Mensaje = lineas[2], Ramo = RAMO.VIDA_GRUPO });
-                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.INFO, Mensaje = lineas[3], Ramo = RAMO.VIDA_GRUPO });
-                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.INFO, Mensaje = lineas[4], Ramo = RAMO.VIDA_GRUPO });
-                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.INFO, Mensaje = lineas[5], Ramo = RAMO.VIDA_GRUPO });
+                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = lineas[2], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = lineas[3], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = lineas[4], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = lineas[5], Ramo = RAMO.HIDRO });
             }
 
             int i = 0;
@@ -277,7 +277,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
                             {
                                 break;
                             }
-                            resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.ERROR, Mensaje = rto + lineas[i], Ramo = RAMO.VIDA_GRUPO });
+                            resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.ERROR, Mensaje = rto + lineas[i], Ramo = RAMO.HIDRO });
                             // The count includes error messages already in the list, so messages
                             // for other branches (not removed above) can shorten this limit.
                             if (resultado.Mensajes.Count(i => i.Nivel == TIPO_MENSAJE.ERROR) >= 10)
@@ -309,12 +309,12 @@ namespace NorroRo.Calculo.Resultados.R_Core
                     do
                     {
                         i++;
-                        resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.WARNING, Mensaje = rto + lineas[i], Ramo = RAMO.VIDA_GRUPO});
+                        resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.ADVERTENCIA, Mensaje = rto + lineas[i], Ramo = RAMO.HIDRO});
                         // Reaching ten warnings ends the whole method, so no further warnings are
                         // read.
-                        if (resultado.Mensajes.Count(i => i.Nivel == TIPO_MENSAJE.WARNING) >= 10)
+                        if (resultado.Mensajes.Count(i => i.Nivel == TIPO_MENSAJE.ADVERTENCIA) >= 10)
                         {
-                            resultado.Mensajes.Add(new MensajePATM { Mensaje = "El numero de advertencias supera la cantidad de 10. Se sugiere descargar el archivo de resultados para consultar la totalidad de advertencias.", Nivel = TIPO_MENSAJE.WARNING }); return;
+                            resultado.Mensajes.Add(new MensajePATM { Mensaje = "El numero de advertencias supera la cantidad de 10. Se sugiere descargar el archivo de resultados para consultar la totalidad de advertencias.", Nivel = TIPO_MENSAJE.ADVERTENCIA }); return;
                         }
                     } while (!(i + 1 >= lineas.Count() || lineas[i + 1] == ""));
                     i = i + 2;
@@ -339,10 +339,10 @@ namespace NorroRo.Calculo.Resultados.R_Core
                         do
                         {
                             i++;
-                            resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.WARNING, Mensaje = rto + lineas[i], Ramo = RAMO.VIDA_GRUPO });
-                            if (resultado.Mensajes.Count(i => i.Nivel == TIPO_MENSAJE.WARNING) >= 10)
+                            resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.ADVERTENCIA, Mensaje = rto + lineas[i], Ramo = RAMO.HIDRO });
+                            if (resultado.Mensajes.Count(i => i.Nivel == TIPO_MENSAJE.ADVERTENCIA) >= 10)
                             {
-                                resultado.Mensajes.Add(new MensajePATM { Mensaje = "El numero de advertencias supera la cantidad de 10. Se sugiere descargar el archivo de resultados para consultar la totalidad de advertencias.", Nivel = TIPO_MENSAJE.WARNING });
+                                resultado.Mensajes.Add(new MensajePATM { Mensaje = "El numero de advertencias supera la cantidad de 10. Se sugiere descargar el archivo de resultados para consultar la totalidad de advertencias.", Nivel = TIPO_MENSAJE.ADVERTENCIA });
                                 return;
                             }
                         } while (i + 1<lineas.Count() && lineas[i + 1] != "");

@@ -1,6 +1,5 @@
 using Microsoft.Extensions.Logging;
 using NorroRo.Common;
-using NorroRo.Common.Entidades;
 using NorroRo.Common.Evaluacion;
 using NorroRo.Common.Resultados;
 using System;
@@ -12,7 +11,6 @@ using System.Linq;
 using System.Runtime.InteropServices;
 using System.Text;
 using System.Xml;
-using static NorroRo.Config.Config;
 
 namespace NorroRo.Calculo.Resultados.Regulatorio
 {
@@ -27,7 +25,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
         {
             var result = new ArchivosResultados();
 
-            if (ramo == RAMO.HIDRO || ramo == RAMO.TODOS_LOS_RIESGOS)
+            if (ramo == RAMO.HIDRO || ramo == RAMO.AMBOS)
             {
                 // Every source variant, whether Spanish or English and whether .csv or .dat, is
                 // normalised to the same .sqm name; if several variants exist, File.Move throws
@@ -100,7 +98,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
         {
             var archivos = new ArchivosResultados();
 
-            if (ramo == RAMO.HIDRO || ramo == RAMO.TODOS_LOS_RIESGOS)
+            if (ramo == RAMO.HIDRO || ramo == RAMO.AMBOS)
             {
                 // The checks run in priority order: a later match overrides an earlier one, so the
                 // Excel workbook wins over any XML result file.
@@ -237,21 +235,21 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
 
             // Line 1 of the log is always shown; lines 2 to 6 are then chosen so that four summary
             // lines are shown whether or not line 2 is blank.
-            resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.INFORMACION, Mensaje = mensajes[1], Ramo = RAMO.HIDRO });
+            resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = mensajes[1], Ramo = RAMO.HIDRO });
 
             if (string.IsNullOrEmpty(mensajes[2]))
             {
-                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.INFORMACION, Mensaje = mensajes[3], Ramo = RAMO.HIDRO });
-                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.INFORMACION, Mensaje = mensajes[4], Ramo = RAMO.HIDRO });
-                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.INFORMACION, Mensaje = mensajes[5], Ramo = RAMO.HIDRO });
-                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.INFORMACION, Mensaje = mensajes[6], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = mensajes[3], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = mensajes[4], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = mensajes[5], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = mensajes[6], Ramo = RAMO.HIDRO });
             }
             else
             {
-                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.INFORMACION, Mensaje = mensajes[2], Ramo = RAMO.HIDRO });
-                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.INFORMACION, Mensaje = mensajes[3], Ramo = RAMO.HIDRO });
-                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.INFORMACION, Mensaje = mensajes[4], Ramo = RAMO.HIDRO });
-                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.INFORMACION, Mensaje = mensajes[5], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = mensajes[2], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = mensajes[3], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = mensajes[4], Ramo = RAMO.HIDRO });
+                resultado.Mensajes.Add(new MensajePATM { Nivel = TIPO_MENSAJE.NOTIFICACION, Mensaje = mensajes[5], Ramo = RAMO.HIDRO });
             }
 
             int i = 0;

@@ -10,7 +10,6 @@ using Microsoft.Extensions.Logging;
 using NorroRo.Common;
 using NorroRo.Common.Config;
 using NorroRo.Common.Evaluacion;
-using NorroRo.Common.Utils;
 using NorroRo.Common.Resultados;
 using NorroRo.Config.Configs;
 using NorroRo.Config;
@@ -99,9 +98,9 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                 archivos.AdvertenciasErrores = Path.Combine(DirResultados, "ErroresAdvertenciasXML.xml");
             }
 
-            // Earthquake files are only looked up for INCENDIO or AMBOS. For any other ramo, only
+            // Earthquake files are only looked up for SISMO or AMBOS. For any other ramo, only
             // the message files are set.
-            if (ramo == RAMO.INCENDIO || ramo == RAMO.AMBOS)
+            if (ramo == RAMO.SISMO || ramo == RAMO.AMBOS)
             {
                 archivos.AgrupacionSismo = new List<string>();
                 // Precedence for ResultadosSismo, lowest to highest, is "Resultados
@@ -218,8 +217,8 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                 }
 
                 RecuperaPML(resultado.SISMO, archivos.PMLSismo);
-                // Earthquake technical rates are stored under RAMO.INCENDIO.
-                ResultadosTecnicos(archivos, resultado.SISMO, RAMO.INCENDIO);
+                // Earthquake technical rates are stored under RAMO.SISMO.
+                ResultadosTecnicos(archivos, resultado.SISMO, RAMO.SISMO);
                 RecuperaReserva(resultado.SISMO, archivos.ReservaSismo);
             }
         }
@@ -465,7 +464,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
 
 
         /// <summary>
-        /// Earlier INCENDIO and ADMINISTRATIVO messages are removed first, so repeated calls
+        /// Earlier SISMO and HIDRO messages are removed first, so repeated calls
         /// replace notifications instead of duplicating them. Messages of other ramos are kept.
         /// </summary>
         public override void Notificaciones(ArchivosResultados archivos, ref Resultado resultado)
@@ -475,7 +474,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
             {
                 resultado.Mensajes = new List<MensajePATM>();
             }
-            resultado.Mensajes.RemoveAll(i => i.Ramo == RAMO.INCENDIO || i.Ramo == RAMO.ADMINISTRATIVO);
+            resultado.Mensajes.RemoveAll(i => i.Ramo == RAMO.SISMO || i.Ramo == RAMO.HIDRO);
             if (File.Exists(archivos.Notificaciones))
             {
                 doc.Load(archivos.Notificaciones);
@@ -488,7 +487,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                     {
 						Mensaje = nodeList.Item(i).InnerXml.ToString(),
                         Nivel = TIPO_MENSAJE.NOTIFICACION, 
-                        Ramo = RAMO.INCENDIO
+                        Ramo = RAMO.SISMO
                     });
                 }
             }
@@ -517,7 +516,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                     {
                         Mensaje = nodeList.Item(i).InnerXml.ToString(),
                         Nivel = TIPO_MENSAJE.ADVERTENCIA,
-                        Ramo = RAMO.INCENDIO
+                        Ramo = RAMO.SISMO
                     });
                     // When a file holds more than 10 advertencias, the loop adds the first one
                     // plus this summary and then stops. With 10 or fewer, all of them are added.
@@ -540,7 +539,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                     {
                         Mensaje = nodeList.Item(i).InnerXml.ToString(),
                         Nivel = TIPO_MENSAJE.ERROR,
-                        Ramo = RAMO.INCENDIO
+                        Ramo = RAMO.SISMO
                     });
                     // The same cap applies to errors. For example, 11 errors yield one error entry
                     // plus the summary.
@@ -567,7 +566,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
             {
                 // The generic insert is the default for every server type except SQL and HIVE. The
                 // config flag can only switch it on, never off.
-                bool USE_GENERIC_INSERT = ConfigManager.GetConfig().TypeServerDataBase != TypeServerDataBase.SQL && ConfigManager.GetConfig().TypeServerDataBase != TypeServerDataBase.HIVE;
+                bool USE_GENERIC_INSERT = ConfigManager.GetConfig().TypeServerDataBase != TypeServerDataBase.SQLSERVER && ConfigManager.GetConfig().TypeServerDataBase != TypeServerDataBase.HIVE;
                 if (ConfigManager.GetConfig().USE_GENERIC_INSERT) 
                 {
                     USE_GENERIC_INSERT = ConfigManager.GetConfig().USE_GENERIC_INSERT;
@@ -588,7 +587,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                         // reordering DBF fields shifts every value.
                         resultados.InsertaResultado(new TarifaTecnica()
                         {
-                            RAMO = RAMO.INCENDIO,
+                            RAMO = RAMO.SISMO,
                             TIPO = Convert.ToInt32(currentRow.ItemArray[0]),
                             NUMREG = Convert.ToInt32(currentRow.ItemArray[1]),
                             ZAGR = currentRow.ItemArray[2].ToString(),
