@@ -1,4 +1,6 @@
 Imports WELTEZO.RandomFunctions
+Imports WELTEZO.CopiaProfunda
+Imports Crisis.Geometry
 Imports Xunit
 
 Public Class BaseLibrariesTests
@@ -71,5 +73,25 @@ Public Class BaseLibrariesTests
         Dim m2 As Double = 0.25 * (0.05 ^ 2 + 0.01) + 0.75 * (0.01 + 0.09)
         Assert.Equal(System.Math.Sqrt(m2 - 0.0625), F.Dispersion, 9)
         Assert.Equal(TipoDistribucion.Beta, F.Tipo)
+    End Sub
+
+    ' --- WELTEZO.CopiaProfunda ---
+
+    <Fact>
+    Public Sub SuperClonCopiesTheWholeGraph()
+        Dim P As New Poligono(3)
+        P.AddVertice(1, New PointType(0, 0, 0)) : P.AddVertice(2, New PointType(1, 0, 0)) : P.AddVertice(3, New PointType(0, 1, 0))
+        P.Nombra("zona")
+        Dim H As New Hashtable From {{"a", P}, {"b", P}}
+        Dim C As Hashtable = CopiaProfunda.SuperClon(Of Hashtable)(H)
+        Dim Q As Poligono = CType(C("a"), Poligono)
+        Q.Vertice(2).x = 5
+        Q.AddVertice(4, New PointType(9, 9, 9))
+        Assert.Equal(1.0, P.Vertice(2).x)
+        Assert.Equal(3, P.Nver)
+        Assert.Equal("zona", Q.NombrePol)
+        ' a shared object stays shared inside the copy
+        Assert.Same(C("a"), C("b"))
+        Assert.NotSame(P, Q)
     End Sub
 End Class
