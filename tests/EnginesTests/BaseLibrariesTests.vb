@@ -1,6 +1,7 @@
 Imports WELTEZO.RandomFunctions
 Imports WELTEZO.CopiaProfunda
 Imports Crisis.Geometry
+Imports WELTEZO.Herramientas
 Imports Xunit
 
 Public Class BaseLibrariesTests
@@ -93,5 +94,35 @@ Public Class BaseLibrariesTests
         ' a shared object stays shared inside the copy
         Assert.Same(C("a"), C("b"))
         Assert.NotSame(P, Q)
+    End Sub
+
+    ' --- WELTEZO.Herramientas ---
+
+    <Fact>
+    Public Sub DatesTravelThroughTextWhateverTheCulture()
+        Dim Antes As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Dim F As New Date(2021, 3, 5, 14, 7, 9)
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+            Dim Texto As String = CHerramientas.FechaToString(F)
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-MX")
+            Assert.Equal(F, CHerramientas.StringToDate(Texto))
+            ' day first, as the field tables give their limits
+            Assert.Equal(New Date(2021, 3, 5), CHerramientas.StringToDate(" 05/03/2021 "))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Antes
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RuinTableHasAColumnPerYear()
+        Dim T As Data.DataTable = CHerramientas.CrearTablaProbabilidadQuiebra(New ArrayList From {10, 50})
+        Dim Fila As Data.DataRow = T.NewRow
+        Fila("Tr (Años)") = 100.0
+        Fila("PML Tot. (%)") = "1.50 %"
+        Fila(50 & " Años") = 0
+        T.Rows.Add(Fila)
+        Assert.Equal(4, T.Columns.Count)
+        Assert.Equal("10 Años", T.Columns(2).ColumnName)
     End Sub
 End Class
