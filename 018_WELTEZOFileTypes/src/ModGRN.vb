@@ -957,12 +957,19 @@ Public Class ModGRN
     End Function
 
     Private Sub readColASCIIFile(ByVal fs As FileStream)
+        Dim posIni As Long = fs.Position
         mvarHeader = GridHeader.Read(fs)
         ' An ASCII read keeps the current type unless it is TipoVacio, in which case it uses
         ' Single. After Clear the type is TipoVacio.
         If mvarTipo = Enumeraciones.TipoVariable.TipoVacio Then mvarTipo = Enumeraciones.TipoVariable.TipoSingle
         ResizeGrid()
+        ' The header reader reads ahead, so the position is restored and the six header lines
+        ' are skipped, as in readGRNASCIIFile.
+        fs.Position = posIni
         Dim sr As New StreamReader(fs)
+        For k As Integer = 1 To 6
+            sr.ReadLine()
+        Next
         Dim valores() As String
         Dim ivalor As Integer = 0
         For j As Integer = 1 To Ny
