@@ -24,7 +24,11 @@ namespace NorroRo.Common
         /// <summary>
         /// The flood peril alone (engine peril code T, or TR in regulatory runs).
         /// </summary>
-        ZAGROS = 4
+        ZAGROS = 4,
+        /// <summary>
+        /// Non-valued risks, which carry no earthquake or flood peril.
+        /// </summary>
+        RIESGOSNOVALUABLES = 5
     }
 
     public enum RVALIDACION

@@ -13,12 +13,9 @@ namespace NorroRo.Common
         {
         }
 
-        /// <summary>
-        /// The parameter name "sucess" is passed through unchanged into Success.
-        /// </summary>
-        public GenericResponse(bool sucess, string mensaje)
+        public GenericResponse(bool success, string mensaje)
         {
-            this.Success = sucess;
+            this.Success = success;
             this.Mensaje = mensaje;
         }
 

@@ -1,11 +1,8 @@
 using NorroRo.Common;
-using NorroRo.Common.Mail;
-using NorroRo.Common.Query;
 using NorroRo.Common.Tarifas;
 using NorroRo.Config;
 using NorroRo.Database.Models;
 using NorroRo.Database.Models.Entity;
-using NorroRo.Database.Models.NorroRoTables;
 using Microsoft.Data.SqlClient;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.EntityFrameworkCore.Internal;

@@ -6,7 +6,6 @@ using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;
 using NorroRo.Common;
 using NorroRo.Common.Config;
-using NorroRo.Common.Security;
 using NorroRo.Common.Tarifas;
 using NorroRo.Config;
 using NorroRo.Database.Models;
@@ -71,11 +70,11 @@ namespace NorroRo.Database.Data
                 // below.
                 if (RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
                 {
-                    if (_type.TypeFile == TYPE_FILE.MDB || _type.TypeFile == TYPE_FILE.EXCEL)
+                    if (_type.TypeFile == TYPE_FILE.ACCESS || _type.TypeFile == TYPE_FILE.EXCEL)
                     {
                         // For Excel, HDR=YES makes the first sheet row the column names, which the
                         // readers use to look up fields by name.
-                        using (DbConnection _connection = new OleDbConnection(_type.TypeFile == TYPE_FILE.MDB ? $"Provider=Microsoft.ACE.OLEDB.12.0;data source={pathFile}" : $"Provider=Microsoft.ACE.OLEDB.12.0;data source={pathFile};Extended Properties=\"Excel 12.0;HDR=YES\";"))
+                        using (DbConnection _connection = new OleDbConnection(_type.TypeFile == TYPE_FILE.ACCESS ? $"Provider=Microsoft.ACE.OLEDB.12.0;data source={pathFile}" : $"Provider=Microsoft.ACE.OLEDB.12.0;data source={pathFile};Extended Properties=\"Excel 12.0;HDR=YES\";"))
                         {
                             _connection.Open();
                             if (_type.TipoCartera == TIPO_CARTERA.ACTUALIZADA || _type.TipoCartera == TIPO_CARTERA.REGULATORIA)
@@ -131,7 +130,7 @@ namespace NorroRo.Database.Data
                     }
                 }
 
-                if (_type.TypeFile == TYPE_FILE.Sqlite)
+                if (_type.TypeFile == TYPE_FILE.SQLITE)
                 {
                     using (DbConnection _connection = new SqliteConnection(@$"Data Source={pathFile};"))
                     {
@@ -353,9 +352,9 @@ namespace NorroRo.Database.Data
                         TB_Poliza tB_Poliza;
                         RAMO ramo = _type.Ramo;
 
-                        // For mixed RN files the branch comes from the RAMO column. Any value
+                        // For mixed (AMBOS) files the branch comes from the RAMO column. Any value
                         // other than SISMO, in any letter case, is taken as HIDRO.
-                        if (ramo == RAMO.RN)
+                        if (ramo == RAMO.AMBOS)
                         {
                             ramo = drSourceTbDG["RAMO"].ToString().ToUpper() == "SISMO" ? RAMO.SISMO : RAMO.HIDRO;
                         }
@@ -372,8 +371,7 @@ namespace NorroRo.Database.Data
                             AppUserId = cartera.AppUserId,
                             CarteraId = cartera.CarteraId,
                             Ramo = ramo,
-                            IsValid = true,
-                            PolizaId = numReg - tamTransaccion
+                            IsValid = true
                         };
 
                         tB_Poliza.Incisos = new List<TB_Inciso>();
@@ -393,7 +391,7 @@ namespace NorroRo.Database.Data
                             }
                         }
 
-                        TIPO_POLIZA oPoliza = TIPO_POLIZA.COLECTIVA;
+                        TIPO_POLIZA oPoliza = TIPO_POLIZA.AGRUPADA;
 
                         strSelectTbDG = $"SELECT * FROM [{_type.TB_Capas}] WHERE ID_Contrato = @num_poliza"; //Todos los capas que corresponden a la póliza
                         DbCommand cmdSourceCapas = GetDbCommand(strSelectTbDG, oleDbConnection);
@@ -412,7 +410,7 @@ namespace NorroRo.Database.Data
                         tB_Poliza.Capas = tB_Poliza.Capas.OrderBy(i => i.LimiteMaximo).ToList();
 
                         //Hacemos la comprobacion de si la capa maxima tiene retencion para pasar con los demas registros para confirmar la validez de los registros
-                        oPoliza = tB_Poliza.Capas.First().Retencion == null ? TIPO_POLIZA.COLECTIVA : TIPO_POLIZA.ESCALONADA_CEROS;
+                        oPoliza = tB_Poliza.Capas.First().Retencion == null ? TIPO_POLIZA.AGRUPADA : TIPO_POLIZA.SEMIAGRUPADA;
 
                         //Agregamos el valor de NumeroCapa basandonos en los valores de LimiteMaximo
                         var cont = 0;
@@ -492,13 +490,13 @@ namespace NorroRo.Database.Data
         {
             if (RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
             {
-                if (_type.TypeFile == TYPE_FILE.MDB || _type.TypeFile == TYPE_FILE.EXCEL)
+                if (_type.TypeFile == TYPE_FILE.ACCESS || _type.TypeFile == TYPE_FILE.EXCEL)
                 {
                     return new OleDbCommand(query, connection as OleDbConnection);
                 }
             }
 
-            if (_type.TypeFile == TYPE_FILE.Sqlite)
+            if (_type.TypeFile == TYPE_FILE.SQLITE)
             {
                 return new SqliteCommand(query, connection as SqliteConnection);
             }
@@ -576,7 +574,7 @@ namespace NorroRo.Database.Data
                         TB_Poliza tB_Poliza;
                         RAMO ramo = _type.Ramo;
 
-                        if (ramo == RAMO.RN)
+                        if (ramo == RAMO.AMBOS)
                         {
                             ramo = drSourceTbDG["RAMO"].ToString().ToUpper() == "SISMO" ? RAMO.SISMO : RAMO.HIDRO;
                         }
@@ -631,18 +629,18 @@ namespace NorroRo.Database.Data
                             }
                         }
 
-                        TIPO_POLIZA oPoliza = TIPO_POLIZA.COLECTIVA;
-                        // TipoPoliza must be 1 (ESCALONADA_CEROS) or 2 (COLECTIVA). Any other
+                        TIPO_POLIZA oPoliza = TIPO_POLIZA.AGRUPADA;
+                        // TipoPoliza must be 1 (SEMIAGRUPADA) or 2 (AGRUPADA). Any other
                         // value, including empty or non-numeric text that parses to 0, stops the
                         // import with this policy's number.
                         int.TryParse(drSourceTbDG["TipoPoliza"].ToString(), out int tpp);
                         if (tpp == 1)
                         {
-                            oPoliza = TIPO_POLIZA.ESCALONADA_CEROS;
+                            oPoliza = TIPO_POLIZA.SEMIAGRUPADA;
                         }
                         else if (tpp == 2)
                         {
-                            oPoliza = TIPO_POLIZA.COLECTIVA;
+                            oPoliza = TIPO_POLIZA.AGRUPADA;
                         }
                         else
                         {
@@ -966,7 +964,7 @@ namespace NorroRo.Database.Data
         protected bool InsertaPolizaIndependiente(DbDataReader data, int numReg)
         {
             RAMO ramoF = _type.Ramo;
-            if (ramoF == RAMO.RN)
+            if (ramoF == RAMO.AMBOS)
             {
                 // Same rule as the other paths: anything but SISMO is treated as HIDRO.
                 ramoF = data["RAMO"].ToString().ToUpper() == "SISMO" ? RAMO.SISMO : RAMO.HIDRO;
@@ -1014,7 +1012,7 @@ namespace NorroRo.Database.Data
             {
                 NumPoliza = data["NUM_POLIZA"].ToString(),
                 TipoPoliza = TIPO_POLIZA.RNV,
-                Ramo = RAMO.RNV,
+                Ramo = RAMO.RIESGOSNOVALUABLES,
                 FechaInicio = fecha_inicio,
                 FechaFin = fecha_fin,
                 AppUserId = cartera.AppUserId,

@@ -1,7 +1,6 @@
 using NorroRo.Common;
 using NorroRo.Common.Regulatorio;
 using NorroRo.Config;
-using NorroRo.Database.Data.Interface;
 using NorroRo.Database.Models;
 using NorroRo.Database.Models.Entity;
 using Microsoft.Extensions.Logging;
@@ -27,7 +26,7 @@ namespace NorroRo.Database.Data
             TB_Cartera cartera, TypeImportDB type,
             ApplicationDbContext applicationDbContext,
             IHubService noticationService = null,
-            Common.Tarifas.ITarifaService tarifaService = null) : base(applicationDbContext)
+            NorroRo.Common.Tarifas.ITarifaService tarifaService = null) : base(applicationDbContext)
         {
             _logger = logger;
             this.cartera = cartera;

@@ -1,4 +1,3 @@
-using WELTEZO.WebAuth.Database;
 using WELTEZO.WebAuth.Models.Entities;
 using Microsoft.AspNetCore.Identity;
 using Microsoft.AspNetCore.Identity.EntityFrameworkCore;
@@ -217,7 +216,7 @@ namespace NorroRo.Database.Models
         {
             if (ConfigManager.GetConfig().TypeServerDataBase == NorroRo.Common.Config.TypeServerDataBase.SQLSERVER)
                 return Database.GetDbConnection().CreateCommand() as SqlCommand;
-            else if (ConfigManager.GetConfig().TypeServerDataBase == NorroRo.Common.Config.TypeServerDataBase.SQLSERVER)
+            else if (ConfigManager.GetConfig().TypeServerDataBase == NorroRo.Common.Config.TypeServerDataBase.ORACLE)
                 return Database.GetDbConnection().CreateCommand() as OracleCommand;
 
             throw new NotImplementedException("Proveedor no configurado");
@@ -477,7 +476,7 @@ namespace NorroRo.Database.Models
                     {
                         return new ProcedureResponse()
                         {
-                            dataBaseState = DataBaseState.CONNECTION_ERROR,
+                            dataBaseState = DataBaseState.ERROR,
                             Mensaje = ex.Message
                         };
                     }
@@ -491,7 +490,7 @@ namespace NorroRo.Database.Models
                     /* PROCESAR LOS RESULTADOS */
                     return new ProcedureResponse()
                     {
-                        dataBaseState = DataBaseState.DONE,
+                        dataBaseState = DataBaseState.OK,
                         RawData = Param_OUT_Total.Value.Equals(DBNull.Value) ? 0 : Convert.ToDouble(Param_OUT_Total.Value),
                         CodeResponse = (int)Param_RETURN_Value.Value
                     };
@@ -513,7 +512,7 @@ namespace NorroRo.Database.Models
         /// <returns>Retorna el total de incisos.</returns>
         /// 
         [Obsolete("Se ha cambiado el método a LINQ para una mejor compatibilidad con otros servidores de base de datos.")]
-        public async Task<ProcedureResponse> SP_COUNT_ALL_Inicisos(int CarteraId, int PolizaId, RAMO ramo = RAMO.SIN_DEFINIR)
+        public async Task<ProcedureResponse> SP_COUNT_ALL_Inicisos(int CarteraId, int PolizaId, RAMO ramo = RAMO.NA)
         {
             using (var command = Database.GetDbConnection().CreateCommand())
             {
@@ -562,7 +561,7 @@ namespace NorroRo.Database.Models
                         Direction = ParameterDirection.Input
                     };
 
-                    if (ramo == RAMO.SIN_DEFINIR || ramo == RAMO.AMBOS)
+                    if (ramo == RAMO.NA || ramo == RAMO.AMBOS)
                         nulVal = DBNull.Value;
                     else
                         nulVal = (int)ramo;
@@ -594,7 +593,7 @@ namespace NorroRo.Database.Models
                     {
                         return new ProcedureResponse()
                         {
-                            dataBaseState = DataBaseState.CONNECTION_ERROR,
+                            dataBaseState = DataBaseState.ERROR,
                             Mensaje = ex.Message
                         };
                     }
@@ -606,7 +605,7 @@ namespace NorroRo.Database.Models
                     /* PROCESAR LOS RESULTADOS */
                     return new ProcedureResponse()
                     {
-                        dataBaseState = DataBaseState.DONE,
+                        dataBaseState = DataBaseState.OK,
                         RawData = Param_OUT_Total.Value.Equals(DBNull.Value) ? 0 : Convert.ToInt32(Param_OUT_Total.Value),
                         CodeResponse = (int)Param_RETURN_Value.Value
                     };
@@ -696,7 +695,7 @@ namespace NorroRo.Database.Models
                     {
                         return new ProcedureResponse()
                         {
-                            dataBaseState = DataBaseState.CONNECTION_ERROR,
+                            dataBaseState = DataBaseState.ERROR,
                             Mensaje = ex.Message,
                         };
                     }
@@ -708,7 +707,7 @@ namespace NorroRo.Database.Models
                     /* PROCESAR LOS RESULTADOS */
                     return new ProcedureResponse()
                     {
-                        dataBaseState = DataBaseState.DONE,
+                        dataBaseState = DataBaseState.OK,
                         RawData = Convert.ToInt32(Param_OUT_Total.Value),
                         CodeResponse = (int)Param_RETURN_Value.Value
                     };
@@ -816,7 +815,7 @@ namespace NorroRo.Database.Models
 
                         return new ProcedureResponse()
                         {
-                            dataBaseState = DataBaseState.DONE,
+                            dataBaseState = DataBaseState.OK,
                             RawData = carteras,
                         };
                     }
@@ -824,7 +823,7 @@ namespace NorroRo.Database.Models
                     {
                         return new ProcedureResponse()
                         {
-                            dataBaseState = DataBaseState.CONNECTION_ERROR,
+                            dataBaseState = DataBaseState.ERROR,
                             Mensaje = ex.Message,
                         };
                     }
@@ -926,7 +925,7 @@ namespace NorroRo.Database.Models
                     {
                         return new ProcedureResponse()
                         {
-                            dataBaseState = DataBaseState.CONNECTION_ERROR,
+                            dataBaseState = DataBaseState.ERROR,
                             Mensaje = ex.Message
                         };
                     }
@@ -938,7 +937,7 @@ namespace NorroRo.Database.Models
                     /* PROCESAR LOS RESULTADOS */
                     return new ProcedureResponse()
                     {
-                        dataBaseState = DataBaseState.DONE,
+                        dataBaseState = DataBaseState.OK,
                         RawData = Param_OUT_Total.Value.Equals(DBNull.Value) ? 0 : (int)(Param_OUT_Total.Value),
                         CodeResponse = Param_RETURN_Value.Value.Equals(DBNull.Value) ? 0 : (int)Param_RETURN_Value.Value
                     };
@@ -1059,7 +1058,7 @@ namespace NorroRo.Database.Models
 
                         return new ProcedureResponse()
                         {
-                            dataBaseState = DataBaseState.DONE,
+                            dataBaseState = DataBaseState.OK,
                             RawData = carteras,
                         };
                     }
@@ -1067,7 +1066,7 @@ namespace NorroRo.Database.Models
                     {
                         return new ProcedureResponse()
                         {
-                            dataBaseState = DataBaseState.CONNECTION_ERROR,
+                            dataBaseState = DataBaseState.ERROR,
                             Mensaje = ex.Message,
                         };
                     }
@@ -1156,7 +1155,7 @@ namespace NorroRo.Database.Models
                     {
                         return new ProcedureResponse()
                         {
-                            dataBaseState = DataBaseState.CONNECTION_ERROR,
+                            dataBaseState = DataBaseState.ERROR,
                             Mensaje = ex.Message
                         };
                     }
@@ -1168,7 +1167,7 @@ namespace NorroRo.Database.Models
                     /* PROCESAR LOS RESULTADOS */
                     return new ProcedureResponse()
                     {
-                        dataBaseState = DataBaseState.DONE,
+                        dataBaseState = DataBaseState.OK,
                         RawData = Convert.ToInt32(Param_OUT_Total.Value),
                         CodeResponse = (int)Param_RETURN_Value.Value
                     };
@@ -1257,7 +1256,7 @@ namespace NorroRo.Database.Models
                         string nameValue = "";
                         // Only the catalog for the portfolio type in use is created. For any other
                         // type both stay null, and the loop never touches them.
-                        if (tipoCartera == TIPO_CARTERA.PLUS)
+                        if (tipoCartera == TIPO_CARTERA.ACTUALIZADA)
                             catalogoPlus = new DetalleCatalogoPlus();
                         else
                             catalogoRegulatorio = new DetalleCatalogoRegulatorio();
@@ -1269,14 +1268,14 @@ namespace NorroRo.Database.Models
                             // lookup, so codes outside the short range cannot be looked up.
                             int usoInmueble = int.Parse(result[6].ToString());
                             RAMO ramo = (RAMO)int.Parse(result[4].ToString());
-                            if (tipoCartera == TIPO_CARTERA.PLUS)
+                            if (tipoCartera == TIPO_CARTERA.ACTUALIZADA)
                             {
                                 // HIDROMETL items use the separate hydro catalog of use codes.
                                 // Every other line of business uses the general one.
-                                nameValue = ramo == RAMO.HIDROMETL ? catalogoPlus.GetUsoInmuebleHidro((short)usoInmueble) : catalogoPlus.GetUsoInmueble((short)usoInmueble);
-                            }else if(tipoCartera == TIPO_CARTERA.REGULATORIO)
+                                nameValue = ramo == RAMO.HIDRO ? catalogoPlus.GetUsoInmuebleHidro((short)usoInmueble) : catalogoPlus.GetUsoInmueble((short)usoInmueble);
+                            }else if(tipoCartera == TIPO_CARTERA.REGULATORIA)
                             {
-                                nameValue = ramo == RAMO.HIDROMETL ? catalogoRegulatorio.GetUsoInmuebleHidro((short)usoInmueble) : catalogoRegulatorio.GetUsoInmueble((short)usoInmueble);
+                                nameValue = ramo == RAMO.HIDRO ? catalogoRegulatorio.GetUsoInmuebleHidro((short)usoInmueble) : catalogoRegulatorio.GetUsoInmueble((short)usoInmueble);
                             }
                             else
                             {
@@ -1308,7 +1307,7 @@ namespace NorroRo.Database.Models
 
                         return new ProcedureResponse()
                         {
-                            dataBaseState = DataBaseState.DONE,
+                            dataBaseState = DataBaseState.OK,
                             RawData = incisos,
                         };
                     }
@@ -1318,7 +1317,7 @@ namespace NorroRo.Database.Models
                         // as CONNECTION_ERROR along with the exception message.
                         return new ProcedureResponse()
                         {
-                            dataBaseState = DataBaseState.CONNECTION_ERROR,
+                            dataBaseState = DataBaseState.ERROR,
                             Mensaje = ex.Message,
                         };
                     }
@@ -1342,7 +1341,22 @@ namespace NorroRo.Database.Models
         /// </summary>
         public class TB_EvaluacionConfiguration : IEntityTypeConfiguration<TB_Evaluacion>
         {
-            
+            /// <summary>
+            /// The temporalities, periods and hazard of an evaluation have no table of their own:
+            /// each is kept as JSON text in a column of TB_Evaluacion.
+            /// </summary>
+            public void Configure(Microsoft.EntityFrameworkCore.Metadata.Builders.EntityTypeBuilder<TB_Evaluacion> builder)
+            {
+                builder.Property(e => e.Temporalidades).HasConversion(
+                    v => JsonConvert.SerializeObject(v),
+                    v => JsonConvert.DeserializeObject<List<NorroRo.Common.Evaluacion.Temporalidad>>(v));
+                builder.Property(e => e.Periodos).HasConversion(
+                    v => JsonConvert.SerializeObject(v),
+                    v => JsonConvert.DeserializeObject<List<NorroRo.Common.Evaluacion.Periodo>>(v));
+                builder.Property(e => e.Amenaza).HasConversion(
+                    v => JsonConvert.SerializeObject(v),
+                    v => JsonConvert.DeserializeObject<ItemAmenaza>(v));
+            }
         }
         #endregion
     }

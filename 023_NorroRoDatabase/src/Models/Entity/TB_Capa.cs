@@ -1,7 +1,6 @@
 using NorroRo.Database.Models.SeedingData;
 using System.ComponentModel.DataAnnotations;
 using System.ComponentModel.DataAnnotations.Schema;
-using NorroRo.Common.Characteristics;
 
 namespace NorroRo.Database.Models.Entity
 {

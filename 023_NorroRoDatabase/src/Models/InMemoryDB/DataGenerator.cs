@@ -52,14 +52,14 @@ namespace NorroRo.Database.Models.InMemoryDB
             {
                 var userIdentity = new AppUser
                 {
+                    UserName = "ana.torres@company.example",
                     Nombre = "Ana",
                     Apellido = "Torres",
                     Email = "ana.torres@company.example"
                 };
 
                 var password = "<TEST_USER_PASSWORD>";
-                // No UserName is set here. Whether CreateAsync succeeds then depends on the user
-                // validator; the role is added only on success.
+                // The user name is the email. The role is added only when CreateAsync succeeds.
                 var user = await userManager.CreateAsync(userIdentity, password);
                 if (user.Succeeded)
                 {

@@ -3,7 +3,6 @@ using Microsoft.AspNetCore.Builder;
 using Microsoft.AspNetCore.Identity;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.DependencyInjection;
-using NorroRo.Common.Characteristics;
 using NorroRo.Database;
 using NorroRo.Database.Models.Entity;
 using System.Linq;
@@ -32,6 +31,8 @@ namespace NorroRo.Database.Models.SeedingData
 
                 UserManager<AppUser> userManager = serviceScope.ServiceProvider.GetService<UserManager<AppUser>>();
                 RoleManager<IdentityRole<Guid>> roleManager = serviceScope.ServiceProvider.GetService<RoleManager<IdentityRole<Guid>>>();
+                // The two passwords come from the settings ADMIN_PASSWORD and MANAGER_PASSWORD.
+                IConfiguration configuration = serviceScope.ServiceProvider.GetService<IConfiguration>();
 
                 // Default admin user
                 if (!context.Users.Any(usr => usr.UserName == "norroro_admin"))
@@ -49,7 +50,7 @@ namespace NorroRo.Database.Models.SeedingData
 
                     // Wait() blocks on the async call. The IdentityResult is thrown away, so a
                     // failed create, such as a password the policy rejects, goes unnoticed here.
-                    userManager.CreateAsync(user, "<ADMIN_PASSWORD>").Wait();
+                    userManager.CreateAsync(user, configuration?["ADMIN_PASSWORD"] ?? "<ADMIN_PASSWORD>").Wait();
                 }
 
                 // Default regular user
@@ -68,7 +69,7 @@ namespace NorroRo.Database.Models.SeedingData
 
                     // If this create failed, FindByNameAsync further down returns null, and the
                     // role check on that null user throws.
-                    userManager.CreateAsync(user, "<MANAGER_PASSWORD>").Wait();
+                    userManager.CreateAsync(user, configuration?["MANAGER_PASSWORD"] ?? "<MANAGER_PASSWORD>").Wait();
                 }
                 
                 // Roles of the system

@@ -1,6 +1,5 @@
 using Microsoft.EntityFrameworkCore;
 using Newtonsoft.Json;
-using NorroRo.Common.Characteristics;
 
 namespace NorroRo.Database.Models.SeedingData
 {
