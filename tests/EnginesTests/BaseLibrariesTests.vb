@@ -1,0 +1,128 @@
+Imports WELTEZO.RandomFunctions
+Imports WELTEZO.CopiaProfunda
+Imports Crisis.Geometry
+Imports WELTEZO.Herramientas
+Imports Xunit
+
+Public Class BaseLibrariesTests
+    ' --- WELTEZO.RandomFunctions ---
+
+    <Fact>
+    Public Sub LognormalIntensityExceedanceAndTruncation()
+        ' as an attenuation model returns it: median and standard deviation of the logarithm
+        Dim V As New VariableAleatoria(TipoDistribucion.LogNormal)
+        V.Central = 100 : V.Dispersion = 0.6
+        Assert.Equal(0.5, V.ProbEx(100), 9)
+        Assert.Equal(1 - VariableAleatoria.FNorAc(1), V.ProbEx(100 * System.Math.Exp(0.6)), 9)
+        Assert.Equal(0.1586553, 1 - VariableAleatoria.FNorAc(1), 6)
+        Assert.Equal(1.0, V.ProbEx(0))
+        ' truncated one dispersion above the median: nothing exceeds it, the rest is rescaled
+        V.Truncada = True : V.Xmin = 0 : V.Xmax = 100 * System.Math.Exp(0.6)
+        Assert.Equal(0.0, V.ProbEx(V.Xmax))
+        Assert.Equal((VariableAleatoria.FNorAc(1) - 0.5) / VariableAleatoria.FNorAc(1), V.ProbEx(100), 9)
+    End Sub
+
+    <Fact>
+    Public Sub TruncatedGaussianMagnitudeAsTheCharacteristicSeismicity()
+        Dim Dt As New VariableAleatoria(1)
+        Dt.Llena(7.5, 0.5, 7.0, 8.0, 0, 1, True)
+        Assert.Equal(TipoDistribucion.Normal, Dt.Tipo)
+        Assert.Equal(1.0, Dt.ProbEx(6.9))
+        Assert.Equal(0.5, Dt.ProbEx(7.5), 9)
+        Assert.Equal(0.0, Dt.ProbEx(8.0))
+        Dim Sin As New VariableAleatoria(1) With {.Central = 7.5, .Dispersion = 0.5}
+        Assert.Equal(1 - VariableAleatoria.FNorAc(-1), Sin.ProbEx(7.0), 9)
+        Assert.Equal(VariableAleatoria.FNorAc(1) - VariableAleatoria.FNorAc(-1), Sin.ProbNoEx(8.0) - Sin.ProbNoEx(7.0), 9)
+    End Sub
+
+    <Fact>
+    Public Sub BetaLossFromMeanAndDeviation()
+        Dim a, b As Double
+        ' Beta(2,2): mean 1/2, variance 1/20
+        VariableAleatoria.ObtenerAyBdeBeta(0.5, System.Math.Sqrt(0.05), a, b)
+        Assert.Equal(2.0, a, 9) : Assert.Equal(2.0, b, 9)
+        Assert.Equal(0.15625, VariableAleatoria.BetaAcumulada(a, b, 0.25), 9)
+        Assert.Equal(System.Math.Log(24), VariableAleatoria.GAMMLN(5), 9)
+        Dim V As New VariableAleatoria
+        V.Llena(0.5, System.Math.Sqrt(0.05), 0, 1, 1, TipoDistribucion.Beta_C_Tru, False)
+        Assert.Equal(1 - 0.15625, V.ProbEx(0.25), 9)
+        ' on a range other than [0, 1]
+        V.Llena(5, 10 * System.Math.Sqrt(0.05), 0, 10, 1, TipoDistribucion.BetaGeneralizada, False)
+        Assert.Equal(1 - 0.15625, V.ProbEx(2.5), 9)
+        ' no beta has this mean and deviation
+        VariableAleatoria.ObtenerAyBdeBeta(0.5, 0.6, a, b)
+        Assert.True(a <= 0 And b <= 0)
+    End Sub
+
+    <Fact>
+    Public Sub TwoConcentrationsAndTheirCombinationKeepMeanAndDeviation()
+        Dim V As New VariableAleatoria(TipoDistribucion.Normal) With {.Central = 10, .Dispersion = 2}
+        Dim C() As ProbabilityConcentration = V.SacaDosConcentraciones()
+        Assert.Equal(8.0, C(1).Value) : Assert.Equal(12.0, C(2).Value)
+        Assert.Equal(10.0, ProbabilityConcentration.MomentosDeConcentraciones(C, 1), 9)
+        Assert.Equal(104.0, ProbabilityConcentration.MomentosDeConcentraciones(C, 2), 9)
+        Dim L As New VariableAleatoria(TipoDistribucion.LogNormal) With {.Central = 10, .Dispersion = 0.5}
+        C = L.SacaDosConcentraciones()
+        Assert.Equal(10 * System.Math.Exp(-0.5), C(1).Value, 9)
+        Assert.Equal(10 * System.Math.Exp(0.5), C(2).Value, 9)
+        ' losses at the two points, weighted as the evaluation does
+        Dim vec(2) As VariableAleatoria
+        vec(1) = New VariableAleatoria(TipoDistribucion.Beta) With {.Central = 0.1, .Dispersion = 0.05, .Peso = 0.25}
+        vec(2) = New VariableAleatoria(TipoDistribucion.Beta) With {.Central = 0.3, .Dispersion = 0.1, .Peso = 0.75}
+        Dim F As VariableAleatoria = VariableAleatoria.CombinaMedia(vec)
+        Assert.Equal(0.25, F.Central, 9)
+        Dim m2 As Double = 0.25 * (0.05 ^ 2 + 0.01) + 0.75 * (0.01 + 0.09)
+        Assert.Equal(System.Math.Sqrt(m2 - 0.0625), F.Dispersion, 9)
+        Assert.Equal(TipoDistribucion.Beta, F.Tipo)
+    End Sub
+
+    ' --- WELTEZO.CopiaProfunda ---
+
+    <Fact>
+    Public Sub SuperClonCopiesTheWholeGraph()
+        Dim P As New Poligono(3)
+        P.AddVertice(1, New PointType(0, 0, 0)) : P.AddVertice(2, New PointType(1, 0, 0)) : P.AddVertice(3, New PointType(0, 1, 0))
+        P.Nombra("zona")
+        Dim H As New Hashtable From {{"a", P}, {"b", P}}
+        Dim C As Hashtable = CopiaProfunda.SuperClon(Of Hashtable)(H)
+        Dim Q As Poligono = CType(C("a"), Poligono)
+        Q.Vertice(2).x = 5
+        Q.AddVertice(4, New PointType(9, 9, 9))
+        Assert.Equal(1.0, P.Vertice(2).x)
+        Assert.Equal(3, P.Nver)
+        Assert.Equal("zona", Q.NombrePol)
+        ' a shared object stays shared inside the copy
+        Assert.Same(C("a"), C("b"))
+        Assert.NotSame(P, Q)
+    End Sub
+
+    ' --- WELTEZO.Herramientas ---
+
+    <Fact>
+    Public Sub DatesTravelThroughTextWhateverTheCulture()
+        Dim Antes As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Dim F As New Date(2021, 3, 5, 14, 7, 9)
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+            Dim Texto As String = CHerramientas.FechaToString(F)
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-MX")
+            Assert.Equal(F, CHerramientas.StringToDate(Texto))
+            ' day first, as the field tables give their limits
+            Assert.Equal(New Date(2021, 3, 5), CHerramientas.StringToDate(" 05/03/2021 "))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Antes
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RuinTableHasAColumnPerYear()
+        Dim T As Data.DataTable = CHerramientas.CrearTablaProbabilidadQuiebra(New ArrayList From {10, 50})
+        Dim Fila As Data.DataRow = T.NewRow
+        Fila("Tr (Años)") = 100.0
+        Fila("PML Tot. (%)") = "1.50 %"
+        Fila(50 & " Años") = 0
+        T.Rows.Add(Fila)
+        Assert.Equal(4, T.Columns.Count)
+        Assert.Equal("10 Años", T.Columns(2).ColumnName)
+    End Sub
+End Class
