@@ -2,6 +2,7 @@ Imports WELTEZO.RandomFunctions
 Imports WELTEZO.CopiaProfunda
 Imports Crisis.Geometry
 Imports WELTEZO.Herramientas
+Imports WELTEZO.MetadatosCAPRA
 Imports Xunit
 
 Public Class BaseLibrariesTests
@@ -124,5 +125,41 @@ Public Class BaseLibrariesTests
         T.Rows.Add(Fila)
         Assert.Equal(4, T.Columns.Count)
         Assert.Equal("10 Años", T.Columns(2).ColumnName)
+    End Sub
+
+    ' --- WELTEZO.MetadatosCAPRA ---
+
+    <Fact>
+    Public Sub MetadataTravelsInsideAHazardFileHeader()
+        Dim M As New MetaDatosCAPRA
+        M.Title = "Sismo" : M.Organization = "Org" : M.ZipCode = "01000"
+        ' bounds widen from a new record as AddScenario does
+        M.WestBound = System.Math.Min(M.WestBound, -100.0) : M.EastBound = System.Math.Max(M.EastBound, -98.0)
+        M.SouthBound = System.Math.Min(M.SouthBound, 18.0) : M.NorthBound = System.Math.Max(M.NorthBound, 20.0)
+        Dim ms As New IO.MemoryStream
+        Dim bw As New IO.BinaryWriter(ms)
+        M.escribirBinario(bw)
+        bw.Write(CShort(7))
+        ms.Position = 0
+        Dim br As New IO.BinaryReader(ms)
+        Dim L As New MetaDatosCAPRA
+        Assert.True(L.leerBinario(br))
+        Assert.Equal(7S, br.ReadInt16)
+        Assert.Equal(-100.0, L.WestBound) : Assert.Equal(20.0, L.NorthBound)
+        Assert.Equal("Sismo", L.Title) : Assert.Equal("01000", L.ZipCode) : Assert.Equal("", L.Abstract)
+        Assert.Equal(M.DateToString, L.DateToString)
+        ' a stream that holds no metadata
+        Assert.False(L.leerBinario(New IO.BinaryReader(New IO.MemoryStream(New Byte() {3, 65, 66, 67}))))
+        Assert.False(L.leerBinario(New IO.BinaryReader(New IO.MemoryStream())))
+        ' the copy is independent
+        Dim C As MetaDatosCAPRA = M.SuperClon()
+        C.Title = "otro"
+        Assert.Equal("Sismo", M.Title)
+        ' and it goes into the XML index of an AME
+        Dim xs As New System.Xml.Serialization.XmlSerializer(GetType(MetaDatosCAPRA))
+        Dim sw As New IO.StringWriter
+        xs.Serialize(sw, M)
+        Dim X As MetaDatosCAPRA = CType(xs.Deserialize(New IO.StringReader(sw.ToString)), MetaDatosCAPRA)
+        Assert.Equal("Org", X.Organization) : Assert.Equal(-98.0, X.EastBound)
     End Sub
 End Class
