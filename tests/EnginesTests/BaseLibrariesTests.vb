@@ -3,6 +3,7 @@ Imports WELTEZO.CopiaProfunda
 Imports Crisis.Geometry
 Imports WELTEZO.Herramientas
 Imports WELTEZO.MetadatosCAPRA
+Imports WELTEZO.MiniGraph
 Imports Xunit
 
 Public Class BaseLibrariesTests
@@ -161,5 +162,42 @@ Public Class BaseLibrariesTests
         xs.Serialize(sw, M)
         Dim X As MetaDatosCAPRA = CType(xs.Deserialize(New IO.StringReader(sw.ToString)), MetaDatosCAPRA)
         Assert.Equal("Org", X.Organization) : Assert.Equal(-98.0, X.EastBound)
+    End Sub
+
+    ' --- WELTEZO.MiniGraph ---
+
+    <Fact>
+    Public Sub CurveInterpolatesBothWays()
+        ' site effects against period: rising then falling
+        Dim S As New Curva(1, System.Drawing.Color.Azure)
+        S.SetValues({0.0, 0.0, 1.0, 2.0}, {0.0, 1.0, 3.0, 2.0}, 0)
+        Assert.Equal(3, S.NumPuntos)
+        Assert.Equal(2.0, S.GetY(0.5), 9)
+        Assert.Equal(2.5, S.GetY(1.5), 9)
+        Assert.Equal(1.0, S.GetY(-1.0))
+        Assert.Equal(2.0, S.GetY(5.0))
+        ' loss against exceedance rate, read backwards: the loss for a rate
+        Dim PML As New Curva
+        PML.SetValues({0.0, 10.0, 20.0, 40.0}, {0.0, 0.1, 0.01, 0.001})
+        Assert.Equal(15.0, PML.GetX(0.055), 9)
+        Assert.Equal(30.0, PML.GetX(0.0055), 9)
+        Assert.Equal(10.0, PML.GetX(0.5))
+        Assert.Equal(40.0, PML.GetX(0.0001))
+        Assert.Equal(10.0, PML.Xmin) : Assert.Equal(0.1, PML.Ymax) : Assert.Equal(0.001, PML.Ymin)
+    End Sub
+
+    <Fact>
+    Public Sub CurveFromAStartPointAndTheChartEnd()
+        Dim C As New Curva(2, System.Drawing.Color.Black)
+        C.SetValues({0.0, 5.0, 50.0, 500.0}, {0.0, 1.0, 2.0, 3.0}, 2)
+        Assert.Equal(2, C.NumPuntos)
+        Assert.Equal(50.0, C.X(1))
+        Dim G As New MiniGRAPH(2, System.Drawing.Color.DarkOrange, System.Drawing.Color.Beige, "0", "0.00", "Tr", "Loss")
+        Assert.Equal(0.0, G.Xhi)
+        G.AddCurva(C)
+        Dim D As New Curva
+        D.SetValues({0.0, 1000.0, 2000.0}, {0.0, 1.0, 0.0})
+        G.AddCurva(D)
+        Assert.Equal(2000.0, G.Xhi)
     End Sub
 End Class
