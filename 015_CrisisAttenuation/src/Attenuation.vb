@@ -172,6 +172,15 @@ Imports Crisis.GeneralFunctions.Enumerations
         ''' </summary>
         Public Shared MODBI(NUM_MODBI) As ModelosBuiltIn
 
+        ''' <summary>
+        ''' Fills the coefficients of every built-in model once, before MODBI is first used.
+        ''' </summary>
+        Shared Sub New()
+            For I As Integer = 1 To NUM_MODBI
+                MODBI(I).Initialize(I)
+            Next
+        End Sub
+
         Public NombreModelo As String     'Nombre de archivo de datos
         Public Acel() As Tabla2D
         Public Sla() As Tabla1D

@@ -85,6 +85,30 @@
     End Function
 
     ''' <summary>
+    ''' Gauss-Laguerre concentrations of a gamma variable with shape P and rate Alfa (mean P / Alfa):
+    ''' N values (index 1 to N) with weights adding up to 1 that reproduce its first 2N-1 moments.
+    ''' The values are the eigenvalues of the Jacobi matrix of the Laguerre polynomials of order
+    ''' P - 1, divided by Alfa, and each weight is the squared first component of its eigenvector.
+    ''' </summary>
+    Public Function LAGUER(ByVal N As Integer, ByVal P As Double, ByVal Alfa As Double) As WELTEZO.RandomFunctions.ProbabilityConcentration()
+        Dim Jacobi As MathNet.Numerics.LinearAlgebra.Matrix(Of Double) = MathNet.Numerics.LinearAlgebra.Matrix(Of Double).Build.Dense(N, N)
+        For k As Integer = 1 To N
+            Jacobi(k - 1, k - 1) = 2 * k - 1 + (P - 1)
+            If k < N Then
+                Jacobi(k - 1, k) = System.Math.Sqrt(k * (k + P - 1))
+                Jacobi(k, k - 1) = Jacobi(k - 1, k)
+            End If
+        Next
+        Dim Evd = Jacobi.Evd(MathNet.Numerics.LinearAlgebra.Symmetricity.Symmetric)
+        Dim Salida(N) As WELTEZO.RandomFunctions.ProbabilityConcentration
+        For k As Integer = 1 To N
+            Salida(k).Value = Evd.EigenValues(k - 1).Real / Alfa
+            Salida(k).Weight = Evd.EigenVectors(0, k - 1) ^ 2
+        Next
+        Return Salida
+    End Function
+
+    ''' <summary>
     ''' Centre (X0, Y0) and squared radius Rsq of the circle through three points. Collinear
     ''' points leave all three at -999.
     ''' </summary>
