@@ -243,11 +243,12 @@ Public Module PMLFunctions
         X = BetaAnu(x0, Clase, Amenazas, rho)
         Dim y0 As Double = X(0)
 
-        ' The upper end of the search starts just below Lim.
+        ' The upper end of the search starts just below Lim. Its probability is floored at
+        ' 1e-20, as in the bracketing below, so that its logarithm stays finite.
         x1 = Lim * (1 - 0.00000005)
 
         X = BetaAnu(x1, Clase, Amenazas, rho)
-        Dim y1 As Double = X(0)
+        Dim y1 As Double = Math.Max(X(0), 1E-20)
 
         ' A target above the largest reachable probability cannot be met, so the smallest x is
         ' returned.
