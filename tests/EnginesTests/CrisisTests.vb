@@ -1,0 +1,156 @@
+Imports Crisis.Attenuation.Attenuation
+Imports Crisis.GeneralFunctions
+Imports Crisis2008.NewAttenuation.Parameters
+Imports WELTEZO.RandomFunctions
+Imports Xunit
+
+Public Class CrisisTests
+
+    Private Shared Function Archivo(ByVal Nombre As String, ByVal Contenido As String) As String
+        Dim Ruta As String = IO.Path.Combine(IO.Path.GetTempPath(), "crisis_" & Guid.NewGuid.ToString("N") & "_" & Nombre)
+        IO.File.WriteAllText(Ruta, Contenido)
+        Return Ruta
+    End Function
+
+    <Fact>
+    Public Sub DescifraSplitsTheNumbersOfADataLine()
+        ' The threshold line of a hazard data file (commas) and the distance line of a table (blanks).
+        Dim v(10) As Object
+        Assert.Equal(9, Text.Descifra("200, 0.5, 1.0, 100,200,500, 1000, 2000, 1", v))
+        Assert.Equal(200.0, CDbl(v(1)))
+        Assert.Equal(0.5, CDbl(v(2)))
+        Assert.Equal(1, CInt(v(9)))
+        Assert.Equal(4, Text.Descifra("   5.0" & vbTab & " 500   21  2  ", v))
+        Assert.Equal(500.0, CDbl(v(2)))
+        Assert.Equal(21, CInt(v(3)))
+        ' A longer line than the array grows it
+        Dim w(2) As Object
+        Assert.Equal(4, Text.Descifra("1 2 3 4", w))
+        Assert.Equal(4.0, CDbl(w(4)))
+    End Sub
+
+    <Fact>
+    Public Sub AInterpolaFindsTheIntensityOfARateAtAndBetweenNodes()
+        Dim x() As Double = {0, Math.Log(10), Math.Log(100), Math.Log(1000)}
+        Dim y() As Double = {0, 0.1, 0.01, 0.001}
+        Dim i As Integer
+        Assert.Equal(100.0, Interpolation.AInterpola(x, y, 3, 0.01, i), 9)
+        Assert.Equal(10.0, Interpolation.AInterpola(x, y, 3, 0.1, i), 9)
+        ' Halfway in log rate is halfway in log intensity
+        Assert.Equal(Math.Sqrt(100 * 1000), Interpolation.AInterpola(x, y, 3, 0.001 * Math.Sqrt(10), i), 6)
+        Assert.Equal(2, i)
+        ' Beyond the curve: no intensity reaches a larger rate; smaller rates stop at the last level
+        Assert.Equal(0.0, Interpolation.AInterpola(x, y, 3, 0.5, i))
+        Assert.Equal(1000.0, Interpolation.AInterpola(x, y, 3, 0.00001, i), 9)
+    End Sub
+
+    <Fact>
+    Public Sub TableModelGivesIntensityAndDispersionForMagnitudeAndDistance()
+        ' Magnitudes 4.5 and 8, distances 10 and 100 km; two periods with one sigma each.
+        Dim Tabla As String = Archivo("tabla.atn",
+            "4.5, 8.0, 2" & vbCrLf &
+            "10, 100, 2" & vbCrLf &
+            "0.0, 0.5" & vbCrLf & "100, 10" & vbCrLf & "1000, 100" & vbCrLf &
+            "1.0, 0.6" & vbCrLf & "50, 5" & vbCrLf & "500, 50" & vbCrLf)
+        Dim Ord(2) As Ordenadas
+        Ord(1).Llena(1, 1000, 0.0, "gal")
+        Ord(2).Llena(1, 1000, 1.0, "gal")
+        Dim Modelo As New ModeloAtenuacion
+        Modelo.NombreModelo = Tabla
+        Assert.Equal("", Modelo.LeeTablaAtenuacion(Ord))
+        Assert.Equal(2, Modelo.NumPeriodos)
+        ' Middle of the cell in magnitude, log distance and period: the geometric mean of the corners.
+        Dim A As VariableAleatoria = Modelo.Calaca(0.5, 6.25, Math.Sqrt(1000), 0)
+        Assert.Equal(Math.Sqrt(100 * 50), A.Central, 6)
+        Assert.Equal(0.55, A.Dispersion, 9)
+        Assert.Equal(TipoDistribucion.LogNormal, A.Tipo)
+        Assert.False(A.Truncada)
+        ' At a node the table value comes back
+        Assert.Equal(1000.0, Modelo.Calaca(0.0, 8.0, 10, 0).Central, 6)
+        IO.File.Delete(Tabla)
+    End Sub
+
+    <Fact>
+    Public Sub BuiltInYoungsModelIsReadyWithoutATable()
+        Dim Modelo As New ModeloAtenuacion
+        Modelo.Initialize(0, 0, 0)
+        Modelo.TipoBuiltIn = 4
+        Modelo.CoefUnidades = 1
+        ' Rock, interface event; magnitude 7 at 50 km with the focus 30 km deep
+        Dim A As VariableAleatoria = Modelo.Calaca(0.0, 7.0, 50.0, 30.0)
+        Assert.Equal(106.84, A.Central, 1)
+        Assert.Equal(1.45 - 0.1 * 7, A.Dispersion, 9)
+    End Sub
+
+    <Fact>
+    Public Sub LaguerConcentrationsKeepTheGammaMoments()
+        ' Gamma with shape 4 and rate 2: mean 2, second moment 5, third moment 15
+        Dim C() As ProbabilityConcentration = Crisis.Math.Math.LAGUER(2, 4.0, 2.0)
+        Assert.Equal(2, UBound(C))
+        Assert.Equal(1.0, C(1).Weight + C(2).Weight, 9)
+        Assert.Equal(2.0, ProbabilityConcentration.MomentosDeConcentraciones(C, 1), 9)
+        Assert.Equal(5.0, ProbabilityConcentration.MomentosDeConcentraciones(C, 2), 9)
+        Assert.Equal(15.0, ProbabilityConcentration.MomentosDeConcentraciones(C, 3), 9)
+    End Sub
+
+    <Fact>
+    Public Sub MagnitudeIntegralsAndAngles()
+        ' Simpson is exact for a cubic: the integral of x^3 on [0, 2] is 4
+        Dim F() As Double = {0, 0, 0.125, 1, 3.375, 8}
+        Assert.Equal(4.0, Crisis.Math.Math.SimpsonTercioVector(F, 5, 0.5), 12)
+        ' The magnitude density integrates to 1 between M0 and Mu
+        Dim D(21) As Double
+        For i As Integer = 1 To 21
+            D(i) = Crisis.Math.Math.PM(4 + (i - 1) * 0.2, 4.0, 2.0, 8.0)
+        Next
+        Assert.Equal(1.0, Crisis.Math.Math.SimpsonTercioVector(D, 21, 0.2), 3)
+        ' Part of a linear curve between two magnitudes, clipped to the sampled range
+        Dim L() As Double = {0, 0, 1, 2}
+        Assert.Equal(0.5 * (0.5 + 1.5), Crisis.Math.Math.CalContriV(4.5, 5.5, L, 4.0, 1.0, 3), 12)
+        Assert.Equal(2.0, Crisis.Math.Math.CalContriV(3.0, 9.0, L, 4.0, 1.0, 3), 12)
+        Assert.Equal(1.5 * Math.PI, Crisis.Math.Math.Atn2(0, -1), 12)
+    End Sub
+
+    <Fact>
+    Public Sub DeldivideSplitsACounterClockwisePolygon()
+        ' Pentagon (0,0) (2,0) (3,2) (1,3) (-1,2): three triangles covering its area of 8
+        Dim xy(3, 5) As Double
+        Dim P() As Double = {0, 0, 2, 0, 3, 2, 1, 3, -1, 2}
+        Dim Ixy(5) As Short
+        For k As Integer = 1 To 5
+            xy(1, k) = P(2 * k - 2)
+            xy(2, k) = P(2 * k - 1)
+            Ixy(k) = CShort(k)
+        Next
+        Dim Ixy3(3, 5) As Short
+        Dim M As Integer
+        Crisis.Math.Math.Deldivide(5, Ixy, xy, M, Ixy3)
+        Assert.Equal(3, M)
+        Dim Suma As Double = 0
+        For t As Integer = 1 To M
+            Dim a As Integer = Ixy3(1, t), b As Integer = Ixy3(2, t), c As Integer = Ixy3(3, t)
+            Dim Area As Double = 0.5 * ((xy(1, b) - xy(1, a)) * (xy(2, c) - xy(2, a)) - (xy(1, c) - xy(1, a)) * (xy(2, b) - xy(2, a)))
+            Assert.True(Area > 0)
+            Suma += Area
+        Next
+        Assert.Equal(8.0, Suma, 9)
+    End Sub
+
+    <Fact>
+    Public Sub ParametersKeepTheirDefaultApartFromAnAssignedValue()
+        Dim p As New ParPrimitive("PISOS", TipoParametro.TInteger, "3", 1, 99)
+        Assert.Equal(3, CInt(p.Value))
+        Assert.False(p.hasBeenSet)
+        p.Value = 5
+        Dim Copia As New ParPrimitive(p)
+        Assert.True(Copia.hasBeenSet)
+        Assert.Equal(5, CInt(Copia.Value))
+        ' Field checks compare these names as text
+        Assert.Equal("TInteger", Copia.ParameterType.ToString)
+        Dim Opciones As New Hashtable From {{0, "Rock"}, {1, "Soil"}}
+        Dim e As New ParEnumerated("Soil type", Opciones, 0)
+        Opciones.Clear()
+        Assert.Equal(2, e.getOptions.Count)
+    End Sub
+
+End Class
