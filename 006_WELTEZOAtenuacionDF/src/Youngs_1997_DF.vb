@@ -119,7 +119,7 @@ Imports System.Math
 
     End Function
 
-    Public ReadOnly Property MinimumValidDistance As Double
+    Public ReadOnly Property MinimumValidDistance As Double Implements IAttenuationModel.MinimumValidDistance
         Get
             Return 10
         End Get
@@ -510,7 +510,7 @@ End Class
 
     End Function
 
-    Public ReadOnly Property MinimumValidDistance As Double
+    Public ReadOnly Property MinimumValidDistance As Double Implements IAttenuationModel.MinimumValidDistance
         Get
             Return 10
         End Get

@@ -1,6 +1,9 @@
 Imports Crisis.Attenuation.Attenuation
 Imports Crisis.GeneralFunctions
+Imports Crisis.Geometry
+Imports Crisis2008.Hipocentro
 Imports Crisis2008.NewAttenuation.Parameters
+Imports WELTEZO.AtenuacionDF
 Imports WELTEZO.RandomFunctions
 Imports Xunit
 
@@ -152,5 +155,53 @@ Public Class CrisisTests
         Opciones.Clear()
         Assert.Equal(2, e.getOptions.Count)
     End Sub
+
+    <Fact>
+    Public Sub SubductionTableModelGivesIntensityAndDispersionAtASite()
+        ' Header lines, magnitudes 6 and 8, distances 10 and 100 km of hypocentral type (code 2),
+        ' and two periods with one sigma and a truncation of 3 sigmas each.
+        Dim Tabla As String = Archivo("subduccion.atn",
+            "# : DESCRIPTION : Test table" & vbCrLf & "# : UNITS : gal" & vbCrLf & "# : DIMENSION : Acceleration" & vbCrLf & vbCrLf &
+            "6.0 8.0 2" & vbCrLf & "10 100 2 2" & vbCrLf &
+            "0.5 0.6 3" & vbCrLf & "200 20" & vbCrLf & "2000 200" & vbCrLf &
+            "1.5 0.8 3" & vbCrLf & "100 10" & vbCrLf & "1000 100" & vbCrLf)
+        Dim Modelo As New TableDFSubduccion
+        Modelo.Parameter("Attenuation Table").Value = Tabla
+        Assert.Empty(Modelo.Validate())
+        Assert.Equal(100.0, Modelo.MaximumValidDistance, 9)
+        ' Focus 30 km below a point 10 km from the site: hypocentral distance sqrt(1000)
+        Dim Foco As New Hypocenter(New PointType(0, 0, 30), 7.0)
+        Dim A As VariableAleatoria = Modelo.getAcceleration(1.0, New PointType(10, 0, 0), New PointType(-99, 19, 0), Foco)
+        ' Middle of the cell in both periods (200 and 100), halfway in period, times the site
+        ' amplification of the subduction curve at 1 s.
+        Dim Esperado As Double = Math.Sqrt(200 * 100) * 3.40291666666667
+        Assert.Equal(Esperado, A.Central, 6)
+        Assert.Equal(0.7, A.Dispersion, 9)
+        Assert.True(A.Truncada)
+        Assert.Equal(Esperado * Math.Exp(3 * 0.7), A.Xmax, 6)
+        Assert.Equal("Test table. Includes DF site effects for subduction events", Modelo.BriefDescription)
+        IO.File.Delete(Tabla)
+    End Sub
+
+    <Fact>
+    Public Sub YoungsDFIsTheBuiltInYoungsModelTimesTheSiteCurve()
+        Dim Modelo As New YoungsDF
+        Modelo.Parameter("Soil type").Value = 1
+        Modelo.Parameter("Fault location").Value = 1
+        Dim Foco As New Hypocenter(New PointType(0, 0, 30), 7.0)
+        Dim A As VariableAleatoria = Modelo.getAcceleration(1.0, New PointType(40, 0, 0), New PointType(0, 0, 0), Foco)
+
+        Dim Referencia As New ModeloAtenuacion
+        Referencia.Initialize(0, 0, 0)
+        Referencia.TipoBuiltIn = 4
+        Referencia.Parametros(1) = 1
+        Referencia.Parametros(2) = 1
+        Referencia.CoefUnidades = 1
+        Dim R As VariableAleatoria = Referencia.Calaca(1.0, 7.0, 50.0, 30.0)
+        Assert.Equal(R.Central * 3.40291666666667, A.Central, 6)
+        Assert.Equal(R.Dispersion, A.Dispersion, 9)
+        Assert.Equal(10.0, CType(Modelo, Crisis2008.NewAttenuation.AttenuationInterfaces.IAttenuationModel).MinimumValidDistance)
+    End Sub
+
 
 End Class
