@@ -306,7 +306,7 @@ Public Class HazardModel
                 Lamb = ml / (VariableAleatoria.FNorAc((m2 - cBeta) / sigma) - VariableAleatoria.FNorAc((m1 - cBeta) / sigma)) / sigma / Sqrt(6.283185308) / 2
                 m0 = m1
             End If
-            m0 = Math.Max(m0, Mmin)
+            m0 = System.Math.Max(m0, Mmin)
             If Reg(ic).Activa And m0 < m2 Then
                 ' Si el modelo es Cararcterístico
                 '   la M0 (Magnitud minima) es la Magnitud mínima del modelo caracterísntico
@@ -798,7 +798,7 @@ Public Class HazardModel
                 Mcmax = Reg(j).DatCarac.Mu
             End If
             ' After this clamp, a source whose maximum magnitude is not above Mmin is skipped.
-            Mcmin = Math.Max(Mcmin, Mmin)
+            Mcmin = System.Math.Max(Mcmin, Mmin)
             If Reg(j).Activa And Mcmin < Mcmax Then
                 ' construye vector de magnitudes para Pasar la Recursiva
                 deltaMag = (Mcmax - Mcmin) / NMagCal
