@@ -21,6 +21,8 @@ Imports System.IO
 	Public Coaseguro As Double
 	Public Prima As Double
 	Public NumeroCapa As String
+	''' <summary>Deducible de la capa como lo da la plataforma web; no entra en los cálculos ni en el archivo binario.</summary>
+	Public Deducible As Double
 
        Public Function ValidaCapa(ByVal TipoPoliza As TiposPoliza) As ArrayList
            Dim retVal As New ArrayList

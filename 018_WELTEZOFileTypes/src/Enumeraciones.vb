@@ -12,6 +12,13 @@ Public Module Enumeraciones
         TipoSingle = 4
         TipoDouble = 5
         TipoLong = 6
+        ''' <summary>Nombres con que otras partes piden el tipo de celda: valores reales en
+        ''' Single, o ninguno todavía (lo fija la lectura).</summary>
+        Razón = TipoSingle
+        Real = TipoSingle
+        Intensidad = TipoSingle
+        Nada = TipoVacio
+        Ninguno = TipoVacio
     End Enum
 
     ''' <summary>

@@ -15,3 +15,14 @@ Public Enum TiposShape
     PolyLineM = 23
     PolygonM = 25
 End Enum
+
+''' <summary>
+''' Nombres anteriores de los tipos de shape, con los mismos códigos que TiposShape.
+''' </summary>
+<CLSCompliant(True)>
+Public Module ShapeClass
+    Public Enum TipoShape
+        Poligono = TiposShape.Polygon
+        Multipunto = TiposShape.MultiPoint
+    End Enum
+End Module
