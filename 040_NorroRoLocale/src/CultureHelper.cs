@@ -10,7 +10,7 @@ namespace NorroRo.Locale
     /// </summary>
     public static class CultureHelper
     {
-        private static readonly ResourceManager Textos = new ResourceManager("NorroRo.Locale.Resources.Strings", typeof(CultureHelper).Assembly);
+        private static readonly ResourceManager Textos = new ResourceManager("NorroRo.Locale.Resources.Strings", typeof(CultureHelper).Assembly) { IgnoreCase = true };
 
         public static CultureInfo GetCurrentUICulture()
         {
