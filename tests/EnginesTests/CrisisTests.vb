@@ -204,4 +204,26 @@ Public Class CrisisTests
     End Sub
 
 
+    <Fact>
+    Public Sub GridIsDrawnWithNorthUpAndTheColourScale()
+        ' 2 x 2 grid on [0, 10] x [0, 10]: 0 at the south-west corner, 100 at the north-east one
+        Dim Malla As New WELTEZO.FileTypes.ModGRN(WELTEZO.FileTypes.Enumeraciones.TipoVariable.TipoDouble, 2, 2, 0, 10, 0, 10, 0, 100)
+        Malla.SetZValue(1, 1, 0.0)
+        Malla.SetZValue(2, 1, 50.0)
+        Malla.SetZValue(1, 2, 50.0)
+        Malla.SetZValue(2, 2, 100.0)
+        Dim Zoom As New BoundingBox
+        Zoom.Xmin = 0 : Zoom.Xmax = 20 : Zoom.Ymin = 0 : Zoom.Ymax = 10
+        Dim G As New Crisis.Graph2.GraficaWELTEZO(Zoom, 20, 10, System.Drawing.Color.White, System.Drawing.SystemFonts.DefaultFont)
+        Dim Escala As Crisis.Graph2.ColorStructure = Crisis.Graph2.ColorStructure.DefaultStructure(255)
+        G.DibujaGRN(Malla, Escala, Crisis.Graph2.COMPONENTE.PURA)
+        ' The bottom-left pixel is low (blue), the top pixel at the grid's right edge high (red)
+        Assert.Equal(System.Drawing.Color.Blue.ToArgb, Escala.GetColor(0, 100, 0).ToArgb)
+        Assert.Equal(System.Drawing.Color.Red.ToArgb, Escala.GetColor(100, 100, 0).ToArgb)
+        Assert.True(G.BM.GetPixel(0, 9).B = 255 And G.BM.GetPixel(0, 9).R = 0)
+        Assert.True(G.BM.GetPixel(9, 0).R = 255 And G.BM.GetPixel(9, 0).B = 0)
+        ' Outside the grid the background stays
+        Assert.Equal(System.Drawing.Color.White.ToArgb, G.BM.GetPixel(15, 5).ToArgb)
+    End Sub
+
 End Class
