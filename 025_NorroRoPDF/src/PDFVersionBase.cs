@@ -1,7 +1,6 @@
 using System.Collections.Specialized;
 using iTextSharp.text;
 using iTextSharp.text.pdf;
-using NorroRo.Common.Enums;
 using System;
 using System.IO;
 using System.Linq;

@@ -172,8 +172,8 @@ namespace NorroRo.PDF
         }
 
         /// <summary>
-        /// Finishes the in-memory document and returns its bytes with the last page moved to second
-        /// place. After this the document can't take more content.
+        /// Finishes the document (in memory or on name_file) and returns its bytes with the last page
+        /// moved to second place. After this the document can't take more content.
         /// </summary>
         public byte[] PDF()
         {
@@ -183,13 +183,14 @@ namespace NorroRo.PDF
 
                 Documento.Close();
                 pdfWriter.Close();
-                // The page reorder works from a temporary file copy of the in-memory document, and
-                // the result is written to a second temporary file.
-                var fileName = Path.GetTempFileName();
-                // ms is only created by GeneraDocumentoMemoryStream, so this method needs a
-                // document built without a file name.
-                File.WriteAllBytes(fileName, ms.ToArray());
-                ms.Close();
+                // The page reorder works from the document's file, or from a temporary file copy of
+                // the in-memory document, and the result is written to a second temporary file.
+                var fileName = ms == null ? name_file : Path.GetTempFileName();
+                if (ms != null)
+                {
+                    File.WriteAllBytes(fileName, ms.ToArray());
+                    ms.Close();
+                }
                 // The writer is closed before reading so the buffer holds a complete PDF; reading
                 // an unfinished buffer would fail.
                 var reader = new PdfReader(fileName);
@@ -207,6 +208,9 @@ namespace NorroRo.PDF
                 fs.Close();
                 reader.Close();
                 Doc = File.ReadAllBytes(fileName2);
+                // A document written to name_file gets the reordered pages there too.
+                if (ms == null)
+                    File.WriteAllBytes(name_file, Doc);
                 return Doc;
             }
             catch (Exception ex)

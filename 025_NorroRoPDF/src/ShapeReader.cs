@@ -1,6 +1,5 @@
 using DotSpatial.Data;
 using NorroRo.Common;
-using NorroRo.Common.Enums;
 using NorroRo.Common.Interfaces;
 using System;
 using System.Collections.Generic;
@@ -59,9 +58,9 @@ namespace NorroRo.PDF
         }
         public void LoadBaseShapes()
         {
-            // Path uses a Windows separator under the application base directory; the file must
-            // ship with the application.
-            ShapeMexicoEstados = FeatureSet.OpenFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, @"Shapes_Base\Mexico_Estados.shp"));
+            // The states shapefile is read from Shapes_Base under the application base directory;
+            // it must ship with the application.
+            ShapeMexicoEstados = FeatureSet.OpenFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Shapes_Base", "Mexico_Estados.shp"));
         }
         /// <summary>
         /// Extent covers the whole layer, so passing it to Build places every feature on one shared

@@ -1,6 +1,5 @@
 using NorroRo.Common;
 using NorroRo.Common.Evaluacion;
-using NorroRo.Common.Extensions;
 using NorroRo.Common.Resultados;
 using NorroRo.Common.ViewsModels;
 using iTextSharp.text;

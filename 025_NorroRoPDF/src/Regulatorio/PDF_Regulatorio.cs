@@ -195,7 +195,7 @@ namespace NorroRo.PDF.Regulatorio
         /// </summary>
         private void Write_Resultados(ResultadosViewModel evaluacion)
         {
-            if (evaluacion.Ramo == RAMO.Ambos)
+            if (evaluacion.Ramo == RAMO.AMBOS)
             {
 
                 //Salto de línea.
@@ -222,7 +222,7 @@ namespace NorroRo.PDF.Regulatorio
                 Documento.Add(paragraph);
 
                 //Sismo
-                PDF_DetalleCotizacion_SISMOHIDRO(RAMO.Sismo, evaluacion.ResumenResultados.SISMO, evaluacion.TecnicosSismo, true);
+                PDF_DetalleCotizacion_SISMOHIDRO(RAMO.SISMO, evaluacion.ResumenResultados.SISMO, evaluacion.TecnicosSismo, true);
                 Documento.Add(Chunk.Newline);
                 Periodo pml_customs = null;
                 // The custom period is built only when its year text is present. The other three
@@ -251,7 +251,7 @@ namespace NorroRo.PDF.Regulatorio
                 if (resultados_ != null && resultados_.GS != null)
                     Write_Gastos(resultados_.GS);
                 //Hidro
-                PDF_DetalleCotizacion_SISMOHIDRO(RAMO.Hidro, evaluacion.ResumenResultados.HIDRO, evaluacion.TecnicosHidro, true);
+                PDF_DetalleCotizacion_SISMOHIDRO(RAMO.HIDRO, evaluacion.ResumenResultados.HIDRO, evaluacion.TecnicosHidro, true);
                 Documento.Add(Chunk.Newline);
                 // The variable is reset so the earthquake custom period cannot carry over into the
                 // flood table.
@@ -280,7 +280,7 @@ namespace NorroRo.PDF.Regulatorio
                 if (resultados_ != null && resultados_.GH != null)
                     Write_Gastos(resultados_.GH);
             }
-            else if (evaluacion.Ramo == RAMO.Sismo)
+            else if (evaluacion.Ramo == RAMO.SISMO)
             {
 
                 Periodo pml_sismo = null;
@@ -298,7 +298,7 @@ namespace NorroRo.PDF.Regulatorio
                 }
                 // With new_page set to false, no page break, logo or named anchor is written, so
                 // this report has no internal links.
-                PDF_DetalleCotizacion_SISMOHIDRO(RAMO.Sismo, evaluacion.ResumenResultados.SISMO, evaluacion.TecnicosSismo, false);
+                PDF_DetalleCotizacion_SISMOHIDRO(RAMO.SISMO, evaluacion.ResumenResultados.SISMO, evaluacion.TecnicosSismo, false);
                 Documento.Add(Chunk.Newline);
                 Write_PML(evaluacion.PeriodosSismo, pml_sismo);
 
@@ -313,7 +313,7 @@ namespace NorroRo.PDF.Regulatorio
                     Documento.Add(new Paragraph(evaluacion.ResumenResultados.SISMO.Version, FormatoText));
                 }
             }
-            else if (evaluacion.Ramo == RAMO.Hidro)
+            else if (evaluacion.Ramo == RAMO.HIDRO)
             {
                 Periodo pml_hidro = null;
                 // The same rule as the earthquake branch applies: an empty Pml_P2 leaves no custom
@@ -328,7 +328,7 @@ namespace NorroRo.PDF.Regulatorio
                         GroundUp = Double.Parse(resultados_.Pml_G2)
                     };
                 }
-                PDF_DetalleCotizacion_SISMOHIDRO(RAMO.Hidro, evaluacion.ResumenResultados.HIDRO, evaluacion.TecnicosHidro, false);
+                PDF_DetalleCotizacion_SISMOHIDRO(RAMO.HIDRO, evaluacion.ResumenResultados.HIDRO, evaluacion.TecnicosHidro, false);
                 Documento.Add(Chunk.Newline);
                 Write_PML(evaluacion.PeriodosHidro, pml_hidro);
 
@@ -377,7 +377,7 @@ namespace NorroRo.PDF.Regulatorio
                 Paragraph paragraph = new Paragraph();
                 // The anchor Name must stay "sismo" or "hidro" to match the references added in
                 // Write_Resultados.
-                paragraph.Add(new Anchor(CultureHelper.GetValue("Resultados_Riesgo") + (" " + (ramo == RAMO.Sismo ? CultureHelper.GetValue("Sismo").ToUpper() : CultureHelper.GetValue("Hidro").ToUpper())), PDFConfig.titleFont) { Name = ramo == RAMO.Sismo ? "sismo" : "hidro" });
+                paragraph.Add(new Anchor(CultureHelper.GetValue("Resultados_Riesgo") + (" " + (ramo == RAMO.SISMO ? CultureHelper.GetValue("Sismo").ToUpper() : CultureHelper.GetValue("Hidro").ToUpper())), PDFConfig.titleFont) { Name = ramo == RAMO.SISMO ? "sismo" : "hidro" });
                 paragraph.Alignment = Element.ALIGN_CENTER;
                 Documento.Add(paragraph);
 
@@ -579,15 +579,15 @@ namespace NorroRo.PDF.Regulatorio
             cotizacion = new PdfPCell(new Phrase(evaluacion.Identificador, FormatoText)) { HorizontalAlignment = 1 };//0=Left, 1=Centre, 2=Right
             // If Ramo is none of the three handled values, ramo still holds the header cell built
             // above, so the header text is repeated in the value row.
-            if (evaluacion.Ramo == RAMO.Sismo)
+            if (evaluacion.Ramo == RAMO.SISMO)
             {
                 ramo = new PdfPCell(new Phrase(CultureHelper.GetValue("Sismo").ToUpper(), FormatoText)) { HorizontalAlignment = 1 };//0=Left, 1=Centre, 2=Right
             }
-            else if (evaluacion.Ramo == RAMO.Hidro)
+            else if (evaluacion.Ramo == RAMO.HIDRO)
             {
                 ramo = new PdfPCell(new Phrase(CultureHelper.GetValue("Hidro").ToUpper(), FormatoText)) { HorizontalAlignment = 1 };//0=Left, 1=Centre, 2=Right
             }
-            else if (evaluacion.Ramo == RAMO.Ambos)
+            else if (evaluacion.Ramo == RAMO.AMBOS)
             {
                 ramo = new PdfPCell(new Phrase(CultureHelper.GetValue("Ambos").ToUpper(), FormatoText)) { HorizontalAlignment = 1 };//0=Left, 1=Centre, 2=Right
             }

@@ -8,8 +8,6 @@ using System.IO;
 using System.Drawing;
 using System.Drawing.Drawing2D;
 using System.Drawing.Imaging;
-using NorroRo.PDF.Reporte.Interfaces;
-using NorroRo.Common.ModelosGenerales;
 using NorroRo.Common;
 using NorroRo.Locale;
 using NorroRo.Common.PDF;

@@ -109,7 +109,7 @@ namespace NorroRo.PDF.Reporte
 
                 // The explanatory note is appended only for the hydrometeorological line of
                 // business, after the table.
-                if (dinamicText.Ramo == NorroRo.Common.RAMO.FENOMENOS_HIDROMETEOROLOGICOS)
+                if (dinamicText.Ramo == NorroRo.Common.RAMO.HIDRO)
                 {
                     l_Paragraph.Add(new iTextSharp.text.Paragraph(" ", Font10));
                     l_Paragraph.Add(new iTextSharp.text.Paragraph("Nota: Para el peligro de Fenómenos Hidrometeorológicos este dato se encuentra en el tipo constructivo realizando el cálculo con dichos valores.", Font10));

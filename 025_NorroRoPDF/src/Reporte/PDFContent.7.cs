@@ -1,8 +1,5 @@
 using iTextSharp.text;
 using iTextSharp.text.pdf;
-using NorroRo.Common.PDF.Books;
-using NorroRo.Common.PDF.Grafica;
-using NorroRo.Common.Util.WELTEZO;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -200,10 +197,10 @@ namespace NorroRo.PDF.Reporte
                 {
                    new Chunk(dinamicText.Nombre_Empresa, Font10BoldRed),
                    new Chunk("200", Font10BoldRed),
-                   new Chunk(PML_200.PML_Total_Real.FormatNumber(this.dinamicText.Moneda), Font10BoldRed),
+                   new Chunk(DataBuild.FormatNumber(PML_200.PML_Total_Real, this.dinamicText.Moneda), Font10BoldRed),
                    new Chunk(Math.Round( PML_200.PML_Total_P*100,2).ToString("N2"), Font10BoldRed),
                    Por_Ciento,
-                   new Chunk(PML_200.PML_Retenida_Real.FormatNumber(this.dinamicText.Moneda), Font10BoldRed),
+                   new Chunk(DataBuild.FormatNumber(PML_200.PML_Retenida_Real, this.dinamicText.Moneda), Font10BoldRed),
                    new Chunk(Math.Round( PML_200.PML_Retenida_P*100,2).ToString("N2"), Font10BoldRed),
                    Por_Ciento
                 };

@@ -2,7 +2,6 @@ using iTextSharp.text;
 using iTextSharp.text.pdf;
 using NorroRo.Common;
 using NorroRo.Common.PDF;
-using NorroRo.Common.PDF.Core;
 using NorroRo.Locale;
 using System;
 using System.Collections.Generic;
@@ -34,7 +33,7 @@ namespace NorroRo.PDF.Reporte
 
                 // The peril changes only the wording. Both texts have nine placeholders, so the
                 // chunk list below serves either one.
-                if(dinamicText.Ramo == RAMO.Terremoto)
+                if(dinamicText.Ramo == RAMO.SISMO)
                     input = "La ? o ? por amenaza sísmica para la ? fue de ? lo que corresponde al ? ? y para la parte retenida el valor obtenido fue de ?, correspondiente al ? ?.";
                 else
                     input = "La ? o ? por fenómenos hidrometeorológicos para la ? fue de ? lo que corresponde al ? ? y para la parte retenida el valor obtenido fue de ?, correspondiente al ? ?.";

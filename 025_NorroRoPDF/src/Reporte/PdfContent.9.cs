@@ -233,7 +233,7 @@ namespace NorroRo.PDF.Reporte
             }
         }
 
-        Paragraph BuildString(string originalString, Font font, System.Collections.Generic.List<Chunk> values, int Alignment = Element.ALIGN_JUSTIFIED)
+        Paragraph BuildString(string originalString, Font font, System.Collections.Generic.List<Chunk> values, int format = Element.ALIGN_JUSTIFIED)
         {
             Paragraph paragraph = new Paragraph();
             // Each '?' in the template marks one insertion point. N placeholders give N+1 pieces,
@@ -264,7 +264,7 @@ namespace NorroRo.PDF.Reporte
                     }
                 }
 
-                paragraph.Alignment = Alignment;
+                paragraph.Alignment = format;
                 
                 // KeepTogether stops the sentence from being split across a page break.
                 paragraph.KeepTogether = true;

@@ -4,12 +4,10 @@ using iTextSharp.text.html.simpleparser;
 using iTextSharp.text.pdf;
 using iTextSharp.text.pdf.draw;
 using Microsoft.Extensions.Logging;
-using NorroRo.Common.Reporte;
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using iTextSharp.text.pdf.qrcode;
 using NorroRo.Common;
 
 namespace NorroRo.PDF.Reporte
@@ -322,9 +320,9 @@ namespace NorroRo.PDF.Reporte
             Documento.Add(new Paragraph(pdfContent.reporteText.Portada_Titulo, pdfContent.Font12Bold) { Alignment = Element.ALIGN_CENTER });
             Documento.Add(new Paragraph(" ", pdfContent.Font10Red));
 
-            // RAMO.INC uses the _1 and _5 paragraph variants. Every other line of business uses
+            // RAMO.SISMO uses the _1 and _5 paragraph variants. Every other line of business uses
             // the H variants.
-            if (pdfContent.dinamicText.Ramo == RAMO.INC)
+            if (pdfContent.dinamicText.Ramo == RAMO.SISMO)
             {
                 Documento.Add(pdfContent.Parrafo_1);
             }
@@ -368,7 +366,7 @@ namespace NorroRo.PDF.Reporte
             anchor.Name = "dest2";
             Documento.Add(new Paragraph(anchor));
             Documento.Add(new Paragraph(" ", pdfContent.Font10Red));
-            if (pdfContent.dinamicText.Ramo == RAMO.INC)
+            if (pdfContent.dinamicText.Ramo == RAMO.SISMO)
             {
                 Documento.Add(pdfContent.Parrafo_5);
             }
@@ -530,7 +528,7 @@ namespace NorroRo.PDF.Reporte
             {
                 // Both branches use the anchor name dest9. Only one of them is ever written, so
                 // the name stays unique.
-                if (pdfContent.dinamicText.Ramo == RAMO.INC)
+                if (pdfContent.dinamicText.Ramo == RAMO.SISMO)
                 {
                     chunk = new Chunk("Sumas Asegurables por Zona_TEV de la Cartera.", pdfContent.Font11Bold);
                     chunk.SetGenericTag("       Sumas Asegurables por Zona_TEV de la Cartera");
@@ -789,7 +787,7 @@ namespace NorroRo.PDF.Reporte
             // dest23. Both branches share dest19 because only one is written.
             if (pdfContent.dinamicText.Compania == Compania.TELTAVIO)
             {
-                if (pdfContent.dinamicText.Ramo == RAMO.INC)
+                if (pdfContent.dinamicText.Ramo == RAMO.SISMO)
                 {
                     chunk = new Chunk("Prima por Zona_TEV de la Cartera.", pdfContent.Font11Bold);
                     chunk.SetGenericTag("       Prima por Zona_TEV de la Cartera");

@@ -1,8 +1,6 @@
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using DotSpatial.Topology;
-using WELTEZO_Chart;
 using NorroRo.Common;
 using NorroRo.Common.PDF;
 using NorroRo.Locale;
