@@ -46,8 +46,9 @@ Public Class ObjectSubdivision
     End Property
 
     ''' <summary>
-    ''' Reemplaza los puntos por los del registro. log es un número de archivo abierto con
-    ''' FileOpen, o 0, donde se anota un registro que no da puntos.
+    ''' Reemplaza los puntos por los del registro. log es el número de archivo de bitácora del
+    ''' llamador; los números de FileOpen valen solo en el ensamblado que abrió el archivo, así
+    ''' que aquí no se escribe en él.
     ''' </summary>
     Public Sub Subdivide(ByVal registro As ShapeRecord, ByVal log As Integer)
         mvarPuntos.Clear()
@@ -62,9 +63,6 @@ Public Class ObjectSubdivision
                         mvarPuntos.Add(New PuntoConPeso(New PointType(registro.GetPoint(i)), 1 / registro.NumPoints))
                     Next
             End Select
-        End If
-        If mvarPuntos.Count = 0 And log > 0 Then
-            PrintLine(log, "ObjectSubdivision: registro sin puntos")
         End If
     End Sub
 

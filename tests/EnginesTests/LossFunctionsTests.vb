@@ -78,6 +78,13 @@ Public Class LossFunctionsTests
             Assert.Equal(0.9, Beta614(pml1000 / 1000), 3)
             ' a return period shorter than the scenario's own never reaches the loss
             Assert.True(PMLFunctions.NuaBeta(1 / 50.0, 1000, ClaseDePerdida.Total, amenazas, 0, 0) < 0.001)
+            ' the results saved and loaded back give the same PML
+            Dim ms As New System.IO.MemoryStream
+            amenaza.GuardarDatos(New System.IO.BinaryWriter(ms))
+            ms.Position = 0
+            Dim cargadas() As ResultadosAmenaza = {Nothing, ResultadosAmenaza.CargarDatos(New System.IO.BinaryReader(ms))}
+            Assert.Equal("S1", cargadas(1).NombreEscenario(1))
+            Assert.Equal(pml200, PMLFunctions.NuaBeta(1 / 200.0, 1000, ClaseDePerdida.Total, cargadas, 0, 0), 6)
         Finally
             Thread.CurrentThread.CurrentCulture = cultura
         End Try
