@@ -5,8 +5,8 @@ Namespace RH_Eldedex.Utils
     Public Class IComparadorCapas
         Implements IComparer
         ''' <summary>
-        ''' Sorts layers by LimiteSuperior, lowest first; if no branch matches, the function falls
-        ''' through and returns 0.
+        ''' Sorts layers by LimiteSuperior, lowest first; limits that are equal or not comparable
+        ''' (NaN) give 0.
         ''' </summary>
         Public Function Compare(x As Object, y As Object) As Integer Implements IComparer.Compare
             Dim nx As XL.Capa = x
@@ -15,7 +15,7 @@ Namespace RH_Eldedex.Utils
                 Return 1
             ElseIf nx.LimiteSuperior < ny.LimiteSuperior Then
                 Return -1
-            ElseIf nx.LimiteSuperior = ny.LimiteSuperior Then
+            Else
                 Return 0
             End If
         End Function

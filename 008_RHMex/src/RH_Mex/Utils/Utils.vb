@@ -305,6 +305,7 @@ Public Class Utils
             ' Val_Indem_Ret_G as the limit and 100 as the retention.
             objXL.AgregarUnaCapa(Val_Indem_Ret_G, 100)
             objXL.Calcula()
+            Return True
 
         Catch ex As Exception
             ' Every failure comes out as a plain Exception with the 13020 prefix. The original
@@ -479,7 +480,7 @@ Public Class Utils
 
             ' The folder name uses day, hour and minute. It is removed in Finally whether or not
             ' loading succeeds.
-            DirTemp = System.IO.Path.GetTempPath & "\ArchPerdPeligro" & Day(Now) & "_" & Hour(Now) & "_" & Minute(Now)
+            DirTemp = Path.Combine(Path.GetTempPath, "ArchPerdPeligro" & Day(Now) & "_" & Hour(Now) & "_" & Minute(Now))
 
             If System.IO.Directory.Exists(DirTemp) = False Then
                 'MUST CONTAIN A DIRECTORY PATH!!!!
@@ -743,7 +744,7 @@ Public Class Utils
                 Dim ficheroFinal As String
                 ' Entry folders are dropped, so entries with the same file name overwrite each
                 ' other in directorio.
-                ficheroFinal = directorio + "\" + Path.GetFileName(entrada.Name)
+                ficheroFinal = Path.Combine(directorio, Path.GetFileName(entrada.Name))
 
                 Dim streamWriter As FileStream
                 Try

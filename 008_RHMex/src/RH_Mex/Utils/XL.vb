@@ -734,7 +734,7 @@ Friend Class XL
         Next i
         For i = 2 To UBound(P)
             If P(i) <= P(i - 1) Then ERVValida.Add("Loss values are inconsistent (perhaps vertical) between points " & CStr(i - 1) & " and " & CStr(i))
-            If Rate(i) >= P(i - 1) Then ERVValida.Add("Rate values are inconsistent (perhaps horizontal) between points " & CStr(i - 1) & " and " & CStr(i))
+            If Rate(i) >= Rate(i - 1) Then ERVValida.Add("Rate values are inconsistent (perhaps horizontal) between points " & CStr(i - 1) & " and " & CStr(i))
         Next i
     End Function
 
