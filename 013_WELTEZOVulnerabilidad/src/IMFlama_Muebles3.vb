@@ -22,7 +22,7 @@ Public Class IMex_ExtDecorativo
     End Function
     Public ReadOnly Property Amenaza() As WELTEZO.HazardGrid.TipoAmenaza Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Return HazardGrid.TipoAmenaza.Inundacion
+            Return HazardGrid.TipoAmenaza.Inundación
         End Get
     End Property
 
@@ -108,7 +108,7 @@ Public Class IMex_ExtDecorativo
 
     Public ReadOnly Property Pais() As R.ClasesVarias.ID_Pais Implements R.ClasesVarias.IVul.Pais
         Get
-            Return R.ClasesVarias.ID_Pais.NotSet
+            Return R.ClasesVarias.ID_Pais.México
         End Get
     End Property
 
@@ -276,7 +276,7 @@ Public Class IMex_Canchas
     End Function
     Public ReadOnly Property Amenaza() As WELTEZO.HazardGrid.TipoAmenaza Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Return HazardGrid.TipoAmenaza.Inundacion
+            Return HazardGrid.TipoAmenaza.Inundación
         End Get
     End Property
 
@@ -340,7 +340,7 @@ Public Class IMex_Canchas
 
     Public ReadOnly Property Pais() As R.ClasesVarias.ID_Pais Implements R.ClasesVarias.IVul.Pais
         Get
-            Return R.ClasesVarias.ID_Pais.NotSet
+            Return R.ClasesVarias.ID_Pais.México
         End Get
     End Property
 
@@ -492,7 +492,7 @@ Public Class IMex_Muros
     End Function
     Public ReadOnly Property Amenaza() As WELTEZO.HazardGrid.TipoAmenaza Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Return HazardGrid.TipoAmenaza.Inundacion
+            Return HazardGrid.TipoAmenaza.Inundación
         End Get
     End Property
 
@@ -556,7 +556,7 @@ Public Class IMex_Muros
 
     Public ReadOnly Property Pais() As R.ClasesVarias.ID_Pais Implements R.ClasesVarias.IVul.Pais
         Get
-            Return R.ClasesVarias.ID_Pais.NotSet
+            Return R.ClasesVarias.ID_Pais.México
         End Get
     End Property
 
@@ -708,7 +708,7 @@ Public Class IMex_Palapas
     End Function
     Public ReadOnly Property Amenaza() As WELTEZO.HazardGrid.TipoAmenaza Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Return HazardGrid.TipoAmenaza.Inundacion
+            Return HazardGrid.TipoAmenaza.Inundación
         End Get
     End Property
 
@@ -772,7 +772,7 @@ Public Class IMex_Palapas
 
     Public ReadOnly Property Pais() As R.ClasesVarias.ID_Pais Implements R.ClasesVarias.IVul.Pais
         Get
-            Return R.ClasesVarias.ID_Pais.NotSet
+            Return R.ClasesVarias.ID_Pais.México
         End Get
     End Property
 

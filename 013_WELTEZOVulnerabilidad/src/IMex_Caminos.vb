@@ -30,7 +30,7 @@ End Function
 
 Public ReadOnly Property Amenaza() As TipoAmenaza Implements IVul.Amenaza
     Get
-        Return TipoAmenaza.Inundacion_ID
+        Return TipoAmenaza.Inundación
     End Get
 End Property
 Public ReadOnly Property Creador() As String Implements IVul.Creador

@@ -121,7 +121,7 @@ Public Class IMex_Vivienda_01
 
     Public ReadOnly Property Amenaza() As TipoAmenaza Implements IVul.Amenaza
         Get
-            Return TipoAmenaza.Ciclonicos
+            Return TipoAmenaza.Inundación
         End Get
     End Property
 
@@ -375,7 +375,7 @@ Public Class IMex_Vivienda_02
 
     Public ReadOnly Property Amenaza() As TipoAmenaza Implements IVul.Amenaza
         Get
-            Return TipoAmenaza.Ciclonicos
+            Return TipoAmenaza.Inundación
         End Get
     End Property
 
@@ -608,7 +608,7 @@ Public Class IMex_Oficinas
 
     Public ReadOnly Property Amenaza() As TipoAmenaza Implements IVul.Amenaza
         Get
-            Return TipoAmenaza.Ciclonicos
+            Return TipoAmenaza.Inundación
         End Get
     End Property
 

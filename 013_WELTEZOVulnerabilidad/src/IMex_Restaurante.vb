@@ -6,7 +6,7 @@ Imports WELTEZO.RandomFunctions
 ''' because a, b, c, Dmax and the building fields are set only there.
 ''' </summary>
 <Serializable()> Public Class IMex_Restaurante
-    Implements R.ClasesVarias.IVul
+    Implements R.ClasesVarias.IVul, IVul_Base
 
     'Coeficientes 
     Private mvar_cte_a As Double
@@ -25,14 +25,14 @@ Imports WELTEZO.RandomFunctions
         SuperClon = WELTEZO.CopiaProfunda.CopiaProfunda.SuperClon(Me)
     End Function
 
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements IVul.AlturaEntrepiso
         Return mvar_Hentrepiso
     End Function
 
 
     Public ReadOnly Property Amenaza As HazardGrid.TipoAmenaza Implements IVul.Amenaza
         Get
-            Return HazardGrid.TipoAmenaza.Inundacion
+            Return HazardGrid.TipoAmenaza.Inundación
         End Get
     End Property
 
@@ -214,7 +214,7 @@ Imports WELTEZO.RandomFunctions
         End Set
     End Property
 
-    Public Property Descrip_ESP() As String Implements IVul_Base.Descrip_ESP
+    Public Property Descrip_ESP() As String Implements IVul_Base.Descrip_ESP, IVul.Descrip_ESP
         Get
             Return mvar_DescripEspañol
         End Get
@@ -223,7 +223,7 @@ Imports WELTEZO.RandomFunctions
         End Set
     End Property
 
-    Public Property Descrip_ING() As String Implements IVul_Base.Descrip_ING
+    Public Property Descrip_ING() As String Implements IVul_Base.Descrip_ING, IVul.Descrip_ING
         Get
             Return mvar_DescripIngles
         End Get

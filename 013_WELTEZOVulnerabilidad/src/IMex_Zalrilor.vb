@@ -42,7 +42,7 @@ Public Class IMex_Zalrilor
     End Function
     ReadOnly Property Amenaza() As WELTEZO.HazardGrid.TipoAmenaza Implements IVul.Amenaza
         Get
-            Return WELTEZO.HazardGrid.TipoAmenaza.Inundacion
+            Return WELTEZO.HazardGrid.TipoAmenaza.Inundación
         End Get
     End Property
     ReadOnly Property Creador() As String Implements IVul.Creador

@@ -42,7 +42,7 @@ Imports WELTEZO.Vulnerabilidad.My.Resources
     Private PC As Integer
     Private mvarUso As Integer
 
-    Public Function SuperClon() As IVul
+    Public Function SuperClon() As IVul Implements IVul.SuperClon
         Return CopiaProfunda.CopiaProfunda.SuperClon(Me)
     End Function
 
@@ -410,7 +410,7 @@ End Class
     Private PC As Integer
 
 
-    Public Function SuperClon() As IVul
+    Public Function SuperClon() As IVul Implements IVul.SuperClon
         Return CopiaProfunda.CopiaProfunda.SuperClon(Me)
     End Function
 

@@ -38,7 +38,7 @@ Imports WELTEZO.CopiaProfunda
     Public Function SuperClon() As IVul Implements IVul.SuperClon
         Return CopiaProfunda.CopiaProfunda.SuperClon(Of MMex_Autos)(Me)
     End Function
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements IVul.AlturaEntrepiso
         Return mvar_Hentrepiso
     End Function
 

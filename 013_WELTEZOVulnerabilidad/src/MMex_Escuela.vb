@@ -136,7 +136,7 @@ Public Class MMex_Escuela
     ''' Depends on NP from the last CreaInstancia. Before any call NP is 0, so the low-rise height
     ''' is returned.
     ''' </summary>
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         AlturaEntrepiso = mvar_Hentrepiso(NP)
     End Function
 #End Region

@@ -132,7 +132,7 @@ Public Class MMex_Hotel
     ''' Reflects the index picked by the last CreaInstancia. Before any call NP is 0, which gives
     ''' the low-rise height.
     ''' </summary>
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         AlturaEntrepiso = mvar_Hentrepiso(NP)
     End Function
 #End Region

@@ -133,7 +133,7 @@ Public Class MMex_Oficinas
     ''' Uses the index from the last CreaInstancia. Before any call NP is 0, so the low-rise height
     ''' is returned.
     ''' </summary>
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         AlturaEntrepiso = mvar_Hentrepiso(NP)
     End Function
 #End Region

@@ -133,7 +133,7 @@ Public Class MMex_Vivienda_03
     ''' Returns the height chosen by the last CreaInstancia. Before any call NP is 0, so it gives
     ''' the low-rise value.
     ''' </summary>
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         AlturaEntrepiso = mvar_Hentrepiso(NP)
     End Function
 #End Region

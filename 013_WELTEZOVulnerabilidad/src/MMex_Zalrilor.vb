@@ -39,7 +39,7 @@ Imports WELTEZO.CopiaProfunda
     Public Function SuperClon() As IVul Implements IVul.SuperClon
         Return CopiaProfunda.CopiaProfunda.SuperClon(Of MMex_Zalrilor)(Me)
     End Function
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements IVul.AlturaEntrepiso
         ' Returns the entry chosen by NP, which is 0 until CreaInstancia runs. It throws if
         ' H_entrepiso is Nothing or empty.
         Return mvar_Hentrepiso(NP)

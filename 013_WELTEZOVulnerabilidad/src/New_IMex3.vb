@@ -76,7 +76,7 @@ Public Class IMex_Hotel
     ''' Returns the height for the storey class chosen by the last CreaInstancia call, or index 0
     ''' before any call.
     ''' </summary>
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         AlturaEntrepiso = Me.mvar_Hentrepiso(NP)
     End Function
     Private mvar_DescripEspañol As String
@@ -100,7 +100,7 @@ Public Class IMex_Hotel
     End Property
     Public ReadOnly Property Amenaza() As HazardGrid.TipoAmenaza Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Amenaza = HazardGrid.TipoAmenaza.Inundacion
+            Amenaza = HazardGrid.TipoAmenaza.Inundación
         End Get
     End Property
 
@@ -310,7 +310,7 @@ Public Class IMex_Escuela
             mvar_Hentrepiso = Value
         End Set
     End Property
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         AlturaEntrepiso = Me.mvar_Hentrepiso(NP)
     End Function
     Private mvar_DescripEspañol As String
@@ -334,7 +334,7 @@ Public Class IMex_Escuela
     End Property
     Public ReadOnly Property Amenaza() As HazardGrid.TipoAmenaza Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Amenaza = HazardGrid.TipoAmenaza.Inundacion
+            Amenaza = HazardGrid.TipoAmenaza.Inundación
         End Get
     End Property
 
@@ -506,7 +506,7 @@ Public Class IMex_Hospital
             mvar_Hentrepiso = Value
         End Set
     End Property
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         AlturaEntrepiso = Me.mvar_Hentrepiso(NP)
     End Function
     Private mvar_DescripEspañol As String
@@ -530,7 +530,7 @@ Public Class IMex_Hospital
     End Property
     Public ReadOnly Property Amenaza() As HazardGrid.TipoAmenaza Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Amenaza = HazardGrid.TipoAmenaza.Inundacion
+            Amenaza = HazardGrid.TipoAmenaza.Inundación
         End Get
     End Property
 
@@ -706,7 +706,7 @@ Public Class IMex_Bodega_01
     ''' <summary>
     ''' Independent of the storey count and of CreaInstancia.
     ''' </summary>
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         AlturaEntrepiso = Me.mvar_Hentrepiso
     End Function
     Private mvar_DescripEspañol As String
@@ -730,7 +730,7 @@ Public Class IMex_Bodega_01
     End Property
     Public ReadOnly Property Amenaza() As HazardGrid.TipoAmenaza Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Amenaza = HazardGrid.TipoAmenaza.Inundacion
+            Amenaza = HazardGrid.TipoAmenaza.Inundación
         End Get
     End Property
 

@@ -67,7 +67,7 @@
 
     Public ReadOnly Property Amenaza() As HazardGrid.TipoAmenaza Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Return HazardGrid.TipoAmenaza.Sísmico
+            Return HazardGrid.TipoAmenaza.Sismo
         End Get
     End Property
 
@@ -233,7 +233,7 @@
     End Property
 
 #Region "Funciones particulares"
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         ' Returns the same value as the h_entrepiso property.
         Return mvar_h_entrepiso
     End Function

@@ -241,7 +241,7 @@ Imports WELTEZO.RandomFunctions
         End Get
     End Property
 
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
 
         AlturaEntrepiso = mvar_h_entrepiso
 

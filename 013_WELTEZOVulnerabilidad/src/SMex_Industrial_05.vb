@@ -195,7 +195,7 @@ Imports WELTEZO.CopiaProfunda
     End Property
 
     ' *** FUNCIONES Y PROPIEDADES PROPIAS DE ESTA CLASE ***************************
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements IVul.AlturaEntrepiso
         Return (mvar_h_entrepiso)
     End Function
 

@@ -176,7 +176,7 @@ Imports WELTEZO.RandomFunctions
         End Get
     End Property
 
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         Return mvar_h_entrepiso
     End Function
     <System.ComponentModel.Category("Parámetros"), System.ComponentModel.Description("Velocidad máxima")> Public Property Vmax() As Double

@@ -231,7 +231,7 @@ Public Class SMex_LosaPlana_01
 		End Get
 	End Property
 
-	Public Function AlturaEntrepiso() As Single
+	Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
 		' Returns element 0 if CreaInstancia has not run.
 		AlturaEntrepiso = mvar_h_entrepiso(h)
 	End Function

@@ -188,7 +188,7 @@ Imports WELTEZO.RandomFunctions
         End Get
     End Property
 
-    Public ReadOnly Property Fecha() As Date
+    Public ReadOnly Property Fecha() As Date Implements IVul.Fecha
         '********************************************************************
         'Retorna la fecha de creación de esta funcion de Vulnerabilidad
         '********************************************************************
@@ -226,10 +226,10 @@ Imports WELTEZO.RandomFunctions
         '********************************************************************
         'Calcula el deño del edificio y crea la funcion de densidad de probabilidad
         '********************************************************************
-        vpr(1) = vulParametrica.DañoSismoMexico(Intensidad:=Intensidad, PeriodoDeSitio:=mvarPeriodoDeSitio, Zona:=mvarZonaDiseñoSismo, _
-                                 NoPisos:=mvarNoDePisos, CoefSismico:=mvarCs, _
-                                 ModifPeriodoEdif:=mvarPeriodo, ModifComporHist:=mvarModificador, Hentrepiso:=mvar_h_entrepiso(h), _
-                                 Fi:=mvarFi, Vmax:=Vmax, Gbar:=var_Gbar, alpha:=var_alpha, B1B2:=mvar_B1B2(mvarNoDePisos), VarDaño:=2)
+        vpr(1) = vulParametrica.DañoSismoMexico(ACEL:=Intensidad, PeriodoDeSitio:=mvarPeriodoDeSitio, ZonaMicroSismo:=mvarZonaDiseñoSismo, _
+                                 NoPisos:=mvarNoDePisos, Cs:=mvarCs, _
+                                 Periodo:=mvarPeriodo, modificador:=mvarModificador, h_entrepiso:=mvar_h_entrepiso(h), _
+                                 Fi:=mvarFi, Vmax:=Vmax, Gbar:=var_Gbar, alpha:=var_alpha, B1B2:=mvar_B1B2(mvarNoDePisos), SR:=2)
 
         'Calcula el daño en contenidos del edificio. Param(0) contiene el area contruida. Param(1) indica el tipo de estimador que se va a usar
         'Si es 0 es Costo y califica como daño catastrófico, y 1 es Area y si sale daño catastrófico se calcula por daño
@@ -242,7 +242,7 @@ Imports WELTEZO.RandomFunctions
             ' Any nonzero Param(1) takes the area method. Its arguments are use, built area and
             ' floors only; the structural damage is not passed. Slot 4 does not follow this branch
             ' and always uses the cost-method formula.
-            vpr(2) = vulParametrica.DañoContenidos(Uso:=mvarUso, AreaConstruida:=Param(0), NPisos:=mvarNoDePisos)
+            vpr(2) = vulParametrica.DañoContenidos(Uso:=mvarUso, Sa:=Param(0), NPisos:=mvarNoDePisos)
         End If
 
 
@@ -258,7 +258,7 @@ Imports WELTEZO.RandomFunctions
         '********************************************************************
         'Calcula el daño en la vida de los habitantes
         '********************************************************************
-        vpr(5) = vulParametrica.Daño_VidasHumanas(Dano:=vpr(1).Central, Atrapados:=mvar_Atrapados, Fatalidad:=mvar_Fatalidad, a:=mvar_a, b:=mvar_b, VulMax:=mvar_Vmax)
+        vpr(5) = vulParametrica.Daño_VidasHumanas(DañoEdificio:=vpr(1).Central, FactAtrapados:=mvar_Atrapados, FactFatalidad:=mvar_Fatalidad, a:=mvar_a, b:=mvar_b, Vmax:=mvar_Vmax)
 
         ' Slot 0 is never assigned. Slot 1 holds structure, 2 contents, 3 non-structural (the same
         ' value as slot 1), 4 business interruption and 5 human lives. Slot 5 depends only on the
@@ -285,7 +285,7 @@ Imports WELTEZO.RandomFunctions
         End Get
     End Property
 
-    Function AlturaEntrepiso() As Single
+    Function AlturaEntrepiso() As Single Implements IVul.AlturaEntrepiso
         ' Before CreaInstancia runs, h is 0 and element 0 is returned.
         Return mvar_h_entrepiso(h)
     End Function

@@ -114,7 +114,7 @@ Public Class SMex_LosaPlana_04
 
     Public ReadOnly Property Amenaza() As WELTEZO.HazardGrid.TipoAmenaza Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Return HazardGrid.TipoAmenaza.Sismos
+            Return HazardGrid.TipoAmenaza.Sismo
         End Get
     End Property
 

@@ -352,7 +352,7 @@ Public Class SMex_Marcos_01
         End Get
     End Property
 
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         ' h stays 0 until CreaInstancia runs, so a call before that reads element 0 of
         ' h_entrepiso.
         Return mvar_h_entrepiso(h)
@@ -485,7 +485,7 @@ Public Class SMex_Marcos_01
 
     ''' <remarks></remarks>
      <Category("Parámetros")>
-    Public Property Descrip_ESP() As String
+    Public Property Descrip_ESP() As String Implements R.ClasesVarias.IVul.Descrip_ESP
         Get
             Return mvar_DescripEspañol
         End Get
@@ -496,7 +496,7 @@ Public Class SMex_Marcos_01
 
     '''<remarks></remarks>
     <Description("Breve descripción del funcional en inglés")> _
-    Public Property Descrip_ING() As String
+    Public Property Descrip_ING() As String Implements R.ClasesVarias.IVul.Descrip_ING
         Get
             Return mvar_DescripIngles
         End Get

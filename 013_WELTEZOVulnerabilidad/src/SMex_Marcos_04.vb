@@ -266,7 +266,7 @@ Public Class SMex_Marcos_04
             Return VulFactory.TiposFun.Continua
         End Get
     End Property
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements IVul.AlturaEntrepiso
         ' Before CreaInstancia, h is zero and this returns the element at index 0.
         Return mvar_h_entrepiso(h)
     End Function

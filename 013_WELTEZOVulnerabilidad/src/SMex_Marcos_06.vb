@@ -238,7 +238,7 @@ Public Class SMex_Marcos_06
     End Get
   End Property
 
-	Public Function AlturaEntrepiso() As Single
+	Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
 		' Before CreaInstancia has run, h is zero and this returns element 0.
 		AlturaEntrepiso = mvar_h_entrepiso(h)
 	End Function

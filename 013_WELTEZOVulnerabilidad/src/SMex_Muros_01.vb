@@ -285,7 +285,7 @@ Public Class SMex_Muros_01
         End Get
     End Property
 
-    Public Function AlturaEntrepiso() As Single
+    Public Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         Return mvar_h_entrepiso
     End Function
 
@@ -447,7 +447,7 @@ Public Class SMex_Muros_01
     ''' <returns></returns>
     ''' <remarks></remarks>
     <Description("Descripción del funcional en español")> _
-    Public Property Descrip_ESP() As String
+    Public Property Descrip_ESP() As String Implements R.ClasesVarias.IVul.Descrip_ESP
         Get
             Return mvar_DescripEspañol
         End Get
@@ -462,7 +462,7 @@ Public Class SMex_Muros_01
     ''' <returns></returns>
     ''' <remarks></remarks>
     <Description("Descripción del funcional en inglés")> _
-    Public Property Descrip_ING() As String
+    Public Property Descrip_ING() As String Implements R.ClasesVarias.IVul.Descrip_ING
         Get
             Return mvar_DescripIngles
         End Get

@@ -110,7 +110,7 @@ Imports WELTEZO.CopiaProfunda
 
     Public ReadOnly Property Amenaza() As WELTEZO.HazardGrid.TipoAmenaza Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Return HazardGrid.TipoAmenaza.Sismos
+            Return HazardGrid.TipoAmenaza.Sismo
         End Get
     End Property
 

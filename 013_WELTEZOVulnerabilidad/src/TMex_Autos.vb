@@ -245,7 +245,7 @@ System.ComponentModel.Description("Altura de entrepiso en metros. Para menor o i
             mvar_Hentrepiso = value
         End Set
     End Property
-    Public Property Descrip_ESP() As String
+    Public Property Descrip_ESP() As String Implements R.ClasesVarias.IVul.Descrip_ESP
         'Descripción en español de la función de vulnerabilidad
         Get
             Descrip_ESP = mvar_DescripEspañol
@@ -254,7 +254,7 @@ System.ComponentModel.Description("Altura de entrepiso en metros. Para menor o i
             mvar_DescripEspañol = value
         End Set
     End Property
-    Public Property Descrip_ING() As String
+    Public Property Descrip_ING() As String Implements R.ClasesVarias.IVul.Descrip_ING
         'Descripción en inglés de la función de vulnerabilidad
         Get
             Descrip_ING = mvar_DescripIngles

@@ -81,7 +81,7 @@ Public Class TMex_Bodega_02
     Private Piso As Byte
 #End Region
 
-    Public Function SuperClon() As R.ClasesVarias.IVul
+    Public Function SuperClon() As R.ClasesVarias.IVul Implements IVul.SuperClon
         Return WELTEZO.CopiaProfunda.CopiaProfunda.SuperClon(Me)
     End Function
 
@@ -218,7 +218,7 @@ Public Class TMex_Bodega_02
         End Get
     End Property
 
-    Public Property Descrip_ESP() As String
+    Public Property Descrip_ESP() As String Implements IVul.Descrip_ESP
         Get
             Return mvar_DescripEspañol
         End Get
@@ -227,7 +227,7 @@ Public Class TMex_Bodega_02
         End Set
     End Property
 
-    Public Property Descrip_ING() As String
+    Public Property Descrip_ING() As String Implements IVul.Descrip_ING
         Get
             Return mvar_DescripIngles
         End Get

@@ -249,7 +249,7 @@ Imports WELTEZO.CopiaProfunda
     End Property
 
     'Descripción de la función
-    Public Property Descrip_ESP() As String
+    Public Property Descrip_ESP() As String Implements IVul.Descrip_ESP
         Get
             Return mvar_DescripEspañol
         End Get
@@ -257,7 +257,7 @@ Imports WELTEZO.CopiaProfunda
             mvar_DescripEspañol = value
         End Set
     End Property
-    Public Property Descrip_ING() As String
+    Public Property Descrip_ING() As String Implements IVul.Descrip_ING
         Get
             Return mvar_DescripIngles
         End Get

@@ -81,7 +81,7 @@ Public Class TMex_Gasolinera
     Private Piso As Byte
 #End Region
 
-    Public Function SuperClon() As R.ClasesVarias.IVul
+    Public Function SuperClon() As R.ClasesVarias.IVul Implements IVul.SuperClon
         Return WELTEZO.CopiaProfunda.CopiaProfunda.SuperClon(Me)
     End Function
 
@@ -219,7 +219,7 @@ Public Class TMex_Gasolinera
         End Get
     End Property
 
-    Public Property Descrip_ESP() As String
+    Public Property Descrip_ESP() As String Implements IVul.Descrip_ESP
         Get
             Return mvar_DescripEspañol
         End Get
@@ -228,7 +228,7 @@ Public Class TMex_Gasolinera
         End Set
     End Property
 
-    Public Property Descrip_ING() As String
+    Public Property Descrip_ING() As String Implements IVul.Descrip_ING
         Get
             Return mvar_DescripIngles
         End Get

@@ -248,7 +248,7 @@ Imports WELTEZO.CopiaProfunda
     End Property
 
     'Descripción de la función
-    Public Property Descrip_ESP() As String
+    Public Property Descrip_ESP() As String Implements IVul.Descrip_ESP
         Get
             Return mvar_DescripEspañol
         End Get
@@ -256,7 +256,7 @@ Imports WELTEZO.CopiaProfunda
             mvar_DescripEspañol = value
         End Set
     End Property
-    Public Property Descrip_ING() As String
+    Public Property Descrip_ING() As String Implements IVul.Descrip_ING
         Get
             Return mvar_DescripIngles
         End Get

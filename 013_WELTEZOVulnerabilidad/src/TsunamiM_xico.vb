@@ -161,7 +161,7 @@ Imports R.ClasesVarias
         End Try
     End Function
 
-    Public Property Descrip_ESP() As String
+    Public Property Descrip_ESP() As String Implements R.ClasesVarias.IVul.Descrip_ESP
         Get
             Return mvar_DescripEspañol
         End Get
@@ -170,7 +170,7 @@ Imports R.ClasesVarias
         End Set
     End Property
 
-    Public Property Descrip_ING() As String
+    Public Property Descrip_ING() As String Implements R.ClasesVarias.IVul.Descrip_ING
         Get
             Return mvar_DescripIngles
         End Get
@@ -419,7 +419,7 @@ End Class
         End Get
     End Property
 
-    Public Property Descrip_ESP() As String
+    Public Property Descrip_ESP() As String Implements R.ClasesVarias.IVul.Descrip_ESP
         Get
             Return mvar_DescripEspañol
         End Get
@@ -428,7 +428,7 @@ End Class
         End Set
     End Property
 
-    Public Property Descrip_ING() As String
+    Public Property Descrip_ING() As String Implements R.ClasesVarias.IVul.Descrip_ING
         Get
             Return mvar_DescripIngles
         End Get
@@ -637,7 +637,7 @@ End Class
         End Get
     End Property
 
-    Public Property Descrip_ESP() As String
+    Public Property Descrip_ESP() As String Implements R.ClasesVarias.IVul.Descrip_ESP
         Get
             Return mvar_DescripEspañol
         End Get
@@ -646,7 +646,7 @@ End Class
         End Set
     End Property
 
-    Public Property Descrip_ING() As String
+    Public Property Descrip_ING() As String Implements R.ClasesVarias.IVul.Descrip_ING
         Get
             Return mvar_DescripIngles
         End Get
@@ -848,7 +848,7 @@ End Class
         End Get
     End Property
 
-    Public Property Descrip_ESP() As String
+    Public Property Descrip_ESP() As String Implements R.ClasesVarias.IVul.Descrip_ESP
         Get
             Return mvar_DescripEspañol
         End Get
@@ -857,7 +857,7 @@ End Class
         End Set
     End Property
 
-    Public Property Descrip_ING() As String
+    Public Property Descrip_ING() As String Implements R.ClasesVarias.IVul.Descrip_ING
         Get
             Return mvar_DescripIngles
         End Get

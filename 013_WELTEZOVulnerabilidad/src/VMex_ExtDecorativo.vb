@@ -178,7 +178,7 @@ Imports WELTEZO.HazardGrid
     ''' <summary>
     ''' Returns the same value as Hentrepiso.
     ''' </summary>
-    Function AlturaEntrepiso() As Single
+    Function AlturaEntrepiso() As Single Implements R.ClasesVarias.IVul.AlturaEntrepiso
         Return mvar_Hentrepiso
     End Function
 

@@ -34,7 +34,7 @@ Public Class VMex_Gasolinera
     Public ReadOnly Property Amenaza() As WELTEZO.HazardGrid.TipoAmenaza _
 Implements R.ClasesVarias.IVul.Amenaza
         Get
-            Return TipoAmenaza.Viento_Ciclon_ImpactoCasas
+            Return TipoAmenaza.Viento
         End Get
     End Property
 

@@ -43,7 +43,7 @@ Public Class VMex_Industria_02
   ''' <summary>
   ''' Not declared as part of IVul, so it is reachable only through this class type.
   ''' </summary>
-  Public ReadOnly Property Amenaza() As TipoAmenaza
+  Public ReadOnly Property Amenaza() As TipoAmenaza Implements IVul.Amenaza
     Get
       Return TipoAmenaza.Viento
     End Get
@@ -203,11 +203,11 @@ Public Class VMex_Industria_02
     End Set
   End Property
 
-  Public Function AlturaEntrepiso() As Single
+  Public Function AlturaEntrepiso() As Single Implements IVul.AlturaEntrepiso
     Return mvar_Hentrepiso
   End Function
 
-  Public Property Descrip_ESP As String
+  Public Property Descrip_ESP As String Implements IVul.Descrip_ESP
     Get
       Return mvar_DescripEspañol
     End Get
@@ -215,7 +215,7 @@ Public Class VMex_Industria_02
       mvar_DescripEspañol = Value
     End Set
   End Property
-  Public Property Descrip_ING As String
+  Public Property Descrip_ING As String Implements IVul.Descrip_ING
     Get
       Return mvar_DescripIngles
     End Get

@@ -153,7 +153,7 @@ Public Class VMex_Industria_05
             mvar_Hentrepiso = value
         End Set
     End Property
-    Function AlturaEntrepiso() As Single
+    Function AlturaEntrepiso() As Single Implements IVul.AlturaEntrepiso
         Return mvar_Hentrepiso
     End Function
 

@@ -156,7 +156,7 @@ Public Class VMex_Industria_06
     ''' <summary>
     ''' Returns the same metres value as Hentrepiso.
     ''' </summary>
-    Function AlturaEntrepiso() As Single
+    Function AlturaEntrepiso() As Single Implements IVul.AlturaEntrepiso
         Return mvar_Hentrepiso
     End Function
     Property Descrip_ESP() As String Implements IVul.Descrip_ESP

@@ -20,13 +20,13 @@ Imports WELTEZO.Vulnerabilidad.My.Resources
     Private mvarModificador As Double
 
 
-    Public Function SuperClon() As IVul
+    Public Function SuperClon() As IVul Implements IVul.SuperClon
         Return CopiaProfunda.CopiaProfunda.SuperClon(Me)
     End Function
 
     Public ReadOnly Property Amenaza() As TipoAmenaza Implements IVul.Amenaza
         Get
-            Amenaza = TipoAmenaza.Huracan
+            Amenaza = TipoAmenaza.Viento
         End Get
     End Property
 

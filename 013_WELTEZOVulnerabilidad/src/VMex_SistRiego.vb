@@ -24,7 +24,7 @@ Public Class VMex_SistRiego
 
     Public ReadOnly Property Amenaza() As HazardGrid.TipoAmenaza Implements IVul.Amenaza
         Get
-            Amenaza = HazardGrid.TipoAmenaza.Huracán
+            Amenaza = HazardGrid.TipoAmenaza.Viento
         End Get
     End Property
 

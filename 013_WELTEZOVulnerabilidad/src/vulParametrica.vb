@@ -47,15 +47,16 @@ Public Class vulParametrica
     ''' <summary>
     ''' Dmax
     ''' </summary>
-    ''' <remarks>Para nada, cambiar en codigo</remarks>
-    Public Shared Dmax As Single() = {0, 0.58, 0.56, 0.4, 0.2, 0.2, 0.29, 0.32, 0.16, 4.5055, 4.5055, 0.44, 0.01, 0.57, 0.32, 0.01, 0.29, 0.68, 0.57, 0.57, 0.24, 0.29, 0.56, 0.57, 0.21,
+    ''' <remarks>Para nada, cambiar en codigo. Uses 9 and 10 take Dmax 0.7 and Ys 4.5055, like the
+    ''' other uses (Dmax below 1, Ys between 3.6 and 7).</remarks>
+    Public Shared Dmax As Single() = {0, 0.58, 0.56, 0.4, 0.2, 0.2, 0.29, 0.32, 0.16, 0.7, 0.7, 0.44, 0.01, 0.57, 0.32, 0.01, 0.29, 0.68, 0.57, 0.57, 0.24, 0.29, 0.56, 0.57, 0.21,
                                       0.29, 0.2, 0.28, 0.32, 0.57, 0.16}
 
     ''' <summary>
     ''' Parámetro Ys
     ''' </summary>
     ''' <remarks>Para nada, cambiar en codigo</remarks>
-    Public Shared Ys As Single() = {0, 3.7, 5.13, 4.24, 4.13, 4.13, 3.69, 3.81, 6.98, 0.7, 0.7, 5.13, 5.96, 6.94, 3.81, 5.96, 3.67, 5.45, 6.94, 6.94, 4.13, 3.69, 5.13, 5.21, 3.8, 3.67, 6.39, 3.67,
+    Public Shared Ys As Single() = {0, 3.7, 5.13, 4.24, 4.13, 4.13, 3.69, 3.81, 6.98, 4.5055, 4.5055, 5.13, 5.96, 6.94, 3.81, 5.96, 3.67, 5.45, 6.94, 6.94, 4.13, 3.69, 5.13, 5.21, 3.8, 3.67, 6.39, 3.67,
                                     5.17, 6.94, 6.98}
 
     ''' <summary>
@@ -650,7 +651,7 @@ Public Class vulParametrica
 
         Catch ex As Exception
 
-            Throw New InvalidCastException("DañoGranizo. " & My.Resources.Mensajes.ErroCalculoDaño & vbNewLine & ex.Message)
+            Throw New InvalidCastException("DañoViento. " & My.Resources.Mensajes.ErroCalculoDaño & vbNewLine & ex.Message)
 
         End Try
 
