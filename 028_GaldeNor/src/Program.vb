@@ -471,6 +471,7 @@ Partial Module Program
                     RegistrosTBCartera = TBCarteraCompleta.Rows.Count
                     TBResultados = OCHerramientas.CrearTablaErroresEstructura("TBErrores")
                     TBAdvertencias = OCHerramientas.CrearTablaErroresEstructura("TBAdvertencias")
+                    OIngresaDatos.TBAdvert = TBAdvertencias
                     RegistrosEvaluadosTBCartera = 0
                     VerificaCarteraCampoXCampo(TBCarteraCompleta, "Independiente", 0, 0, 0, 0, 0)
 
@@ -489,6 +490,7 @@ Partial Module Program
                 Case PortfolioType.col
                     TBResultados = OCHerramientas.CrearTablaErroresEstructura("TBErrores")
                     TBAdvertencias = OCHerramientas.CrearTablaErroresEstructura("TBAdvertencias")
+                    OIngresaDatos.TBAdvert = TBAdvertencias
                     RegistrosTBCartera = 0
                     RegistrosEvaluadosTBCartera = 0
                     RutaCartera(1) = portfolio.FileName
