@@ -86,7 +86,7 @@ Partial Module Program
             For Each subAcc As Account In acc
                 layer = Capas.NewRow
                 If subAcc.LayerAttachment.HasValue Then
-                    If subAcc.LayerAttachment > 0 AndAlso IsDBNull(subAcc.LayerParticipation) Then
+                    If subAcc.LayerAttachment > 0 AndAlso Not subAcc.LayerParticipation.HasValue Then
                         Dim layerP As DataRow = Capas.NewRow
                         layerP("NumeroPoliza") = subAcc.AccNumber
                         layerP("NumeroCapa") = "Capa " & count.ToString
@@ -106,15 +106,19 @@ Partial Module Program
                 layer("NumeroCapa") = "Capa " & (count + 1).ToString
                 layer("Retencion") = subAcc.LayerParticipation
                 layer("LimiteMaximo") = subAcc.LayerLimit
-                layer("Coaseguro") = DBNull.Value
+                ' OED layers carry no coinsurance; the layer checks need a percentage on every layer
+                ' above the first.
+                layer("Coaseguro") = 0
                 Capas.Rows.Add(layer)
                 count += 1
             Next
             row = drct1.NewRow
             row("NumeroPoliza") = acc.FirstOrDefault.AccNumber
             row("TipoPoliza") = tipoPoliza
-            row("FechaInicio") = ""
-            row("FechaFin") = ""
+            ' The policy period comes from the account's inception and expiry dates; a missing one
+            ' is left empty and reported by the header checks.
+            row("FechaInicio") = acc.FirstOrDefault.PolInceptionDate
+            row("FechaFin") = acc.FirstOrDefault.PolExpiryDate
             drct1.Rows.Add(row)
             totalPorfolio += 1
         Next

@@ -59,9 +59,10 @@ Partial Module Program
                         Dim ColumnType As String = row.Item("DataType").ToString
                         'SE HABILITA PARA OBTENER TIPOS NATIVOS DE SQLITE
                         Dim ColumnDataTypeName As String = row.Item("DataTypeName").ToString
-                        ' Only the first word of the declared type is used, so "DOUBLE PRECISION"
-                        ' maps through "DOUBLE".
-                        Dim ColumnNativeType As String = ColumnDataTypeName.Split({" "c}, StringSplitOptions.None)(0)
+                        ' Only the first word of the declared type, without its size, is used, so
+                        ' "DOUBLE PRECISION" maps through "DOUBLE" and "VARCHAR(50)" through
+                        ' "VARCHAR". Other declared types keep the type the reader reports.
+                        Dim ColumnNativeType As String = ColumnDataTypeName.Split({" "c, "("c}, StringSplitOptions.None)(0)
                         Select Case ColumnNativeType
                             Case "INTEGER"
                                 ' SQLite stores INTEGER as up to 64 bits. Mapping it to Int32
@@ -76,8 +77,6 @@ Partial Module Program
                                 ColumnType = "System.String"
                             Case "TEXT"
                                 ColumnType = "System.String"
-                            Case Else
-                                ColumnType = ""
                         End Select
 
                         myDG.Columns.Add(New DataColumn(ColumnName, System.Type.GetType(ColumnType)))
@@ -95,7 +94,7 @@ Partial Module Program
                         Dim ColumnType As String = row.Item("DataType").ToString
                         'SE HABILITA PARA OBTENER TIPOS NATIVOS DE SQLITE
                         Dim ColumnDataTypeName As String = row.Item("DataTypeName").ToString
-                        Dim ColumnNativeType As String = ColumnDataTypeName.Split({" "c}, StringSplitOptions.None)(0)
+                        Dim ColumnNativeType As String = ColumnDataTypeName.Split({" "c, "("c}, StringSplitOptions.None)(0)
                         Select Case ColumnNativeType
                             Case "INTEGER"
                                 ColumnType = "System.Int32"
@@ -107,8 +106,6 @@ Partial Module Program
                                 ColumnType = "System.String"
                             Case "TEXT"
                                 ColumnType = "System.String"
-                            Case Else
-                                ColumnType = ""
                         End Select
 
                         Dim ColumnNameUpperCase As String = ColumnName.ToUpper

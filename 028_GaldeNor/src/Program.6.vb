@@ -373,14 +373,13 @@ Partial Module Program
         ' obtiene los datos ordenados
         Dim MisDatosTabla = From Rens In TBTemporalCapas
                             Where Rens.Item("NumeroPoliza") = NumeroPoliza
-                            Order By My.Resources.Multilenguaje.LIMITEMAXIMO Ascending
+                            Order By Rens.Item(My.Resources.Multilenguaje.LIMITEMAXIMO) Ascending
                             Select Rens
 
         'Carga la tabla en el DATASET
         If MisDatosTabla.Count = 0 Then
-            ' A policy with no layer rows gives Nothing rather than an empty table, so callers
-            ' must check for it.
-            CargaTBCapasconDSetQuery = Nothing
+            ' A policy with no layer rows gives an empty table with the same columns.
+            CargaTBCapasconDSetQuery = TBTemporalCapas.Clone()
         Else
             CargaTBCapasconDSetQuery = MisDatosTabla.CopyToDataTable()
             ' The name is set on the copy because the validation writes TableName into each error
@@ -403,12 +402,12 @@ Partial Module Program
         'escogiendo los datos
         Dim MisDatosTabla = From Rens In TBTemporalCapas
                             Where Rens.Item("NumeroPoliza") = NumeroPoliza
-                            Order By My.Resources.Multilenguaje.LIMITEMAXIMO Ascending
+                            Order By Rens.Item(My.Resources.Multilenguaje.LIMITEMAXIMO) Ascending
                             Select Rens
 
         'Carga la tabla en el DATASET
         If MisDatosTabla.Count = 0 Then
-            CargaTBCapasconDSetQueryCSV = Nothing
+            CargaTBCapasconDSetQueryCSV = TBTemporalCapas.Clone()
         Else
             CargaTBCapasconDSetQueryCSV = MisDatosTabla.CopyToDataTable()
             CargaTBCapasconDSetQueryCSV.TableName = "TB_Capas"
@@ -439,7 +438,7 @@ Partial Module Program
 
         'Carga la tabla en el DATASET
         If MisDatosTabla.Count = 0 Then
-            CargaTBCarteraconDSetQuery = Nothing
+            CargaTBCarteraconDSetQuery = TBTemporalCartera.Clone()
         Else
             CargaTBCarteraconDSetQuery = MisDatosTabla.CopyToDataTable()
             CargaTBCarteraconDSetQuery.TableName = "RRC1"
@@ -457,12 +456,12 @@ Partial Module Program
         Dim TBTemporalCartera As DataTable = ds.Tables("RRC1")
 
         Dim MisDatosTabla = From Rens In TBTemporalCartera
-                            Where Rens.Item("NumeroPoliza") = NumeroPoliza AndAlso Rens.Item("NumeroRegistro") = 1
+                            Where Rens.Item(My.Resources.Multilenguaje.NUM_POLIZA) = NumeroPoliza AndAlso Rens.Item(My.Resources.Multilenguaje.NUM_REGISTRO) = 1
                             Select Rens
 
         'Carga la tabla en el DATASET
         If MisDatosTabla.Count = 0 Then
-            CargaTBCarteraconDSetQueryCSV = Nothing
+            CargaTBCarteraconDSetQueryCSV = TBTemporalCartera.Clone()
         Else
             CargaTBCarteraconDSetQueryCSV = MisDatosTabla.CopyToDataTable()
             CargaTBCarteraconDSetQueryCSV.TableName = "RRC1"
@@ -495,7 +494,7 @@ Partial Module Program
         'Carga la tabla en el DATASET
 
         If MisDatosTabla.Count = 0 Then
-            CargaTBCarteraconDSetQuery2 = Nothing
+            CargaTBCarteraconDSetQuery2 = TBTemporalCartera.Clone()
         Else
             CargaTBCarteraconDSetQuery2 = MisDatosTabla.CopyToDataTable()
             CargaTBCarteraconDSetQuery2.TableName = "RRC1"
@@ -509,14 +508,14 @@ Partial Module Program
         Dim TBTemporalCartera As DataTable = ds.Tables("RRC1")
 
         Dim MisDatosTabla = From Rens In TBTemporalCartera
-                            Where Rens.Item("NumeroPoliza") = NumeroPoliza AndAlso Rens.Item("NumeroRegistro") = 1
+                            Where Rens.Item(My.Resources.Multilenguaje.NUM_POLIZA) = NumeroPoliza AndAlso Rens.Item(My.Resources.Multilenguaje.NUM_REGISTRO) = 1
                             Select Rens
                             Take 1
 
 
         'Carga la tabla en el DATASET
         If MisDatosTabla.Count = 0 Then
-            CargaTBCarteraconDSetQuery2SQlite = Nothing
+            CargaTBCarteraconDSetQuery2SQlite = TBTemporalCartera.Clone()
         Else
             CargaTBCarteraconDSetQuery2SQlite = MisDatosTabla.CopyToDataTable()
             CargaTBCarteraconDSetQuery2SQlite.TableName = "RRC1"

@@ -357,7 +357,7 @@ Partial Module Program
             If Not File.Exists(RutaVacio) Then Exit Sub
             If PerdidaPeligro Is Nothing Then Exit Sub
             sRutaProyecto = ruta
-            Dim ext As String = Path.GetFileName(sRutaProyecto)
+            Dim ext As String = Path.GetExtension(sRutaProyecto)
             ext = ext.ToLower()
 
             If ext = ".resrh".Replace(".", "") Then Exit Sub

@@ -578,6 +578,8 @@ Partial Module Program
         TBAdvertencias = OCHerramientas.CrearTablaErroresEstructura("TBAdvertencias")
 
         OIngresaDatos.TBAdvert = TBAdvertencias
+        ' The location loader turns OED occupancy codes into USO_INMUEBLE through this table.
+        If dtOcc Is Nothing Then dtOcc = ConvertCSVtoDataTable(Path.Combine(_analysis.SystemPath, "System", "OEDOcc.csv"))
 
         Try
 
@@ -621,6 +623,8 @@ Partial Module Program
 
                 OIngresaDatos.CargaVarGlobCabecera(TBCarteraCompleta)
             End If
+
+            EscribeValoresAsegIndem()
         Catch ex As Exception
             Throw ex
         End Try

@@ -111,13 +111,13 @@ Partial Module modComunes
                     If enteroMax > TRmax Then
                         TRmax = enteroMax
                     End If
-                    If edifMax > TRmax Then
+                    If edifMax > edifMaxTR Then
                         edifMaxTR = edifMax
                     End If
                     If enteroMax2 > aTRmax Then
                         aTRmax = enteroMax2
                     End If
-                    If edifMax2 > aTRmax Then
+                    If edifMax2 > aEdifMaxTR Then
                         aEdifMaxTR = edifMax2
                     End If
                     For Ed = 0 To numElem - 1

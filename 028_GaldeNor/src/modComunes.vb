@@ -240,12 +240,12 @@ Partial Module modComunes
                             ' Records the unscaled building values only for the policy that just
                             ' set a new maximum.
                             If banescmax Then
-                                If TipoCorrida = -1 Then G_PERDIDA(k1).PerdidasInd.Total = TipoPrimasInd(k1).Total
-                                PerdidaPromDesv(k1).PerdidasInd.Total = TipoPrimasInd(k1).Total
+                                If TipoCorrida = -1 Then G_PERDIDA(NumEdifCart).PerdidasInd.Total = TipoPrimasInd(k1).Total
+                                PerdidaPromDesv(NumEdifCart).PerdidasInd.Total = TipoPrimasInd(k1).Total
                             End If
                             If banescmaxRet Then
-                                If TipoCorrida = -1 Then G_PERDIDA(k1).PerdidasInd.Retenida = TipoPrimasInd(k1).Retenida
-                                PerdidaPromDesv(k1).PerdidasInd.Retenida = TipoPrimasInd(k1).Retenida
+                                If TipoCorrida = -1 Then G_PERDIDA(NumEdifCart).PerdidasInd.Retenida = TipoPrimasInd(k1).Retenida
+                                PerdidaPromDesv(NumEdifCart).PerdidasInd.Retenida = TipoPrimasInd(k1).Retenida
                             End If
                             'si la poliza es reaseguro se deberá calcular la prima individual
                             If (DatPol.Tipo > 1) Then
@@ -479,11 +479,11 @@ Partial Module modComunes
                         For k1 = 1 To DatPol.NumEdificios
                             NumEdifCart = EdifIni + k1 - 1
 
-                            ' These writes use k1, the position within the policy.
-                            If banescmax Then G_PERDIDA(k1).PerdidasInd.Total = TipoPrimasInd(k1).Total
-                            If banescmaxRet Then G_PERDIDA(k1).PerdidasInd.Retenida = TipoPrimasInd(k1).Retenida
-                            If banescmaxGUP Then G_PERDIDA(k1).PerdidasInd.GroundUp = TipoPrimasInd(k1).GroundUp
-                            If banescmaxCesion Then G_PERDIDA(k1).PerdidasInd.Cesion = TipoPrimasInd(k1).Cesion
+                            ' These writes go to the building's number in the portfolio, NumEdifCart.
+                            If banescmax Then G_PERDIDA(NumEdifCart).PerdidasInd.Total = TipoPrimasInd(k1).Total
+                            If banescmaxRet Then G_PERDIDA(NumEdifCart).PerdidasInd.Retenida = TipoPrimasInd(k1).Retenida
+                            If banescmaxGUP Then G_PERDIDA(NumEdifCart).PerdidasInd.GroundUp = TipoPrimasInd(k1).GroundUp
+                            If banescmaxCesion Then G_PERDIDA(NumEdifCart).PerdidasInd.Cesion = TipoPrimasInd(k1).Cesion
                             'si la poliza es reaseguro se deberá calcular la prima individual
                             If (DatPol.Tipo > 1) Then
 

@@ -107,7 +107,10 @@ Public Class GaldeNorTrabajosTests
     End Function
 
     Friend Shared Sub Corre(ajustes As String, tipo As String, Optional pIni As Integer = 1, Optional pTot As Integer = 1)
-        Dim dominio = AppDomain.CreateDomain("GaldeNor_" & tipo, Nothing, AppDomain.CurrentDomain.SetupInformation)
+        ' Without shadow copies, so that SQLite finds its native library beside its assembly.
+        Dim preparacion = AppDomain.CurrentDomain.SetupInformation
+        preparacion.ShadowCopyFiles = "false"
+        Dim dominio = AppDomain.CreateDomain("GaldeNor_" & tipo, Nothing, preparacion)
         Try
             Dim ejecutor = CType(dominio.CreateInstanceAndUnwrap(GetType(GaldeNorEjecutor).Assembly.FullName, GetType(GaldeNorEjecutor).FullName), GaldeNorEjecutor)
             ejecutor.Ejecuta(ajustes, tipo, pIni, pTot)
@@ -124,6 +127,55 @@ Public Class GaldeNorTrabajosTests
         Console.WriteLine(errores)
         Assert.True(File.Exists(Path.Combine(carpeta, "portfolioData.bin")))
         Assert.True(File.Exists(Path.Combine(carpeta, "buildings.bin")))
+    End Sub
+
+
+    <Fact>
+    Public Sub Tmp_Esc()
+        For Each esc In {"escenario.est", "escenario.esi", "escenario.esh"}
+            Dim carpeta = Resultados("esc")
+            Dim a = Ajustes(carpeta, esc, (1, "cartera.xml"))
+            Corre(a, "L")
+            Try
+                Corre(a, "esc")
+            Catch ex As Exception
+                Console.WriteLine(esc & ": " & ex.ToString())
+            End Try
+            Console.WriteLine(esc & " " & String.Join(" ", Directory.GetFiles(carpeta).Select(Function(f) Path.GetFileName(f) & ":" & New FileInfo(f).Length)))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Tmp_Otros()
+        For Each c In {(1, "cartera.sqlite"), (2, "cartera_colectiva.sqlite")}
+            Dim carpeta = Resultados("L_tmp")
+            Try
+                Corre(Ajustes(carpeta, Nothing, c), "L")
+            Catch ex As Exception
+                Console.WriteLine(c.Item2 & ": " & ex.ToString())
+            End Try
+            Console.WriteLine(String.Join(" ", Directory.GetFiles(carpeta).Select(Function(f) Path.GetFileName(f))))
+        Next
+        Dim oed = Resultados("L_tmp")
+        Try
+            Corre(Ajustes(oed, Nothing, (7, "cuenta_oed.csv"), (8, "ubicaciones_oed.csv")), "L")
+        Catch ex As Exception
+            Console.WriteLine("oed: " & ex.ToString())
+        End Try
+        Console.WriteLine(String.Join(" ", Directory.GetFiles(oed).Select(Function(f) Path.GetFileName(f))))
+    End Sub
+
+    <Fact>
+    Public Sub LC_Tmp()
+        Dim carpeta = Resultados("LC")
+        Dim a = Ajustes(carpeta, Nothing, (1, "cartera.xml"))
+        Corre(a, "L")
+        Corre(a, "LC", 1, 2)
+        Corre(a, "LC", 2, 2)
+        Corre(a, "LS")
+        For Each f In Directory.GetFiles(carpeta)
+            Console.WriteLine(f & " " & New FileInfo(f).Length)
+        Next
     End Sub
 
 End Class

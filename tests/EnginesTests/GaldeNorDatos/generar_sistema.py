@@ -92,7 +92,7 @@ def geo():
     escribe('ERNLOCMUNPL.geo', archivo({}))
 
 
-def tsunami(nombre, nesc, frec):
+def tsunami(nesc, frec, altura=0.2):
     """Counts, per scenario magnitude/frequency/epicentre, points, then one height block a scenario."""
     datos = struct.pack('<ii', nesc, len(PUNTOS))
     for k in range(1, nesc + 1):
@@ -100,7 +100,7 @@ def tsunami(nombre, nesc, frec):
     for p in PUNTOS:
         datos += struct.pack('<2f', *p)
     for k in range(1, nesc + 1):
-        datos += struct.pack('<3f', 0.2 * k, 0.1 * k, 0.05 * k)
+        datos += struct.pack('<3f', altura * k, altura * k / 2, altura * k / 4)
     return datos
 
 
@@ -230,10 +230,20 @@ def plantilla_excel():
             z.writestr(zipfile.ZipInfo(nombre, (2024, 1, 1, 0, 0, 0)), texto)
 
 
+def descripciones(peligro, nesc, nombre):
+    """EscenarioTotal<k>.bin: one record a scenario as VB's FilePut writes the DescripcionEscenario
+    structure (Byte, Int16, Int16-length string, Single, Double, Double)."""
+    datos = b''
+    for k in range(1, nesc + 1):
+        texto = ('%s %d' % (nombre, k)).encode('ascii')
+        datos += struct.pack('<Bhh', peligro, k, len(texto)) + texto + struct.pack('<fdd', float(k), -100.3, 25.7)
+    escribe('EscenarioTotal%d.bin' % peligro, datos)
+
+
 def escenarios_sueltos():
     """Single-scenario files for the esc job: .est (tsunami), .esi (flood), .esh (hurricane)."""
     with open(os.path.join(EJEMPLO, 'escenario.est'), 'wb') as f:
-        f.write(tsunami(None, 1, lambda k: 1.0))
+        f.write(tsunami(1, lambda k: 1.0, 2.0))
     with open(os.path.join(EJEMPLO, 'escenario.esi'), 'wb') as f:
         f.write(struct.pack('<i', 1) + malla('h', 3, 3, X0, X1, Y0, Y1, lambda ix, iy: 300))
     with open(os.path.join(EJEMPLO, 'escenario.esh'), 'wb') as f:
@@ -339,6 +349,9 @@ def cartera_sqlite(nombre, tablas):
         # SQLite column names carry no Ñ: the loaders rename TAMANO_CRISTAL.
         nombres = [c.replace('Ñ', 'N') for c, _ in cols]
         con.execute('CREATE TABLE %s (%s)' % (tabla, ', '.join('%s %s' % (n, SQL_TIPO[t]) for n, (_, t) in zip(nombres, cols))))
+        # The SQLite loaders read a missing policy date as empty text.
+        fechas = [i for i, (c, _) in enumerate(cols) if c in ('FECHA_INICIO', 'FECHA_FIN')]
+        filas = [['' if i in fechas and v is None else v for i, v in enumerate(f)] for f in filas]
         con.executemany('INSERT INTO %s VALUES (%s)' % (tabla, ','.join('?' * len(cols))), filas)
     con.commit()
     con.close()
@@ -346,8 +359,9 @@ def cartera_sqlite(nombre, tablas):
 
 def cartera_oed():
     """OED account (one account, two layers: a collective policy) and location files."""
-    cuenta = ['PortNumber,AccNumber,AccCurrency,PolNumber,PolPerilsCovered,LayerNumber,LayerParticipation,LayerLimit,LayerAttachment',
-              '1,POL-O01,MXN,POL-O01,WW1,1,0.5,2000000,500000']
+    cuenta = ['PortNumber,AccNumber,AccCurrency,PolNumber,PolPerilsCovered,PolInceptionDate,PolExpiryDate,LayerNumber,LayerParticipation,LayerLimit,LayerAttachment',
+              '1,POL-O01,MXN,POL-O01,WW1,2024-01-01,2025-01-01,1,0.5,1000000,100000',
+              '1,POL-O01,MXN,POL-O01,WW1,2024-01-01,2025-01-01,2,0.5,1500000,1000000']
     cols = ['PortNumber', 'AccNumber', 'LocNumber', 'CountryCode', 'LocCurrency', 'LocPeril', 'LocPerilsCovered',
             'PostalCode', 'Latitude', 'Longitude', 'OccupancyCode', 'NumberOfStoreys', 'BuildingTIV', 'ContentsTIV', 'BITIV',
             'LocDed1Building', 'LocDed3Contents', 'LocDed4BI', 'FlexiLocBeachFront', 'FlexiLocSuperelevation_Desplant',
@@ -382,11 +396,13 @@ if __name__ == '__main__':
     topografia()
     poligonos()
     geo()
-    escribe('WELTEZO-TS.bin', tsunami(None, 20, lambda k: 0.02 / k))
+    escribe('WELTEZO-TS.bin', tsunami(20, lambda k: 0.02 / k))
     granizo()
     inundacion()
     huracan()
     plantilla_excel()
+    for peligro, nesc, nombre in ((3, 20, 'Tsunami'), (4, 24, 'Granizo'), (5, 24, 'Lluvia'), (6, 20, 'Huracan')):
+        descripciones(peligro, nesc, nombre)
     escenarios_sueltos()
     esquema()
     ocupaciones()
