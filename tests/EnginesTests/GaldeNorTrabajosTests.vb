@@ -3,6 +3,10 @@ Imports System.IO
 Imports System.Reflection
 Imports System.Runtime.ExceptionServices
 Imports System.Threading
+Imports System.Runtime.Serialization.Formatters.Binary
+Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Spreadsheet
+Imports Microsoft.Data.Sqlite
 Imports Serilog
 Imports Xunit
 
@@ -74,108 +78,224 @@ Public Class GaldeNorEjecutor
             Log.CloseAndFlush()
         End Try
     End Sub
+
+    ''' <summary>First value of a query on a SQLite file (the stand-in's Access files).</summary>
+    Public Function Consulta(archivo As String, sql As String) As Object
+        Using con As New SqliteConnection("Data Source=" & archivo)
+            con.Open()
+            Return New SqliteCommand(sql, con).ExecuteScalar()
+        End Using
+    End Function
 End Class
 
 <Collection("GaldeNor")>
 Public Class GaldeNorTrabajosTests
 
-    ''' <summary>The program's output folder: System/ and Ejemplo/ ship there.</summary>
+    ''' <summary>The program's output folder, where System/ and Ejemplo/ ship.</summary>
     Private Shared ReadOnly Programa As String = AppDomain.CurrentDomain.BaseDirectory
 
     Private Shared Function Ejemplo(nombre As String) As String
         Return Path.Combine(Programa, "Ejemplo", nombre)
     End Function
 
-    ''' <summary>Writes a settings file for a fresh results folder and returns its path.</summary>
-    Private Shared Function Ajustes(resultados As String, escenario As String, ParamArray carteras() As (Tipo As Integer, Archivo As String)) As String
-        Directory.CreateDirectory(resultados)
-        Dim lista = String.Join(",", carteras.Select(Function(c) $"{{""Type"":{c.Tipo},""FileName"":{Json(Ejemplo(c.Archivo))}}}"))
-        Dim archivo = Path.Combine(resultados, "ajustes.json")
-        File.WriteAllText(archivo, $"{{""CutOffDate"":""2024-06-30T00:00:00"",""Portfolios"":[{lista}],""ResultsPath"":{Json(resultados)}," &
-                                   $"""SystemPath"":{Json(Programa)},""Scenario"":{Json(If(escenario Is Nothing, "", Ejemplo(escenario)))}}}")
-        Return archivo
-    End Function
-
     Private Shared Function Json(texto As String) As String
         Return """" & texto.Replace("\", "\\") & """"
     End Function
 
-    Private Shared Function Resultados(nombre As String) As String
-        Dim carpeta = Path.Combine(Path.GetTempPath(), $"galdenor_{nombre}_{Guid.NewGuid():N}")
+    ''' <summary>A fresh results folder with a settings file for the sample portfolios given.</summary>
+    Private Shared Function Ajustes(escenario As String, ParamArray carteras() As (Tipo As Integer, Archivo As String)) As String
+        Dim carpeta = Path.Combine(Path.GetTempPath(), $"galdenor_{Guid.NewGuid():N}")
         Directory.CreateDirectory(carpeta)
-        Return carpeta
+        Dim lista = String.Join(",", carteras.Select(Function(c) $"{{""Type"":{c.Tipo},""FileName"":{Json(Ejemplo(c.Archivo))}}}"))
+        Dim archivo = Path.Combine(carpeta, "ajustes.json")
+        File.WriteAllText(archivo, $"{{""CutOffDate"":""2024-06-30T00:00:00"",""Portfolios"":[{lista}],""ResultsPath"":{Json(carpeta)}," &
+                                   $"""SystemPath"":{Json(Programa)},""Scenario"":{Json(If(escenario Is Nothing, "", Ejemplo(escenario)))}}}")
+        Return archivo
     End Function
 
-    Friend Shared Sub Corre(ajustes As String, tipo As String, Optional pIni As Integer = 1, Optional pTot As Integer = 1)
+    ''' <summary>Calls the executor in an application domain of its own, as a fresh SistemaR.exe would run.</summary>
+    Private Shared Function EnDominio(Of T)(accion As Func(Of GaldeNorEjecutor, T)) As T
         ' Without shadow copies, so that SQLite finds its native library beside its assembly.
         Dim preparacion = AppDomain.CurrentDomain.SetupInformation
         preparacion.ShadowCopyFiles = "false"
-        Dim dominio = AppDomain.CreateDomain("GaldeNor_" & tipo, Nothing, preparacion)
+        Dim dominio = AppDomain.CreateDomain("GaldeNor", Nothing, preparacion)
         Try
-            Dim ejecutor = CType(dominio.CreateInstanceAndUnwrap(GetType(GaldeNorEjecutor).Assembly.FullName, GetType(GaldeNorEjecutor).FullName), GaldeNorEjecutor)
-            ejecutor.Ejecuta(ajustes, tipo, pIni, pTot)
+            Return accion(CType(dominio.CreateInstanceAndUnwrap(GetType(GaldeNorEjecutor).Assembly.FullName, GetType(GaldeNorEjecutor).FullName), GaldeNorEjecutor))
         Finally
             AppDomain.Unload(dominio)
         End Try
+    End Function
+
+    Private Shared Sub Corre(ajustes As String, tipo As String, Optional pIni As Integer = 1, Optional pTot As Integer = 1)
+        EnDominio(Function(e)
+                      e.Ejecuta(ajustes, tipo, pIni, pTot)
+                      Return True
+                  End Function)
     End Sub
 
-    <Fact>
-    Public Sub L_XmlPortfolio()
-        Dim carpeta = Resultados("L_xml")
-        Corre(Ajustes(carpeta, Nothing, (1, "cartera.xml")), "L")
-        Dim errores = File.ReadAllText(Path.Combine(carpeta, "Archivo de Errores.txt"))
-        Console.WriteLine(errores)
-        Assert.True(File.Exists(Path.Combine(carpeta, "portfolioData.bin")))
-        Assert.True(File.Exists(Path.Combine(carpeta, "buildings.bin")))
+    Private Shared Function Salida(ajustes As String, nombre As String) As String
+        Return Path.Combine(Path.GetDirectoryName(ajustes), nombre)
+    End Function
+
+    ''' <summary>Value of row ID of a results XML written by the program (Valores.xml, Resultados.xml).</summary>
+    Private Shared Function ValorXml(archivo As String, id As Integer) As Double
+        Dim ds As New DataSet()
+        ds.ReadXml(archivo)
+        Return CDbl(ds.Tables(0).Select($"ID = '{id}'")(0)("Valor"))
+    End Function
+
+    ''' <summary>The two leading Int32 of a chunk file (hazard, chunk) and its RES_PEL.</summary>
+    Private Shared Function Trozo(archivo As String) As (Peligro As Integer, Inicio As Integer, Res As Object)
+        Using fs As New FileStream(archivo, FileMode.Open, FileAccess.Read)
+            Dim br As New BinaryReader(fs)
+            Dim peligro = br.ReadInt32()
+            Dim inicio = br.ReadInt32()
+            Return (peligro, inicio, New BinaryFormatter().Deserialize(fs))
+        End Using
+    End Function
+
+    Private Shared Sub CargaYTrozos(ajustes As String)
+        Corre(ajustes, "L")
+        Corre(ajustes, "LC", 1, 2)
+        Corre(ajustes, "LC", 2, 2)
     End Sub
 
-
-    <Fact>
-    Public Sub Tmp_Esc()
-        For Each esc In {"escenario.est", "escenario.esi", "escenario.esh"}
-            Dim carpeta = Resultados("esc")
-            Dim a = Ajustes(carpeta, esc, (1, "cartera.xml"))
-            Corre(a, "L")
-            Try
-                Corre(a, "esc")
-            Catch ex As Exception
-                Console.WriteLine(esc & ": " & ex.ToString())
-            End Try
-            Console.WriteLine(esc & " " & String.Join(" ", Directory.GetFiles(carpeta).Select(Function(f) Path.GetFileName(f) & ":" & New FileInfo(f).Length)))
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub Tmp_Otros()
-        For Each c In {(1, "cartera.sqlite"), (2, "cartera_colectiva.sqlite")}
-            Dim carpeta = Resultados("L_tmp")
-            Try
-                Corre(Ajustes(carpeta, Nothing, c), "L")
-            Catch ex As Exception
-                Console.WriteLine(c.Item2 & ": " & ex.ToString())
-            End Try
-            Console.WriteLine(String.Join(" ", Directory.GetFiles(carpeta).Select(Function(f) Path.GetFileName(f))))
-        Next
-        Dim oed = Resultados("L_tmp")
-        Try
-            Corre(Ajustes(oed, Nothing, (7, "cuenta_oed.csv"), (8, "ubicaciones_oed.csv")), "L")
-        Catch ex As Exception
-            Console.WriteLine("oed: " & ex.ToString())
-        End Try
-        Console.WriteLine(String.Join(" ", Directory.GetFiles(oed).Select(Function(f) Path.GetFileName(f))))
-    End Sub
-
-    <Fact>
-    Public Sub LC_Tmp()
-        Dim carpeta = Resultados("LC")
-        Dim a = Ajustes(carpeta, Nothing, (1, "cartera.xml"))
+    <Theory>
+    <InlineData("cartera.xml", 4)>
+    <InlineData("cartera.sqlite", 5)>
+    <InlineData("cartera.accdb", 5)>
+    Public Sub L_IndividualPortfolio_SavesBuildings_ReportsErrorsAndWarnings(cartera As String, registros As Integer)
+        Dim a = Ajustes(Nothing, (1, cartera))
         Corre(a, "L")
-        Corre(a, "LC", 1, 2)
-        Corre(a, "LC", 2, 2)
-        Corre(a, "LS")
-        For Each f In Directory.GetFiles(carpeta)
-            Console.WriteLine(f & " " & New FileInfo(f).Length)
+
+        Assert.True(File.Exists(Salida(a, "portfolioData.bin")))
+        Assert.True(File.Exists(Salida(a, "buildings.bin")))
+        Dim reporte = File.ReadAllText(Salida(a, "Archivo de Errores.txt"))
+        Assert.Contains($"Número de registros:{registros}", reporte)
+        ' Record 5 (SQLite and Access samples) has an unknown use; record 4 names another state
+        ' than its postal code's.
+        Assert.Contains($"Ubicaciones no evaluadas por errores:{registros - 4}", reporte)
+        Assert.Equal(registros = 5, reporte.Contains("El valor de 'USO_INMUEBLE' está fuera de límites"))
+        Assert.Contains("El código postal pertenece a un estado diferente al especificado", reporte)
+        ' Four buildings of 1,000,000 + 500,000 + 200,000 each.
+        Assert.Equal(6800000.0, ValorXml(Salida(a, "Valores.xml"), 1))
+    End Sub
+
+    <Fact>
+    Public Sub L_CollectiveSQLite_LoadsBothPolicies()
+        ' Declared types VARCHAR(50) and DATETIME, layers stored highest first.
+        Dim a = Ajustes(Nothing, (2, "cartera_colectiva.sqlite"))
+        Corre(a, "L")
+
+        Dim reporte = File.ReadAllText(Salida(a, "Archivo de Errores.txt"))
+        Assert.Contains("Ubicaciones no evaluadas por errores:0", reporte)
+        Assert.Equal(3 * 1700000.0 + 2 * 17000000.0, ValorXml(Salida(a, "Valores.xml"), 1))
+    End Sub
+
+    <Fact>
+    Public Sub L_OedAccountAndLocations_LoadTheCollectivePolicy()
+        Dim a = Ajustes(Nothing, (7, "cuenta_oed.csv"), (8, "ubicaciones_oed.csv"))
+        Corre(a, "L")
+
+        Dim reporte = File.ReadAllText(Salida(a, "Archivo de Errores.txt"))
+        Assert.Contains("Número de registros:1", reporte)
+        Assert.Contains("Ubicaciones no evaluadas por errores:0", reporte)
+        Assert.Contains("El campo 'Retencion' debe estar vacío en el renglón que tiene el menor límite máximo", reporte)
+        Assert.Equal(1700000.0, ValorXml(Salida(a, "Valores.xml"), 1))
+    End Sub
+
+    <Fact>
+    Public Sub LC_TwoChunks_SplitTheScenariosOfEachHazard()
+        Dim a = Ajustes(Nothing, (1, "cartera.xml"))
+        CargaYTrozos(a)
+
+        For peligro = 3 To 6
+            For inicio = 1 To 2
+                Dim t = Trozo(Salida(a, $"pRH{peligro}_{inicio}.rhb"))
+                Assert.Equal((peligro, inicio), (t.Peligro, t.Inicio))
+            Next
         Next
+        ' Hail has 24 scenarios: chunk 1 evaluates 1 to 12, chunk 2 evaluates 13 to 24.
+        Dim primero = Trozo(Salida(a, "pRH4_1.rhb")).Res
+        Dim segundo = Trozo(Salida(a, "pRH4_2.rhb")).Res
+        Assert.True(Enumerable.Range(1, 12).Sum(Function(k) CDbl(primero.EsceTotal(k).EP)) > 0)
+        Assert.Equal(0.0, Enumerable.Range(13, 12).Sum(Function(k) CDbl(primero.EsceTotal(k).EP)))
+        Assert.Equal(0.0, Enumerable.Range(1, 12).Sum(Function(k) CDbl(segundo.EsceTotal(k).EP)))
+        Assert.True(Enumerable.Range(13, 12).Sum(Function(k) CDbl(segundo.EsceTotal(k).EP)) > 0)
+    End Sub
+
+    <Fact>
+    Public Sub LC_CollectivePortfolio_KeepsEachBuildingsLossUnderItsOwnNumber()
+        Dim a = Ajustes(Nothing, (2, "cartera_colectiva.sqlite"))
+        Corre(a, "L")
+        Corre(a, "LC", 1, 1)
+
+        ' POL-C02 (buildings 4 and 5) sets the largest losses; its buildings must hold them.
+        Dim filas = File.ReadAllLines(Salida(a, "Resultados por ubicación.res")).Skip(1).
+            Select(Function(l) l.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)).ToList()
+        Assert.Equal({"POL-C01", "POL-C01", "POL-C01", "POL-C02", "POL-C02"}, filas.Select(Function(f) f(1)))
+        Dim perdidaTotal = filas.Select(Function(f) Double.Parse(f(13).Trim("$"c).Replace(",", ""), CultureInfo.InvariantCulture)).ToList()
+        Assert.True(perdidaTotal(3) > 0 AndAlso perdidaTotal(4) > 0)
+    End Sub
+
+    <Fact>
+    Public Sub LS_AddsTheChunks_AndWritesTheReportsAndTheProject()
+        Dim a = Ajustes(Nothing, (1, "cartera.xml"))
+        CargaYTrozos(a)
+        Corre(a, "LS")
+
+        ' The total premium is the sum of the annual premiums of every hazard and chunk.
+        Dim primas = 0.0
+        For Each archivo In Directory.GetFiles(Path.GetDirectoryName(a), "pRH*.rhb")
+            primas += CDbl(Trozo(archivo).Res.PPAnual.Total)
+        Next
+        Dim prima = ValorXml(Salida(a, "Resultados.xml"), 1)
+        Assert.True(prima > 0)
+        Assert.Equal(primas, prima, 6)
+        Assert.True(ValorXml(Salida(a, "Resultados.xml"), 2) <= prima)
+
+        ' PML grows with the return period; the "PML" result is the sixth period's.
+        Dim pml As New DataSet()
+        pml.ReadXml(Salida(a, "PML.xml"))
+        Dim periodos = pml.Tables("PML").Rows.Cast(Of DataRow)().Select(Function(r) (TR:=CInt(r("TR")), Total:=CDbl(r("Total")))).ToList()
+        Assert.Equal(7, periodos.Count)
+        For k = 1 To 6
+            Assert.True(periodos(k).TR > periodos(k - 1).TR AndAlso periodos(k).Total >= periodos(k - 1).Total)
+        Next
+        Assert.Equal(periodos(5).Total, ValorXml(Salida(a, "Resultados.xml"), 3), 6)
+
+        ' One line a scenario of the four hazards (20 + 24 + 24 + 20) under the header.
+        Assert.Equal(1 + 88, File.ReadAllLines(Salida(a, "Archivo fuentes Total.csv")).Count(Function(l) l.Length > 0))
+        Assert.True(File.Exists(Salida(a, "Archivo fuentes Retenido.csv")))
+        Assert.True(File.Exists(Salida(a, "Archivo fuentes GroundUp.csv")))
+        Assert.True(File.Exists(Salida(a, "ERNFTSE.dat")))
+
+        Using libro = SpreadsheetDocument.Open(Salida(a, "Resultados Generales.xlsx"), False)
+            Dim hoja = libro.WorkbookPart.WorksheetParts.First().Worksheet
+            Dim celda = Function(r As String) hoja.Descendants(Of Cell)().First(Function(c) c.CellReference.Value = r).CellValue.Text
+            Assert.Equal(6800000.0, Double.Parse(celda("D22"), CultureInfo.InvariantCulture))
+            Assert.Equal(prima, Double.Parse(celda("D23"), CultureInfo.InvariantCulture), 6)
+        End Using
+
+        ' The project (.resrh, in the OleDb stand-in's format) holds the hazard premiums and totals.
+        Dim consulta = Function(sql As String) EnDominio(Function(e) e.Consulta(Salida(a, "ProyectoResultado.resrh"), sql))
+        Assert.Equal(prima, CDbl(consulta("SELECT PPAnualTot FROM TBPerdidaPeligro WHERE NumId = 0")), 6)
+        Assert.Equal(6800000.0, CDbl(consulta("SELECT Val_Aseg_Total FROM TBDatosAdicionales")))
+    End Sub
+
+    <Theory>
+    <InlineData("escenario.est", 3)>
+    <InlineData("escenario.esi", 5)>
+    <InlineData("escenario.esh", 6)>
+    Public Sub Esc_EvaluatesTheScenarioFileOfItsHazard(escenario As String, peligro As Integer)
+        Dim a = Ajustes(escenario, (1, "cartera.xml"))
+        Corre(a, "L")
+        Corre(a, "esc")
+
+        Dim t = Trozo(Salida(a, $"pRH{peligro}_1.rhb"))
+        Assert.Equal((peligro, 1), (t.Peligro, t.Inicio))
+        Assert.Equal(1, CInt(t.Res.NESC))
+        Assert.Equal(5, File.ReadAllLines(Salida(a, "Resultados por ubicación.res")).Count(Function(l) l.Length > 0))
     End Sub
 
 End Class

@@ -288,9 +288,12 @@ INDIVIDUAL = [ubicacion('POL-001', 1, -100.31, 25.67, '64000', 19, 1, 1),
               ubicacion('POL-001', 3, -100.20, 25.75, '66400', 19, 2, 3),
               ubicacion('POL-001', 4, None, None, '64020', 18, 2, 1),
               ubicacion('POL-001', 5, -100.29, 25.70, '64030', 19, 2, 99)]
-# Collective policy POL-C01 (type 1, two layers) over three buildings.
-COLECTIVA_DG = [('POL-C01', 1, '2024-01-01T00:00:00', '2025-01-01T00:00:00')]
-COLECTIVA_CAPAS = [('POL-C01', 'Capa 1', 100.0, 1000000.0, None), ('POL-C01', 'Capa 2', 50.0, 3000000.0, None)]
+# Collective policies (type 1, two layers each): POL-C01 over three buildings, POL-C02 over two
+# buildings worth ten times as much. Layers are listed highest first: the loaders sort them.
+COLECTIVA_DG = [('POL-C01', 1, '2024-01-01T00:00:00', '2025-01-01T00:00:00'),
+                ('POL-C02', 1, '2024-01-01T00:00:00', '2025-01-01T00:00:00')]
+COLECTIVA_CAPAS = [('POL-C01', 'Capa 2', 50.0, 3000000.0, None), ('POL-C01', 'Capa 1', 100.0, 1000000.0, None),
+                   ('POL-C02', 'Capa 2', 50.0, 30000000.0, None), ('POL-C02', 'Capa 1', 100.0, 10000000.0, None)]
 
 
 def colectiva(fila):
@@ -303,6 +306,10 @@ def colectiva(fila):
 
 COLECTIVA = [colectiva(ubicacion('POL-C01', k, x, y, cp, 19, plm, uso)) for k, (x, y, cp, plm, uso) in
              enumerate([(-100.31, 25.67, '64000', 1, 1), (-100.30, 25.68, '64010', 2, 16), (-100.20, 25.75, '66400', 2, 3)], 1)]
+for k, (x, y) in enumerate([(-100.31, 25.67), (-100.30, 25.68)], 1):
+    fila = colectiva(ubicacion('POL-C02', k, x, y, '64000', 19, 2, 1))
+    fila[4:7] = [10000000.0, 5000000.0, 2000000.0]
+    COLECTIVA.append(fila)
 
 XSD_TIPO = {'String': 'xs:string', 'Int32': 'xs:int', 'DateTime': 'xs:dateTime', 'Double': 'xs:double'}
 SQL_TIPO = {'String': 'VARCHAR(50)', 'Int32': 'INTEGER', 'DateTime': 'DATETIME', 'Double': 'DOUBLE'}
@@ -381,6 +388,38 @@ def cartera_oed():
         f.write('\n'.join(','.join(c) for c in [cols] + filas) + '\n')
 
 
+def proyecto():
+    """ProyectoRH_Mex.sys: the empty project (.resrh) that LS fills through CProyecto, in the OleDb
+    stand-in's format (a SQLite database), with the tables and columns CProyecto and part 008 use."""
+    archivo = ruta('ProyectoRH_Mex.sys')
+    if os.path.exists(archivo):
+        os.remove(archivo)
+    con = sqlite3.connect(archivo)
+    errores = ('NumeroPoliza TEXT, NumeroRegistro TEXT, NombreTabla TEXT, DescripcionError TEXT, TipoError TEXT, '
+               'ClaveError TEXT, NumRegEliminado TEXT')
+    tablas = {
+        'TBPerdidaPeligro': 'NumId INTEGER, PPAnualRet DOUBLE, PPAnualTot DOUBLE, PPDevengadaRet DOUBLE, PPDevengadaTot DOUBLE, '
+                            'PPNodevengadaRet DOUBLE, PPNodevengadaTot DOUBLE, NESC INTEGER, NumEsceRetenido INTEGER, '
+                            'NumEsceTotal INTEGER, NumFrec INTEGER',
+        'TB_ArchEsceRetTotalFrec': 'Id INTEGER, EsceRetenido BLOB, EsceTotal BLOB, Frec BLOB',
+        'TBErrores': errores, 'TBErrores_Ing': errores, 'TBAdvertencias': errores, 'TBAdvertencias_Ing': errores,
+        'TBArchSqm': 'ERNFTSE BLOB',
+        'TBDatosGenerales': 'RutaCarteraIndep TEXT, RutaCarteraIndep2 TEXT, RutaCarteraColect TEXT, RutaCarteraColect2 TEXT, '
+                            'FechaCorte TEXT, TipoEval TEXT',
+        'TBEvalEscenarios': 'Peligro TEXT, Escenario TEXT, Total DOUBLE, Retenida DOUBLE',
+        'TBPMLOrigen': 'Retenida DOUBLE, Total DOUBLE',
+        'TBTR': 'Tr DOUBLE',
+        'TBBanderaPeligros': 'BanPel BOOLEAN',
+        'TBDatosAdicionales': 'Val_Aseg_Total DOUBLE, Val_Indem_Ret DOUBLE, Indem_Ret_PC DOUBLE',
+        'TBArregloRetencionLimites': 'Retencion DOUBLE, Limites DOUBLE',
+    }
+    for tabla, columnas in tablas.items():
+        clave = '' if tabla in ('TBPerdidaPeligro', 'TB_ArchEsceRetTotalFrec') else 'IdReg INTEGER PRIMARY KEY AUTOINCREMENT, '
+        con.execute('CREATE TABLE %s (%s%s)' % (tabla, clave, columnas))
+    con.commit()
+    con.close()
+
+
 def ocupaciones():
     # OEDOcc.csv: column 0 the OED occupancy code, column 2 the program's USO_INMUEBLE.
     filas = [('1000', 'Unknown', '1'), ('1050', 'Residential', '1'), ('1051', 'Single family dwelling', '1'),
@@ -411,5 +450,7 @@ if __name__ == '__main__':
                  ('RRC1', RRC1, COLECTIVA)]
     cartera_xml('cartera.xml', [('RRC1', RRC1, INDIVIDUAL[:4])])
     cartera_sqlite('cartera.sqlite', individual)
+    cartera_sqlite('cartera.accdb', individual)
+    proyecto()
     cartera_sqlite('cartera_colectiva.sqlite', coleccion)
     cartera_oed()
