@@ -25,7 +25,7 @@ Public MustInherit Class AMEGeneral
     Protected mvarNumScenarios As Integer = 0   ' -> ReadFromShell, mvarNumSmallFiles
     Protected mvarRandomType As TipoDistribucion    '--> from File
 
-    Protected mvarMetaDatos As MetaDatosCAPRA = New MetaDatosCAPRA  '--> from Fxx file
+    Protected mvarMetaDatos As MetadatosCAPRA.MetaDatosCAPRA = New MetadatosCAPRA.MetaDatosCAPRA  '--> from Fxx file
 
     Protected mvarNombreEscenarios() As String
     Protected mvarFrecuencias() As Double
@@ -73,7 +73,7 @@ Public MustInherit Class AMEGeneral
         End Get
     End Property
 
-    Public ReadOnly Property Metadata() As MetaDatosCAPRA Implements IAMEGeneral.Metadata
+    Public ReadOnly Property Metadata() As MetadatosCAPRA.MetaDatosCAPRA Implements IAMEGeneral.Metadata
         Get
             Return mvarMetaDatos
         End Get
@@ -143,7 +143,7 @@ Public MustInherit Class AMEGeneral
         End Get
     End Property
 
-    Public ReadOnly Property ScenarioName(ByVal index As Integer) As String
+    Public ReadOnly Property ScenarioName(ByVal index As Integer) As String Implements IAMEGeneral.ScenarioName
         Get
             If index > 0 And index <= mvarNumScenarios Then
                 Return mvarNombreEscenarios(index)

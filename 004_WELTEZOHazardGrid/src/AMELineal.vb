@@ -18,13 +18,17 @@ Imports System.Drawing
 ''' </summary>
 Public Class AMELineal
 	Inherits AMEGeneral
-	Implements IAME
+	Implements IAME, IHazardEntries
+
+	Private mvarEscLin As EscenarioLineal
+	Private mvarFs As IO.FileStream
+	Private mvarPointers() As Long
 
 	''' <summary>
 	''' Constructor for writing. Bounds updates in AddScenario go to the SuperClon result, not
 	''' to the newMetadata object.
 	''' </summary>
-	Public Sub New(numInt As Integer, numMom As Integer, newHazard As TipoAmenaza, newRandomType As TipoDistribucion, newMetadata As MetaDatosCAPRA)
+	Public Sub New(numInt As Integer, numMom As Integer, newHazard As TipoAmenaza, newRandomType As TipoDistribucion, newMetadata As MetadatosCAPRA.MetaDatosCAPRA)
 		MyBase.New()
 
 		mvarNumIntensities = numInt
@@ -50,7 +54,7 @@ Public Class AMELineal
 	''' FileMode.Create truncates an existing file. The header written now carries the current
 	''' count and is rewritten at position 0 by Close.
 	''' </summary>
-	Public Sub OpenWrite(Archivo As String) Implements IAME.OpenWrite
+	Public Sub OpenWrite(Archivo As String) Implements IHazardEntries.OpenWrite
 		mvarFileName = Archivo
 		mvarCurrentScenarioNumber = 0
 		mvarFs = New IO.FileStream(Archivo, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.Read)
@@ -64,7 +68,7 @@ Public Class AMELineal
 	''' Close overwrites this header in place, so its byte length must not change between
 	''' writes. Field order must match ReadHead.
 	''' </summary>
-	Public Sub WriteHead(bw As IO.BinaryWriter) Implements IAME.WriteHead
+	Public Sub WriteHead(bw As IO.BinaryWriter) Implements IHazardEntries.WriteHead
 		bw.Write(MyClassName)
 		mvarMetaDatos.escribirBinario(bw)
 		bw.Write(CShort(mvarHazardType))
@@ -74,7 +78,7 @@ Public Class AMELineal
 		bw.Write(mvarNumMoments)
 	End Sub
 
-	Public Sub ReadHead(br As IO.BinaryReader) Implements IAME.ReadHead
+	Public Sub ReadHead(br As IO.BinaryReader) Implements IHazardEntries.ReadHead
 		Dim VarString As String = br.ReadString
 		' Rejects files written by another AME class, including AMENormal.
 		If VarString <> MyClassName Then Throw New InvalidCastException("Reading AME of the wrong class: " & VarString)
@@ -96,7 +100,7 @@ Public Class AMELineal
 	''' Appends at the current stream position, so OpenWrite must come first. Any failure
 	''' surfaces as InvalidCastException.
 	''' </summary>
-	Public Sub AddScenario(newEsc As EscenarioLineal) Implements IAME.AddScenario
+	Public Sub AddScenario(newEsc As EscenarioLineal)
 		Try
 			newEsc.Write(mvarFs)
 			mvarNumScenarios = mvarNumScenarios + 1
@@ -330,7 +334,7 @@ Public Class AMELineal
 		Dim nf As String = System.IO.Path.Combine(IO.Path.GetTempPath(), "temporal.ame")
 		' Writes one intensity per return period and one moment, so retPer later selects the
 		' intensity.
-		Dim LinHG As New AMELineal(NumReturnPeriod, 1, mvarHazardType, mvarRandomType, New MetaDatosCAPRA())
+		Dim LinHG As New AMELineal(NumReturnPeriod, 1, mvarHazardType, mvarRandomType, New MetadatosCAPRA.MetaDatosCAPRA())
 		LinHG.OpenWrite(nf)
 		Dim AddEsc As New EscenarioLineal(Xpos, Ypos, TempMapas, NumPuntosPorSeccion, 1, "Name")
 		LinHG.AddScenario(AddEsc)

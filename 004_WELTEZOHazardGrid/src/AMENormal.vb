@@ -11,7 +11,12 @@ Imports WELTEZO.FileTypes.Enumeraciones
 ''' </summary>
 Public Class AMENormal
 	Inherits AMEGeneral
-	Implements IAME
+	Implements IAME, IHazardEntries
+
+	Private mvarScenario As EscenarioNormal
+	Private mvarFS As IO.FileStream
+	Private mvarPointers() As Long
+	Private mvarVariableType As TipoVariable
 
 	Public Sub New()
 		mvarHazardType = TipoAmenaza.Vacia
@@ -22,7 +27,7 @@ Public Class AMENormal
 	''' <summary>
 	''' Constructor for writing. With zero scenarios, mvarPointers gets two entries.
 	''' </summary>
-	Public Sub New(newHazardType As TipoAmenaza, numInt As Integer, numMom As Integer, newRandomType As TipoDistribucion, newVariableType As TipoVariable, newMetadatos As MetaDatosCAPRA)
+	Public Sub New(newHazardType As TipoAmenaza, numInt As Integer, numMom As Integer, newRandomType As TipoDistribucion, newVariableType As TipoVariable, newMetadatos As MetadatosCAPRA.MetaDatosCAPRA)
 
 		mvarHazardType = newHazardType
 		mvarNumIntensities = numInt
@@ -42,7 +47,7 @@ Public Class AMENormal
 	''' Unlike AMELineal, the variable type precedes the hazard type, and ReadHead must follow
 	''' this order.
 	''' </summary>
-	Public Sub WriteHead(bw As IO.BinaryWriter) Implements IAME.WriteHead
+	Public Sub WriteHead(bw As IO.BinaryWriter) Implements IHazardEntries.WriteHead
 		bw.Write(MyClassName)
 		mvarMetaDatos.escribirBinario(bw)
 		bw.Write(CInt(mvarVariableType))
@@ -53,7 +58,7 @@ Public Class AMENormal
 		bw.Write(mvarNumMoments)
 	End Sub
 
-	Public Sub ReadHead(br As IO.BinaryReader) Implements IAME.ReadHead
+	Public Sub ReadHead(br As IO.BinaryReader) Implements IHazardEntries.ReadHead
 		Dim VarString As String = br.ReadString
 		If VarString <> MyClassName Then Throw New InvalidCastException("Reading AME of the wrong class: " & VarString)
 
@@ -76,7 +81,7 @@ Public Class AMENormal
 	''' Appends at the current position, so OpenWrite must come first. Bounds widen over every
 	''' intensity and moment grid.
 	''' </summary>
-	Public Sub AddScenario(Esc As EscenarioNormal) Implements IAME.AddScenario
+	Public Sub AddScenario(Esc As EscenarioNormal)
 		Esc.Write(mvarFS)
 		mvarNumScenarios = mvarNumScenarios + 1
 
@@ -116,7 +121,7 @@ Public Class AMENormal
 		Return theHeaderLenght + Me.NumIntensities * Me.NumMoments * theHGLenght
 	End Function
 
-	Public Sub OpenWrite(fileName As String) Implements IAME.OpenWrite
+	Public Sub OpenWrite(fileName As String) Implements IHazardEntries.OpenWrite
 
 		mvarFileName = fileName
 		mvarFS = New IO.FileStream(fileName, IO.FileMode.Create, IO.FileAccess.Write)

@@ -33,7 +33,7 @@ Partial Public Class AMEParametrico
     ''' <param name="Atmod">Modelos de atenuación empleados</param>
     ''' <param name="Periodos">Periodos empleados para el cálculo</param>
     ''' <remarks></remarks>
-    Public Sub New(ByVal newMetadatos As MetaDatosCAPRA, ByVal Atmod() As ModeloAtenuacion, ByVal Periodos() As Double)
+    Public Sub New(ByVal newMetadatos As MetadatosCAPRA.MetaDatosCAPRA, ByVal Atmod() As ModeloAtenuacion, ByVal Periodos() As Double)
         ' The periods and attenuation models live in Atenua, which every EscenarioParametrico
         ' built here shares.
         Atenua = New DatosExtraParametrico()

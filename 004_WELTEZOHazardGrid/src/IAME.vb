@@ -92,6 +92,11 @@ Imports System.IO
     ReadOnly Property Frequency(ByVal index As Integer) As Double
 
     ''' <summary> 
+    ''' The scenario name: From 1 to NumScenarios
+    ''' </summary>
+    ReadOnly Property ScenarioName(ByVal index As Integer) As String
+
+    ''' <summary> 
     ''' The current Scenario Frequency
     ''' </summary>
     ReadOnly Property currentScenarioFrequency As Double
@@ -253,4 +258,32 @@ End Interface
     ''' close the file of the module if it is active.
     ''' </summary>
     Sub Close()
+End Interface
+
+''' <summary> 
+''' The interface of every hazard file class that AMEFactory registers and hands out.
+''' </summary>
+<CLSCompliant(True)> Public Interface IAME
+    Inherits IAMEGeneral, IHazardValues
+End Interface
+
+''' <summary> 
+''' Opening, closing and the current scenario object of a hazard file read.
+''' </summary>
+<CLSCompliant(True)> Public Interface IHazardValues
+    Inherits IAMEParticular
+
+    ''' <summary> 
+    ''' The scenario object loaded by the last ReadScenario.
+    ''' </summary>
+    ReadOnly Property CurrentScenario As Object
+End Interface
+
+''' <summary> 
+''' Writing of a hazard file: its scenarios are added by each class's own AddScenario.
+''' </summary>
+<CLSCompliant(True)> Public Interface IHazardEntries
+    Sub OpenWrite(ByVal Archivo As String)
+    Sub WriteHead(ByVal bw As BinaryWriter)
+    Sub ReadHead(ByVal br As BinaryReader)
 End Interface

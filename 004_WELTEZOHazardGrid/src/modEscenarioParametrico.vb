@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Drawing
-Imports WELTEZO.FileTypes.GridHeader
+Imports WELTEZO.FileTypes.ModGRN
 Imports WELTEZO.FileTypes
 
 Imports Crisis.Geometry
@@ -281,7 +281,7 @@ Public Class EscenarioParametrico
 
         ' Only the header of intensity 1, moment 1 is stored. Read rebuilds every header and its Z
         ' range from this one through GeneraCabezas.
-        bw.Write(getID(VersionesGRNSoportadas.BINARIO_CON_CABEZAS))
+        bw.Write(getID(VersionesGRNSoportadas.Surfer6Binario))
         bw.Write(mvarCabeza(1, 1).Nx)
         bw.Write(mvarCabeza(1, 1).Ny)
         bw.Write(mvarCabeza(1, 1).Xlo)

@@ -164,6 +164,13 @@ Public Class AMEStuart
         mvarCurrentScenarioNumber = NumScenario
     End Sub
 
+    ''' <summary>
+    ''' Every scenario shares the grid of the current one.
+    ''' </summary>
+    Public Overrides Function GetOnlyScenarioGridHeader(ByVal numScenario As Integer) As GridHeader
+        Return mvarMom(1).MyGridHeader
+    End Function
+
     Public Overrides ReadOnly Property BoundsXY() As BoundingBox
         Get
             BoundsXY = New BoundingBox(0.0#, 5.0#, 0.0#, 5.0#)

@@ -192,7 +192,19 @@ Public Class AMETortuga
         Return mvarMallas(numIntensity, numMoment)
     End Function
 
-    Public ReadOnly Property CurrentScenario() As Object
+    ''' <summary>
+    ''' Header of the intensity 1, moment 1 grid of a scenario, read from its file without loading
+    ''' the scenario.
+    ''' </summary>
+    Public Overrides Function GetOnlyScenarioGridHeader(ByVal numScenario As Integer) As WELTEZO.FileTypes.GridHeader
+        If numScenario = mvarCurrentScenarioNumber Then Return Me(1, 1)
+        Dim G As New ModGRN(TipoVariable.TipoDouble)
+        Dim err As String = G.ReadValidateHeaderFromFile(GridFileName(numScenario, 1, 1))
+        If err <> "" Then Throw New IOException(err)
+        Return G.MyGridHeader
+    End Function
+
+    Public ReadOnly Property CurrentScenario() As Object Implements IAME.CurrentScenario
         Get
             Return mvarMallas
         End Get
@@ -206,7 +218,7 @@ Public Class AMETortuga
     ''' <param name="Archivo">Path of the file with the AME.</param>
     ''' <returns>True in case of success, False in case of failure.</returns>
     ''' <remarks></remarks>
-    Public Function OpenRead(ByVal Archivo As String) As Boolean
+    Public Function OpenRead(ByVal Archivo As String) As Boolean Implements IAME.OpenRead
         If Not File.Exists(Archivo) Then
             Return False
         End If
@@ -337,7 +349,7 @@ Public Class AMETortuga
     ''' Close reading files.
     ''' </summary>
     ''' <remarks></remarks>
-    Public Sub Close()
+    Public Sub Close() Implements IAME.Close
         ' This leaves an array with no rows, so any grid access throws until the next successful
         ' OpenRead.
         ReDim mvarMallas(-1, 1)

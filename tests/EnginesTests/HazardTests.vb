@@ -1,0 +1,161 @@
+Imports System.IO
+Imports Crisis.Attenuation.Attenuation
+Imports Crisis.GeneralClasses.Clases
+Imports Crisis.GeneralFunctions
+Imports Crisis.Geometry
+Imports WELTEZO.FileTypes
+Imports WELTEZO.HazardGrid
+Imports WELTEZO.RandomFunctions
+Imports Xunit
+
+Public Class HazardTests
+    Private Shared Function Carpeta() As String
+        Dim d As String = Path.Combine(Path.GetTempPath(), "hazard_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    ''' One earthquake scenario on a 3 x 3 grid over -100..-98, 18..20: mean 100 i + j, dispersion 0.5
+    Private Shared Function EscribeAMENormal(ByVal archivo As String) As AMENormal
+        Dim ame As New AMENormal(TipoAmenaza.Sismo, 1, 2, TipoDistribucion.LogNormal, Enumeraciones.TipoVariable.TipoDouble, New WELTEZO.MetadatosCAPRA.MetaDatosCAPRA)
+        ame.OpenWrite(archivo)
+        Dim esc As New EscenarioNormal
+        esc.Name = "M8 costa"
+        esc.Frecuencia = 0.01
+        ReDim esc.mvarGrids(1, 2)
+        For m As Integer = 1 To 2
+            esc.mvarGrids(1, m) = New ModGRN(Enumeraciones.TipoVariable.TipoDouble, 3, 3, -100, -98, 18, 20, 1.0E+20, -1.0E+20)
+            For i As Integer = 1 To 3
+                For j As Integer = 1 To 3
+                    esc.mvarGrids(1, m).SetZValue(i, j, If(m = 1, 100 * i + j, 0.5))
+                Next
+            Next
+        Next
+        ame.AddScenario(esc)
+        ame.Close()
+        Return ame
+    End Function
+
+    <Fact>
+    Public Sub HazardFileIsFoundByThePluginScanAndReadBackAtASite()
+        Dim archivo As String = Path.Combine(Carpeta(), "sismo.ame")
+        EscribeAMENormal(archivo)
+
+        ' The plug-in scan of the program folder registered the classes of both hazard DLLs
+        Assert.True(AMEFactory.ClasesAdmitidas.ContainsKey("WELTEZO.HazardGrid.AMENormal"))
+        Assert.True(AMEFactory.ClasesAdmitidas.ContainsKey("AMESVarios.AMETortuga"))
+
+        Dim ame As IAME = AMEFactory.getAME(archivo)
+        Assert.IsType(Of AMENormal)(ame)
+        Assert.True(ame.OpenRead(archivo))
+        Assert.Equal(TipoAmenaza.Sismo, ame.HazardType)
+        Assert.Equal(1, ame.NumScenarios)
+        Assert.Equal("M8 costa", ame.ScenarioName(1))
+        Assert.Equal(0.01, ame.Frequency(1))
+        ' At a node the written value, between nodes the interpolated one, outside the grid NaN
+        Assert.Equal(202.0, ame.GetIntensidad(1, 1, 1, New PointType(-99, 19, 0), Nothing), 9)
+        Assert.Equal(0.5, ame.GetIntensidad(1, 1, 2, New PointType(-99, 19, 0), Nothing), 9)
+        Assert.Equal(152.0, ame.GetIntensidad(1, 1, 1, New PointType(-99.5, 19, 0), Nothing), 9)
+        Assert.True(Double.IsNaN(ame.GetIntensidad(1, 1, 1, New PointType(-97, 19, 0), Nothing)))
+        ame.Close()
+
+        Dim desconocido As String = Path.Combine(Path.GetDirectoryName(archivo), "otro.ame")
+        File.WriteAllText(desconocido, "Clase.Inexistente" & vbCrLf)
+        Assert.Throws(Of InvalidCastException)(Function() AMEFactory.getAME(desconocido))
+    End Sub
+
+    <Fact>
+    Public Sub XmlIndexOfGridsGoesToTheTortugaPlugin()
+        Dim d As String = Carpeta()
+        Dim normal As String = Path.Combine(d, "sismo.ame")
+        EscribeAMENormal(normal)
+        Dim origen As IAME = AMEFactory.getAME(normal)
+        origen.OpenRead(normal)
+        AMESVarios.AMETortuga.CovertToTortuga(origen, Path.Combine(d, "xml"), "sismo")
+        origen.Close()
+
+        Dim indice As String = Path.Combine(d, "xml", "sismo.AME")
+        Dim ame As IAME = AMEFactory.getAME(indice)
+        Assert.Equal("AMESVarios.AMETortuga", ame.MyClassName)
+        Assert.True(ame.OpenRead(indice))
+        Assert.Equal("M8 costa", ame.ScenarioName(1))
+        Assert.Equal(202.0, ame.GetIntensidad(1, 1, 1, New PointType(-99, 19, 0), Nothing), 4)
+        Assert.Equal(3, ame.GetOnlyScenarioGridHeader(1).Nx)
+        Assert.True(Double.IsNaN(ame.GetIntensidad(1, 1, 1, New PointType(-101, 19, 0), Nothing)))
+        ame.Close()
+    End Sub
+
+    <Fact>
+    Public Sub LinealScenarioInterpolatesInsideItsTrianglesOnly()
+        ' Two sections of three nodes, z = 10 + 2x + 4y; the second section is shorter, so (2, 1) is
+        ' inside the bounds but outside every triangle
+        Dim x() As Double = {0, 0, 1, 2, 0, 1, 1.5}
+        Dim y() As Double = {0, 0, 0, 0, 1, 1, 1}
+        Dim v(6, 1, 2) As Double
+        For n As Integer = 1 To 6
+            v(n, 1, 1) = 10 + 2 * x(n) + 4 * y(n)
+            v(n, 1, 2) = 0.3
+        Next
+        Dim archivo As String = Path.Combine(Carpeta(), "marea.ame")
+        Dim lin As New AMELineal(1, 2, TipoAmenaza.MareaDeTormenta, TipoDistribucion.LogNormal, New WELTEZO.MetadatosCAPRA.MetaDatosCAPRA)
+        lin.OpenWrite(archivo)
+        lin.AddScenario(New EscenarioLineal(x, y, v, 3, 0.002, "Ciclón"))
+        lin.AddScenario(New EscenarioLineal(x, y, v, 3, 0.004, "Ciclón 2"))
+        lin.Close()
+
+        Dim ame As IAME = AMEFactory.getAME(archivo)
+        Assert.IsType(Of AMELineal)(ame)
+        Assert.True(ame.OpenRead(archivo))
+        Assert.Equal(2, ame.NumScenarios)
+        Assert.Equal(0.004, ame.Frequency(2))
+        Assert.Equal(10 + 2 * 0.25 + 4 * 0.5, ame.GetIntensidad(2, 1, 1, New PointType(0.25, 0.5, 0), Nothing), 9)
+        Assert.Equal(10 + 2 * 1.2 + 4 * 0.7, ame.GetIntensidad(2, 1, 1, New PointType(1.2, 0.7, 0), Nothing), 9)
+        Assert.Equal(0.3, ame.GetIntensidad(1, 1, 2, New PointType(1, 0, 0), Nothing), 9)
+        Assert.True(Double.IsNaN(ame.GetIntensidad(1, 1, 1, New PointType(2, 1, 0), Nothing)))
+        Assert.True(Double.IsNaN(ame.GetIntensidad(1, 1, 1, New PointType(3, 0, 0), Nothing)))
+        Assert.Equal(2.0, ame.GetOnlyScenarioGridHeader(2).Xhi)
+        ame.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ParametricScenarioGivesTheAttenuationOfItsSourceAtEachSite()
+        Dim modelos(1) As ModeloAtenuacion
+        modelos(1).Initialize(0, 0, 0)
+        modelos(1).TipoBuiltIn = 4
+        modelos(1).CoefUnidades = 1
+        modelos(1).NombreModelo = "Youngs"
+        Dim periodos() As Double = {0, 0.0, 1.0}
+        Dim extra As New DatosExtraParametrico(modelos, periodos)
+
+        ' Point source at the surface, 30 km east and 40 km north of the origin (-99, 19)
+        Dim origen As New PointType(-99, 19, 0)
+        Dim foco As New ParamJB(Triangulo.LlenaConVertices(New PointType(1, 0, 0), New PointType(0, 1, 0), New PointType(0, 0, 1)),
+                                New PointType(30, 40, 0), 0, 0, 1, 1)
+        Dim cabeza As New GridHeader(11, 11, -100, -98, 18, 20, 0, 0)
+        Dim esc As New EscenarioParametrico(cabeza, foco, origen, 7.0, Enumerations.TipoSource.Point, 0.005642, 1.1513,
+                                            0, New Short() {1}, New Poligono() {Nothing}, extra, 0.003, "M7")
+
+        Dim archivo As String = Path.Combine(Carpeta(), "parametrico.ame")
+        Dim ame As New AMEParametrico(New WELTEZO.MetadatosCAPRA.MetaDatosCAPRA, modelos, periodos)
+        ame.OpenWrite(archivo)
+        ame.AddScenario(esc)
+        ame.Close()
+
+        Dim leido As IAME = AMEFactory.getAME(archivo)
+        Assert.IsType(Of AMEParametrico)(leido)
+        Assert.True(leido.OpenRead(archivo))
+        Assert.Equal(2, leido.NumIntensities)
+        Assert.Equal("M7", leido.ScenarioName(1))
+        ' The site at the origin is 50 km from the source
+        For T As Integer = 1 To 2
+            Dim esperada As VariableAleatoria = modelos(1).Calaca(periodos(T), 7.0, 50.0, 0)
+            Assert.Equal(esperada.Central, leido.GetIntensidad(1, T, 1, origen, Nothing), 6)
+            Assert.Equal(esperada.Dispersion, leido.GetIntensidad(1, T, 2, origen, Nothing), 9)
+        Next
+        ' Between the two periods the intensity is interpolated linearly
+        Dim mitad As VariableAleatoria = CType(leido, AMEParametrico).GetIntensidadInterpolada(1, 0.5, origen)
+        Assert.Equal((modelos(1).Calaca(0.0, 7.0, 50.0, 0).Central + modelos(1).Calaca(1.0, 7.0, 50.0, 0).Central) / 2, mitad.Central, 6)
+        Assert.True(Double.IsNaN(leido.GetIntensidad(1, 1, 1, New PointType(-95, 19, 0), Nothing)))
+        leido.Close()
+    End Sub
+End Class
