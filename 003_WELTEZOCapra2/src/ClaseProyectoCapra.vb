@@ -360,8 +360,8 @@ Public Class ClaseProyectoCapra
             For iAme = 1 To NumAmenazas
                 ' One row per temporality with 1 or 0 per hazard. Example: two hazards both
                 ' included in temporality 1 give "Temporalidad 1:  1 1".
-                Line = Line & IIf(mvarTemporalidades(iAme).Item(T), " 1", " 0").ToString
-                If mvarTemporalidades(iAme).Item(T) And Peligro(iAme).Active Then
+                Line = Line & IIf(mvarTemporalidades(iAme).Elemento(T), " 1", " 0").ToString
+                If mvarTemporalidades(iAme).Elemento(T) And Peligro(iAme).Active Then
                     ' Hazards are listed once per file name, and only when active and included in
                     ' some temporality. Hashtable order decides their order in the text.
                     If Not ameCounted.ContainsKey(Peligro(iAme).FileName) Then
@@ -375,7 +375,7 @@ Public Class ClaseProyectoCapra
 
         Dim xmlGuardar As New xmlRW
         'Poner valores por default
-        Dim mDataCAPRA As New MetaDatosCAPRA
+        Dim mDataCAPRA As New MetadatosCAPRA.MetaDatosCAPRA
         mDataCAPRA.Clear()
         mDataCAPRA.Abstract = abstract
 
@@ -390,7 +390,7 @@ Public Class ClaseProyectoCapra
             'A continuación se copian los metadatos porque esos son los que están en los archivos
             'de la interfase de usuario, aunque se debería verificar es la información del objeto
             'CAPRA
-            Dim ameMetadata As MetaDatosCAPRA = Peligro(iame).Metadata
+            Dim ameMetadata As MetadatosCAPRA.MetaDatosCAPRA = Peligro(iame).Metadata
 
             mDataCAPRA.Abstract = mDataCAPRA.Abstract & "Amenaza " & iame & ": " & ameMetadata.Abstract & vbCrLf
             mDataCAPRA.AccessConstrains = mDataCAPRA.AccessConstrains & "Amenaza " & iame & ": " & ameMetadata.AccessConstrains & vbCrLf
@@ -2116,7 +2116,7 @@ Public Class ClaseProyectoCapra
 
     <Obsolete("Está función debe sustituirse por ComputeRisk", True)> _
     Public Function ComputeRiskTemporalidad(ByVal TamMin As Double, Optional ByVal Escenario As Integer = 0) As ArrayList
-        Return New ArrayList
+        Return ComputeRisk(TamMin, Escenario)
     End Function
 
 
@@ -2422,31 +2422,31 @@ Public Class ClaseProyectoCapra
                     Return "SISMO"
                 Case TipoAmenaza.Viento
                     Return "VIENTO"
-                Case TipoAmenaza.MasaDeslizamiento
+                Case TipoAmenaza.Deslizamiento
                     Return "DESLIZ"
-                Case TipoAmenaza.MasaDeslizSub
+                Case TipoAmenaza.MareaDeTormenta
                     Return "MAREA"
-                Case TipoAmenaza.LluviaIntensa
+                Case TipoAmenaza.LluviaNoHuracanada
                     Return "LLUVIAN"
-                Case TipoAmenaza.LluviaExtraordinaria
+                Case TipoAmenaza.LluviaHuracanada
                     Return "LLUVIAH"
-                Case TipoAmenaza.VulcanicoCenizas
+                Case TipoAmenaza.VolcánCenizas
                     Return "VOLCANC"
                 Case TipoAmenaza.Tsunami
                     Return "TSUNAMI"
-                Case TipoAmenaza.DeslizSummerged
+                Case TipoAmenaza.DeslizamientoSismo
                     Return "DESLIZS"
-                Case TipoAmenaza.DeslizLandbase
+                Case TipoAmenaza.DeslizamientoLluvia
                     Return "DESLIZL"
-                Case TipoAmenaza.Inundacion
+                Case TipoAmenaza.Inundación
                     Return "INUNDA"
-                Case TipoAmenaza.Socavacion
+                Case TipoAmenaza.Socavación
                     Return "SOCAVA"
-                Case TipoAmenaza.VulcanicoLahares
+                Case TipoAmenaza.VolcánLava
                     Return "VOLCANL"
-                Case TipoAmenaza.VulcanicoFlujosPiro
+                Case TipoAmenaza.VolcánFlujos
                     Return "VOLCANF"
-                Case TipoAmenaza.NoDefinido
+                Case TipoAmenaza.Otros
                     Return "OTROS"
                 Case Else
                     Throw New System.IndexOutOfRangeException("Clave de amenaza fuera de rango (desde DBHAzardName)")

@@ -15,26 +15,29 @@ Public Class HazardTests
         Return d
     End Function
 
-    ''' One earthquake scenario on a 3 x 3 grid over -100..-98, 18..20: mean 100 i + j, dispersion 0.5
-    Private Shared Function EscribeAMENormal(ByVal archivo As String) As AMENormal
-        Dim ame As New AMENormal(TipoAmenaza.Sismo, 1, 2, TipoDistribucion.LogNormal, Enumeraciones.TipoVariable.TipoDouble, New WELTEZO.MetadatosCAPRA.MetaDatosCAPRA)
+    ''' One earthquake scenario on a 3 x 3 grid over -100..-98, 18..20: mean 100 i + j, dispersion 0.5.
+    ''' With a mean given, every scenario holds that mean everywhere instead.
+    Private Shared Sub EscribeAMENormal(ByVal archivo As String, Optional ByVal tipo As TipoAmenaza = TipoAmenaza.Sismo,
+                                        Optional ByVal frecuencias() As Double = Nothing, Optional ByVal media As Double = 0)
+        Dim ame As New AMENormal(tipo, 1, 2, TipoDistribucion.LogNormal, Enumeraciones.TipoVariable.TipoDouble, New WELTEZO.MetadatosCAPRA.MetaDatosCAPRA)
         ame.OpenWrite(archivo)
-        Dim esc As New EscenarioNormal
-        esc.Name = "M8 costa"
-        esc.Frecuencia = 0.01
-        ReDim esc.mvarGrids(1, 2)
-        For m As Integer = 1 To 2
-            esc.mvarGrids(1, m) = New ModGRN(Enumeraciones.TipoVariable.TipoDouble, 3, 3, -100, -98, 18, 20, 1.0E+20, -1.0E+20)
-            For i As Integer = 1 To 3
-                For j As Integer = 1 To 3
-                    esc.mvarGrids(1, m).SetZValue(i, j, If(m = 1, 100 * i + j, 0.5))
+        For Each f As Double In If(frecuencias, {0.01})
+            Dim esc As New EscenarioNormal
+            esc.Name = "M8 costa"
+            esc.Frecuencia = f
+            ReDim esc.mvarGrids(1, 2)
+            For m As Integer = 1 To 2
+                esc.mvarGrids(1, m) = New ModGRN(Enumeraciones.TipoVariable.TipoDouble, 3, 3, -100, -98, 18, 20, 1.0E+20, -1.0E+20)
+                For i As Integer = 1 To 3
+                    For j As Integer = 1 To 3
+                        esc.mvarGrids(1, m).SetZValue(i, j, If(m = 2, 0.5, If(media > 0, media, 100 * i + j)))
+                    Next
                 Next
             Next
+            ame.AddScenario(esc)
         Next
-        ame.AddScenario(esc)
         ame.Close()
-        Return ame
-    End Function
+    End Sub
 
     <Fact>
     Public Sub HazardFileIsFoundByThePluginScanAndReadBackAtASite()
@@ -157,5 +160,61 @@ Public Class HazardTests
         Assert.Equal((modelos(1).Calaca(0.0, 7.0, 50.0, 0).Central + modelos(1).Calaca(1.0, 7.0, 50.0, 0).Central) / 2, mitad.Central, 6)
         Assert.True(Double.IsNaN(leido.GetIntensidad(1, 1, 1, New PointType(-95, 19, 0), Nothing)))
         leido.Close()
+    End Sub
+
+    <Fact>
+    Public Sub RiskOfEachTemporalityAddsTheLossesOfItsOwnHazards()
+        Dim d As String = Carpeta()
+        ' Wind in temporality 1, flood in temporality 2, each with two scenarios
+        Dim viento As String = Path.Combine(d, "viento.ame")
+        EscribeAMENormal(viento, TipoAmenaza.Viento, {0.01, 0.02}, 200)
+        Dim inunda As String = Path.Combine(d, "inunda.ame")
+        EscribeAMENormal(inunda, TipoAmenaza.Inundación, {0.005, 0.001}, 500)
+        ' Physical loss I / 1000 of the value, human loss I / 100000 of the occupants
+        File.WriteAllText(Path.Combine(d, "muro.fvu"), "Muro" & vbCrLf & "2" & vbCrLf & "0 0 0 0 0" & vbCrLf & "1000, 1, 0, 0.01, 0" & vbCrLf)
+        File.WriteAllText(Path.Combine(d, "vul.dat"), "Muros" & vbCrLf & "1" & vbCrLf & "MUR,1,muro.fvu" & vbCrLf)
+
+        Dim base As String = Path.Combine(d, "expo")
+        Dim shp As New Shape
+        shp.OpenCreate(base, TiposShape.Point, {Nothing, New DBFFieldDescriptor("VALFIS", "N"c, 12, 2), New DBFFieldDescriptor("VALHUM", "N"c, 12, 2),
+                       New DBFFieldDescriptor("SE_VIENTO", "C"c, 10, 0), New DBFFieldDescriptor("SE_INUNDA", "C"c, 10, 0), New DBFFieldDescriptor("CLAVE_DEPE", "C"c, 10, 0)})
+        For Each e In {(-99.0, 19.0, "A"), (-98.5, 18.5, "B")}
+            Dim punto As New ShapeRecord(TiposShape.Point)
+            punto.AddPoint(New PointType(e.Item1, e.Item2, 0))
+            Dim dbf As New DBFRecord(True, 5)
+            dbf(1) = 1000 : dbf(2) = 10 : dbf(3) = "MUR" : dbf(4) = "MUR" : dbf(5) = e.Item3
+            shp.AddRecord(dbf, punto)
+        Next
+        shp.Close()
+
+        Dim proyecto As New WELTEZO.Capra2.ClaseProyectoCapra
+        proyecto.FileName = Path.Combine(d, "proyecto.txt")
+        For Each a In {(viento, 1), (inunda, 2)}
+            Dim ame As IAME = AMEFactory.getAME(a.Item1)
+            Assert.True(ame.OpenRead(a.Item1))
+            Dim vul As New WELTEZO.Capra2.VulnerabilidadCAPRA
+            Assert.True(vul.Lee(Path.Combine(d, "vul.dat")))
+            proyecto.AddAmenaza(ame, vul, WELTEZO.Capra2.Temporalidad.DefaultTemporalidad(2, a.Item2))
+        Next
+        proyecto.AddExpo(base & ".shp")
+        proyecto.ArchExpoEval = New Boolean(1) {}
+        ' The loss results take their language from the culture, which a bare machine leaves invariant
+        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-MX")
+        Try
+            Assert.Empty(proyecto.ComputeRisk(1.0))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+
+        ' Two-point estimate of the lognormal intensity (dispersion 0.5): mean loss ratio I cosh(0.5) / 1000
+        Dim riesgo As New Shape
+        Assert.True(riesgo.OpenRead(base & "_Riesgo"))
+        riesgo.LeeRecord(1)
+        Assert.Equal((0.01 + 0.02) * 200 * Math.Cosh(0.5), CDbl(riesgo.GetCurrentValueOfField("PF_T1")), 3)
+        Assert.Equal((0.005 + 0.001) * 500 * Math.Cosh(0.5), CDbl(riesgo.GetCurrentValueOfField("PF_T2")), 3)
+        Assert.Equal((0.01 + 0.02) * 200 * Math.Cosh(0.5) / 10000, CDbl(riesgo.GetCurrentValueOfField("PH_T1")), 4)
+        riesgo.Close()
+        proyecto.Close()
     End Sub
 End Class
