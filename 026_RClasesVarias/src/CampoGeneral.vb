@@ -288,13 +288,13 @@ End Class
             If paramclass.isPrimitive Then
                 Dim cosa = CType(paramclass, ParPrimitive)
                 Select Case cosa.ParameterType
-                    Case Crisis2008.NewAttenuation.Parameters.TipoParametro.d_string
+                    Case Crisis2008.NewAttenuation.Parameters.TipoParametro.TString
                         Return New ArrayList
-                    Case Crisis2008.NewAttenuation.Parameters.TipoParametro.d_double
+                    Case Crisis2008.NewAttenuation.Parameters.TipoParametro.TDouble
                         Dim lista = New ArrayList
                         lista.Add(My.Resources.Textos.ValoresPosibles_ + (paramclass.getLowerLimit).ToString + " - " + (paramclass.getUpperLimit).ToString)
                         Return lista
-                    Case Crisis2008.NewAttenuation.Parameters.TipoParametro.d_integer
+                    Case Crisis2008.NewAttenuation.Parameters.TipoParametro.TInteger
                         Dim lista = New ArrayList
                         ' Integer limits go through text and CInt, which rounds halves to even:
                         ' limits 2.5 and 7.5 show as "2 - 8".

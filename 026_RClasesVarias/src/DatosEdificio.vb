@@ -242,7 +242,7 @@ Public Class DatosEdificio
         amodelo.Asegunes(Me)
         amenazasActivas.AddRange(amodelo.ListaDeAmenazasActivas)
         'Encontrar la zona sismica como una propiedad de la ciudad y con respecto al modelo relevante
-        Dim zn As String = nPais(amodelo.Nombre, Cordmodif)
+        Dim zn As String = nPais.ZonaAgrupacion(amodelo.Nombre, Cordmodif)
         mvarZonaAgrupacion.Add(amodelo.Nombre, zn)
       End If
       amodelo = Nothing
@@ -262,7 +262,7 @@ Public Class DatosEdificio
         ' site period, so these two lines must keep their order.
         Me.ZonaDiseñoPorSismo = nPais.ZonaDiseñoPorSismo(Cordmodif)
         Me.PeriodoDeSitio = nPais.PeriodoDeSitio(Cordmodif)
-        Me.TipoDeSuelo = nPais(Me.PeriodoDeSitio)
+        Me.TipoDeSuelo = nPais.TipoDeSuelo(Me.PeriodoDeSitio)
       End If
 
       Dim NombreClase As String = Me.TiposVul(amen)
@@ -304,7 +304,7 @@ Public Class DatosEdificio
               ReDim ParaLaAmenaza(2)
               ParaLaAmenaza(1) = laVul.Periodo
               ParaLaAmenaza(2) = 0.005
-            Case TipoAmenaza.Vien
+            Case TipoAmenaza.Viento
               ReDim ParaLaAmenaza(1)
               ParaLaAmenaza(1) = laVul.AlturaEntrepiso * Me.NoPisos
             Case Else

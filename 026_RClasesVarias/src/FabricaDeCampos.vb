@@ -258,25 +258,25 @@ Public Class FabricaDeCampos
                         Dim pinf As Double = CDbl(camposClase(7).Trim)
                         Dim psup As Double = CDbl(camposClase(8).Trim)
                         If valorDefecto.Trim.ToUpper = "NULL" Then
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Integer, pinf, psup)
+                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TInteger, pinf, psup)
                         Else
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Integer, valorDefecto, pinf, psup)
+                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TInteger, valorDefecto, pinf, psup)
                         End If
                     Case "DOUBLE"
                         Dim pinf As Double = CDbl(camposClase(7).Trim)
                         Dim psup As Double = CDbl(camposClase(8).Trim)
                         If valorDefecto.Trim.ToUpper = "NULL" Then
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Double, pinf, psup)
+                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TDouble, pinf, psup)
                         Else
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Double, valorDefecto, pinf, psup)
+                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TDouble, valorDefecto, pinf, psup)
                         End If
                     Case "STRING"
                         If valorDefecto.Trim.ToUpper = "NULL" Then
                             ' STRING rows take no bounds from the file; every one gets the
                             ' same fixed ±1.0E+20 pair.
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.String, -1.0E+20, 1.0E+20)
+                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, -1.0E+20, 1.0E+20)
                         Else
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.String, CStr(valorDefecto), -1.0E+20, 1.0E+20)
+                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, CStr(valorDefecto), -1.0E+20, 1.0E+20)
                         End If
                     Case "ENUMERATED"
                         Dim tabla As New Hashtable
@@ -379,23 +379,23 @@ Public Class FabricaDeCampos
                             Dim pinf As Double = CDbl(camposClase(7).Trim)
                             Dim psup As Double = CDbl(camposClase(8).Trim)
                             If valorDefecto.Trim.ToUpper = "NULL" Then
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Integer, pinf, psup)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TInteger, pinf, psup)
                             Else
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Integer, valorDefecto, pinf, psup)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TInteger, valorDefecto, pinf, psup)
                             End If
                         Case "DOUBLE"
                             Dim pinf As Double = CDbl(camposClase(7).Trim)
                             Dim psup As Double = CDbl(camposClase(8).Trim)
                             If valorDefecto.Trim.ToUpper = "NULL" Then
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Double, pinf, psup)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TDouble, pinf, psup)
                             Else
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Double, valorDefecto, pinf, psup)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TDouble, valorDefecto, pinf, psup)
                             End If
                         Case "STRING"
                             If valorDefecto.Trim.ToUpper = "NULL" Then
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.String, -1.0E+20, 1.0E+20)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, -1.0E+20, 1.0E+20)
                             Else
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.String, CStr(valorDefecto), -1.0E+20, 1.0E+20)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, CStr(valorDefecto), -1.0E+20, 1.0E+20)
                             End If
                         Case "ENUMERATED"
                             Dim tabla As New Hashtable
@@ -502,9 +502,9 @@ Public Class FabricaDeCampos
                             Dim pinf As Double = CDbl(camposClase(9).Trim)
                             Dim psup As Double = CDbl(camposClase(10).Trim)
                             If medida.Trim.ToUpper = "NULL" Then
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Integer, pinf, psup)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TInteger, pinf, psup)
                             Else
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Integer, medida, pinf, psup)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TInteger, medida, pinf, psup)
                             End If
                         Case "DOUBLE"
                             Dim pinf As Double = CDbl(camposClase(9).Trim)
@@ -515,15 +515,15 @@ Public Class FabricaDeCampos
                             ' CDbl.
                             Double.TryParse(camposClase(10).Trim, Globalization.NumberStyles.Any, Globalization.CultureInfo.GetCultureInfo("en-US"), psup)
                             If medida.Trim.ToUpper = "NULL" Then
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Double, pinf, psup)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TDouble, pinf, psup)
                             Else
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.Double, medida, pinf, psup)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TDouble, medida, pinf, psup)
                             End If
                         Case "STRING"
                             If medida.Trim.ToUpper = "NULL" Then
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.String, -1.0E+20, 1.0E+20)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, -1.0E+20, 1.0E+20)
                             Else
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.String, medida, -1.0E+20, 1.0E+20)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, medida, -1.0E+20, 1.0E+20)
                             End If
                         Case "ENUMERATED"
                             Dim tabla As New Hashtable

@@ -99,7 +99,9 @@ Public Class Mexico : Inherits PaisBase : Implements Ipais
                         Dim Malla As IMallaEfectosSitio
                         Select Case Amen
                             Case TipoAmenaza.Hidro
-                                Malla = New MallaESHidro
+                                ' The hydrometeorological grid: site effects by transfer functions
+                                ' alone, with no site period (MallaSimple).
+                                Malla = New MallaSimple
                             Case Else
                                 Malla = New MallaEfectosSitioSismo
                         End Select

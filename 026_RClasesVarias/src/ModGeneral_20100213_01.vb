@@ -14,3 +14,11 @@ End Interface
     ''' </summary>
     Sub Asegunes(ByRef Ed As DatosEdificio)
 End Interface
+
+''' <summary>
+''' A hazard model as the evaluation and the buildings use it: its hazards and temporalities, its name
+''' and its conditions on a building.
+''' </summary>
+<CLSCompliant(True)> Public Interface IModeloWELTEZO
+    Inherits IModGeneral, IModParticular
+End Interface

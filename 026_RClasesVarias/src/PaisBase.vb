@@ -76,9 +76,8 @@ Public Class PaisBase : Implements IPaisGeneral
         End Get
     End Property
     ''' <summary>
-    ''' A catalogue entry is an array of points: 0 is the inland point, 1 the sea front line and 3
-    ''' the lake front line. Index 2 is not read here. When both flags are set, the sea point wins.
-    ''' An unknown code returns Nothing.
+    ''' A catalogue entry holds two points (DecryptCUL): 0 is the inland point and 1 the front line,
+    ''' taken for a sea or a lake front. An unknown code returns Nothing.
     ''' </summary>
     Protected Function LocalizaPorCatalogo(ByVal CUL As Integer, ByVal primLinMar As Boolean, _
     ByVal primLinLago As Boolean) As Crisis.Geometry.PointType
@@ -89,7 +88,7 @@ Public Class PaisBase : Implements IPaisGeneral
             ElseIf primLinMar Then
                 Return coords(1)
             Else
-                Return coords(3)
+                Return coords(1)
             End If
         End If
         Return Nothing
@@ -107,7 +106,7 @@ Public Class PaisBase : Implements IPaisGeneral
     ''' Returns "" when the point falls in no zone or the zone has no value. Throws
     ''' InvalidCastException for a model key that was never registered.
     ''' </summary>
-    ReadOnly Property ZonaAgrupacion(ByVal claveModelo As String, ByVal punto As PointType) As String
+    ReadOnly Property ZonaAgrupacion(ByVal claveModelo As String, ByVal punto As PointType) As String Implements IPaisGeneral.ZonaAgrupacion
         Get
             'saca la zona de agrupacion para esa posicion y para ese tipo de modelo
             If mvarShapesAgrupacion.Contains(claveModelo) Then

@@ -14,6 +14,11 @@ Imports WELTEZO.RandomFunctions
     México = 52
     Perú = 51
     Venezuela = 58
+    ''' <summary>Names with which the vulnerability classes give Mexico, and no country.</summary>
+    Mexico = México
+    Mex = México
+    Mexico_MX = México
+    NotSet = 0
 End Enum
 
 ''' <summary>
@@ -29,6 +34,7 @@ Public Interface IPaisGeneral
     Function SacaEdificiosDeCumulo(ByVal c As DatosCumulo, ByVal paisesAutorizados As Hashtable, ByVal modelosAutorizados As Hashtable, _
     ByVal fechaDeCorte As Date, ByVal poliza As CabezaPoliza, ByVal Ramo As String, Optional ByRef mvarErrores As ArrayList = Nothing) As ArrayList
     Sub CierraTablasMaestras()
+    ReadOnly Property ZonaAgrupacion(ByVal claveModelo As String, ByVal punto As Crisis.Geometry.PointType) As String
 End Interface
 
 ''' <summary>
@@ -45,6 +51,15 @@ Public Interface IPaisParticular
     ''' </summary>
     Function Localiza(ByVal posicion As Crisis.Geometry.PointType, ByVal claveLocalizacion As Object, _
     ByVal PrimeraLineaMar As Object, ByVal primeraLineaLago As Object, ByVal ramo As String, ByRef errores As ArrayList, ByRef advertencias As ArrayList) As Crisis.Geometry.PointType
+End Interface
+
+''' <summary>
+''' A country as the loaders and the buildings use it: the general queries of PaisBase, the rules of
+''' the country itself, and the soil type that follows from a site period.
+''' </summary>
+Public Interface Ipais
+    Inherits IPaisGeneral, IPaisParticular
+    ReadOnly Property TipoDeSuelo(ByVal Ts As Double) As Byte
 End Interface
 
 ''' <summary>
@@ -71,3 +86,10 @@ End Interface
     Property ParamGraf() As ClaseGrafica
     Function SuperClon() As IVul
 End Interface
+
+''' <summary>
+''' How a vulnerability class draws its curve (IVul.ParamGraf). It is cloned with the class, and no
+''' caller reads a setting from it.
+''' </summary>
+<Serializable> Public Class ClaseGrafica
+End Class

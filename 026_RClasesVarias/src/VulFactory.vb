@@ -22,6 +22,34 @@ Imports WELTEZO.Herramientas
     Public Enum TiposFun
         Parámetros = 1
         Puntos = 2
+        ''' <summary>Names with which the vulnerability classes give a function by parameters.</summary>
+        Param = Parámetros
+        Parametrica = Parámetros
+        Parametricas = Parámetros
+        Paramétrica = Parámetros
+        ''' <summary>Other kinds that the vulnerability classes give; nothing reads them.</summary>
+        Continua = 3
+        Curva = 4
+        D_dt = 5
+        Danio = 6
+        Edificaciones = 7
+        Estructural = 8
+        Face = 9
+        FragFun = 10
+        FuncionesPressWave = 11
+        Ind = 12
+        Intensidades = 13
+        Interp_Exp = 14
+        Inundacion = 15
+        Mecanica = 16
+        PerdidaRelativa = 17
+        Pesos = 18
+        PorObservacion = 19
+        PorSistemaR = 20
+        Tsunami = 21
+        Viento = 22
+        danioDirecto = 23
+        inmueble = 24
     End Enum
 
 
@@ -64,7 +92,7 @@ Imports WELTEZO.Herramientas
                     Try
                         Dim iVir As IVul = CType(aaa.CreateInstance(t(b).FullName), IVul)
 
-                        If clasesValidas.ContainsKey(t(b).FullName) = False Then
+                        If clasesValidas.ContainsKey(t(b).Name) = False Then
                             ' Keys are simple class names, and getVul and ClasesAmenaza look
                             ' entries up by them.
                             clasesValidas.Add(t(b).Name, iVir)

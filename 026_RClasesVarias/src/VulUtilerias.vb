@@ -91,3 +91,13 @@ Imports WELTEZO.Seguro
     End Function
 
 End Class
+
+''' <summary>
+''' One point of a vulnerability curve given by points: the intensity, the mean damage and its
+''' dispersion (read from Param.txt in that order).
+''' </summary>
+<Serializable> Public Structure PuntoDanoDesv
+    Public Intensidad As Double
+    Public Daño As Double
+    Public Desv As Double
+End Structure
