@@ -126,21 +126,15 @@ Public Class CEvaluacion
             NewAMES = AMEFactory.getAME(AMES.ToString)
             If NewAMES.OpenRead(AMES.ToString) Then
                 NewTempos.Add(NewAMES)
-                Temporalidad.AgregaTempo(NewTempos)
-
-            Else
-                Fallos.Add(String.Format("No Existe Archivo de Amenaza", AMES.ToString))
-            End If
-            If NewAMES IsNot Nothing Then
-                Try
-                    Temporalidad.AgregaAmenaza(1, NewAMES)
-                Catch ex As Exception
-                    Fallos.Add(ex.Message)
-                End Try
             Else
                 Fallos.Add(String.Format(My.Resources.Idioma.NoSePuedeAbrirAme, AMES.ToString))
             End If
         Next
+        Try
+            Temporalidad.AgregaTempo(NewTempos)
+        Catch ex As Exception
+            Fallos.Add(ex.Message)
+        End Try
 
         mvarTemporalidadesModelos = New Hashtable
         mvarTemporalidadesModelos.Add(modelo, Temporalidad)

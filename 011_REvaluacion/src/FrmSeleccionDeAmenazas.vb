@@ -73,7 +73,7 @@ Public Class FrmSeleccionDeAmenazas
         GraphPath.AddArc(Me.Width - Rd_Esq * 2, 0, Rd_Esq * 2, Rd_Esq * 2, 270, 90)
         GraphPath.AddLine(Me.Width, Rd_Esq, Me.Width, Me.Height - Rd_Esq)
         GraphPath.AddArc(Me.Width - Rd_Esq * 2, Me.Height - Rd_Esq * 2, Rd_Esq * 2, Rd_Esq * 2, 0, 90)
-        GraphPath.AddLine(Me.Width * Rd_Esq, Me.Height, Rd_Esq, Me.Height)
+        GraphPath.AddLine(Me.Width - Rd_Esq, Me.Height, Rd_Esq, Me.Height)
         GraphPath.AddArc(0, Me.Height - Rd_Esq * 2, Rd_Esq * 2, Rd_Esq * 2, 90, 90)
         GraphPath.AddLine(0, Me.Height - Rd_Esq, 0, Rd_Esq)
         GraphPath.AddArc(0, 0, Rd_Esq * 2, Rd_Esq * 2, 180, 90)

@@ -104,7 +104,7 @@ Partial Public Class CCartera
             edificiosProcesados = 0
             ' Riesgo_No_Valuable policies are skipped whole: their TB_Incisos rows are not read
             ' and no retention factor is set for them.
-            If CType(Poliza(p), CPoliza).Tipo <> TiposPoliza.Riesgo_No_Valuable Then
+            If CType(Poliza(p), CabezaPoliza).Tipo <> TiposPoliza.Riesgo_No_Valuable Then
                 'En esta poliza no se ha definifo si la poliza tiene jerarquia, generamos el arreglo o lista ordenada
                 Dim numPoliza As String = mvarPolizas(p).Clave
                 ' Apostrophes in the key are doubled so the filter expression stays valid, e.g.
@@ -326,7 +326,7 @@ Partial Public Class CCartera
         Dim reloj As New Relojito(tablaIncisos.Rows.Count, My.Resources.Idioma.CargandoColectivas)
         For p As Integer = 1 To NumPolizas
             edificiosProcesados = 0
-            If CType(Poliza(p), CPoliza).Tipo <> TiposPoliza.Riesgo_No_Valuable Then
+            If CType(Poliza(p), CabezaPoliza).Tipo <> TiposPoliza.Riesgo_No_Valuable Then
                 'En esta poliza no se ha definifo si la poliza tiene jerarquia, generamos el arreglo o lista ordenada
                 Dim numPoliza As String = mvarPolizas(p).Clave
                 polizasOrdenadas = tablaIncisos.Select("NUM_POLIZA = '" & Replace(mvarPolizas(p).Clave, "'", "''") & "'")

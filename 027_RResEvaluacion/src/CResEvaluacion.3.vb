@@ -479,35 +479,35 @@ Partial Public Class CResEvaluacion
 
                                                 Case "TIPO_CARTE"
 
-                                                    valorCampoTMP = Convert.ToString(get_ValorParaDBF(miShape.Field(j).Nombre, miEdificio))
+                                                    valorCampoTMP = Convert.ToString(ValorParaDBF(miShape.Field(j).Nombre, miEdificio))
 
                                                     reg.Valor(j) = valorCampoTMP.Trim
 
                                                     Exit Select
 
                                                 Case "NUMREG"
-                                                    valorCampoTMP = Convert.ToString(get_ValorParaDBF(miShape.Field(j).Nombre, miEdificio))
+                                                    valorCampoTMP = Convert.ToString(ValorParaDBF(miShape.Field(j).Nombre, miEdificio))
 
                                                     reg.Valor(j) = valorCampoTMP.Trim
 
                                                     Exit Select
 
                                                 Case "ZAGR"
-                                                    valorCampoTMP = Convert.ToString(get_ValorParaDBF(miShape.Field(j).Nombre, miEdificio))
+                                                    valorCampoTMP = Convert.ToString(ValorParaDBF(miShape.Field(j).Nombre, miEdificio))
 
                                                     reg.Valor(j) = valorCampoTMP.Trim
 
                                                     Exit Select
 
                                                 Case "NUM_POLIZA"
-                                                    valorCampoTMP = Convert.ToString(get_ValorParaDBF(miShape.Field(j).Nombre, miEdificio))
+                                                    valorCampoTMP = Convert.ToString(ValorParaDBF(miShape.Field(j).Nombre, miEdificio))
 
                                                     reg.Valor(j) = valorCampoTMP.Trim
 
                                                     Exit Select
 
                                                 Case "CODIGO_LOCALIZACION"
-                                                    valorCampoTMP = Convert.ToString(get_ValorParaDBF(miShape.Field(j).Nombre, miEdificio))
+                                                    valorCampoTMP = Convert.ToString(ValorParaDBF(miShape.Field(j).Nombre, miEdificio))
 
                                                     reg.Valor(j) = valorCampoTMP.Trim
 
@@ -518,7 +518,7 @@ Partial Public Class CResEvaluacion
                                                     ' The value is written unchanged, but a value that
                                                     ' cannot be converted to Double throws, and the
                                                     ' building is logged and skipped.
-                                                    Dim valorCampoTMP_Raro As Object = get_ValorParaDBF(miShape.Field(j).Nombre, miEdificio)
+                                                    Dim valorCampoTMP_Raro As Object = ValorParaDBF(miShape.Field(j).Nombre, miEdificio)
                                                     Dim valorCampoDouble As Double = Convert.ToDouble(valorCampoTMP_Raro)
                                                     reg.Valor(j) = valorCampoTMP_Raro
 
@@ -526,7 +526,7 @@ Partial Public Class CResEvaluacion
 
                                                 Case Else
 
-                                                    reg.Valor(j) = get_ValorParaDBF(miShape.Field(j).Nombre, miEdificio)
+                                                    reg.Valor(j) = ValorParaDBF(miShape.Field(j).Nombre, miEdificio)
 
                                             End Select
 

@@ -34,10 +34,10 @@ Partial Public Class CResEvaluacion
     Private mvarPolizas() As CabezaPoliza
 
     ''' <summary>
-    ''' Default three-argument policy used until the full constructor replaces it with one tied to
+    ''' Default policy used until the full constructor replaces it with one tied to
     ''' the model.
     ''' </summary>
-    Private mvarPolizaXL As New CabezaPoliza(3, "XL", "Desconocido")
+    Private mvarPolizaXL As New CabezaPoliza(3, "XL", "Desconocido", False)
 
     Private mvarPerdidasPorAmenaza() As ResultadosAmenaza
 
@@ -123,7 +123,7 @@ Partial Public Class CResEvaluacion
         ' Nothing.
         ReDim mvarPerdidasPorAmenaza(numTemporalidades)
         For i As Integer = 1 To numTemporalidades
-            mvarPerdidasPorAmenaza(i) = New ResultadosAmenaza
+            mvarPerdidasPorAmenaza(i) = New ResultadosAmenaza(0, 0)
         Next
         mvarFechaCorte = fechaCorte
         mvarRho = rho
@@ -142,13 +142,13 @@ Partial Public Class CResEvaluacion
         pol = UBound(newPolizas)
         ReDim mvarPolizas(pol)
         For i As Integer = 1 To pol
-            mvarPolizas(i) = New CabezaPoliza(1, "", "")
+            mvarPolizas(i) = New CabezaPoliza(1, "", "", False)
             mvarPolizas(i) = newPolizas(i).SuperClon
         Next
 
 
         'Inicializamos la póliza del total retenido
-        mvarPolizaXL = New CabezaPoliza(3, "XL", modelo)
+        mvarPolizaXL = New CabezaPoliza(3, "XL", modelo, False)
 
         ' The XL policy starts with one building holding the whole retained value and a single
         ' layer filled from that value.
@@ -336,7 +336,7 @@ Partial Public Class CResEvaluacion
         'Borramos las primas por edificio en el resultado por amenaza
         newResAme.EliminaPrimasPorEdificio()
 
-        mvarPerdidasPorAmenaza(numTemp) = New ResultadosAmenaza
+        mvarPerdidasPorAmenaza(numTemp) = New ResultadosAmenaza(0, 0)
         mvarPerdidasPorAmenaza(numTemp) = newResAme.SuperClon
 
         ' Running maximum taken per component. For example, (10, 8, 2) combined with (7, 9, 3)
@@ -375,7 +375,7 @@ Partial Public Class CResEvaluacion
 
         mvarPerdidasPorAmenaza(numTemp).PrimaEdificio = primas
 
-        mvarPerdidasPorAmenaza(numTemp) = New ResultadosAmenaza
+        mvarPerdidasPorAmenaza(numTemp) = New ResultadosAmenaza(0, 0)
         ' Stores the caller's object itself, so later changes to newResAme are seen here.
         mvarPerdidasPorAmenaza(numTemp) = newResAme
 
