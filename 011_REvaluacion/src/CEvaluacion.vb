@@ -1084,12 +1084,12 @@ Public Class CEvaluacion
         'Verificamos el peligro que se está procesando
         Select Case Peligro.HazardType
             'Vientos
-            Case TipoAmenaza.VientoTropical
+            Case TipoAmenaza.Viento
 
                 Dim Peligro2 As AMEParametrico = Peligro
                 ' Wind intensity is interpolated at the building's structural period for
                 ' tropical wind vulnerability.
-                Dim T As Double = Edificio.claseVulnerabilidad(TipoAmenaza.VientoTropical).Periodo
+                Dim T As Double = Edificio.claseVulnerabilidad(TipoAmenaza.Viento).Periodo
                 V = Peligro2.GetIntensidadInterpolada(numEscenario, T, Edificio.Coordenadas)
             Case Else
                 V.Central = Peligro.GetIntensidad(numEscenario, 1, 1, Edificio.Coordenadas, Nothing)
@@ -1110,7 +1110,7 @@ Public Class CEvaluacion
         ' For tropical wind the site factor is looked up with the central intensity before the
         ' site factor is applied. The contents arrays get the two intensity points at index 0
         ' and ContenidosDetallado at index 1.
-        If Peligro.HazardType = TipoAmenaza.VientoTropical Then
+        If Peligro.HazardType = TipoAmenaza.Viento Then
 
             'Obtenemos la información de la variable aleatoria sin el factor de sitio.
             Dim DropV As New VariableAleatoria(Peligro.RandomVariableType)

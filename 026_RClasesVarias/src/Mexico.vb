@@ -98,9 +98,10 @@ Public Class Mexico : Inherits PaisBase : Implements Ipais
                         Dim DirES As String = Path.Combine(dirr, NombreA)
                         Dim Malla As IMallaEfectosSitio
                         Select Case Amen
-                            Case TipoAmenaza.Hidro
-                                ' The hydrometeorological grid: site effects by transfer functions
-                                ' alone, with no site period (MallaSimple).
+                            Case TipoAmenaza.Viento, TipoAmenaza.Inundación
+                                ' The hazards of the hydrometeorological model (Hidro: wind and
+                                ' flood) take the grid of transfer functions alone, with no site
+                                ' period (MallaSimple).
                                 Malla = New MallaSimple
                             Case Else
                                 Malla = New MallaEfectosSitioSismo
