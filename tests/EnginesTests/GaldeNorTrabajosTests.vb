@@ -95,7 +95,7 @@ Public Class GaldeNorTrabajosTests
     Private Shared ReadOnly Programa As String = AppDomain.CurrentDomain.BaseDirectory
 
     Private Shared Function Ejemplo(nombre As String) As String
-        Return Path.Combine(Programa, "Ejemplo", nombre)
+        Return If(Path.IsPathRooted(nombre), nombre, Path.Combine(Programa, "Ejemplo", nombre))
     End Function
 
     Private Shared Function Json(texto As String) As String
@@ -202,6 +202,19 @@ Public Class GaldeNorTrabajosTests
         Assert.Contains("Ubicaciones no evaluadas por errores:0", reporte)
         Assert.Contains("El campo 'Retencion' debe estar vacío en el renglón que tiene el menor límite máximo", reporte)
         Assert.Equal(1700000.0, ValorXml(Salida(a, "Valores.xml"), 1))
+    End Sub
+
+    <Fact>
+    Public Sub L_OedAccountWithoutItsLocations_ReportsThePolicyWithoutRecords()
+        ' The sample locations under another account number.
+        Dim ubicaciones = Path.Combine(Path.GetTempPath(), $"galdenor_ubicaciones_{Guid.NewGuid():N}.csv")
+        File.WriteAllText(ubicaciones, File.ReadAllText(Ejemplo("ubicaciones_oed.csv")).Replace("POL-O01", "POL-O99"))
+        Dim a = Ajustes(Nothing, (7, "cuenta_oed.csv"), (8, ubicaciones))
+        Corre(a, "L")
+
+        Dim reporte = File.ReadAllText(Salida(a, "Archivo de Errores.txt"))
+        Assert.Contains("Esta póliza no tiene ningún registro en la tabla donde están las carteras", reporte)
+        Assert.Equal(0.0, ValorXml(Salida(a, "Valores.xml"), 1))
     End Sub
 
     <Fact>

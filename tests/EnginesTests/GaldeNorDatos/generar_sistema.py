@@ -365,10 +365,10 @@ def cartera_sqlite(nombre, tablas):
 
 
 def cartera_oed():
-    """OED account (one account, two layers: a collective policy) and location files."""
+    """OED account (one account, two layers listed highest first: a collective policy) and location files."""
     cuenta = ['PortNumber,AccNumber,AccCurrency,PolNumber,PolPerilsCovered,PolInceptionDate,PolExpiryDate,LayerNumber,LayerParticipation,LayerLimit,LayerAttachment',
-              '1,POL-O01,MXN,POL-O01,WW1,2024-01-01,2025-01-01,1,0.5,1000000,100000',
-              '1,POL-O01,MXN,POL-O01,WW1,2024-01-01,2025-01-01,2,0.5,1500000,1000000']
+              '1,POL-O01,MXN,POL-O01,WW1,2024-01-01,2025-01-01,2,0.5,1500000,1000000',
+              '1,POL-O01,MXN,POL-O01,WW1,2024-01-01,2025-01-01,1,0.5,1000000,100000']
     cols = ['PortNumber', 'AccNumber', 'LocNumber', 'CountryCode', 'LocCurrency', 'LocPeril', 'LocPerilsCovered',
             'PostalCode', 'Latitude', 'Longitude', 'OccupancyCode', 'NumberOfStoreys', 'BuildingTIV', 'ContentsTIV', 'BITIV',
             'LocDed1Building', 'LocDed3Contents', 'LocDed4BI', 'FlexiLocBeachFront', 'FlexiLocSuperelevation_Desplant',
