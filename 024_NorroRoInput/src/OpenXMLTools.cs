@@ -98,18 +98,15 @@ namespace NorroRo.Input
                             SharedStringItem ssi = workbookPart.SharedStringTablePart.SharedStringTable.Elements<SharedStringItem>().ElementAt(id);
                             if (ssi.Text != null)
                             {
-                                // A header that begins with a digit is stored reversed. For
-                                // example "1abc" becomes "cba1". Matching code must use the same
-                                // rule.
-                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = (Regex.IsMatch(ssi.InnerText, "^\\d") ? new string(ssi.InnerText.Reverse().ToArray()) : ssi.InnerText), ColIndex = colIndex});
+                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex});
                             }
                             else if (ssi.InnerText != null)
                             {
-                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = (Regex.IsMatch(ssi.InnerText, "^\\d") ? new string(ssi.InnerText.Reverse().ToArray()) : ssi.InnerText), ColIndex = colIndex });
+                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex });
                             }
                             else if (ssi.InnerXml != null)
                             {
-                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = (Regex.IsMatch(ssi.InnerXml, "^\\d") ? new string(ssi.InnerXml.Reverse().ToArray()) : ssi.InnerXml), ColIndex = colIndex});
+                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerXml, ColIndex = colIndex});
                             }
                         }
                     }                    
@@ -119,12 +116,12 @@ namespace NorroRo.Input
                         c.CellValue.TryGetDateTime(out dt);
                         arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = dt.ToString("yyyy-MM-dd HH:mm:ss"), ColIndex = colIndex });
                     }                    
-                    else if (c.DataType != null)
+                    else
                     {
-                        arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = (Regex.IsMatch(c.InnerText, "^\\d") ? new string(c.InnerText.Reverse().ToArray()) : c.InnerText), ColIndex = colIndex });
+                        // Any other header cell, a number (untyped) among them, is taken by its
+                        // text, so there is one entry per header cell, as ExcelToSqlite inserts.
+                        arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.InnerText, ColIndex = colIndex });
                     }
-                    // This increments for every cell, including skipped untyped ones, so ColIndex
-                    // stays the cell's position in the row even when entries are missing.
                     colIndex++;
 
                 }
@@ -169,15 +166,15 @@ namespace NorroRo.Input
                                 SharedStringItem ssi = workbookPart.SharedStringTablePart.SharedStringTable.Elements<SharedStringItem>().ElementAt(id);
                                 if (ssi.Text != null)
                                 {
-                                    arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = (Regex.IsMatch(ssi.InnerText, "^\\d") ? new string(ssi.InnerText.Reverse().ToArray()) : ssi.InnerText), ColIndex = colIndex });
+                                    arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex });
                                 }
                                 else if (ssi.InnerText != null)
                                 {
-                                    arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = (Regex.IsMatch(ssi.InnerText, "^\\d") ? new string(ssi.InnerText.Reverse().ToArray()) : ssi.InnerText), ColIndex = colIndex });
+                                    arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex });
                                 }
                                 else if (ssi.InnerXml != null)
                                 {
-                                    arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = (Regex.IsMatch(ssi.InnerXml, "^\\d") ? new string(ssi.InnerXml.Reverse().ToArray()) : ssi.InnerXml), ColIndex = colIndex });
+                                    arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerXml, ColIndex = colIndex });
                                 }
                             }
                         }
@@ -189,8 +186,6 @@ namespace NorroRo.Input
                         }
                         else if (c.DataType != null)
                         {
-                            // Unlike the shared-string branch, text starting with a digit is not
-                            // reversed here.
                             arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.InnerText, ColIndex = colIndex });
                         }
                         colIndex++;
@@ -226,15 +221,15 @@ namespace NorroRo.Input
                         SharedStringItem ssi = workbookPart.SharedStringTablePart.SharedStringTable.Elements<SharedStringItem>().ElementAt(id);
                         if (ssi.Text != null)                        
                         {
-                            arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = (Regex.IsMatch(ssi.InnerText, "^\\d") ? new string(ssi.InnerText.Reverse().ToArray()) : ssi.InnerText), ColIndex = i });
+                            arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = i });
                         }
                         else if (ssi.InnerText != null)
                         {
-                            arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = (Regex.IsMatch(ssi.InnerText, "^\\d") ? new string(ssi.InnerText.Reverse().ToArray()) : ssi.InnerText), ColIndex = i });
+                            arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = i });
                         }
                         else if (ssi.InnerXml != null)
                         {
-                            arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = (Regex.IsMatch(ssi.InnerXml, "^\\d") ? new string(ssi.InnerXml.Reverse().ToArray()) : ssi.InnerXml), ColIndex = i});
+                            arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerXml, ColIndex = i});
                         }
                     }                    
                 }
@@ -246,8 +241,6 @@ namespace NorroRo.Input
                 }
                 else if (c.DataType != null)
                 {
-                    // Unlike the shared-string branch, text starting with a digit is not reversed
-                    // here.
                     arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.InnerText, ColIndex = i });
                 }
                 i += 1;

@@ -140,8 +140,8 @@ namespace NorroRo.Input
         /// <summary>
         /// Reads the workbook package directly, without OLE DB. Sheet names are matched as they
         /// appear, so they take no "$" suffix. This path checks sheets and their header cells but
-        /// runs no count queries. The type stays EXCEL because the result describes the same kind
-        /// of source as ProcesaExcel.
+        /// runs no count queries. The type is EXCEL, the workbook type that ExcelToSqlite.Convert
+        /// takes.
         /// </summary>
         public GenericResponse ProcesaOpenXML(string path)
         {
@@ -177,7 +177,7 @@ namespace NorroRo.Input
 
                         typeDB.TipoCartera = TIPO_CARTERA.RNV;
                         typeDB.TB_Incisos = tb_rnv;
-                        typeDB.Ramo = RAMO.NULL;
+                        typeDB.Ramo = RAMO.NA;
                         int total = 0;
                         var sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_rnv.ToLower()));
                         // A header is reported as duplicated when two or more columns share the
@@ -203,7 +203,7 @@ namespace NorroRo.Input
                     {
                         List<string> repeat_Fields=null;
 
-                        typeDB.TipoCartera = TIPO_CARTERA.HID;
+                        typeDB.TipoCartera = TIPO_CARTERA.REGULATORIA;
                         typeDB.TB_Incisos = hidro_incisos_regulatoria;
                         typeDB.Ramo = RAMO.HIDRO;
                         int total = 0;
@@ -313,7 +313,7 @@ namespace NorroRo.Input
                                 Mensaje = "No existe la tabla " + tb_datosgenerales + ". El archivo es de cúmulos."
                             };
                         }
-                        sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_incisos.ToLower()));
+                        sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_cumulos.ToLower()));
                         lstColumns = OpenXMLTools.GetColumnsOpenXML((WorksheetPart)workbookPart.GetPartById(sheet.Id), workbookPart);
                         repeat_Fields = lstColumns.GroupBy(info => info.Value).Where(g => (g.Count()>1)).Select(g=>g.Key).ToList();
                         if(repeat_Fields.Count>0)
@@ -324,16 +324,11 @@ namespace NorroRo.Input
                                 Mensaje =string.Format("Existen campos duplicados ({0}) en la tabla {1}.",string.Join(",",repeat_Fields),typeDB.TB_Incisos)
                             };
                         }
-                        // The header test here uses substring matching, so any header that
-                        // contains "RAMO" passes. The database path needs an exact column name. A
-                        // failure returns just "RAMO" as the message, naming the missing column.
-                        if (lstColumns.FirstOrDefault(i => i.Value.Contains("RAMO")) != null)
-                        {
-                            // Once the RAMO column is found, the type is switched from CUMULOS to
-                            // ACT.
-                            typeDB.TipoCartera = TIPO_CARTERA.ACT;
-                        }
-                        else
+                        // As in the database path, the cúmulos sheet must have a RAMO column. The
+                        // header test here uses substring matching, so any header that contains
+                        // "RAMO" passes. A failure returns just "RAMO" as the message, naming the
+                        // missing column.
+                        if (lstColumns.FirstOrDefault(i => i.Value.Contains("RAMO")) == null)
                         {
                             return new GenericResponse()
                             {
@@ -362,13 +357,13 @@ namespace NorroRo.Input
                             };
                         }
                         // A CLASE_SISMO column without TIPO_CONSTRUCCION marks an earthquake-only
-                        // portfolio. Any TIPO_CONSTRUCCION column marks an updated (ACT)
+                        // portfolio. Any TIPO_CONSTRUCCION column marks an updated (ACTUALIZADA)
                         // portfolio, which must also have RAMO. A sheet with neither column is
                         // rejected.
                         if (lstColumns.FirstOrDefault(i => i.Value.Contains("CLASE_SISMO")) != null&&lstColumns.FirstOrDefault(i => i.Value.Contains("TIPO_CONSTRUCCION"))==null)
                         {
                             typeDB.Ramo = RAMO.SISMO;
-                            typeDB.TipoCartera = TIPO_CARTERA.HID;
+                            typeDB.TipoCartera = TIPO_CARTERA.REGULATORIA;
                         }
                         else if (lstColumns.FirstOrDefault(i => i.Value.Contains("TIPO_CONSTRUCCION")) != null)
                         {
@@ -380,7 +375,7 @@ namespace NorroRo.Input
                                     Mensaje = "RAMO"
                                 };
                             }
-                            typeDB.TipoCartera = TIPO_CARTERA.ACT;
+                            typeDB.TipoCartera = TIPO_CARTERA.ACTUALIZADA;
                         }
                         else
                         {
@@ -554,7 +549,7 @@ namespace NorroRo.Input
                 {
                     typeDB.TipoCartera = TIPO_CARTERA.RNV;
                     typeDB.TB_Incisos = tb_rnv;
-                    typeDB.Ramo = RAMO.NULL;
+                    typeDB.Ramo = RAMO.NA;
                     // Excel table names are bracketed because of the "$" suffix. Excel counts skip
                     // rows with an empty policy number, because a sheet's used range can include
                     // blank rows that would inflate the count. Database tables are counted as they
@@ -578,7 +573,7 @@ namespace NorroRo.Input
                 }
                 else if (tables.FirstOrDefault(i => (i.ToLower().Equals(hidro_incisos_regulatoria.ToLower()))) != null)
                 {
-                    typeDB.TipoCartera = TIPO_CARTERA.HID;
+                    typeDB.TipoCartera = TIPO_CARTERA.REGULATORIA;
                     typeDB.TB_Incisos = hidro_incisos_regulatoria;
                     typeDB.Ramo = RAMO.HIDRO;
                     // The flood count leaves out rows whose NUM_POLIZA is null or empty, in every
@@ -704,11 +699,11 @@ namespace NorroRo.Input
                     hidroTotal = dctRamo.ContainsKey("HIDRO") ? dctRamo["HIDRO"] : 0;
                     sismoTotal = dctRamo.ContainsKey("SISMO") ? dctRamo["SISMO"] : 0;
                     // The line of business comes from which values have records. For example,
-                    // HIDRO 120 and SISMO 35 give GENERAL. HIDRO 120 and SISMO 0 give HIDRO.
+                    // HIDRO 120 and SISMO 35 give AMBOS. HIDRO 120 and SISMO 0 give HIDRO.
                     // Neither value gives NULL.
                     if(hidroTotal>0&&sismoTotal>0)
                     {
-                        typeDB.Ramo=RAMO.GENERAL;
+                        typeDB.Ramo=RAMO.AMBOS;
                     }
                     else if(hidroTotal>0)
                     {
@@ -720,7 +715,7 @@ namespace NorroRo.Input
                     }
                     else
                     {
-                        typeDB.Ramo=RAMO.NULL;
+                        typeDB.Ramo=RAMO.NA;
                     }
                     connection.Dispose();
                     return new GenericResponse()
@@ -733,12 +728,12 @@ namespace NorroRo.Input
                 {
                     var lstColumns = GetColumns(connection,tb_incisos,typeDB);
                     // Earthquake-only tables have CLASE_SISMO and no TIPO_CONSTRUCCION. Any
-                    // TIPO_CONSTRUCCION column makes it an updated (ACT) portfolio, even when
+                    // TIPO_CONSTRUCCION column makes it an updated (ACTUALIZADA) portfolio, even when
                     // CLASE_SISMO is there as well.
                     if (lstColumns.Contains("CLASE_SISMO") && !lstColumns.Contains("TIPO_CONSTRUCCION"))
                     {
                         typeDB.Ramo = RAMO.SISMO;
-                        typeDB.TipoCartera = TIPO_CARTERA.HID;
+                        typeDB.TipoCartera = TIPO_CARTERA.REGULATORIA;
                     }
                     else if (lstColumns.Contains("TIPO_CONSTRUCCION"))
                     {
@@ -752,9 +747,9 @@ namespace NorroRo.Input
                                 Mensaje = "RAMO"
                             };
                         }
-                        // The type is set to ACT before the configuration check. Either way, a
-                        // disabled ACT type returns a failure without the RAMO counts.
-                        typeDB.TipoCartera = TIPO_CARTERA.ACT;
+                        // The type is set to ACTUALIZADA before the configuration check. Either way, a
+                        // disabled ACTUALIZADA type returns a failure without the RAMO counts.
+                        typeDB.TipoCartera = TIPO_CARTERA.ACTUALIZADA;
                         if (!ConfigManager.GetConfig().ACTUALIZADAS)
                         {
                             return new GenericResponse()
@@ -779,10 +774,10 @@ namespace NorroRo.Input
                         hidroTotal = dctRamo.ContainsKey("HIDRO") ? dctRamo["HIDRO"] : 0;
                         sismoTotal = dctRamo.ContainsKey("SISMO") ? dctRamo["SISMO"] : 0;
                         // This uses the same rule as for cúmulos. Both lines present gives
-                        // GENERAL, one line gives that line, and neither gives NULL.
+                        // AMBOS, one line gives that line, and neither gives NA.
                         if(hidroTotal>0&&sismoTotal>0)
                         {
-                            typeDB.Ramo=RAMO.GENERAL;
+                            typeDB.Ramo=RAMO.AMBOS;
                         }
                         else if(hidroTotal>0)
                         {
@@ -794,7 +789,7 @@ namespace NorroRo.Input
                         }
                         else
                         {
-                            typeDB.Ramo=RAMO.NULL;
+                            typeDB.Ramo=RAMO.NA;
                         }
 
                     }

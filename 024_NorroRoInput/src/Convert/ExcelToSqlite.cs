@@ -96,9 +96,9 @@ namespace NorroRo.Input.Convert
         {
             try
             {
-                // Only EXCEL_OPENXML is accepted. The exception is caught below, so the caller
-                // sees null.
-                if (typeDB.TypeFile != TYPE_FILE.EXCEL_OPENXML) throw new ArgumentException(string.Format("El tipo de archivo {0} no es soportado por esta clase", typeDB.TypeFile), typeDB.TypeFile.ToString());
+                // Only EXCEL (a workbook, as ProcesaOpenXML reports it) is accepted. The exception is
+                // caught below, so the caller sees null.
+                if (typeDB.TypeFile != TYPE_FILE.EXCEL) throw new ArgumentException(string.Format("El tipo de archivo {0} no es soportado por esta clase", typeDB.TypeFile), typeDB.TypeFile.ToString());
 
                 var outFile = string.IsNullOrEmpty(outPath) ? Path.GetTempFileName() : outPath;
 

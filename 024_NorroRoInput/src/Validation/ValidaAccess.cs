@@ -72,11 +72,11 @@ public abstract class ValidaAccess
                 // Access and Excel go through the ACE OLE DB provider, which runs only on Windows.
                 // On other systems these types leave list null and end in the
                 // NotSupportedException below.
-                if (type.TypeFile == TYPE_FILE.Access_Mdb || type.TypeFile == TYPE_FILE.Access_Xlsx)
+                if (type.TypeFile == TYPE_FILE.ACCESS || type.TypeFile == TYPE_FILE.EXCEL)
                 {
                     // HDR=YES makes the first worksheet row the column names that the structure
                     // checks compare against.
-                    using (OleDbConnection conn = new OleDbConnection((type.TypeFile == TYPE_FILE.Access_Mdb) ? "Provider=Microsoft.ACE.OLEDB.12.0;data source=" + pathFile : "Provider=Microsoft.ACE.OLEDB.12.0;data source=" + pathFile + ";Extended Properties=\"Excel 12.0;HDR=YES\";"))
+                    using (OleDbConnection conn = new OleDbConnection((type.TypeFile == TYPE_FILE.ACCESS) ? "Provider=Microsoft.ACE.OLEDB.12.0;data source=" + pathFile : "Provider=Microsoft.ACE.OLEDB.12.0;data source=" + pathFile + ";Extended Properties=\"Excel 12.0;HDR=YES\";"))
                     {
                         conn.Open();
                         this.GeneralFieldValidator = new List<FieldValidator>();
@@ -93,7 +93,7 @@ public abstract class ValidaAccess
                             };
                         }
 
-                        if (type.TipoCartera == TIPO_CARTERA.INDEPENDIENTE || type.TipoCartera == TIPO_CARTERA.IND_POLXINC)
+                        if (type.TipoCartera == TIPO_CARTERA.ACTUALIZADA || type.TipoCartera == TIPO_CARTERA.REGULATORIA)
                         {
                             // With coverage layers, each policy is validated together with its
                             // items and layers. Without them, each item row is validated alone.
@@ -106,11 +106,11 @@ public abstract class ValidaAccess
                                 list = ValidaIndependiente(conn, type);
                             }
                         }
-                        else if (type.TipoCartera == TIPO_CARTERA.CUMULO)
+                        else if (type.TipoCartera == TIPO_CARTERA.CUMULOS)
                         {
                             list = ValidaCumulo(conn, type);
                         }
-                        else if (type.TipoCartera == TIPO_CARTERA.NO_VALUABLE)
+                        else if (type.TipoCartera == TIPO_CARTERA.RNV)
                         {
                             list = ValidaNoValuable(conn, type);
                         }
@@ -123,7 +123,7 @@ public abstract class ValidaAccess
                 }
             }
 
-            if (type.TypeFile == TYPE_FILE.Sqlite)
+            if (type.TypeFile == TYPE_FILE.SQLITE)
             {
                 using (DbConnection conn = new SqliteConnection($"Data Source={pathFile};"))
                 {
@@ -141,7 +141,7 @@ public abstract class ValidaAccess
                         };
                     }
 
-                    if (type.TipoCartera == TIPO_CARTERA.INDEPENDIENTE || type.TipoCartera == TIPO_CARTERA.IND_POLXINC)
+                    if (type.TipoCartera == TIPO_CARTERA.ACTUALIZADA || type.TipoCartera == TIPO_CARTERA.REGULATORIA)
                     {
                         if (type.Capas)
                         {
@@ -152,11 +152,11 @@ public abstract class ValidaAccess
                             list = ValidaIndependiente(conn, type);
                         }
                     }
-                    else if (type.TipoCartera == TIPO_CARTERA.CUMULO)
+                    else if (type.TipoCartera == TIPO_CARTERA.CUMULOS)
                     {
                         list = ValidaCumulo(conn, type);
                     }
-                    else if (type.TipoCartera == TIPO_CARTERA.NO_VALUABLE)
+                    else if (type.TipoCartera == TIPO_CARTERA.RNV)
                     {
                         list = ValidaNoValuable(conn, type);
                     }
@@ -225,11 +225,11 @@ public abstract class ValidaAccess
             return new GenericResponse() { Success = false, Mensaje = string.Format("El archivo no contiene las columnas básicas de la tabla {0}.", type.TB_Incisos) };
         }
 
-        if (type.TipoCartera == TIPO_CARTERA.INDEPENDIENTE || type.TipoCartera == TIPO_CARTERA.IND_POLXINC)
+        if (type.TipoCartera == TIPO_CARTERA.ACTUALIZADA || type.TipoCartera == TIPO_CARTERA.REGULATORIA)
         {
             // The earthquake and flood column sets are required only for independent portfolios.
             // TB_IncisosSismo or TB_IncisosHidro must be set whenever the branch calls for it.
-            if (type.Ramo == RAMO.MIXTO || type.Ramo == RAMO.SISMO)
+            if (type.Ramo == RAMO.AMBOS || type.Ramo == RAMO.SISMO)
             {
                 int incisos_validacion_sismo = TB_IncisosSismo.Intersect(incisosSchema).Count();
                 if (incisos_validacion_sismo != TB_IncisosSismo.Count)
@@ -239,7 +239,7 @@ public abstract class ValidaAccess
                     return new GenericResponse() { Success = false, Mensaje = string.Format("El archivo no contiene las columnas básicas de la tabla {0} para el ramo de SISMO.", type.TB_Incisos) };
                 }
             }
-            if (type.Ramo == RAMO.MIXTO || type.Ramo == RAMO.HIDRO)
+            if (type.Ramo == RAMO.AMBOS || type.Ramo == RAMO.HIDRO)
             {
                 int incisos_validacion_hidro = TB_IncisosHidro.Intersect(incisosSchema).Count();
                 if (incisos_validacion_hidro != TB_IncisosHidro.Count)
@@ -560,7 +560,7 @@ public abstract class ValidaAccess
     /// </summary>
     private List<string> GetSchema(DbConnection dbConnection, TypeImportDB type, string table)
     {
-        if (type.TypeFile == TYPE_FILE.Access_Mdb || type.TypeFile == TYPE_FILE.Access_Xlsx)
+        if (type.TypeFile == TYPE_FILE.ACCESS || type.TypeFile == TYPE_FILE.EXCEL)
         {
             // The restriction array is catalog, schema, table; only the table is fixed.
             DataTable schema = (dbConnection as OleDbConnection).GetOleDbSchemaTable(OleDbSchemaGuid.Columns, new object[] { null, null, table });
@@ -569,7 +569,7 @@ public abstract class ValidaAccess
             return schema.Rows.Cast<DataRow>().Select(r => r.ItemArray[columnOrdinalForName].ToString()).ToList();
 
         }
-        if (type.TypeFile == TYPE_FILE.Sqlite)
+        if (type.TypeFile == TYPE_FILE.SQLITE)
         {
             return SqliteTools.GetColumns(dbConnection as SqliteConnection, table);
         }
@@ -582,11 +582,11 @@ public abstract class ValidaAccess
     /// </summary>
     private DbCommand GetDbCommand(string query, DbConnection connection, TypeImportDB type)
     {
-        if (type.TypeFile == TYPE_FILE.Access_Mdb || type.TypeFile == TYPE_FILE.Access_Xlsx)
+        if (type.TypeFile == TYPE_FILE.ACCESS || type.TypeFile == TYPE_FILE.EXCEL)
         {
             return new OleDbCommand(query, connection as OleDbConnection);
         }
-        if (type.TypeFile == TYPE_FILE.Sqlite)
+        if (type.TypeFile == TYPE_FILE.SQLITE)
         {
             return new SqliteCommand(query, connection as SqliteConnection);
         }
@@ -606,11 +606,11 @@ public abstract class ValidaAccess
     /// </summary>
     private DbDataAdapter GetDbAdapter(DbCommand dbCommand, TypeImportDB type)
     {
-        if (type.TypeFile == TYPE_FILE.Access_Mdb || type.TypeFile == TYPE_FILE.Access_Xlsx)
+        if (type.TypeFile == TYPE_FILE.ACCESS || type.TypeFile == TYPE_FILE.EXCEL)
         {
             return new OleDbDataAdapter(dbCommand as OleDbCommand);
         }
-        if (type.TypeFile == TYPE_FILE.Sqlite)
+        if (type.TypeFile == TYPE_FILE.SQLITE)
         {
             return new SqliteDataAdapter(dbCommand as SqliteCommand);
         }

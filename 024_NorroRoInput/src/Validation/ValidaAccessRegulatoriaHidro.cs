@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using Microsoft.Extensions.Logging;
 using NorroRo.Common;
 using NorroRo.Locale;
-using OpenXmlClos = NorroRo.Input.Openxml.Closedxml;
 
 namespace NorroRo.Input.Validation
 {

@@ -79,7 +79,7 @@ namespace NorroRo.Input.Validation
             {
                 if (CamposEspeciales.Contains("OCUPANTES") && !data["OCUPANTES"].Equals(DBNull.Value) &&  !data["OCUPANTES"].Equals("") && !int.TryParse(data["OCUPANTES"].ToString(),out _))
                 {
-                    fields.Add(new FieldValidator("OCUPANTES", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("OCUPANTES", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
 
@@ -90,12 +90,12 @@ namespace NorroRo.Input.Validation
                 {
                     if (reserva < 0 || reserva > 1)
                     {
-                        fields.Add(new FieldValidator("RESERVA", "El valor del campo es 0 o 1.", numReg, RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator("RESERVA", "El valor del campo es 0 o 1.", numReg, RVALIDACION.ERROR));
                     }
                 }
                 else
                 {
-                    fields.Add(new FieldValidator("RESERVA", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("RESERVA", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
 
                 }
             }
@@ -110,7 +110,7 @@ namespace NorroRo.Input.Validation
             {
                 if (!int.TryParse(data["DANO_CONSECUENCIAL"].ToString(), out _))
                 {
-                    fields.Add(new FieldValidator("DANO_CONSECUENCIAL", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("DANO_CONSECUENCIAL", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
 
@@ -119,7 +119,7 @@ namespace NorroRo.Input.Validation
                 var valor = data["DISASTER_CASH"].ToString();
                 if (!valor.ToLower().Contains("verdadero") && !valor.ToLower().Contains("false") && !valor.ToLower().Contains("no") && !valor.ToLower().Contains("es"))
                 {
-                    fields.Add(new FieldValidator("DISASTER_CASH", "El valor del campo debe ser Verdadero/Falso o Yes/No.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("DISASTER_CASH", "El valor del campo debe ser Verdadero/Falso o Yes/No.", numReg, RVALIDACION.ERROR));
                 }
             }
         }
@@ -162,8 +162,8 @@ namespace NorroRo.Input.Validation
                     Coaseguro = row["Coaseguro"]!=null && !row["Coaseguro"].Equals(DBNull.Value) && !row["Coaseguro"].Equals("") ? double.Parse(row["Coaseguro"].ToString()) : null,
                     LimiteMaximo = row["LimiteMaximo"]!=null && !row["LimiteMaximo"].Equals(DBNull.Value) && !row["LimiteMaximo"].Equals("") ? double.Parse(row["LimiteMaximo"].ToString()) : null,
                     CP = capasespeciales.Contains("CP") && row["CP"]!=null && !row["CP"].Equals(DBNull.Value) && !row["CP"].Equals("") ? double.Parse(row["CP"].ToString()) : null,
-                    X1 = capasespeciales.Contains("X1") && row["X1"] != null && !row["X1"].Equals(DBNull.Value) && !row["X1"].Equals("") ? double.Parse(row["X1"].ToString()) : null,
-                    X2 = capasespeciales.Contains("X2") && row["X2"]!=null && !row["X2"].Equals(DBNull.Value) && !row["X2"].Equals("") ? double.Parse(row["X2"].ToString()) : null,
+                    X1 = capasespeciales.Contains("1X") && row["1X"] != null && !row["1X"].Equals(DBNull.Value) && !row["1X"].Equals("") ? double.Parse(row["1X"].ToString()) : null,
+                    X2 = capasespeciales.Contains("2X") && row["2X"]!=null && !row["2X"].Equals(DBNull.Value) && !row["2X"].Equals("") ? double.Parse(row["2X"].ToString()) : null,
                     FAC = capasespeciales.Contains("FAC") && row["FAC"]!=null && !row["FAC"].Equals(DBNull.Value) && !row["FAC"].Equals("") ? double.Parse(row["FAC"].ToString()) : null,
                 });
             }
@@ -193,17 +193,17 @@ namespace NorroRo.Input.Validation
                 // layer.
                 if (string.IsNullOrEmpty(first.NumeroPoliza))
                 {
-                    fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.ERROR));
                 }
                 if (string.IsNullOrEmpty(first.NumeroCapa))
                 {
-                    fields.Add(new FieldValidator("NumeroCapa", string.Format("El campo se encuentra vacío, Póliza {0}.", first.NumeroPoliza), RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("NumeroCapa", string.Format("El campo se encuentra vacío, Póliza {0}.", first.NumeroPoliza), RVALIDACION.ERROR));
                 }
                 // If the deductible is larger than the insured value, the method returns at once
                 // and no other layer is checked for this policy.
                 if (first.LimiteMaximo > ValorAsegurable)
                 {
-                    fields.Add(new FieldValidator("Capa0", "El deducible no puede ser mayor al Valor Asegurable de la Póliza.", RVALIDACION.RANGO));
+                    fields.Add(new FieldValidator("Capa0", "El deducible no puede ser mayor al Valor Asegurable de la Póliza.", RVALIDACION.ERROR));
                     return;
                 }
                 else
@@ -224,12 +224,12 @@ namespace NorroRo.Input.Validation
 
                 if (string.IsNullOrEmpty(capa.NumeroPoliza))
                 {
-                    fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.ERROR));
                 }
 
                 if (string.IsNullOrEmpty(capa.NumeroCapa))
                 {
-                    fields.Add(new FieldValidator("NumeroCapa", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("NumeroCapa", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.ERROR));
                 }
                 // Coaseguro is required only for MASIVA policies, and it must lie in 0..100
                 // inclusive.
@@ -237,13 +237,13 @@ namespace NorroRo.Input.Validation
                 {
                     if (capa.Coaseguro == null)
                     {
-                        fields.Add(new FieldValidator("Coaseguro", string.Format("El campo Coaseguro se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.TIPO));
+                        fields.Add(new FieldValidator("Coaseguro", string.Format("El campo Coaseguro se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.ERROR));
                     }
                     else
                     {
                         if (capa.Coaseguro < 0 || capa.Coaseguro > 100)
                         {
-                            fields.Add(new FieldValidator("Coaseguro", string.Format("El valor del campo Coaseguro no puede ser menor a 0 o mayor a 100, Póliza {0},Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.RANGO));
+                            fields.Add(new FieldValidator("Coaseguro", string.Format("El valor del campo Coaseguro no puede ser menor a 0 o mayor a 100, Póliza {0},Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.ERROR));
                         }
                     }
                 }
@@ -252,13 +252,13 @@ namespace NorroRo.Input.Validation
                 // Retencion is required for every layer, and it must lie in 0..100 inclusive.
                 if (capa.Retencion == null)
                 {
-                    fields.Add(new FieldValidator("Retencion", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("Retencion", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.ERROR));
                 }
                 else
                 {
                     if (capa.Retencion < 0 || capa.Retencion > 100)
                     {
-                        fields.Add(new FieldValidator("Retencion", string.Format("El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {0},Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator("Retencion", string.Format("El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {0},Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.ERROR));
                     }
                 }
 
@@ -269,7 +269,7 @@ namespace NorroRo.Input.Validation
                 {
                     if (capa.LimiteMaximo <= limiteMaxDeducible)
                     {
-                        fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.ERROR));
                     }
                 }
 
@@ -279,14 +279,14 @@ namespace NorroRo.Input.Validation
                 {
                     if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo)
                     {
-                        fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.ERROR));
                     }
                 }
                 // Every layer's limit is also compared with the total insured value that Valida
                 // returned for the policy.
                 if (capa.LimiteMaximo > ValorAsegurable)
                 {
-                    fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.RANGO));
+                    fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.ERROR));
                 }
             }
         }
@@ -302,7 +302,7 @@ namespace NorroRo.Input.Validation
             double valorasegurable = 0;
             if (string.IsNullOrEmpty(data["INM_VALOR_ASEGURABLE"].ToString()))
             {
-                fields.Add(new FieldValidator("INM_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("INM_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.ERROR));
             }
             else
             {
@@ -312,13 +312,13 @@ namespace NorroRo.Input.Validation
                 }
                 else
                 {
-                    fields.Add(new FieldValidator("INM_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("INM_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
 
             if (string.IsNullOrEmpty(data["CONT_VALOR_ASEGURABLE"].ToString()))
             {
-                fields.Add(new FieldValidator("CONT_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("CONT_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.ERROR));
             }
             else
             {
@@ -328,13 +328,13 @@ namespace NorroRo.Input.Validation
                 }
                 else
                 {
-                    fields.Add(new FieldValidator("CONT_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("CONT_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
 
             if (string.IsNullOrEmpty(data["CONVENIO_VALOR_ASEGURABLE"].ToString()))
             {
-                fields.Add(new FieldValidator("CONVENIO_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("CONVENIO_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.ERROR));
             }
             else
             {
@@ -344,13 +344,13 @@ namespace NorroRo.Input.Validation
                 }
                 else
                 {
-                    fields.Add(new FieldValidator("CONVENIO_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("CONVENIO_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
 
             if (string.IsNullOrEmpty(data["CONSEC_VALOR_ASEGURABLE"].ToString()))
             {
-                fields.Add(new FieldValidator("CONSEC_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("CONSEC_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.ERROR));
             }
             else
             {
@@ -360,7 +360,7 @@ namespace NorroRo.Input.Validation
                 }
                 else
                 {
-                    fields.Add(new FieldValidator("CONSEC_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("CONSEC_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
 
@@ -370,12 +370,12 @@ namespace NorroRo.Input.Validation
             {
                 if (string.IsNullOrEmpty(data["PORCENTAJE_RETENCION"].ToString()))
                 {
-                    fields.Add(new FieldValidator("PORCENTAJE_RETENCION", "El campo es obligatorio.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("PORCENTAJE_RETENCION", "El campo es obligatorio.", numReg, RVALIDACION.ERROR));
                 }
 
                 if (string.IsNullOrEmpty(data["TIPO_PRIMER_RIESGO"].ToString()))
                 {
-                    fields.Add(new FieldValidator("TIPO_PRIMER_RIESGO", "El campo de tipo primer riesgo se encuentra", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("TIPO_PRIMER_RIESGO", "El campo de tipo primer riesgo se encuentra", numReg, RVALIDACION.ERROR));
                 }
                 else
                 {
@@ -385,7 +385,7 @@ namespace NorroRo.Input.Validation
                     // one value, in this order: building, contents, agreement and consequential.
                     if (tipoprimerriesgo.Length != 4)
                     {
-                        fields.Add(new FieldValidator("TIPO_PRIMER_RIESGO", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                        fields.Add(new FieldValidator("TIPO_PRIMER_RIESGO", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                     }
                     else
                     {
@@ -400,12 +400,12 @@ namespace NorroRo.Input.Validation
                             {
                                 if (inmlimite > inmvalor)
                                 {
-                                    fields.Add(new FieldValidator("INM_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", inmlimite, inmvalor), numReg, RVALIDACION.RANGO));
+                                    fields.Add(new FieldValidator("INM_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", inmlimite, inmvalor), numReg, RVALIDACION.ERROR));
                                 }
                             }
                             else
                             {
-                                fields.Add(new FieldValidator("INM_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                                fields.Add(new FieldValidator("INM_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                             }
                             
                         }
@@ -416,12 +416,12 @@ namespace NorroRo.Input.Validation
                             {
                                 if (contlimite> contvalor)
                                 {
-                                    fields.Add(new FieldValidator("CONT_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", contlimite, contvalor), numReg, RVALIDACION.RANGO));
+                                    fields.Add(new FieldValidator("CONT_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", contlimite, contvalor), numReg, RVALIDACION.ERROR));
                                 }
                             }
                             else
                             {
-                                fields.Add(new FieldValidator("CONT_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                                fields.Add(new FieldValidator("CONT_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                             }
                         }
 
@@ -431,12 +431,12 @@ namespace NorroRo.Input.Validation
                             {
                                 if (convlimite> convvalor)
                                 {
-                                    fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", convlimite, convvalor), numReg, RVALIDACION.RANGO));
+                                    fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", convlimite, convvalor), numReg, RVALIDACION.ERROR));
                                 }
                             }
                             else
                             {
-                                fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                                fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                             }
                         }
 
@@ -446,12 +446,12 @@ namespace NorroRo.Input.Validation
                             {
                                 if (conslimite> consvalor)
                                 {
-                                    fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", conslimite, consvalor), numReg, RVALIDACION.RANGO));
+                                    fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", conslimite, consvalor), numReg, RVALIDACION.ERROR));
                                 }
                             }
                             else
                             {
-                                fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.TIPO));
+                                fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                             }
                         }
                     }
@@ -471,14 +471,14 @@ namespace NorroRo.Input.Validation
             {
                 if (string.IsNullOrEmpty(data["CLAVE_PAIS"].ToString()))
                 {
-                    fields.Add(new FieldValidator("CLAVE_PAIS", "El campo es obligatorio", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("CLAVE_PAIS", "El campo es obligatorio", numReg, RVALIDACION.ERROR));
                 }
             }
             else
             {
                 if (string.IsNullOrEmpty(data["CLAVE_PAIS"].ToString()))
                 {
-                    fields.Add(new FieldValidator("CLAVE_PAIS", "El campo es obligatorio", numReg, RVALIDACION.RANGO));
+                    fields.Add(new FieldValidator("CLAVE_PAIS", "El campo es obligatorio", numReg, RVALIDACION.ERROR));
                 }
             }
 
@@ -492,12 +492,12 @@ namespace NorroRo.Input.Validation
                     {
                         if (sobre < -10 || sobre > 10)
                         {
-                            fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "El campo no puede ser menor a -10 o mayor a 10.", numReg, RVALIDACION.TIPO));
+                            fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "El campo no puede ser menor a -10 o mayor a 10.", numReg, RVALIDACION.ERROR));
                         }
                     }
                     else
                     {
-                        fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "El valor es incorrecto.", numReg, RVALIDACION.TIPO));
+                        fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
                     }
                 }
             }
@@ -510,12 +510,12 @@ namespace NorroRo.Input.Validation
                 {
                     if (!ConfigManager.GetConfig().REGION.Contains(pais))
                     {
-                        fields.Add(new FieldValidator("CLAVE_PAIS", string.Format("El valor es incorrecto. Valores correctos: {0}.", string.Join(",", ConfigManager.GetConfig().REGION)), numReg, RVALIDACION.TIPO));
+                        fields.Add(new FieldValidator("CLAVE_PAIS", string.Format("El valor es incorrecto. Valores correctos: {0}.", string.Join(",", ConfigManager.GetConfig().REGION)), numReg, RVALIDACION.ERROR));
                     }
                 }
                 else
                 {
-                    fields.Add(new FieldValidator("CLAVE_PAIS", "El valor es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("CLAVE_PAIS", "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
             
@@ -525,7 +525,7 @@ namespace NorroRo.Input.Validation
             {
                 if (string.IsNullOrEmpty(data["CODIGO_LOCALIZACION"].ToString()))
                 {
-                    fields.Add(new FieldValidator("CODIGO_LOCALIZACION", "El campo se encuentra vacío. Imposible de asignar coordendas.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("CODIGO_LOCALIZACION", "El campo se encuentra vacío. Imposible de asignar coordendas.", numReg, RVALIDACION.ERROR));
                 }
             }
         }
@@ -538,15 +538,15 @@ namespace NorroRo.Input.Validation
         {
             if (string.IsNullOrEmpty(data["USO_INMUEBLE"].ToString()))
             {
-                fields.Add(new FieldValidator("USO_INMUEBLE", "El campo es obligatorio", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("USO_INMUEBLE", "El campo es obligatorio", numReg, RVALIDACION.ERROR));
             }
             if (string.IsNullOrEmpty(data["TIPO_CONSTRUCCION"].ToString()))
             {
-                fields.Add(new FieldValidator("TIPO_CONSTRUCCION", "El campo es obligatorio", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("TIPO_CONSTRUCCION", "El campo es obligatorio", numReg, RVALIDACION.ERROR));
             }
             if (string.IsNullOrEmpty(data["NUM_PISOS"].ToString()))
             {
-                fields.Add(new FieldValidator("NUM_PISOS", "El campo es obligatorio", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("NUM_PISOS", "El campo es obligatorio", numReg, RVALIDACION.ERROR));
             }
         }
 
@@ -556,20 +556,20 @@ namespace NorroRo.Input.Validation
 
             if (string.IsNullOrEmpty(data["NUM_POLIZA"].ToString()))
             {
-                fields.Add(new FieldValidator("NUM_POLIZA", "El campo es obligatorio.", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("NUM_POLIZA", "El campo es obligatorio.", numReg, RVALIDACION.ERROR));
             }
             else if (data["NUM_POLIZA"].ToString().Length > 250)
             {
-                fields.Add(new FieldValidator("NUM_POLIZA", string.Format("La longitud máxima válida de caracteres es de {0}.", 250), numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("NUM_POLIZA", string.Format("La longitud máxima válida de caracteres es de {0}.", 250), numReg, RVALIDACION.ERROR));
             }
 
             if (string.IsNullOrEmpty(data["RAMO"].ToString()))
             {
-                fields.Add(new FieldValidator("RAMO", "El campo es obligatorio.", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("RAMO", "El campo es obligatorio.", numReg, RVALIDACION.ERROR));
             }
             else if(data["RAMO"].ToString() != "SISMO" && data["RAMO"].ToString() != "HIDRO" && data["RAMO"].ToString() != "AMBOS")
             {
-                fields.Add(new FieldValidator("RAMO", string.Format("El valor ingresado en el campo RAMO es inválido.", 250), numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("RAMO", string.Format("El valor ingresado en el campo RAMO es inválido.", 250), numReg, RVALIDACION.ERROR));
             }
 
             // Dates are required only when layers are not imported separately.
@@ -579,12 +579,12 @@ namespace NorroRo.Input.Validation
                 // This is safe only because the date checks come last.
                 if (string.IsNullOrEmpty(data["FECHA_INICIO"].ToString()))
                 {
-                    fields.Add(new FieldValidator("FECHA_INICIO", "El campo es obligatorio.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("FECHA_INICIO", "El campo es obligatorio.", numReg, RVALIDACION.ERROR));
                     return;
                 }
                 else if (string.IsNullOrEmpty(data["FECHA_FIN"].ToString()))
                 {
-                    fields.Add(new FieldValidator("FECHA_FIN", "El campo es obligatorio.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("FECHA_FIN", "El campo es obligatorio.", numReg, RVALIDACION.ERROR));
                     return;
                 }
                 // Parsing uses DefaultThreadCurrentUICulture. When that is null, TryParse falls
@@ -598,24 +598,24 @@ namespace NorroRo.Input.Validation
                         // reports FECHA_INICIO.
                         if (fechafin < fechainicio)
                         {
-                            fields.Add(new FieldValidator("FECHA_FIN", "El campo FECHA_FIN no puede ser menor al campo FECHA_INICIO.", numReg, RVALIDACION.RANGO));
+                            fields.Add(new FieldValidator("FECHA_FIN", "El campo FECHA_FIN no puede ser menor al campo FECHA_INICIO.", numReg, RVALIDACION.ERROR));
                             return;
                         }
                         else if (fechainicio >= fechafin)
                         {
-                            fields.Add(new FieldValidator("FECHA_INICIO", "El campo FECHA_INICIO no puede ser mayor o igual al campo FECHA_FIN.", numReg, RVALIDACION.RANGO));
+                            fields.Add(new FieldValidator("FECHA_INICIO", "El campo FECHA_INICIO no puede ser mayor o igual al campo FECHA_FIN.", numReg, RVALIDACION.ERROR));
                             return;
                         }
                     }
                     else
                     {
-                        fields.Add(new FieldValidator("FECHA_FIN", "El campo no tiene un formato correcto.", numReg, RVALIDACION.TIPO));
+                        fields.Add(new FieldValidator("FECHA_FIN", "El campo no tiene un formato correcto.", numReg, RVALIDACION.ERROR));
                         return;
                     }
                 }
                 else
                 {
-                    fields.Add(new FieldValidator("FECHA_INICIO", "El campo no tiene un formato correcto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("FECHA_INICIO", "El campo no tiene un formato correcto.", numReg, RVALIDACION.ERROR));
                 }
             }
         }
@@ -636,19 +636,19 @@ namespace NorroRo.Input.Validation
 
             if (string.IsNullOrEmpty(data["NUM_PISOS"].ToString()))
             {
-                fields.Add(new FieldValidator("NUM_PISOS", "El campo es obligatorio", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("NUM_PISOS", "El campo es obligatorio", numReg, RVALIDACION.ERROR));
             }
             else if (int.TryParse(data["NUM_PISOS"].ToString(), out pisos))
             {
                 // The floor count must be a whole number in 1..57 inclusive.
                 if (pisos < 1 || pisos > 57)
                 {
-                    fields.Add(new FieldValidator("NUM_PISOS", "El campo no puede ser menor a 1 o mayor a 57.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("NUM_PISOS", "El campo no puede ser menor a 1 o mayor a 57.", numReg, RVALIDACION.ERROR));
                 }
             }
             else
             {
-                fields.Add(new FieldValidator("NUM_PISOS", "El valor es incorrecto.", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("NUM_PISOS", "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
             }
 
             if (!string.IsNullOrEmpty(data["PISO"].ToString()))
@@ -659,23 +659,23 @@ namespace NorroRo.Input.Validation
                 {
                     if (pisodouble < 1 || pisodouble > 57)
                     {
-                        fields.Add(new FieldValidator("PISO", "El campo no puede ser menor a 1 o mayor a 57.", numReg, RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator("PISO", "El campo no puede ser menor a 1 o mayor a 57.", numReg, RVALIDACION.ERROR));
                     }
 
                     if (pisodouble > pisos)
                     {
-                        fields.Add(new FieldValidator("PISO", "El piso no existe, revise que este sea menor o igual al campo NUM_PISOS.", numReg, RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator("PISO", "El piso no existe, revise que este sea menor o igual al campo NUM_PISOS.", numReg, RVALIDACION.ERROR));
                     }
                 }
                 else
                 {
-                    fields.Add(new FieldValidator("PISO", "El valor es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("PISO", "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
 
             if (string.IsNullOrEmpty(data["TIPO_CUBIERTA"].ToString()))
             {
-                fields.Add(new FieldValidator("TIPO_CUBIERTA", "El campo es obligatorio", numReg, RVALIDACION.TIPO));
+                fields.Add(new FieldValidator("TIPO_CUBIERTA", "El campo es obligatorio", numReg, RVALIDACION.ERROR));
             }
             else
             {
@@ -684,12 +684,12 @@ namespace NorroRo.Input.Validation
                 {
                     if (tipocubierta < 1 || tipocubierta > 4)
                     {
-                        fields.Add(new FieldValidator("TIPO_CUBIERTA", "El campo no puede ser menor a 1 o mayor a 4.", numReg, RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator("TIPO_CUBIERTA", "El campo no puede ser menor a 1 o mayor a 4.", numReg, RVALIDACION.ERROR));
                     }
                 }
                 else
                 {
-                    fields.Add(new FieldValidator("TIPO_CUBIERTA", "El valor es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("TIPO_CUBIERTA", "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
 
@@ -700,12 +700,12 @@ namespace NorroRo.Input.Validation
                 {
                     if (formacubierta < 1 || formacubierta > 5)
                     {
-                        fields.Add(new FieldValidator("FORMA_CUBIERTA", "El campo no puede ser menor a 1 o mayor a 5.", numReg, RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator("FORMA_CUBIERTA", "El campo no puede ser menor a 1 o mayor a 5.", numReg, RVALIDACION.ERROR));
                     }
                 }
                 else
                 {
-                    fields.Add(new FieldValidator("FORMA_CUBIERTA", "El valor es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator("FORMA_CUBIERTA", "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
 
@@ -736,13 +736,13 @@ namespace NorroRo.Input.Validation
                 {
                     if (campo < 1 || campo > 2)
                     {
-                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 0 ó 1.", numReg, RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 0 ó 1.", numReg, RVALIDACION.ERROR));
                         return;
                     }
                 }
                 else
                 {
-                    fields.Add(new FieldValidator(Nombrecampo, "El valor es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator(Nombrecampo, "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
         }
@@ -758,13 +758,13 @@ namespace NorroRo.Input.Validation
                 {
                     if (campo < 1 || campo > 4)
                     {
-                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 0 ó 1.", numReg, RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 0 ó 1.", numReg, RVALIDACION.ERROR));
                         return;
                     }
                 }
                 else
                 {
-                    fields.Add(new FieldValidator(Nombrecampo, "El valor es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator(Nombrecampo, "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
         }
@@ -780,13 +780,13 @@ namespace NorroRo.Input.Validation
                 {
                     if (campo < 1 || campo > 4)
                     {
-                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 0 ó 1.", numReg, RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 0 ó 1.", numReg, RVALIDACION.ERROR));
                         return;
                     }
                 }
                 else
                 {
-                    fields.Add(new FieldValidator(Nombrecampo, "El valor es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator(Nombrecampo, "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
         }
@@ -803,13 +803,13 @@ namespace NorroRo.Input.Validation
                 {
                     if (campo < 0 || campo > 100)
                     {
-                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 0 ó 100.", numReg, RVALIDACION.RANGO));
+                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 0 ó 100.", numReg, RVALIDACION.ERROR));
                         return;
                     }
                 }
                 else
                 {
-                    fields.Add(new FieldValidator(Nombrecampo, "El valor es incorrecto.", numReg, RVALIDACION.TIPO));
+                    fields.Add(new FieldValidator(Nombrecampo, "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
         }

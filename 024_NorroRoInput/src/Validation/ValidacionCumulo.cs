@@ -3,8 +3,6 @@ using DocumentFormat.OpenXml.Bibliography;
 using DocumentFormat.OpenXml.Wordprocessing;
 using Microsoft.Extensions.Logging;
 using NorroRo.Config;
-using NorroRo.Database;
-using NorroRo.Logger;
 using NorroRo.Locale;
 using System;
 using System.Collections.Generic;
@@ -60,12 +58,12 @@ namespace NorroRo.Input.Validation
             if (String.IsNullOrEmpty(data["ID_Contrato"].ToString()))
             {
                 this.fields.Add(new FieldValidator("ID_Contrato", $"El campo es obligatorio.", numReg
-        , RVALIDACION.FALTANTE));
+        , RVALIDACION.ERROR));
             }
             else if (data["ID_Contrato"].ToString().Length > 50)
             {
                 this.fields.Add(new FieldValidator("ID_Contrato", $"La longitud máxima válida de caracteres es de {50}.", numReg
-        , RVALIDACION.FALTANTE));
+        , RVALIDACION.ERROR));
             }
         }
         /// <summary>
@@ -80,9 +78,9 @@ namespace NorroRo.Input.Validation
                 {
                     NumeroPoliza = row["ID_Contrato"]?.ToString(),
                     NumeroCapa = row["NumeroCapa"]?.ToString(),
-                    Retencion = row["Retencion"] != null && !row["Retencion"].Equals(DBNull.Value) ? double.Parse(row["Retencion"].ToString()) : null,
-                    Coaseguro = row["Coaseguro"] != null && !row["Coaseguro"].Equals(DBNull.Value) ? double.Parse(row["Coaseguro"].ToString()) : null,
-                    LimiteMaximo = row["LimiteMaximo"] != null && !row["LimiteMaximo"].Equals(DBNull.Value) ? double.Parse(row["LimiteMaximo"].ToString()) : null
+                    Retencion = row["Retencion"] != null && !row["Retencion"].Equals(DBNull.Value) && !row["Retencion"].Equals("") ? double.Parse(row["Retencion"].ToString()) : null,
+                    Coaseguro = row["Coaseguro"] != null && !row["Coaseguro"].Equals(DBNull.Value) && !row["Coaseguro"].Equals("") ? double.Parse(row["Coaseguro"].ToString()) : null,
+                    LimiteMaximo = row["LimiteMaximo"] != null && !row["LimiteMaximo"].Equals(DBNull.Value) && !row["LimiteMaximo"].Equals("") ? double.Parse(row["LimiteMaximo"].ToString()) : null
                 });
             }
 
@@ -99,16 +97,16 @@ namespace NorroRo.Input.Validation
             if (op == TIPO_POLIZA.Proporcional)
             {
                 if (String.IsNullOrEmpty(priCapa.NumeroPoliza))
-                    this.fields.Add(new FieldValidator("ID_Contrato", $"El campo se encuentra vacío.", RVALIDACION.FALTANTE));
+                    this.fields.Add(new FieldValidator("ID_Contrato", $"El campo se encuentra vacío.", RVALIDACION.ERROR));
                 if (String.IsNullOrEmpty(priCapa.NumeroCapa))
-                    this.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {priCapa.NumeroCapa}.", RVALIDACION.FALTANTE));
+                    this.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {priCapa.NumeroCapa}.", RVALIDACION.ERROR));
 
                 // A null LimiteMaximo compares false here, so the check passes and the following
                 // .Value throws.
                 if (priCapa.LimiteMaximo > ValorAsegurable)
                 {
                     this.fields.Add(new FieldValidator("Capa0", $"El deducible no puede ser mayor al Valor Asegurable de la Póliza."
-                        , RVALIDACION.NO_COHERENTE));
+                        , RVALIDACION.ERROR));
                     // Stops all further layer checks once the deductible exceeds the insured
                     // value.
                     return;
@@ -127,43 +125,43 @@ namespace NorroRo.Input.Validation
             {
                 Capa Capa = Capas[i];
                 if (String.IsNullOrEmpty(Capa.NumeroPoliza))
-                    this.fields.Add(new FieldValidator("ID_Contrato", $"El campo se encuentra vacío.", RVALIDACION.FALTANTE));
+                    this.fields.Add(new FieldValidator("ID_Contrato", $"El campo se encuentra vacío.", RVALIDACION.ERROR));
                 if (String.IsNullOrEmpty(Capa.NumeroCapa))
-                    this.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {Capa.NumeroPoliza}.", RVALIDACION.FALTANTE));
+                    this.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {Capa.NumeroPoliza}.", RVALIDACION.ERROR));
 
                 if (op == TIPO_POLIZA.Proporcional)
                 {
 
                     if (!Capa.Coaseguro.HasValue)
-                        this.fields.Add(new FieldValidator("Coaseguro", $"El campo se encuentra vacío, Póliza {Capa.NumeroPoliza}.", RVALIDACION.FALTANTE));
+                        this.fields.Add(new FieldValidator("Coaseguro", $"El campo se encuentra vacío, Póliza {Capa.NumeroPoliza}.", RVALIDACION.ERROR));
                     else if (Capa.Coaseguro < 0 || Capa.Coaseguro > 100)
                         this.fields.Add(new FieldValidator("Coaseguro", $"El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {Capa.NumeroPoliza},Capa {Capa.NumeroCapa}."
-                            , RVALIDACION.NO_COHERENTE));
+                            , RVALIDACION.ERROR));
                 }
                 if (!Capa.Retencion.HasValue)
                     this.fields.Add(new FieldValidator("Retencion", $"El campo se encuentra vacío, Póliza {Capa.NumeroCapa}."
-                        , RVALIDACION.FALTANTE));
+                        , RVALIDACION.ERROR));
                 else if (Capa.Retencion < 0 || Capa.Retencion > 100)
                     this.fields.Add(new FieldValidator("Retencion", $"El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {Capa.NumeroPoliza},Capa {Capa.NumeroCapa}."
-                        , RVALIDACION.NO_COHERENTE));
+                        , RVALIDACION.ERROR));
 
                 // Only the first remaining layer is compared with the deductible, since the later
                 // ones are already ordered above it.
                 if (i == 0 && op == TIPO_POLIZA.Proporcional && Capa.LimiteMaximo <= depu)
                     this.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {Capa.NumeroPoliza}, Capa {Capa.NumeroCapa}."
-                        , RVALIDACION.NO_COHERENTE));
+                        , RVALIDACION.ERROR));
                 // After sorting this can only fire for a null followed by a value never, as lifted
                 // comparisons with null are false; equal limits also pass despite the message
                 // wording.
                 if (i < Capas.Count - 1 && Capa.LimiteMaximo > Capas[i + 1].LimiteMaximo)
                     this.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {Capa.NumeroPoliza}, Capa {Capa.NumeroCapa}."
-                          , RVALIDACION.NO_COHERENTE));
+                          , RVALIDACION.ERROR));
 
                 // Equality with the insured value is accepted; only a strictly larger limit is
                 // reported.
                 if (Capa.LimiteMaximo > ValorAsegurable)
                     this.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {Capa.NumeroPoliza}, Capa {Capa.NumeroCapa}."
-                        , RVALIDACION.NO_COHERENTE));
+                        , RVALIDACION.ERROR));
             }
         }
         public double ValidaFinanciero(DbDataReader data, int numReg)
@@ -198,7 +196,7 @@ namespace NorroRo.Input.Validation
             if (String.IsNullOrEmpty(data[NombreCampo].ToString()))
             {
                 this.fields.Add(new FieldValidator(NombreCampo, $"El campo es obligatorio.", numReg
-                   , RVALIDACION.FALTANTE));
+                   , RVALIDACION.ERROR));
             }
             else
             {
@@ -209,11 +207,11 @@ namespace NorroRo.Input.Validation
                     if (VAL >= 0 && VAL <= 100)
                         return VAL;
                     else
-                        this.fields.Add(new FieldValidator(NombreCampo, $"El campo se encuentra fuera del rango válido (0 - 100).", numReg, RVALIDACION.NO_COHERENTE));
+                        this.fields.Add(new FieldValidator(NombreCampo, $"El campo se encuentra fuera del rango válido (0 - 100).", numReg, RVALIDACION.ERROR));
                 }
                 else
                 {
-                    this.fields.Add(new FieldValidator(NombreCampo, $"El formato del campo es incorrecto.", numReg, RVALIDACION.FALTANTE));
+                    this.fields.Add(new FieldValidator(NombreCampo, $"El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
             return 0;
@@ -226,7 +224,7 @@ namespace NorroRo.Input.Validation
         {
             if (String.IsNullOrEmpty(data[NombreCampo].ToString()))
             {
-                this.fields.Add(new FieldValidator(NombreCampo, $"El campo es obligatorio.", numReg, RVALIDACION.FALTANTE));
+                this.fields.Add(new FieldValidator(NombreCampo, $"El campo es obligatorio.", numReg, RVALIDACION.ERROR));
             }
             else
             {
@@ -237,7 +235,7 @@ namespace NorroRo.Input.Validation
                 }
                 else
                 {
-                    this.fields.Add(new FieldValidator(NombreCampo, $"El formato del campo es incorrecto.", numReg, RVALIDACION.FALTANTE));
+                    this.fields.Add(new FieldValidator(NombreCampo, $"El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
             return 0;
@@ -250,13 +248,13 @@ namespace NorroRo.Input.Validation
             {
                 if (String.IsNullOrEmpty(data["CLAVE_PAIS"].ToString()))
                 {
-                    this.fields.Add(new FieldValidator("CLAVE_PAIS", $"El campo es obligatorio", numReg, RVALIDACION.FALTANTE));
+                    this.fields.Add(new FieldValidator("CLAVE_PAIS", $"El campo es obligatorio", numReg, RVALIDACION.ERROR));
                 }
             }
             else
             {
                 if (String.IsNullOrEmpty(data["CLAVE_PAIS"].ToString()))
-                    this.fields.Add(new FieldValidator("CLAVE_PAIS", $"El campo es obligatorio", numReg, RVALIDACION.NO_COHERENTE));
+                    this.fields.Add(new FieldValidator("CLAVE_PAIS", $"El campo es obligatorio", numReg, RVALIDACION.ERROR));
             }
             // The empty case was already reported above, so only a present code is checked
             // further.
@@ -271,20 +269,20 @@ namespace NorroRo.Input.Validation
                     if (!ConfigManager.GetConfig().REGION.Contains(CLAVE_PAIS))
                     {
                         this.fields.Add(new FieldValidator("CLAVE_PAIS", $"El valor es incorrecto." +
-                            $" Valores correctos: {string.Join(",", ConfigManager.GetConfig().REGION)}.", numReg, RVALIDACION.FALTANTE));
+                            $" Valores correctos: {string.Join(",", ConfigManager.GetConfig().REGION)}.", numReg, RVALIDACION.ERROR));
                         return;
                     }
                     else if (!REGION_CUMULOS.Contains(CLAVE_PAIS))
                     {
                         this.fields.Add(new FieldValidator("CLAVE_PAIS", $"El valor es incorrecto." +
-                            $" Valores correctos: {string.Join(",", ConfigManager.GetConfig().REGION)}.", numReg, RVALIDACION.FALTANTE));
+                            $" Valores correctos: {string.Join(",", ConfigManager.GetConfig().REGION)}.", numReg, RVALIDACION.ERROR));
                         return;
                     }
                 }
                 else
                 {
                     this.fields.Add(new FieldValidator("CLAVE_PAIS", $"El valor es incorrecto."
-                    , numReg, RVALIDACION.FALTANTE));
+                    , numReg, RVALIDACION.ERROR));
                 }
             }
         }

@@ -45,12 +45,12 @@ namespace NorroRo.Input.Validation
             if (String.IsNullOrEmpty(data["NUM_POLIZA"].ToString()))
             {
                 this.fields.Add(new FieldValidator("NUM_POLIZA", $"El campo es obligatorio.", numReg
-        , RVALIDACION.FALTANTE));
+        , RVALIDACION.ERROR));
             }
             else if (data["NUM_POLIZA"].ToString().Length > 50)
             {
                 this.fields.Add(new FieldValidator("NUM_POLIZA", $"La longitud máxima válida de caracteres es de {50}.", numReg
-        , RVALIDACION.FALTANTE));
+        , RVALIDACION.ERROR));
             }
             // Dates are checked only when the import type is not layer based.
             if (!_typeAccess.Capas)
@@ -60,12 +60,12 @@ namespace NorroRo.Input.Validation
                 if (String.IsNullOrEmpty(data["FECHA_INICIO"].ToString()))
                 {
                     this.fields.Add(new FieldValidator("FECHA_INICIO", $"El campo es obligatorio.", numReg
-            , RVALIDACION.FALTANTE));
+            , RVALIDACION.ERROR));
                 }
                 else if (String.IsNullOrEmpty(data["FECHA_FIN"].ToString()))
                 {
                     this.fields.Add(new FieldValidator("FECHA_FIN", $"El campo es obligatorio.", numReg
-            , RVALIDACION.FALTANTE));
+            , RVALIDACION.ERROR));
                 }
                 else
                 {
@@ -80,47 +80,47 @@ namespace NorroRo.Input.Validation
                             if (FECHA_FIN < FECHA_INICIO)
                             {
                                 this.fields.Add(new FieldValidator("FECHA_FIN", $"El campo FECHA_FIN no puede ser menor al campo FECHA_INICIO.", numReg
-                           , RVALIDACION.FALTANTE));
+                           , RVALIDACION.ERROR));
                             }
                             else if (FECHA_INICIO >= FECHA_FIN)
                             {
                                 this.fields.Add(new FieldValidator("FECHA_INICIO", $"El campo FECHA_INICIO no puede ser mayor o igual al campo FECHA_FIN.", numReg
-                           , RVALIDACION.FALTANTE));
+                           , RVALIDACION.ERROR));
                             }
                         }
                         else
                         {
                             this.fields.Add(new FieldValidator("FECHA_FIN", $"El campo no tiene un formato correcto.", numReg
-                   , RVALIDACION.FALTANTE));
+                   , RVALIDACION.ERROR));
                         }
                     }
                     else
                     {
                         this.fields.Add(new FieldValidator("FECHA_INICIO", $"El campo no tiene un formato correcto.", numReg
-                   , RVALIDACION.FALTANTE));
+                   , RVALIDACION.ERROR));
                     }
                 }
             }
             if (String.IsNullOrEmpty(data["TIPO_RIESGO"].ToString()))
             {
                 this.fields.Add(new FieldValidator("TIPO_RIESGO", $"El campo es obligatorio.", numReg
-      , RVALIDACION.FALTANTE));
+      , RVALIDACION.ERROR));
             }
             else if (!int.TryParse(data["TIPO_RIESGO"].ToString(), out int VALID))
             {
-                this.fields.Add(new FieldValidator("TIPO_RIESGO", $"El formato del campo es incorrecto.", numReg, RVALIDACION.FALTANTE));
+                this.fields.Add(new FieldValidator("TIPO_RIESGO", $"El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
             }
 
             if (String.IsNullOrEmpty(data["DESCRIPCION"].ToString()))
             {
                 this.fields.Add(new FieldValidator("DESCRIPCION", $"El campo es obligatorio.", numReg
-      , RVALIDACION.FALTANTE));
+      , RVALIDACION.ERROR));
                 // This return is the last statement, so it skips nothing.
                 return;
             }
             else if (!int.TryParse(data["DESCRIPCION"].ToString(), out int VAL))
             {
-                this.fields.Add(new FieldValidator("DESCRIPCION", $"El formato del campo es incorrecto.", numReg, RVALIDACION.FALTANTE));
+                this.fields.Add(new FieldValidator("DESCRIPCION", $"El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
             }
         }
         public double ValidaFinanciero(DbDataReader data, int numReg)
@@ -140,7 +140,7 @@ namespace NorroRo.Input.Validation
             if (String.IsNullOrEmpty(data[NombreCampo].ToString()))
             {
                 this.fields.Add(new FieldValidator(NombreCampo, $"El campo es obligatorio.", numReg
-                   , RVALIDACION.FALTANTE));
+                   , RVALIDACION.ERROR));
             }
             else
             {
@@ -150,11 +150,11 @@ namespace NorroRo.Input.Validation
                     if (VAL >= 0 && VAL <= 100)
                         return VAL;
                     else
-                        this.fields.Add(new FieldValidator(NombreCampo, $"El campo se encuentra fuera del rango válido (0 - 100).", numReg, RVALIDACION.NO_COHERENTE));
+                        this.fields.Add(new FieldValidator(NombreCampo, $"El campo se encuentra fuera del rango válido (0 - 100).", numReg, RVALIDACION.ERROR));
                 }
                 else
                 {
-                    this.fields.Add(new FieldValidator(NombreCampo, $"El formato del campo es incorrecto.", numReg, RVALIDACION.FALTANTE));
+                    this.fields.Add(new FieldValidator(NombreCampo, $"El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
             return 0;
@@ -167,13 +167,13 @@ namespace NorroRo.Input.Validation
         {
             if (String.IsNullOrEmpty(data[NombreCampo].ToString()))
             {
-                this.fields.Add(new FieldValidator(NombreCampo, $"El campo es obligatorio.", numReg, RVALIDACION.FALTANTE));
+                this.fields.Add(new FieldValidator(NombreCampo, $"El campo es obligatorio.", numReg, RVALIDACION.ERROR));
             }
             else
             {
                 if (!double.TryParse(data[NombreCampo].ToString(), out double VALOR_ASEG))
                 {
-                    this.fields.Add(new FieldValidator(NombreCampo, $"El formato del campo es incorrecto.", numReg, RVALIDACION.FALTANTE));
+                    this.fields.Add(new FieldValidator(NombreCampo, $"El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
                 }
             }
             return 0;

@@ -67,15 +67,16 @@ namespace NorroRo.Input.Validation
 			List<Capa> capas = new List<Capa>();
 			foreach (DataRow row in data.Rows)
 			{
-				// A DBNull value becomes null; a value that is present but not numeric makes
-				// double.Parse throw a FormatException rather than add a validation entry.
+				// A DBNull or empty value (an empty cell of a converted workbook) becomes null; a
+				// value that is present but not numeric makes double.Parse throw a FormatException
+				// rather than add a validation entry.
 				capas.Add(new Capa
 				{
 					NumeroPoliza = row["NumeroPoliza"]?.ToString(),
 					NumeroCapa = row["NumeroCapa"]?.ToString(),
-					Retencion = row["Retencion"] != null && !row["Retencion"].Equals(DBNull.Value) ? double.Parse(row["Retencion"].ToString()!) : null,
-					Coaseguro = row["Coaseguro"] != null && !row["Coaseguro"].Equals(DBNull.Value) ? double.Parse(row["Coaseguro"].ToString()!) : null,
-					LimiteMaximo = row["LimiteMaximo"] != null && !row["LimiteMaximo"].Equals(DBNull.Value) ? double.Parse(row["LimiteMaximo"].ToString()!) : null,
+					Retencion = row["Retencion"] != null && !row["Retencion"].Equals(DBNull.Value) && !row["Retencion"].Equals("") ? double.Parse(row["Retencion"].ToString()!) : null,
+					Coaseguro = row["Coaseguro"] != null && !row["Coaseguro"].Equals(DBNull.Value) && !row["Coaseguro"].Equals("") ? double.Parse(row["Coaseguro"].ToString()!) : null,
+					LimiteMaximo = row["LimiteMaximo"] != null && !row["LimiteMaximo"].Equals(DBNull.Value) && !row["LimiteMaximo"].Equals("") ? double.Parse(row["LimiteMaximo"].ToString()!) : null,
 				});
 			}
 			//Orden ASC
@@ -97,17 +98,17 @@ namespace NorroRo.Input.Validation
 			{
 				if (string.IsNullOrEmpty(capaInicial.NumeroPoliza))
 				{
-					fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.Warning));
+					fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.WARNING));
 				}
 				if (string.IsNullOrEmpty(capaInicial.NumeroCapa))
 				{
-					fields.Add(new FieldValidator("NumeroCapa", string.Format("El campo se encuentra vacío, Póliza {0}.", capaInicial.NumeroCapa), RVALIDACION.Warning));
+					fields.Add(new FieldValidator("NumeroCapa", string.Format("El campo se encuentra vacío, Póliza {0}.", capaInicial.NumeroCapa), RVALIDACION.WARNING));
 				}
 
 				//El limite maximo de la capa inicial es igual o inferior  el asegurable
 				if (capaInicial.LimiteMaximo > ValorAsegurable)
 				{
-					fields.Add(new FieldValidator("Capa0", "El deducible no puede ser mayor al Valor Asegurable de la Póliza.", RVALIDACION.Error));
+					fields.Add(new FieldValidator("Capa0", "El deducible no puede ser mayor al Valor Asegurable de la Póliza.", RVALIDACION.ERROR));
 					// When the deductible is above the insured value, the remaining layers are not
 					// checked at all.
 					return;
@@ -129,11 +130,11 @@ namespace NorroRo.Input.Validation
 				Capa capa = capas[i];
 				if (string.IsNullOrEmpty(capa.NumeroPoliza))
 				{
-					fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.Warning));
+					fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.WARNING));
 				}
 				if (string.IsNullOrEmpty(capa.NumeroCapa))
 				{
-					fields.Add(new FieldValidator("NumeroCapa", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.Warning));
+					fields.Add(new FieldValidator("NumeroCapa", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.WARNING));
 				}
 
 				// Coaseguro is checked only for excess policies; Retencion is checked for both
@@ -142,25 +143,25 @@ namespace NorroRo.Input.Validation
 				{
 					if (!capa.Coaseguro.HasValue)
 					{
-						fields.Add(new FieldValidator("Coaseguro", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.Warning));
+						fields.Add(new FieldValidator("Coaseguro", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.WARNING));
 					}
 					else
 					{
 						if (capa.Coaseguro < 0 || capa.Coaseguro > 100)
 						{
-							fields.Add(new FieldValidator("Coaseguro", string.Format("El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {0},Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.Error));
+							fields.Add(new FieldValidator("Coaseguro", string.Format("El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {0},Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.ERROR));
 						}
 					}
 				}
 				if (!capa.Retencion.HasValue)
 				{
-					fields.Add(new FieldValidator("Retencion", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroCapa), RVALIDACION.Warning));
+					fields.Add(new FieldValidator("Retencion", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroCapa), RVALIDACION.WARNING));
 				}
 				else
 				{
 					if (capa.Retencion < 0 || capa.Retencion > 100)
 					{
-						fields.Add(new FieldValidator("Retencion", string.Format("El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {0},Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.Error));
+						fields.Add(new FieldValidator("Retencion", string.Format("El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {0},Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.ERROR));
 					}
 				}
 				// Index 0 here is the first real layer, because the deductible layer was already
@@ -170,7 +171,7 @@ namespace NorroRo.Input.Validation
 				{
 					if (capa.LimiteMaximo <= Deducible)
 					{
-						fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.Error));
+						fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.ERROR));
 					}
 				}
 
@@ -180,12 +181,12 @@ namespace NorroRo.Input.Validation
 				{
 					if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo)
 					{
-						fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.Error));
+						fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.ERROR));
 					}
 				}
 				if (capa.LimiteMaximo > ValorAsegurable)
 				{
-					fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.Error));
+					fields.Add(new FieldValidator("LimiteMaximo", string.Format("El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {0}, Capa {1}.", capa.NumeroPoliza, capa.NumeroCapa), RVALIDACION.ERROR));
 				}
 
 
@@ -206,7 +207,7 @@ namespace NorroRo.Input.Validation
 
 			if (string.IsNullOrEmpty(data["INM_VALOR_ASEGURABLE"].ToString()))
 			{
-				fields.Add(new FieldValidator("INM_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.Warning));
+				fields.Add(new FieldValidator("INM_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.WARNING));
 			}
 			else
 			{
@@ -217,12 +218,12 @@ namespace NorroRo.Input.Validation
 				}
 				else
 				{
-					fields.Add(new FieldValidator("INM_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.Warning));
+					fields.Add(new FieldValidator("INM_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.WARNING));
 				}
 			}
 			if (string.IsNullOrEmpty(data["CONT_VALOR_ASEGURABLE"].ToString()))
 			{
-				fields.Add(new FieldValidator("CONT_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.Warning));
+				fields.Add(new FieldValidator("CONT_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.WARNING));
 			}
 			else
 			{
@@ -233,12 +234,12 @@ namespace NorroRo.Input.Validation
 				}
 				else
 				{
-					fields.Add(new FieldValidator("CONT_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.Warning));
+					fields.Add(new FieldValidator("CONT_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.WARNING));
 				}
 			}
 			if (string.IsNullOrEmpty(data["CONVENIO_VALOR_ASEGURABLE"].ToString()))
 			{
-				fields.Add(new FieldValidator("CONVENIO_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.Warning));
+				fields.Add(new FieldValidator("CONVENIO_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.WARNING));
 			}
 			else
 			{
@@ -249,12 +250,12 @@ namespace NorroRo.Input.Validation
 				}
 				else
 				{
-					fields.Add(new FieldValidator("CONVENIO_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.Warning));
+					fields.Add(new FieldValidator("CONVENIO_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.WARNING));
 				}
 			}
 			if (string.IsNullOrEmpty(data["CONSEC_VALOR_ASEGURABLE"].ToString()))
 			{
-				fields.Add(new FieldValidator("CONSEC_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.Warning));
+				fields.Add(new FieldValidator("CONSEC_VALOR_ASEGURABLE", "El campo es obligatorio.", numReg, RVALIDACION.WARNING));
 			}
 			else
 			{
@@ -265,7 +266,7 @@ namespace NorroRo.Input.Validation
 				}
 				else
 				{
-					fields.Add(new FieldValidator("CONSEC_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.Warning));
+					fields.Add(new FieldValidator("CONSEC_VALOR_ASEGURABLE", "El formato del campo es incorrecto.", numReg, RVALIDACION.WARNING));
 				}
 			}
 
@@ -274,11 +275,11 @@ namespace NorroRo.Input.Validation
 			{
 				if (string.IsNullOrEmpty(data["PORCENTAJE_RETENCION"].ToString()))
 				{
-					fields.Add(new FieldValidator("PORCENTAJE_RETENCION", "El campo es obligatorio.", numReg, RVALIDACION.Warning));
+					fields.Add(new FieldValidator("PORCENTAJE_RETENCION", "El campo es obligatorio.", numReg, RVALIDACION.WARNING));
 				}
 				if (string.IsNullOrEmpty(data["TIPO_PRIMER_RIESGO"].ToString()))
 				{
-					fields.Add(new FieldValidator("TIPO_PRIMER_RIESGO", "El campo de tipo primer riesgo se encuentra", numReg, RVALIDACION.Warning));
+					fields.Add(new FieldValidator("TIPO_PRIMER_RIESGO", "El campo de tipo primer riesgo se encuentra", numReg, RVALIDACION.WARNING));
 				}
 				else
 				{
@@ -287,7 +288,7 @@ namespace NorroRo.Input.Validation
 					//Se asegura que es este cumpliendo con el formato 4 digitos
 					if (TIPO_PRIMER_RIESGO.Length != 4)
 					{
-						fields.Add(new FieldValidator("TIPO_PRIMER_RIESGO", "El formato del campo es incorrecto.", numReg, RVALIDACION.Warning));
+						fields.Add(new FieldValidator("TIPO_PRIMER_RIESGO", "El formato del campo es incorrecto.", numReg, RVALIDACION.WARNING));
 						return ValAse;
 					}
 					// A '0' in a position turns on the check that the coverage's limit does not
@@ -301,12 +302,12 @@ namespace NorroRo.Input.Validation
 							{
 								if (LimiteMaximo > ValInmueble)
 								{
-									fields.Add(new FieldValidator("INM_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", LimiteMaximo, ValInmueble), numReg, RVALIDACION.Error));
+									fields.Add(new FieldValidator("INM_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", LimiteMaximo, ValInmueble), numReg, RVALIDACION.ERROR));
 								}
 							}
 							else
 							{
-								fields.Add(new FieldValidator("INM_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.Warning));
+								fields.Add(new FieldValidator("INM_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.WARNING));
 							}
 						}
 					}
@@ -318,12 +319,12 @@ namespace NorroRo.Input.Validation
 							{
 								if (LimiteMaximo > ValContenido)
 								{
-									fields.Add(new FieldValidator("CONT_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", LimiteMaximo, ValContenido), numReg, RVALIDACION.Error));
+									fields.Add(new FieldValidator("CONT_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", LimiteMaximo, ValContenido), numReg, RVALIDACION.ERROR));
 								}
 							}
 							else
 							{
-								fields.Add(new FieldValidator("CONT_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.Warning));
+								fields.Add(new FieldValidator("CONT_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.WARNING));
 							}
 						}
 					}
@@ -335,12 +336,12 @@ namespace NorroRo.Input.Validation
 							{
 								if (LimiteMaximo > ValConvenio)
 								{
-									fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", LimiteMaximo, ValConvenio), numReg, RVALIDACION.Error));
+									fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", LimiteMaximo, ValConvenio), numReg, RVALIDACION.ERROR));
 								}
 							}
 							else
 							{
-								fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.Warning));
+								fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.WARNING));
 							}
 
 						}
@@ -354,12 +355,12 @@ namespace NorroRo.Input.Validation
 							{
 								if (LimiteMaximo > ValConsecuenciales)
 								{
-									fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", LimiteMaximo, ValConsecuenciales), numReg, RVALIDACION.Error));
+									fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", string.Format("El limite máximo ({0}) no pueder ser mayor al asegurable ({1}).", LimiteMaximo, ValConsecuenciales), numReg, RVALIDACION.ERROR));
 								}
 							}
 							else
 							{
-								fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.Warning));
+								fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", "El formato del campo es incorrecto.", numReg, RVALIDACION.WARNING));
 							}
 						}
 					}
@@ -373,12 +374,12 @@ namespace NorroRo.Input.Validation
 		{
 			if (string.IsNullOrEmpty(data["CLAVE_PAIS"].ToString()))
 			{
-				fields.Add(new FieldValidator("CLAVE_PAIS", string.Format(CultureHelper.GetValue("CAMPO_OBLIGATORIO"), "CLAVE_PAIS"), numReg, RVALIDACION.Warning));
+				fields.Add(new FieldValidator("CLAVE_PAIS", string.Format(CultureHelper.GetValue("CAMPO_OBLIGATORIO"), "CLAVE_PAIS"), numReg, RVALIDACION.WARNING));
 			}
 
-			// The foundation elevation is checked only for branches H and M and only when present,
+			// The foundation elevation is checked only for branches HIDRO and AMBOS and only when present,
 			// within the range -10 to 10.
-			if (_typeAccess.Ramo == RAMO.H || _typeAccess.Ramo == RAMO.M)
+			if (_typeAccess.Ramo == RAMO.HIDRO || _typeAccess.Ramo == RAMO.AMBOS)
 			{
 				if (!string.IsNullOrEmpty(data["SOBREELEVACION_DESPLANTE"].ToString()))
 				{
@@ -386,12 +387,12 @@ namespace NorroRo.Input.Validation
 					{
 						if (Numero < -10 || Numero > 10)
 						{
-							fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "El campo no puede ser menor a -10 o mayor a 10.", numReg, RVALIDACION.Warning));
+							fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "El campo no puede ser menor a -10 o mayor a 10.", numReg, RVALIDACION.WARNING));
 						}
 					}
 					else
 					{
-						fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "El valor es incorrecto.", numReg, RVALIDACION.Warning));
+						fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "El valor es incorrecto.", numReg, RVALIDACION.WARNING));
 					}
 				}
 			}
@@ -402,7 +403,7 @@ namespace NorroRo.Input.Validation
 			{
 				if (string.IsNullOrEmpty(data["CODIGO_LOCALIZACION"].ToString()))
 				{
-					fields.Add(new FieldValidator("CODIGO_LOCALIZACION", "El campo se encuentra vacío. Imposible de asingar coordendas.", numReg, RVALIDACION.Warning));
+					fields.Add(new FieldValidator("CODIGO_LOCALIZACION", "El campo se encuentra vacío. Imposible de asingar coordendas.", numReg, RVALIDACION.WARNING));
 				}
 
 			}
@@ -429,9 +430,9 @@ namespace NorroRo.Input.Validation
 				}
 			}
 			//Ocupantes solo viene en doméstica
-			if (_typeAccess.Ramo == RAMO.D || _typeAccess.Ramo == RAMO.M)
+			if (_typeAccess.Ramo == RAMO.SISMO || _typeAccess.Ramo == RAMO.AMBOS)
 			{
-				// Occupants are checked only for branches D and M and only when the column exists;
+				// Occupants are checked only for branches SISMO and AMBOS and only when the column exists;
 				// a DBNull or empty value is accepted.
 				if (CamposEspeciales.Contains("OCUPANTES"))
 				{
@@ -439,7 +440,7 @@ namespace NorroRo.Input.Validation
 					{
 						if (!int.TryParse(data["OCUPANTES"].ToString(), out _))
 						{
-							fields.Add(new FieldValidator("OCUPANTES", "El formato del campo es incorrecto.", numReg, RVALIDACION.Warning));
+							fields.Add(new FieldValidator("OCUPANTES", "El formato del campo es incorrecto.", numReg, RVALIDACION.WARNING));
 						}
 					}
 				}
@@ -455,13 +456,13 @@ namespace NorroRo.Input.Validation
 					{
 						if (reserva < 0 || reserva > 1)
 						{
-							fields.Add(new FieldValidator("RESERVA", "El valor del campo es 0 o 1.", numReg, RVALIDACION.Error));
+							fields.Add(new FieldValidator("RESERVA", "El valor del campo es 0 o 1.", numReg, RVALIDACION.ERROR));
 							return;
 						}
 					}
 					else
 					{
-						fields.Add(new FieldValidator("RESERVA", "El formato del campo es incorrecto.", numReg, RVALIDACION.Warning));
+						fields.Add(new FieldValidator("RESERVA", "El formato del campo es incorrecto.", numReg, RVALIDACION.WARNING));
 					}
 				}
 			}
@@ -475,15 +476,15 @@ namespace NorroRo.Input.Validation
 		{
 			if (string.IsNullOrEmpty(data["USO_INMUEBLE"].ToString()))
 			{
-				fields.Add(new FieldValidator("USO_INMUEBLE", string.Format(CultureHelper.GetValue("CAMPO_OBLIGATORIO"), "USO_INMUEBLE"), numReg, RVALIDACION.Warning));
+				fields.Add(new FieldValidator("USO_INMUEBLE", string.Format(CultureHelper.GetValue("CAMPO_OBLIGATORIO"), "USO_INMUEBLE"), numReg, RVALIDACION.WARNING));
 			}
 			if (string.IsNullOrEmpty(data["CLASE_SISMO"].ToString()))
 			{
-				fields.Add(new FieldValidator("CLASE_SISMO", string.Format(CultureHelper.GetValue("CAMPO_OBLIGATORIO"), "CLASE_SISMO"), numReg, RVALIDACION.Warning));
+				fields.Add(new FieldValidator("CLASE_SISMO", string.Format(CultureHelper.GetValue("CAMPO_OBLIGATORIO"), "CLASE_SISMO"), numReg, RVALIDACION.WARNING));
 			}
 			if (string.IsNullOrEmpty(data["NUM_PISOS"].ToString()))
 			{
-				fields.Add(new FieldValidator("NUM_PISOS", string.Format(CultureHelper.GetValue("CAMPO_OBLIGATORIO"), "NUM_PISOS"), numReg, RVALIDACION.Warning));
+				fields.Add(new FieldValidator("NUM_PISOS", string.Format(CultureHelper.GetValue("CAMPO_OBLIGATORIO"), "NUM_PISOS"), numReg, RVALIDACION.WARNING));
 			}
 		}
 
