@@ -76,7 +76,15 @@ namespace NorroRo.Common
 
     public enum TIPO_POLIZA
     {
+        /// <summary>
+        /// A collective policy whose lowest layer carries a retention (no deductible layer); the
+        /// import sets it from the layers (023 InsertFile), and the writers number its layers from 1.
+        /// </summary>
         SEMIAGRUPADA = 1,
+        /// <summary>
+        /// A collective policy whose lowest layer is the deductible (no retention on it); written
+        /// as "Capa 0" with its limit alone.
+        /// </summary>
         AGRUPADA = 2,
         INDEPENDIENTE = 3,
         /// <summary>

@@ -15,7 +15,7 @@ namespace NorroRo.Common
 
         void AgregaDatosUbicacion(List<AnalisisRegistroViewModel> resultados);
         void AgregaDatosGenerales(EvaluacionViewModel evaluacionView);
-        void AgregaDatosZonas(List<ZonaAgrupacion> zonas);
+        void AgregaDatosZonas(List<ViewsModels.ZonaAgrupacion> zonas);
         Stream Save();
     }
 }
