@@ -66,7 +66,7 @@ namespace NorroRo.Core.Access
             try
             {
                 string fileIndependiente_zip = Path.Combine(path_files_dir, "independiente.zip");
-                int total_incisos_ind = await CheckTotalIndpendientes(cartera, RAMO.Hidro);
+                int total_incisos_ind = await CheckTotalIndpendientes(cartera, RAMO.HIDRO);
                 // A category with no incisos in the database needs no file, so it counts as
                 // satisfied even when its zip is absent.
                 if (total_incisos_ind == 0)
@@ -75,7 +75,7 @@ namespace NorroRo.Core.Access
                 {
                     string fileIndependiente = Path.Combine(path_files_dir, "independiente.mdb");
                     UnzipAccess(fileIndependiente_zip, fileIndependiente);
-                    int total_incisos_access = GetIncisosOleDBAccess(fileIndependiente, TIPO_POLIZA.Independiente);
+                    int total_incisos_access = GetIncisosOleDBAccess(fileIndependiente, TIPO_POLIZA.INDEPENDIENTE);
                     // The prepared file is reused only when its row count equals the database
                     // count. Otherwise the extracted .mdb stays in the temporary folder and this
                     // category is unsatisfied.
@@ -89,14 +89,14 @@ namespace NorroRo.Core.Access
                     }
                 }
                 string fileColectiva_zip = Path.Combine(path_files_dir, "colectiva.zip");
-                int total_incisos_col = await CheckTotalColectivas(cartera, RAMO.Hidro);
+                int total_incisos_col = await CheckTotalColectivas(cartera, RAMO.HIDRO);
                 if (total_incisos_col == 0)
                     existColectiva = true;
                 if (File.Exists(fileColectiva_zip))
                 {
                     string fileColectiva = Path.Combine(path_files_dir, "colectiva.mdb");
                     UnzipAccess(fileColectiva_zip, fileColectiva);
-                    int total_incisos_access = GetIncisosOleDBAccess(fileColectiva, TIPO_POLIZA.Colectiva);
+                    int total_incisos_access = GetIncisosOleDBAccess(fileColectiva, TIPO_POLIZA.AGRUPADA);
                     if (total_incisos_col == total_incisos_access)
                     {
                         archivos.Path_Colectiva = Path.Combine(pathDir, "colectiva.mdb");
@@ -153,7 +153,7 @@ namespace NorroRo.Core.Access
             using (OleDbConnection conn = new OleDbConnection(strConnection))
             {
                 conn.Open();
-                string query = tipo == TIPO_POLIZA.Independiente ?
+                string query = tipo == TIPO_POLIZA.INDEPENDIENTE ?
                     "SELECT Count(*) as Total FROM rrc1" :
                     "SELECT Count(*) as Total FROM TB_DatosGeneralesCartera";
                 var command = new System.Data.OleDb.OleDbCommand(query, conn);
@@ -176,16 +176,16 @@ namespace NorroRo.Core.Access
             writerAccess = new WriterAccess(tipo, pathFile, logger);
             switch (tipo)
             {
-                case TIPO_CARTERA.Hidro:
+                case TIPO_CARTERA.ACTUALIZADA:
                     {
                         return new WriterActualizada(writerAccess, logger);
                     }
-                case TIPO_CARTERA.RegulatoriaHidro:
+                case TIPO_CARTERA.REGULATORIA:
                     {
                         // RegulatoriaHidro with Sismo uses the same WriterActualizada as Hidro
                         // portfolios. Every other ramo, including the default, gets
                         // WriterRegulatoriaHidro.
-                        if (ramo == RAMO.Sismo)
+                        if (ramo == RAMO.SISMO)
                             return new WriterActualizada(writerAccess, logger);
                         return new WriterRegulatoriaHidro(writerAccess, logger);
                     }
@@ -213,8 +213,8 @@ namespace NorroRo.Core.Access
             {
                 // totalI and totalC only decide whether each file is produced; batching uses the
                 // inciso counts below. Collective means every TipoPoliza other than Independiente.
-                int totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.Ramo == ramo && i.TipoPoliza == TIPO_POLIZA.Independiente);
-                int totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.Ramo == ramo && i.TipoPoliza != TIPO_POLIZA.Independiente);
+                int totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.Ramo == ramo && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE);
+                int totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.Ramo == ramo && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE);
                 IWriterData writer;
                 if (totalI > 0)
                 {
@@ -229,8 +229,8 @@ namespace NorroRo.Core.Access
                     writer.ConfiguraDataBase(false);
                     // AsNoTracking keeps the change tracker from holding every policy and inciso
                     // read during the export. Include loads each policy's incisos with it.
-                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.Ramo == ramo && i.TipoPoliza == TIPO_POLIZA.Independiente).Include(i => i.Incisos).AsNoTracking();
-                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.RAMO == ramo && i.Poliza.TipoPoliza == TIPO_POLIZA.Independiente).AsNoTracking().CountAsync();
+                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.Ramo == ramo && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Incisos).AsNoTracking();
+                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.RAMO == ramo && i.Poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
                     // Caps each insert transaction at 100000 incisos; with fewer incisos the whole
                     // file goes in one transaction. When the count is zero there are no incisos to
                     // enumerate, so no batch transaction opens.
@@ -261,8 +261,8 @@ namespace NorroRo.Core.Access
                                 // In Mixto policies each inciso goes under a suffixed policy
                                 // number: "_S" for Sismo and "_H" for any other ramo. Policy
                                 // "1234" thus appears as "1234_S" and "1234_H" in the file.
-                                if (poliza.Ramo == RAMO.Mixto)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), oleDbConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), oleDbConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, oleDbConnection);
                                 // Commits exactly when the batch's last inciso is written. The
@@ -275,7 +275,7 @@ namespace NorroRo.Core.Access
                         }
                         // This extra close step applies only to RegulatoriaHidro exports of the
                         // Hidro ramo. It runs on the still-open connection before CloseWriter.
-                        if (cartera.TipoCartera == TIPO_CARTERA.RegulatoriaHidro && ramo == RAMO.Hidro)
+                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.HIDRO)
                             writerAccess.CloseWriterRHMex(oleDbConnection);
                         writerAccess.CloseWriter(oleDbConnection);
                     }
@@ -288,8 +288,8 @@ namespace NorroRo.Core.Access
                         File.Delete(archivos.Path_Colectiva);
                     writer = GetWriterAccess(cartera.TipoCartera, archivos.Path_Colectiva, ramo);
                     writer.ConfiguraDataBase(true);
-                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.Ramo == ramo && i.TipoPoliza != TIPO_POLIZA.Independiente).Include(i => i.Capas).Include(i => i.Incisos).AsNoTracking();
-                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.RAMO == ramo && i.Poliza.TipoPoliza != TIPO_POLIZA.Independiente).AsNoTracking().CountAsync();
+                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.Ramo == ramo && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Capas).Include(i => i.Incisos).AsNoTracking();
+                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.RAMO == ramo && i.Poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
                     int steps = total_incisos < 100000 ? total_incisos : 100000;
                     int inicio = 1;
                     int fin = steps;
@@ -325,8 +325,8 @@ namespace NorroRo.Core.Access
                                 }
                                 if (inicio == 1)
                                     writerAccess.BeginTransaction(oleDbConnection);
-                                if (poliza.Ramo == RAMO.Mixto)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), oleDbConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), oleDbConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, oleDbConnection);
                                 if (inicio == fin)
@@ -334,7 +334,7 @@ namespace NorroRo.Core.Access
                                 inicio++;
                             }
                         }
-                        if (cartera.TipoCartera == TIPO_CARTERA.RegulatoriaHidro && ramo == RAMO.Hidro)
+                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.HIDRO)
                             writerAccess.CloseWriterRHMex(oleDbConnection);
                         writerAccess.CloseWriter(oleDbConnection);
                     }
@@ -360,8 +360,8 @@ namespace NorroRo.Core.Access
             ArchivosProceso archivos = new ArchivosProceso();
             try
             {
-                int totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza == TIPO_POLIZA.Independiente);
-                int totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza != TIPO_POLIZA.Independiente);
+                int totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE);
+                int totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE);
                 IWriterData writer;
                 if (totalI > 0)
                 {
@@ -371,8 +371,8 @@ namespace NorroRo.Core.Access
                         File.Delete(archivos.Path_Independiente);
                     writer = GetWriterAccess(cartera.TipoCartera, archivos.Path_Independiente);
                     writer.ConfiguraDataBase(false);
-                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza == TIPO_POLIZA.Independiente).Include(i => i.Incisos).AsNoTracking();
-                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.Poliza.TipoPoliza == TIPO_POLIZA.Independiente).AsNoTracking().CountAsync();
+                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Incisos).AsNoTracking();
+                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.Poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
                     int steps = total_incisos < 1000000 ? total_incisos : 1000000;
                     int inicio = 1;
                     int fin = steps;
@@ -393,8 +393,8 @@ namespace NorroRo.Core.Access
                                 }
                                 if (inicio == 1)
                                     writerAccess.BeginTransaction(oleDbConnection);
-                                if (poliza.Ramo == RAMO.Mixto)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), oleDbConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), oleDbConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, oleDbConnection);
                                 if (inicio == fin)
@@ -413,8 +413,8 @@ namespace NorroRo.Core.Access
                         File.Delete(archivos.Path_Colectiva);
                     writer = GetWriterAccess(cartera.TipoCartera, archivos.Path_Colectiva);
                     writer.ConfiguraDataBase(true);
-                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza != TIPO_POLIZA.Independiente).Include(i => i.Capas).Include(i => i.Incisos).AsNoTracking();
-                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.Poliza.TipoPoliza != TIPO_POLIZA.Independiente).AsNoTracking().CountAsync();
+                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Capas).Include(i => i.Incisos).AsNoTracking();
+                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.Poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
                     int steps = total_incisos < 1000000 ? total_incisos : 1000000;
                     int inicio = 1;
                     int fin = steps;
@@ -447,8 +447,8 @@ namespace NorroRo.Core.Access
                                 }
                                 if (inicio == 1)
                                     writerAccess.BeginTransaction(oleDbConnection);
-                                if (poliza.Ramo == RAMO.Mixto)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), oleDbConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), oleDbConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, oleDbConnection);
                                 if (inicio == fin)
@@ -492,8 +492,8 @@ namespace NorroRo.Core.Access
                 if (File.Exists(Path.Combine(pathDir, "colectiva.mdb")))
                     File.Delete(Path.Combine(pathDir, "colectiva.mdb"));
                 TB_Cartera cartera = await _applicationDbContext.TB_Cartera.FirstOrDefaultAsync(i => i.CarteraId == carteraId);
-                int totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza == TIPO_POLIZA.Independiente && (i.Ramo == RAMO.Mixto || i.Ramo == ramo));
-                int totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza != TIPO_POLIZA.Independiente && (i.Ramo == RAMO.Mixto || i.Ramo == ramo));
+                int totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE && (i.Ramo == RAMO.AMBOS || i.Ramo == ramo));
+                int totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE && (i.Ramo == RAMO.AMBOS || i.Ramo == ramo));
                 IWriterData writer;
                 if (totalI > 0)
                 {
@@ -503,8 +503,8 @@ namespace NorroRo.Core.Access
                         File.Delete(archivos.Path_Independiente);
                     writer = GetWriterAccess(cartera.TipoCartera, archivos.Path_Independiente, ramo);
                     writer.ConfiguraDataBase(false);
-                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza == TIPO_POLIZA.Independiente).Include(i => i.Incisos).AsNoTracking();
-                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.Poliza.TipoPoliza == TIPO_POLIZA.Independiente).AsNoTracking().CountAsync();
+                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Incisos).AsNoTracking();
+                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.Poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
                     int steps = total_incisos < 1000000 ? total_incisos : 1000000;
                     int inicio = 1;
                     int fin = steps;
@@ -538,7 +538,7 @@ namespace NorroRo.Core.Access
                                 inicio++;
                             }
                         }
-                        if (cartera.TipoCartera == TIPO_CARTERA.RegulatoriaHidro && ramo == RAMO.Hidro)
+                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.HIDRO)
                             writerAccess.CloseWriterRHMex(oleDbConnection);
                         writerAccess.CloseWriter(oleDbConnection);
                     }
@@ -551,8 +551,8 @@ namespace NorroRo.Core.Access
                         File.Delete(archivos.Path_Colectiva);
                     writer = GetWriterAccess(cartera.TipoCartera, archivos.Path_Colectiva, ramo);
                     writer.ConfiguraDataBase(true);
-                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza != TIPO_POLIZA.Independiente).Include(i => i.Capas).Include(i => i.Incisos).AsNoTracking();
-                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.Poliza.TipoPoliza != TIPO_POLIZA.Independiente).AsNoTracking().CountAsync();
+                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Capas).Include(i => i.Incisos).AsNoTracking();
+                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.Poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
                     int steps = total_incisos < 1000000 ? total_incisos : 1000000;
                     int inicio = 1;
                     int fin = steps;
@@ -594,7 +594,7 @@ namespace NorroRo.Core.Access
                                 inicio++;
                             }
                         }
-                        if (cartera.TipoCartera == TIPO_CARTERA.RegulatoriaHidro && ramo == RAMO.Hidro)
+                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.HIDRO)
                             writerAccess.CloseWriterRHMex(oleDbConnection);
                         writerAccess.CloseWriter(oleDbConnection);
                     }
@@ -627,8 +627,8 @@ namespace NorroRo.Core.Access
             ArchivosProceso archivos = new ArchivosProceso();
             try
             {
-                int totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.TipoPoliza == TIPO_POLIZA.Independiente && polizasId.Contains(i.PolizaId));
-                int totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.TipoPoliza != TIPO_POLIZA.Independiente && polizasId.Contains(i.PolizaId));
+                int totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE && polizasId.Contains(i.PolizaId));
+                int totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE && polizasId.Contains(i.PolizaId));
                 IWriterData writer;
                 if (totalI > 0)
                 {
@@ -638,8 +638,8 @@ namespace NorroRo.Core.Access
                         File.Delete(archivos.Path_Independiente);
                     writer = GetWriterAccess(tipoCartera, archivos.Path_Independiente, ramo);
                     writer.ConfiguraDataBase(false);
-                    var polizas = _applicationDbContext.TB_Poliza.Where(i => polizasId.Contains(i.PolizaId) && i.TipoPoliza == TIPO_POLIZA.Independiente).Include(i => i.Incisos).AsNoTracking();
-                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => polizasId.Contains(i.PolizaId) && i.Poliza.TipoPoliza == TIPO_POLIZA.Independiente).AsNoTracking().CountAsync();
+                    var polizas = _applicationDbContext.TB_Poliza.Where(i => polizasId.Contains(i.PolizaId) && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Incisos).AsNoTracking();
+                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => polizasId.Contains(i.PolizaId) && i.Poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
                     int steps = total_incisos < 1000000 ? total_incisos : 1000000;
                     int inicio = 1;
                     int fin = steps;
@@ -660,8 +660,8 @@ namespace NorroRo.Core.Access
                                 }
                                 if (inicio == 1)
                                     writerAccess.BeginTransaction(oleDbConnection);
-                                if (poliza.Ramo == RAMO.Mixto)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), oleDbConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), oleDbConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, oleDbConnection);
                                 if (inicio == fin)
@@ -680,8 +680,8 @@ namespace NorroRo.Core.Access
                         File.Delete(archivos.Path_Colectiva);
                     writer = GetWriterAccess(tipoCartera, archivos.Path_Colectiva, ramo);
                     writer.ConfiguraDataBase(true);
-                    var polizas = _applicationDbContext.TB_Poliza.Where(i => polizasId.Contains(i.PolizaId) && i.TipoPoliza != TIPO_POLIZA.Independiente).Include(i => i.Capas).Include(i => i.Incisos).AsNoTracking();
-                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => polizasId.Contains(i.PolizaId) && i.Poliza.TipoPoliza != TIPO_POLIZA.Independiente).AsNoTracking().CountAsync();
+                    var polizas = _applicationDbContext.TB_Poliza.Where(i => polizasId.Contains(i.PolizaId) && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Capas).Include(i => i.Incisos).AsNoTracking();
+                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => polizasId.Contains(i.PolizaId) && i.Poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
                     int steps = total_incisos < 100000 ? total_incisos : 100000;
                     int inicio = 1;
                     int fin = steps;
@@ -714,8 +714,8 @@ namespace NorroRo.Core.Access
                                 }
                                 if (inicio == 1)
                                     writerAccess.BeginTransaction(oleDbConnection);
-                                if (poliza.Ramo == RAMO.Mixto)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), oleDbConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), oleDbConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, oleDbConnection);
                                 if (inicio == fin)

@@ -50,13 +50,13 @@ namespace NorroRo.Core.Access
         /// For AUTO, ramo is ignored. For other portfolio types, every ramo except MEX uses the
         /// same templates as AUTO.
         /// </summary>
-        private bool CreateConnectionAccess(bool colectiva, NorroRo.Common.RAMO ramo = NorroRo.Common.RAMO.VIDA)
+        private bool CreateConnectionAccess(bool colectiva, NorroRo.Common.RAMO ramo = NorroRo.Common.RAMO.NA)
         {
             try
             {
                 string currentDirectory = AppDomain.CurrentDomain.BaseDirectory;
                 string fileName = "";
-                if (tipo == NorroRo.Common.TIPO_CARTERA.AUTO)
+                if (tipo == NorroRo.Common.TIPO_CARTERA.ACTUALIZADA)
                 {
                     if (colectiva)
                         fileName = "Colectiva_A.mdb";
@@ -66,7 +66,7 @@ namespace NorroRo.Core.Access
                 else
                 {
                     // MEx
-                    if (ramo == NorroRo.Common.RAMO.MEX)
+                    if (ramo == NorroRo.Common.RAMO.HIDRO)
                     {
                         if (colectiva)
                             fileName = "Colectiva_RH-Mex_R.mdb";

@@ -47,14 +47,14 @@ namespace NorroRo.Core.Access
             // A MIXTO policy is written twice, as NumPoliza + "_S" and NumPoliza + "_H". These
             // keys match the two TB_DatosGenerales rows that WriteTB_DatosGenerales writes for the
             // same policy. Each layer therefore gets one row per key.
-            if (poliza.Ramo == RAMO.MIXTO)
+            if (poliza.Ramo == RAMO.AMBOS)
             {
                 for (int i = 0; i < capas.Count; i++)
                 {
                     // For FACULTATIVO the lowest layer is written as "Capa 0" with only
                     // LimiteMaximo, and no Retencion or Coaseguro. Every later layer keeps its
                     // zero-based index.
-                    if (poliza.TipoPoliza == TIPO_POLIZA.FACULTATIVO && i == 0)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                     {
                         info = new List<string>();
                         colu = new List<string>();
@@ -91,7 +91,7 @@ namespace NorroRo.Core.Access
                     // AUTOMATICO numbers its layers from 1, giving "Capa 1", "Capa 2", and so on.
                     // Other types use the zero-based index, so a FACULTATIVO policy with three
                     // layers gets Capa 0, Capa 1 and Capa 2.
-                    addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.AUTOMATICO ? i + 1 : i));
+                    addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i));
                     // Retencion, LimiteMaximo, and Coaseguro (for FACULTATIVO) are read with
                     // !.Value. A null value on any layer that reaches this point throws
                     // InvalidOperationException partway through. Rows already written for earlier
@@ -99,7 +99,7 @@ namespace NorroRo.Core.Access
                     addInfoToList("Retencion", capas.ElementAt(i).Retencion!.Value);
                     addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo!.Value);
 
-                    if (poliza.TipoPoliza == TIPO_POLIZA.FACULTATIVO)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                         addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro!.Value);
 
                     StringBuilder queryIncplu = new StringBuilder();
@@ -111,10 +111,10 @@ namespace NorroRo.Core.Access
                     info = new List<string>();
                     colu = new List<string>();
                     addInfoToList("NumeroPoliza", poliza.NumPoliza + "_H");
-                    addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.AUTOMATICO ? i + 1 : i));
+                    addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i));
                     addInfoToList("Retencion", capas.ElementAt(i).Retencion!.Value);
                     addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo!.Value);
-                    if (poliza.TipoPoliza == TIPO_POLIZA.FACULTATIVO)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                         addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro!.Value);
 
                     queryIncplu = new StringBuilder();
@@ -129,7 +129,7 @@ namespace NorroRo.Core.Access
             // numbering rules as the MIXTO branch.
             for (int i = 0; i < capas.Count; i++)
             {
-                if (poliza.TipoPoliza == TIPO_POLIZA.FACULTATIVO && i == 0)
+                if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                 {
                     info = new List<string>();
                     colu = new List<string>();
@@ -149,10 +149,10 @@ namespace NorroRo.Core.Access
                 info = new List<string>();
                 colu = new List<string>();
                 addInfoToList("NumeroPoliza", poliza.NumPoliza);
-                addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.AUTOMATICO ? i + 1 : i));
+                addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i));
                 addInfoToList("Retencion", capas.ElementAt(i).Retencion!.Value);
                 addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo!.Value);
-                if (poliza.TipoPoliza == TIPO_POLIZA.FACULTATIVO)
+                if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                     addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro!.Value);
 
                 StringBuilder queryIncplu = new StringBuilder();
@@ -170,7 +170,7 @@ namespace NorroRo.Core.Access
             colu = new List<string>();
             // A MIXTO policy becomes two general-data rows. The _S row is tagged TERREMOTO and the
             // _H row is tagged HIDROMETEOROLOGICO, and the rest of the policy data is identical.
-            if (poliza.Ramo == RAMO.MIXTO)
+            if (poliza.Ramo == RAMO.AMBOS)
             {
                 addInfoToList("NumeroPoliza", poliza.NumPoliza + "_S");
                 // TipoPoliza is stored as its integer value. It is passed with forceString false
@@ -181,7 +181,7 @@ namespace NorroRo.Core.Access
                 // put in double quotes.
                 addInfoToList("FechaInicio", poliza.FechaInicio.ToString("#yyyy-MM-dd#"), false);
                 addInfoToList("FechaFin", poliza.FechaFin.ToString("#yyyy-MM-dd#"), false);
-                addInfoToList("Ramo", RAMO.TERREMOTO);
+                addInfoToList("Ramo", RAMO.SISMO);
 
                 // prepara query
                 StringBuilder queryDG = new StringBuilder();
@@ -197,7 +197,7 @@ namespace NorroRo.Core.Access
                 addInfoToList("TipoPoliza", (int)poliza.TipoPoliza, false);
                 addInfoToList("FechaInicio", poliza.FechaInicio.ToString("#yyyy-MM-dd#"), false);
                 addInfoToList("FechaFin", poliza.FechaFin.ToString("#yyyy-MM-dd#"), false);
-                addInfoToList("Ramo", RAMO.HIDROMETEOROLOGICO);
+                addInfoToList("Ramo", RAMO.HIDRO);
 
                 // prepara query
                 queryDG = new StringBuilder();
@@ -283,7 +283,7 @@ namespace NorroRo.Core.Access
             addInfoToList("NUM_POLIZA", numPoliza);
             addInfoToList("RAMO", inciso.RAMO);
             // Only COLECTIVO rows carry their own start and end dates, retention and limits.
-            if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVO)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 addInfoToList("FECHA_INICIO", poliza.FechaInicio.ToString("#yyyy-MM-dd#"), false);
                 addInfoToList("FECHA_FIN", poliza.FechaFin.ToString("#yyyy-MM-dd#"), false);
@@ -294,7 +294,7 @@ namespace NorroRo.Core.Access
             addInfoToList("CONSEC_VALOR_ASEGURABLE", inciso.CONSEC_VALOR_ASEGURABLE);
             addInfoToList("CONVENIO_VALOR_ASEGURABLE", inciso.CONVENIO_VALOR_ASEGURABLE);
 
-            if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVO)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 // For COLECTIVO these values are read with !.Value, so a null throws
                 // InvalidOperationException. COMB_LIMITE_MAXIMO is the only optional one among
@@ -314,7 +314,7 @@ namespace NorroRo.Core.Access
             // Deductible and coinsurance are written for COLECTIVO and AUTOMATICO, and never for
             // FACULTATIVO. The COMB_ values are optional. The INM, CONT, CONSEC and CONVENIO
             // values must be present.
-            if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVO || poliza.TipoPoliza == TIPO_POLIZA.AUTOMATICO)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {
                 if (inciso.COMB_DEDUCIBLE.HasValue)
                     addInfoToList("COMB_DEDUCIBLE", inciso.COMB_DEDUCIBLE!.Value);
@@ -347,7 +347,7 @@ namespace NorroRo.Core.Access
             if (inciso.LATITUD.HasValue)
                 addInfoToList("LATITUD", inciso.LATITUD!.Value);
 
-            if (inciso.RAMO == RAMO.HIDROMETEOROLOGICO)
+            if (inciso.RAMO == RAMO.HIDRO)
             {
                 if (inciso.PRIMERA_LINEA_MAR.HasValue)
                     addInfoToList("PRIMERA_LINEA_MAR", inciso.PRIMERA_LINEA_MAR!.Value);
@@ -367,7 +367,7 @@ namespace NorroRo.Core.Access
             if (inciso.USO_INMUEBLE.HasValue)
                 addInfoToList("USO_INMUEBLE", inciso.USO_INMUEBLE!.Value);
 
-            if (inciso.RAMO == RAMO.HIDROMETEOROLOGICO)
+            if (inciso.RAMO == RAMO.HIDRO)
             {
                 // In the weather-peril attributes, a value of 0 is treated like a missing value
                 // and the column is left out.
@@ -429,7 +429,7 @@ namespace NorroRo.Core.Access
 
             }
 
-            if (inciso.RAMO == RAMO.TERREMOTO)
+            if (inciso.RAMO == RAMO.SISMO)
             {
                 if (inciso.ANIO_CONSTRUCCION.HasValue)
                     addInfoToList("AÑO_CONSTRUCCION", inciso.ANIO_CONSTRUCCION.Value);

@@ -34,7 +34,7 @@ public class WriterRegulatoriaHidro : IWriterData
     /// <summary>
     /// Creates the Access database for this branch; colectiva is passed through unchanged.
     /// </summary>
-    public void ConfiguraDataBase(bool colectiva)  => writerAccess.CreateDataBase(colectiva, RAMO.REGULATORIA_HIDRO);
+    public void ConfiguraDataBase(bool colectiva)  => writerAccess.CreateDataBase(colectiva, RAMO.HIDRO);
 
     /// <summary>
     /// Writes one TB_Capas row per layer, numbered by its position after sorting.
@@ -60,7 +60,7 @@ public class WriterRegulatoriaHidro : IWriterData
         {
             // For coinsurance the first layer after sorting is written with only its limit, with
             // no Retencion or Coaseguro columns.
-            if (poliza.TipoPoliza == TIPO_POLIZA.COASEGURO && i == 0)
+            if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
             {
                 info = new();
                 colu = new();
@@ -81,13 +81,13 @@ public class WriterRegulatoriaHidro : IWriterData
             addInfoToList("NumeroPoliza", poliza.NumPoliza);
             // Excess-of-loss policies number layers from 1, all others from 0; for example the
             // third excess layer becomes "Capa 3".
-            addInfoToList("NumeroCapa", $"Capa {(poliza.TipoPoliza == TIPO_POLIZA.EXCEDENTE ? i + 1 : i)}");
+            addInfoToList("NumeroCapa", $"Capa {(poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i)}");
             // Retencion must have a value for every row reaching this point, or .Value throws.
             addInfoToList("Retencion", capas.ElementAt(i).Retencion.Value, forceString: true);
             addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value, forceString: true);
             // Coaseguro is read only for coinsurance policies and must then be set on every layer
             // after the first.
-            if (poliza.TipoPoliza == TIPO_POLIZA.COASEGURO)
+            if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                 addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value, forceString: true);
             StringBuilder insertQuery2 = new StringBuilder();
             insertQuery2.AppendFormat("insert into {0} ({1}) values ({2});", tabla,

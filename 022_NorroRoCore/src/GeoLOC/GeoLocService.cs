@@ -114,7 +114,7 @@ namespace NorroRo.Core.GeoLOC
                 // unknown error state.
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.UNKNOWN_ERROR
+                    dataBaseState = DataBaseState.ERROR
                 };
             }
 

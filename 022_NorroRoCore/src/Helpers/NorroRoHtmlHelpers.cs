@@ -106,9 +106,9 @@ namespace NorroRo.Core.Helpers
             {
                 case TIPO_POLIZA.AGRUPADA:
                     return CultureHelper.GetValue("Agrupada");
-                case TIPO_POLIZA.SEMI_AGRUPADA:
+                case TIPO_POLIZA.SEMIAGRUPADA:
                     return CultureHelper.GetValue("Semi_Agrupada");
-                case TIPO_POLIZA.INDIVIDUAL:
+                case TIPO_POLIZA.INDEPENDIENTE:
                     return CultureHelper.GetValue("Individual");
                 default:
                     return "";
@@ -122,11 +122,11 @@ namespace NorroRo.Core.Helpers
         {
             switch (tipo)
             {
-                case RAMO.Sismico:
+                case RAMO.SISMO:
                     return CultureHelper.GetValue("Sismo");
-                case RAMO.Hidrometeorologico:
+                case RAMO.HIDRO:
                     return CultureHelper.GetValue("Hidro");
-                case RAMO.Ambos:
+                case RAMO.AMBOS:
                     return CultureHelper.GetValue("Ambos");
                 default:
                     return "";

@@ -151,14 +151,14 @@ namespace NorroRo.Core.OpenXML
             capas = capas.OrderBy(i => i.LimiteMaximo).ToList();
             // A mixed policy writes every layer twice, first with the "_S" suffix and then with
             // "_H". These suffixes match the ones WriteTB_DatosGenerales uses for the same policy.
-            if (poliza.Ramo == RAMO.MIXTO)
+            if (poliza.Ramo == RAMO.AMBOS)
             {
                 for (int i = 0; i < capas.Count; i++)
                 {
                     // For ROL policies the first layer (index 0) carries only its limit, and all
                     // other columns are left blank. Later ROL layers keep the index as their
                     // number, so the output reads "Capa 0", "Capa 1", and so on.
-                    if (poliza.TipoPoliza == TIPO_POLIZA.ROL && i == 0)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                     {
                         info = new List<string>();
                         colu = new List<string>();
@@ -202,7 +202,7 @@ namespace NorroRo.Core.OpenXML
                         addInfoToList("NumeroPoliza", poliza.NumPoliza + "_S");
                         // PAD policies number their layers from 1, while every other type numbers
                         // them from 0. For example, the lowest PAD layer is written as "Capa 1".
-                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.PAD ? i + 1 : i));
+                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i));
                         // Calling .Value on these nullable fields throws when they are empty.
                         // Retencion and LimiteMaximo must be set on every layer outside the ROL
                         // first-layer case.
@@ -210,7 +210,7 @@ namespace NorroRo.Core.OpenXML
                         addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
                         // Coaseguro is read only for ROL policies, so other types may leave it
                         // null.
-                        if (poliza.TipoPoliza == TIPO_POLIZA.ROL)
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                             addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         else
                             addInfoToList("Coaseguro", "");
@@ -226,10 +226,10 @@ namespace NorroRo.Core.OpenXML
                         info = new List<string>();
                         colu = new List<string>();
                         addInfoToList("NumeroPoliza", poliza.NumPoliza + "_H");
-                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.PAD ? i + 1 : i));
+                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i));
                         addInfoToList("Retencion", capas.ElementAt(i).Retencion.Value);
                         addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
-                        if (poliza.TipoPoliza == TIPO_POLIZA.ROL)
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                             addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         else
                             addInfoToList("Coaseguro", "");
@@ -249,7 +249,7 @@ namespace NorroRo.Core.OpenXML
             {
                 for (int i = 0; i < capas.Count; i++)
                 {
-                    if (poliza.TipoPoliza == TIPO_POLIZA.ROL && i == 0)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                     {
                         info = new List<string>();
                         colu = new List<string>();
@@ -273,10 +273,10 @@ namespace NorroRo.Core.OpenXML
                         info = new List<string>();
                         colu = new List<string>();
                         addInfoToList("NumeroPoliza", poliza.NumPoliza);
-                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.PAD ? i + 1 : i));
+                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i));
                         addInfoToList("Retencion", capas.ElementAt(i).Retencion.Value);
                         addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
-                        if (poliza.TipoPoliza == TIPO_POLIZA.ROL)
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                             addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         else
                             addInfoToList("Coaseguro", "");
@@ -303,7 +303,7 @@ namespace NorroRo.Core.OpenXML
         {
             info = new List<string>();
             colu = new List<string>();
-            if (poliza.Ramo == RAMO.MIXTO)
+            if (poliza.Ramo == RAMO.AMBOS)
             {
 
                 addInfoToList("NumeroPoliza", poliza.NumPoliza + "_S");
@@ -312,7 +312,7 @@ namespace NorroRo.Core.OpenXML
                 // so the exact text depends on the culture the process runs under.
                 addInfoToList("FechaInicio", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                 addInfoToList("FechaFin", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
-                addInfoToList("Ramo", RAMO.ESPECIALES);
+                addInfoToList("Ramo", RAMO.SISMO);
                 if (writeHeader_TBDatosGenerales) { writeHeader_TBDatosGenerales = false; WriteRow(writer_TBDatosGenerales, rowNum_Generales, colu); rowNum_Generales++; }
                 WriteRow(writer_TBDatosGenerales, rowNum_Generales, info);
                 rowNum_Generales++;
@@ -324,7 +324,7 @@ namespace NorroRo.Core.OpenXML
                 addInfoToList("TipoPoliza", (int)poliza.TipoPoliza);
                 addInfoToList("FechaInicio", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                 addInfoToList("FechaFin", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
-                addInfoToList("Ramo", RAMO.PATRIMONIAL);
+                addInfoToList("Ramo", RAMO.HIDRO);
                 if (writeHeader_TBDatosGenerales) { writeHeader_TBDatosGenerales = false; WriteRow(writer_TBDatosGenerales, rowNum_Generales, colu); rowNum_Generales++; }
                 WriteRow(writer_TBDatosGenerales, rowNum_Generales, info);
                 rowNum_Generales++;
@@ -392,7 +392,7 @@ namespace NorroRo.Core.OpenXML
             addInfoToList("IDENTIFICADOR", inciso.IDENTIFICADOR);
             // Start and end dates are filled in only for TEMPORAL policies. Other types get empty
             // cells so the column positions do not change.
-            if (poliza.TipoPoliza == TIPO_POLIZA.TEMPORAL)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 addInfoToList("FECHA_INICIO", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                 addInfoToList("FECHA_FIN", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
@@ -538,7 +538,7 @@ namespace NorroRo.Core.OpenXML
             // For items in PATRIMONIAL or MIXTO these three columns always appear. For other
             // branches they appear only when the ASEGURADORA region is configured, and then they
             // are empty.
-            if (inciso.RAMO == RAMO.PATRIMONIAL || inciso.RAMO == RAMO.MIXTO)
+            if (inciso.RAMO == RAMO.HIDRO || inciso.RAMO == RAMO.AMBOS)
             {
                 if (inciso.PRIMERA_LINEA_MAR.HasValue)
                     addInfoToList("PRIMERA_LINEA_MAR", inciso.PRIMERA_LINEA_MAR.Value);
@@ -583,7 +583,7 @@ namespace NorroRo.Core.OpenXML
 
 
             //Datos para Inciso Patrimonial Industrial
-            if (inciso.RAMO == RAMO.PATRIMONIAL || inciso.RAMO == RAMO.MIXTO || ConfigManager.GetConfig().REGION.Contains((int)TipoUsoRegion.ASEGURADORA))
+            if (inciso.RAMO == RAMO.HIDRO || inciso.RAMO == RAMO.AMBOS || ConfigManager.GetConfig().REGION.Contains((int)TipoUsoRegion.ASEGURADORA))
             {
                 addInfoToList("PISO", inciso.PISO.HasValue ? inciso.PISO.Value : "");
                 addInfoToList("TIPO_CUBIERTA", inciso.TIPO_CUBIERTA.HasValue ? inciso.TIPO_CUBIERTA.Value : "");
@@ -604,7 +604,7 @@ namespace NorroRo.Core.OpenXML
 
 
             //Datos para Inciso Hogar
-            if (inciso.RAMO == RAMO.ESPECIALES || inciso.RAMO == RAMO.MIXTO || ConfigManager.GetConfig().REGION.Contains((int)TipoUsoRegion.ASEGURADORA))
+            if (inciso.RAMO == RAMO.SISMO || inciso.RAMO == RAMO.AMBOS || ConfigManager.GetConfig().REGION.Contains((int)TipoUsoRegion.ASEGURADORA))
             {
                 addInfoToList("AÑO_CONSTRUCCION", inciso.ANIO_CONSTRUCCION.HasValue ? inciso.ANIO_CONSTRUCCION.Value : "");
                 addInfoToList("COLUMNAS_CORTAS", inciso.COLUMNAS_CORTAS.HasValue && inciso.COLUMNAS_CORTAS.Value != 3 ? inciso.COLUMNAS_CORTAS.Value : "");

@@ -139,7 +139,7 @@ namespace NorroRo.Core.OpenXML
             // limit order, not insertion order. A null LimiteMaximo sorts first and then throws at
             // .Value below.
             capas = capas.OrderBy(i => i.LimiteMaximo).ToList();
-            if (poliza.Ramo == RAMO.Terremoto_DOP)
+            if (poliza.Ramo == RAMO.AMBOS)
             {
                 // Each layer of an earthquake policy gives two rows, one for the "_S" contract and
                 // one for the "_H" contract. Both carry the same layer values, so the TB_CAPAS
@@ -148,7 +148,7 @@ namespace NorroRo.Core.OpenXML
                 {
                     // For an XL policy the lowest layer (cont 0) is written without retention and
                     // coinsurance. Only its limit is kept. Higher layers carry all three values.
-                    if (poliza.TipoPoliza == TIPO_POLIZA.XL && cont == 0)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && cont == 0)
                     {
                         info = new List<string>();
                         colu = new List<string>();
@@ -198,12 +198,12 @@ namespace NorroRo.Core.OpenXML
                         addInfoToList("ID_CONTRATO", poliza.NumPoliza + "_S");
                         // CatastrofePura numbers its layers from 1. Every other type numbers them
                         // from 0, which matches XL, where layer 0 is the base layer written above.
-                        addInfoToList("NUMEROCAPA", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.CatastrofePura ? cont + 1 : cont));
+                        addInfoToList("NUMEROCAPA", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? cont + 1 : cont));
                         // Retencion, LimiteMaximo and Coaseguro (for XL) must be set on every
                         // layer that reaches this branch. .Value on a null throws.
                         addInfoToList("RETENCION", capas.ElementAt(cont).Retencion.Value);
                         addInfoToList("LIMITEMAXIMO", capas.ElementAt(cont).LimiteMaximo.Value);
-                        if (poliza.TipoPoliza == TIPO_POLIZA.XL)
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                             addInfoToList("COASEGURO", capas.ElementAt(cont).Coaseguro.Value);
                         else
                             addInfoToList("COASEGURO", "");
@@ -222,10 +222,10 @@ namespace NorroRo.Core.OpenXML
                         colu = new List<string>();
                         // HINCAPIE
                         addInfoToList("ID_CONTRATO", poliza.NumPoliza + "_H");
-                        addInfoToList("NUMEROCAPA", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.CatastrofePura ? cont + 1 : cont));
+                        addInfoToList("NUMEROCAPA", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? cont + 1 : cont));
                         addInfoToList("RETENCION", capas.ElementAt(cont).Retencion.Value);
                         addInfoToList("LIMITEMAXIMO", capas.ElementAt(cont).LimiteMaximo.Value);
-                        if (poliza.TipoPoliza == TIPO_POLIZA.XL)
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                             addInfoToList("COASEGURO", capas.ElementAt(cont).Coaseguro.Value);
                         else
                             addInfoToList("COASEGURO", "");
@@ -246,7 +246,7 @@ namespace NorroRo.Core.OpenXML
             {
                 for (int cont = 0; cont < capas.Count; cont++)
                 {
-                    if (poliza.TipoPoliza == TIPO_POLIZA.XL && cont == 0)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && cont == 0)
                     {
                         info = new List<string>();
                         colu = new List<string>();
@@ -271,10 +271,10 @@ namespace NorroRo.Core.OpenXML
                         info = new List<string>();
                         colu = new List<string>();
                         addInfoToList("ID_CONTRATO", poliza.NumPoliza);
-                        addInfoToList("NUMEROCAPA", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.CatastrofePura ? cont + 1 : cont));
+                        addInfoToList("NUMEROCAPA", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? cont + 1 : cont));
                         addInfoToList("RETENCION", capas.ElementAt(cont).Retencion.Value);
                         addInfoToList("LIMITEMAXIMO", capas.ElementAt(cont).LimiteMaximo.Value);
-                        if (poliza.TipoPoliza == TIPO_POLIZA.XL)
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                             addInfoToList("COASEGURO", capas.ElementAt(cont).Coaseguro.Value);
                         else
                             addInfoToList("COASEGURO", "");
@@ -301,7 +301,7 @@ namespace NorroRo.Core.OpenXML
             // An earthquake policy becomes two contracts with the same dates and type: "_S" under
             // TerremotoSismo and "_H" under TerremotoHidro. Their ID_CONTRATO values must match
             // the suffixes used in WriteTB_Capas.
-            if (poliza.Ramo == RAMO.Terremoto_DOP)
+            if (poliza.Ramo == RAMO.AMBOS)
             {
                 addInfoToList("ID_CONTRATO", poliza.NumPoliza + "_S");
                 addInfoToList("TIPO", (int)poliza.TipoPoliza);
@@ -309,7 +309,7 @@ namespace NorroRo.Core.OpenXML
                 // on the culture's date format.
                 addInfoToList("FECHAINICIO", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                 addInfoToList("FECHAFIN", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
-                addInfoToList("RAMO", RAMO.TerremotoSismo);
+                addInfoToList("RAMO", RAMO.SISMO);
                 if (writeHeader_TBDatosGenerales)
                 {
                     writeHeader_TBDatosGenerales = false;
@@ -328,7 +328,7 @@ namespace NorroRo.Core.OpenXML
                 addInfoToList("TIPO", (int)poliza.TipoPoliza);
                 addInfoToList("FECHAINICIO", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                 addInfoToList("FECHAFIN", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
-                addInfoToList("RAMO", RAMO.TerremotoHidro);
+                addInfoToList("RAMO", RAMO.HIDRO);
                 if (writeHeader_TBDatosGenerales)
                 {
                     writeHeader_TBDatosGenerales = false;

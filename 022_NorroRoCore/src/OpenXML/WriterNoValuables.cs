@@ -185,7 +185,7 @@ namespace NorroRo.Core.OpenXML
             addInfoToList("DESCRIPCION", inciso.USO_INMUEBLE);
             // Only fleet policies get start and end dates; every other policy type gets empty
             // values, which are written as a space.
-            if (poliza.TipoPoliza == TIPO_POLIZA.Flotilla)
+            if (poliza.TipoPoliza == TIPO_POLIZA.RNV)
             {
                 addInfoToList("FECHA_INICIO", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                 addInfoToList("FECHA_FIN", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));

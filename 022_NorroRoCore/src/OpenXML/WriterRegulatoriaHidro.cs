@@ -152,7 +152,7 @@ namespace NorroRo.Core.OpenXML
                 // Retencion and Coaseguro blank and is numbered "Capa 0". Later Facultativo layers
                 // carry both values and keep the zero-based number, so three layers come out as
                 // Capa 0, Capa 1, Capa 2.
-                if (poliza.TipoPoliza == Common.TIPO_POLIZA.Facultativo && i == 0)
+                if (poliza.TipoPoliza == Common.TIPO_POLIZA.AGRUPADA && i == 0)
                 {
                     info = new List<string>();
                     colu = new List<string>();
@@ -188,11 +188,11 @@ namespace NorroRo.Core.OpenXML
                     // Directo policies number layers from 1 and every other type numbers them from
                     // 0. With two layers, Directo writes "Capa 1" and "Capa 2", while others write
                     // "Capa 0" and "Capa 1".
-                    addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.Directo ? i + 1 : i).ToString());
+                    addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i).ToString());
                     addInfoToList("Retencion", capas.ElementAt(i).Retencion!.Value);
                     addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo!.Value);
 
-                    if (poliza.TipoPoliza == Common.TIPO_POLIZA.Facultativo)
+                    if (poliza.TipoPoliza == Common.TIPO_POLIZA.AGRUPADA)
                         addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro!.Value);
                     else
                         addInfoToList("Coaseguro", "");
@@ -257,7 +257,7 @@ namespace NorroRo.Core.OpenXML
             // The retention and limit columns are added only for Flotilla policies, so the column
             // count on this sheet depends on TipoPoliza. The header reflects the policy type of
             // the first item written.
-            if (poliza.TipoPoliza == TIPO_POLIZA.Flotilla)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 if (inciso.PORCENTAJE_RETENCION.HasValue)
                     addInfoToList("PORCENTAJE_RETENCION", inciso.PORCENTAJE_RETENCION.GetValueOrDefault());
@@ -355,7 +355,7 @@ namespace NorroRo.Core.OpenXML
             // For branches other than Hidrometereologico the four coastal and building-elevation
             // columns are still written, but blank. This keeps the column count the same
             // regardless of branch.
-            if (inciso.RAMO == Common.RAMO.Hidrometereologico)
+            if (inciso.RAMO == Common.RAMO.HIDRO)
             {
                 if (inciso.PRIMERA_LINEA_MAR.HasValue)
                     addInfoToList("PRIMERA_LINEA_MAR", inciso.PRIMERA_LINEA_MAR.Value);

@@ -162,14 +162,14 @@ namespace NorroRo.Core.OpenXML
                 // OrderBy puts null limits first, so a null LimiteMaximo is hit at index 0 by the
                 // .Value below.
                 capas = capas.OrderBy(i => i.LimiteMaximo).ToList();
-                if (poliza.Ramo == RAMO.INM_CONT_CONSEC)
+                if (poliza.Ramo == RAMO.AMBOS)
                 {
                     for (int j = 0; j < capas.Count; j++)
                     {
                         // In an EXCESO policy the lowest layer is written as "Capa 0" with blank
                         // Retencion and Coaseguro. Only its limit is reported, and its own
                         // Retencion and Coaseguro are never read.
-                        if (poliza.TipoPoliza == TIPO_POLIZA.EXCESO && j == 0)
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && j == 0)
                         {
                             info = new List<string>();
                             colu = new List<string>();
@@ -222,12 +222,12 @@ namespace NorroRo.Core.OpenXML
                             // PRIMER_RIESGO numbers layers from 1, other types from 0. Three
                             // layers give "Capa 1..3" under PRIMER_RIESGO and "Capa 0..2" under
                             // EXCESO.
-                            addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.PRIMER_RIESGO ? j + 1 : j));
+                            addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? j + 1 : j));
                             addInfoToList("Retencion", capas.ElementAt(j).Retencion.Value);
                             addInfoToList("LimiteMaximo", capas.ElementAt(j).LimiteMaximo.Value);
                             // Coinsurance is reported only for EXCESO layers; other types leave
                             // the column blank.
-                            if (poliza.TipoPoliza == TIPO_POLIZA.EXCESO)
+                            if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                                 addInfoToList("Coaseguro", capas.ElementAt(j).Coaseguro.Value);
                             else
                                 addInfoToList("Coaseguro", "");
@@ -247,10 +247,10 @@ namespace NorroRo.Core.OpenXML
                             info = new List<string>();
                             colu = new List<string>();
                             addInfoToList("NumeroPoliza", poliza.NumPoliza + "_H");
-                            addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.PRIMER_RIESGO ? j + 1 : j));
+                            addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? j + 1 : j));
                             addInfoToList("Retencion", capas.ElementAt(j).Retencion.Value);
                             addInfoToList("LimiteMaximo", capas.ElementAt(j).LimiteMaximo.Value);
-                            if (poliza.TipoPoliza == TIPO_POLIZA.EXCESO)
+                            if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                                 addInfoToList("Coaseguro", capas.ElementAt(j).Coaseguro.Value);
                             else
                                 addInfoToList("Coaseguro", "");
@@ -274,7 +274,7 @@ namespace NorroRo.Core.OpenXML
                 {
                     for (int j = 0; j < capas.Count; j++)
                     {
-                        if (poliza.TipoPoliza == TIPO_POLIZA.EXCESO && j == 0)
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && j == 0)
                         {
                             info = new List<string>();
                             colu = new List<string>();
@@ -301,10 +301,10 @@ namespace NorroRo.Core.OpenXML
                             info = new List<string>();
                             colu = new List<string>();
                             addInfoToList("NumeroPoliza", poliza.NumPoliza);
-                            addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.PRIMER_RIESGO ? j + 1 : j));
+                            addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? j + 1 : j));
                             addInfoToList("Retencion", capas.ElementAt(j).Retencion.Value);
                             addInfoToList("LimiteMaximo", capas.ElementAt(j).LimiteMaximo.Value);
-                            if (poliza.TipoPoliza == TIPO_POLIZA.EXCESO)
+                            if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                                 addInfoToList("Coaseguro", capas.ElementAt(j).Coaseguro.Value);
                             else
                                 addInfoToList("Coaseguro", "");
@@ -338,7 +338,7 @@ namespace NorroRo.Core.OpenXML
             
                 info = new List<string>();
                 colu = new List<string>();
-                if (poliza.Ramo == RAMO.INM_CONT_CONSEC)
+                if (poliza.Ramo == RAMO.AMBOS)
                 {
                     addInfoToList("NumeroPoliza", poliza.NumPoliza + "_S");
                     addInfoToList("TipoPoliza", (int)poliza.TipoPoliza);
@@ -348,7 +348,7 @@ namespace NorroRo.Core.OpenXML
                     addInfoToList("FechaFin", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
                     // The enum is formatted by name through string.Format, while TipoPoliza is
                     // cast to int and written as its number.
-                    addInfoToList("Ramo", RAMO.INMUEBLE);
+                    addInfoToList("Ramo", RAMO.SISMO);
                     if (writeHeader_TBDatosGenerales)
                     {
 
@@ -368,7 +368,7 @@ namespace NorroRo.Core.OpenXML
                     addInfoToList("TipoPoliza", (int)poliza.TipoPoliza);
                     addInfoToList("FechaInicio", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                     addInfoToList("FechaFin", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
-                    addInfoToList("Ramo", RAMO.CONTENIDOS);
+                    addInfoToList("Ramo", RAMO.HIDRO);
                     if (writeHeader_TBDatosGenerales)
                     {
 

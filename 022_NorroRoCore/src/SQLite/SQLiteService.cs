@@ -41,7 +41,7 @@ namespace NorroRo.Core.SQLite
         /// the Sismo writer, and any other value, including Desconocido, gets the Hidro one. Any
         /// other portfolio type returns null.
         /// </summary>
-        private IWriterData GetWriterSQLite(TIPO_CARTERA tipo, string pathFile, RAMO ramo = RAMO.Desconocido)
+        private IWriterData GetWriterSQLite(TIPO_CARTERA tipo, string pathFile, RAMO ramo = RAMO.NA)
         {
             // Replaces the shared field on every call, so the independent and collective files
             // each get their own writer and connection string.
@@ -51,10 +51,10 @@ namespace NorroRo.Core.SQLite
                 case TIPO_CARTERA.ACTUALIZADA:
                     return new WriterActualizada(logger, writerSQLite);
                 case TIPO_CARTERA.REGULATORIA:
-                    return ramo == RAMO.Sismo ? new WriterRegulatoriaSismo(logger, writerSQLite) : new WriterRegulatoriaHidro(logger, writerSQLite);
-                case TIPO_CARTERA.CUMULO:
+                    return ramo == RAMO.SISMO ? new WriterRegulatoriaSismo(logger, writerSQLite) : new WriterRegulatoriaHidro(logger, writerSQLite);
+                case TIPO_CARTERA.CUMULOS:
                     return new WriterCumulo(logger, writerSQLite);
-                case TIPO_CARTERA.NOVALUABLE:
+                case TIPO_CARTERA.RNV:
                     return new WriterNoValuable(logger, writerSQLite);
             }
             return null;
@@ -65,7 +65,7 @@ namespace NorroRo.Core.SQLite
         /// policies are included. It returns an empty ArchivosProceso when there is nothing to
         /// write, and null when any step throws.
         /// </summary>
-        public async Task<ArchivosProceso> WriteCartera(TB_Cartera cartera, string pathDir, RAMO ramo = RAMO.Desconocido, bool adicional = false)
+        public async Task<ArchivosProceso> WriteCartera(TB_Cartera cartera, string pathDir, RAMO ramo = RAMO.NA, bool adicional = false)
         {
             int NumRegistro = 1;
             var archivos = new ArchivosProceso();
@@ -73,8 +73,8 @@ namespace NorroRo.Core.SQLite
             {
                 // These counts only decide which files are created. Batch sizes come from the
                 // separate location counts below.
-                var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (i.Ramo == ramo || i.Ramo == RAMO.Multiramo) && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE);
-                var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (i.Ramo == ramo || i.Ramo == RAMO.Multiramo) && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE);
+                var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (i.Ramo == ramo || i.Ramo == RAMO.AMBOS) && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE);
+                var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (i.Ramo == ramo || i.Ramo == RAMO.AMBOS) && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE);
                 // With no matching policies no file is created or deleted, and both paths stay
                 // unset.
                 if (totalI == 0 && totalC == 0)
@@ -101,7 +101,7 @@ namespace NorroRo.Core.SQLite
                     writer.ConfiguraDataBase(false);
                     // This is a deferred query. It runs when the foreach enumerates it, and each
                     // location collection is loaded through Include.
-                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && (i.Ramo == ramo || i.Ramo == RAMO.Multiramo) && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Incisos).AsNoTracking();
+                    var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && (i.Ramo == ramo || i.Ramo == RAMO.AMBOS) && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Incisos).AsNoTracking();
                     // This counts only locations whose own line matches ramo. It sets the size of
                     // the last batch.
                     var total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.RAMO == ramo && i.Poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
@@ -142,13 +142,13 @@ namespace NorroRo.Core.SQLite
                                     transaction_started = true;
                                 }
                                 //Handle Multiramo 
-                                if (poliza.Ramo == RAMO.Multiramo && inciso.RAMO != ramo) continue;
+                                if (poliza.Ramo == RAMO.AMBOS && inciso.RAMO != ramo) continue;
 
                                 // Locations of a Multiramo policy get "_S" for Sismo or "_H"
                                 // otherwise appended to the policy number. This keeps the two
                                 // lines of the same policy apart in the output.
-                                if (poliza.Ramo == RAMO.Multiramo)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), sqliteConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), sqliteConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, sqliteConnection);
 
@@ -161,7 +161,7 @@ namespace NorroRo.Core.SQLite
 
                         // The extra closing step only runs for regulatory Hidro exports, and it
                         // runs before the common CloseWriter.
-                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.Hidro)
+                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.HIDRO)
                             writerSQLite.CloseWriterRHMex(sqliteConnection);
 
                         writerSQLite.CloseWriter(sqliteConnection);
@@ -184,7 +184,7 @@ namespace NorroRo.Core.SQLite
                     // The same deferred query is enumerated three times below. Each pass re-reads
                     // the policies with their locations and layers from the main database.
                     var polizas = _applicationDbContext.TB_Poliza.AsNoTracking().Include(i => i.Incisos).Include(i => i.Capas)
-                        .Where(i => i.CarteraId == cartera.CarteraId && (i.Ramo == ramo || i.Ramo == RAMO.Multiramo) && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE);
+                        .Where(i => i.CarteraId == cartera.CarteraId && (i.Ramo == ramo || i.Ramo == RAMO.AMBOS) && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE);
                     var total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.RAMO == ramo && i.Poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
                     using (var sqliteConnection = new SqliteConnection(writerSQLite.Connection))
                     {
@@ -230,10 +230,10 @@ namespace NorroRo.Core.SQLite
                                     transaction_started = true;
                                 }
                                 //Handle Multiramo 
-                                if (poliza.Ramo == RAMO.Multiramo && inciso.RAMO != ramo) continue;
+                                if (poliza.Ramo == RAMO.AMBOS && inciso.RAMO != ramo) continue;
 
-                                if (poliza.Ramo == RAMO.Multiramo)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), sqliteConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), sqliteConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, sqliteConnection);
 
@@ -242,7 +242,7 @@ namespace NorroRo.Core.SQLite
                             }
                         }
 
-                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.Hidro)
+                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.HIDRO)
                             writerSQLite.CloseWriterRHMex(sqliteConnection);
 
                         writerSQLite.CloseWriter(sqliteConnection);
@@ -276,8 +276,8 @@ namespace NorroRo.Core.SQLite
                 IWriterData writer;
                 // Policy types outside these four are counted in neither total, and so they are
                 // written to neither file.
-                var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.TipoPoliza == TIPO_POLIZA.DESCONOCIDO));
-                var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (i.TipoPoliza == TIPO_POLIZA.COLECTIVO || i.TipoPoliza == TIPO_POLIZA.FLOTILLA));
+                var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.TipoPoliza == TIPO_POLIZA.RNV));
+                var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (i.TipoPoliza == TIPO_POLIZA.AGRUPADA || i.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA));
                 // If both totals are zero, the method returns an ArchivosProceso with no paths and
                 // creates no file.
                 if (totalI > 0)
@@ -292,8 +292,8 @@ namespace NorroRo.Core.SQLite
                     // Hidro writer here.
                     writer = GetWriterSQLite(cartera.TipoCartera, archivos.Path_Independiente);
                     writer.ConfiguraDataBase(false);
-                    var polizas = _applicationDbContext.TB_Poliza.AsNoTracking().Include(i => i.Incisos).Where(i => i.CarteraId == cartera.CarteraId && (i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.TipoPoliza == TIPO_POLIZA.DESCONOCIDO));
-                    var total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && (i.Poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.Poliza.TipoPoliza == TIPO_POLIZA.DESCONOCIDO)).AsNoTracking().CountAsync();
+                    var polizas = _applicationDbContext.TB_Poliza.AsNoTracking().Include(i => i.Incisos).Where(i => i.CarteraId == cartera.CarteraId && (i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.TipoPoliza == TIPO_POLIZA.RNV));
+                    var total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && (i.Poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.Poliza.TipoPoliza == TIPO_POLIZA.RNV)).AsNoTracking().CountAsync();
                     // This overload uses batches of up to 1,000,000 locations. For example, with
                     // 2,300,000 locations the batches are 1,000,000, 1,000,000 and 300,000.
                     int steps = total_incisos < 1_000_000 ? total_incisos : 1_000_000;
@@ -318,8 +318,8 @@ namespace NorroRo.Core.SQLite
 
                                 // The line of business is not filtered here. Both lines of a
                                 // Multiramo policy are written, told apart by the suffix.
-                                if (poliza.Ramo == RAMO.Multiramo)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), sqliteConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), sqliteConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, sqliteConnection);
 
@@ -343,8 +343,8 @@ namespace NorroRo.Core.SQLite
                     writer = GetWriterSQLite(cartera.TipoCartera, archivos.Path_Colectiva);
                     writer.ConfiguraDataBase(true);
                     var polizas = _applicationDbContext.TB_Poliza.AsNoTracking().Include(i => i.Incisos).Include(i => i.Capas)
-                        .Where(i => i.CarteraId == cartera.CarteraId && (i.TipoPoliza == TIPO_POLIZA.COLECTIVO || i.TipoPoliza == TIPO_POLIZA.FLOTILLA));
-                    var total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && (i.Poliza.TipoPoliza == TIPO_POLIZA.COLECTIVO || i.Poliza.TipoPoliza == TIPO_POLIZA.FLOTILLA)).AsNoTracking().CountAsync();
+                        .Where(i => i.CarteraId == cartera.CarteraId && (i.TipoPoliza == TIPO_POLIZA.AGRUPADA || i.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA));
+                    var total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && (i.Poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA || i.Poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)).AsNoTracking().CountAsync();
                     using (var sqliteConnection = new SqliteConnection(writerSQLite.Connection))
                     {
                         sqliteConnection.Open();
@@ -378,8 +378,8 @@ namespace NorroRo.Core.SQLite
                                 }
                                 if (inicio == 1) writerSQLite.BeginTransaction(sqliteConnection);
 
-                                if (poliza.Ramo == RAMO.Multiramo)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), sqliteConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), sqliteConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, sqliteConnection);
 
@@ -428,8 +428,8 @@ namespace NorroRo.Core.SQLite
                 var c = await _applicationDbContext.TB_Cartera.FirstOrDefaultAsync(i => i.CarteraId == carteraId);
                 var cartera = c;
                 // These counts include Multiramo policies and policies of the requested line.
-                var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE && (i.Ramo == RAMO.Multiramo || i.Ramo == ramo));
-                var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE && (i.Ramo == RAMO.Multiramo || i.Ramo == ramo));
+                var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE && (i.Ramo == RAMO.AMBOS || i.Ramo == ramo));
+                var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE && (i.Ramo == RAMO.AMBOS || i.Ramo == ramo));
 
                 IWriterData writer;
                 if (totalI > 0)
@@ -477,7 +477,7 @@ namespace NorroRo.Core.SQLite
                             }
                         }
 
-                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.Hidro)
+                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.HIDRO)
                             writerSQLite.CloseWriterRHMex(sqliteConnection);
 
                         writerSQLite.CloseWriter(sqliteConnection);
@@ -539,7 +539,7 @@ namespace NorroRo.Core.SQLite
                             }
                         }
 
-                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.Hidro)
+                        if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.HIDRO)
                             writerSQLite.CloseWriterRHMex(sqliteConnection);
 
                         writerSQLite.CloseWriter(sqliteConnection);
@@ -566,7 +566,7 @@ namespace NorroRo.Core.SQLite
         /// Exports an explicit list of policies by id. An id that matches no policy is ignored. An
         /// empty array produces no file and an ArchivosProceso with no paths.
         /// </summary>
-        public async Task<ArchivosProceso> WritePoliza(TIPO_CARTERA tipoCartera, int[] polizasId, string pathDir, RAMO ramo = RAMO.Desconocido)
+        public async Task<ArchivosProceso> WritePoliza(TIPO_CARTERA tipoCartera, int[] polizasId, string pathDir, RAMO ramo = RAMO.NA)
         {
             int NumRegistro = 1;
             var archivos = new ArchivosProceso();
@@ -576,8 +576,8 @@ namespace NorroRo.Core.SQLite
                 // INDEPENDIENTE and DESCONOCIDO policies go to the independent file. FLOTILLA and
                 // COLECTIVO policies go to the collective file. Other types are written to
                 // neither.
-                var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => (i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.TipoPoliza == TIPO_POLIZA.DESCONOCIDO) && polizasId.Contains(i.PolizaId));
-                var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => (i.TipoPoliza == TIPO_POLIZA.FLOTILLA || i.TipoPoliza == TIPO_POLIZA.COLECTIVO) && polizasId.Contains(i.PolizaId));
+                var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => (i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.TipoPoliza == TIPO_POLIZA.RNV) && polizasId.Contains(i.PolizaId));
+                var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => (i.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA || i.TipoPoliza == TIPO_POLIZA.AGRUPADA) && polizasId.Contains(i.PolizaId));
 
                 IWriterData writer;
                 if (totalI > 0)
@@ -594,8 +594,8 @@ namespace NorroRo.Core.SQLite
                     // by line in this method.
                     writer = GetWriterSQLite(tipoCartera, archivos.Path_Independiente, ramo);
                     writer.ConfiguraDataBase(false);
-                    var polizas = _applicationDbContext.TB_Poliza.Where(i => polizasId.Contains(i.PolizaId) && (i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.TipoPoliza == TIPO_POLIZA.DESCONOCIDO)).Include(i => i.Incisos).AsNoTracking();
-                    var total_incisos = await _applicationDbContext.TB_Inciso.Where(i => polizasId.Contains(i.PolizaId) && (i.Poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.Poliza.TipoPoliza == TIPO_POLIZA.DESCONOCIDO)).AsNoTracking().CountAsync();
+                    var polizas = _applicationDbContext.TB_Poliza.Where(i => polizasId.Contains(i.PolizaId) && (i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.TipoPoliza == TIPO_POLIZA.RNV)).Include(i => i.Incisos).AsNoTracking();
+                    var total_incisos = await _applicationDbContext.TB_Inciso.Where(i => polizasId.Contains(i.PolizaId) && (i.Poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.Poliza.TipoPoliza == TIPO_POLIZA.RNV)).AsNoTracking().CountAsync();
                     // The independent file uses batches of up to 1,000,000 locations.
                     int steps = total_incisos < 1_000_000 ? total_incisos : 1_000_000;
                     int inicio = 1, fin = steps, ac = 0;
@@ -615,8 +615,8 @@ namespace NorroRo.Core.SQLite
                                 }
                                 if (inicio == 1) writerSQLite.BeginTransaction(sqliteConnection);
 
-                                if (poliza.Ramo == RAMO.Multiramo)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), sqliteConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), sqliteConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, sqliteConnection);
 
@@ -639,8 +639,8 @@ namespace NorroRo.Core.SQLite
 
                     writer = GetWriterSQLite(tipoCartera, archivos.Path_Colectiva, ramo);
                     writer.ConfiguraDataBase(true);
-                    var polizas = _applicationDbContext.TB_Poliza.AsNoTracking().Include(i => i.Incisos).Include(i => i.Capas).Where(i => polizasId.Contains(i.PolizaId) && (i.TipoPoliza == TIPO_POLIZA.FLOTILLA || i.TipoPoliza == TIPO_POLIZA.COLECTIVO));
-                    var total_incisos = await _applicationDbContext.TB_Inciso.Where(i => polizasId.Contains(i.PolizaId) && (i.Poliza.TipoPoliza == TIPO_POLIZA.FLOTILLA || i.Poliza.TipoPoliza == TIPO_POLIZA.COLECTIVO)).AsNoTracking().CountAsync();
+                    var polizas = _applicationDbContext.TB_Poliza.AsNoTracking().Include(i => i.Incisos).Include(i => i.Capas).Where(i => polizasId.Contains(i.PolizaId) && (i.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA || i.TipoPoliza == TIPO_POLIZA.AGRUPADA));
+                    var total_incisos = await _applicationDbContext.TB_Inciso.Where(i => polizasId.Contains(i.PolizaId) && (i.Poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA || i.Poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)).AsNoTracking().CountAsync();
                     using (var sqliteConnection = new SqliteConnection(writerSQLite.Connection))
                     {
                         sqliteConnection.Open();
@@ -677,8 +677,8 @@ namespace NorroRo.Core.SQLite
                                 }
                                 if (inicio == 1) writerSQLite.BeginTransaction(sqliteConnection);
 
-                                if (poliza.Ramo == RAMO.Multiramo)
-                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.Sismo ? "_S" : "_H"), sqliteConnection);
+                                if (poliza.Ramo == RAMO.AMBOS)
+                                    writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), sqliteConnection);
                                 else
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, sqliteConnection);
 

@@ -58,14 +58,14 @@ public class WriterActualizada : IWriterData
         var tableName = "TB_Capas";
         // An AUTOS policy is split into two record sets. Rows tagged "_S" and rows tagged "_H" get
         // identical layer data, which matches the split in WriteTB_DatosGenerales.
-        if (poliza.Ramo == RAMO.AUTOS)
+        if (poliza.Ramo == RAMO.AMBOS)
         {
             for (int i = 0; i < capas.Count; i++)
             {
                 // For Flotillas the first, lowest layer is written as "Capa 0" with only its limit
                 // and no retention or coinsurance. With the limits 50, 100 and 200 the rows become
                 // Capa 0 (limit 50), Capa 1 and Capa 2.
-                if (poliza.TipoPoliza == TIPO_POLIZA.Flotillas && i == 0)
+                if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                 {
                     info = new List<string>();
                     colu = new List<string>();
@@ -96,12 +96,12 @@ public class WriterActualizada : IWriterData
                 addInfoToList("NumeroPoliza", poliza.NumPoliza + "_S");
                 // Automaticos numbers layers from 1, while every other type numbers them from 0.
                 // Three Automaticos layers become Capa 1, 2 and 3.
-                addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.Automaticos ? (i + 1) : i));
+                addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? (i + 1) : i));
                 addInfoToList(nameof(TB_Capa.Retencion),
                     capas.ElementAt(i).Retencion.Value);
                 addInfoToList(nameof(TB_Capa.LimiteMaximo),
                     capas.ElementAt(i).LimiteMaximo.Value);
-                if (poliza.TipoPoliza == TIPO_POLIZA.Flotillas)
+                if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                     addInfoToList(nameof(TB_Capa.Coaseguro),
                         capas.ElementAt(i).Coaseguro.Value);
                 // CP, X1, X2 and FAC are optional. When one is null its column is left out of the
@@ -127,12 +127,12 @@ public class WriterActualizada : IWriterData
                 info = new List<string>();
                 colu = new List<string>();
                 addInfoToList("NumeroPoliza", poliza.NumPoliza + "_H");
-                addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.Automaticos ? (i + 1) : i));
+                addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? (i + 1) : i));
                 addInfoToList(nameof(TB_Capa.Retencion),
                     capas.ElementAt(i).Retencion.Value);
                 addInfoToList(nameof(TB_Capa.LimiteMaximo),
                     capas.ElementAt(i).LimiteMaximo.Value);
-                if (poliza.TipoPoliza == TIPO_POLIZA.Flotillas)
+                if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                     addInfoToList(nameof(TB_Capa.Coaseguro),
                         capas.ElementAt(i).Coaseguro.Value);
                 if (capas.ElementAt(i).CP != null)
@@ -158,7 +158,7 @@ public class WriterActualizada : IWriterData
             // layer. They follow the same Flotillas and Automaticos numbering rules as above.
             for (int i = 0; i < capas.Count; i++)
             {
-                if (poliza.TipoPoliza == TIPO_POLIZA.Flotillas && i == 0)
+                if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                 {
                     info = new List<string>();
                     colu = new List<string>();
@@ -174,12 +174,12 @@ public class WriterActualizada : IWriterData
                 info = new List<string>();
                 colu = new List<string>();
                 addInfoToList("NumeroPoliza", poliza.NumPoliza);
-                addInfoToList("NumeroCapa",  "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.Automaticos ? (i + 1) : i));
+                addInfoToList("NumeroCapa",  "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? (i + 1) : i));
                 addInfoToList(nameof(TB_Capa.Retencion),
                     capas.ElementAt(i).Retencion.Value);
                 addInfoToList(nameof(TB_Capa.LimiteMaximo),
                     capas.ElementAt(i).LimiteMaximo.Value);
-                if (poliza.TipoPoliza == TIPO_POLIZA.Flotillas)
+                if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                     addInfoToList(nameof(TB_Capa.Coaseguro),
                         capas.ElementAt(i).Coaseguro.Value);
                 if (capas.ElementAt(i).CP != null)
@@ -210,7 +210,7 @@ public class WriterActualizada : IWriterData
         var tableName = "TB_DatosGenerales";
         info = new List<string>();
         colu = new List<string>();
-        if (poliza.Ramo == RAMO.AUTOS)
+        if (poliza.Ramo == RAMO.AMBOS)
         {
             addInfoToList("NumeroPoliza", poliza.NumPoliza + "_S");
             addInfoToList(nameof(TB_Poliza.TipoPoliza), (int)poliza.TipoPoliza);
@@ -218,7 +218,7 @@ public class WriterActualizada : IWriterData
             // 2000-01-31T00:00:00.
             addInfoToList(nameof(TB_Poliza.FechaInicio), poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
             addInfoToList(nameof(TB_Poliza.FechaFin), poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
-            addInfoToList(nameof(TB_Poliza.Ramo), RAMO.INMUEBLES);
+            addInfoToList(nameof(TB_Poliza.Ramo), RAMO.SISMO);
             StringBuilder sb = new StringBuilder();
             sb.AppendFormat("insert into {0} ({1}) values ({2});", tableName, string.Join(",", colu), string.Join(",", info));
             writerSQLite.WriteRow(sb.ToString(), dbConnection as SqliteConnection);
@@ -228,7 +228,7 @@ public class WriterActualizada : IWriterData
             addInfoToList(nameof(TB_Poliza.TipoPoliza), (int)poliza.TipoPoliza);
             addInfoToList(nameof(TB_Poliza.FechaInicio), poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
             addInfoToList(nameof(TB_Poliza.FechaFin), poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
-            addInfoToList(nameof(TB_Poliza.Ramo), RAMO.CONTENIDO);
+            addInfoToList(nameof(TB_Poliza.Ramo), RAMO.HIDRO);
             sb = new StringBuilder();
             sb.AppendFormat("insert into {0} ({1}) values ({2});", tableName, string.Join(",", colu), string.Join(",", info));
             writerSQLite.WriteRow(sb.ToString(), dbConnection as SqliteConnection);
@@ -338,7 +338,7 @@ public class WriterActualizada : IWriterData
         if (inciso.LATITUD != null) addInfoToList(nameof(TB_Inciso.LATITUD),inciso.LATITUD.Value);
        // The sea-front, lake-front and foundation-elevation fields are written only for the
        // CONTENIDO line.
-       if (inciso.RAMO == RAMO.CONTENIDO)
+       if (inciso.RAMO == RAMO.HIDRO)
         {
             if (inciso.PRIMERA_LINEA_MAR != null) addInfoToList(nameof(TB_Inciso.PRIMERA_LINEA_MAR), inciso.PRIMERA_LINEA_MAR.Value);
             if (inciso.PRIMERA_LINEA_LAGO != null) addInfoToList(nameof(TB_Inciso.PRIMERA_LINEA_LAGO), inciso.PRIMERA_LINEA_LAGO.Value);
@@ -348,7 +348,7 @@ public class WriterActualizada : IWriterData
         addInfoToList(nameof(TB_Inciso.TIPO_CONSTRUCCION), inciso.TIPO_CONSTRUCCION);
         if (inciso.USO_INMUEBLE != null) addInfoToList(nameof(TB_Inciso.USO_INMUEBLE), inciso.USO_INMUEBLE.Value);
         if (inciso.IRRE_PLANTA != null) addInfoToList(nameof(TB_Inciso.IRRE_PLANTA), inciso.IRRE_PLANTA.Value);
-        if (inciso.RAMO == RAMO.CONTENIDO)
+        if (inciso.RAMO == RAMO.HIDRO)
         {
             if (inciso.PISO != null) addInfoToList(nameof(TB_Inciso.PISO), inciso.PISO.Value);
             if (inciso.TIPO_CUBIERTA != null) addInfoToList(nameof(TB_Inciso.TIPO_CUBIERTA), inciso.TIPO_CUBIERTA.Value);
@@ -371,7 +371,7 @@ public class WriterActualizada : IWriterData
         }
         // The age, structural-irregularity, damage and retrofit fields are written only for the
         // INMUEBLES line.
-        if (inciso.RAMO == RAMO.INMUEBLES)
+        if (inciso.RAMO == RAMO.SISMO)
         {
             if (inciso.ANIO_CONSTRUCCION != null) addInfoToList("AÑO_CONSTRUCCION", inciso.ANIO_CONSTRUCCION.Value);
             if (inciso.COLUMNAS_CORTAS != null && inciso.COLUMNAS_CORTAS.Value != 3) addInfoToList(nameof(TB_Inciso.COLUMNAS_CORTAS), inciso.COLUMNAS_CORTAS.Value);

@@ -47,11 +47,11 @@ namespace NorroRo.Core.SQLite {
             var tableName = "TB_Capas";
             // A CATCHALL policy gets each layer twice, once for "_S" and once for "_H", with
             // matching numbers and values.
-            if (poliza.Ramo == RAMO.CATCHALL) {
+            if (poliza.Ramo == RAMO.AMBOS) {
                 for (int i = 0; i < capas.Count; i++) {
                     // On a FACULTATIVO policy the lowest layer is written as "Capa 0" with only
                     // its limit. Retencion and Coaseguro are left out of that row.
-                    if (poliza.TipoPoliza == TIPO_POLIZA.FACULTATIVO && i == 0) {
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0) {
                         info = new List<string>();
                         colu = new List<string>();
                         addInfoToList("ID_CONTRATO", poliza.NumPoliza + "_S");
@@ -81,14 +81,14 @@ namespace NorroRo.Core.SQLite {
                         // AUTOMATICO numbering starts at "Capa 1" because it has no layer 0.
                         // FACULTATIVO keeps the index, so its second-lowest layer is "Capa 1".
                         // Example: three AUTOMATICO layers become Capa 1, 2 and 3.
-                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.AUTOMATICO ? i + 1 : i).ToString());
+                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i).ToString());
                         // Retencion.Value throws when Retencion is null, so every layer in this
                         // branch needs a value.
                         addInfoToList("Retencion", capas.ElementAt(i).Retencion.Value);
                         addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
                         // Coaseguro is read only for FACULTATIVO, so other types may leave it
                         // null.
-                        if (poliza.TipoPoliza == TIPO_POLIZA.FACULTATIVO) addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
 
                         StringBuilder sql = new StringBuilder();
                         sql.AppendFormat("insert into {0} ({1}) values ({2});", tableName, string.Join(",", colu), string.Join(",", info));
@@ -97,10 +97,10 @@ namespace NorroRo.Core.SQLite {
                         info = new List<string>();
                         colu = new List<string>();
                         addInfoToList("ID_CONTRATO", poliza.NumPoliza + "_H");
-                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.AUTOMATICO ? i + 1 : i).ToString());
+                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i).ToString());
                         addInfoToList("Retencion", capas.ElementAt(i).Retencion.Value);
                         addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
-                        if (poliza.TipoPoliza == TIPO_POLIZA.FACULTATIVO) addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         sql = new StringBuilder();
                         sql.AppendFormat("insert into {0} ({1}) values ({2});", tableName, string.Join(",", colu), string.Join(",", info));
                         writerSQLite.WriteRow(sql.ToString(), dbConnection as SqliteConnection);
@@ -111,7 +111,7 @@ namespace NorroRo.Core.SQLite {
                 // Policies that are not CATCHALL use the same layer rules, but write one row under
                 // the plain NumPoliza.
                 for (int i = 0; i < capas.Count; i++) {
-                    if (poliza.TipoPoliza == TIPO_POLIZA.FACULTATIVO && i == 0) {
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0) {
                         info = new List<string>();
                         colu = new List<string>();
                         addInfoToList("ID_CONTRATO", poliza.NumPoliza);
@@ -125,10 +125,10 @@ namespace NorroRo.Core.SQLite {
                         info = new List<string>();
                         colu = new List<string>();
                         addInfoToList("ID_CONTRATO", poliza.NumPoliza);
-                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.AUTOMATICO ? i + 1 : i).ToString());
+                        addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i).ToString());
                         addInfoToList("Retencion", capas.ElementAt(i).Retencion.Value);
                         addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
-                        if (poliza.TipoPoliza == TIPO_POLIZA.FACULTATIVO) addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         var sql = new StringBuilder();
                         sql.AppendFormat("insert into {0} ({1}) values ({2});", tableName, string.Join(",", colu), string.Join(",", info));
                         writerSQLite.WriteRow(sql.ToString(), dbConnection as SqliteConnection);
@@ -147,14 +147,14 @@ namespace NorroRo.Core.SQLite {
             info = new List<string>();
             colu = new List<string>();
 
-            if (poliza.Ramo == RAMO.CATCHALL) {
+            if (poliza.Ramo == RAMO.AMBOS) {
                 addInfoToList("ID_CONTRATO", poliza.NumPoliza + "_S");
                 addInfoToList("Tipo", poliza.TipoPoliza.ToString());
                 // Dates are written as ISO-style text with no offset, for example
                 // 2020-01-31T00:00:00, so they sort as text.
                 addInfoToList("FechaInicio", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                 addInfoToList("FechaFin", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
-                addInfoToList("Ramo", RAMO.PROPERTY);
+                addInfoToList("Ramo", RAMO.SISMO);
                 var sql = new StringBuilder();
                 sql.AppendFormat("insert into {0} ({1}) values ({2});", tableName, string.Join(",", colu), string.Join(",", info));
                 writerSQLite.WriteRow(sql.ToString(), dbConnection as SqliteConnection);
@@ -166,7 +166,7 @@ namespace NorroRo.Core.SQLite {
                 addInfoToList("Tipo", poliza.TipoPoliza.ToString());
                 addInfoToList("FechaInicio", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                 addInfoToList("FechaFin", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
-                addInfoToList("Ramo", RAMO.HULL);
+                addInfoToList("Ramo", RAMO.HIDRO);
                 sql = new StringBuilder();
                 sql.AppendFormat("insert into {0} ({1}) values ({2});", tableName, string.Join(",", colu), string.Join(",", info));
                 writerSQLite.WriteRow(sql.ToString(), dbConnection as SqliteConnection);
@@ -205,7 +205,7 @@ namespace NorroRo.Core.SQLite {
             addInfoToList("CONSEC_VALOR_ASEGURABLE", inciso.CONSEC_VALOR_ASEGURABLE);
             addInfoToList("CONVENIO_VALOR_ASEGURABLE", inciso.CONVENIO_VALOR_ASEGURABLE);
 
-            if (poliza.TipoPoliza == TIPO_POLIZA.AUTOMATICO) {
+            if (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA) {
                 // COMB_DEDUCIBLE and COMB_COASEGURO are written only for AUTOMATICO, and .Value
                 // throws if either is null there.
                 addInfoToList("DEDUCIBLE", inciso.COMB_DEDUCIBLE.Value);

@@ -71,7 +71,7 @@ namespace NorroRo.Core.SQLite
 
             for (int i = 0; i < capas.Count; i++)
             {
-                if (poliza.TipoPoliza == TIPO_POLIZA.A_TODO_RIESGO && i == 0)
+                if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                 {
                     info = new List<string>();
                     colu = new List<string>();
@@ -89,10 +89,10 @@ namespace NorroRo.Core.SQLite
                     colu = new List<string>();
 
                     addInfoToList("NumeroPoliza", poliza.NumPoliza);
-                    addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.INSPECCION ? (i + 1).ToString() : i.ToString()));
+                    addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? (i + 1).ToString() : i.ToString()));
                     addInfoToList("Retencion", capas.ElementAt(i).Retencion.Value, true);
                     addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value, true);
-                    if (poliza.TipoPoliza == TIPO_POLIZA.A_TODO_RIESGO)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                         addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value, true);
 
                     StringBuilder sb = new StringBuilder();

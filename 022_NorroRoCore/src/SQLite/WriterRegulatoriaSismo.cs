@@ -52,7 +52,7 @@ namespace NorroRo.Core.SQLite
             {
                 // For RIESGO_CATASTROFICO policies the first layer after sorting is written as
                 // "Capa 0" with only its limit, without retention or coinsurance.
-                if (poliza.TipoPoliza == TIPO_POLIZA.RIESGO_CATASTROFICO && i == 0)
+                if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                 {
                     info = new List<string>();
                     colu = new List<string>();
@@ -84,7 +84,7 @@ namespace NorroRo.Core.SQLite
 
                     // CATASTROFICA policies number their layers from "Capa 1", and every other
                     // type numbers them from "Capa 0".
-                    addInfoToList("NumeroCapa", $"Capa {((poliza.TipoPoliza == TIPO_POLIZA.CATASTROFICA) ? i + 1 : i)}");
+                    addInfoToList("NumeroCapa", $"Capa {((poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA) ? i + 1 : i)}");
 
                     // Retencion.Value throws if the retention is null. The same applies to
                     // LimiteMaximo and Coaseguro.
@@ -93,7 +93,7 @@ namespace NorroRo.Core.SQLite
                     addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
 
                     // Only RIESGO_CATASTROFICO layers carry a Coaseguro column.
-                    if (poliza.TipoPoliza == TIPO_POLIZA.RIESGO_CATASTROFICO)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                         addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
 
                     StringBuilder query = new();

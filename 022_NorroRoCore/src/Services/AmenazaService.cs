@@ -83,7 +83,7 @@ namespace NorroRo.Core.Services
 
         public async Task<bool> DownloadAmenaza(ItemAmenaza itemAmenaza)
         {
-            if (itemAmenaza.Ramo == RAMO.Sismo)
+            if (itemAmenaza.Ramo == RAMO.SISMO)
             {
                 var exist_sismo = await Descarga_ZIP(itemAmenaza);
                 if (!exist_sismo) return false;

@@ -20,7 +20,7 @@ namespace NorroRo.Core.Services
                 CarteraService carteraService = new(_logger, _applicationDbContext);
                 var carteraResponse = await carteraService.GetCarteraAsync(carteraId);
                 // Any state other than Success is treated the same as a missing portfolio.
-                TB_Cartera? cartera = (carteraResponse.dataBaseState == DataBaseState.Success) ? carteraResponse.RawData as TB_Cartera : null;
+                TB_Cartera? cartera = (carteraResponse.dataBaseState == DataBaseState.OK) ? carteraResponse.RawData as TB_Cartera : null;
                 if (cartera is null)
                     return null;
 
@@ -105,7 +105,7 @@ namespace NorroRo.Core.Services
                     }).ToList();
                     // The results summary ranks zones by retained maximum loss. Every other
                     // calculation type ranks them by retained value.
-                    if (tipo == TIPO_CALCULO.RESUMEN_RESULTADOS)
+                    if (tipo == TIPO_CALCULO.AFECTACION)
                         return zonas.OrderByDescending(i => i.PMAX_R).ToList();
                     return zonas.OrderByDescending(i => i.Retenida).ToList();
 

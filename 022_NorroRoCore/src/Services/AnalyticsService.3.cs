@@ -72,7 +72,7 @@ namespace NorroRo.Core.Services
                           Q = i.PMAX_R,
                           R = i.Ramo
                       }
-                  }).AsNoTracking().OrderByDescending(i => (int)viewPort.TIPO_CALCULO == (int)TIPO_CALCULO.PML ? i.properties.Q : i.properties.G).ToListAsync();
+                  }).AsNoTracking().OrderByDescending(i => (int)viewPort.TIPO_CALCULO == (int)TIPO_CALCULO.AFECTACION ? i.properties.Q : i.properties.G).ToListAsync();
 
                 // The box is inclusive on all four edges. Latitude and longitude are compared
                 // separately, so the box is never wrapped across the antimeridian.
@@ -108,7 +108,7 @@ namespace NorroRo.Core.Services
                           Q = i.PMAX_R,
                           R = i.Ramo
                       }
-                  }).AsNoTracking().OrderByDescending(i => (int)viewPort.TIPO_CALCULO == (int)TIPO_CALCULO.PML ? i.properties.Q : i.properties.G).ToListAsync();
+                  }).AsNoTracking().OrderByDescending(i => (int)viewPort.TIPO_CALCULO == (int)TIPO_CALCULO.AFECTACION ? i.properties.Q : i.properties.G).ToListAsync();
             }
             else if (viewPort.Type == (int)TIPO_COBERTURA.GLOBAL) // Global
             {
@@ -147,7 +147,7 @@ namespace NorroRo.Core.Services
                           Q = i.PMAX_R,
                           R = i.Ramo
                       }
-                  }).AsNoTracking().OrderByDescending(i => (int)viewPort.TIPO_CALCULO == (int)TIPO_CALCULO.PML ? i.properties.Q : i.properties.G).ToListAsync();
+                  }).AsNoTracking().OrderByDescending(i => (int)viewPort.TIPO_CALCULO == (int)TIPO_CALCULO.AFECTACION ? i.properties.Q : i.properties.G).ToListAsync();
             }
             // Fallback for coverage types not handled above, using the same zero-bound rule as the
             // earlier branches.
@@ -184,7 +184,7 @@ namespace NorroRo.Core.Services
                         Q = i.PMAX_R,
                         R = i.Ramo
                     }
-                }).AsNoTracking().OrderByDescending(i => (int)viewPort.TIPO_CALCULO == (int)TIPO_CALCULO.PML ? i.properties.Q : i.properties.G).ToListAsync();
+                }).AsNoTracking().OrderByDescending(i => (int)viewPort.TIPO_CALCULO == (int)TIPO_CALCULO.AFECTACION ? i.properties.Q : i.properties.G).ToListAsync();
 
             // The bounded query, shared by GLOBAL and any other coverage type that reaches this
             // point.
@@ -221,7 +221,7 @@ namespace NorroRo.Core.Services
                     R = i.Ramo
 
                 }
-            }).AsNoTracking().OrderByDescending(i => (int)viewPort.TIPO_CALCULO == (int)TIPO_CALCULO.PML ? i.properties.Q : i.properties.G).ToListAsync();
+            }).AsNoTracking().OrderByDescending(i => (int)viewPort.TIPO_CALCULO == (int)TIPO_CALCULO.AFECTACION ? i.properties.Q : i.properties.G).ToListAsync();
         }
 
         /// <summary>
@@ -309,7 +309,7 @@ namespace NorroRo.Core.Services
             if (!string.IsNullOrEmpty(dataTable.search.value))
                 filteredMembers = memberCol.Where(m => m.B.Contains(dataTable.search.value));
             // The sort key matches the map ordering: PMAX_R for PML, Retenida otherwise.
-            if (dataTable.TIPO_CALCULO == TIPO_CALCULO.PML)
+            if (dataTable.TIPO_CALCULO == TIPO_CALCULO.AFECTACION)
                 filteredMembers = filteredMembers.OrderByDescending(i => i.Q);
             else
                 filteredMembers = filteredMembers.OrderByDescending(i => i.G);
@@ -333,7 +333,7 @@ namespace NorroRo.Core.Services
 
         private static string Corrige_Zona(string zona, RAMO ramo)
         {
-            if (ramo == RAMO.HURACAN)
+            if (ramo == RAMO.HIDRO)
             {
                 // For HURACAN the zona text must parse as an integer, or int.Parse throws; the
                 // result is the key of the first zh_cve entry whose value list contains that

@@ -29,7 +29,7 @@ namespace NorroRo.Core.Services
 
                 var cartera = await _applicationDbContext.TB_Cartera.FirstOrDefaultAsync(i => i.CarteraId == carteraId);
 
-                if (cartera == null) return new() { dataBaseState = DataBaseState.NotFound };
+                if (cartera == null) return new() { dataBaseState = DataBaseState.NOT_EXIST };
 
                 // CustomFields holds a JSON array of field names; null yields no filters, and a
                 // JSON "null" makes ToList throw, which lands in the catch.
@@ -127,13 +127,13 @@ namespace NorroRo.Core.Services
                 return new DataBaseResponse
                 {
                     RawData = filtros,
-                    dataBaseState = DataBaseState.Ok
+                    dataBaseState = DataBaseState.OK
                 };
             }
             catch (Exception ex)
             {
                 _logger.LogTrace("GetFiltros", ex, ex.Message);
-                return new DataBaseResponse { dataBaseState = DataBaseState.Error };
+                return new DataBaseResponse { dataBaseState = DataBaseState.ERROR };
             }
         }
 

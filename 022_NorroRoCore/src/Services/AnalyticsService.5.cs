@@ -117,7 +117,7 @@ namespace NorroRo.Core.Services
 
                 // Portfolio types other than PLUS and REGULATORIO keep the raw construction codes
                 // as labels.
-                if (cartera.TipoCartera == TIPO_CARTERA.PLUS)
+                if (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA)
                 {
                     var catalogoPlus = Catalogo as DetalleCatalogoPlus;
                     foreach (var item in items)
@@ -131,7 +131,7 @@ namespace NorroRo.Core.Services
                             item.Key_String = catalogoPlus.GetConstruccionSismo(item.Key_String, ConfigManager.GetConfig().REGION[0]);
                     }
                 }
-                else if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIO)
+                else if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA)
                 {
                     var catalogoRegulatorio = Catalogo as DetalleCatalogoRegulatorio;
                     foreach (var item in items)

@@ -35,18 +35,18 @@ namespace NorroRo.Core.Services {
                 var catalogo = CatalogosFactory.GetDetalleCatalogo(cartera.TipoCartera);
                 // Labels are filled only for PLUS and REGULATORIO portfolios; other types keep
                 // Key_String as the Item constructor left it.
-                if (cartera.TipoCartera == TIPO_CARTERA.PLUS) {
+                if (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA) {
                     var detalle = catalogo as NorroRo.Common.Plus.DetalleCatalogoPlus;
                     foreach (var item in response) {
                         // RAMO._2 uses the Hidro catalogue lookup; every other line of business
                         // uses the general property-use lookup.
-                        item.Key_String = ramo == RAMO._2 ? detalle!.GetUsoInmuebleHidro(item.Key_Short) : detalle!.GetUsoInmueble(item.Key_Short);
+                        item.Key_String = ramo == RAMO.HIDRO ? detalle!.GetUsoInmuebleHidro(item.Key_Short) : detalle!.GetUsoInmueble(item.Key_Short);
                     }
                 }
-                else if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIO) {
+                else if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA) {
                     var detalle = catalogo as NorroRo.Common.Regulatorio.DetalleCatalogoRegulatorio;
                     foreach (var item in response) {
-                        item.Key_String = ramo == RAMO._2 ? detalle!.GetUsoInmuebleHidro(item.Key_Short) : detalle!.GetUsoInmueble(item.Key_Short);
+                        item.Key_String = ramo == RAMO.HIDRO ? detalle!.GetUsoInmuebleHidro(item.Key_Short) : detalle!.GetUsoInmueble(item.Key_Short);
                     }
                 }
             }

@@ -76,7 +76,7 @@ namespace NorroRo.Core.Services
                 if (Afectados) agrupados = agrupados.Where(i => i.PMAX_R > 0 || i.PMAX_T > 0).AsQueryable();
 
 
-                if (tipo == TIPO_CALCULO.CATN)
+                if (tipo == TIPO_CALCULO.AFECTACION)
                 {
 
                     // For CATN, the zones are ordered by retained probable maximum loss, highest

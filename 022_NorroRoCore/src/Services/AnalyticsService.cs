@@ -103,7 +103,7 @@ namespace NorroRo.Core.Services
             }
             else
             {
-                return RAMO.NINGUNO;
+                return RAMO.NA;
             }
         }
 
@@ -175,7 +175,7 @@ namespace NorroRo.Core.Services
 
             // The catalogue type follows TipoCartera. Any type other than Plus gets the regulatory
             // catalogue here, but InfoSISMO only maps labels for Plus and Regulatorio.
-            ICatalogo catalogos = (cartera.TipoCartera == TIPO_CARTERA.PLUS) ? CatalogoPlusManager.GetCatalogos(Catalogos, cartera.Complemento) : CatalogoRegulatorioManager.GetCatalogos(Catalogos);
+            ICatalogo catalogos = (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA) ? CatalogoPlusManager.GetCatalogos(Catalogos, cartera.Complemento) : CatalogoRegulatorioManager.GetCatalogos(Catalogos);
 
             return InfoSISMO(items, cartera.TipoCartera, catalogos, option);
 
@@ -191,7 +191,7 @@ namespace NorroRo.Core.Services
             if (items.Count > 0)
             {
                 //1 (Plus)
-                if (tipoCartera == TIPO_CARTERA.PLUS)
+                if (tipoCartera == TIPO_CARTERA.ACTUALIZADA)
                 {
                     // The cast yields null if the catalogue is not a DetalleCatalogoPlus. Any item
                     // then throws on the first mapped option, so the catalogue type must match
@@ -228,7 +228,7 @@ namespace NorroRo.Core.Services
 
                 }
                 //2 (Regulatorio)
-                else if (tipoCartera == TIPO_CARTERA.REGULATORIO)
+                else if (tipoCartera == TIPO_CARTERA.REGULATORIA)
                 {
                    // Same rule as the Plus branch: a catalogue of another type gives null here.
                    DetalleCatalogoRegulatorio? regulatorio = catalogos as DetalleCatalogoRegulatorio;
@@ -300,7 +300,7 @@ namespace NorroRo.Core.Services
 
             Catalogos Catalogos_m2 = Helpers.OpenExcel<Catalogos>(cartera.Catalogos.Archivo);
 
-            ICatalogo catalogos = (cartera.TipoCartera == TIPO_CARTERA.PLUS) ? CatalogoPlusManager.GetCatalogos(Catalogos_m2) : CatalogoRegulatorioManager.GetCatalogos(Catalogos_m2);
+            ICatalogo catalogos = (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA) ? CatalogoPlusManager.GetCatalogos(Catalogos_m2) : CatalogoRegulatorioManager.GetCatalogos(Catalogos_m2);
 
             return InfoHIDRO(items, cartera.TipoCartera, catalogos, option);
 
@@ -314,7 +314,7 @@ namespace NorroRo.Core.Services
             if (items.Count > 0)
             {
                 //1 (Plus)
-                if (tipoCartera == TIPO_CARTERA.PLUS)
+                if (tipoCartera == TIPO_CARTERA.ACTUALIZADA)
                 {
                    DetalleCatalogoPlus? plus = catalogos as DetalleCatalogoPlus;
                     foreach (Item item in items)
@@ -354,7 +354,7 @@ namespace NorroRo.Core.Services
 
                 }
                 //2 (Regulatorio)
-                else if (tipoCartera == TIPO_CARTERA.REGULATORIO)
+                else if (tipoCartera == TIPO_CARTERA.REGULATORIA)
                 {
                     DetalleCatalogoRegulatorio? regulatorio = catalogos as DetalleCatalogoRegulatorio;
                     foreach (Item item in items)
@@ -435,7 +435,7 @@ namespace NorroRo.Core.Services
 
             Catalogos Catalogos_m2 = Helpers.OpenExcel<Catalogos>(cartera.Catalogos.Archivo);
 
-            ICatalogo catalogos = (cartera.TipoCartera == TIPO_CARTERA.PLUS) ? CatalogoPlusManager.GetCatalogos(Catalogos_m2) : CatalogoRegulatorioManager.GetCatalogos(Catalogos_m2);
+            ICatalogo catalogos = (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA) ? CatalogoPlusManager.GetCatalogos(Catalogos_m2) : CatalogoRegulatorioManager.GetCatalogos(Catalogos_m2);
 
             return Info(items, cartera.TipoCartera, catalogos, ramo);
         }
@@ -467,7 +467,7 @@ namespace NorroRo.Core.Services
 
             Catalogos Catalogos_m2 = Helpers.OpenExcel<Catalogos>(cartera.Catalogos.Archivo);
 
-            ICatalogo catalogos = (cartera.TipoCartera == TIPO_CARTERA.PLUS) ? CatalogoPlusManager.GetCatalogos(Catalogos_m2, cartera.Complemento) : CatalogoRegulatorioManager.GetCatalogos(Catalogos_m2);
+            ICatalogo catalogos = (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA) ? CatalogoPlusManager.GetCatalogos(Catalogos_m2, cartera.Complemento) : CatalogoRegulatorioManager.GetCatalogos(Catalogos_m2);
 
             return Info(items, cartera.TipoCartera, catalogos, ramo);
         }

@@ -274,7 +274,7 @@ namespace NorroRo.Core.Services
                             if (csv.HeaderRecord.Contains("DIRECCION"))
                                 response = await UpFileGeoDir(2, file_tmp, API_FILE_GEOLOC_TYPE.DIRECCION);
                             else if (csv.HeaderRecord.Contains("COORDENADAS"))
-                                response = await UpFileGeoDir(2, file_tmp, API_FILE_GEOLOC_TYPE.COORDENADA);
+                                response = await UpFileGeoDir(2, file_tmp, API_FILE_GEOLOC_TYPE.COORDENADAS);
                             // response is never null here because one of the two branches above
                             // always ran.
                             if (response.Success)
@@ -330,7 +330,7 @@ namespace NorroRo.Core.Services
                             // UnknownError with no message.
                             return new DataBaseResponse()
                             {
-                                dataBaseState = DataBaseState.UnknownError
+                                dataBaseState = DataBaseState.ERROR
                             };
                         }
                         else
@@ -345,7 +345,7 @@ namespace NorroRo.Core.Services
 
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.UnknownError
+                    dataBaseState = DataBaseState.ERROR
                 };
 
             }
@@ -356,7 +356,7 @@ namespace NorroRo.Core.Services
                 _logger.LogError(ex, "Error al escribir archivo temporal.");
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.UnknownError
+                    dataBaseState = DataBaseState.ERROR
                 };
 
             }

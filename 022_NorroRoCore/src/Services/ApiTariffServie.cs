@@ -47,13 +47,13 @@ namespace NorroRo.Core.Services
             TIPO_CARTERA tipoCartera = default;
 
             DataBaseResponse response = await _polizaService.GetPolizaFromQuote(cotizacionId);
-            if (response.dataBaseState == DataBaseState.NoInformation) return new byte[0];
+            if (response.dataBaseState == DataBaseState.NOT_EXIST) return new byte[0];
 
             TB_Poliza poliza = response.RawData as TB_Poliza;
 
             _evaluacionService = new EvaluacionService(_logger, _applicationDbContext);
             response = await _evaluacionService.ExisteEvaluacionCotizacion(poliza.PolizaId);
-            if (response.dataBaseState == DataBaseState.NoInformation)
+            if (response.dataBaseState == DataBaseState.NOT_EXIST)
             {
                 return new byte[0];
             }
@@ -64,12 +64,12 @@ namespace NorroRo.Core.Services
             tipoCartera = TariffConfig.Deserialize(poliza.ValidationResumen).Tipo_Resultados;
 
             var responseService = await _evaluacionService.GetEvaluacion(evaluacion.EvaluacionId);
-            if (responseService.dataBaseState == DataBaseState.Success)
+            if (responseService.dataBaseState == DataBaseState.OK)
             {
                 var resultados_ = new ResultadosGenerales { EvaluacionId = evaluacion.EvaluacionId };
                 var reporteService = new ReporteService(_logger, _applicationDbContext);
                 responseService = await reporteService.GeneraReporteEvaluacionCotizacion(resultados_, resultados_.EvaluacionId, tipoCartera);
-                if (responseService.dataBaseState == DataBaseState.Success)
+                if (responseService.dataBaseState == DataBaseState.OK)
                 {
                     return (byte[])responseService.RawData;
                 }
@@ -88,13 +88,13 @@ namespace NorroRo.Core.Services
             if (cartera == null) return new PMLResult { Mensaje = "La cotización no existe." };
 
             var response = await _polizaService.GetPolizaFromQuote(cartera.CarteraId);
-            if (response.dataBaseState == DataBaseState.NoInformation) return new PMLResult { Mensaje = "La cotización no información a evaluar." };
+            if (response.dataBaseState == DataBaseState.NOT_EXIST) return new PMLResult { Mensaje = "La cotización no información a evaluar." };
 
             TB_Poliza poliza = response.RawData as TB_Poliza;
 
             _evaluacionService = new EvaluacionService(_logger, _applicationDbContext);
             response = await _evaluacionService.ExisteEvaluacionCotizacion(poliza.PolizaId);
-            if (response.dataBaseState == DataBaseState.NoInformation)
+            if (response.dataBaseState == DataBaseState.NOT_EXIST)
             {
                 return new PMLResult { Mensaje = "La cotización no ha sido evaluada." };
             }
@@ -111,7 +111,7 @@ namespace NorroRo.Core.Services
         {
             _evaluacionService = new EvaluacionService(_logger, _applicationDbContext);
             var reponse = await _evaluacionService.CheckStatusEvaluationTariff(appUser.Id);
-            if (reponse == ESTATUS_CHECK_EVALUACION.Iniciada)
+            if (reponse == ESTATUS_CHECK_EVALUACION.USUARIO)
             {
                 return (new DetalleCotizacion { Estatus = 0, IDCotizacion = 0, Mensaje = "Ya se encuenta una evaluación ejecutandose." });
             }
@@ -119,7 +119,7 @@ namespace NorroRo.Core.Services
             if (cartera == null) return new DetalleCotizacion { Mensaje = "La cotización no existe." };
 
             var response = await _polizaService.GetPolizaFromQuote(cartera.CarteraId);
-            if (response.dataBaseState == DataBaseState.NoInformation) return new DetalleCotizacion { Mensaje = "La cotización no información a evaluar." };
+            if (response.dataBaseState == DataBaseState.NOT_EXIST) return new DetalleCotizacion { Mensaje = "La cotización no información a evaluar." };
 
             TB_Poliza poliza = response.RawData as TB_Poliza;
             ValidacionService _validationService = new ValidacionService(_logger, _applicationDbContext);
@@ -130,25 +130,25 @@ namespace NorroRo.Core.Services
             TIPO_CARTERA Tipo_Resultados = TariffConfig.Deserialize(poliza.ValidationResumen).Tipo_Resultados;
             if (Tipo_Resultados == TIPO_CARTERA.ACTUALIZADA)
                 response = await _validationService.ValidaPolizaActualizada(poliza, true);
-            else if (Tipo_Resultados == TIPO_CARTERA.REGULATORIA_Y_O_HISTÓRICO)
+            else if (Tipo_Resultados == TIPO_CARTERA.REGULATORIA)
                 response = await _validationService.ValidaPolizaRegulatoria(poliza, true);
             else
             {
-                if (Tipo_Resultados == TIPO_CARTERA.PML_RÁPIDOS)
+                if (Tipo_Resultados == TIPO_CARTERA.CUMULOS)
                     throw new ArgumentException("El tipo de póliza no es válida.");
-                if (Tipo_Resultados == TIPO_CARTERA.REGULATORIA_PML)
+                if (Tipo_Resultados == TIPO_CARTERA.RNV)
                     throw new ArgumentException("El tipo de póliza no es válida.");
 
                 throw new ArgumentException("El tipo de póliza no es válida.");
             }
 
-            if (response.dataBaseState != DataBaseState.Success) return new DetalleCotizacion { Mensaje = $"La cotización no es válida. {response.Mensaje}", Errores = response.RawData == null ? null : (response.RawData as List<FieldValidator>).Where(i => i.Tipo == RVALIDACION.VALIDATE).Select(i => i.Mensaje).ToList(), Advertencias = response.RawData == null ? null : (response.RawData as List<FieldValidator>).Where(i => i.Tipo == RVALIDACION.ADVERTENCIA).Select(i => i.Mensaje).ToList() };
+            if (response.dataBaseState != DataBaseState.OK) return new DetalleCotizacion { Mensaje = $"La cotización no es válida. {response.Mensaje}", Errores = response.RawData == null ? null : (response.RawData as List<FieldValidator>).Where(i => i.Tipo == RVALIDACION.ERROR).Select(i => i.Mensaje).ToList(), Advertencias = response.RawData == null ? null : (response.RawData as List<FieldValidator>).Where(i => i.Tipo == RVALIDACION.WARNING).Select(i => i.Mensaje).ToList() };
 
             response = await _evaluacionService.ExisteEvaluacionCotizacion(poliza.PolizaId);
-            if (response.dataBaseState == DataBaseState.NoInformation)
+            if (response.dataBaseState == DataBaseState.NOT_EXIST)
             {
                 response = await NuevaEvaluacion(poliza, appUser.Id);
-                if (response.dataBaseState == DataBaseState.Error) return new DetalleCotizacion { Estatus = 0, Mensaje = "Error al crear la evaluación." };
+                if (response.dataBaseState == DataBaseState.ERROR) return new DetalleCotizacion { Estatus = 0, Mensaje = "Error al crear la evaluación." };
             }
             else
             {
@@ -160,7 +160,7 @@ namespace NorroRo.Core.Services
             var generic = await LaunchEvaluationTariff(evaluacion, appUser);
             if (!generic.Success)
             {
-                if (response.dataBaseState == DataBaseState.Error || !response.Success) return new DetalleCotizacion { Estatus = 0, Mensaje = $"Error al ejecutar la evaluación. {generic.Mensaje}" };
+                if (response.dataBaseState == DataBaseState.ERROR || !response.Success) return new DetalleCotizacion { Estatus = 0, Mensaje = $"Error al ejecutar la evaluación. {generic.Mensaje}" };
             }
 
             return new DetalleCotizacion { Ramo = poliza.Ramo.ToString(), Estatus = 1, Mensaje = "La cotización se esta evaluando.", IDCotizacion = cartera.CarteraId };
@@ -171,7 +171,7 @@ namespace NorroRo.Core.Services
             _evaluacionService = new EvaluacionService(_logger, _applicationDbContext);
             var reponse = await _evaluacionService.CheckStatusEvaluationTariff(userId);
 
-            if (reponse == ESTATUS_CHECK_EVALUACION.NinguanIniciada)
+            if (reponse == ESTATUS_CHECK_EVALUACION.AVAILABLE)
             {
                 return (new DetalleCotizacion { Estatus = 1, Mensaje = "Sin ejecución de una cotización." });
             }
@@ -193,7 +193,7 @@ namespace NorroRo.Core.Services
 
             TB_Cartera cartera = new TB_Cartera { Estatus = ESTATUS.ACTIVO, IsAQuote = true, TipoCartera = TIPO_CARTERA.ACTUALIZADA, Cartera = Guid.NewGuid().ToString(), AppUserId = appUser.Id, FechaCreacion = DateTime.Now };
             var aux = await _carteraService.AddCartera(cartera);
-            if (aux.dataBaseState != DataBaseState.Success)
+            if (aux.dataBaseState != DataBaseState.OK)
             {
                 return new DetalleCotizacion
                 {
@@ -228,7 +228,7 @@ namespace NorroRo.Core.Services
                     poliza.TipoPoliza = TIPO_POLIZA.INDEPENDIENTE;
                     break;
                 case "1":
-                    poliza.TipoPoliza = TIPO_POLIZA.SEMI_AGRUPADA;
+                    poliza.TipoPoliza = TIPO_POLIZA.SEMIAGRUPADA;
                     break;
                 case "2":
                     poliza.TipoPoliza = TIPO_POLIZA.AGRUPADA;
@@ -236,8 +236,8 @@ namespace NorroRo.Core.Services
             }
 
             var response = await _polizaService.SetPoliza(poliza);
-            if (response.dataBaseState == DataBaseState.Exist) return new DetalleCotizacion { Estatus = 0, Mensaje = "La cotización ya existe." };
-            if (response.dataBaseState == DataBaseState.Error) return new DetalleCotizacion { Estatus = 0, Mensaje = "Error al crear la cotización." };
+            if (response.dataBaseState == DataBaseState.DUPLICATED) return new DetalleCotizacion { Estatus = 0, Mensaje = "La cotización ya existe." };
+            if (response.dataBaseState == DataBaseState.ERROR) return new DetalleCotizacion { Estatus = 0, Mensaje = "Error al crear la cotización." };
 
             var incisoService = new IncisoService(_logger, _applicationDbContext);
             if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
@@ -269,22 +269,22 @@ namespace NorroRo.Core.Services
                 _evaluacionService ??= new EvaluacionService(_logger, _applicationDbContext);
                 var reponse = await _evaluacionService.CheckStatusEvaluationTariff(appUser.Id);
 
-                if (reponse == ESTATUS_CHECK_EVALUACION.NinguanIniciada)
+                if (reponse == ESTATUS_CHECK_EVALUACION.AVAILABLE)
                 {
                     return (new DetalleCotizacion { Estatus = 1, Mensaje = "Sin ejecución de una cotización." });
                 }
 
-                if (reponse == ESTATUS_CHECK_EVALUACION.Iniciada)
+                if (reponse == ESTATUS_CHECK_EVALUACION.USUARIO)
                 {
                     return (new DetalleCotizacion { Estatus = 0, IDCotizacion = 0, Mensaje = "Ya se encuenta una evaluación ejecutandose." });
                 }
 
                 _evaluacionService = new EvaluacionService(_logger, _applicationDbContext);
                 response = await _evaluacionService.ExisteEvaluacionCotizacion(poliza.PolizaId);
-                if (response.dataBaseState == DataBaseState.NoInformation)
+                if (response.dataBaseState == DataBaseState.NOT_EXIST)
                 {
                     response = await NuevaEvaluacion(poliza, appUser.Id);
-                    if (response.dataBaseState == DataBaseState.Error) return new DetalleCotizacion { Estatus = 0, Mensaje = "Error al crear la evaluación." };
+                    if (response.dataBaseState == DataBaseState.ERROR) return new DetalleCotizacion { Estatus = 0, Mensaje = "Error al crear la evaluación." };
                 }
                 else
                 {
@@ -296,7 +296,7 @@ namespace NorroRo.Core.Services
                 var generic = await LaunchEvaluationTariff(evaluacion, appUser);
                 if (!generic.Success)
                 {
-                    if (response.dataBaseState == DataBaseState.Error || !response.Success) return new DetalleCotizacion { Estatus = 0, Mensaje = $"Error al ejecutar la evaluación. {generic.Mensaje}" };
+                    if (response.dataBaseState == DataBaseState.ERROR || !response.Success) return new DetalleCotizacion { Estatus = 0, Mensaje = $"Error al ejecutar la evaluación. {generic.Mensaje}" };
                 }
 
                 return new DetalleCotizacion { Ramo = poliza.Ramo.ToString(), Estatus = 1, Mensaje = "La cotización se esta evaluando.", IDCotizacion = cartera.CarteraId };
@@ -308,7 +308,7 @@ namespace NorroRo.Core.Services
         private async Task<GenericResponse> LaunchEvaluationTariff(TB_Evaluacion evaluacion, AppUser appUser)
         {
             CORE_EVALUACION coreConfig = await this._configurationService.GetCoreType();
-            if (coreConfig == CORE_EVALUACION.EVALUACION_RCORE)
+            if (coreConfig == CORE_EVALUACION.RCORE)
                 _evaluacionService = new EvaluacionRCoreService(configuration, _logger, _applicationDbContext);
 
             var aux = await _evaluacionService.EjecutaEvaluacionTariff(evaluacion.EvaluacionId, appUser, new EvaluacionViewModel
@@ -334,7 +334,7 @@ namespace NorroRo.Core.Services
             evaluacion_.CarteraId = poliza.CarteraId;
 
             var response = await _evaluacionService.ProcesaEvaluacionTariff(evaluacion_, userId, tipoCartera, poliza.Ramo);
-            if (response.dataBaseState == DataBaseState.Success)
+            if (response.dataBaseState == DataBaseState.OK)
             {
                 response.RawData = evaluacion_;
                 return response;
@@ -375,7 +375,7 @@ namespace NorroRo.Core.Services
             capa_.Retencion = capa.Retencion;
 
             var response = await capaService.UpdateCapa(capa_);
-            if (response.dataBaseState == DataBaseState.Success) return new EdicionResponse { Mensaje = "Se ha actualizado correctamente la capa.", Estatus = 1 };
+            if (response.dataBaseState == DataBaseState.OK) return new EdicionResponse { Mensaje = "Se ha actualizado correctamente la capa.", Estatus = 1 };
 
             return new EdicionResponse { Mensaje = "No se ha actualizado la capa." };
         }
@@ -423,7 +423,7 @@ namespace NorroRo.Core.Services
 
             total = await polizas.CountAsync();
 
-            return new ProcedureResponse { dataBaseState = DataBaseState.Success, RawData = total };
+            return new ProcedureResponse { dataBaseState = DataBaseState.OK, RawData = total };
         }
         public async Task<DataBaseResponse> GetAllCotizaciones(int pageNo = 1, int pageSize = 5, string numPoliza = null, int estatus = 0)
         {
@@ -452,7 +452,7 @@ namespace NorroRo.Core.Services
                 );
             }
 
-            return new ProcedureResponse { RawData = carteras, dataBaseState = DataBaseState.Success };
+            return new ProcedureResponse { RawData = carteras, dataBaseState = DataBaseState.OK };
         }
 
         public async Task<DetalleCotizacion> GetDetalleCotizacion(int cotizacionId)
@@ -512,7 +512,7 @@ namespace NorroRo.Core.Services
         {
             switch (tipoPoliza)
             {
-                case TIPO_POLIZA.SEMI_AGRUPADA:
+                case TIPO_POLIZA.SEMIAGRUPADA:
                     return "Semi-Agrupada";
                 case TIPO_POLIZA.AGRUPADA:
                     return "Agrupada";

@@ -63,17 +63,17 @@ namespace NorroRo.Core.Services
             {
                 _logger.LogInformation("User logged in.");
 
-                return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+                return new DataBaseResponse { dataBaseState = DataBaseState.OK };
             }
             // A locked-out user gets a different message from a wrong password, so lockout is
             // reported even when the password is correct.
             if (result.IsLockedOut)
             {
-                return new DataBaseResponse { dataBaseState = DataBaseState.Error, Mensaje = "User account locked out." };
+                return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, Mensaje = "User account locked out." };
             }
             else
             {
-                return new DataBaseResponse { dataBaseState = DataBaseState.Error, Mensaje = "Invalid login attempt." };
+                return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, Mensaje = "Invalid login attempt." };
             }
         }
 
@@ -90,11 +90,11 @@ namespace NorroRo.Core.Services
                 var result = await _roleManager.CreateAsync(role);
                 if (result.Succeeded)
                 {
-                    return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+                    return new DataBaseResponse { dataBaseState = DataBaseState.OK };
                 }
-                return new DataBaseResponse { dataBaseState = DataBaseState.Error, RawData = result };
+                return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, RawData = result };
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Existente };
+            return new DataBaseResponse { dataBaseState = DataBaseState.DUPLICATED };
         }
 
         /// <summary>
@@ -105,7 +105,7 @@ namespace NorroRo.Core.Services
         /// </summary>
         public async Task<DataBaseResponse> CheckLicenses()
         {
-            if (ConfigManager.GetConfig().NumeroLicencias == 0) return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+            if (ConfigManager.GetConfig().NumeroLicencias == 0) return new DataBaseResponse { dataBaseState = DataBaseState.OK };
             var users = await this._applicationDbContext.Users.Where(i => i.Estatus == ESTATUS.ACTIVO).ToListAsync();
             var removeAdmin = new List<AppUser>();
             foreach (var user in users)
@@ -125,9 +125,9 @@ namespace NorroRo.Core.Services
             // Uses >= rather than >, so reaching the limit exactly already blocks the next user.
             if (users.Count >= ConfigManager.GetConfig().NumeroLicencias)
             {
-                return new DataBaseResponse { dataBaseState = DataBaseState.Error };
+                return new DataBaseResponse { dataBaseState = DataBaseState.ERROR };
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+            return new DataBaseResponse { dataBaseState = DataBaseState.OK };
         }
 
         public async Task<DataBaseResponse> CreateUser(AppUser appUser, string password)
@@ -140,11 +140,11 @@ namespace NorroRo.Core.Services
                 var result = await _userManager.CreateAsync(appUser, password);
                 if (result.Succeeded)
                 {
-                    return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+                    return new DataBaseResponse { dataBaseState = DataBaseState.OK };
                 }
-                return new DataBaseResponse { dataBaseState = DataBaseState.Error, RawData = result };
+                return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, RawData = result };
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Existente };
+            return new DataBaseResponse { dataBaseState = DataBaseState.DUPLICATED };
         }
 
         public async Task<DataBaseResponse> AsingRoleToUser(string Role, string email)
@@ -156,11 +156,11 @@ namespace NorroRo.Core.Services
                 var result = await _userManager.AddToRoleAsync(user, Role);
                 if (result.Succeeded)
                 {
-                    return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+                    return new DataBaseResponse { dataBaseState = DataBaseState.OK };
                 }
-                return new DataBaseResponse { dataBaseState = DataBaseState.Error, RawData = result };
+                return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, RawData = result };
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Existente, Mensaje = "El usuario ya tiene el rol" };
+            return new DataBaseResponse { dataBaseState = DataBaseState.DUPLICATED, Mensaje = "El usuario ya tiene el rol" };
         }
 
         public async Task<DataBaseResponse> Usuarios(bool isAdmin)
@@ -195,7 +195,7 @@ namespace NorroRo.Core.Services
                     UserName = usuario.UserName
                 });
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado, RawData = usuarios_ };
+            return new DataBaseResponse { dataBaseState = DataBaseState.OK, RawData = usuarios_ };
         }
 
         public async Task<DataBaseResponse> UpdateStatusUser(string email, ESTATUS estatus)
@@ -207,9 +207,9 @@ namespace NorroRo.Core.Services
             var result = await _userManager.UpdateAsync(user);
             if (result.Succeeded)
             {
-                return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+                return new DataBaseResponse { dataBaseState = DataBaseState.OK };
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Error, RawData = result };
+            return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, RawData = result };
         }
 
         public async Task<DataBaseResponse> UpdatePasswordUser(string email, string newPassword)
@@ -223,9 +223,9 @@ namespace NorroRo.Core.Services
             //Finalizar
             if (result.Succeeded)
             {
-                return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+                return new DataBaseResponse { dataBaseState = DataBaseState.OK };
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Error, RawData = result };
+            return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, RawData = result };
         }
 
         public async Task<DataBaseResponse> UpdatePasswordUser(AppUser user, string newPassword)
@@ -237,9 +237,9 @@ namespace NorroRo.Core.Services
             //Finalizar
             if (result.Succeeded)
             {
-                return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+                return new DataBaseResponse { dataBaseState = DataBaseState.OK };
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Error, RawData = result };
+            return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, RawData = result };
         }
 
         public async Task<DataBaseResponse> UpdatePasswordUser(string email, string oldPassword, string newPassword)
@@ -250,9 +250,9 @@ namespace NorroRo.Core.Services
             var result = await _userManager.ChangePasswordAsync(user, oldPassword, newPassword);
             if (result.Succeeded)
             {
-                return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+                return new DataBaseResponse { dataBaseState = DataBaseState.OK };
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Error, RawData = result };
+            return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, RawData = result };
         }
 
         /// <summary>
@@ -262,7 +262,7 @@ namespace NorroRo.Core.Services
         public async Task<DataBaseResponse> UpdateRol(string email, string rol)
         {
             var user = await _userManager.FindByEmailAsync(email);
-            if (await _userManager.IsInRoleAsync(user, rol)) return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+            if (await _userManager.IsInRoleAsync(user, rol)) return new DataBaseResponse { dataBaseState = DataBaseState.OK };
             if (!await _roleManager.RoleExistsAsync(rol)) await _roleManager.CreateAsync(new IdentityRole<Guid> { Name = rol});
             // Every current role is removed before the new one is added. The removal result is not
             // checked, so only the add decides the returned state.
@@ -270,22 +270,22 @@ namespace NorroRo.Core.Services
             var result = await _userManager.AddToRoleAsync(user, rol);
             if (result.Succeeded)
             {
-                return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+                return new DataBaseResponse { dataBaseState = DataBaseState.OK };
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Error, RawData = result };
+            return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, RawData = result };
         }
 
         public async Task<DataBaseResponse> UpdateRol(AppUser user, string rol)
         {
-            if (await _userManager.IsInRoleAsync(user, rol)) return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+            if (await _userManager.IsInRoleAsync(user, rol)) return new DataBaseResponse { dataBaseState = DataBaseState.OK };
             if (!await _roleManager.RoleExistsAsync(rol)) await _roleManager.CreateAsync(new IdentityRole<Guid> { Name = rol });
             await _userManager.RemoveFromRolesAsync(user, await _userManager.GetRolesAsync(user));
             var result = await _userManager.AddToRoleAsync(user, rol);
             if (result.Succeeded)
             {
-                return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+                return new DataBaseResponse { dataBaseState = DataBaseState.OK };
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Error, RawData = result };
+            return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, RawData = result };
         }
 
         /// <summary>
@@ -310,17 +310,17 @@ namespace NorroRo.Core.Services
                 result = await _userManager.RemoveFromRoleAsync(user, rol.Name);
             }
             result = await _userManager.AddToRolesAsync(user, roles);
-            if(result.Succeeded) return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
-            return new DataBaseResponse { dataBaseState = DataBaseState.Error, RawData = result };
+            if(result.Succeeded) return new DataBaseResponse { dataBaseState = DataBaseState.OK };
+            return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, RawData = result };
         }
 
         public async Task<DataBaseResponse> GetRole(AppUser user)
         {
             var roles = await _userManager.GetRolesAsync(user);
-            if (roles.Count == 0) return new DataBaseResponse { dataBaseState = DataBaseState.Error, Mensaje = "El usuario no pertenece a ningun rol" };
+            if (roles.Count == 0) return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, Mensaje = "El usuario no pertenece a ningun rol" };
             // With several roles, only the first one returned is reported. No role gives Error.
             string rol = roles.First();
-            return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado, Mensaje = rol};
+            return new DataBaseResponse { dataBaseState = DataBaseState.OK, Mensaje = rol};
         }
 
         public async Task<DataBaseResponse> UpdatedUser(AppUser appUser)
@@ -328,9 +328,9 @@ namespace NorroRo.Core.Services
             var result = await _userManager.UpdateAsync(appUser);
             if (result.Succeeded)
             {
-                return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado };
+                return new DataBaseResponse { dataBaseState = DataBaseState.OK };
             }
-            return new DataBaseResponse { dataBaseState = DataBaseState.Error, RawData = result };
+            return new DataBaseResponse { dataBaseState = DataBaseState.ERROR, RawData = result };
         }
 
         public async Task<DataBaseResponse> GetUserByEmail(string email)
@@ -338,8 +338,8 @@ namespace NorroRo.Core.Services
             // Read with AsNoTracking, so changes to the returned user are not saved by SaveChanges
             // on this context.
             var user = await this._applicationDbContext.Users.AsNoTracking().FirstOrDefaultAsync(i => i.Email.ToLower() == email.ToLower());
-            if (user == null) return new DataBaseResponse { dataBaseState = DataBaseState.NoEncontrado, Mensaje = "Usurio no existe" };
-            return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado, RawData = user };
+            if (user == null) return new DataBaseResponse { dataBaseState = DataBaseState.NOT_EXIST, Mensaje = "Usurio no existe" };
+            return new DataBaseResponse { dataBaseState = DataBaseState.OK, RawData = user };
         }
 
         public async Task<DataBaseResponse> UserActive(string userName)
@@ -350,22 +350,22 @@ namespace NorroRo.Core.Services
                 // NoEncontrado here rather than NoEncontradoSuspendido. Any exception is logged
                 // and also reported as NoEncontrado.
                 var user = await this._applicationDbContext.Users.AsNoTracking().FirstOrDefaultAsync(i => i.NormalizedUserName == userName.ToUpper() && i.Estatus == ESTATUS.ACTIVO);
-                if (user == null) return new DataBaseResponse { dataBaseState = DataBaseState.NoEncontrado, Mensaje = "Usuario no válido" };
-                if (user.Estatus == ESTATUS.SUSPENDIDO) return new DataBaseResponse { dataBaseState = DataBaseState.NoEncontradoSuspendido, RawData = user };
-                return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado, RawData = user };
+                if (user == null) return new DataBaseResponse { dataBaseState = DataBaseState.NOT_EXIST, Mensaje = "Usuario no válido" };
+                if (user.Estatus == ESTATUS.INACTIVO) return new DataBaseResponse { dataBaseState = DataBaseState.DISABLED, RawData = user };
+                return new DataBaseResponse { dataBaseState = DataBaseState.OK, RawData = user };
             }
             catch (Exception ex)
             {
                 this._logger.LogError(ex, "UserActive");
-                return new DataBaseResponse { dataBaseState = DataBaseState.NoEncontrado, Mensaje = "Usuario no válido" };
+                return new DataBaseResponse { dataBaseState = DataBaseState.NOT_EXIST, Mensaje = "Usuario no válido" };
             }
         }
 
         public async Task<DataBaseResponse> GetUserById(Guid id)
         {
             var user = await this._applicationDbContext.Users.FirstOrDefaultAsync(i => i.Id.Equals(id));
-            if (user == null) return new DataBaseResponse { dataBaseState = DataBaseState.NoEncontrado, Mensaje = "Usurio no existe" };
-            return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado, RawData = user };
+            if (user == null) return new DataBaseResponse { dataBaseState = DataBaseState.NOT_EXIST, Mensaje = "Usurio no existe" };
+            return new DataBaseResponse { dataBaseState = DataBaseState.OK, RawData = user };
         }
 
         public async Task<AppUser> GetUserByIdDirect(Guid id)
@@ -380,8 +380,8 @@ namespace NorroRo.Core.Services
         public async Task<DataBaseResponse> GetUserByUserName(string userName)
         {
             var user = await this._applicationDbContext.Users.FirstOrDefaultAsync(i => i.UserName.ToLower() == userName.ToLower());
-            if (user == null) return new DataBaseResponse { dataBaseState = DataBaseState.NoEncontrado, Mensaje = "Usurio no existe" };
-            return new DataBaseResponse { dataBaseState = DataBaseState.Encontrado, RawData = user };
+            if (user == null) return new DataBaseResponse { dataBaseState = DataBaseState.NOT_EXIST, Mensaje = "Usurio no existe" };
+            return new DataBaseResponse { dataBaseState = DataBaseState.OK, RawData = user };
         }
 
         /// <summary>
@@ -391,7 +391,7 @@ namespace NorroRo.Core.Services
         public async Task<bool> LogoutConcurrent(ClaimsPrincipal User) 
         {
             var user = await this._userManager.GetUserAsync(User);
-            user.IsLogin = ESTATUS.SUSPENDIDO;
+            user.IsLogin = ESTATUS.INACTIVO;
             user.LastLogin = DateTime.Now;
             this._applicationDbContext.Entry<AppUser>(user).State = EntityState.Modified;
             return (await this._applicationDbContext.SaveChangesAsync()) > 0;
@@ -416,7 +416,7 @@ namespace NorroRo.Core.Services
         /// </summary>
         public bool IsLoginConcurrent(AppUser user)
         {
-            if (user.IsLogin == null || user.IsLogin == ESTATUS.SUSPENDIDO) return false;
+            if (user.IsLogin == null || user.IsLogin == ESTATUS.INACTIVO) return false;
             return (DateTime.Now - user.LastLogin.Value).TotalMinutes < 30;
         }
 

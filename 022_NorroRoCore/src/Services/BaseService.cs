@@ -20,7 +20,7 @@ public abstract class BaseService
     /// Returns true when either count alone exceeds 100000; the counts are not added, so 60000 of
     /// each still gives false.
     /// </summary>
-    public async Task<bool> UseSqliteWrite(TB_Cartera cartera, RAMO ramo = RAMO.AGRICOLA) 
+    public async Task<bool> UseSqliteWrite(TB_Cartera cartera, RAMO ramo = RAMO.NA) 
     {
         //Inicio verificacion de cantidad de polizas incializadas
         var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (int)i.Ramo == (int)ramo && (int)i.TipoPoliza == (int)TipoPoliza.INDEPENDIENTES);
@@ -36,11 +36,11 @@ public abstract class BaseService
     /// Runs the same query as the individual-policy count inside UseSqliteWrite, so the two must
     /// change together.
     /// </summary>
-    public async Task<int> CheckTotalIndpendientes(TB_Cartera cartera, RAMO ramo = RAMO.AGRICOLA) =>
+    public async Task<int> CheckTotalIndpendientes(TB_Cartera cartera, RAMO ramo = RAMO.NA) =>
         await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (int)i.Ramo == (int)ramo && (int)i.TipoPoliza == (int)TipoPoliza.INDEPENDIENTES);
 
 
-    public async Task<int> CheckTotalColectivas(TB_Cartera cartera, RAMO ramo = RAMO.AGRICOLA) =>
+    public async Task<int> CheckTotalColectivas(TB_Cartera cartera, RAMO ramo = RAMO.NA) =>
         await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (int)i.Ramo == (int)ramo && (int)i.TipoPoliza != (int)TipoPoliza.INDEPENDIENTES);
 
 }

@@ -17,13 +17,13 @@ public class CapaService : BaseService //Encapsula el acceso a informacion
     {
         _applicationDbContext.Entry(capa).State = EntityState.Added;
         // A save that writes no rows is reported as FAIL, not as an exception.
-        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.SUCCESS) : new DataBaseResponse(DataBaseState.FAIL);
+        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
     }
 
     public async Task<DataBaseResponse> UpdateCapa(TB_Capa capa)
     {
         _applicationDbContext.Entry(capa).State = EntityState.Modified;
-        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.SUCCESS) : new DataBaseResponse(DataBaseState.FAIL);
+        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
     }
 
     /// <summary>
@@ -32,7 +32,7 @@ public class CapaService : BaseService //Encapsula el acceso a informacion
     public async Task<DataBaseResponse> GetCapas(int polizaId)
     {
         var capas = await _applicationDbContext.TB_Capa.Where(i => i.PolizaId == polizaId).ToListAsync();
-        return new DataBaseResponse { dataBaseState = DataBaseState.SUCCESS, RawData = capas };
+        return new DataBaseResponse { dataBaseState = DataBaseState.OK, RawData = capas };
     }
 
     public async Task<DataBaseResponse> OrderCapas(int polizaId)
@@ -41,7 +41,7 @@ public class CapaService : BaseService //Encapsula el acceso a informacion
         var capas = await _applicationDbContext.TB_Capa.Where(i => i.PolizaId == polizaId).ToListAsync();
         // With no layers there is nothing to save, and SaveChangesAsync would return 0, which this
         // method would report as FAIL.
-        if (capas.Count == 0) return new DataBaseResponse(DataBaseState.SUCCESS);
+        if (capas.Count == 0) return new DataBaseResponse(DataBaseState.OK);
 
         foreach (var capa in capas)
         {
@@ -53,7 +53,7 @@ public class CapaService : BaseService //Encapsula el acceso a informacion
 
         // Renumbering rows whose numbers already match still marks them Modified, so the save
         // affects rows and reports SUCCESS.
-        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.SUCCESS) : new DataBaseResponse(DataBaseState.FAIL);
+        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
     }
 
     public async Task<TB_Capa?> GetCapa(int capaId) => await _applicationDbContext.TB_Capa.FirstOrDefaultAsync(i => i.CapaId == capaId);
@@ -67,7 +67,7 @@ public class CapaService : BaseService //Encapsula el acceso a informacion
 
         _applicationDbContext.Remove(capa);
 
-        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.SUCCESS) : new DataBaseResponse(DataBaseState.FAIL);
+        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
     }
 
     //Funcion para obtener la capa

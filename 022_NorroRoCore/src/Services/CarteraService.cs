@@ -72,18 +72,18 @@ public class CarteraService : BaseService
 
     private IInsertFile GetInsertService(TypeImportDB typeAccess, Database.Models.Entity.TB_Cartera cartera, IHubService noticationService = null, ITarifaService tarifaService = null)
     {
-        if (typeAccess.TipoCartera == TIPO_CARTERA.OFICIAL)
+        if (typeAccess.TipoCartera == TIPO_CARTERA.ACTUALIZADA)
         {
             return new InsertActualizado(_logger, cartera, typeAccess, _applicationDbContext, noticationService, tarifaService);
         }
-        else if (typeAccess.TipoCartera == TIPO_CARTERA.REGULATORIAS)
+        else if (typeAccess.TipoCartera == TIPO_CARTERA.REGULATORIA)
         {
-            if (typeAccess.Ramo == RAMO.TEMBLOR)
+            if (typeAccess.Ramo == RAMO.SISMO)
                 return new InsertRegulatorioSismo(_logger, cartera, typeAccess, _applicationDbContext, noticationService, tarifaService);
             else
                 return new InsertRegulatorioHidro(_logger, cartera, typeAccess, _applicationDbContext, configuration, noticationService, tarifaService);
         }
-        else if (typeAccess.TipoCartera == TIPO_CARTERA.CUMULO)
+        else if (typeAccess.TipoCartera == TIPO_CARTERA.CUMULOS)
         {
             return new InsertCumulo(_logger, cartera, typeAccess, _applicationDbContext, noticationService, tarifaService);
         }
@@ -97,18 +97,18 @@ public class CarteraService : BaseService
 
     private ValidaAccess GetValidateService(TypeImportDB typeAccess, bool toleranciaErrores, IHubService noticationService = null)
     {
-        if (typeAccess.TipoCartera == TIPO_CARTERA.OFICIAL)
+        if (typeAccess.TipoCartera == TIPO_CARTERA.ACTUALIZADA)
         {
             return new ValidaAccessActualizada(_logger, typeAccess, toleranciaErrores, noticationService);
         }
-        else if (typeAccess.TipoCartera == TIPO_CARTERA.REGULATORIAS)
+        else if (typeAccess.TipoCartera == TIPO_CARTERA.REGULATORIA)
         {
-            if (typeAccess.Ramo == RAMO.TEMBLOR)
+            if (typeAccess.Ramo == RAMO.SISMO)
                 return new ValidaAccessRegulatoriaSismo(_logger, typeAccess, toleranciaErrores, noticationService);
             else
                 return new ValidaAccessRegulatoriaHidro(_logger, typeAccess, toleranciaErrores, noticationService);
         }
-        else if (typeAccess.TipoCartera == TIPO_CARTERA.CUMULO)
+        else if (typeAccess.TipoCartera == TIPO_CARTERA.CUMULOS)
         {
             return new ValidaAccessCumulo(_logger, typeAccess, toleranciaErrores, noticationService);
         }
@@ -170,7 +170,7 @@ public class CarteraService : BaseService
 
         if (typeFile == TYPE_FILE.ACCESS)
             response = process.ProcesaAccess(file_tmp);
-        else if (typeFile == TYPE_FILE.OPENXML)
+        else if (typeFile == TYPE_FILE.EXCEL)
         {
             response = process.ProcesaOpenXML(file_tmp);
 
@@ -230,7 +230,7 @@ public class CarteraService : BaseService
         // Licence checks run after the file is read because the portfolio type and line of
         // business come from the file itself. Regulatory portfolios and the HIDROMETEO or AMBOS
         // lines need region 52 enabled.
-        if (!ConfigManager.GetConfig().ACTUALIZADAS && typeAccess.TipoCartera == TIPO_CARTERA.OFICIAL)
+        if (!ConfigManager.GetConfig().ACTUALIZADAS && typeAccess.TipoCartera == TIPO_CARTERA.ACTUALIZADA)
         {
             return new DataBaseResponse
             {
@@ -239,7 +239,7 @@ public class CarteraService : BaseService
             };
         }
 
-        if (!ConfigManager.GetConfig().REGULATORIAS && typeAccess.TipoCartera == TIPO_CARTERA.REGULATORIAS)
+        if (!ConfigManager.GetConfig().REGULATORIAS && typeAccess.TipoCartera == TIPO_CARTERA.REGULATORIA)
         {
             return new DataBaseResponse
             {
@@ -248,14 +248,14 @@ public class CarteraService : BaseService
             };
         }
 
-        if (!ConfigManager.GetConfig().REGION.Contains(52) && typeAccess.TipoCartera == TIPO_CARTERA.REGULATORIAS)
+        if (!ConfigManager.GetConfig().REGION.Contains(52) && typeAccess.TipoCartera == TIPO_CARTERA.REGULATORIA)
             return new DataBaseResponse
             {
                 dataBaseState = DataBaseState.ERROR,
                 Mensaje = CultureHelper.GetValue("ERROR_NO_AUTORIZADO_TIPO_EVALUACION"),
             };
 
-        if (!ConfigManager.GetConfig().REGION.Contains(52) && (typeAccess.Ramo == RAMO.HIDROMETEO || typeAccess.Ramo == RAMO.AMBOS))
+        if (!ConfigManager.GetConfig().REGION.Contains(52) && (typeAccess.Ramo == RAMO.HIDRO || typeAccess.Ramo == RAMO.AMBOS))
             return new DataBaseResponse
             {
                 dataBaseState = DataBaseState.ERROR,
@@ -347,7 +347,7 @@ public class CarteraService : BaseService
 
             return new DataBaseResponse
             {
-                dataBaseState = DataBaseState.VALIDATION_ERRORS,
+                dataBaseState = DataBaseState.VALIDATION_ERROR,
                 Mensaje = response.Mensaje,
                 RawData = encodedText
             };
@@ -363,7 +363,7 @@ public class CarteraService : BaseService
 
         if (existente != null)
         {
-            return new DataBaseResponse(DataBaseState.VALIDATION);
+            return new DataBaseResponse(DataBaseState.DUPLICATED);
         }
 
         var tipos_cartera = await _applicationDbContext.TB_Cartera
@@ -527,7 +527,7 @@ public class CarteraService : BaseService
 
         if (typeFile == TYPE_FILE.ACCESS)
             response = process.ProcesaAccess(file_tmp);
-        else if (typeFile == TYPE_FILE.OPENXML)
+        else if (typeFile == TYPE_FILE.EXCEL)
             if (RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
             {
                 response = process.ProcesaExcel(file_tmp);
@@ -579,7 +579,7 @@ public class CarteraService : BaseService
             // configuration flags.
             if (
                 !ConfigManager.GetConfig().REGION.Contains(52)
-                && typeAccess.TipoCartera == TIPO_CARTERA.REGULATORIAS)
+                && typeAccess.TipoCartera == TIPO_CARTERA.REGULATORIA)
                 return
                     new DataBaseResponse
                     {
@@ -589,7 +589,7 @@ public class CarteraService : BaseService
 
             if (
                 !ConfigManager.GetConfig().REGION.Contains(52)
-                && (typeAccess.Ramo == RAMO.HIDROMETEO || typeAccess.Ramo == RAMO.AMBOS))
+                && (typeAccess.Ramo == RAMO.HIDRO || typeAccess.Ramo == RAMO.AMBOS))
                 return
                     new DataBaseResponse
                     {
@@ -664,7 +664,7 @@ public class CarteraService : BaseService
                     return new DataBaseResponse(DataBaseState.ERROR) { Mensaje = "Ha ocurrido un error al importar la cartera." };
                 }
             }
-            else if (DBresponse.dataBaseState == DataBaseState.VALIDATION)
+            else if (DBresponse.dataBaseState == DataBaseState.DUPLICATED)
             {
                 return DBresponse;
             }
@@ -698,7 +698,7 @@ public class CarteraService : BaseService
 
             return new DataBaseResponse
             {
-                dataBaseState = DataBaseState.VALIDATION_ERRORS,
+                dataBaseState = DataBaseState.VALIDATION_ERROR,
                 Mensaje = response.Mensaje,
                 RawData = encodedText
             };
@@ -749,7 +749,7 @@ public class CarteraService : BaseService
 
                 // The checks run in order and the last match wins: a name containing both ".xls"
                 // and ".db" is treated as SQLITE.
-                if (fileToProcess.FullName.Contains(".xls") || fileToProcess.FullName.Contains(".xlsx")) datofinal.type = TYPE_FILE.OPENXML;
+                if (fileToProcess.FullName.Contains(".xls") || fileToProcess.FullName.Contains(".xlsx")) datofinal.type = TYPE_FILE.EXCEL;
                 if (fileToProcess.FullName.Contains(".mdb") || fileToProcess.FullName.Contains(".accdb")) datofinal.type = TYPE_FILE.ACCESS;
                 if (fileToProcess.FullName.Contains(".db") || fileToProcess.FullName.Contains(".sqlite")) datofinal.type = TYPE_FILE.SQLITE;
 
@@ -820,7 +820,7 @@ public class CarteraService : BaseService
         }
         return new DataBaseResponse
         {
-            dataBaseState = DataBaseState.VALIDATION
+            dataBaseState = DataBaseState.DUPLICATED
         };
     }
 
@@ -833,7 +833,7 @@ public class CarteraService : BaseService
             return new DataBaseResponse
             {
                 Mensaje = "Ya existe una cartera con el mismo identificador.",
-                dataBaseState = DataBaseState.VALIDATION
+                dataBaseState = DataBaseState.DUPLICATED
             };
         }
         return new DataBaseResponse
@@ -865,14 +865,14 @@ public class CarteraService : BaseService
             carteras = carteras.Where(i => i.AppUserId.Equals(guid));
 
         // SIN_DEFINIR means no type filter; the exclusion flags can further remove RNV and CUMULO.
-        if (dataTable != null && dataTable.TIPO_CARTERA != TIPO_CARTERA.SIN_DEFINIR)
+        if (dataTable != null && dataTable.TIPO_CARTERA != TIPO_CARTERA.NA)
             carteras = carteras.Where(i => i.TipoCartera == dataTable.TIPO_CARTERA);
 
         if (dataTable != null && dataTable.ExcludeRNV)
             carteras = carteras.Where(i => i.TipoCartera != TIPO_CARTERA.RNV);
 
         if (dataTable != null && dataTable.ExcludeCUMULOS)
-            carteras = carteras.Where(i => i.TipoCartera != TIPO_CARTERA.CUMULO);
+            carteras = carteras.Where(i => i.TipoCartera != TIPO_CARTERA.CUMULOS);
 
         total = await carteras.CountAsync();
 
@@ -901,14 +901,14 @@ public class CarteraService : BaseService
         if (!appUserId.Equals(Guid.Empty))
             carteras = carteras.Where(i => i.AppUserId.Equals(appUserId));
 
-        if (dataTable != null && dataTable.TIPO_CARTERA != TIPO_CARTERA.SIN_DEFINIR)
+        if (dataTable != null && dataTable.TIPO_CARTERA != TIPO_CARTERA.NA)
             carteras = carteras.Where(i => i.TipoCartera == dataTable.TIPO_CARTERA);
 
         if (dataTable != null && dataTable.ExcludeRNV)
             carteras = carteras.Where(i => i.TipoCartera != TIPO_CARTERA.RNV);
 
         if (dataTable != null && dataTable.ExcludeCUMULOS)
-            carteras = carteras.Where(i => i.TipoCartera != TIPO_CARTERA.CUMULO);
+            carteras = carteras.Where(i => i.TipoCartera != TIPO_CARTERA.CUMULOS);
 
         // Skip receives pageNo as a row count, not a page index: with the default pageNo = 1 and
         // pageSize = 5 the query skips one portfolio and returns rows 2 to 6. The ordering by
@@ -958,7 +958,7 @@ public class CarteraService : BaseService
 
         return new DataBaseResponse
         {
-            dataBaseState = DataBaseState.NODATA,
+            dataBaseState = DataBaseState.NOT_EXIST,
         };
     }
 
@@ -979,7 +979,7 @@ public class CarteraService : BaseService
 
         return new DataBaseResponse
         {
-            dataBaseState = DataBaseState.NODATA,
+            dataBaseState = DataBaseState.NOT_EXIST,
         };
     }
 
@@ -999,7 +999,7 @@ public class CarteraService : BaseService
 
         return new DataBaseResponse
         {
-            dataBaseState = DataBaseState.NODATA,
+            dataBaseState = DataBaseState.NOT_EXIST,
         };
     }
 
@@ -1020,7 +1020,7 @@ public class CarteraService : BaseService
 
         return new DataBaseResponse
         {
-            dataBaseState = DataBaseState.NODATA,
+            dataBaseState = DataBaseState.NOT_EXIST,
         };
     }
 
@@ -1040,7 +1040,7 @@ public class CarteraService : BaseService
 
         return new DataBaseResponse
         {
-            dataBaseState = DataBaseState.NODATA,
+            dataBaseState = DataBaseState.NOT_EXIST,
         };
     }
 
@@ -1071,7 +1071,7 @@ public class CarteraService : BaseService
             if (cartera == null)
                 return new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.NODATA
+                    dataBaseState = DataBaseState.NOT_EXIST
                 };
 
             string identificadorCartera = cartera.Cartera;
@@ -1079,7 +1079,7 @@ public class CarteraService : BaseService
             // name those folders are read from the database and would be gone afterwards. Its
             // result is not checked, so a file failure does not stop the row deletion.
             DeleteCarteraFromStore(idCartera);
-            if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIAS)
+            if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA)
             {
                 // Only regulatory portfolios have the extra temporary folder, keyed by a Guid
                 // derived from the portfolio id.
@@ -1117,7 +1117,7 @@ public class CarteraService : BaseService
             if (cartera == null)
                 return new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.NODATA
+                    dataBaseState = DataBaseState.NOT_EXIST
                 };
 
             cartera.Estatus = ESTATUS.INACTIVO;
@@ -1151,7 +1151,7 @@ public class CarteraService : BaseService
         if (cartera == null)
             return new DataBaseResponse
             {
-                dataBaseState = DataBaseState.NODATA
+                dataBaseState = DataBaseState.NOT_EXIST
             };
 
         cartera.Estatus = ESTATUS.ACTIVO;
@@ -1304,7 +1304,7 @@ public class CarteraService : BaseService
         }
         return new DataBaseResponse
         {
-            dataBaseState = DataBaseState.NODATA,
+            dataBaseState = DataBaseState.NOT_EXIST,
         };
     }
 
@@ -1317,7 +1317,7 @@ public class CarteraService : BaseService
         if (carteraExistente == null)
             return new DataBaseResponse(DataBaseState.OK);
 
-        return new DataBaseResponse(DataBaseState.VALIDATION);
+        return new DataBaseResponse(DataBaseState.DUPLICATED);
     }
 
     public async Task<DataBaseResponse> GetCarteras(Guid appUserId)
@@ -1371,7 +1371,7 @@ public class CarteraService : BaseService
         }
         return new DataBaseResponse
         {
-            dataBaseState = DataBaseState.NODATA,
+            dataBaseState = DataBaseState.NOT_EXIST,
         };
     }
 
@@ -1389,7 +1389,7 @@ public class CarteraService : BaseService
         if (total_Ramos > 1)
             return RAMO.AMBOS;
         else if (total_Ramos == 0)
-            return RAMO.DESCONOCIDO;
+            return RAMO.NA;
         else
             return ramos.First();
     }
@@ -1407,7 +1407,7 @@ public class CarteraService : BaseService
         if (total_Ramos > 1)
             return RAMO.AMBOS;
         else if (total_Ramos == 0)
-            return RAMO.DESCONOCIDO;
+            return RAMO.NA;
         else
             return ramos.First();
     }
@@ -1445,7 +1445,7 @@ public class CarteraService : BaseService
         if (total_Ramos > 1)
             return RAMO.AMBOS;
         else if (total_Ramos == 0)
-            return RAMO.DESCONOCIDO;
+            return RAMO.NA;
         else
             return ramos.First();
     }
@@ -1458,7 +1458,7 @@ public class CarteraService : BaseService
         // With no individual policies, indValida keeps its initial true, so an empty portfolio
         // passes this check.
         var ts = _applicationDbContext.TB_Poliza
-            .Where(i => i.CarteraId == CarteraId && i.TipoPoliza == TIPO_POLIZA.INDIVIDUAL).AsQueryable();
+            .Where(i => i.CarteraId == CarteraId && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).AsQueryable();
 
         var totalInd = await ts.CountAsync();
 
@@ -1492,7 +1492,7 @@ public class CarteraService : BaseService
         }
 
         ts = _applicationDbContext.TB_Poliza
-            .Where(i => i.CarteraId == CarteraId && (i.TipoPoliza == TIPO_POLIZA.COLECTIVA || i.TipoPoliza == TIPO_POLIZA.FLOTILLA)).AsQueryable();
+            .Where(i => i.CarteraId == CarteraId && (i.TipoPoliza == TIPO_POLIZA.AGRUPADA || i.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)).AsQueryable();
 
 
         var totalCol = await ts.CountAsync();
@@ -1583,7 +1583,7 @@ public class CarteraService : BaseService
         bool colValida = true;
 
         var ts = _applicationDbContext.TB_Poliza
-            .Where(i => i.CarteraId == CarteraId && i.TipoPoliza == TIPO_POLIZA.INDIVIDUAL && polizas.Contains(i.PolizaId)).AsQueryable();
+            .Where(i => i.CarteraId == CarteraId && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE && polizas.Contains(i.PolizaId)).AsQueryable();
 
         var totalInd = await ts.CountAsync();
 
@@ -1613,7 +1613,7 @@ public class CarteraService : BaseService
         }
 
         ts = _applicationDbContext.TB_Poliza
-            .Where(i => i.CarteraId == CarteraId && (i.TipoPoliza == TIPO_POLIZA.COLECTIVA || i.TipoPoliza == TIPO_POLIZA.FLOTILLA) && polizas.Contains(i.PolizaId)).AsQueryable();
+            .Where(i => i.CarteraId == CarteraId && (i.TipoPoliza == TIPO_POLIZA.AGRUPADA || i.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA) && polizas.Contains(i.PolizaId)).AsQueryable();
 
 
         var totalCol = await ts.CountAsync();

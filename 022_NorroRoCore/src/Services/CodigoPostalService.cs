@@ -34,7 +34,7 @@ namespace NorroRo.Core.Services
                 };
             }
             // Callers get NOT_FOUND with no RawData when the code is unknown.
-            return new DataBaseResponse(DataBaseState.NOT_FOUND);
+            return new DataBaseResponse(DataBaseState.NOT_EXIST);
         }
     }
 }

@@ -65,7 +65,7 @@ namespace NorroRo.Core.Services
                 configuracion = new TB_Configuracion
                 {
                     Key = "ConfigCONSEC",
-                    Configuration = ESTATUS.Si.ToString()
+                    Configuration = ESTATUS.ACTIVO.ToString()
                 };
 
                 _applicationDbContext.Entry(configuracion).State = EntityState.Added;
@@ -80,7 +80,7 @@ namespace NorroRo.Core.Services
             {
                 Periodos = periodos,
                 Recargo = recargo,
-                DiasConsecuenciales = estatus == ESTATUS.Si
+                DiasConsecuenciales = estatus == ESTATUS.ACTIVO
             };
         }
 
@@ -133,7 +133,7 @@ namespace NorroRo.Core.Services
                 consecuancialesRetencion = new TB_Configuracion
                 {
                     Key = "ConfigCONSEC",
-                    Configuration = basicConfiguration.DiasConsecuenciales ? ESTATUS.Si.ToString() : ESTATUS.No.ToString()
+                    Configuration = basicConfiguration.DiasConsecuenciales ? ESTATUS.ACTIVO.ToString() : ESTATUS.INACTIVO.ToString()
                 };
 
                 _applicationDbContext.Entry(consecuancialesRetencion).State = EntityState.Added;
@@ -141,7 +141,7 @@ namespace NorroRo.Core.Services
             }
             else
             {
-                consecuancialesRetencion.Configuration = basicConfiguration.DiasConsecuenciales ? ESTATUS.Si.ToString() : ESTATUS.No.ToString();
+                consecuancialesRetencion.Configuration = basicConfiguration.DiasConsecuenciales ? ESTATUS.ACTIVO.ToString() : ESTATUS.INACTIVO.ToString();
                 _applicationDbContext.Entry(consecuancialesRetencion).State = EntityState.Modified;
 
             }
@@ -188,7 +188,7 @@ namespace NorroRo.Core.Services
                 configuracion = new TB_Configuracion
                 {
                     Key = "ConfigProcess",
-                    Configuration = CORE_EVALUACION.CLOUD.ToString()
+                    Configuration = CORE_EVALUACION.PATM.ToString()
                 };
 
                 _applicationDbContext.Entry(configuracion).State = EntityState.Added;
@@ -231,7 +231,7 @@ namespace NorroRo.Core.Services
                 configuracion = new TB_Configuracion
                 {
                     Key = "ConfigCONSEC",
-                    Configuration = ESTATUS.Si.ToString()
+                    Configuration = ESTATUS.ACTIVO.ToString()
                 };
 
                 _applicationDbContext.Entry(configuracion).State = EntityState.Added;
@@ -275,7 +275,7 @@ namespace NorroRo.Core.Services
                 configuracion = new TB_Configuracion
                 {
                     Key = "ConfigRHProcess",
-                    Configuration = CORE_EVALUACION.CLOUD.ToString()
+                    Configuration = CORE_EVALUACION.PATM.ToString()
                 };
 
                 _applicationDbContext.Entry(configuracion).State = EntityState.Added;

@@ -48,7 +48,7 @@ namespace NorroRo.Core.Services
 
             if (polizas == null || polizas.Length == 0)
             {
-                if (cartera.TipoCartera == TIPO_CARTERA.COLECTIVA)
+                if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA)
                 {
                     // Several ramos in a colectiva cartera produce two exports, one for
                     // PATRIMONIAL and one for REGULATORIAS, instead of one export for the single
@@ -56,8 +56,8 @@ namespace NorroRo.Core.Services
                     ramos = cartera.Polizas.GroupBy(i => i.Ramo).Select(i => i.Key).Distinct().ToList();
                     if (ramos.Count() > 1)
                     {
-                        archivosProceso = await xlsxService.WriteCartera(cartera, tempDir, RAMO.PATRIMONIAL);
-                        archivosProcesoRegulatorias = await xlsxService.WriteCartera(cartera, tempDir, RAMO.REGULATORIAS);
+                        archivosProceso = await xlsxService.WriteCartera(cartera, tempDir, RAMO.SISMO);
+                        archivosProcesoRegulatorias = await xlsxService.WriteCartera(cartera, tempDir, RAMO.HIDRO);
                     }
                     else
                     {
@@ -69,7 +69,7 @@ namespace NorroRo.Core.Services
             }
             else
             {
-                if (cartera.TipoCartera == TIPO_CARTERA.COLECTIVA)
+                if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA)
                 {
                     // Only the selected policies decide the ramos here, so a selection that falls
                     // within one ramo is exported by WritePoliza even if the cartera mixes ramos.
@@ -78,8 +78,8 @@ namespace NorroRo.Core.Services
                     // not only the selected policies.
                     if (ramos.Count() > 1)
                     {
-                        archivosProceso = await xlsxService.WriteCartera(cartera, tempDir, RAMO.PATRIMONIAL);
-                        archivosProcesoRegulatorias = await xlsxService.WriteCartera(cartera, tempDir, RAMO.REGULATORIAS);
+                        archivosProceso = await xlsxService.WriteCartera(cartera, tempDir, RAMO.SISMO);
+                        archivosProcesoRegulatorias = await xlsxService.WriteCartera(cartera, tempDir, RAMO.HIDRO);
                     }
                     else
                     {
@@ -89,12 +89,12 @@ namespace NorroRo.Core.Services
                     }
                 }
                 else
-                    archivosProceso = await xlsxService.WritePoliza(cartera, polizas, tempDir, RAMO.NINGUNA);
+                    archivosProceso = await xlsxService.WritePoliza(cartera, polizas, tempDir, RAMO.NA);
             }
 
             // Single-export case: fail when neither the independiente nor the colectiva file was
             // produced.
-            if (cartera.TipoCartera == TIPO_CARTERA.INDIVIDUAL || (ramos != null && ramos.Count == 1))
+            if (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA || (ramos != null && ramos.Count == 1))
             {
                 if (string.IsNullOrEmpty(archivosProceso.Path_Independiente)
                     && string.IsNullOrEmpty(archivosProceso.Path_Colectiva))
@@ -102,7 +102,7 @@ namespace NorroRo.Core.Services
             }
             // Only reached with a colectiva cartera whose policies span more than one ramo, so
             // archivosProcesoRegulatorias was assigned above and is not null here.
-            if (cartera.TipoCartera == TIPO_CARTERA.COLECTIVA && ramos.Count > 1)
+            if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramos.Count > 1)
             {
                 if (string.IsNullOrEmpty(archivosProcesoRegulatorias.Path_Independiente)
                     && string.IsNullOrEmpty(archivosProcesoRegulatorias.Path_Colectiva))
@@ -172,7 +172,7 @@ namespace NorroRo.Core.Services
                 evaluacion.FechaEvaluacion = DateTime.Now;
                 // MinValue marks the run as not finished while it is in progress.
                 evaluacion.FechaFinalizacion = DateTime.MinValue;
-                response = await notificationService.SetNotificacion(new TB_Notificacion { FechaCreacion = DateTime.Now, Mensaje = "Inicializando el cálculo. Espere, por favor.", IdReferencia = evaluacion.EvaluacionId, CarteraId = evaluacion.CarteraId, TipoNotificacion = TIPO_NOTIFICATION.EVALUACION });
+                response = await notificationService.SetNotificacion(new TB_Notificacion { FechaCreacion = DateTime.Now, Mensaje = "Inicializando el cálculo. Espere, por favor.", IdReferencia = evaluacion.EvaluacionId, CarteraId = evaluacion.CarteraId, TipoNotificacion = TIPO_NOTIFICATION.INFO });
                 // Nothing is computed unless the start notification was stored.
                 if (response.dataBaseState == DataBaseState.OK)
                 {
@@ -181,14 +181,14 @@ namespace NorroRo.Core.Services
                     if (evaluacion.Scope == SCOPE_EVALUACION.CARTERA)
                         archivosXML = await xmlService.WriteCartera(cartera, rutas.User);
                     else if (evaluacion.Scope == SCOPE_EVALUACION.POLIZA)
-                        archivosXML = await xmlService.WritePoliza(cartera.TipoCartera, evaluacion.Polizas, rutas.User, RAMO.NINGUNA);
+                        archivosXML = await xmlService.WritePoliza(cartera.TipoCartera, evaluacion.Polizas, rutas.User, RAMO.NA);
                     else
                         return new GenericResponse(false, "OK") { RawData = null };
                     patm = new PATM(_logger, archivosXML, rutas);
                     ConfigFactory configFactory = new ConfigFactory();
-                    rutas.ResultadosRegulatorios = evaluacion.Regulatoria == ESTATUS.SI;
+                    rutas.ResultadosRegulatorios = evaluacion.Regulatoria == ESTATUS.ACTIVO;
 
-                    patm.configCalculo = configFactory.GetConfigCalculo(CORE_EVALUACION.EVALUACION, evaluacion.Ramos, cartera.TipoCartera, evaluacion.TipoEvaluacion, rutas, archivosXML, TIPO_PROCESO.EVALUACION, 1);
+                    patm.configCalculo = configFactory.GetConfigCalculo(CORE_EVALUACION.PATM, evaluacion.Ramos, cartera.TipoCartera, evaluacion.TipoEvaluacion, rutas, archivosXML, TIPO_PROCESO.L, 1);
                     // BlockPATM reserves a working folder for this run. Null means none was
                     // available, so the run stops before any files are written into it.
                     rutas.WorkingPATM = patm.BlockPATM();
@@ -197,7 +197,7 @@ namespace NorroRo.Core.Services
                     patm.configCalculo.WorkingDirectory = rutas.WorkingPATM;
                     // Temporalidades and return periods are written into the working folder only
                     // for individual carteras. The first Temporalidad entry is the only one used.
-                    if (cartera.TipoCartera == TIPO_CARTERA.INDIVIDUAL)
+                    if (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA)
                     {
                         Temporalidad? temporalidades = evaluacion.Temporalidades.FirstOrDefault();
                         if (temporalidades != null)
@@ -242,14 +242,14 @@ namespace NorroRo.Core.Services
                         ReferenceId = evaluacion.EvaluacionId,
                         Tipo = TIPO_QUEUE.CALCULO,
                         Ramo = evaluacion.Ramos,
-                        TipoCartera = TIPO_CARTERA.INDIVIDUAL,
-                        Core = CORE_EVALUACION.EVALUACION
+                        TipoCartera = TIPO_CARTERA.ACTUALIZADA,
+                        Core = CORE_EVALUACION.PATM
                     }))
                     {
                         evaluacion.AppUserId = user.Id;
-                        evaluacion.Estatus = ESTATUS_EVALUACION.PROGRESS;
+                        evaluacion.Estatus = ESTATUS_EVALUACION.EVALUANDO;
                         await UpdateEvaluacion(evaluacion);
-                        await notificationService.SetNotificacion(new TB_Notificacion { FechaCreacion = DateTime.Now, Mensaje = "Cálculo ejecutandose.", IdReferencia = evaluacion.EvaluacionId, CarteraId = evaluacion.CarteraId, TipoNotificacion = TIPO_NOTIFICATION.EVALUACION });
+                        await notificationService.SetNotificacion(new TB_Notificacion { FechaCreacion = DateTime.Now, Mensaje = "Cálculo ejecutandose.", IdReferencia = evaluacion.EvaluacionId, CarteraId = evaluacion.CarteraId, TipoNotificacion = TIPO_NOTIFICATION.INFO });
                         return new GenericResponse(true, "Cálculo Ejecutandose.") { RawData = null };
                     }
                 }
@@ -348,7 +348,7 @@ namespace NorroRo.Core.Services
 
         public virtual async Task<GenericResponse> EliminarEvaluacionMonitoreoCola(AppUser user, int carteraId)
         {
-            var queue = await queueService.GetProcesosQueue(new List<TIPO_QUEUE>() { TIPO_QUEUE.CARTERA_TO_MONITOR }, carteraId);
+            var queue = await queueService.GetProcesosQueue(new List<TIPO_QUEUE>() { TIPO_QUEUE.CARTERA_MONITOREANDO }, carteraId);
             // Success depends only on DeleteQueue's result, including when no monitoring entry was
             // found.
             if (await queueService.DeleteQueue(queue))
@@ -361,13 +361,13 @@ namespace NorroRo.Core.Services
 
         public virtual async Task<bool> ExisteEvaluacionMonitoreoCola(AppUser user, int carteraId)
         {
-            int exist = await queueService.CountProcesosQueue(new List<TIPO_QUEUE>() { TIPO_QUEUE.CARTERA_TO_MONITOR }, carteraId);
+            int exist = await queueService.CountProcesosQueue(new List<TIPO_QUEUE>() { TIPO_QUEUE.CARTERA_MONITOREANDO }, carteraId);
             return exist > 0;
         }
 
         public virtual async Task<GenericResponse> AgregaEvaluacionMonitoreoCola(AppUser user, int carteraId)
         {
-            int exist = await queueService.CountProcesosQueue(new List<TIPO_QUEUE>() { TIPO_QUEUE.CARTERA_TO_MONITOR }, carteraId);
+            int exist = await queueService.CountProcesosQueue(new List<TIPO_QUEUE>() { TIPO_QUEUE.CARTERA_MONITOREANDO }, carteraId);
             // At most one monitoring entry per cartera: the count check comes first. Two
             // concurrent calls could both pass it before either inserts.
             if (exist > 0) return new GenericResponse(false, "Cartera en monitoreo.") { RawData = null }; ;
@@ -378,8 +378,8 @@ namespace NorroRo.Core.Services
                 CarteraId = carteraId,
                 FechaInicio = DateTime.Now,
                 ReferenceId = carteraId,
-                Tipo = TIPO_QUEUE.CARTERA_TO_MONITOR,
-                Core = CORE_EVALUACION.MONITOREO
+                Tipo = TIPO_QUEUE.CARTERA_MONITOREANDO,
+                Core = CORE_EVALUACION.NA
             }))
             {
                 return new GenericResponse(true, "Cartera en monitoreo.") { RawData = null };
@@ -408,7 +408,7 @@ namespace NorroRo.Core.Services
                     return new GenericResponse(false, "No existe evaluación.") { RawData = null };
                 evaluacion.FechaEvaluacion = DateTime.Now;
                 evaluacion.FechaFinalizacion = DateTime.MinValue;
-                DataBaseResponse response = await notificationService.SetNotificacion(new TB_Notificacion { FechaCreacion = DateTime.Now, Mensaje = "Inicializando el cálculo. Espere, por favor.", IdReferencia = evaluacion.EvaluacionId, CarteraId = evaluacion.CarteraId, TipoNotificacion = TIPO_NOTIFICATION.EVALUACION });
+                DataBaseResponse response = await notificationService.SetNotificacion(new TB_Notificacion { FechaCreacion = DateTime.Now, Mensaje = "Inicializando el cálculo. Espere, por favor.", IdReferencia = evaluacion.EvaluacionId, CarteraId = evaluacion.CarteraId, TipoNotificacion = TIPO_NOTIFICATION.INFO });
                 if (response.dataBaseState == DataBaseState.OK)
                 {
                     CarteraService carteraService = new CarteraService(_logger, _applicationDbContext);
@@ -423,7 +423,7 @@ namespace NorroRo.Core.Services
                     // the calculation config built next includes it.
                     archivosXML.Path_Escenario = amenaza.RutaAME;
                     rutas.FechaCorte = (evaluacion.FechaCorte == null) ? DateTime.Now.ToString("yyyy-MM-dd") : evaluacion.FechaCorte.Value.ToString("yyyy-MM-dd");
-                    patm.configCalculo = configFactory.GetConfigCalculo(CORE_EVALUACION.EVALUACION, amenaza.Ramo, cartera.TipoCartera, evaluacion.TipoEvaluacion, rutas, archivosXML, TIPO_PROCESO.EVALUACION, 1);
+                    patm.configCalculo = configFactory.GetConfigCalculo(CORE_EVALUACION.PATM, amenaza.Ramo, cartera.TipoCartera, evaluacion.TipoEvaluacion, rutas, archivosXML, TIPO_PROCESO.L, 1);
 
                     rutas.WorkingPATM = patm.BlockPATM();
                     patm.configCalculo.WorkingDirectory = rutas.WorkingPATM;
@@ -451,16 +451,16 @@ namespace NorroRo.Core.Services
                         ProcesoPID = pid,
                         ReferenceId = evaluacion.EvaluacionId,
                         Tipo = TIPO_QUEUE.CALCULO,
-                        Core = CORE_EVALUACION.EVALUACION,
+                        Core = CORE_EVALUACION.PATM,
                         Ramo = amenaza.Ramo
                     }))
                     {
                         // The evaluation's ramo is replaced by the threat's ramo only once the run
                         // is queued.
                         evaluacion.Ramos = amenaza.Ramo;
-                        evaluacion.Estatus = ESTATUS_EVALUACION.PROGRESS;
+                        evaluacion.Estatus = ESTATUS_EVALUACION.EVALUANDO;
                         await UpdateEvaluacion(evaluacion);
-                        await notificationService.SetNotificacion(new TB_Notificacion { FechaCreacion = DateTime.Now, Mensaje = "Cálculo ejecutandose.", IdReferencia = evaluacion.EvaluacionId, CarteraId = evaluacion.CarteraId, TipoNotificacion = TIPO_NOTIFICATION.EVALUACION });
+                        await notificationService.SetNotificacion(new TB_Notificacion { FechaCreacion = DateTime.Now, Mensaje = "Cálculo ejecutandose.", IdReferencia = evaluacion.EvaluacionId, CarteraId = evaluacion.CarteraId, TipoNotificacion = TIPO_NOTIFICATION.INFO });
                         return new GenericResponse(true, "Cálculo Ejecutandose.") { RawData = null };
                     }
                 }

@@ -49,7 +49,7 @@ namespace NorroRo.Core.Services
             PolizaService _polizaService = new PolizaService(_logger, this._applicationDbContext);
             var response = await _polizaService.GetPoliza(policyId);
 
-            if (response.dataBaseState != DataBaseState.Success)
+            if (response.dataBaseState != DataBaseState.OK)
                 return new GenericResponse(false, "No existe la cotización de la evaluación.") { RawData = null };
 
             // GetPoliza returns its entity in RawData. A non-TB_Poliza payload becomes null here.
@@ -69,16 +69,16 @@ namespace NorroRo.Core.Services
 
             // ACTUALIZADO picks the V2 path or the older path from the NEW_PROCESS flag.
             // ACTUALIZADO_DANIOS always goes to V2.
-            if (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADO)
+            if (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA)
             {
                 if (ConfigManager.GetConfig().NEW_PROCESS)
                     return await this.EjecutaEvaluacionActualizadaV2(evaluacion, cartera, user, evaluacionViewModel);
                 else
                     return await this.EjecutaEvaluacionActualizada(evaluacion, cartera, user, evaluacionViewModel);
             }
-            else if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIO)
+            else if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA)
                 return await this.EjecutaEvaluacionRegulatorio(evaluacion, cartera, user, evaluacionViewModel);
-            else if (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADO_DANIOS)
+            else if (cartera.TipoCartera == TIPO_CARTERA.CUMULOS)
                 return await this.EjecutaEvaluacionActualizadaV2(evaluacion, cartera, user, evaluacionViewModel);
 
             // Any other result type ends here with an exception rather than a failed response.
@@ -127,7 +127,7 @@ namespace NorroRo.Core.Services
                     // Obtiene Cat de Sismo - Validacion Agregada para Exhaustiva Multi-Amparos en Calculo Regulatorio.
                     // 24At2023 - Multi-Amparos => Validar Agregar Polizas.
                     // Tipo Validacion: 00800
-                    if (evaluacion.Ramos == RAMO.DANIOS || evaluacion.Ramos == RAMO.MIXTO)
+                    if (evaluacion.Ramos == RAMO.SISMO || evaluacion.Ramos == RAMO.AMBOS)
                     {
                         // Same split as the branch lookup: whole portfolio, or just the listed
                         // policies.
@@ -136,7 +136,7 @@ namespace NorroRo.Core.Services
                         else
                             response = await carteraService.ValidaReserva(evaluacion.CarteraId, evaluacion.Polizas);
 
-                        if (response.dataBaseState == DataBaseState.Fail)
+                        if (response.dataBaseState == DataBaseState.ERROR)
                         {
                             return new GenericResponse(false, response.Mensaje);
                         }
@@ -154,7 +154,7 @@ namespace NorroRo.Core.Services
                     TipoNotificacion = TIPO_NOTIFICATION.INFO,
                 });
 
-                if (response.dataBaseState == DataBaseState.Success)
+                if (response.dataBaseState == DataBaseState.OK)
                 {
                     // Both start as null. The branch blocks below set them: DANIOS runs earthquake
                     // only and counts flood as done, VIDA runs flood only and counts earthquake as
@@ -167,7 +167,7 @@ namespace NorroRo.Core.Services
                     // changed by the earthquake or flood run that queues it.
                     evaluacion.FechaFinalizacion = DateTime.MinValue;
 
-                    if (evaluacion.Ramos == RAMO.MIXTO)
+                    if (evaluacion.Ramos == RAMO.AMBOS)
                     {
                         // The V2 earthquake run is used only when NEW_PROCESS is on and the core
                         // is RCORE. The base V2 throws, so a subclass must override it.
@@ -206,7 +206,7 @@ namespace NorroRo.Core.Services
                             estatusHidro = await EjecutaEvaluacionHIDRO(evaluacion, cartera, user, evaluacionViewModel);
                         }
                     }
-                    else if (evaluacion.Ramos == RAMO.MIXTO || evaluacion.Ramos == RAMO.DANIOS)
+                    else if (evaluacion.Ramos == RAMO.AMBOS || evaluacion.Ramos == RAMO.SISMO)
                     {
                         if (ConfigManager.GetConfig().NEW_PROCESS && await configurationService.GetCoreType() == CORE_EVALUACION.RCORE)
                         {
@@ -218,7 +218,7 @@ namespace NorroRo.Core.Services
                         }
                         estatusHidro = new GenericResponse(true, "");
                     }
-                    else if (evaluacion.Ramos == RAMO.MIXTO || evaluacion.Ramos == RAMO.VIDA)
+                    else if (evaluacion.Ramos == RAMO.AMBOS || evaluacion.Ramos == RAMO.HIDRO)
                     {
                         estatusSismo = new GenericResponse(true, "");
 
@@ -288,7 +288,7 @@ namespace NorroRo.Core.Services
         protected virtual async Task<GenericResponse> EjecutaEvaluacionSISMO(TB_Evaluacion evaluacion, TB_Cartera cartera, AppUser user, EvaluacionViewModel evaluacionViewModel)
         {
             //Rutas
-            RutasPATM rutas = ConfiguraRutasRegulatorio(user, RAMO.SISMOS);
+            RutasPATM rutas = ConfiguraRutasRegulatorio(user, RAMO.SISMO);
             PATM? patm = null;
             try
             {
@@ -298,9 +298,9 @@ namespace NorroRo.Core.Services
                 // Scopes other than CARTERA or POLIZAS return a failure that still carries the
                 // text "OK".
                 if (evaluacion.Scope == SCOPE_EVALUACION.CARTERA)
-                    archivosXML = await xmlService.WriteCartera(cartera, rutas.User, RAMO.SISMOS);
-                else if (evaluacion.Scope == SCOPE_EVALUACION.POLIZAS)
-                    archivosXML = await xmlService.WritePoliza(cartera.TipoCartera, evaluacion.Polizas, rutas.User, RAMO.SISMOS);
+                    archivosXML = await xmlService.WriteCartera(cartera, rutas.User, RAMO.SISMO);
+                else if (evaluacion.Scope == SCOPE_EVALUACION.POLIZA)
+                    archivosXML = await xmlService.WritePoliza(cartera.TipoCartera, evaluacion.Polizas, rutas.User, RAMO.SISMO);
                 else
                     return new GenericResponse(false, "OK") { RawData = null };
 
@@ -312,7 +312,7 @@ namespace NorroRo.Core.Services
                 rutas.FechaCorte = (evaluacion.FechaCorte == null ? DateTime.Now.ToString("yyyy-MM-dd") : evaluacion.FechaCorte.Value.ToString("yyyy-MM-dd"));
                 // The calculation config is requested with RAMO.DANIOS, while the input files and
                 // the queue entry use RAMO.SISMOS.
-                patm.configCalculo = configFactory.GetConfigCalculo(CORE_EVALUACION.PATM, RAMO.DANIOS, cartera.TipoCartera, evaluacion.TipoEvaluacion, rutas, archivosXML, TIPO_PROCESO.EJECUCION, 1);
+                patm.configCalculo = configFactory.GetConfigCalculo(CORE_EVALUACION.PATM, RAMO.SISMO, cartera.TipoCartera, evaluacion.TipoEvaluacion, rutas, archivosXML, TIPO_PROCESO.L, 1);
 
                 //Blocking PATM by user
                 rutas.WorkingPATM = patm.BlockPATM();
@@ -347,15 +347,15 @@ namespace NorroRo.Core.Services
                     PATM = rutas.WorkingPATM,
                     ProcesoPID = pid,
                     ReferenceId = evaluacion.EvaluacionId,
-                    Tipo = TIPO_QUEUE.EVALUACION,
-                    Ramo = RAMO.SISMOS,
-                    TipoCartera = TIPO_CARTERA.REGULATORIO,
+                    Tipo = TIPO_QUEUE.CALCULO,
+                    Ramo = RAMO.SISMO,
+                    TipoCartera = TIPO_CARTERA.REGULATORIA,
                     Core = CORE_EVALUACION.PATM
                 }))
                 {
                     //Cambio de estatus
                     evaluacion.AppUserId = user.Id;
-                    evaluacion.Estatus = ESTATUS_EVALUACION.PROCESANDO;
+                    evaluacion.Estatus = ESTATUS_EVALUACION.EVALUANDO;
                     // Status is saved only after the queue entry is stored, so a queue failure
                     // leaves the evaluation's status unchanged.
                     await UpdateEvaluacion(evaluacion);
@@ -406,7 +406,7 @@ namespace NorroRo.Core.Services
                 ArchivosProceso archivosXML;
                 if (evaluacion.Scope == SCOPE_EVALUACION.CARTERA)
                     archivosXML = await xmlService.WriteCartera(cartera, rutas.User, RAMO.HIDRO);
-                else if (evaluacion.Scope == SCOPE_EVALUACION.POLIZAS)
+                else if (evaluacion.Scope == SCOPE_EVALUACION.POLIZA)
                     archivosXML = await xmlService.WritePoliza(cartera.TipoCartera, evaluacion.Polizas, rutas.User, RAMO.HIDRO);
                 else
                     return new GenericResponse(false, "OK") { RawData = null };
@@ -415,7 +415,7 @@ namespace NorroRo.Core.Services
                 //Recuperamos la información del cálculo
                 ConfigFactory configFactory = new ConfigFactory();
                 rutas.FechaCorte = (evaluacion.FechaCorte == null ? DateTime.Now.ToString("yyyy-MM-dd") : evaluacion.FechaCorte.Value.ToString("yyyy-MM-dd"));
-                patm.configCalculo = configFactory.GetConfigCalculo(CORE_EVALUACION.PATM, RAMO.HIDRO, cartera.TipoCartera, evaluacion.TipoEvaluacion, rutas, archivosXML, TIPO_PROCESO.EJECUCION, 1);
+                patm.configCalculo = configFactory.GetConfigCalculo(CORE_EVALUACION.PATM, RAMO.HIDRO, cartera.TipoCartera, evaluacion.TipoEvaluacion, rutas, archivosXML, TIPO_PROCESO.L, 1);
 
                 //Blocking PATM by user
                 rutas.WorkingPATM = patm.BlockPATM();
@@ -446,15 +446,15 @@ namespace NorroRo.Core.Services
                     PATM = rutas.WorkingPATM,
                     ProcesoPID = pid,
                     ReferenceId = evaluacion.EvaluacionId,
-                    Tipo = TIPO_QUEUE.EVALUACION,
+                    Tipo = TIPO_QUEUE.CALCULO,
                     Ramo = RAMO.HIDRO,
-                    TipoCartera = TIPO_CARTERA.REGULATORIO,
+                    TipoCartera = TIPO_CARTERA.REGULATORIA,
                     Core = CORE_EVALUACION.PATM
                 }))
                 {
                     //Cambio de estatus
                     evaluacion.AppUserId = user.Id;
-                    evaluacion.Estatus = ESTATUS_EVALUACION.PROCESANDO;
+                    evaluacion.Estatus = ESTATUS_EVALUACION.EVALUANDO;
                     await UpdateEvaluacion(evaluacion);
                     return new GenericResponse(true, "Cálculo Ejecutandose.") { RawData = null };
                 }
@@ -540,7 +540,7 @@ namespace NorroRo.Core.Services
             ArchivosProceso archivosProceso;
 
             // Regulatory exports pass the policy's branch. Other result types pass 0.
-            if (TipoCartera == TIPO_CARTERA.REGULATORIO)
+            if (TipoCartera == TIPO_CARTERA.REGULATORIA)
                 archivosProceso = await xlsxService.WritePoliza(poliza.PolizaId, tempDir, poliza.Ramo, TipoCartera);
             else
                 archivosProceso = await xlsxService.WritePoliza(poliza.PolizaId, tempDir, 0, TipoCartera);

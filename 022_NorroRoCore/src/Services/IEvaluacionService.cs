@@ -51,7 +51,7 @@ public interface IEvaluacionService
     /// <summary>
     /// RAMO.INVALID is the default, used when no scenario branch is given.
     /// </summary>
-    Task<DataBaseResponse> ProcesaEvaluacion(TB_Evaluacion evaluacion, int carteraId, Guid appUserId, RAMO ramoEscenario = RAMO.INVALID);
+    Task<DataBaseResponse> ProcesaEvaluacion(TB_Evaluacion evaluacion, int carteraId, Guid appUserId, RAMO ramoEscenario = RAMO.NA);
     Task<DataBaseResponse> RevisaEscenario(int carteraId, string escenario);
     Task<DataBaseResponse> SetEvaluacion(TB_Evaluacion evaluacion);
     Task<DataBaseResponse> UpdateEvaluacion(TB_Evaluacion evaluacion);

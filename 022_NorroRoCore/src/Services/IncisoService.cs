@@ -114,7 +114,7 @@ namespace NorroRo.Core.Services
             NorroRo.Common.Regulatorio.DetalleCatalogoRegulatorio uso_inmueble_r = null;
             NorroRo.Common.Cumulos.DetalleCatalogoCumulo uso_inmueble_c = null;
             NorroRo.Common.NoValuables.DetalleCatalogoRNV uso_inmueble_rnv = null;
-            if (tipoCartera == TIPO_CARTERA.PLUS)
+            if (tipoCartera == TIPO_CARTERA.ACTUALIZADA)
                 uso_inmueble_p = new NorroRo.Common.Plus.DetalleCatalogoPlus();
             else if (tipoCartera == TIPO_CARTERA.CUMULOS)
                 uso_inmueble_c = new NorroRo.Common.Cumulos.DetalleCatalogoCumulo();
@@ -131,14 +131,14 @@ namespace NorroRo.Core.Services
 
                 // PLUS and REGULATORIO resolve the use code through a catalog. HIDRO rows use the
                 // flood catalog and every other ramo uses the earthquake one.
-                if (tipoCartera == TIPO_CARTERA.PLUS)
+                if (tipoCartera == TIPO_CARTERA.ACTUALIZADA)
                 {
                     // USO_INMUEBLE must have a value for PLUS and REGULATORIO rows. .Value throws
                     // when it is null.
                     int usoInmuebleInt = item.USO_INMUEBLE.Value;
                     usoInmueble = ramo == RAMO.HIDRO ? uso_inmueble_p.GetUsoInmuebleHidro((short)usoInmuebleInt) : uso_inmueble_p.GetUsoInmueble((short)usoInmuebleInt); 
                 }
-                else if (tipoCartera == TIPO_CARTERA.REGULATORIO)
+                else if (tipoCartera == TIPO_CARTERA.REGULATORIA)
                 {
                     int usoInmuebleInt = item.USO_INMUEBLE.Value;
                     usoInmueble = ramo == RAMO.HIDRO ? uso_inmueble_r.GetUsoInmuebleHidro((short)usoInmuebleInt) : uso_inmueble_r.GetUsoInmueble((short)usoInmuebleInt);
@@ -557,21 +557,21 @@ namespace NorroRo.Core.Services
             // A location belonging to another policy is rejected, so one policy cannot read
             // another's rows through this call.
             if (inciso is null || inciso.PolizaId != poliza.PolizaId)
-                return new DataBaseResponse(DataBaseState.ERROR_CONFIGURACION);
+                return new DataBaseResponse(DataBaseState.ERROR);
 
             // Without a validation summary the result type is unknown, so the call returns a
             // configuration error.
             if (string.IsNullOrEmpty(poliza.ValidationResumen))
-                return new DataBaseResponse(DataBaseState.ERROR_CONFIGURACION);
+                return new DataBaseResponse(DataBaseState.ERROR);
 
             var tipo = TariffConfig.Deserialize(poliza.ValidationResumen).Tipo_Resultados;
-            if (tipo == TIPO_CARTERA.PLUS)
+            if (tipo == TIPO_CARTERA.ACTUALIZADA)
             {
                 var incisoA = await GetIncisoActualizado(poliza, inciso);
                 ((tarificacion.Interfaces.ITB_Inciso_Importacion)incisoA).IncisoId = incisoId;
                 return new DataBaseResponse() { dataBaseState = DataBaseState.OK, RawData = incisoA };
             }
-            else if (tipo == TIPO_CARTERA.REGULATORIO)
+            else if (tipo == TIPO_CARTERA.REGULATORIA)
             {
                 var incisoR = GetIncisoRegulatorio(inciso);
                 ((tarificacion.Interfaces.ITB_Inciso_Importacion)incisoR).IncisoId = incisoId;
@@ -579,7 +579,7 @@ namespace NorroRo.Core.Services
             }
             else
             {
-                return new DataBaseResponse(DataBaseState.ERROR_CRUD);
+                return new DataBaseResponse(DataBaseState.ERROR);
             }
         }
 
@@ -591,15 +591,15 @@ namespace NorroRo.Core.Services
         {
             var inciso = await GetInciso(incisoId);
             if (inciso is null || inciso.PolizaId != poliza.PolizaId)
-                return new DataBaseResponse(DataBaseState.ERROR_CONFIGURACION);
+                return new DataBaseResponse(DataBaseState.ERROR);
 
-            if (poliza.Cartera.TipoCartera == TIPO_CARTERA.PLUS)
+            if (poliza.Cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA)
             {
                 var incisoA = await GetIncisoActualizado(poliza, inciso);
                 ((tarificacion.Interfaces.ITB_Inciso_Importacion)incisoA).IncisoId = incisoId;
                 return new DataBaseResponse() { dataBaseState = DataBaseState.OK, RawData = incisoA };
             }
-            else if (poliza.Cartera.TipoCartera == TIPO_CARTERA.REGULATORIO)
+            else if (poliza.Cartera.TipoCartera == TIPO_CARTERA.REGULATORIA)
             {
                 var incisoR = GetIncisoRegulatorio(inciso);
                 ((tarificacion.Interfaces.ITB_Inciso_Importacion)incisoR).IncisoId = incisoId;
@@ -619,7 +619,7 @@ namespace NorroRo.Core.Services
             }
             else
             {
-                return new DataBaseResponse(DataBaseState.ERROR_CRUD);
+                return new DataBaseResponse(DataBaseState.ERROR);
             }
         }
         /// <summary>
@@ -733,7 +733,7 @@ namespace NorroRo.Core.Services
                 if (rvalidador.fields.Count > 100)
                 {
                     rvalidador.fields.Add(
-                        new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFORMATIVO)
+                        new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFO)
                     );
                     break;
                 }
@@ -744,7 +744,7 @@ namespace NorroRo.Core.Services
             {
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.DATA_ERROR,
+                    dataBaseState = DataBaseState.ERROR,
                     Mensaje = "Se encontraron diversos errores.",
                     RawData = rvalidador.fields
                 };
@@ -768,7 +768,7 @@ namespace NorroRo.Core.Services
             {
                 if (await _applicationDbContext.SaveChangesAsync() == 0)
                 {
-                    new DataBaseResponse().dataBaseState = DataBaseState.ERROR_CRUD;
+                    new DataBaseResponse().dataBaseState = DataBaseState.ERROR;
                 }
 
                 var item = incisos.FirstOrDefault(i => i.RAMO == RAMO.SISMO);
@@ -778,11 +778,11 @@ namespace NorroRo.Core.Services
                 // if either is missing.
                 itemH.KeyPair = item.Id;
                 _applicationDbContext.Entry(itemH).State = EntityState.Modified;
-                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR_CRUD } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
+                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
             }
             else
             {
-                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR_CRUD } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
+                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
             }
         }
 
@@ -803,7 +803,7 @@ namespace NorroRo.Core.Services
                 if (svalidador.fields.Count > 100)
                 {
                     svalidador.fields.Add(
-                        new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFORMATIVO)
+                        new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFO)
                     );
                     break;
                 }
@@ -815,7 +815,7 @@ namespace NorroRo.Core.Services
             {
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.DATA_ERROR,
+                    dataBaseState = DataBaseState.ERROR,
                     Mensaje = "Se encontraron diversos errores.",
                     RawData = svalidador.fields
                 };
@@ -839,7 +839,7 @@ namespace NorroRo.Core.Services
             {
                 if (await _applicationDbContext.SaveChangesAsync() == 0)
                 {
-                    new DataBaseResponse().dataBaseState = DataBaseState.ERROR_CRUD;
+                    new DataBaseResponse().dataBaseState = DataBaseState.ERROR;
                 }
 
                 var item = incisos.FirstOrDefault(i => i.RAMO == RAMO.SISMO);
@@ -847,11 +847,11 @@ namespace NorroRo.Core.Services
 
                 itemH.KeyPair = item.Id;
                 _applicationDbContext.Entry(itemH).State = EntityState.Modified;
-                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR_CRUD } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
+                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
             }
             else
             {
-                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR_CRUD } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
+                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
             }
         }
 
@@ -871,7 +871,7 @@ namespace NorroRo.Core.Services
                 if (avalidador.fields.Count > 100)
                 {
                     avalidador.fields.Add(
-                        new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFORMATIVO)
+                        new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFO)
                     );
                     break;
                 }
@@ -884,7 +884,7 @@ namespace NorroRo.Core.Services
             {
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.DATA_ERROR,
+                    dataBaseState = DataBaseState.ERROR,
                     Mensaje = "Se encontraron diversos errores.",
                     RawData = avalidador.fields
                 };
@@ -908,7 +908,7 @@ namespace NorroRo.Core.Services
             {
                 if (await _applicationDbContext.SaveChangesAsync() == 0)
                 {
-                    new DataBaseResponse().dataBaseState = DataBaseState.ERROR_CRUD;
+                    new DataBaseResponse().dataBaseState = DataBaseState.ERROR;
                 }
 
                 var item = incisos.FirstOrDefault(i => i.RAMO == RAMO.SISMO);
@@ -916,11 +916,11 @@ namespace NorroRo.Core.Services
 
                 itemH.KeyPair = item.Id;
                 _applicationDbContext.Entry(itemH).State = EntityState.Modified;
-                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR_CRUD } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
+                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
             }
             else
             {
-                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR_CRUD } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
+                return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
             }
         }
 
@@ -943,7 +943,7 @@ namespace NorroRo.Core.Services
                 if (rvalidador.fields.Count > 100)
                 {
                     rvalidador.fields.Add(
-                        new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFORMATIVO)
+                        new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFO)
                     );
                     break;
                 }
@@ -956,7 +956,7 @@ namespace NorroRo.Core.Services
             {
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.DATA_ERROR,
+                    dataBaseState = DataBaseState.ERROR,
                     Mensaje = "Se encontraron diversos errores.",
                     RawData = rvalidador.fields
                 };
@@ -968,7 +968,7 @@ namespace NorroRo.Core.Services
                 // overwrite another policy's row, so nothing is saved.
                 if (item.Id != 0 && !await _applicationDbContext.TB_Inciso.AsNoTracking().AnyAsync(i => i.Id == item.Id && i.PolizaId == poliza.PolizaId))
                 {
-                    return new DataBaseResponse() { dataBaseState = DataBaseState.ERROR_CRUD };
+                    return new DataBaseResponse() { dataBaseState = DataBaseState.ERROR };
                 }
             }
 
@@ -979,7 +979,7 @@ namespace NorroRo.Core.Services
                 _applicationDbContext.Entry(item).State = item.Id == 0 ? EntityState.Added : EntityState.Modified;
             }
 
-            return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR_CRUD } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
+            return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
         }
 
         /// <summary>
@@ -1204,7 +1204,7 @@ namespace NorroRo.Core.Services
             GetCommonC(ref sismo, inciso, poliza.TipoPoliza);
             // Only INDIVIDUAL policies carry a deductible and coinsurance in the cumulo format,
             // and both go into the combined (COMB_) columns.
-            if (poliza.TipoPoliza == TIPO_POLIZA.INDIVIDUAL)
+            if (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {
                 sismo.COMB_DEDUCIBLE = (inciso.DEDUCIBLE);
                 sismo.COMB_COASEGURO = (inciso.COASEGURO);
@@ -1258,7 +1258,7 @@ namespace NorroRo.Core.Services
             GetCommonA(ref sismo, inciso, poliza.TipoPoliza);
 
             // First-risk policies leave the deductible and coinsurance columns untouched.
-            if (poliza.TipoPoliza != TIPO_POLIZA.PRIMER_RIESGO)
+            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
             {
                 sismo.COMB_DEDUCIBLE = (inciso.COMB_DEDUCIBLE_SISMO);
                 sismo.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE_SISMO);
@@ -1341,7 +1341,7 @@ namespace NorroRo.Core.Services
 
             GetCommonA_XML(ref inciso_, inciso, poliza.TipoPoliza);
 
-            if (poliza.TipoPoliza != TIPO_POLIZA.PRIMER_RIESGO)
+            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso_.COMB_DEDUCIBLE = (inciso.COMB_DEDUCIBLE);
                 inciso_.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE);
@@ -1414,7 +1414,7 @@ namespace NorroRo.Core.Services
         {
             SetCommonA_XML(inciso, ref inciso_, poliza.TipoPoliza);
 
-            if (poliza.TipoPoliza != TIPO_POLIZA.PRIMER_RIESGO)
+            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso_.COMB_DEDUCIBLE = (inciso.COMB_DEDUCIBLE);
                 inciso_.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE);
@@ -1467,7 +1467,7 @@ namespace NorroRo.Core.Services
         private void SetSISMOA(NorroRo.Database.Models.Entity.TB_Poliza poliza, NorroRo.Database.Models.Entity.TB_Inciso inciso, ref tarificacion.Plus.TB_Inciso_Importacion sismo)
         {
             SetCommonA(inciso, ref sismo, poliza.TipoPoliza);
-            if (poliza.TipoPoliza != TIPO_POLIZA.PRIMER_RIESGO)
+            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
             {
                 sismo.COMB_DEDUCIBLE_SISMO = (inciso.COMB_DEDUCIBLE);
                 sismo.INM_DEDUCIBLE_SISMO = (inciso.INM_DEDUCIBLE);
@@ -1505,7 +1505,7 @@ namespace NorroRo.Core.Services
         {
             var hidro = new TB_Inciso();
             GetCommonR(ref hidro, inciso, poliza.TipoPoliza);
-            if (poliza.TipoPoliza != TIPO_POLIZA.PRIMER_RIESGO)
+            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
             {
                 hidro.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE);
                 hidro.CONT_DEDUCIBLE = (inciso.CONT_DEDUCIBLE);
@@ -1520,7 +1520,7 @@ namespace NorroRo.Core.Services
             // Combined policies keep MONTO_PRIMER_RIESGO in COMB_LIMITE_MAXIMO and
             // CONSEC_PERIODO_COBERTURA in INM_LIMITE_MAXIMO. SetHIDROR reverses this, casting the
             // period back to short.
-            if (poliza.TipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 hidro.COMB_LIMITE_MAXIMO = (inciso.MONTO_PRIMER_RIESGO);
                 hidro.INM_LIMITE_MAXIMO = (inciso.CONSEC_PERIODO_COBERTURA);
@@ -1578,7 +1578,7 @@ namespace NorroRo.Core.Services
         private void SetHIDROR(NorroRo.Database.Models.Entity.TB_Poliza poliza, NorroRo.Database.Models.Entity.TB_Inciso inciso, ref tarificacion.Regulatorio.TB_Inciso_Importacion hidro)
         {
             SetCommonR(inciso, ref hidro, poliza.TipoPoliza);
-            if (poliza.TipoPoliza != TIPO_POLIZA.PRIMER_RIESGO)
+            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
             {
                 hidro.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE);
                 hidro.CONT_DEDUCIBLE = (inciso.CONT_DEDUCIBLE);
@@ -1590,7 +1590,7 @@ namespace NorroRo.Core.Services
                 hidro.CONVENIO_COASEGURO = (inciso.CONVENIO_COASEGURO);
             }
 
-            if (poliza.TipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 hidro.MONTO_PRIMER_RIESGO = (inciso.COMB_LIMITE_MAXIMO);
                 hidro.CONSEC_PERIODO_COBERTURA = (short?)(inciso.INM_LIMITE_MAXIMO);
@@ -1649,7 +1649,7 @@ namespace NorroRo.Core.Services
             // GetCommonA may replace KeyPair, so for a paired row the import object must carry the
             // SISMO Id.
             GetCommonA(ref hidro, inciso, poliza.TipoPoliza);
-            if (poliza.TipoPoliza != TIPO_POLIZA.PRIMER_RIESGO)
+            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
             {
                 hidro.COMB_DEDUCIBLE = (inciso.COMB_DEDUCIBLE_HIDRO);
                 hidro.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE_HIDRO);
@@ -1722,7 +1722,7 @@ namespace NorroRo.Core.Services
         private void SetHIDROA(NorroRo.Database.Models.Entity.TB_Poliza poliza, NorroRo.Database.Models.Entity.TB_Inciso inciso, ref tarificacion.Plus.TB_Inciso_Importacion hidro)
         {
             SetCommonA(inciso, ref hidro, poliza.TipoPoliza);
-            if (poliza.TipoPoliza != TIPO_POLIZA.PRIMER_RIESGO)
+            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
             {
                 hidro.COMB_DEDUCIBLE_HIDRO = (inciso.COMB_DEDUCIBLE);
                 hidro.INM_DEDUCIBLE_HIDRO = (inciso.INM_DEDUCIBLE);
@@ -1769,7 +1769,7 @@ namespace NorroRo.Core.Services
             inciso.CONT_VALOR_ASEGURABLE = (inciso_.CONT_VALOR_ASEGURABLE);
             inciso.CONSEC_VALOR_ASEGURABLE = (inciso_.CONSEC_VALOR_ASEGURABLE);
             inciso.CONVENIO_VALOR_ASEGURABLE = (inciso_.CONVENIO_VALOR_ASEGURABLE);
-            if (tipoPoliza != TIPO_POLIZA.PRIMER_RIESGO)
+            if (tipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.COMB_DEDUCIBLE = (inciso_.COMB_DEDUCIBLE);
                 inciso.INM_DEDUCIBLE = (inciso_.INM_DEDUCIBLE);
@@ -1790,7 +1790,7 @@ namespace NorroRo.Core.Services
             if (inciso_.IRRE_PLANTA != 0)
                 inciso.IRRE_PLANTA = ((inciso_.IRRE_PLANTA));
             // Retention percentage and first-risk type apply only to combined policies.
-            if (tipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (tipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.TIPO_PRIMER_RIESGO = ((inciso_.TIPO_PRIMER_RIESGO));
                 inciso.PORCENTAJE_RETENCION = inciso_.PORCENTAJE_RETENCION;
@@ -1811,7 +1811,7 @@ namespace NorroRo.Core.Services
             inciso.CONT_VALOR_ASEGURABLE = (inciso_.CONT_VALOR_ASEGURABLE);
             inciso.CONSEC_VALOR_ASEGURABLE = (inciso_.CONSEC_VALOR_ASEGURABLE);
             inciso.CONVENIO_VALOR_ASEGURABLE = (inciso_.CONVENIO_VALOR_ASEGURABLE);
-            if (tipoPoliza != TIPO_POLIZA.PRIMER_RIESGO)
+            if (tipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.COMB_DEDUCIBLE = (inciso_.COMB_DEDUCIBLE);
                 inciso.INM_DEDUCIBLE = (inciso_.INM_DEDUCIBLE);
@@ -1829,7 +1829,7 @@ namespace NorroRo.Core.Services
             inciso.LONGITUD = ((inciso_.LONGITUD));
             inciso.NUM_PISOS = ((inciso_.NUM_PISOS));
             inciso.IRRE_PLANTA = ((inciso_.IRRE_PLANTA));
-            if (tipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (tipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.TIPO_PRIMER_RIESGO = ((inciso_.TIPO_PRIMER_RIESGO));
                 inciso.PORCENTAJE_RETENCION = inciso_.PORCENTAJE_RETENCION;
@@ -1887,7 +1887,7 @@ namespace NorroRo.Core.Services
             inciso.CONVENIO_VALOR_ASEGURABLE = (inciso_.CONVENIO_VALOR_ASEGURABLE);
             // Only INDIVIDUAL policies export the deductible and coinsurance, taken from the
             // combined columns.
-            if (tipoPoliza == TIPO_POLIZA.INDIVIDUAL)
+            if (tipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {
                 inciso.DEDUCIBLE = (inciso_.COMB_DEDUCIBLE);
                 inciso.COASEGURO = (inciso_.COMB_COASEGURO);
@@ -1923,7 +1923,7 @@ namespace NorroRo.Core.Services
             inciso.LONGITUD = (inciso_.LONGITUD);
             inciso.NUM_PISOS = (inciso_.NUM_PISOS);
             inciso.IRRE_PLANTA = (inciso_.IRRE_PLANTA);
-            if (tipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (tipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.PORCENTAJE_RETENCION = inciso_.PORCENTAJE_RETENCION;
 
@@ -1951,7 +1951,7 @@ namespace NorroRo.Core.Services
                 inciso.DANO_CONSECUENCIAL = (inciso_.DANO_CONSECUENCIAL);
             }
 
-            if (ConfigManager.GetConfig().ESPECIALES && ConfigManager.GetConfig().PCTRET && tipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (ConfigManager.GetConfig().ESPECIALES && ConfigManager.GetConfig().PCTRET && tipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.CP = inciso_.CP;
                 inciso.X1 = inciso_.X1;
@@ -1989,7 +1989,7 @@ namespace NorroRo.Core.Services
             inciso.NUM_PISOS = ((inciso_.NUM_PISOS));
             if (inciso_.IRRE_PLANTA != 0)
                 inciso.IRRE_PLANTA = ((inciso_.IRRE_PLANTA));
-            if (tipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (tipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.PORCENTAJE_RETENCION = inciso_.PORCENTAJE_RETENCION;
 
@@ -2009,7 +2009,7 @@ namespace NorroRo.Core.Services
                 inciso.DANO_CONSECUENCIAL = (inciso_.DANO_CONSECUENCIAL);
             }
 
-            if (ConfigManager.GetConfig().ESPECIALES && ConfigManager.GetConfig().PCTRET && tipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (ConfigManager.GetConfig().ESPECIALES && ConfigManager.GetConfig().PCTRET && tipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.CP = inciso_.CP;
                 inciso.X1 = inciso_.X1;
@@ -2044,7 +2044,7 @@ namespace NorroRo.Core.Services
             inciso.LONGITUD = ((inciso_.LONGITUD));
             inciso.NUM_PISOS = ((inciso_.NUM_PISOS));
             inciso.IRRE_PLANTA = ((inciso_.IRRE_PLANTA));
-            if (tipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (tipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.PORCENTAJE_RETENCION = inciso_.PORCENTAJE_RETENCION;
                 inciso.TIPO_PRIMER_RIESGO = ((inciso_.TIPO_PRIMER_RIESGO));
@@ -2060,7 +2060,7 @@ namespace NorroRo.Core.Services
                 inciso.DANO_CONSECUENCIAL = (inciso_.DANO_CONSECUENCIAL);
             }
 
-            if (ConfigManager.GetConfig().ESPECIALES && ConfigManager.GetConfig().PCTRET && tipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (ConfigManager.GetConfig().ESPECIALES && ConfigManager.GetConfig().PCTRET && tipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.CP = inciso_.CP;
                 inciso.X1 = inciso_.X1;
@@ -2089,7 +2089,7 @@ namespace NorroRo.Core.Services
             inciso.LONGITUD = (inciso_.LONGITUD);
             inciso.NUM_PISOS = (inciso_.NUM_PISOS);
             inciso.IRRE_PLANTA = (inciso_.IRRE_PLANTA);
-            if (tipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (tipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.PORCENTAJE_RETENCION = inciso_.PORCENTAJE_RETENCION;
 
@@ -2114,7 +2114,7 @@ namespace NorroRo.Core.Services
                 inciso.DANO_CONSECUENCIAL = (inciso_.DANO_CONSECUENCIAL);
             }
 
-            if (ConfigManager.GetConfig().ESPECIALES && ConfigManager.GetConfig().PCTRET && tipoPoliza == TIPO_POLIZA.COMBINADA)
+            if (ConfigManager.GetConfig().ESPECIALES && ConfigManager.GetConfig().PCTRET && tipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 inciso.CP = inciso_.CP;
                 inciso.X1 = inciso_.X1;

@@ -18,7 +18,7 @@ namespace NorroRo.Core.Services
 
         public async Task<DataBaseResponse> GetNotificacions()
         {
-            var respuesta = new DataBaseResponse(DataBaseState.Success);
+            var respuesta = new DataBaseResponse(DataBaseState.OK);
             // Loads the whole table into memory with no filter or paging.
             respuesta.RawData = await _applicationDbContext.TB_Notificacion.ToListAsync();
             return respuesta;
@@ -26,7 +26,7 @@ namespace NorroRo.Core.Services
 
         public async Task<DataBaseResponse> GetNotificacions(int CarteraId)
         {
-            var respuesta = new DataBaseResponse(DataBaseState.Success);
+            var respuesta = new DataBaseResponse(DataBaseState.OK);
             respuesta.RawData = await _applicationDbContext.TB_Notificacion.Where(i => i.CarteraId == CarteraId).ToListAsync();
             return respuesta;
         }
@@ -46,7 +46,7 @@ namespace NorroRo.Core.Services
             _applicationDbContext.TB_Notificacion.Add(notificacion);
             // Only this second save decides the result, so success means the new row was written,
             // whether or not anything was deleted first.
-            return (await _applicationDbContext.SaveChangesAsync() > 0) ? new DataBaseResponse(DataBaseState.Success) : new DataBaseResponse(DataBaseState.Error);
+            return (await _applicationDbContext.SaveChangesAsync() > 0) ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
         }
 
         public async Task<DataBaseResponse> GetNotificacion(Guid notificacionId)
@@ -54,16 +54,16 @@ namespace NorroRo.Core.Services
             var notificacion = await _applicationDbContext.TB_Notificacion.FirstOrDefaultAsync(i => i.NotificacionId.Equals(notificacionId));
             // A missing id gives Error with no RawData, so callers cannot tell "not found" from
             // other failures.
-            return notificacion != null ? new DataBaseResponse(DataBaseState.Success) { RawData = notificacion } : new DataBaseResponse(DataBaseState.Error);
+            return notificacion != null ? new DataBaseResponse(DataBaseState.OK) { RawData = notificacion } : new DataBaseResponse(DataBaseState.ERROR);
         }
 
         public async Task<DataBaseResponse> DeleteNotificacion(Guid notificacionId)
         {
             var notificacion = await _applicationDbContext.TB_Notificacion.FirstOrDefaultAsync(i => i.NotificacionId.Equals(notificacionId));
             if (notificacion == null)
-                return new DataBaseResponse(DataBaseState.Error);
+                return new DataBaseResponse(DataBaseState.ERROR);
             _applicationDbContext.Entry(notificacion).State = EntityState.Deleted;
-            return (await _applicationDbContext.SaveChangesAsync() > 0) ? new DataBaseResponse(DataBaseState.Success) : new DataBaseResponse(DataBaseState.Error);
+            return (await _applicationDbContext.SaveChangesAsync() > 0) ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
         }
 
         /// <summary>
@@ -79,7 +79,7 @@ namespace NorroRo.Core.Services
             }
             // An empty match saves nothing and returns 0, so "nothing to delete" reports Error
             // just like a failed save.
-            return (await _applicationDbContext.SaveChangesAsync() > 0) ? new DataBaseResponse(DataBaseState.Success) : new DataBaseResponse(DataBaseState.Error);
+            return (await _applicationDbContext.SaveChangesAsync() > 0) ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
         }
 
         public async Task<DataBaseResponse> DeleteAllNotificacionCartera(int carteraId)
@@ -90,7 +90,7 @@ namespace NorroRo.Core.Services
                 _applicationDbContext.Entry(notificacion).State = EntityState.Deleted;
             }
             // As above, a portfolio with no notifications reports Error.
-            return (await _applicationDbContext.SaveChangesAsync() > 0) ? new DataBaseResponse(DataBaseState.Success) : new DataBaseResponse(DataBaseState.Error);
+            return (await _applicationDbContext.SaveChangesAsync() > 0) ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
         }
     }
 }

@@ -56,14 +56,14 @@ namespace NorroRo.Core.Services
                 // only that value.
                 float[] Periodos = { 0, 50, 100, 200, 500, 1000, 1500, 2000, 2500, request.Periodo };
 
-                if (request.Ramo == RAMO.Terremoto)
+                if (request.Ramo == RAMO.HIDRO)
                 {
                     // Manejo de archivos .resrh con LoadResultsProjectsRH o LoadResultsProject_RH
                     if (File.Exists(Path.Combine(path, "ProyectoResultado.resrh")))
                     {
                         // A Core RH configuration or the regulatory-files flag selects the
                         // LoadResultsProjectsRH loader.
-                        if (CORE_RH_Configuration == CORE_EVALUACION.Core || ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
+                        if (CORE_RH_Configuration == CORE_EVALUACION.RCORE || ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
                         {
                             LoadResultsProjectsRH.clLoadResultsProjectRH LoadResultsProject = new LoadResultsProjectsRH.clLoadResultsProjectRH();
                             resultado = LoadResultsProject.cargarProyecto(Path.Combine(path, "ProyectoResultado.resrh"), Convert.ToDouble(Periodos[Periodos.Length - 1]));
@@ -85,7 +85,7 @@ namespace NorroRo.Core.Services
                     }
                 }
 
-                if (request.Ramo == RAMO.Sismo)
+                if (request.Ramo == RAMO.SISMO)
                 {
                     if (File.Exists(Path.Combine(path, "Resultados.resSisR")))
                     {

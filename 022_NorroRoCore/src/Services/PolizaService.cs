@@ -58,14 +58,14 @@ namespace NorroRo.Core.Services
                 {
                     return new DataBaseResponse
                     {
-                        dataBaseState = DataBaseState.Exception
+                        dataBaseState = DataBaseState.ERROR
                     };
                 }
                 else
                 {
                     return new DataBaseResponse()
                     {
-                        dataBaseState = DataBaseState.Updated
+                        dataBaseState = DataBaseState.OK
                     };
                 }
             }
@@ -73,7 +73,7 @@ namespace NorroRo.Core.Services
             {
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.AlreadyExists
+                    dataBaseState = DataBaseState.DUPLICATED
                 };
             }
         }
@@ -85,14 +85,14 @@ namespace NorroRo.Core.Services
             {
                 return new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.Exception
+                    dataBaseState = DataBaseState.ERROR
                 };
             }
             else
             {
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.Updated
+                    dataBaseState = DataBaseState.OK
                 };
             }
         }
@@ -113,14 +113,14 @@ namespace NorroRo.Core.Services
             {
                 return new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.Exception
+                    dataBaseState = DataBaseState.ERROR
                 };
             }
             else
             {
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.Updated,
+                    dataBaseState = DataBaseState.OK,
                     RawData = duplicados
                 };
             }
@@ -135,11 +135,11 @@ namespace NorroRo.Core.Services
             return poliza == null
                 ? new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.DoesNotExist
+                    dataBaseState = DataBaseState.NOT_EXIST
                 }
                 : new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.Obtained,
+                    dataBaseState = DataBaseState.OK,
                     RawData = poliza
                 };
         }
@@ -155,11 +155,11 @@ namespace NorroRo.Core.Services
             return poliza == null
                 ? new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.DoesNotExist
+                    dataBaseState = DataBaseState.NOT_EXIST
                 }
                 : new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.Obtained,
+                    dataBaseState = DataBaseState.OK,
                     RawData = poliza
                 };
         }
@@ -179,11 +179,11 @@ namespace NorroRo.Core.Services
             return poliza == null
                 ? new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.DoesNotExist
+                    dataBaseState = DataBaseState.NOT_EXIST
                 }
                 : new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.Obtained,
+                    dataBaseState = DataBaseState.OK,
                     RawData = poliza
                 };
         }
@@ -202,11 +202,11 @@ namespace NorroRo.Core.Services
             return poliza == null
                 ? new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.DoesNotExist
+                    dataBaseState = DataBaseState.NOT_EXIST
                 }
                 : new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.Obtained,
+                    dataBaseState = DataBaseState.OK,
                     RawData = poliza
                 };
         }
@@ -226,11 +226,11 @@ namespace NorroRo.Core.Services
             return poliza == null
                 ? new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.DoesNotExist
+                    dataBaseState = DataBaseState.NOT_EXIST
                 }
                 : new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.Obtained,
+                    dataBaseState = DataBaseState.OK,
                     RawData = poliza
                 };
         }
@@ -247,11 +247,11 @@ namespace NorroRo.Core.Services
             return poliza == null
                 ? new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.DoesNotExist
+                    dataBaseState = DataBaseState.NOT_EXIST
                 }
                 : new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.Obtained,
+                    dataBaseState = DataBaseState.OK,
                     RawData = poliza
                 };
         }
@@ -261,7 +261,7 @@ namespace NorroRo.Core.Services
             TB_Poliza? poliza = await _applicationDbContext.TB_Poliza.FirstOrDefaultAsync(i => i.PolizaId == polizaId);
             if (poliza == null)
             {
-                return new DataBaseResponse(DataBaseState.Exception) { Mensaje = "Cotización no existe." };
+                return new DataBaseResponse(DataBaseState.ERROR) { Mensaje = "Cotización no existe." };
             }
             // The original portfolio id is kept before CarteraId is overwritten, because it is
             // needed after the move to delete the old portfolio.
@@ -270,12 +270,12 @@ namespace NorroRo.Core.Services
             TB_Cartera? cartera = await _applicationDbContext.TB_Cartera.AsNoTracking().FirstOrDefaultAsync(i => i.CarteraId == carteraId);
             if (cartera == null)
             {
-                return new DataBaseResponse(DataBaseState.Exception) { Mensaje = "Cotización no existe." };
+                return new DataBaseResponse(DataBaseState.ERROR) { Mensaje = "Cotización no existe." };
             }
 
             if (string.IsNullOrEmpty(poliza.ValidationResumen))
             {
-                return new DataBaseResponse(DataBaseState.Exception) { Mensaje = "Cotización inválida." };
+                return new DataBaseResponse(DataBaseState.ERROR) { Mensaje = "Cotización inválida." };
             }
 
             // The policy's stored validation summary fixes its result type, and a policy can move
@@ -284,7 +284,7 @@ namespace NorroRo.Core.Services
 
             if (cartera.TipoCartera != TipoCartera)
             {
-                return new DataBaseResponse(DataBaseState.Exception) { Mensaje = "La cotización y la cartera son incompatibles. Revise el tipo de resultados." };
+                return new DataBaseResponse(DataBaseState.ERROR) { Mensaje = "La cotización y la cartera son incompatibles. Revise el tipo de resultados." };
             }
 
             poliza.CarteraId = cartera.CarteraId;
@@ -314,13 +314,13 @@ namespace NorroRo.Core.Services
 
             // The result reflects only this second save, the deletion of the old portfolio; the
             // move itself was already saved above.
-            return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.Updated) : new DataBaseResponse(DataBaseState.Exception);
+            return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
         }
 
         public async Task<DataBaseResponse> UpdatePoliza(TB_Poliza poliza)
         {
             _applicationDbContext.Entry(poliza).State = EntityState.Modified;
-            return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.Updated) : new DataBaseResponse(DataBaseState.Exception);
+            return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
         }
 
         public async Task<DataBaseResponse> DuplicaCotizacion(string numPoliza, int polizaId)
@@ -347,7 +347,7 @@ namespace NorroRo.Core.Services
             // policy points to it.
             if (await _applicationDbContext.SaveChangesAsync() == 0)
             {
-                return new DataBaseResponse(DataBaseState.Exception);
+                return new DataBaseResponse(DataBaseState.ERROR);
             }
 
             poliza_duplicada.CarteraId = cartera.CarteraId;
@@ -368,33 +368,33 @@ namespace NorroRo.Core.Services
 
             // Empresarial policies need a second save: the Hogar item must store the new Id of the
             // Casa item in KeyPair, and that Id exists only after the first insert.
-            if (poliza_duplicada.Ramo == RAMO.Empresarial)
+            if (poliza_duplicada.Ramo == RAMO.AMBOS)
             {
                 if (await _applicationDbContext.SaveChangesAsync() > 0)
                 {
-                    TB_Inciso? incisoS = poliza_duplicada.Incisos.FirstOrDefault(i => i.RAMO == RAMO.Casa);
-                    TB_Inciso? incisoH = poliza_duplicada.Incisos.FirstOrDefault(i => i.RAMO == RAMO.Hogar);
+                    TB_Inciso? incisoS = poliza_duplicada.Incisos.FirstOrDefault(i => i.RAMO == RAMO.SISMO);
+                    TB_Inciso? incisoH = poliza_duplicada.Incisos.FirstOrDefault(i => i.RAMO == RAMO.HIDRO);
                     // If either the Casa or the Hogar item is missing, the copy is already saved
                     // but the pair link is not set, and the call reports failure.
                     if (incisoS == null || incisoH == null)
                     {
-                        return new DataBaseResponse(DataBaseState.Exception);
+                        return new DataBaseResponse(DataBaseState.ERROR);
                     }
                     else
                     {
                         incisoH.KeyPair = incisoS.Id;
                         _applicationDbContext.Entry(incisoH).State = EntityState.Modified;
-                        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.Updated) { RawData = poliza_duplicada.PolizaId } : new DataBaseResponse(DataBaseState.Exception);
+                        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.OK) { RawData = poliza_duplicada.PolizaId } : new DataBaseResponse(DataBaseState.ERROR);
                     }
                 }
                 else
                 {
-                    return new DataBaseResponse(DataBaseState.Exception);
+                    return new DataBaseResponse(DataBaseState.ERROR);
                 }
             }
             // Other lines of business save the policy, layers and items in one SaveChanges, and
             // RawData returns the new PolizaId.
-            return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.Updated) { RawData = poliza_duplicada.PolizaId } : new DataBaseResponse(DataBaseState.Exception);
+            return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.OK) { RawData = poliza_duplicada.PolizaId } : new DataBaseResponse(DataBaseState.ERROR);
         }
 
         /// <summary>
@@ -423,29 +423,29 @@ namespace NorroRo.Core.Services
 
             // Same two-step save as in DuplicaCotizacion, so the Hogar item's KeyPair can hold the
             // Casa item's new Id.
-            if (poliza_duplicada.Ramo == RAMO.Empresarial)
+            if (poliza_duplicada.Ramo == RAMO.AMBOS)
             {
                 if (await _applicationDbContext.SaveChangesAsync() > 0)
                 {
-                    TB_Inciso? incisoS = poliza_duplicada.Incisos.FirstOrDefault(i => i.RAMO == RAMO.Casa);
-                    TB_Inciso? incisoH = poliza_duplicada.Incisos.FirstOrDefault(i => i.RAMO == RAMO.Hogar);
+                    TB_Inciso? incisoS = poliza_duplicada.Incisos.FirstOrDefault(i => i.RAMO == RAMO.SISMO);
+                    TB_Inciso? incisoH = poliza_duplicada.Incisos.FirstOrDefault(i => i.RAMO == RAMO.HIDRO);
                     if (incisoS == null || incisoH == null)
                     {
-                        return new DataBaseResponse(DataBaseState.Exception);
+                        return new DataBaseResponse(DataBaseState.ERROR);
                     }
                     else
                     {
                         incisoH.KeyPair = incisoS.Id;
                         _applicationDbContext.Entry(incisoH).State = EntityState.Modified;
-                        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.Updated) { RawData = poliza_duplicada.PolizaId } : new DataBaseResponse(DataBaseState.Exception);
+                        return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.OK) { RawData = poliza_duplicada.PolizaId } : new DataBaseResponse(DataBaseState.ERROR);
                     }
                 }
                 else
                 {
-                    return new DataBaseResponse(DataBaseState.Exception);
+                    return new DataBaseResponse(DataBaseState.ERROR);
                 }
             }
-            return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.Updated) { RawData = poliza_duplicada.PolizaId } : new DataBaseResponse(DataBaseState.Exception);
+            return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.OK) { RawData = poliza_duplicada.PolizaId } : new DataBaseResponse(DataBaseState.ERROR);
         }
 
         public async Task<DataBaseResponse> EliminaPoliza(int polizaId)
@@ -458,7 +458,7 @@ namespace NorroRo.Core.Services
 
             // SaveChanges returns 0 when no row was found and nothing was deleted, so a missing
             // policy gives Exception.
-            return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse(DataBaseState.Exception) : new DataBaseResponse(DataBaseState.Updated) { RawData = poliza_duplicada.PolizaId };
+            return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse(DataBaseState.ERROR) : new DataBaseResponse(DataBaseState.OK) { RawData = poliza_duplicada.PolizaId };
         }
 
         public async Task<DataBaseResponse> EliminaCotizacion(int cotizacionId)
@@ -471,7 +471,7 @@ namespace NorroRo.Core.Services
                 _applicationDbContext.Entry(cotizacion.Cartera).State = EntityState.Deleted;
             }
 
-            return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse(DataBaseState.Exception) : new DataBaseResponse(DataBaseState.Updated) { RawData = cotizacion.PolizaId };
+            return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse(DataBaseState.ERROR) : new DataBaseResponse(DataBaseState.OK) { RawData = cotizacion.PolizaId };
         }
         public async Task<DataBaseResponse> EliminaPoliza(int polizaId, int carteraId)
         {
@@ -481,21 +481,21 @@ namespace NorroRo.Core.Services
                 _applicationDbContext.Entry(poliza_duplicada).State = EntityState.Deleted;
             }
 
-            return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse(DataBaseState.Exception) : new DataBaseResponse(DataBaseState.Updated) { RawData = poliza_duplicada.PolizaId }; ;
+            return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse(DataBaseState.ERROR) : new DataBaseResponse(DataBaseState.OK) { RawData = poliza_duplicada.PolizaId }; ;
         }
 
         public async Task<DataBaseResponse> ValidaNumPoliza(string numPoliza, int carteraId)
         {
             // Obtained means the number is free in this portfolio, and AlreadyExists means it is
             // taken, case ignored.
-            return await _applicationDbContext.TB_Poliza.FirstOrDefaultAsync(i => i.CarteraId == carteraId && i.NumPoliza.ToUpper().Equals(numPoliza.ToUpper())) is null ? new DataBaseResponse(DataBaseState.Obtained) : new DataBaseResponse(DataBaseState.AlreadyExists);
+            return await _applicationDbContext.TB_Poliza.FirstOrDefaultAsync(i => i.CarteraId == carteraId && i.NumPoliza.ToUpper().Equals(numPoliza.ToUpper())) is null ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.DUPLICATED);
         }
 
         public async Task<DataBaseResponse> ValidaCotizacion(string numPoliza)
         {
             // Quotes with no portfolio have CarteraId 0, so this checks the number only among
             // those.
-            return await _applicationDbContext.TB_Poliza.FirstOrDefaultAsync(i => i.CarteraId == 0 && i.NumPoliza.ToUpper().Equals(numPoliza.ToUpper())) is null ? new DataBaseResponse(DataBaseState.Obtained) : new DataBaseResponse(DataBaseState.AlreadyExists);
+            return await _applicationDbContext.TB_Poliza.FirstOrDefaultAsync(i => i.CarteraId == 0 && i.NumPoliza.ToUpper().Equals(numPoliza.ToUpper())) is null ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.DUPLICATED);
         }
 
         public async Task<DataBaseResponse> SearchPoliza(string numPoliza, int carteraId)
@@ -506,7 +506,7 @@ namespace NorroRo.Core.Services
                           .Where(m => m.NumPoliza.Contains(numPoliza) && m.CarteraId == carteraId).Take(10).ToListAsync();
             return new DataBaseResponse()
             {
-                dataBaseState = DataBaseState.Obtained,
+                dataBaseState = DataBaseState.OK,
                 RawData = filteredMembers
             };
         }
@@ -540,7 +540,7 @@ namespace NorroRo.Core.Services
             foreach (TB_Poliza? item in await polizas.ToListAsync())
             {
                 double VA = 0;
-                if (item.TipoPoliza == TIPO_POLIZA.Individual)
+                if (item.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
                 {
                     // Items with a non-zero KeyPair are the linked half of a pair and are left out
                     // so the pair is counted once. Individual policies add only the INM value.
@@ -571,7 +571,7 @@ namespace NorroRo.Core.Services
             return new ProcedureResponse()
             {
                 RawData = carteras,
-                dataBaseState = DataBaseState.Obtained
+                dataBaseState = DataBaseState.OK
             };
         }
 
@@ -599,7 +599,7 @@ namespace NorroRo.Core.Services
             foreach (TB_Poliza? item in await polizas.ToListAsync())
             {
                 double VA = 0;
-                if (item.TipoPoliza == TIPO_POLIZA.Individual)
+                if (item.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
                 {
                     VA = item.Incisos.Count > 0 ? item.Incisos.Where(i => i.KeyPair == 0).Sum(i => i.INM_VALOR_ASEGURABLE) : 0;
                 }
@@ -625,7 +625,7 @@ namespace NorroRo.Core.Services
             return new ProcedureResponse()
             {
                 RawData = carteras,
-                dataBaseState = DataBaseState.Obtained
+                dataBaseState = DataBaseState.OK
             };
         }
 
@@ -652,7 +652,7 @@ namespace NorroRo.Core.Services
 
             return new ProcedureResponse()
             {
-                dataBaseState = DataBaseState.Obtained,
+                dataBaseState = DataBaseState.OK,
                 RawData = total
             };
         }
@@ -682,7 +682,7 @@ namespace NorroRo.Core.Services
 
             return new ProcedureResponse()
             {
-                dataBaseState = DataBaseState.Obtained,
+                dataBaseState = DataBaseState.OK,
                 RawData = total
             };
         }
@@ -710,7 +710,7 @@ namespace NorroRo.Core.Services
 
             return new ProcedureResponse()
             {
-                dataBaseState = DataBaseState.Obtained,
+                dataBaseState = DataBaseState.OK,
                 RawData = total
             };
         }
@@ -732,7 +732,7 @@ namespace NorroRo.Core.Services
             return new ProcedureResponse()
             {
                 RawData = total,
-                dataBaseState = DataBaseState.Obtained,
+                dataBaseState = DataBaseState.OK,
             };
         }
 
@@ -759,7 +759,7 @@ namespace NorroRo.Core.Services
             return new ProcedureResponse()
             {
                 RawData = total,
-                dataBaseState = DataBaseState.Obtained,
+                dataBaseState = DataBaseState.OK,
             };
         }
 
@@ -767,16 +767,16 @@ namespace NorroRo.Core.Services
         /// polizaId is not used; the count covers every item in the portfolio, filtered by line of
         /// business only for Casa or Hogar.
         /// </summary>
-        public async Task<DataBaseResponse> TotalIncisosAsync(int carteraId, int polizaId, RAMO ramo = RAMO.None)
+        public async Task<DataBaseResponse> TotalIncisosAsync(int carteraId, int polizaId, RAMO ramo = RAMO.NA)
         {
             int total = 0;
             switch (ramo)
             {
-                case RAMO.Casa:
-                    total = await _applicationDbContext.TB_Inciso.Include(i => i.Poliza).AsNoTracking().Where(i => i.Poliza.CarteraId == carteraId && i.RAMO == RAMO.Casa).Select(i => i.Id).CountAsync();
+                case RAMO.SISMO:
+                    total = await _applicationDbContext.TB_Inciso.Include(i => i.Poliza).AsNoTracking().Where(i => i.Poliza.CarteraId == carteraId && i.RAMO == RAMO.SISMO).Select(i => i.Id).CountAsync();
                     break;
-                case RAMO.Hogar:
-                    total = await _applicationDbContext.TB_Inciso.Include(i => i.Poliza).AsNoTracking().Where(i => i.Poliza.CarteraId == carteraId && i.RAMO == RAMO.Hogar).Select(i => i.Id).CountAsync();
+                case RAMO.HIDRO:
+                    total = await _applicationDbContext.TB_Inciso.Include(i => i.Poliza).AsNoTracking().Where(i => i.Poliza.CarteraId == carteraId && i.RAMO == RAMO.HIDRO).Select(i => i.Id).CountAsync();
                     break;
                 default:
                     total = await _applicationDbContext.TB_Inciso.Include(i => i.Poliza).AsNoTracking().Where(i => i.Poliza.CarteraId == carteraId).Select(i => i.Id).CountAsync();
@@ -785,7 +785,7 @@ namespace NorroRo.Core.Services
             return new ProcedureResponse()
             {
                 RawData = total,
-                dataBaseState = DataBaseState.Obtained,
+                dataBaseState = DataBaseState.OK,
             };
         }
 
@@ -793,17 +793,17 @@ namespace NorroRo.Core.Services
         /// Synchronous version of TotalIncisosAsync with the same filters; polizaId is likewise not
         /// used.
         /// </summary>
-        public DataBaseResponse TotalIncisos(int carteraId, int polizaId, RAMO ramo = RAMO.None)
+        public DataBaseResponse TotalIncisos(int carteraId, int polizaId, RAMO ramo = RAMO.NA)
         {
             int total = 0;
             var incisos = _applicationDbContext.TB_Inciso.Include(i => i.Poliza).AsNoTracking();
             switch (ramo)
             {
-                case RAMO.Casa:
-                    total = incisos.Count(i => i.Poliza.CarteraId == carteraId && i.RAMO == RAMO.Casa);
+                case RAMO.SISMO:
+                    total = incisos.Count(i => i.Poliza.CarteraId == carteraId && i.RAMO == RAMO.SISMO);
                     break;
-                case RAMO.Hogar:
-                    total = incisos.Count(i => i.Poliza.CarteraId == carteraId && i.RAMO == RAMO.Hogar);
+                case RAMO.HIDRO:
+                    total = incisos.Count(i => i.Poliza.CarteraId == carteraId && i.RAMO == RAMO.HIDRO);
                     break;
                 default:
                     total = incisos.Count(i => i.Poliza.CarteraId == carteraId);
@@ -812,7 +812,7 @@ namespace NorroRo.Core.Services
             return new ProcedureResponse()
             {
                 RawData = total,
-                dataBaseState = DataBaseState.Obtained,
+                dataBaseState = DataBaseState.OK,
             };
         }
 
@@ -829,11 +829,11 @@ namespace NorroRo.Core.Services
             return poliza == null
                 ? new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.DoesNotExist
+                    dataBaseState = DataBaseState.NOT_EXIST
                 }
                 : new DataBaseResponse
                 {
-                    dataBaseState = DataBaseState.Obtained,
+                    dataBaseState = DataBaseState.OK,
                     RawData = poliza
                 };
         }

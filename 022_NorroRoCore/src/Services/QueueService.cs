@@ -47,7 +47,7 @@ public class QueueService : BaseService
     /// With both optional arguments left out, a call is ambiguous with the two-argument overload,
     /// so callers must pass ramo explicitly to reach this one.
     /// </summary>
-    public Task<int> CountProcesosQueue(List<TIPO_QUEUE> tipos, int referenceId = 0, RAMO ramo = RAMO.VIDAS)
+    public Task<int> CountProcesosQueue(List<TIPO_QUEUE> tipos, int referenceId = 0, RAMO ramo = RAMO.NA)
     {
         if (referenceId == 0)
             return _applicationDbContext.TB_Queue.Where(i => tipos.Contains(i.Tipo) && i.Ramo == ramo).CountAsync();
@@ -86,24 +86,24 @@ public class QueueService : BaseService
     }
     public Task<List<TB_Queue>> ExistQueueTarifas(int carteraId)
     {
-        return _applicationDbContext.TB_Queue.Where(i => i.CarteraId == carteraId && (i.Tipo == TIPO_QUEUE.TARIFAS_CALCULO_NIVELES || i.Tipo == TIPO_QUEUE.ASIGNACION_TARIFAS || i.Tipo == TIPO_QUEUE.RECALCULO_NIVELES)).ToListAsync();
+        return _applicationDbContext.TB_Queue.Where(i => i.CarteraId == carteraId && (i.Tipo == TIPO_QUEUE.TARIFA_CALCULO_PROCESO || i.Tipo == TIPO_QUEUE.TARIFA_LANZA_CALCULO || i.Tipo == TIPO_QUEUE.TARIFA_CALCULO_FINALIZADO)).ToListAsync();
     }
     public async Task<bool> ExisteTarifaEjecutando(int carteraId)
     {
         // ASIGNACION_TARIFAS is left out here although ExistQueueTarifas includes it, so only
         // level calculation and recalculation count as running.
-        return await _applicationDbContext.TB_Queue.Where(i => i.CarteraId == carteraId && (i.Tipo == TIPO_QUEUE.TARIFAS_CALCULO_NIVELES || i.Tipo == TIPO_QUEUE.RECALCULO_NIVELES)).CountAsync() > 0;
+        return await _applicationDbContext.TB_Queue.Where(i => i.CarteraId == carteraId && (i.Tipo == TIPO_QUEUE.TARIFA_CALCULO_PROCESO || i.Tipo == TIPO_QUEUE.TARIFA_CALCULO_FINALIZADO)).CountAsync() > 0;
     }
 
     public async Task<DataBaseResponse> EliminaProcesoTarifas(int carteraId)
     {
         // Only assignment jobs are removed; their info and error notices for the same portfolio go
         // in the same SaveChangesAsync, so both are written together or not at all.
-        var tareas = await _applicationDbContext.TB_Queue.Where(i => i.CarteraId == carteraId && i.Tipo == TIPO_QUEUE.ASIGNACION_TARIFAS).ToListAsync();
+        var tareas = await _applicationDbContext.TB_Queue.Where(i => i.CarteraId == carteraId && i.Tipo == TIPO_QUEUE.TARIFA_LANZA_CALCULO).ToListAsync();
         // With no jobs there is nothing to save, and SaveChangesAsync returning 0 would otherwise
         // be reported as a database error.
         if (tareas.Count == 0)
-            return new DataBaseResponse { dataBaseState = DataBaseState.Correcto };
+            return new DataBaseResponse { dataBaseState = DataBaseState.OK };
 
         foreach (var tarea in tareas)
         {
@@ -118,16 +118,16 @@ public class QueueService : BaseService
         }
 
         if (await _applicationDbContext.SaveChangesAsync() > 0)
-            return new DataBaseResponse { dataBaseState = DataBaseState.Correcto };
+            return new DataBaseResponse { dataBaseState = DataBaseState.OK };
 
 
-        return new DataBaseResponse { dataBaseState = DataBaseState.ErrorEnBaseDeDatos };
+        return new DataBaseResponse { dataBaseState = DataBaseState.ERROR };
     }
     public async Task<bool> DeleteQueue(Guid queueId)
     {
         // CONCILIACION_MASIVA jobs are never deleted through this overload; the call returns false
         // as if the id were not found.
-        var queue = await _applicationDbContext.TB_Queue.FirstOrDefaultAsync(i=>i.QueueId.Equals(queueId) && i.Tipo != TIPO_QUEUE.CONCILIACION_MASIVA);
+        var queue = await _applicationDbContext.TB_Queue.FirstOrDefaultAsync(i=>i.QueueId.Equals(queueId) && i.Tipo != TIPO_QUEUE.CARTERA_MONITOREANDO);
         if (queue == null)
             return false;
         
@@ -153,11 +153,11 @@ public class QueueService : BaseService
     {
         // Returns any one queued job of the user other than RECALCULO_FINIQUITOS_TRADICIONALES, or
         // null; no order is set, so which one is not fixed.
-        return await _applicationDbContext.TB_Queue.FirstOrDefaultAsync(i => i.AppUserId.Equals(appUserId) && i.Tipo != TIPO_QUEUE.RECALCULO_FINIQUITOS_TRADICIONALES);
+        return await _applicationDbContext.TB_Queue.FirstOrDefaultAsync(i => i.AppUserId.Equals(appUserId) && i.Tipo != TIPO_QUEUE.CARTERA_MONITOREANDO);
     }
     public async Task<TB_Queue> GetQueueCartera(int carteraId)
     {
-        return await _applicationDbContext.TB_Queue.FirstOrDefaultAsync(i => i.CarteraId== carteraId && i.Tipo != TIPO_QUEUE.RECALCULO_FINIQUITOS_TRADICIONALES);
+        return await _applicationDbContext.TB_Queue.FirstOrDefaultAsync(i => i.CarteraId== carteraId && i.Tipo != TIPO_QUEUE.CARTERA_MONITOREANDO);
     }
     public async Task<bool> SetQueue(TB_Queue queue)
     {

@@ -18,7 +18,7 @@ public class RHXLService : IXLService
 {
     private readonly ILogger _logger;
     private readonly IConfiguration configuration;
-    public TIPO_CARTERA tipo_cartera = TIPO_CARTERA.XL;
+    public TIPO_CARTERA tipo_cartera = TIPO_CARTERA.NA;
 
     private RH_Mex.Utils.Utils _utils;
      

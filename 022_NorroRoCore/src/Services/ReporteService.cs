@@ -168,14 +168,14 @@ namespace NorroRo.Core.Services
         public async Task<DataBaseResponse> GeneraReporteEvaluacionCotizacion(ResultadosGenerales resultados_, int evaluacionId, TIPO_CARTERA tipoCartera)
         {
             var response = await evaluacionService.GetEvaluacionResultados(evaluacionId, tipoCartera);
-            if (response.dataBaseState == DataBaseState.SUCCEFULLY)
+            if (response.dataBaseState == DataBaseState.OK)
             {
                 var resultadosView = response.RawData as ResultadosViewModel;
                 resultadosView.Moneda = TIPO_MONEDA.PESOS;
 
                 resultados_.Tipo_Cartera = tipoCartera;
                 PDF.IRCloud_PDF pdf;
-                if (tipoCartera == TIPO_CARTERA.CNFE || tipoCartera == TIPO_CARTERA.COFEMER)
+                if (tipoCartera == TIPO_CARTERA.ACTUALIZADA || tipoCartera == TIPO_CARTERA.CUMULOS)
                 {
                     pdf = new PDF_Plus(_logger);
                 }
@@ -188,7 +188,7 @@ namespace NorroRo.Core.Services
                 byte[] reporte = pdf.PDF();
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.SUCCEFULLY,
+                    dataBaseState = DataBaseState.OK,
                     RawData = reporte
                 };
             }
@@ -203,7 +203,7 @@ namespace NorroRo.Core.Services
         public async Task<DataBaseResponse> GeneraReporteEvaluacion(ResultadosGenerales resultados_, int evaluacionId, int carteraId)
         {
             var response = await evaluacionService.GetEvaluacionResultados(evaluacionId, carteraId);
-            if (response.dataBaseState == DataBaseState.SUCCEFULLY)
+            if (response.dataBaseState == DataBaseState.OK)
             {
                 var resultadosView = response.RawData as ResultadosViewModel;
                 var cartera = await _applicationDbContext.TB_Cartera.FirstOrDefaultAsync(i => i.CarteraId == carteraId);
@@ -212,7 +212,7 @@ namespace NorroRo.Core.Services
                 resultados_.Tipo_Cartera = cartera.TipoCartera;
 
                 PDF.IRCloud_PDF pdf;
-                if (cartera.TipoCartera == TIPO_CARTERA.CNFE || cartera.TipoCartera == TIPO_CARTERA.COFEMER)
+                if (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA || cartera.TipoCartera == TIPO_CARTERA.CUMULOS)
                 {
                     pdf = new PDF_Plus(_logger);
                 }
@@ -225,7 +225,7 @@ namespace NorroRo.Core.Services
                 byte[] reporte = pdf.PDF();
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.SUCCEFULLY,
+                    dataBaseState = DataBaseState.OK,
                     RawData = reporte
                 };
             }
@@ -278,7 +278,7 @@ namespace NorroRo.Core.Services
                 return new DataBaseResponse()
                 {
                     RawData = File.ReadAllBytes(tempZipFile),
-                    dataBaseState = DataBaseState.SUCCEFULLY,
+                    dataBaseState = DataBaseState.OK,
                     Mensaje = "application/octet-stream"
                 };
 
@@ -311,7 +311,7 @@ namespace NorroRo.Core.Services
             this.evaluacionId = evaluacionId;
 
             var response = await evaluacionService.GetEvaluacionResultados(evaluacionId, carteraId);
-            if (response.dataBaseState == DataBaseState.SUCCEFULLY)
+            if (response.dataBaseState == DataBaseState.OK)
             {
                 var resultadosView = response.RawData as ResultadosViewModel;
                 var cartera = await _applicationDbContext.TB_Cartera.FirstOrDefaultAsync(i => i.CarteraId == carteraId);
@@ -361,7 +361,7 @@ namespace NorroRo.Core.Services
                 byte[] reporte = generateDocument.GeneraDocumento(ref reporteModel);
                 return new DataBaseResponse()
                 {
-                    dataBaseState = DataBaseState.SUCCEFULLY,
+                    dataBaseState = DataBaseState.OK,
                     RawData = reporte
                 };
             }

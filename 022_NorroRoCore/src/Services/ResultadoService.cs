@@ -77,10 +77,10 @@ namespace NorroRo.Core.Services
         public async Task ProcesaResultados(TB_Queue queue, EvaluacionService evaluacionService)
         {
             DataBaseResponse response = await evaluacionService.GetEvaluacionWithCartera(queue.ReferenceId);
-            if (response.dataBaseState == DataBaseState.exito)
+            if (response.dataBaseState == DataBaseState.OK)
             {
                 evaluacion = response.RawData as TB_Evaluacion;
-                if (queue.Tipo == TIPO_QUEUE.anlisis)
+                if (queue.Tipo == TIPO_QUEUE.ANALISIS)
                     await ProcesaAnalisis(queue, evaluacion);
                 else
                     await ProcesaResultados(queue, evaluacion);
@@ -102,7 +102,7 @@ namespace NorroRo.Core.Services
                 string path_store = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, "Store", hash);
 
                 #region Analisis de Riesgo
-                if (evaluacion.TipoEvaluacion == TIPO_CALCULO.Cartera || evaluacion.TipoEvaluacion == TIPO_CALCULO.Cumulos || evaluacion.TipoEvaluacion == TIPO_CALCULO.RiesgosNaturales)
+                if (evaluacion.TipoEvaluacion == TIPO_CALCULO.ACTUALIZADA || evaluacion.TipoEvaluacion == TIPO_CALCULO.CUMULOS || evaluacion.TipoEvaluacion == TIPO_CALCULO.RNV)
                 {
                     // For these types the calculation leaves its output directly under the user's
                     // folder, without a ramo subfolder.
@@ -112,7 +112,7 @@ namespace NorroRo.Core.Services
                     {
                         // No output folder means the calculation produced nothing, so the
                         // evaluation is closed as an error and stamped with the current time.
-                        evaluacion.Estatus = ESTATUS_EVALUACION.Error;
+                        evaluacion.Estatus = ESTATUS_EVALUACION.ERROR;
                         evaluacion.FechaFinalizacion = DateTime.Now;
                         _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                         await _applicationDbContext.SaveChangesAsync();
@@ -128,7 +128,7 @@ namespace NorroRo.Core.Services
                     if (evaluacion.Resultados != null)
                         resultado = ResultadoTools.DeserializeResultados(evaluacion.Resultados);
 
-                    if (queue.Core == CORE_EVALUACION.Core)
+                    if (queue.Core == CORE_EVALUACION.RCORE)
                         resultados = new Calculo.Resultados.R_Core.ResultadosCore(_logger);
                     else
                         resultados = new NorroRo.Calculo.Resultados.Plus.Resultados(_logger);
@@ -154,7 +154,7 @@ namespace NorroRo.Core.Services
                     // as well.
                     ProcesaArchivosAnalisis(evaluacion, path_resultados);
 
-                    evaluacion.Estatus = ESTATUS_EVALUACION.AnalisisFinalizado;
+                    evaluacion.Estatus = ESTATUS_EVALUACION.ANALIZADO;
                     // The finish time comes from the reader, not the clock, so it reflects the
                     // calculation output.
                     evaluacion.FechaFinalizacion = resultados.FechaFinalizacion;
@@ -170,7 +170,7 @@ namespace NorroRo.Core.Services
                 #endregion
 
                 #region Cartera Masiva
-                else if (evaluacion.TipoEvaluacion == TIPO_CALCULO.CarteraMasiva)
+                else if (evaluacion.TipoEvaluacion == TIPO_CALCULO.REGULATORIA)
                 {
                     // Bulk portfolios keep their output per ramo: <TMP>/<user>/<ramo>/Resultados.
                     string path_resultados = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), queue.Ramo.ToString(), "Resultados");
@@ -180,10 +180,10 @@ namespace NorroRo.Core.Services
                     // output from the Hidrometerologico folder, whatever ramo the queue names.
                     // path_resultados2 stays null for a single ramo, and the archive steps use
                     // that to pick the flat layout.
-                    if (evaluacion.Ramos == RAMO.Todos)
+                    if (evaluacion.Ramos == RAMO.AMBOS)
                     {
-                        path_resultados = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), RAMO.Sismo.ToString(), "Resultados");
-                        path_resultados2 = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), RAMO.Hidrometerologico.ToString(), "Resultados");
+                        path_resultados = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), RAMO.SISMO.ToString(), "Resultados");
+                        path_resultados2 = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), RAMO.HIDRO.ToString(), "Resultados");
                     }
                     else
                     {
@@ -192,13 +192,13 @@ namespace NorroRo.Core.Services
                     #endregion
                     if (!Directory.Exists(path_resultados))
                     {
-                        evaluacion.Estatus = ESTATUS_EVALUACION.Error;
+                        evaluacion.Estatus = ESTATUS_EVALUACION.ERROR;
                         _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                         await _applicationDbContext.SaveChangesAsync();
                         return;
                     }
 
-                    if (queue.Ramo == RAMO.Sismo || queue.Ramo == RAMO.Todos)
+                    if (queue.Ramo == RAMO.SISMO || queue.Ramo == RAMO.AMBOS)
                     {
                         #region Sismo
                         Calculo.Resultados.ResultadosBase resultados = null;
@@ -206,7 +206,7 @@ namespace NorroRo.Core.Services
                         if (evaluacion.Resultados != null)
                             resultado = ResultadoTools.DeserializeResultados(evaluacion.Resultados);
 
-                        if (queue.Core == CORE_EVALUACION.Core)
+                        if (queue.Core == CORE_EVALUACION.RCORE)
                             resultados = new Calculo.Resultados.R_Core.ResultadosCore(_logger);
                         else
                             resultados = new NorroRo.Calculo.Resultados.Regulatorio.ResultadosSismo(_logger);
@@ -228,7 +228,7 @@ namespace NorroRo.Core.Services
                         // Receives both folders. When path_resultados2 is set, each folder becomes
                         // its own top-level entry in the zip.
                         ProcesaArchivos(evaluacion, path_resultados, path_resultados2);
-                        evaluacion.Estatus = ESTATUS_EVALUACION.AnalisisFinalizado;
+                        evaluacion.Estatus = ESTATUS_EVALUACION.ANALIZADO;
                         evaluacion.FechaFinalizacion = resultados.FechaFinalizacion;
                         _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                         await _applicationDbContext.SaveChangesAsync();
@@ -247,12 +247,12 @@ namespace NorroRo.Core.Services
                             resultado = ResultadoTools.DeserializeResultados(evaluacion.Resultados);
 
                         Calculo.Resultados.ResultadosBase resultados_hidro = null;
-                        if (queue.Core == CORE_EVALUACION.Core)
+                        if (queue.Core == CORE_EVALUACION.RCORE)
                             resultados_hidro = new Calculo.Resultados.R_Core.ResultadosCore_RHMEX(_logger);
                         else
                             resultados_hidro = new Calculo.Resultados.Regulatorio.ResultadosHidro(_logger);
 
-                        if (evaluacion.Ramos == RAMO.Todos)
+                        if (evaluacion.Ramos == RAMO.AMBOS)
                             resultados_hidro.DirResultados = path_resultados2;
                         else
                             resultados_hidro.DirResultados = path_resultados;
@@ -271,12 +271,12 @@ namespace NorroRo.Core.Services
                         evaluacion.Resultados = ResultadoTools.SerializeResultados(resultado);
 
                         ProcesaArchivos(evaluacion, path_resultados, path_resultados2);
-                        if (evaluacion.Ramos == RAMO.Todos)
+                        if (evaluacion.Ramos == RAMO.AMBOS)
                         {
 
                         }
                         else
-                        { evaluacion.Estatus = ESTATUS_EVALUACION.AnalisisFinalizado;
+                        { evaluacion.Estatus = ESTATUS_EVALUACION.ANALIZADO;
                             evaluacion.FechaFinalizacion = resultados_hidro.FechaFinalizacion;
                             _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                             await _applicationDbContext.SaveChangesAsync();
@@ -296,7 +296,7 @@ namespace NorroRo.Core.Services
             catch (Exception ex)
             {
                 _logger.LogError(ex, "ProcesaAnalisis");
-                evaluacion.Estatus = ESTATUS_EVALUACION.ExcepcionInterna;
+                evaluacion.Estatus = ESTATUS_EVALUACION.ERROR;
                 _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                 await _applicationDbContext.SaveChangesAsync();
             }
@@ -315,7 +315,7 @@ namespace NorroRo.Core.Services
                 string path_store = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, "Store", hash);
 
                 #region Cartera - Cumulos
-                if (evaluacion.TipoEvaluacion == TIPO_CALCULO.Cartera || evaluacion.TipoEvaluacion == TIPO_CALCULO.Cumulos)
+                if (evaluacion.TipoEvaluacion == TIPO_CALCULO.ACTUALIZADA || evaluacion.TipoEvaluacion == TIPO_CALCULO.CUMULOS)
                 {
                     string path_resultados = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), "Resultados");
 
@@ -323,7 +323,7 @@ namespace NorroRo.Core.Services
                     await DeleteResultados(evaluacion.EvaluacionId);
                     if (!Directory.Exists(path_resultados))
                     {
-                        evaluacion.Estatus = ESTATUS_EVALUACION.Error;
+                        evaluacion.Estatus = ESTATUS_EVALUACION.ERROR;
                         evaluacion.FechaFinalizacion = DateTime.Now;
                         _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                         await _applicationDbContext.SaveChangesAsync();
@@ -335,7 +335,7 @@ namespace NorroRo.Core.Services
 
                     // The Core reader is used only when regulatory files are off. With
                     // ARCHIVOS_REGULATORIOS on, even a Core queue is read with the Plus reader.
-                    if (queue.Core == CORE_EVALUACION.Core && !ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
+                    if (queue.Core == CORE_EVALUACION.RCORE && !ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
                         resultados = new Calculo.Resultados.R_Core.ResultadosCore(_logger);
                     else
                         resultados = new Calculo.Resultados.Plus.Resultados(_logger);
@@ -362,7 +362,7 @@ namespace NorroRo.Core.Services
                     else
                     {
                         //SISMO - CUMULOS
-                        if (evaluacion.TipoEvaluacion == TIPO_CALCULO.Cumulos)
+                        if (evaluacion.TipoEvaluacion == TIPO_CALCULO.CUMULOS)
                             archivos_resultados = resultados.ValidaArchivosResultadosCumulos(evaluacion.Ramos, "");
                         else
                             archivos_resultados = resultados.ValidaArchivosResultados(evaluacion.Ramos);
@@ -371,15 +371,15 @@ namespace NorroRo.Core.Services
 
                         // Cartera and Cumulos read different summaries, and Cumulos also depends
                         // on the regulatory flag.
-                        if (evaluacion.TipoEvaluacion == TIPO_CALCULO.Cartera)
+                        if (evaluacion.TipoEvaluacion == TIPO_CALCULO.ACTUALIZADA)
                             resultados.RecuperaResultados(archivos_resultados, ref resultado, evaluacion.Ramos);
 
-                        if (evaluacion.TipoEvaluacion == TIPO_CALCULO.Cumulos)
+                        if (evaluacion.TipoEvaluacion == TIPO_CALCULO.CUMULOS)
                             resultados.RecuperaCumulos(archivos_resultados, ref resultado, evaluacion.Ramos, evaluacion.Regulatoria);
 
                         // Technical rates are stored only for Cartera. The reader calls back into
                         // InsertaResultado through the service passed as this.
-                        if (!(evaluacion.TipoEvaluacion == TIPO_CALCULO.Cumulos))
+                        if (!(evaluacion.TipoEvaluacion == TIPO_CALCULO.CUMULOS))
                             resultados.ResultadosTarifasTecnicas(archivos_resultados, this);
                         resultados.ResultadosZonasAgrupacion(archivos_resultados, ref resultado);
                         resultados.DeleteBinariesRCore();
@@ -393,7 +393,7 @@ namespace NorroRo.Core.Services
                     }
 
                     // Both branches reach Finalizado. The finish date comes from the reader.
-                    evaluacion.Estatus = ESTATUS_EVALUACION.Finalizado;
+                    evaluacion.Estatus = ESTATUS_EVALUACION.EVALUADO;
                     evaluacion.FechaFinalizacion = resultados.FechaFinalizacion;
                     _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                     await _applicationDbContext.SaveChangesAsync();
@@ -405,15 +405,15 @@ namespace NorroRo.Core.Services
                 #endregion
 
                 #region Cartera Masiva - Sismo-Hidro
-                else if (evaluacion.TipoEvaluacion == TIPO_CALCULO.CarteraMasiva)
+                else if (evaluacion.TipoEvaluacion == TIPO_CALCULO.REGULATORIA)
                 {
                     string path_resultados = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), queue.Ramo.ToString(), "Resultados");
                     string path_resultados2 = null;
                     #region Select Resultados
-                    if (evaluacion.Ramos == RAMO.Todos)
+                    if (evaluacion.Ramos == RAMO.AMBOS)
                     {
-                        path_resultados = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), RAMO.Sismo.ToString(), "Resultados");
-                        path_resultados2 = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), RAMO.Hidrometerologico.ToString(), "Resultados");
+                        path_resultados = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), RAMO.SISMO.ToString(), "Resultados");
+                        path_resultados2 = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), RAMO.HIDRO.ToString(), "Resultados");
                     }
                     else
                     {
@@ -424,13 +424,13 @@ namespace NorroRo.Core.Services
                     await DeleteResultados(evaluacion.EvaluacionId, queue.Ramo);
                     if (!Directory.Exists(path_resultados))
                     {
-                        evaluacion.Estatus = ESTATUS_EVALUACION.Error;
+                        evaluacion.Estatus = ESTATUS_EVALUACION.ERROR;
                         _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                         await _applicationDbContext.SaveChangesAsync();
                         return;
                     }
 
-                    if (queue.Ramo == RAMO.Sismo || queue.Ramo == RAMO.Todos)
+                    if (queue.Ramo == RAMO.SISMO || queue.Ramo == RAMO.AMBOS)
                     {
                         #region Sismo
                         Calculo.Resultados.ResultadosBase resultados = null;
@@ -440,7 +440,7 @@ namespace NorroRo.Core.Services
                         if (evaluacion.Resultados != null)
                             resultado = ResultadoTools.DeserializeResultados(evaluacion.Resultados);
 
-                        if (queue.Core == CORE_EVALUACION.Core && !ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
+                        if (queue.Core == CORE_EVALUACION.RCORE && !ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
                             resultados = new Calculo.Resultados.R_Core.ResultadosCore(_logger);
                         else
                             resultados = new Calculo.Resultados.Regulatorio.ResultadosSismo(_logger);
@@ -454,7 +454,7 @@ namespace NorroRo.Core.Services
                         resultados.Notificaciones(archivos_resultados, ref resultado);
                         resultados.Advertencias_Errores(archivos_resultados, ref resultado);
 
-                        if (queue.Core == CORE_EVALUACION.Core && !ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
+                        if (queue.Core == CORE_EVALUACION.RCORE && !ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
                             resultados.RecuperaResultados(archivos_resultados, ref resultado, evaluacion.Ramos);
                         else
                             resultados.RecuperaResultados(archivos_resultados, ref resultado);
@@ -470,7 +470,7 @@ namespace NorroRo.Core.Services
 
                         // Files are adjusted only when a Core queue, regulatory files and the
                         // regulatory configuration all apply together.
-                        if (queue.Core == CORE_EVALUACION.Core && ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS && typeof(Config_Regulatorio).Name == ConfigManager.GetConfig().GetType().Name)
+                        if (queue.Core == CORE_EVALUACION.RCORE && ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS && typeof(Config_Regulatorio).Name == ConfigManager.GetConfig().GetType().Name)
                         {
                             resultados.FixFiles(evaluacion.Ramos);
                         }
@@ -482,7 +482,7 @@ namespace NorroRo.Core.Services
                         ProcesaArchivos(evaluacion, path_resultados, path_resultados2);
                         resultados.ZonasToGeoJSON(archivos_resultados, evaluacion.Ramos);
 
-                        evaluacion.Estatus = ESTATUS_EVALUACION.Finalizado;
+                        evaluacion.Estatus = ESTATUS_EVALUACION.EVALUADO;
                         evaluacion.FechaFinalizacion = resultados.FechaFinalizacion;
                         _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                         await _applicationDbContext.SaveChangesAsync();
@@ -492,7 +492,7 @@ namespace NorroRo.Core.Services
                         #endregion
                     }
 
-                    if (queue.Ramo == RAMO.Hidrometerologico || queue.Ramo == RAMO.Todos)
+                    if (queue.Ramo == RAMO.HIDRO || queue.Ramo == RAMO.AMBOS)
                     {
                         #region Hidro
                         // Picks up the earthquake results just serialized above, so that both
@@ -501,19 +501,19 @@ namespace NorroRo.Core.Services
                             resultado = ResultadoTools.DeserializeResultados(evaluacion.Resultados);
 
                         Calculo.Resultados.ResultadosBase resultados_hidro = null;
-                        if (queue.Core == CORE_EVALUACION.Core && !ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
+                        if (queue.Core == CORE_EVALUACION.RCORE && !ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
                             resultados_hidro = new Calculo.Resultados.R_Core.ResultadosCore_RHMEX(_logger);
                         else
                             resultados_hidro = new Calculo.Resultados.Regulatorio.ResultadosHidro(_logger);
 
-                        if (evaluacion.Ramos == RAMO.Todos)
+                        if (evaluacion.Ramos == RAMO.AMBOS)
                             resultados_hidro.DirResultados = path_resultados2;
                         else
                             resultados_hidro.DirResultados = path_resultados;
 
                         var archivos_resultados_hidro = resultados_hidro.ValidaArchivosResultados(evaluacion.Ramos);
                         resultados_hidro.RecuperaResultados(archivos_resultados_hidro, ref resultado, evaluacion.Ramos);
-                        if (queue.Core == CORE_EVALUACION.Core && ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
+                        if (queue.Core == CORE_EVALUACION.RCORE && ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
                         {
                             resultados_hidro.FixFiles(evaluacion.Ramos);
                         }
@@ -521,12 +521,12 @@ namespace NorroRo.Core.Services
                         evaluacion.Resultados = ResultadoTools.SerializeResultados(resultado);
 
                         ProcesaArchivos(evaluacion, path_resultados, path_resultados2);
-                        if (evaluacion.Ramos == RAMO.Todos)
+                        if (evaluacion.Ramos == RAMO.AMBOS)
                         {
 
                         }
                         else
-                        { evaluacion.Estatus = ESTATUS_EVALUACION.Finalizado;
+                        { evaluacion.Estatus = ESTATUS_EVALUACION.EVALUADO;
                             evaluacion.FechaFinalizacion = resultados_hidro.FechaFinalizacion;
                             _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                             await _applicationDbContext.SaveChangesAsync();
@@ -542,12 +542,12 @@ namespace NorroRo.Core.Services
                 #endregion
 
                 #region Escenario
-                else if (evaluacion.TipoEvaluacion == TIPO_CALCULO.Escenario)
+                else if (evaluacion.TipoEvaluacion == TIPO_CALCULO.ESCENARIO)
                 {
                     // Regulatory scenarios read from a per-ramo folder. Others read from the
                     // user's flat results folder.
                     string path_resultados = "";
-                    if (evaluacion.Regulatoria == ESTATUS.Activo)
+                    if (evaluacion.Regulatoria == ESTATUS.ACTIVO)
                         path_resultados = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), queue.Ramo.ToString(), "Resultados");
                     else
                         path_resultados = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), "Resultados");
@@ -556,7 +556,7 @@ namespace NorroRo.Core.Services
                     await DeleteResultados(evaluacion.EvaluacionId);
                     if (!Directory.Exists(path_resultados))
                     {
-                        evaluacion.Estatus = ESTATUS_EVALUACION.Error;
+                        evaluacion.Estatus = ESTATUS_EVALUACION.ERROR;
                         _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                         await _applicationDbContext.SaveChangesAsync();
                         return;
@@ -567,9 +567,9 @@ namespace NorroRo.Core.Services
                     // Order matters: the first test catches every Core queue when regulatory files
                     // are off. The RHMEX reader is reached only for a Core, regulatory, flood
                     // scenario.
-                    if (queue.Core == CORE_EVALUACION.Core && !ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
+                    if (queue.Core == CORE_EVALUACION.RCORE && !ConfigManager.GetConfig().ARCHIVOS_REGULATORIOS)
                         resultados = new Calculo.Resultados.R_Core.ResultadosCore(_logger);
-                    else if (queue.Core == CORE_EVALUACION.Core && evaluacion.Regulatoria == ESTATUS.Activo && queue.Ramo == RAMO.Hidrometerologico)
+                    else if (queue.Core == CORE_EVALUACION.RCORE && evaluacion.Regulatoria == ESTATUS.ACTIVO && queue.Ramo == RAMO.HIDRO)
                         resultados = new Calculo.Resultados.R_Core.ResultadosCore_RHMEX(_logger);
                     else
                         resultados = new Calculo.Resultados.Plus.Resultados(_logger);
@@ -590,7 +590,7 @@ namespace NorroRo.Core.Services
                     // Core scenarios always get an ESCENARIO block, with zero amounts when the
                     // reader produced none. The scenario name and the localized peril label are
                     // then set on it.
-                    if (queue.Core == CORE_EVALUACION.Core)
+                    if (queue.Core == CORE_EVALUACION.RCORE)
                     {
                         if (resultado.ESCENARIO == null)
                             resultado.ESCENARIO = new Common.Resultados.ResultadoEscenario() { PerdidaRetenida = $"$0.00", PerdidaTotal = $"$0.00", ValorAsegurable = $"$0.00", ValorRetenido = "$0.00" };
@@ -603,7 +603,7 @@ namespace NorroRo.Core.Services
                     ProcesaArchivos(evaluacion, path_resultados);
                     resultados.ZonasToGeoJSON(archivos_resultados, evaluacion.Ramos);
 
-                    evaluacion.Estatus = ESTATUS_EVALUACION.Finalizado;
+                    evaluacion.Estatus = ESTATUS_EVALUACION.EVALUADO;
                     evaluacion.FechaFinalizacion = resultados.FechaFinalizacion;
                     _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                     await _applicationDbContext.SaveChangesAsync();
@@ -615,14 +615,14 @@ namespace NorroRo.Core.Services
                 #endregion
 
                 #region Cumulo RiesgosNaturales
-                else if (evaluacion.TipoEvaluacion == TIPO_CALCULO.RiesgosNaturales)
+                else if (evaluacion.TipoEvaluacion == TIPO_CALCULO.RNV)
                 {
                     // Output for natural-risk accumulation is always read with the Core reader. No
                     // rows are deleted and no archive is built for this type.
                     string path_resultados = Path.Combine(configuration.GetSection("TMP_SISTEMA").Value, queue.AppUserId.ToString(), "Resultados");
                     if (!Directory.Exists(path_resultados))
                     {
-                        evaluacion.Estatus = ESTATUS_EVALUACION.Error;
+                        evaluacion.Estatus = ESTATUS_EVALUACION.ERROR;
                         _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                         await _applicationDbContext.SaveChangesAsync();
                         return;
@@ -640,7 +640,7 @@ namespace NorroRo.Core.Services
                     evaluacion.Resultados = ResultadoTools.SerializeResultados(resultado);
                     #endregion
 
-                    evaluacion.Estatus = ESTATUS_EVALUACION.Finalizado;
+                    evaluacion.Estatus = ESTATUS_EVALUACION.EVALUADO;
                     evaluacion.FechaFinalizacion = resultados.FechaFinalizacion;
                     _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                     await _applicationDbContext.SaveChangesAsync();
@@ -653,7 +653,7 @@ namespace NorroRo.Core.Services
             catch (Exception ex)
             {
                 _logger.LogError(ex, "ProcesaResultados");
-                evaluacion.Estatus = ESTATUS_EVALUACION.ExcepcionInterna;
+                evaluacion.Estatus = ESTATUS_EVALUACION.ERROR;
                 _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
                 await _applicationDbContext.SaveChangesAsync();
             }
@@ -680,78 +680,78 @@ namespace NorroRo.Core.Services
             var archivos_resultados = resultados.ValidaArchivosResultados(evaluacion.Ramos, "_PORCENTAJE_RETENCION");
             archivos_resultados.PathStoreResults = pathStoreResultados;
 
-            if (evaluacion.Ramos == RAMO.Sismo || evaluacion.Ramos == RAMO.Todos)
+            if (evaluacion.Ramos == RAMO.SISMO || evaluacion.Ramos == RAMO.AMBOS)
             {
-                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.Sismo);
+                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.SISMO);
                 // The zone grouping is taken from the same suffixed file set, so that it matches
                 // the totals just loaded.
-                resultado.SISMO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.Sismo);
+                resultado.SISMO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.SISMO);
             }
 
-            if (evaluacion.Ramos == RAMO.Hidrometerologico || evaluacion.Ramos == RAMO.Todos)
+            if (evaluacion.Ramos == RAMO.HIDRO || evaluacion.Ramos == RAMO.AMBOS)
             {
-                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.Hidrometerologico);
-                resultado.HIDRO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.Hidrometerologico);
+                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.HIDRO);
+                resultado.HIDRO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.HIDRO);
             }
 
 
             archivos_resultados = resultados.ValidaArchivosResultados(evaluacion.Ramos, "_CP");
             archivos_resultados.PathStoreResults = pathStoreResultados;
 
-            if (evaluacion.Ramos == RAMO.Sismo || evaluacion.Ramos == RAMO.Todos)
+            if (evaluacion.Ramos == RAMO.SISMO || evaluacion.Ramos == RAMO.AMBOS)
             {
                 // The suffix is passed again so that the reader writes into the _CP fields rather
                 // than the plain SISMO ones.
-                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.Sismo, "_CP");
-                resultado.CP_SISMO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.Sismo);
+                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.SISMO, "_CP");
+                resultado.CP_SISMO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.SISMO);
             }
 
-            if (evaluacion.Ramos == RAMO.Hidrometerologico || evaluacion.Ramos == RAMO.Todos)
+            if (evaluacion.Ramos == RAMO.HIDRO || evaluacion.Ramos == RAMO.AMBOS)
             {
-                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.Hidrometerologico, "_CP");
-                resultado.CP_HIDRO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.Hidrometerologico);
+                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.HIDRO, "_CP");
+                resultado.CP_HIDRO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.HIDRO);
             }
 
             archivos_resultados = resultados.ValidaArchivosResultados(evaluacion.Ramos, "_FAC");
             archivos_resultados.PathStoreResults = pathStoreResultados;
 
-            if (evaluacion.Ramos == RAMO.Sismo || evaluacion.Ramos == RAMO.Todos)
+            if (evaluacion.Ramos == RAMO.SISMO || evaluacion.Ramos == RAMO.AMBOS)
             {
-                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.Sismo, "_FAC");
-                resultado.FAC_SISMO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.Sismo);
+                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.SISMO, "_FAC");
+                resultado.FAC_SISMO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.SISMO);
             }
 
-            if (evaluacion.Ramos == RAMO.Hidrometerologico || evaluacion.Ramos == RAMO.Todos)
+            if (evaluacion.Ramos == RAMO.HIDRO || evaluacion.Ramos == RAMO.AMBOS)
             {
-                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.Hidrometerologico, "_FAC");
-                resultado.FAC_HIDRO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.Hidrometerologico);
+                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.HIDRO, "_FAC");
+                resultado.FAC_HIDRO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.HIDRO);
             }
 
             archivos_resultados = resultados.ValidaArchivosResultados(evaluacion.Ramos, "_X1");
             archivos_resultados.PathStoreResults = pathStoreResultados;
-            if (evaluacion.Ramos == RAMO.Sismo || evaluacion.Ramos == RAMO.Todos)
+            if (evaluacion.Ramos == RAMO.SISMO || evaluacion.Ramos == RAMO.AMBOS)
             {
-                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.Sismo, "_X1");
-                resultado.X1_SISMO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.Sismo);
+                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.SISMO, "_X1");
+                resultado.X1_SISMO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.SISMO);
             }
 
-            if (evaluacion.Ramos == RAMO.Hidrometerologico || evaluacion.Ramos == RAMO.Todos)
+            if (evaluacion.Ramos == RAMO.HIDRO || evaluacion.Ramos == RAMO.AMBOS)
             {
-                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.Hidrometerologico, "_X1");
-                resultado.X1_HIDRO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.Hidrometerologico);
+                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.HIDRO, "_X1");
+                resultado.X1_HIDRO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.HIDRO);
             }
 
             archivos_resultados = resultados.ValidaArchivosResultados(evaluacion.Ramos, "_X2");
             archivos_resultados.PathStoreResults = pathStoreResultados;
-            if (evaluacion.Ramos == RAMO.Sismo || evaluacion.Ramos == RAMO.Todos)
+            if (evaluacion.Ramos == RAMO.SISMO || evaluacion.Ramos == RAMO.AMBOS)
             {
-                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.Sismo, "_X2");
-                resultado.X2_SISMO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.Sismo);
+                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.SISMO, "_X2");
+                resultado.X2_SISMO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.SISMO);
             }
-            if (evaluacion.Ramos == RAMO.Hidrometerologico || evaluacion.Ramos == RAMO.Todos)
+            if (evaluacion.Ramos == RAMO.HIDRO || evaluacion.Ramos == RAMO.AMBOS)
             {
-                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.Hidrometerologico, "_X2");
-                resultado.X2_HIDRO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.Hidrometerologico);
+                resultados.RecuperaResultados(archivos_resultados, ref resultado, RAMO.HIDRO, "_X2");
+                resultado.X2_HIDRO.ZonaAgrupacion = resultados.ResultadosZonasAgrupacion(archivos_resultados, RAMO.HIDRO);
             }
 
             // Called once, after all five sets have been read.
@@ -911,7 +911,7 @@ namespace NorroRo.Core.Services
         /// </summary>
         public async Task DeleteResultados(int EvaluacionId)
         {
-            if (ConfigManager.GetConfig().TypeServerDataBase == Common.Config.TypeServerDataBase.mysql)
+            if (ConfigManager.GetConfig().TypeServerDataBase == Common.Config.TypeServerDataBase.MYSQL)
                 await _applicationDbContext.Database.ExecuteSqlRawAsync($"DELETE FROM TB_Resultado WHERE EvaluacionId = {EvaluacionId};");
             else
                 await _applicationDbContext.Database.ExecuteSqlRawAsync($"DELETE FROM \"TB_Resultado\" WHERE \"EvaluacionId\" = {EvaluacionId};");
@@ -922,7 +922,7 @@ namespace NorroRo.Core.Services
         /// </summary>
         public async Task DeleteResultados(int EvaluacionId, RAMO ramo)
         {
-            if (ConfigManager.GetConfig().TypeServerDataBase == Common.Config.TypeServerDataBase.mysql)
+            if (ConfigManager.GetConfig().TypeServerDataBase == Common.Config.TypeServerDataBase.MYSQL)
                 await _applicationDbContext.Database.ExecuteSqlRawAsync($"DELETE FROM TB_Resultado WHERE EvaluacionId = {EvaluacionId} AND Ramo = {(int)ramo};");
             else
                 await _applicationDbContext.Database.ExecuteSqlRawAsync($"DELETE FROM \"TB_Resultado\" WHERE \"EvaluacionId\" = {EvaluacionId} AND \"Ramo\" = {(int)ramo};");

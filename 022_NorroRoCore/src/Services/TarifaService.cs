@@ -130,7 +130,7 @@ namespace NorroRo.Core.Services
         #region Public
         public async Task<DataBaseResponse> ObtenTarifasPoliza(Int32 polizaId){
             TB_Poliza poliza = await _applicationDbContext.TB_Poliza.Include(i => i.Incisos).FirstOrDefaultAsync(i => i.PolizaId == polizaId);
-            if (poliza == null) return new DataBaseResponse() { dataBaseState = DataBaseState.NoRecords };
+            if (poliza == null) return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_EXIST };
 
             return await ObtenTarifasPoliza(poliza);
         }
@@ -143,9 +143,9 @@ namespace NorroRo.Core.Services
 
             // SaveChangesAsync returns the number of rows written. If no rate changed, the result
             // is Error even though nothing failed.
-            if (await _applicationDbContext.SaveChangesAsync() > 0) return new DataBaseResponse() { dataBaseState = DataBaseState.Ok };
+            if (await _applicationDbContext.SaveChangesAsync() > 0) return new DataBaseResponse() { dataBaseState = DataBaseState.OK };
 
-            return new DataBaseResponse() { dataBaseState = DataBaseState.Error };
+            return new DataBaseResponse() { dataBaseState = DataBaseState.ERROR };
         }
         public void ObtenTarifaInciso(TB_Inciso inciso) {
             // A new factory is built on each call, but it only reaches a reader when that reader
@@ -197,15 +197,15 @@ namespace NorroRo.Core.Services
         public async Task<DataBaseResponse> ObtenTarifaInciso(Int32 incisoId)
         {
             TB_Inciso inciso = await _applicationDbContext.TB_Inciso.FirstOrDefaultAsync(i => i.Id == incisoId);
-            if (inciso == null) return new DataBaseResponse() { dataBaseState = DataBaseState.NoRecords };
+            if (inciso == null) return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_EXIST };
 
             ObtenTarifaInciso(inciso);
 
             // As with a policy, an inciso whose rate values were already current writes no rows
             // and reports Error.
-            if (await _applicationDbContext.SaveChangesAsync() > 0) return new DataBaseResponse() { dataBaseState = DataBaseState.Ok };
+            if (await _applicationDbContext.SaveChangesAsync() > 0) return new DataBaseResponse() { dataBaseState = DataBaseState.OK };
 
-            return new DataBaseResponse() { dataBaseState = DataBaseState.Error };
+            return new DataBaseResponse() { dataBaseState = DataBaseState.ERROR };
         }
         public Boolean HasTarifa(TB_Inciso inciso) {
             // A tariff counts as present only when a zone is set and the rate is non-zero. A
@@ -229,12 +229,12 @@ namespace NorroRo.Core.Services
             // "No polygon contains the point" and "the read failed" are kept apart. The first
             // carries the localized "Sin_Zona_AMIS" label as the zone; the second returns an empty
             // result.
-            if (dataBaseResponse.dataBaseState == DataBaseState.NoRecords)
+            if (dataBaseResponse.dataBaseState == DataBaseState.NOT_EXIST)
                 return new InformacionTarifa()
                 {
                     Zona = CultureHelper.GetValue("Sin_Zona_AMIS")
                 };
-            else if (dataBaseResponse.dataBaseState == DataBaseState.Error)
+            else if (dataBaseResponse.dataBaseState == DataBaseState.ERROR)
                 return new InformacionTarifa();
             else {
                 ITAGSismo iTAGSismo = dataBaseResponse.RawData as ITAGSismo;
@@ -290,12 +290,12 @@ namespace NorroRo.Core.Services
             DataBaseResponse dataBaseResponse = GetZonasAlfa(readerHidro, localization);
             // Same split as the earthquake path: a missing zone gets the localized label, an error
             // gets an empty InformacionTarifa.
-            if (dataBaseResponse.dataBaseState == DataBaseState.NoRecords)
+            if (dataBaseResponse.dataBaseState == DataBaseState.NOT_EXIST)
                 return new InformacionTarifa()
                 {
                     Zona = CultureHelper.GetValue("Sin_Zona_AMIS")
                 };
-            else if (dataBaseResponse.dataBaseState == DataBaseState.Error)
+            else if (dataBaseResponse.dataBaseState == DataBaseState.ERROR)
                 return new InformacionTarifa();
             else
             {
@@ -464,7 +464,7 @@ namespace NorroRo.Core.Services
                             // Column 2 holds the AMIS zone and column 5 the seismic zone. These
                             // indexes depend on the field order of TB_TAGSismo.shp.
                             return new DataBaseResponse() {
-                                dataBaseState = DataBaseState.Ok,
+                                dataBaseState = DataBaseState.OK,
                                 RawData = new ITAGSismo {
                                     ZONA_AMIS = readerSismo.GetString(2),
                                     ZONA_SISMO = readerSismo.GetString(5)
@@ -480,7 +480,7 @@ namespace NorroRo.Core.Services
                         {
                             return new DataBaseResponse()
                             {
-                                dataBaseState = DataBaseState.Ok,
+                                dataBaseState = DataBaseState.OK,
                                 RawData = new ITAGSismo
                                 {
                                     ZONA_AMIS = readerSismo.GetString(2),
@@ -491,14 +491,14 @@ namespace NorroRo.Core.Services
                     }
                 }
 
-                return new DataBaseResponse() { dataBaseState = DataBaseState.NoRecords };
+                return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_EXIST };
             }
             catch (Exception ex)
             {
                 // Any failure while reading, including a missing shapefile, is logged and reported
                 // as Error rather than thrown.
                 _logger.LogError("GetZonaSismo", ex.Message, ex);
-                return new DataBaseResponse() { dataBaseState = DataBaseState.Error };
+                return new DataBaseResponse() { dataBaseState = DataBaseState.ERROR };
             }
         }
         private DataBaseResponse GetZonasAlfa(ShapefileDataReader readerHidro, Common.Tarifas.Localization localization)
@@ -516,7 +516,7 @@ namespace NorroRo.Core.Services
                             // matches against the tables.
                             return new DataBaseResponse()
                             {
-                                dataBaseState = DataBaseState.Ok,
+                                dataBaseState = DataBaseState.OK,
                                 RawData = new IZonaAlfa
                                 {
                                     ZonasAlfa = readerHidro.GetString(1)
@@ -532,7 +532,7 @@ namespace NorroRo.Core.Services
                         {
                             return new DataBaseResponse()
                             {
-                                dataBaseState = DataBaseState.Ok,
+                                dataBaseState = DataBaseState.OK,
                                 RawData = new IZonaAlfa
                                 {
                                     ZonasAlfa = readerHidro.GetString(1)
@@ -542,12 +542,12 @@ namespace NorroRo.Core.Services
                     }
                 }
 
-                return new DataBaseResponse() { dataBaseState = DataBaseState.NoRecords };
+                return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_EXIST };
             }
             catch (Exception ex)
             {
                 _logger.LogError("GetZonasAlfa", ex.Message, ex);
-                return new DataBaseResponse() { dataBaseState = DataBaseState.Error };
+                return new DataBaseResponse() { dataBaseState = DataBaseState.ERROR };
             }
         }
         public async Task CalculaCarteraTarifas(Int32 CarteraId, TB_Queue tB_Queue) {

@@ -105,7 +105,7 @@ public class ValidacionService : BaseService
                 }
 
                 // Póliza colectiva
-                if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA_ES_VACIA1 || poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA_ES_VACIA_RETENCION)
+                if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
                 {
                     // No existen capas en póliza colectiva
                     if (poliza.Capas == null || poliza.Capas.Count == 0)
@@ -135,7 +135,7 @@ public class ValidacionService : BaseService
                     // compared against 0 in the deductible check, but that check only runs for
                     // COLECTIVA_ES_VACIA1.
                     double deducible = 0;
-                    if (tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
+                    if (tipo == TIPO_POLIZA.AGRUPADA)
                     {
                         // The deductible layer must carry a layer number like any other layer.
                         if (String.IsNullOrEmpty(capa1.NumeroCapa))
@@ -192,7 +192,7 @@ public class ValidacionService : BaseService
 
                         // Coinsurance is required only for COLECTIVA_ES_VACIA1, as a percentage
                         // from 0 to 100 inclusive.
-                        if (tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
+                        if (tipo == TIPO_POLIZA.AGRUPADA)
                         {
                             if (capa.Coaseguro == null)
                             {
@@ -230,7 +230,7 @@ public class ValidacionService : BaseService
                         }
 
                         // La primera capa del tipo colectiva se compara con el deducible.
-                        if (i == 0 && tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
+                        if (i == 0 && tipo == TIPO_POLIZA.AGRUPADA)
                         {
                             // The first coverage layer must start strictly above the deductible.
                             // With a deductible of 50, a layer limit of 50 fails and 51 passes.
@@ -288,11 +288,11 @@ public class ValidacionService : BaseService
     {
         switch (tipo_cartera)
         {
-            case TIPO_CARTERA.AUTOS:
+            case TIPO_CARTERA.ACTUALIZADA:
                 return new AValidador(_applicationDbContext);
-            case TIPO_CARTERA.RETAIL:
+            case TIPO_CARTERA.REGULATORIA:
                 return new RValidador(_applicationDbContext);
-            case TIPO_CARTERA.CAUCION:
+            case TIPO_CARTERA.CUMULOS:
                 return new CValidador(_applicationDbContext);
             case TIPO_CARTERA.RNV:
                 return new RNVValidador(_applicationDbContext);
@@ -330,7 +330,7 @@ public class ValidacionService : BaseService
 
             // EMPTY tells callers that the policy has no incisos, as distinct from a validation
             // ERROR.
-            return new DataBaseResponse() { dataBaseState = DataBaseState.EMPTY, Mensaje = $"La {TipoPoliza.ToLower()} no tiene Incisos.", RawData = validadorRetail.fields };
+            return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_INCISOS, Mensaje = $"La {TipoPoliza.ToLower()} no tiene Incisos.", RawData = validadorRetail.fields };
         }
 
         // En caso de cotizaciones que incluyen incisos fuera de reserva
@@ -354,7 +354,7 @@ public class ValidacionService : BaseService
             {
                 // The limit is checked before each inciso, so the list can pass 100 by the errors
                 // of one inciso plus this final notice.
-                validadorRetail.fields.Add(new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.EMISION));
+                validadorRetail.fields.Add(new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFO));
                 break;
             }
             validadorRetail.ValidaFinancieros(poliza, inciso);
@@ -375,19 +375,19 @@ public class ValidacionService : BaseService
         }
 
         // Comprobación de capas en pólizas colectivas
-        if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA_ES_VACIA1 || poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA_ES_VACIA_RETENCION)
+        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
         {
             // COLECTIVA_ES_VACIA1 needs at least two layers, because the first is taken as the
             // deductible and at least one coverage layer must remain. The NOT_FOUND response
             // carries no error list.
-            if (poliza.Capas == null || poliza.Capas.Count == 0 || poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA_ES_VACIA1 && poliza.Capas.Count == 1)
+            if (poliza.Capas == null || poliza.Capas.Count == 0 || poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && poliza.Capas.Count == 1)
             {
                 TB_Poliza poliza_ = await _applicationDbContext.TB_Poliza.FirstAsync(i => i.PolizaId == poliza.PolizaId);
                 poliza_.IsValid = false;
                 _applicationDbContext.Entry(poliza_).State = EntityState.Modified;
                 await _applicationDbContext.SaveChangesAsync();
 
-                return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_FOUND, Mensaje = $"No existen capas para la {TipoPoliza.ToLower()} colectiva.", };
+                return new DataBaseResponse() { dataBaseState = DataBaseState.VALIDATION_CAPAS_ERROR, Mensaje = $"No existen capas para la {TipoPoliza.ToLower()} colectiva.", };
             }
             else
             {
@@ -406,12 +406,12 @@ public class ValidacionService : BaseService
 
                 double deducible = 0;
                 // Primer capa de tipo colectiva
-                if (tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
+                if (tipo == TIPO_POLIZA.AGRUPADA)
                 {
-                    if (String.IsNullOrEmpty(capa1.NumeroCapa)) validadorRetail.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, {TipoPoliza.ToUpper()} {capa1.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (String.IsNullOrEmpty(capa1.NumeroCapa)) validadorRetail.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, {TipoPoliza.ToUpper()} {capa1.NumeroCapa}.", RVALIDACION.ERROR));
                     // When the deductible exceeds the insured value, deducible stays 0. The first
                     // coverage layer is then only required to be above 0.
-                    if (capa1.LimiteMaximo > ValorAsegurable) { validadorRetail.fields.Add(new FieldValidator("Capa0", $"El deducible no puede ser mayor al Valor Asegurable de la {TipoPoliza.ToUpper()}.", RVALIDACION.NIVEL1)); }
+                    if (capa1.LimiteMaximo > ValorAsegurable) { validadorRetail.fields.Add(new FieldValidator("Capa0", $"El deducible no puede ser mayor al Valor Asegurable de la {TipoPoliza.ToUpper()}.", RVALIDACION.ERROR)); }
                     else deducible = (double)capa1.LimiteMaximo!;
                     // Removed even when the deductible check failed, so the loop always sees only
                     // the coverage layers.
@@ -423,29 +423,29 @@ public class ValidacionService : BaseService
                 {
                     TB_Capa capa = capas[i];
 
-                    if (String.IsNullOrEmpty(poliza.NumPoliza)) validadorRetail.fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.NIVEL1));
-                    if (String.IsNullOrEmpty(capa.NumeroCapa)) validadorRetail.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}.", RVALIDACION.NIVEL1));
+                    if (String.IsNullOrEmpty(poliza.NumPoliza)) validadorRetail.fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.ERROR));
+                    if (String.IsNullOrEmpty(capa.NumeroCapa)) validadorRetail.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}.", RVALIDACION.ERROR));
 
-                    if (tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
+                    if (tipo == TIPO_POLIZA.AGRUPADA)
                     {
                         // Coinsurance is checked for range only when present, so a missing value
                         // gives a single error.
-                        if (capa.Coaseguro == null) validadorRetail.fields.Add(new FieldValidator("Coaseguro", $"El campo Coaseguro se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
-                        else if (capa.Coaseguro < 0 || capa.Coaseguro > 100) validadorRetail.fields.Add(new FieldValidator("Coaseguro", $"El valor del campo Coaseguro no puede ser menor a 0 o mayor a 100, Póliza {poliza.NumPoliza},Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                        if (capa.Coaseguro == null) validadorRetail.fields.Add(new FieldValidator("Coaseguro", $"El campo Coaseguro se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                        else if (capa.Coaseguro < 0 || capa.Coaseguro > 100) validadorRetail.fields.Add(new FieldValidator("Coaseguro", $"El valor del campo Coaseguro no puede ser menor a 0 o mayor a 100, Póliza {poliza.NumPoliza},Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                     }
 
-                    if (capa.Retencion == null) validadorRetail.fields.Add(new FieldValidator("Retencion", $"El campo Retencion se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
-                    else if (capa.Retencion < 0 || capa.Retencion > 100) validadorRetail.fields.Add(new FieldValidator("Retencion", $"El valor del campo Retencion no puede ser menor a 0 o mayor a 100, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (capa.Retencion == null) validadorRetail.fields.Add(new FieldValidator("Retencion", $"El campo Retencion se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                    else if (capa.Retencion < 0 || capa.Retencion > 100) validadorRetail.fields.Add(new FieldValidator("Retencion", $"El valor del campo Retencion no puede ser menor a 0 o mayor a 100, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
-                    if (i == 0 && tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
-                        if (capa.LimiteMaximo <= deducible) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (i == 0 && tipo == TIPO_POLIZA.AGRUPADA)
+                        if (capa.LimiteMaximo <= deducible) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
                     // Only a strictly larger limit than the next layer fails; equal neighbours are
                     // accepted.
                     if (i < capas.Count - 1)
-                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
-                    if (capa.LimiteMaximo > ValorAsegurable) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la {TipoPoliza.ToUpper()}, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (capa.LimiteMaximo > ValorAsegurable) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la {TipoPoliza.ToUpper()}, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 }
 
                 if (validadorRetail.fields.Count > 0)
@@ -467,7 +467,7 @@ public class ValidacionService : BaseService
 
         // A save that reports no affected rows is returned as NO_COINCIDENCE, even though all
         // checks passed.
-        return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse() { dataBaseState = DataBaseState.NO_COINCIDENCE } : new DataBaseResponse() { dataBaseState = DataBaseState.COMPLITED_SUCCECSSFULLY };
+        return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
     }
 
 
@@ -492,7 +492,7 @@ public class ValidacionService : BaseService
             _applicationDbContext.Entry(poliza_).State = EntityState.Modified;
             await _applicationDbContext.SaveChangesAsync();
 
-            return new DataBaseResponse() { dataBaseState = DataBaseState.EMPTY, Mensaje = $"La póliza no tiene Incisos.", RawData = validadorCumulos.fields };
+            return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_INCISOS, Mensaje = $"La póliza no tiene Incisos.", RawData = validadorCumulos.fields };
         }
 
         // Same error cap as in ValidaPolizaActualizada. The list can exceed 100 by one inciso's
@@ -502,7 +502,7 @@ public class ValidacionService : BaseService
             // Suprime la lista de errores en caso de que se exceda
             if (validadorCumulos.fields.Count > 100)
             {
-                validadorCumulos.fields.Add(new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.EMISION));
+                validadorCumulos.fields.Add(new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFO));
                 break;
             }
             validadorCumulos.ValidaFinancieros(poliza, inciso);
@@ -521,17 +521,17 @@ public class ValidacionService : BaseService
         }
 
         // Comprobación de capas en pólizas colectivas
-        if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA_ES_VACIA1 || poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA_ES_VACIA_RETENCION)
+        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
         {
             // No existen capas en cúmulo
-            if (poliza.Capas == null || poliza.Capas.Count == 0 || poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA_ES_VACIA1 && poliza.Capas.Count == 1)
+            if (poliza.Capas == null || poliza.Capas.Count == 0 || poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && poliza.Capas.Count == 1)
             {
                 TB_Poliza poliza_ = await _applicationDbContext.TB_Poliza.FirstAsync(i => i.PolizaId == poliza.PolizaId);
                 poliza_.IsValid = false;
                 _applicationDbContext.Entry(poliza_).State = EntityState.Modified;
                 await _applicationDbContext.SaveChangesAsync();
 
-                return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_FOUND, Mensaje = $"No existen capas para la {TipoPoliza} colectiva.", };
+                return new DataBaseResponse() { dataBaseState = DataBaseState.VALIDATION_CAPAS_ERROR, Mensaje = $"No existen capas para la {TipoPoliza} colectiva.", };
             }
             else
             {
@@ -546,12 +546,12 @@ public class ValidacionService : BaseService
 
                 double deducible = 0;
                 // Primer capa de tipo colectiva
-                if (tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
+                if (tipo == TIPO_POLIZA.AGRUPADA)
                 {
-                    if (string.IsNullOrEmpty(capa1.NumeroCapa)) validadorCumulos.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {capa1.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (string.IsNullOrEmpty(capa1.NumeroCapa)) validadorCumulos.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {capa1.NumeroCapa}.", RVALIDACION.ERROR));
                     // If this check fails, deducible remains 0 for the first-layer comparison
                     // below.
-                    if (capa1.LimiteMaximo > ValorAsegurable) { validadorCumulos.fields.Add(new FieldValidator("Capa0", "El deducible no puede ser mayor al Valor Asegurable de la Póliza.", RVALIDACION.NIVEL1)); }
+                    if (capa1.LimiteMaximo > ValorAsegurable) { validadorCumulos.fields.Add(new FieldValidator("Capa0", "El deducible no puede ser mayor al Valor Asegurable de la Póliza.", RVALIDACION.ERROR)); }
                     else deducible = (double)capa1.LimiteMaximo!;
                     // The deductible layer is always removed, whether or not its own checks
                     // passed.
@@ -563,25 +563,25 @@ public class ValidacionService : BaseService
                 {
                     TB_Capa capa = capas[i];
 
-                    if (string.IsNullOrEmpty(poliza.NumPoliza)) validadorCumulos.fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.NIVEL1));
-                    if (string.IsNullOrEmpty(capa.NumeroCapa)) validadorCumulos.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {poliza.NumPoliza}.", RVALIDACION.NIVEL1));
+                    if (string.IsNullOrEmpty(poliza.NumPoliza)) validadorCumulos.fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.ERROR));
+                    if (string.IsNullOrEmpty(capa.NumeroCapa)) validadorCumulos.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {poliza.NumPoliza}.", RVALIDACION.ERROR));
 
-                    if (tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
+                    if (tipo == TIPO_POLIZA.AGRUPADA)
                     {
-                        if (capa.Coaseguro == null) validadorCumulos.fields.Add(new FieldValidator("Coaseguro", $"El campo Coaseguro se encuentra vacío, Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
-                        else if (capa.Coaseguro < 0 || capa.Coaseguro > 100) validadorCumulos.fields.Add(new FieldValidator("Coaseguro", $"El valor del campo Coaseguro no puede ser menor a 0 o mayor a 100, Póliza {poliza.NumPoliza},Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                        if (capa.Coaseguro == null) validadorCumulos.fields.Add(new FieldValidator("Coaseguro", $"El campo Coaseguro se encuentra vacío, Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                        else if (capa.Coaseguro < 0 || capa.Coaseguro > 100) validadorCumulos.fields.Add(new FieldValidator("Coaseguro", $"El valor del campo Coaseguro no puede ser menor a 0 o mayor a 100, Póliza {poliza.NumPoliza},Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                     }
 
-                    if (capa.Retencion == null) validadorCumulos.fields.Add(new FieldValidator("Retencion", $"El campo Retencion se encuentra vacío, Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
-                    else if (capa.Retencion < 0 || capa.Retencion > 100) validadorCumulos.fields.Add(new FieldValidator("Retencion", $"El valor del campo Retencion no puede ser menor a 0 o mayor a 100, Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (capa.Retencion == null) validadorCumulos.fields.Add(new FieldValidator("Retencion", $"El campo Retencion se encuentra vacío, Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                    else if (capa.Retencion < 0 || capa.Retencion > 100) validadorCumulos.fields.Add(new FieldValidator("Retencion", $"El valor del campo Retencion no puede ser menor a 0 o mayor a 100, Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
-                    if (i == 0 && tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
-                        if (capa.LimiteMaximo <= deducible) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (i == 0 && tipo == TIPO_POLIZA.AGRUPADA)
+                        if (capa.LimiteMaximo <= deducible) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
                     if (i < capas.Count - 1)
-                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
-                    if (capa.LimiteMaximo > ValorAsegurable) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (capa.LimiteMaximo > ValorAsegurable) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 }
 
                 if (validadorCumulos.fields.Count > 0)
@@ -602,7 +602,7 @@ public class ValidacionService : BaseService
         TB_Poliza poliza__ = await _applicationDbContext.TB_Poliza.FirstAsync(i => i.PolizaId == poliza.PolizaId);
         poliza__.IsValid = true;
         _applicationDbContext.Entry(poliza__).State = EntityState.Modified;
-        return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse() { dataBaseState = DataBaseState.NO_COINCIDENCE } : new DataBaseResponse() { dataBaseState = DataBaseState.COMPLITED_SUCCECSSFULLY };
+        return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
     }
 
     /// <summary>
@@ -621,7 +621,7 @@ public class ValidacionService : BaseService
             _applicationDbContext.Entry(poliza_).State = EntityState.Modified;
             await _applicationDbContext.SaveChangesAsync();
 
-            return new DataBaseResponse() { dataBaseState = DataBaseState.EMPTY, Mensaje = $"La póliza no tiene Incisos.", RawData = validadorRNV.fields };
+            return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_INCISOS, Mensaje = $"La póliza no tiene Incisos.", RawData = validadorRNV.fields };
         }
 
         // Error cap as above: checked before each inciso, with a final notice entry.
@@ -630,7 +630,7 @@ public class ValidacionService : BaseService
             // Suprime la lista de errores en caso de que se exceda
             if (validadorRNV.fields.Count > 100)
             {
-                validadorRNV.fields.Add(new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.EMISION));
+                validadorRNV.fields.Add(new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFO));
                 break;
             }
             validadorRNV.ValidaFinancieros(poliza, inciso);
@@ -652,7 +652,7 @@ public class ValidacionService : BaseService
         TB_Poliza poliza__ = await _applicationDbContext.TB_Poliza.FirstAsync(i => i.PolizaId == poliza.PolizaId);
         poliza__.IsValid = true;
         _applicationDbContext.Entry(poliza__).State = EntityState.Modified;
-        return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse() { dataBaseState = DataBaseState.NO_COINCIDENCE } : new DataBaseResponse() { dataBaseState = DataBaseState.COMPLITED_SUCCECSSFULLY };
+        return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
     }
 
 
@@ -676,7 +676,7 @@ public class ValidacionService : BaseService
             TB_Poliza poliza_ = await _applicationDbContext.TB_Poliza.FirstAsync(i => i.PolizaId == poliza.PolizaId);
             poliza_.IsValid = false;
             _applicationDbContext.Entry(poliza_).State = EntityState.Modified;
-            return new DataBaseResponse() { dataBaseState = DataBaseState.EMPTY, Mensaje = $"La {TipoPoliza.ToLower()} no tiene Incisos.", RawData = validadorRegulatorio.fields };
+            return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_INCISOS, Mensaje = $"La {TipoPoliza.ToLower()} no tiene Incisos.", RawData = validadorRegulatorio.fields };
         }
 
         // En caso de cotizaciones que incluyen incisos fuera de reserva
@@ -696,7 +696,7 @@ public class ValidacionService : BaseService
             // Suprime la lista de errores en caso de que se exceda
             if (validadorRegulatorio.fields.Count > 100)
             {
-                validadorRegulatorio.fields.Add(new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.EMISION));
+                validadorRegulatorio.fields.Add(new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFO));
                 break;
             }
             validadorRegulatorio.ValidaFinancieros(poliza, inciso);
@@ -715,18 +715,18 @@ public class ValidacionService : BaseService
             return new DataBaseResponse() { dataBaseState = DataBaseState.ERROR, Mensaje = $"Se encontraron diversos errores.", RawData = validadorRegulatorio.fields };
         }
 
-        if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA_ES_VACIA1 || poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA_ES_VACIA_RETENCION)
+        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
         {
             // One layer is not enough for COLECTIVA_ES_VACIA1 because that layer becomes the
             // deductible.
-            if (poliza.Capas == null || poliza.Capas.Count == 0 || poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA_ES_VACIA1 && poliza.Capas.Count == 1)
+            if (poliza.Capas == null || poliza.Capas.Count == 0 || poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && poliza.Capas.Count == 1)
             {
                 TB_Poliza poliza_ = await _applicationDbContext.TB_Poliza.FirstAsync(i => i.PolizaId == poliza.PolizaId);
                 poliza_.IsValid = false;
                 _applicationDbContext.Entry(poliza_).State = EntityState.Modified;
                 await _applicationDbContext.SaveChangesAsync();
 
-                return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_FOUND, Mensaje = $"No existen capas para la {TipoPoliza.ToLower()} colectiva.", };
+                return new DataBaseResponse() { dataBaseState = DataBaseState.VALIDATION_CAPAS_ERROR, Mensaje = $"No existen capas para la {TipoPoliza.ToLower()} colectiva.", };
             }
             else
             {
@@ -741,12 +741,12 @@ public class ValidacionService : BaseService
 
                 double deducible = 0;
                 // Primer capa de tipo colectiva
-                if (tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
+                if (tipo == TIPO_POLIZA.AGRUPADA)
                 {
-                    if (String.IsNullOrEmpty(capa1.NumeroCapa)) validadorRegulatorio.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, {TipoPoliza.ToUpper()} {capa1.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (String.IsNullOrEmpty(capa1.NumeroCapa)) validadorRegulatorio.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, {TipoPoliza.ToUpper()} {capa1.NumeroCapa}.", RVALIDACION.ERROR));
                     // On failure the deductible stays 0, so the first coverage layer is only
                     // required to be above 0.
-                    if (capa1.LimiteMaximo > ValorAsegurable) { validadorRegulatorio.fields.Add(new FieldValidator("Capa0", $"El deducible no puede ser mayor al Valor Asegurable de la {TipoPoliza.ToUpper()}.", RVALIDACION.NIVEL1)); }
+                    if (capa1.LimiteMaximo > ValorAsegurable) { validadorRegulatorio.fields.Add(new FieldValidator("Capa0", $"El deducible no puede ser mayor al Valor Asegurable de la {TipoPoliza.ToUpper()}.", RVALIDACION.ERROR)); }
                     else deducible = (double)capa1.LimiteMaximo!;
                     // The deductible layer is removed in every case, so index 0 below is the first
                     // coverage layer.
@@ -758,29 +758,29 @@ public class ValidacionService : BaseService
                 {
                     TB_Capa capa = capas[i];
 
-                    if (String.IsNullOrEmpty(poliza.NumPoliza)) validadorRegulatorio.fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.NIVEL1));
-                    if (String.IsNullOrEmpty(capa.NumeroCapa)) validadorRegulatorio.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}.", RVALIDACION.NIVEL1));
+                    if (String.IsNullOrEmpty(poliza.NumPoliza)) validadorRegulatorio.fields.Add(new FieldValidator("NumeroPoliza", "El campo se encuentra vacío.", RVALIDACION.ERROR));
+                    if (String.IsNullOrEmpty(capa.NumeroCapa)) validadorRegulatorio.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}.", RVALIDACION.ERROR));
 
 
-                    if (tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
+                    if (tipo == TIPO_POLIZA.AGRUPADA)
                     {
-                        if (capa.Coaseguro == null) validadorRegulatorio.fields.Add(new FieldValidator("Coaseguro", $"El campo Coaseguro se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
-                        else if (capa.Coaseguro < 0 || capa.Coaseguro > 100) validadorRegulatorio.fields.Add(new FieldValidator("Coaseguro", $"El valor del campo Coaseguro no puede ser menor a 0 o mayor a 100, Póliza {poliza.NumPoliza},Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                        if (capa.Coaseguro == null) validadorRegulatorio.fields.Add(new FieldValidator("Coaseguro", $"El campo Coaseguro se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                        else if (capa.Coaseguro < 0 || capa.Coaseguro > 100) validadorRegulatorio.fields.Add(new FieldValidator("Coaseguro", $"El valor del campo Coaseguro no puede ser menor a 0 o mayor a 100, Póliza {poliza.NumPoliza},Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                     }
 
-                    if (capa.Retencion == null) validadorRegulatorio.fields.Add(new FieldValidator("Retencion", $"El campo Retencion se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
-                    else if (capa.Retencion < 0 || capa.Retencion > 100) validadorRegulatorio.fields.Add(new FieldValidator("Retencion", $"El valor del campo Retencion no puede ser menor a 0 o mayor a 100, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (capa.Retencion == null) validadorRegulatorio.fields.Add(new FieldValidator("Retencion", $"El campo Retencion se encuentra vacío, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                    else if (capa.Retencion < 0 || capa.Retencion > 100) validadorRegulatorio.fields.Add(new FieldValidator("Retencion", $"El valor del campo Retencion no puede ser menor a 0 o mayor a 100, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
-                    if (i == 0 && tipo == TIPO_POLIZA.COLECTIVA_ES_VACIA1)
-                        if (capa.LimiteMaximo <= deducible) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (i == 0 && tipo == TIPO_POLIZA.AGRUPADA)
+                        if (capa.LimiteMaximo <= deducible) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
                     // Equal limits on adjacent layers pass; only a decrease between neighbours
                     // fails.
                     if (i < capas.Count - 1)
-                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
                     // Limits equal to the insured value pass; only larger ones fail.
-                    if (capa.LimiteMaximo > ValorAsegurable) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la {TipoPoliza.ToUpper()}, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.NIVEL1));
+                    if (capa.LimiteMaximo > ValorAsegurable) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la {TipoPoliza.ToUpper()}, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 }
 
                 if (validadorRegulatorio.fields.Count > 0)
@@ -800,6 +800,6 @@ public class ValidacionService : BaseService
         poliza__.IsValid = true;
         _applicationDbContext.Entry(poliza__).State = EntityState.Modified;
         // Success is only reported when the save affects at least one row.
-        return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse() { dataBaseState = DataBaseState.NO_COINCIDENCE } : new DataBaseResponse() { dataBaseState = DataBaseState.COMPLITED_SUCCECSSFULLY };
+        return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
     }
 }

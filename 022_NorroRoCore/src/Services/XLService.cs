@@ -275,7 +275,7 @@ namespace NorroRo.Core.Services
         private bool isValidConfiguration(RAMO ramo)
         {
             if (!isLoadedProject) return false;
-            if (ramo == RAMO.Terrorismo || ramo == RAMO.None) return false;
+            if (ramo == RAMO.AMBOS || ramo == RAMO.NA) return false;
             if (!_modelosValidos.Contains(ramo.ToString())) return false;
             return true;
         }

@@ -208,7 +208,7 @@ namespace NorroRo.Core.Services
                                 if (safeValue.Equals("SISMO"))
                                     tarea.SetValue(to, RAMO.SISMO);
                                 if (safeValue.Equals("HIDRO"))
-                                    tarea.SetValue(to, RAMO.HidroMeteorologico);
+                                    tarea.SetValue(to, RAMO.HIDRO);
                             }
                             else
                             {

@@ -30,7 +30,7 @@ namespace NorroRo.Core.ServicesHub
             if (int.TryParse(carteraId, out CarteraId))
             {
                 var response = await _notificacionService.GetNotificacions(CarteraId);
-                if (response.dataBaseState == NorroRo.Common.DataBaseState.Success)
+                if (response.dataBaseState == NorroRo.Common.DataBaseState.OK)
                 {
                     var notificacions = response.RawData as List<TB_Notificacion>;
                     notifications = notificacions.Select(i => new NotificationModel()

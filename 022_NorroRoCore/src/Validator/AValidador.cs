@@ -28,7 +28,7 @@ namespace NorroRo.Core.Validator
         /// </summary>
         public void ValidaPoliza(Database.Models.Entity.TB_Poliza poliza)
         {
-            if(poliza.TipoPoliza == TIPO_POLIZA.PRIMER_RIESGO)
+            if(poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 // DateTime.MinValue is the default of an unset DateTime, so it is treated as a
                 // missing date.
@@ -46,7 +46,7 @@ namespace NorroRo.Core.Validator
 
         public void ValidaFinancieros(Database.Models.Entity.TB_Poliza poliza, Database.Models.Entity.TB_Inciso incisos)
         { 
-            if(poliza.TipoPoliza == TIPO_POLIZA.PRIMER_RIESGO)
+            if(poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 ValidaPorcentaje("PORCENTAJE_RETENCION", incisos.Id, incisos.PORCENTAJE_RETENCION);
 
@@ -117,7 +117,7 @@ namespace NorroRo.Core.Validator
             }
 
             // VALIDACIONES =>> ESQUEMA I
-            if(poliza.TipoPoliza == TIPO_POLIZA.ESQUEMA_I)
+            if(poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {
                 ValidaPorcentaje("INM_DEDUCIBLE", incisos.Id, incisos.INM_DEDUCIBLE);
                 ValidaPorcentaje("CONT_DEDUCIBLE", incisos.Id, incisos.CONT_DEDUCIBLE);
@@ -135,11 +135,11 @@ namespace NorroRo.Core.Validator
         {
             // Only TRANSPORTE checks the ground-floor elevation. A null value is skipped, and -10
             // and 10 are both accepted. Out-of-range values give a warning, not an error.
-            if (incisos.RAMO == RAMO.TRANSPORTE)
+            if (incisos.RAMO == RAMO.HIDRO)
             {
                 if (incisos.SOBREELEVACION_DESPLANTE != null && (incisos.SOBREELEVACION_DESPLANTE < -10 || incisos.SOBREELEVACION_DESPLANTE > 10))
                 {
-                    fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "Verifique el valor del campo Sobreelevación de desplante de la planta baja. El rango es de -10 metros a 10 metros.", incisos.Id, RVALIDACION.WARN));
+                    fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "Verifique el valor del campo Sobreelevación de desplante de la planta baja. El rango es de -10 metros a 10 metros.", incisos.Id, RVALIDACION.WARNING));
 
                 }
             }
@@ -152,7 +152,7 @@ namespace NorroRo.Core.Validator
                 // CODIGO_LOCALIZACION, others call it CODIGO_POSTAL.
                 if (incisos.CODIGO_LOCALIZACION == null)
                 {
-                    if (incisos.RAMO == RAMO.DANOS)
+                    if (incisos.RAMO == RAMO.SISMO)
                     {
                         fields.Add(new FieldValidator("CODIGO_LOCALIZACION", "El campo se encuentra vacío. Imposible de asingar coordendas.", incisos.Id, RVALIDACION.ERROR));
                     }
@@ -172,7 +172,7 @@ namespace NorroRo.Core.Validator
                     else
                     {
                         double[] coordenadas = new double[2];
-                        if (incisos.RAMO == RAMO.DANOS)
+                        if (incisos.RAMO == RAMO.SISMO)
                         {
                             if (incisos.LATITUD == null || incisos.LONGITUD == null || incisos.LATITUD == 0 || incisos.LONGITUD == 0)
                             {

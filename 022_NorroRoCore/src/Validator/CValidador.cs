@@ -37,7 +37,7 @@ namespace NorroRo.Core.Validator
         public void ValidaFinancieros(Database.Models.Entity.TB_Poliza poliza, Database.Models.Entity.TB_Inciso incisos)
         {
             // Only ESQUEMA_I policies get financial checks. Any other type records nothing here.
-            if (poliza.TipoPoliza == TIPO_POLIZA.ESQUEMA_I)
+            if (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {
                 ValidaPorcentaje("DEDUCIBLE", incisos.Id, incisos.COMB_DEDUCIBLE);
                 ValidaPorcentaje("COASEGURO", incisos.Id, incisos.COMB_COASEGURO);
@@ -52,7 +52,7 @@ namespace NorroRo.Core.Validator
             {
                 if (incisos.CODIGO_LOCALIZACION == null)
                 {
-                    if (incisos.RAMO == RAMO.DANOS)
+                    if (incisos.RAMO == RAMO.SISMO)
                     {
                         fields.Add(new FieldValidator("CODIGO_LOCALIZACION", "El campo se encuentra vacío. Imposible de asingar coordendas.", incisos.Id, RVALIDACION.ERROR));
                     }
@@ -72,7 +72,7 @@ namespace NorroRo.Core.Validator
                     else
                     {
                         double[] coordenadas = new double[2];
-                        if (incisos.RAMO == RAMO.DANOS)
+                        if (incisos.RAMO == RAMO.SISMO)
                         {
                             if (incisos.LATITUD == null || incisos.LONGITUD == null || incisos.LATITUD == 0 || incisos.LONGITUD == 0)
                             {

@@ -25,7 +25,7 @@ namespace NorroRo.Core.Validator
         /// </summary>
         public void ValidaPoliza(TB_Poliza poliza)
         {
-            if (poliza.TipoPoliza == TIPO_POLIZA.Moneda)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 if (poliza.FechaInicio.Equals(DateTime.MinValue))
                 {
@@ -45,7 +45,7 @@ namespace NorroRo.Core.Validator
         /// </summary>
         public void ValidaFinancieros(TB_Poliza poliza, TB_Inciso incisos)
         {
-            if (poliza.TipoPoliza == TIPO_POLIZA.Moneda)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 if (incisos.PORCENTAJE_RETENCION == null)
                 {
@@ -55,7 +55,7 @@ namespace NorroRo.Core.Validator
                 {
                     // Zero passes the 0 to 100 range check below, so for Hogar_RH it gets its own
                     // error; other branches accept zero.
-                    if (incisos.PORCENTAJE_RETENCION == 0 && incisos.RAMO == RAMO.Hogar_RH)
+                    if (incisos.PORCENTAJE_RETENCION == 0 && incisos.RAMO == RAMO.HIDRO)
                     {
                         fields.Add(new FieldValidator("PORCENTAJE_RETENCION", "El valor 0 es no es válido para el porcentaje de retención.", incisos.Id, RVALIDACION.ERROR));
                     }
@@ -70,7 +70,7 @@ namespace NorroRo.Core.Validator
                 }
                 else
                 {
-                    if (incisos.RAMO == RAMO.Hogar_RH)
+                    if (incisos.RAMO == RAMO.HIDRO)
                     {
                         // For Hogar_RH the first-risk type is a single character; only "1" and "2"
                         // trigger limit checks, and any other single character passes without
@@ -124,7 +124,7 @@ namespace NorroRo.Core.Validator
                     // For HogarMexico the first-risk type is four characters, one flag per
                     // coverage; a '0' in a position turns on the limit and percentage checks for
                     // that coverage. Any other character skips them.
-                    if (incisos.RAMO == RAMO.HogarMexico)
+                    if (incisos.RAMO == RAMO.SISMO)
                     {
                         if (incisos.TIPO_PRIMER_RIESGO.Length != 4)
                         {
@@ -180,7 +180,7 @@ namespace NorroRo.Core.Validator
             }
             // Percentage policies require all eight deductible and coinsurance values, each
             // between 0 and 100.
-            if (poliza.TipoPoliza == TIPO_POLIZA.Porcentaje)
+            if (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {
                 ValidaPorcentaje("INM_DEDUCIBLE", incisos.Id, incisos.INM_DEDUCIBLE);
                 ValidaPorcentaje("CONT_DEDUCIBLE", incisos.Id, incisos.CONT_DEDUCIBLE);
@@ -199,21 +199,21 @@ namespace NorroRo.Core.Validator
         /// </summary>
         public void ValidaLocalizacion(TB_Inciso incisos)
         {
-            if (incisos.RAMO == RAMO.HogarMexico)
+            if (incisos.RAMO == RAMO.SISMO)
             {
                 if (incisos.CLAVE_PAIS != 52)
                 {
-                    fields.Add(new FieldValidator("CLAVE_PAIS", "El campo no corresponde al de México. Se realiza asingación", incisos.Id, RVALIDACION.AVISO));
+                    fields.Add(new FieldValidator("CLAVE_PAIS", "El campo no corresponde al de México. Se realiza asingación", incisos.Id, RVALIDACION.WARNING));
                     incisos.CLAVE_PAIS = 52;
                 }
             }
-            if(incisos.RAMO == RAMO.Hogar_RH)
+            if(incisos.RAMO == RAMO.HIDRO)
             {
                 // A value outside -10 to 10 metres gives a warning, not an error, so the item
                 // still counts as valid.
                 if(incisos.SOBREELEVACION_DESPLANTE < -10 || incisos.SOBREELEVACION_DESPLANTE > 10)
                 {
-                    fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "Verifique el valor del campo Sobreelevación de desplante de la planta baja. El rango es de -10 metros a 10 metros.", incisos.Id, RVALIDACION.AVISO));
+                    fields.Add(new FieldValidator("SOBREELEVACION_DESPLANTE", "Verifique el valor del campo Sobreelevación de desplante de la planta baja. El rango es de -10 metros a 10 metros.", incisos.Id, RVALIDACION.WARNING));
                 }
             }
             // Missing coordinates are an error only when there is also no location code to derive
@@ -222,7 +222,7 @@ namespace NorroRo.Core.Validator
             {
                 if (incisos.CODIGO_LOCALIZACION == null)
                 {
-                    if (incisos.RAMO == RAMO.HogarMexico)
+                    if (incisos.RAMO == RAMO.SISMO)
                     {
                         fields.Add(new FieldValidator("CODIGO_LOCALIZACION", "El campo se encuentra vacío. Imposible de asingar coordendas.", incisos.Id, RVALIDACION.ERROR));
                     }
@@ -244,7 +244,7 @@ namespace NorroRo.Core.Validator
             {
                 fields.Add(new FieldValidator("USO_INMUEBLE", "El campo es obligatorio", incisos.Id, RVALIDACION.ERROR)); 
             }
-            if (incisos.RAMO == RAMO.HogarMexico)
+            if (incisos.RAMO == RAMO.SISMO)
             {
                 if (incisos.TIPO_CONSTRUCCION == null)
                 {

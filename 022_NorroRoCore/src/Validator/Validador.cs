@@ -54,7 +54,7 @@ namespace NorroRo.Core.Validator
         public int CountErrors()
         {
             // Only ERROR and BLOCK entries count; warnings (AVISO) don't affect the result.
-            return fields.Count(i => i.Tipo == RVALIDACION.ERROR || i.Tipo == RVALIDACION.BLOCK);
+            return fields.Count(i => i.Tipo == RVALIDACION.ERROR || i.Tipo == RVALIDACION.ERROR_WARNING);
         }
 
         /// <summary>

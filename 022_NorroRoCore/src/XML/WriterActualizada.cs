@@ -39,7 +39,7 @@ namespace NorroRo.Core.XML
 
             // Dates appear on the location record only for PRIMER_RIESGO. Other types carry them
             // only in TB_DatosGenerales.
-            if (poliza.TipoPoliza == TIPO_POLIZA.PRIMER_RIESGO)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 writerXML.WriteElement("FECHA_INICIO", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                 writerXML.WriteElement("FECHA_FIN", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
@@ -49,7 +49,7 @@ namespace NorroRo.Core.XML
             writerXML.WriteElement("CONSEC_VALOR_ASEGURABLE", inciso.CONSEC_VALOR_ASEGURABLE);
             writerXML.WriteElement("CONVENIO_VALOR_ASEGURABLE", inciso.CONVENIO_VALOR_ASEGURABLE);
 
-            if (poliza.TipoPoliza == TIPO_POLIZA.PRIMER_RIESGO)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 // Retention, first-risk type and per-coverage maximum limits exist only for
                 // PRIMER_RIESGO. Among these, only the combined limit may be missing.
@@ -65,8 +65,8 @@ namespace NorroRo.Core.XML
             // Deductibles and coinsurance are written for PRIMER_RIESGO and BASICA but not for
             // CAPAS, whose retention and coinsurance live in TB_Capas. The combined values are
             // optional, the per-coverage ones are required.
-            if (poliza.TipoPoliza == TIPO_POLIZA.PRIMER_RIESGO
-                || poliza.TipoPoliza == TIPO_POLIZA.BASICA)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE
+                || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {
                 if (inciso.COMB_DEDUCIBLE.HasValue) writerXML.WriteElement("COMB_DEDUCIBLE", inciso.COMB_DEDUCIBLE.Value);
                 writerXML.WriteElement("INM_DEDUCIBLE", inciso.INM_DEDUCIBLE.Value);
@@ -88,7 +88,7 @@ namespace NorroRo.Core.XML
 
             //* RAMO RH
 
-            if (inciso.RAMO == RAMO.RH)
+            if (inciso.RAMO == RAMO.HIDRO)
             {
                 if (inciso.PRIMERA_LINEA_MAR.HasValue) writerXML.WriteElement("PRIMERA_LINEA_MAR", inciso.PRIMERA_LINEA_MAR.Value);
                 if (inciso.PRIMERA_LINEA_LAGO.HasValue) writerXML.WriteElement("PRIMERA_LINEA_LAGO", inciso.PRIMERA_LINEA_LAGO.Value);
@@ -101,7 +101,7 @@ namespace NorroRo.Core.XML
             if (inciso.USO_INMUEBLE.HasValue) writerXML.WriteElement("USO_INMUEBLE", inciso.USO_INMUEBLE.Value);
 
             //* RAMO RH
-            if (inciso.RAMO == RAMO.RH)
+            if (inciso.RAMO == RAMO.HIDRO)
             {
                 if (inciso.IRRE_PLANTA.HasValue) writerXML.WriteElement("IRRE_PLANTA", inciso.IRRE_PLANTA.Value);
                 if (inciso.PISO.HasValue) writerXML.WriteElement("PISO", inciso.PISO.Value);
@@ -121,7 +121,7 @@ namespace NorroRo.Core.XML
 
 
             //* RAMO TRC
-            if (inciso.RAMO == RAMO.TRC)
+            if (inciso.RAMO == RAMO.SISMO)
             {
                 if (inciso.ANIO_CONSTRUCCION.HasValue) writerXML.WriteElement("ANIO_CONSTRUCCION", inciso.ANIO_CONSTRUCCION.Value);
                 if (inciso.COLUMNAS_CORTAS.HasValue) writerXML.WriteElement("COLUMNAS_CORTAS", inciso.COLUMNAS_CORTAS.Value);
@@ -146,13 +146,13 @@ namespace NorroRo.Core.XML
             // the limit order and not the order the collection arrives in. A null LimiteMaximo
             // sorts first and then throws on .Value when written.
             capas = capas.OrderBy(i => i.LimiteMaximo).ToList();
-            if (poliza.Ramo == RAMO.TRC_RH_WEB)
+            if (poliza.Ramo == RAMO.AMBOS)
             {
                 for (int i = 0; i < capas.Count; i++)
                 {
                     // On a CAPAS policy the lowest layer (i == 0) is written as "Capa 0" with only
                     // its limit, no Retencion or Coaseguro.
-                    if (poliza.TipoPoliza == TIPO_POLIZA.CAPAS && i == 0)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                     {
                         writerXML.WriteItem("TB_Capas");
                         // A combined TRC_RH_WEB policy is split into two records that share the
@@ -175,20 +175,20 @@ namespace NorroRo.Core.XML
                         writerXML.WriteElement("NumeroPoliza", $"{poliza.NumPoliza}_S");
                         // BASICA numbers its layers from "Capa 1", while CAPAS keeps the index
                         // because "Capa 0" is already taken by the first-layer record.
-                        writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.BASICA ? i + 1 : i).ToString());
+                        writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i).ToString());
                         writerXML.WriteElement("Retencion", capas.ElementAt(i).Retencion.Value);
                         writerXML.WriteElement("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
                         // Coaseguro is only emitted for CAPAS, so on BASICA a null Coaseguro is
                         // tolerated but Retencion and LimiteMaximo must have values.
-                        if (poliza.TipoPoliza == TIPO_POLIZA.CAPAS) writerXML.WriteElement("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) writerXML.WriteElement("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         writerXML.CloseItem();
 
                         writerXML.WriteItem("TB_Capas");
                         writerXML.WriteElement("NumeroPoliza", $"{poliza.NumPoliza}_H");
-                        writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.BASICA ? i + 1 : i).ToString());
+                        writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i).ToString());
                         writerXML.WriteElement("Retencion", capas.ElementAt(i).Retencion.Value);
                         writerXML.WriteElement("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
-                        if (poliza.TipoPoliza == TIPO_POLIZA.CAPAS) writerXML.WriteElement("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) writerXML.WriteElement("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         writerXML.CloseItem();
                     }
                 }
@@ -199,7 +199,7 @@ namespace NorroRo.Core.XML
                 // policy number.
                 for (int i = 0; i < capas.Count; i++)
                 {
-                    if (poliza.TipoPoliza == TIPO_POLIZA.CAPAS && i == 0)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                     {
                         writerXML.WriteItem("TB_Capas");
                         writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza);
@@ -211,10 +211,10 @@ namespace NorroRo.Core.XML
                     {
                         writerXML.WriteItem("TB_Capas");
                         writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza);
-                        writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.BASICA ? i + 1 : i).ToString());
+                        writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i).ToString());
                         writerXML.WriteElement("Retencion", capas.ElementAt(i).Retencion.Value);
                         writerXML.WriteElement("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
-                        if (poliza.TipoPoliza == TIPO_POLIZA.CAPAS) writerXML.WriteElement("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) writerXML.WriteElement("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         writerXML.CloseItem();
                     }
                 }
@@ -226,14 +226,14 @@ namespace NorroRo.Core.XML
             // A combined-peril policy produces two general-data records: one with the "_S" suffix
             // under RAMO.TRC and one with the "_H" suffix under RAMO.RH. Every other branch keeps
             // its own Ramo and policy number.
-            if(poliza.Ramo == RAMO.TRC_RH_WEB)
+            if(poliza.Ramo == RAMO.AMBOS)
             {
                 writerXML.WriteItem("TB_DatosGenerales");
                 writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza + "_S");
                 writerXML.WriteElement("TipoPoliza", (int)poliza.TipoPoliza);
                 writerXML.WriteElement("FechaInicio", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                 writerXML.WriteElement("FechaFin", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
-                writerXML.WriteElement("Ramo", RAMO.TRC);
+                writerXML.WriteElement("Ramo", RAMO.SISMO);
                 writerXML.CloseItem();
 
                 writerXML.WriteItem("TB_DatosGenerales");
@@ -241,7 +241,7 @@ namespace NorroRo.Core.XML
                 writerXML.WriteElement("TipoPoliza", (int)poliza.TipoPoliza);
                 writerXML.WriteElement("FechaInicio", poliza.FechaInicio.ToString("yyyy-MM-ddTHH:mm:ss"));
                 writerXML.WriteElement("FechaFin", poliza.FechaFin.ToString("yyyy-MM-ddTHH:mm:ss"));
-                writerXML.WriteElement("Ramo", RAMO.RH);
+                writerXML.WriteElement("Ramo", RAMO.HIDRO);
                 writerXML.CloseItem();
             }
             else

@@ -39,7 +39,7 @@ namespace NorroRo.Core.XML
 
             // The start and end dates repeat inside the record only for FLOTILLA. Other types
             // carry them only in TB_DatosGeneralesCartera.
-            if (poliza.TipoPoliza == TIPO_POLIZA.FLOTILLA)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 // This uses the invariant-style ISO pattern with no time zone or offset, for
                 // example 2024-01-31T00:00:00.
@@ -52,7 +52,7 @@ namespace NorroRo.Core.XML
             this.writerXML.WriteElement("CONSEC_VALOR_ASEGURABLE", inciso.CONSEC_VALOR_ASEGURABLE);
             this.writerXML.WriteElement("CONVENIO_VALOR_ASEGURABLE", inciso.CONVENIO_VALOR_ASEGURABLE);
 
-            if (poliza.TipoPoliza == TIPO_POLIZA.FLOTILLA)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 // PORCENTAJE_RETENCION is read without a null check, so every FLOTILLA inciso must
                 // have it set.
@@ -84,7 +84,7 @@ namespace NorroRo.Core.XML
             // Deductibles and coinsurance are read with .Value, so for FLOTILLA and INDIVIDUAL all
             // eight must be non-null or the write throws. Other policy types leave these elements
             // out.
-            if (poliza.TipoPoliza == TIPO_POLIZA.FLOTILLA || poliza.TipoPoliza == TIPO_POLIZA.INDIVIDUAL)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {
                 this.writerXML.WriteElement("INM_DEDUCIBLE", inciso.INM_DEDUCIBLE.Value);
                 this.writerXML.WriteElement("CONT_DEDUCIBLE", inciso.CONT_DEDUCIBLE.Value);
@@ -103,7 +103,7 @@ namespace NorroRo.Core.XML
             if (inciso.LONGITUD.HasValue) this.writerXML.WriteElement("LONGITUD", inciso.LONGITUD.Value);
             if (inciso.LATITUD.HasValue) this.writerXML.WriteElement("LATITUD", inciso.LATITUD.Value);
 
-            if (inciso.RAMO == RAMO.RAMO2)
+            if (inciso.RAMO == RAMO.HIDRO)
             {
                 if (inciso.PRIMERA_LINEA_MAR.HasValue) this.writerXML.WriteElement("PRIMERA_LINEA_MAR", inciso.PRIMERA_LINEA_MAR.Value);
                 if (inciso.PRIMERA_LINEA_LAGO.HasValue) this.writerXML.WriteElement("PRIMERA_LINEA_LAGO", inciso.PRIMERA_LINEA_LAGO.Value);
@@ -114,7 +114,7 @@ namespace NorroRo.Core.XML
             if (inciso.NUM_PISOS.HasValue) this.writerXML.WriteElement("NUM_PISOS", inciso.NUM_PISOS.Value);
             if (inciso.USO_INMUEBLE.HasValue) this.writerXML.WriteElement("USO_INMUEBLE", inciso.USO_INMUEBLE.Value);
 
-            if (inciso.RAMO == RAMO.RAMO2)
+            if (inciso.RAMO == RAMO.HIDRO)
             {
                 // In this RAMO2 block a value of 0 is treated the same as a missing one and no
                 // element is written. The nullable fields above this block still write a 0 when
@@ -150,7 +150,7 @@ namespace NorroRo.Core.XML
             // For RAMO3 every capa is written twice, once with the suffix "_S" and once with "_H"
             // on the policy number. Each copy has the same values, so a consumer sees two records
             // per layer. Other ramos write one record per capa under the bare policy number.
-            if (poliza.Ramo == RAMO.RAMO3)
+            if (poliza.Ramo == RAMO.AMBOS)
             {
                 for (int c = 0; c < capas.Count; c++)
                 {
@@ -158,7 +158,7 @@ namespace NorroRo.Core.XML
                     // carries only its limit, with no Retencion or Coaseguro. The capas that
                     // follow keep their zero-based index, so a COLECTIVA policy with three capas
                     // writes Capa 0, Capa 1 and Capa 2.
-                    if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA && c == 0)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && c == 0)
                     {
                         this.writerXML.WriteItem("TB_Capas");
                         this.writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza + "_S");
@@ -178,7 +178,7 @@ namespace NorroRo.Core.XML
                         // INDIVIDUAL numbering starts at 1: the capas at c = 0, 1 and 2 come out
                         // as Capa 1, Capa 2 and Capa 3. Any other policy type keeps the zero-based
                         // index.
-                        this.writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.INDIVIDUAL ? c + 1 : c));
+                        this.writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? c + 1 : c));
                         // Retencion has to have a value for every capa except the COLECTIVA layer
                         // 0, or .Value throws.
                         this.writerXML.WriteElement("Retencion", capas.ElementAt(c).Retencion.Value);
@@ -186,16 +186,16 @@ namespace NorroRo.Core.XML
 
                         // Coaseguro is written only for COLECTIVA. For those capas it must be
                         // non-null, or .Value throws.
-                        if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA) this.writerXML.WriteElement("Coaseguro", capas.ElementAt(c).Coaseguro.Value);
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) this.writerXML.WriteElement("Coaseguro", capas.ElementAt(c).Coaseguro.Value);
                         this.writerXML.CloseItem();
 
                         this.writerXML.WriteItem("TB_Capas");
                         this.writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza + "_H");
-                        this.writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.INDIVIDUAL ? c + 1 : c));
+                        this.writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? c + 1 : c));
                         this.writerXML.WriteElement("Retencion", capas.ElementAt(c).Retencion.Value);
                         this.writerXML.WriteElement("LimiteMaximo", capas.ElementAt(c).LimiteMaximo.Value);
 
-                        if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA) this.writerXML.WriteElement("Coaseguro", capas.ElementAt(c).Coaseguro.Value);
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) this.writerXML.WriteElement("Coaseguro", capas.ElementAt(c).Coaseguro.Value);
 
                         this.writerXML.CloseItem();
 
@@ -206,7 +206,7 @@ namespace NorroRo.Core.XML
             {
                 for (int c = 0; c < capas.Count; c++)
                 {
-                    if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA && c == 0)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && c == 0)
                     {
                         this.writerXML.WriteItem("TB_Capas");
                         this.writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza);
@@ -218,11 +218,11 @@ namespace NorroRo.Core.XML
                     {
                         this.writerXML.WriteItem("TB_Capas");
                         this.writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza);
-                        this.writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.INDIVIDUAL ? c + 1 : c));
+                        this.writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? c + 1 : c));
                         this.writerXML.WriteElement("Retencion", capas.ElementAt(c).Retencion.Value);
                         this.writerXML.WriteElement("LimiteMaximo", capas.ElementAt(c).LimiteMaximo.Value);
 
-                        if (poliza.TipoPoliza == TIPO_POLIZA.COLECTIVA) this.writerXML.WriteElement("Coaseguro", capas.ElementAt(c).Coaseguro.Value);
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) this.writerXML.WriteElement("Coaseguro", capas.ElementAt(c).Coaseguro.Value);
 
                         this.writerXML.CloseItem();
                     }

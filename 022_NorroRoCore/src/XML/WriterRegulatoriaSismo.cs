@@ -33,7 +33,7 @@ namespace NorroRo.Core.XML
             writerXML.WriteElement("RAMO", inciso.RAMO);
             // FECHA_INICIO and FECHA_FIN are emitted per location only for Facultativo policies;
             // other types carry the dates only in TB_DatosGenerales.
-            if (poliza.TipoPoliza == TIPO_POLIZA.Facultativo)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 // The format is fixed with no zone or fraction, so 5 March 2024 at 14:30 becomes
                 // "2024-03-05T14:30:00".
@@ -44,7 +44,7 @@ namespace NorroRo.Core.XML
             writerXML.WriteElement("CONT_VALOR_ASEGURABLE", inciso.CONT_VALOR_ASEGURABLE);
             writerXML.WriteElement("CONSEC_VALOR_ASEGURABLE", inciso.CONSEC_VALOR_ASEGURABLE);
             writerXML.WriteElement("CONVENIO_VALOR_ASEGURABLE", inciso.CONVENIO_VALOR_ASEGURABLE);
-            if (poliza.TipoPoliza == TIPO_POLIZA.Facultativo)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 // For Facultativo, these .Value reads need the retention and the per-coverage
                 // maximum limits to be set, or they throw; only COMB_LIMITE_MAXIMO is optional.
@@ -59,7 +59,7 @@ namespace NorroRo.Core.XML
             }
             // Deductibles and coinsurance are written for Facultativo and Primario only. The COMB_
             // values are optional, but the four per-coverage values must be present.
-            if (poliza.TipoPoliza == TIPO_POLIZA.Facultativo || poliza.TipoPoliza == TIPO_POLIZA.Primario)
+            if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {
                 if (inciso.COMB_DEDUCIBLE.HasValue)
                     writerXML.WriteElement("COMB_DEDUCIBLE", inciso.COMB_DEDUCIBLE.Value);
@@ -88,7 +88,7 @@ namespace NorroRo.Core.XML
                 writerXML.WriteElement("USO_INMUEBLE", inciso.USO_INMUEBLE.Value);
             // The building-vulnerability fields are written only for the RegulatoriaTecnica line
             // of business, and each one is skipped when it is null.
-            if (inciso.RAMO == RAMO.RegulatoriaTecnica)
+            if (inciso.RAMO == RAMO.SISMO)
             {
                 if (inciso.ANIO_CONSTRUCCION.HasValue)
                     writerXML.WriteElement("ANIO_CONSTRUCCION", inciso.ANIO_CONSTRUCCION.Value);
@@ -130,13 +130,13 @@ namespace NorroRo.Core.XML
             capas = capas.OrderBy(i => i.LimiteMaximo).ToList();
             // For TerremotoHidro, each layer is written twice, under the policy number with the
             // suffix "_S" and then with "_H", with the same numbering and values.
-            if (poliza.Ramo == RAMO.TerremotoHidro)
+            if (poliza.Ramo == RAMO.AMBOS)
             {
                 for (int i = 0; i < capas.Count; i++)
                 {
                     // For Ambas, the first (lowest-limit) layer is written with only NumeroPoliza,
                     // NumeroCapa and LimiteMaximo, and it is numbered "Capa 0".
-                    if (poliza.TipoPoliza == TIPO_POLIZA.Ambas && i == 0)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                     {
                         writerXML.WriteItem("TB_Capas");
                         writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza + "_S");
@@ -156,22 +156,22 @@ namespace NorroRo.Core.XML
                         // Primario numbers layers from 1 and other types from 0, so three Primario
                         // layers give "Capa 1" to "Capa 3", while three Ambas layers give "Capa 0"
                         // to "Capa 2".
-                        writerXML.WriteElement("NumeroCapa", "Capa " + ((poliza.TipoPoliza == TIPO_POLIZA.Primario ? i + 1 : i)));
+                        writerXML.WriteElement("NumeroCapa", "Capa " + ((poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i)));
                         // Retencion must have a value for every layer written here, or .Value
                         // throws InvalidOperationException.
                         writerXML.WriteElement("Retencion", capas.ElementAt(i).Retencion.Value);
                         writerXML.WriteElement("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
                         // Coaseguro is read only for Ambas, so other policy types may leave it
                         // null.
-                        if (poliza.TipoPoliza == TIPO_POLIZA.Ambas)
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                             writerXML.WriteElement("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         writerXML.CloseItem();
                         writerXML.WriteItem("TB_Capas");
                         writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza + "_H");
-                        writerXML.WriteElement("NumeroCapa", "Capa " + ((poliza.TipoPoliza == TIPO_POLIZA.Primario ? i + 1 : i)));
+                        writerXML.WriteElement("NumeroCapa", "Capa " + ((poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i)));
                         writerXML.WriteElement("Retencion", capas.ElementAt(i).Retencion.Value);
                         writerXML.WriteElement("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
-                        if (poliza.TipoPoliza == TIPO_POLIZA.Ambas)
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                             writerXML.WriteElement("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         writerXML.CloseItem();
                     }
@@ -181,7 +181,7 @@ namespace NorroRo.Core.XML
             {
                 for (int i = 0; i < capas.Count; i++)
                 {
-                    if (poliza.TipoPoliza == TIPO_POLIZA.Ambas && i == 0)
+                    if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                     {
                         writerXML.WriteItem("TB_Capas");
                         writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza);
@@ -193,10 +193,10 @@ namespace NorroRo.Core.XML
                     {
                         writerXML.WriteItem("TB_Capas");
                         writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza);
-                        writerXML.WriteElement("NumeroCapa", "Capa " + ((poliza.TipoPoliza == TIPO_POLIZA.Primario ? i + 1 : i)));
+                        writerXML.WriteElement("NumeroCapa", "Capa " + ((poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i)));
                         writerXML.WriteElement("Retencion", capas.ElementAt(i).Retencion.Value);
                         writerXML.WriteElement("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
-                        if (poliza.TipoPoliza == TIPO_POLIZA.Ambas)
+                        if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                             writerXML.WriteElement("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         writerXML.CloseItem();
                     }
