@@ -23,24 +23,15 @@ Public Class OleDbTests
         Thread.CurrentThread.CurrentCulture = _cultura
     End Sub
 
-    ''' <summary>An empty project with the tables CProyecto reads and writes, as System/ProyectoRH_Mex.sys holds them.</summary>
+    ''' <summary>A copy of the empty project that job LS copies (System/ProyectoRH_Mex.sys), less the tables named.</summary>
     Private Shared Function ProyectoVacio(ParamArray sinTablas As String()) As String
         Dim ruta = Path.Combine(Path.GetTempPath(), $"proyecto_{Guid.NewGuid():N}.resrh")
-        Dim tablas = New Dictionary(Of String, String) From {
-            {"TBPerdidaPeligro", "NumId INTEGER, PPAnualRet DOUBLE, PPAnualTot DOUBLE, PPDevengadaRet DOUBLE, PPDevengadaTot DOUBLE, PPNodevengadaRet DOUBLE, PPNodevengadaTot DOUBLE, NESC INTEGER, NumEsceRetenido INTEGER, NumEsceTotal INTEGER, NumFrec INTEGER"},
-            {"TB_ArchEsceRetTotalFrec", "Id INTEGER, EsceRetenido LONGBINARY, EsceTotal LONGBINARY, Frec LONGBINARY"},
-            {"TBArchSqm", "ERNFTSE LONGBINARY"},
-            {"TBDatosGenerales", "RutaCarteraIndep TEXT(255), RutaCarteraIndep2 TEXT(255), RutaCarteraColect TEXT(255), RutaCarteraColect2 TEXT(255), FechaCorte TEXT(50), TipoEval TEXT(50)"},
-            {"TBPMLOrigen", "Retenida DOUBLE, Total DOUBLE"},
-            {"TBTR", "Tr DOUBLE"},
-            {"TBBanderaPeligros", "BanPel YESNO"},
-            {"TBDatosAdicionales", "Val_Aseg_Total DOUBLE, Val_Indem_Ret DOUBLE, Indem_Ret_PC DOUBLE"},
-            {"TBArregloRetencionLimites", "Retencion DOUBLE, Limites DOUBLE"}}
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "System", "ProyectoRH_Mex.sys"), ruta)
         Using conexion As New SqliteConnection("Data Source=" & ruta & ";Pooling=False")
             conexion.Open()
-            For Each tabla In tablas.Where(Function(t) Not sinTablas.Contains(t.Key))
+            For Each tabla In sinTablas
                 Using comando = conexion.CreateCommand()
-                    comando.CommandText = $"CREATE TABLE {tabla.Key} ({tabla.Value})"
+                    comando.CommandText = "DROP TABLE " & tabla
                     comando.ExecuteNonQuery()
                 End Using
             Next
