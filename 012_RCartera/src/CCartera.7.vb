@@ -320,16 +320,6 @@ Partial Public Class CCartera
                         Dim COLNAME As String = rdr.GetValue(1).ToString()
                         Dim COLTYPE As String = rdr.GetValue(2).ToString()
                         Dim COLNAME_Trad As String = COLNAME
-                        Dim COLNAME_Idioma As String = COLNAME
-                        ' For a non-Spanish culture the header is looked up in the resources. A
-                        ' missing entry falls back to the stored name.
-                        If Not Thread.CurrentThread.CurrentCulture.TwoLetterISOLanguageName = "es" Then
-                            COLNAME_Idioma = My.Resources.Idioma.ResourceManager.GetString(COLNAME_Trad, Thread.CurrentThread.CurrentCulture)
-                        End If
-
-                        If String.IsNullOrEmpty(COLNAME_Idioma) Then
-                            COLNAME_Idioma = COLNAME_Trad
-                        End If
                         Dim COLTYPE_NET As String = String.Empty
 
 
@@ -381,6 +371,16 @@ Partial Public Class CCartera
 
                         End Select
 
+                        ' The header is named after the renames above (A_O_ is AÑO_). For a non-Spanish
+                        ' culture it is looked up in the resources; a missing entry falls back to it.
+                        Dim COLNAME_Idioma As String = COLNAME_Trad
+                        If Not Thread.CurrentThread.CurrentCulture.TwoLetterISOLanguageName = "es" Then
+                            COLNAME_Idioma = My.Resources.Idioma.ResourceManager.GetString(COLNAME_Trad, Thread.CurrentThread.CurrentCulture)
+                        End If
+
+                        If String.IsNullOrEmpty(COLNAME_Idioma) Then
+                            COLNAME_Idioma = COLNAME_Trad
+                        End If
                         dt.Columns.Add(New DataColumn(COLNAME_Idioma, System.Type.GetType(COLTYPE_NET)))
 
                     End While

@@ -25,7 +25,7 @@ Partial Public Class CCartera
     Private Sub AgregaEdificio(ByVal newEdificio As DatosEdificio, ByVal fechaCorte As Date, ByRef cabPol As CabezaPoliza)
         ' Builds the internal record for one building, adds its values to the per-Ramo totals and
         ' links it to its policy header. Retention for Flotante policies is read from the
-        ' "%RETENCION" field.
+        ' PORCENTAJE_RETENCION field.
         Dim aa As DatosEdificioInterno
         aa = New DatosEdificioInterno()
         aa.NumRegistro = newEdificio.NumeroDeRegistro
@@ -66,7 +66,7 @@ Partial Public Class CCartera
         ' nothing to the retained insurable total.
         Select Case cabPol.Tipo
             Case TiposPoliza.Flotante
-                porcRet = newEdificio.Campo("%RETENCION") / 100
+                porcRet = newEdificio.Campo("PORCENTAJE_RETENCION") / 100
             Case TiposPoliza.PrimerRiesgo
                 Dim numCapas = cabPol.NumCapas
                 Dim ii As Integer
@@ -121,7 +121,7 @@ Partial Public Class CCartera
         ' Same as the private overload, except that indicePorcentajeRetencion chooses which field
         ' holds the Flotante retention percent. It must be 0 to 4, or the array access throws; 0
         ' behaves like the private overload.
-        Dim nombres As String() = {"%RETENCION", "CP", "X1", "X2", "FAC"}
+        Dim nombres As String() = {"PORCENTAJE_RETENCION", "CP", "X1", "X2", "FAC"}
         Dim nombre As String = nombres(indicePorcentajeRetencion)
 
         Dim aa As DatosEdificioInterno
