@@ -84,7 +84,8 @@ Friend Module RCoreDatos
 
         Dim fc As New FabricaDeCampos(False, AppDomain.CurrentDomain.BaseDirectory)
         If Not VulFactory.ClasesAdmitidas.ContainsKey("VulPrueba") Then VulFactory.ClasesAdmitidas.Add("VulPrueba", New VulPrueba)
-        Paises = New Hashtable From {{52, New Mexico(Carpeta)}}
+        Dim fp As New FabricaDePaises(Carpeta)
+        Paises = FabricaDePaises.paisesDisponibles()
         Dim sismo As New Sismo(Carpeta)
         Modelos = New Hashtable From {{sismo.Nombre, sismo}}
         _listo = True
