@@ -6,6 +6,10 @@ Imports WELTEZO.HazardGrid
 Imports WELTEZO.RandomFunctions
 Imports Xunit
 
+' The libraries keep their catalogues in shared tables (VulFactory's classes, which the part 013 tests
+' reload, the countries, the field tables): the tests of this assembly run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' A vulnerability of the test (part 013's classes are loaded only from their own DLL): the building
 ''' loses intensity / 1000 of its value, the contents half of that, with no dispersion.
@@ -66,6 +70,9 @@ Friend Module RCoreDatos
         SyncLock _cerrojo
             If Not _listo Then PreparaUnaVez()
         End SyncLock
+        ' The field tables and VulFactory's classes are shared, and part 013's tests put their own there
+        Dim fc As New FabricaDeCampos(False, AppDomain.CurrentDomain.BaseDirectory)
+        If Not VulFactory.ClasesAdmitidas.ContainsKey("VulPrueba") Then VulFactory.ClasesAdmitidas.Add("VulPrueba", New VulPrueba)
     End Sub
 
     Private ReadOnly _cerrojo As New Object
@@ -82,8 +89,6 @@ Friend Module RCoreDatos
         Directory.CreateDirectory(modSismo)
         EscribeAME(Path.Combine(modSismo, "SM3_ConDF_Arroyo_GarciaAnaliticaBHG V2_Parametrico.AME"))
 
-        Dim fc As New FabricaDeCampos(False, AppDomain.CurrentDomain.BaseDirectory)
-        If Not VulFactory.ClasesAdmitidas.ContainsKey("VulPrueba") Then VulFactory.ClasesAdmitidas.Add("VulPrueba", New VulPrueba)
         Dim fp As New FabricaDePaises(Carpeta)
         Paises = FabricaDePaises.paisesDisponibles()
         Dim sismo As New Sismo(Carpeta)
