@@ -471,6 +471,7 @@ Partial Module Program
                     RegistrosTBCartera = TBCarteraCompleta.Rows.Count
                     TBResultados = OCHerramientas.CrearTablaErroresEstructura("TBErrores")
                     TBAdvertencias = OCHerramientas.CrearTablaErroresEstructura("TBAdvertencias")
+                    OIngresaDatos.TBAdvert = TBAdvertencias
                     RegistrosEvaluadosTBCartera = 0
                     VerificaCarteraCampoXCampo(TBCarteraCompleta, "Independiente", 0, 0, 0, 0, 0)
 
@@ -489,6 +490,7 @@ Partial Module Program
                 Case PortfolioType.col
                     TBResultados = OCHerramientas.CrearTablaErroresEstructura("TBErrores")
                     TBAdvertencias = OCHerramientas.CrearTablaErroresEstructura("TBAdvertencias")
+                    OIngresaDatos.TBAdvert = TBAdvertencias
                     RegistrosTBCartera = 0
                     RegistrosEvaluadosTBCartera = 0
                     RutaCartera(1) = portfolio.FileName
@@ -576,6 +578,8 @@ Partial Module Program
         TBAdvertencias = OCHerramientas.CrearTablaErroresEstructura("TBAdvertencias")
 
         OIngresaDatos.TBAdvert = TBAdvertencias
+        ' The location loader turns OED occupancy codes into USO_INMUEBLE through this table.
+        If dtOcc Is Nothing Then dtOcc = ConvertCSVtoDataTable(Path.Combine(_analysis.SystemPath, "System", "OEDOcc.csv"))
 
         Try
 
@@ -619,6 +623,8 @@ Partial Module Program
 
                 OIngresaDatos.CargaVarGlobCabecera(TBCarteraCompleta)
             End If
+
+            EscribeValoresAsegIndem()
         Catch ex As Exception
             Throw ex
         End Try
