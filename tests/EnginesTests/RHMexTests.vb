@@ -5,6 +5,7 @@ Imports Xunit
 
 ' Part 008: XL layers over a .resrh that part 028's CProyecto writes. 028 and 008 both hold types
 ' named RES_PEL, DIST_PERDIDA and TIPO_PRIMAS, so every such name here is qualified.
+<Collection("GaldeNor")>
 Public Class RHMexTests
     Private Const ValIndemRet As Double = 100000000.0
     Private Const L1 As Double = 20000000.0
