@@ -78,10 +78,26 @@ namespace Sistema_R_Core
                 // resolve their files from the folder that holds the executing assembly.
                 localPath = Directory.GetParent(Assembly.GetExecutingAssembly().Location).FullName;
                 setCulture();
-                var messages = new List<string>();
                 // Security() does not stop the run itself. It only fills msjEx, and the run stops
                 // once logging has been initialised.
                 Security();
+                Ejecuta(args);
+            }
+            catch (Exception ex)
+            {
+                Console.WriteLine(ex.Message);
+                Environment.Exit(-1);
+            }
+        }
+
+        /// <summary>
+        /// Runs the job the arguments name, once the licence has been read into seg.
+        /// </summary>
+        internal static void Ejecuta(string[] args)
+        {
+            try
+            {
+                var messages = new List<string>();
 
                 if (args.Length == 4)
                 {
@@ -247,7 +263,7 @@ namespace Sistema_R_Core
                                                 // no buildings to evaluate per event.
                                                 if (_analysis.Portfolios.Count != 1 || _analysis.Portfolios.FirstOrDefault().Type != portfolioType.rnv)
                                                 {
-                                                    Evaluacion.ProcesaEventosOld(_analysis.pIni, _analysis.pTot, miCartera, _analysis.ResultsPath, false, _analysis.lossEscPol, _analysis.pmlZAGR, false, _analysis.lossEscPol, isReserve);
+                                                    Evaluacion.ProcesaEventosOld(_analysis.pIni, _analysis.pTot, miCartera, _analysis.ResultsPath, false, _analysis.lossEscDetail, _analysis.pmlZAGR, false, _analysis.lossEscPol, isReserve);
                                                 }
                                                 // The buildings file is closed after each pass,
                                                 // because the next pass opens the file with the
@@ -432,11 +448,11 @@ namespace Sistema_R_Core
                                             //Escribe los archivos Premiums para gráficos en R2Plus. Incluye PMPs Reserva
                                             foreach (string key in evaluacionReserva.mvarResultados.Keys)
                                             {
-                                                resultadosReser = evaluacionReserva.get_Resultados(key);
+                                                resultadosReser = evaluacionReserva[key];
                                                 // This lookup uses the reserve key on the normal
                                                 // evaluation. A model with reserve results but no
                                                 // normal results would leave this value null.
-                                                var resultadosOriginales = Evaluacion.get_Resultados(key);
+                                                var resultadosOriginales = Evaluacion[key];
                                                 if (resultadosReser is not null)
                                                 {
                                                     var dtTmpReservas = resultadosReser.generaTablaDePrimas_numeric();
@@ -469,7 +485,7 @@ namespace Sistema_R_Core
                                             {
                                                 foreach (string key in Evaluacion.mvarResultados.Keys)
                                                 {
-                                                    resultadosReser = Evaluacion.get_Resultados(key);
+                                                    resultadosReser = Evaluacion[key];
                                                     if (resultadosReser is not null)
                                                     {
                                                         var dtTmpReservas = resultadosReser.generaTablaDePrimas_numeric();
@@ -959,9 +975,9 @@ namespace Sistema_R_Core
         /// </summary>
         private static void accessPortfoliosV2()
         {
-            // Some loaders need the results folder to end with a backslash, so one is appended
+            // Some loaders need the results folder to end with a separator, so one is appended
             // when it is missing.
-            var resultadosPath = _analysis.ResultsPath.EndsWith("\\") ? _analysis.ResultsPath : _analysis.ResultsPath + "\\";
+            var resultadosPath = _analysis.ResultsPath.EndsWith(Path.DirectorySeparatorChar.ToString()) ? _analysis.ResultsPath : _analysis.ResultsPath + Path.DirectorySeparatorChar;
 
             miCartera = new CCartera();
             // The error-count handler fills errorsPortolio, recordsPortolio and warningsPortolio
@@ -1053,7 +1069,7 @@ namespace Sistema_R_Core
         /// </summary>
         private static void accessPortfoliosV2(int ixPct, int eval)
         {
-            var resultadosPath = _analysis.ResultsPath.EndsWith("\\") ? _analysis.ResultsPath : _analysis.ResultsPath + "\\";
+            var resultadosPath = _analysis.ResultsPath.EndsWith(Path.DirectorySeparatorChar.ToString()) ? _analysis.ResultsPath : _analysis.ResultsPath + Path.DirectorySeparatorChar;
 
             miCartera = new CCartera();
             miCartera.GeneraConteoErroresXCartera += MiCartera_GeneraConteoErroresXCartera;
@@ -1144,7 +1160,7 @@ namespace Sistema_R_Core
         /// </summary>
         private static void loadPortfoliosSQLite()
         {
-            var resultadosPath = _analysis.ResultsPath.EndsWith("\\") ? _analysis.ResultsPath : _analysis.ResultsPath + "\\";
+            var resultadosPath = _analysis.ResultsPath.EndsWith(Path.DirectorySeparatorChar.ToString()) ? _analysis.ResultsPath : _analysis.ResultsPath + Path.DirectorySeparatorChar;
 
             miCartera = new CCartera();
             miCartera.GeneraConteoErroresXCartera += MiCartera_GeneraConteoErroresXCartera;
@@ -1272,7 +1288,7 @@ namespace Sistema_R_Core
         /// </summary>
         private static void loadPortfoliosSQLite(int ixPctRet, int eval)
         {
-            var resultadosPath = _analysis.ResultsPath.EndsWith("\\") ? _analysis.ResultsPath : _analysis.ResultsPath + "\\";
+            var resultadosPath = _analysis.ResultsPath.EndsWith(Path.DirectorySeparatorChar.ToString()) ? _analysis.ResultsPath : _analysis.ResultsPath + Path.DirectorySeparatorChar;
 
             miCartera = new CCartera();
             // Unlike the single-pass load, no progress handler is attached, so no detailed
@@ -2304,12 +2320,12 @@ namespace Sistema_R_Core
                                         // In this policy type, layer 1 is the deductible band, so
                                         // retention is summed only from layer 2. For example,
                                         // limits 100 and 300 at 50 % give (300 − 100) × 0.5 = 100.
-                                        auxRetParaCalcular = miCartera.get_Poliza(i).get_Capas(1).Limite;
+                                        auxRetParaCalcular = miCartera.get_Poliza(i)[1].Limite;
 
                                         for (int kndx = 2; kndx <= miCartera.get_Poliza(i).NumCapas; kndx++)
                                         {
-                                            auxSumaAseguradaCol = miCartera.get_Poliza(i).get_Capas(kndx).Limite - miCartera.get_Poliza(i).get_Capas(kndx - 1).Limite;
-                                            auxRetColPorCapa = auxRetColPorCapa + (auxSumaAseguradaCol * (miCartera.get_Poliza(i).get_Capas(kndx).Retencion / 100));
+                                            auxSumaAseguradaCol = miCartera.get_Poliza(i)[kndx].Limite - miCartera.get_Poliza(i)[kndx - 1].Limite;
+                                            auxRetColPorCapa = auxRetColPorCapa + (auxSumaAseguradaCol * (miCartera.get_Poliza(i)[kndx].Retencion / 100));
                                         }
 
                                         SumaAseguradaColectivasRetenida = SumaAseguradaColectivasRetenida + auxRetColPorCapa;
@@ -2324,8 +2340,8 @@ namespace Sistema_R_Core
                                         {
                                             // At kndx 1 this reads layer 0, so the first layer's
                                             // width depends on what get_Capas(0) returns.
-                                            auxSumaAseguradaCol = miCartera.get_Poliza(i).get_Capas(kndx).Limite - miCartera.get_Poliza(i).get_Capas(kndx - 1).Limite;
-                                            auxRetColPorCapa = auxRetColPorCapa + (auxSumaAseguradaCol * (miCartera.get_Poliza(i).get_Capas(kndx).Retencion / 100));
+                                            auxSumaAseguradaCol = miCartera.get_Poliza(i)[kndx].Limite - miCartera.get_Poliza(i)[kndx - 1].Limite;
+                                            auxRetColPorCapa = auxRetColPorCapa + (auxSumaAseguradaCol * (miCartera.get_Poliza(i)[kndx].Retencion / 100));
                                             indiceValoresGenerales++;
                                         }
                                         SumaAseguradaColectivasRetenida = SumaAseguradaColectivasRetenida + auxRetColPorCapa;
@@ -2348,7 +2364,7 @@ namespace Sistema_R_Core
 
                                 for (int kndx = 1; kndx <= miCartera.get_Poliza(i).NumCapas; kndx++)
                                 {
-                                    porcConRet = porcConRet + (miCartera.get_Poliza(i).get_Capas(kndx).Retencion / 100);
+                                    porcConRet = porcConRet + (miCartera.get_Poliza(i)[kndx].Retencion / 100);
                                     indiceValoresGenerales++;
                                 }
 
@@ -2367,7 +2383,7 @@ namespace Sistema_R_Core
 
                                 for (int kndx = 2; kndx <= miCartera.get_Poliza(i).NumCapas; kndx++)
                                 {
-                                    porcConRet = porcConRet + (miCartera.get_Poliza(i).get_Capas(kndx).Retencion / 100);
+                                    porcConRet = porcConRet + (miCartera.get_Poliza(i)[kndx].Retencion / 100);
                                     indiceValoresGenerales++;
                                 }
 
@@ -2423,7 +2439,7 @@ namespace Sistema_R_Core
        
                     var valAsegurableRiesgosNoVal = new DatosRiesgosNoValuables.PrimaRiesgoNovaluables();
 
-                    foreach (var RNV in miCartera.DatosRiesgosNoValuables)
+                    foreach (DatosRiesgosNoValuables RNV in miCartera.DatosRiesgosNoValuables)
                     {
                         ValorAsegurableRiesNoVal1 += RNV.ValorSumaAsegurada;
                         // Retention of a non-valuable risk is a percentage. For example, 200
@@ -2478,7 +2494,7 @@ namespace Sistema_R_Core
             double ValorRetenidoRiesNoVal1 = 0;
             if (seg.RNV)
             {
-                foreach (var RNV in miCartera.DatosRiesgosNoValuables)
+                foreach (DatosRiesgosNoValuables RNV in miCartera.DatosRiesgosNoValuables)
                 {
                     ValorAsegurableRiesNoVal1 += RNV.ValorSumaAsegurada;
                     ValorRetenidoRiesNoVal1 += (RNV.ValorSumaAsegurada * RNV.ValorPorcentajeRetencion) / 100;
@@ -2598,9 +2614,11 @@ namespace Sistema_R_Core
                 case TiposShape.Polygon:
                 case TiposShape.PolygonM:
                 case TiposShape.PolygonZ:
-                case TiposShape.POLYGONZExtended:
-                case TiposShape.POLYGONMExtended:
-                case TiposShape.Polygon3DExtended:
+                // Waiting on part 018's TiposShape for POLYGONZExtended, POLYGONMExtended and
+                // Polygon3DExtended:
+                //case TiposShape.POLYGONZExtended:
+                //case TiposShape.POLYGONMExtended:
+                //case TiposShape.Polygon3DExtended:
 
                     break;
                 default:
@@ -2659,7 +2677,7 @@ namespace Sistema_R_Core
                         //Ponemos en registro los mismos valores que tenia el shape original 
                         for (j = 1; j <= n; j++)
                         {
-                            R.set_Valor(j, OriginalShape.GetCurrentValueOfField(Campos[j].Nombre).ToString().Trim());
+                            R[j] = OriginalShape.GetCurrentValueOfField(Campos[j].Nombre).ToString().Trim();
                         }
 
                         string Zona = OriginalShape.GetCurrentValueOfField(NombreCampo).ToString().Trim(); //Valor que se a acumulado
@@ -2674,11 +2692,11 @@ namespace Sistema_R_Core
                         // Five values are written in fixed order: insurable value, retained value,
                         // total premium, retained premium and human premium. nuevosCampos must
                         // name at least five fields in that order.
-                        R.set_Valor(n + 1, VA.ToString("0.00"));
-                        R.set_Valor(n + 2, VR.ToString("0.00"));
-                        R.set_Valor(n + 3, PA.ToString("0.00"));
-                        R.set_Valor(n + 4, PARet.ToString("0.00"));
-                        R.set_Valor(n + 5, PAHum.ToString("0.00"));
+                        R[n + 1] = VA.ToString("0.00");
+                        R[n + 2] = VR.ToString("0.00");
+                        R[n + 3] = PA.ToString("0.00");
+                        R[n + 4] = PARet.ToString("0.00");
+                        R[n + 5] = PAHum.ToString("0.00");
 
                         NuevoShape.AddRecord(R, OriginalShape.RecordSHP);
                     }
@@ -2723,10 +2741,10 @@ namespace Sistema_R_Core
 
             if (Modelo == "SISMO")
             {
-                // Starts at building 1 and stops before NumEdificios.
-                for (int i = 1; i < miCartera.NumEdificios; i++)
+                // Buildings are numbered from 1 to NumEdificios.
+                for (int i = 1; i <= miCartera.NumEdificios; i++)
                 {
-                    if (miCartera.get_Edificio(i).get_ZonaAgrupacion(Modelo) == Zona)
+                    if (miCartera.get_Edificio(i)[Modelo] == Zona)
                     {
                         Ret = Ret + Resultados.get_PrimaEdificio(i).Retenida;
                         Hum = Hum + Resultados.get_PrimaEdificio(i).Humana;
