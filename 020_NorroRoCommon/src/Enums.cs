@@ -82,7 +82,15 @@ namespace NorroRo.Common
         /// <summary>
         /// RNV takes 0, the default value, so an uninitialised field reads as RNV.
         /// </summary>
-        RNV = 0
+        RNV = 0,
+        /// <summary>
+        /// The policy's lowest layer is its deductible: the layers above it cover the excess.
+        /// </summary>
+        EXCEDENTE = 4,
+        /// <summary>
+        /// The policy's lowest layer carries a retention instead of being a deductible.
+        /// </summary>
+        RETENCION = 5
     }
 
     public enum TIPO_INSPECCION

@@ -95,7 +95,7 @@ namespace NorroRo.Common.Resultados
 		/// <summary>
 		/// Zonas de agrupación del corte.
 		/// </summary>
-		public List<ZonaAgrupacion> ZonaAgrupacion { get; set; }
+		public List<Evaluacion.ZonaAgrupacion> ZonaAgrupacion { get; set; }
 
 		/// <summary>
 		/// Reserva de riesgos en curso generada por consecuencia.

@@ -241,7 +241,7 @@ namespace NorroRo.Common.ViewsModels
         /// <summary>
         /// Lista de zonas de agrupacion
         /// </summary>
-        public List<ZonaAgrupacion> zonasAgrupacion { get; set; }
+        public List<Evaluacion.ZonaAgrupacion> zonasAgrupacion { get; set; }
         public string? ZonaAgrupacionSismo { get; set; }
         public string? ZonaAgrupacionHidro { get; set; }
         public bool Configuracion_Especial { get; set; }
@@ -1037,7 +1037,7 @@ namespace NorroRo.Common.ViewsModels
 
     public class ResultadoModel
     {
-        public List<ZonaAgrupacion> zonaAgrupacion { get; set; }
+        public List<Evaluacion.ZonaAgrupacion> zonaAgrupacion { get; set; }
         /// <summary>
         /// <see cref="RAMO"/>
         /// </summary>

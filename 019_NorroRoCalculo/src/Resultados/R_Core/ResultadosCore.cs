@@ -626,7 +626,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 // skipped.
                 if (resultado.SISMO != null && archivos.AgrupacionSismo.Count > 0)
                 {
-                    List<ZonaAgrupacion> lstZonaAgrupacion = new List<ZonaAgrupacion>();
+                    List<Common.Evaluacion.ZonaAgrupacion> lstZonaAgrupacion = new List<Common.Evaluacion.ZonaAgrupacion>();
 
 
                     foreach (var agrupacionItem in archivos.AgrupacionSismo)
@@ -635,7 +635,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
                         IFeatureSet fs = FeatureSet.OpenFile(agrupacionItem);
                         fs.FillAttributes();
                         DataTable dt = fs.DataTable;
-                        ZonaAgrupacion zona = null;
+                        Common.Evaluacion.ZonaAgrupacion zona = null;
 
                         bool hasGroundUp = dt.Columns.Contains("GroundUp");
 
@@ -653,7 +653,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
                                 double.Parse(dt.Rows[i]["PR_T"].ToString()) != 0 ||
                                 double.Parse(dt.Rows[i]["PR_R"].ToString()) != 0)
                             {
-                                zona = new ZonaAgrupacion();
+                                zona = new Common.Evaluacion.ZonaAgrupacion();
                                 // The indexer on a DataRow returns DBNull rather than null for
                                 // empty cells, so this check does not replace DBNull.
                                 // DBNull.ToString() gives an empty string, which produces the same
@@ -688,13 +688,13 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 // earthquake.
                 if (resultado.HIDRO != null && archivos.AgrupacionHidro.Count > 0)
                 {
-                    List<ZonaAgrupacion> lstZonaAgrupacion = new List<ZonaAgrupacion>();
+                    List<Common.Evaluacion.ZonaAgrupacion> lstZonaAgrupacion = new List<Common.Evaluacion.ZonaAgrupacion>();
                     foreach (var agrupacionItem in archivos.AgrupacionHidro)
                     {
                         IFeatureSet fs = FeatureSet.OpenFile(agrupacionItem);
                         fs.FillAttributes();
                         DataTable dt = fs.DataTable;
-                        ZonaAgrupacion zona = null;
+                        Common.Evaluacion.ZonaAgrupacion zona = null;
 
                         bool hasGroundUp = dt.Columns.Contains("GroundUp");
 
@@ -709,7 +709,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
                                 double.Parse(dt.Rows[i]["PR_T"].ToString()) != 0 ||
                                 double.Parse(dt.Rows[i]["PR_R"].ToString()) != 0)
                             {
-                                zona = new ZonaAgrupacion();
+                                zona = new Common.Evaluacion.ZonaAgrupacion();
                                 zona.CVE_ENT = dt.Rows[i]["CVE_ENT"] == null ? "" : dt.Rows[i]["CVE_ENT"].ToString();
                                 zona.ZonaHidro = dt.Rows[i]["ZonaHidro"] == null ? "" : dt.Rows[i]["ZonaHidro"].ToString();
                                 zona.ASEGURABLE = dt.Rows[i]["ASEGURABLE"] == null ? "" : dt.Rows[i]["ASEGURABLE"].ToString();
