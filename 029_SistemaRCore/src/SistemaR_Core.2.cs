@@ -77,7 +77,7 @@ namespace Sistema_R_Core
                     continue;
 
                 var original = new Shape();
-                if (!original.OpenRead(shp.shapefile))
+                if (!original.OpenRead(Path.GetFullPath(shp.shapefile)))
                 {
                     ErrorLog($"The shapefile {shp.shapefile} could not be opened");
                     continue;
