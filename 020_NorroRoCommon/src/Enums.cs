@@ -77,20 +77,29 @@ namespace NorroRo.Common
     public enum TIPO_POLIZA
     {
         /// <summary>
-        /// A collective policy whose lowest layer carries a retention (no deductible layer); the
-        /// import sets it from the layers (023 InsertFile), and the writers number its layers from 1.
+        /// A collective policy whose lowest layer carries a retention (no deductible layer), as the
+        /// import stores it (023 InsertFile) and 022's writers read it; 024's validators name the
+        /// same kind RETENCION.
         /// </summary>
         SEMIAGRUPADA = 1,
         /// <summary>
-        /// A collective policy whose lowest layer is the deductible (no retention on it); written
-        /// as "Capa 0" with its limit alone.
+        /// A collective policy whose lowest layer is the deductible (no retention on it), as the
+        /// import stores it; 024's validators name the same kind EXCEDENTE.
         /// </summary>
         AGRUPADA = 2,
         INDEPENDIENTE = 3,
         /// <summary>
         /// RNV takes 0, the default value, so an uninitialised field reads as RNV.
         /// </summary>
-        RNV = 0
+        RNV = 0,
+        /// <summary>
+        /// The policy's lowest layer is its deductible: the layers above it cover the excess.
+        /// </summary>
+        EXCEDENTE = 4,
+        /// <summary>
+        /// The policy's lowest layer carries a retention instead of being a deductible.
+        /// </summary>
+        RETENCION = 5
     }
 
     public enum TIPO_INSPECCION

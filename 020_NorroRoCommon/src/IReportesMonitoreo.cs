@@ -15,7 +15,7 @@ namespace NorroRo.Common
 
         void AgregaDatosUbicacion(List<AnalisisRegistroViewModel> resultados);
         void AgregaDatosGenerales(EvaluacionViewModel evaluacionView);
-        void AgregaDatosZonas(List<ViewsModels.ZonaAgrupacion> zonas);
+        void AgregaDatosZonas(List<ZonaAgrupacion> zonas);
         Stream Save();
     }
 }
