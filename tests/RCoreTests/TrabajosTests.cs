@@ -187,8 +187,21 @@ namespace RCoreTests
         }
     }
 
-    public class ArgumentosTests
+    public class CargaYArgumentosTests
     {
+        [Fact]
+        public void LoadReadsAnAccessPortfolio()
+        {
+            string resultados = Path.Combine(Path.GetTempPath(), "rcore_" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(resultados);
+            var (codigo, salida) = Muestra.Ejecuta(Muestra.Ajustes(resultados, new[] { (1, Path.Combine(Muestra.Programa, "Ejemplo", "cartera_individual.accdb")) }) + " L 1 1");
+
+            Assert.True(codigo == 0, salida);
+            Assert.Equal(2, TrabajosTests.Cartera(resultados).NumEdificios);
+            Assert.Equal(1, TrabajosTests.Cartera(resultados, "_reserve").NumEdificios);
+            Directory.Delete(resultados, true);
+        }
+
         [Fact]
         public void InvalidBuildingIsReportedInTheErrorFile()
         {
