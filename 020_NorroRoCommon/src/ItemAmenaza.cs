@@ -1,3 +1,5 @@
+using System.Linq;
+
 namespace NorroRo.Common
 {
     /// <summary>
@@ -9,5 +11,12 @@ namespace NorroRo.Common
         public RAMO Ramo { get; set; }
         public string RutaAME { get; set; }
         public string RutaOverlay { get; set; }
+
+        /// <summary>
+        /// The event's name: the folder that holds its AME file (".../Evento/Viento.zip" gives
+        /// "Evento").
+        /// </summary>
+        public string GetNameEscenario => string.IsNullOrEmpty(RutaAME) ? "" :
+            RutaAME.Replace('\\', '/').TrimEnd('/').Split('/').Reverse().Skip(1).FirstOrDefault() ?? "";
     }
 }
