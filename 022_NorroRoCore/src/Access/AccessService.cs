@@ -58,7 +58,7 @@ namespace NorroRo.Core.Access
             // therefore throws to the caller instead of returning an empty result.
             if (configuration == null) throw new Exception("Configuration no inicializado");
             string tmp_dir = configuration["TMP_SISTEMA"];
-            Guid carteraid = cartera.CarteraId.ToGuid();
+            Guid carteraid = NorroRo.Common.MemoryShared.MemoryHelper.ToGuid(cartera.CarteraId);
             string path_files_dir = Path.Combine(tmp_dir, "tmp_mdb_h", carteraid.ToString());
             // Without a prepared folder for this portfolio there is nothing to reuse, and the
             // result has no paths set.

@@ -5,11 +5,9 @@ using DocumentFormat.OpenXml.Spreadsheet;
 using NorroRo.Core.CoreCommon;
 using NorroRo.Database.Models.Entity;
 using System.Data.Common;
-using static NorroRo.Common.Enums.Utilities;
 using Microsoft.Data.Sqlite;
 using System.Data;
 using NorroRo.Database.Models;
-using NorroRo.Database.DTO;
 using NorroRo.Common;
 
 namespace NorroRo.Core.OpenXML

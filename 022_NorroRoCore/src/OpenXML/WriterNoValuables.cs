@@ -214,5 +214,46 @@ namespace NorroRo.Core.OpenXML
         public void ConfigureAdditionalFields(DbConnection dbConnection)
         {
         }
+    
+        // The overloads this format does not write.
+        void IWriterData.WriteTB_Incisos(TB_Poliza poliza, TB_Inciso inciso, int numReg, string numPoliza, DbConnection dbConnection)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.WriteTB_Capas(TB_Poliza poliza, ICollection<TB_Capa> capas, DbConnection dbConnection)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.WriteTB_DatosGenerales(TB_Poliza poliza, DbConnection dbConnection)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.WriteTB_DatosGenerales(TB_Poliza poliza, RAMO ramo, DbConnection dbConnection)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.WriteTB_Capas(TB_Poliza poliza, ICollection<TB_Capa> capas)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.WriteTB_DatosGenerales(TB_Poliza poliza)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.WriteTB_DatosGenerales(TB_Poliza poliza, RAMO ramo)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.ConfiguraDataBase(bool colectiva)
+        {
+            throw new NotSupportedException();
+        }
     }
 }

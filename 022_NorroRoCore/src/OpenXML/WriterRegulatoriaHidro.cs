@@ -6,7 +6,6 @@ using Microsoft.Extensions.Logging;
 using NorroRo.Common;
 using NorroRo.Core.CoreCommon;
 using NorroRo.Database.Models.Entity;
-using NorroRo.Input.Models.Receptor;
 using System;
 using System.Collections.Generic;
 using System.Data;

@@ -11,7 +11,6 @@ using System.Threading.Tasks;
 using NorroRo.Core.CoreCommon;
 using Microsoft.Data.Sqlite;
 using System.IO;
-using NorroRo.Common.Reports;
 
 namespace NorroRo.Core.SQLite
 {

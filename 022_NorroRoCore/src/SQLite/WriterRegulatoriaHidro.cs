@@ -1,21 +1,9 @@
 namespace NorroRo.Core.SQLite
 {
-    using KmzCore.Geometry;
-    using LoadResultsProject_RP.Application.Models.DatosGenerales;
-    using LoadResultsProject_RP.Domain.Model;
-    using LoadResultsProject_RP.Domain.Model.Coberturas;
-    using LoadResultsProject_RP.Domain.Model.DatosGenerales;
-    using LoadResultsProject_RP.Domain.Model.PML;
-    using LoadResultsProject_RP.Domain.Model.SubLimites;
-    using LoadResultsProjectCore;
+    using DocumentFormat.OpenXml.Packaging;
     using Microsoft.Data.Sqlite;
     using Microsoft.Extensions.Logging;
     using Microsoft.VisualBasic;
-    using RocosCMDCore.Data;
-    using RocosCMDCore.Data.Migrations;
-    using RocosCMDCore.Tools;
-    using RocosRP_CMD.Commoins;
-    using NorroRo.Core.Models.ReportHelper;
     using NorroRo.Database.Models.Entity;
     using Microsoft.SqlServer.Server;
     using System;
@@ -222,6 +210,42 @@ namespace NorroRo.Core.SQLite
         public void ConfigureAdditionalFields(DbConnection dbConnection)
         {
             
+        }
+    
+        // The overloads this format does not write.
+        void IWriterData.WriteTB_DatosGenerales(TB_Poliza poliza, RAMO ramo, DbConnection dbConnection)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.WriteTB_Incisos(TB_Poliza poliza, TB_Inciso inciso, int numReg, string numPoliza)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.WriteTB_Capas(TB_Poliza poliza, ICollection<TB_Capa> capas)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.WriteTB_DatosGenerales(TB_Poliza poliza)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.WriteTB_DatosGenerales(TB_Poliza poliza, RAMO ramo)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.ConfiguraDataBase(bool colectiva, SpreadsheetDocument document)
+        {
+            throw new NotSupportedException();
+        }
+
+        void IWriterData.Close()
+        {
+            throw new NotSupportedException();
         }
     }
 }

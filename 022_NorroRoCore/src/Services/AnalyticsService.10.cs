@@ -3,7 +3,6 @@ using NorroRo.Common;
 using NorroRo.Database.Models;
 using NorroRo.Input;
 using NorroRo.Locale;
-using R_Eventos = NorroRo.Database.Models.Eventos;
 using System.Threading.Tasks;
 
 namespace NorroRo.Core.Services

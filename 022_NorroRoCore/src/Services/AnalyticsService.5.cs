@@ -15,15 +15,27 @@ using NorroRo.Common.Regulatorio;
 
 namespace NorroRo.Core.Services
 {
-    public class AnalyticsService : BaseService
+    public partial class AnalyticsService : BaseService
     {
+        /// <summary>
+        /// The text of the enum value numbered key (group names the enum, as the labels of type
+        /// enumType): its own name as text key, else the name with only its first letter in capitals.
+        /// </summary>
+        private static string GetLocaleValue(string key, string group, Type enumType)
+        {
+            string nombre = int.TryParse(key, out int valor) ? Enum.GetName(enumType, valor) ?? key : key;
+            string texto = CultureHelper.GetValue(nombre);
+            if (texto != nombre || string.IsNullOrEmpty(nombre)) return texto;
+            return CultureHelper.GetValue(char.ToUpper(nombre[0]) + nombre.Substring(1).ToLower());
+        }
+
         public async Task<GraficaBarra> GetPolizasPorRamo(int carteraId)
         {
             // A policy with several items in the same ramo is counted once per ramo through
             // Distinct; one spanning two ramos counts in both.
             Item[] items = await _applicationDbContext.TB_Inciso
                 .Where(i => i.Poliza.CarteraId == carteraId)
-                .GroupBy(i => i.RAMO, i => i.POLIZA, (RAMO, POLIZAS) => new Item
+                .GroupBy(i => i.RAMO, i => i.PolizaId, (RAMO, POLIZAS) => new Item
                 {
                     Key_String = RAMO + "",
                     Value = POLIZAS.Distinct().Count()

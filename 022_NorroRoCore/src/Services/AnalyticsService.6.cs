@@ -1,8 +1,6 @@
 using NorroRo.Common;
 using NorroRo.Database;
 using NorroRo.Database.Models.Entity;
-using NorroRo.Database.Models.ProcModels;
-using NorroRo.Database.QueryClases;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging;

@@ -6,30 +6,17 @@ using System.Data.OleDb;
 using System.Net.Http.Headers;
 using System.Threading.Tasks;
 
-using WELTEZO_Seguro.Core.Security;
 
 using Microsoft.EntityFrameworkCore;
 
-using BD = NorroRo.Core.BD;
-using RH = LoadResultsProject_RH;
-using RHV = LoadResultsProjectsRH;
 
-using NorroRo.Calcular;
-using NorroRo.Database.Models.View;
-using NorroRo.Database.Models.Storage;
 using NorroRo.Database.Models.Entity;
 
-using NorroRo.System.Common;
-using NorroRo.System.Export.Excel;
-using NorroRo.Web.Provedores;
 
-using LicenseService = NorroRo.Service.Services.LicenseService;
 using NorroRo.Database;
 using NorroRo.Common;
 using NorroRo.Locale;
 using System.Text.Json;
-using NorroRo.Export.Excel;
-using NorroRo.Web.Resources.Models.Inciso;
 
 #endregion
 
@@ -37,7 +24,7 @@ namespace NorroRo.Core.Services;
 
 /// <summary>
 /// </summary>
-public class AnalyticsService : BaseService
+public partial class AnalyticsService : BaseService
 {
     /// <summary>
     /// </summary>
@@ -56,7 +43,7 @@ public class AnalyticsService : BaseService
         var catalogo = CatalogosFactory.GetDetalleCatalogo(cartera.TipoCartera);
         // Only properties in this portfolio with RAMO 1 are counted. The query is built here and
         // runs once per option.
-        var query    = _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == carteraId && i.RAMO == 1);
+        var query    = _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == carteraId && i.RAMO == RAMO.SISMO);
 
         if (option == 1)
         {

@@ -505,7 +505,7 @@ namespace NorroRo.Core.Services
         }
         private async Task<TB_Evaluacion> GetLastEvaluacion(int carteraId)
         {
-            var evaluacion = await _applicationDbContext.TB_Evaluacion.Where(i => i.CarteraId == carteraId && i.Estatus == ESTATUS.ACTIVO && (i.TipoEvaluacion == EVALUACION.COTIZACION || i.TipoEvaluacion == EVALUACION.CARTERA)).OrderBy(i => i.FechaEvaluacion).FirstOrDefaultAsync();
+            var evaluacion = await _applicationDbContext.TB_Evaluacion.Where(i => i.CarteraId == carteraId && i.Estatus == ESTATUS_EVALUACION.EVALUADO && (i.TipoEvaluacion == TIPO_CALCULO.AMIS || i.TipoEvaluacion == TIPO_CALCULO.ACTUALIZADA)).OrderBy(i => i.FechaEvaluacion).FirstOrDefaultAsync();
             return evaluacion;
         }
         private string TipoPoliza(TIPO_POLIZA tipoPoliza)

@@ -23,10 +23,10 @@ public abstract class BaseService
     public async Task<bool> UseSqliteWrite(TB_Cartera cartera, RAMO ramo = RAMO.NA) 
     {
         //Inicio verificacion de cantidad de polizas incializadas
-        var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (int)i.Ramo == (int)ramo && (int)i.TipoPoliza == (int)TipoPoliza.INDEPENDIENTES);
+        var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (int)i.Ramo == (int)ramo && (int)i.TipoPoliza == (int)TIPO_POLIZA.INDEPENDIENTE);
         // Every policy whose TipoPoliza is not INDEPENDIENTES counts as collective, so the two
         // counts together cover the whole portfolio and line of business.
-        var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (int)i.Ramo == (int)ramo && (int)i.TipoPoliza != (int)TipoPoliza.INDEPENDIENTES);
+        var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (int)i.Ramo == (int)ramo && (int)i.TipoPoliza != (int)TIPO_POLIZA.INDEPENDIENTE);
         //Fin verificacion de cantidad de polizas incializadas
         //Si es mayor a 100000 inicaliza en sqlite
         return (totalI > 100000 || totalC > 100000);
@@ -37,10 +37,10 @@ public abstract class BaseService
     /// change together.
     /// </summary>
     public async Task<int> CheckTotalIndpendientes(TB_Cartera cartera, RAMO ramo = RAMO.NA) =>
-        await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (int)i.Ramo == (int)ramo && (int)i.TipoPoliza == (int)TipoPoliza.INDEPENDIENTES);
+        await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (int)i.Ramo == (int)ramo && (int)i.TipoPoliza == (int)TIPO_POLIZA.INDEPENDIENTE);
 
 
     public async Task<int> CheckTotalColectivas(TB_Cartera cartera, RAMO ramo = RAMO.NA) =>
-        await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (int)i.Ramo == (int)ramo && (int)i.TipoPoliza != (int)TipoPoliza.INDEPENDIENTES);
+        await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && (int)i.Ramo == (int)ramo && (int)i.TipoPoliza != (int)TIPO_POLIZA.INDEPENDIENTE);
 
 }

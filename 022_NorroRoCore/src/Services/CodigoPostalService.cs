@@ -3,7 +3,6 @@ using WELTEZO.WebAuth.Models;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Logging;
 using NorroRo.Common;
-using NorroRo.Core.Utils;
 using NorroRo.Database.Models;
 using NorroRo.Database.Models.Entity;
 

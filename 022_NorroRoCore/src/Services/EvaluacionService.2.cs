@@ -4,19 +4,15 @@ using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Logging;
 using NorroRo.Calculo;
 using NorroRo.Common;
-using NorroRo.Common.Contracts;
 using NorroRo.Common.Evaluacion;
 using NorroRo.Common.Exceptions;
 using NorroRo.Common.ViewsModels;
 using NorroRo.Core.OpenXML;
-using NorroRo.Core.PDF;
 using NorroRo.Core.XML;
 using NorroRo.Database;
-using NorroRo.Database.Models.Database;
 using NorroRo.Database.Models.Entity;
 using NorroRo.Input;
 using NorroRo.Locale;
-using RHMexUtils.Constants;
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -27,7 +23,6 @@ using System.Threading.Tasks;
 namespace NorroRo.Core.Services
 {
     using WELTEZO.WebAuth.Models.Entities;
-    using NorroRo.Database.Models.Contracts;
 
     public partial class EvaluacionService : BaseService, IEvaluacionService
     {

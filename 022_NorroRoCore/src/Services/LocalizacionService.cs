@@ -1,9 +1,7 @@
 using Microsoft.EntityFrameworkCore;
 using NorroRo.Database.Models.Entity;
 using NorroRo.Database.Models;
-using NorroRo.Database.Models.Entity.Catalogos;
 using Microsoft.Extensions.Logging;
-using M = NorroRo.Database.Models.Entity.Monitoreo;
 
 namespace NorroRo.Core.Services
 {

@@ -1,7 +1,6 @@
 using NorroRo.Common;
 using NorroRo.Database.Models;
 using NorroRo.Database.Models.Entity;
-using NorroRo.PDF.Helpers;
 using Microsoft.Extensions.Logging;
 using Microsoft.EntityFrameworkCore;
 

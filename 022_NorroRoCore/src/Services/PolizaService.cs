@@ -1,15 +1,10 @@
-using WELTEZO.Seguro.Constants.Polizas;
-using WELTEZO.Seguro.Models.Polizas;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Logging;
 using Microsoft.Net.Http.Headers;
 using NorroRo.Common;
-using NorroRo.Common.Attributes;
-using NorroRo.Common.Interfaces.Poliza;
 using NorroRo.Common.Tarificacion;
 using NorroRo.Common.ViewsModels;
 using NorroRo.Config;
-using NorroRo.Core.Extension;
 using NorroRo.Database.Models;
 using NorroRo.Database.Models.Entity;
 using NorroRo.PDF;

@@ -110,7 +110,7 @@ public class QueueService : BaseService
             _applicationDbContext.Entry(tarea).State = EntityState.Deleted;
         }
 
-        var notificaiones = await _applicationDbContext.TB_Notificacion.Where(i => i.CarteraId == carteraId && (i.TipoNotificacion == TIPO_NOTIFICACION.INFO_TARIFAS_ASIGNACION || i.TipoNotificacion == TIPO_NOTIFICACION.EJECUCION_TARIFAS_ASIGNACION_ERROR)).ToListAsync();
+        var notificaiones = await _applicationDbContext.TB_Notificacion.Where(i => i.CarteraId == carteraId && (i.TipoNotificacion == TIPO_NOTIFICATION.TARIFAS_NOTIFICATION || i.TipoNotificacion == TIPO_NOTIFICATION.TARIFAS_FINALIZADO)).ToListAsync();
 
         foreach (var notificacion in notificaiones)
         {

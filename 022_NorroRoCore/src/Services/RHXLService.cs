@@ -9,7 +9,6 @@ using Microsoft.Extensions.Configuration;
 
 using RH_Mex.Utils;
 using NorroRo.Common;
-using NorroRo.Common.Resources;
 
 using NorroRo.Common.ViewsModels;
 

@@ -8,7 +8,6 @@ using Microsoft.AspNetCore.Identity;
 using Microsoft.AspNetCore.Mvc;
 using System.Net.Http;
 using Microsoft.Extensions.Logging;
-using NorroRo.Database.Models.Entity.Identity;
 using NorroRo.Common.PDF;
 using NorroRo.Common;
 using NorroRo.Calculo;
@@ -20,7 +19,6 @@ using NorroRo.PDF.Reporte;
 using NorroRo.PDF.Actualizado;
 using NorroRo.PDF.Regulatorio;
 using NorroRo.Locale;
-using static NorroRo.Monitoreo.Monitor;
 using System.Threading;
 using System.IO.Compression;
 

@@ -1,4 +1,3 @@
-using WELTEZO.Enums;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Logging;
 using NorroRo.Common;

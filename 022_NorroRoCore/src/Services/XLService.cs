@@ -1,3 +1,4 @@
+using Microsoft.Extensions.Configuration;
 using GeolocDLL;
 using R.Utils;
 using NorroRo.Common;
