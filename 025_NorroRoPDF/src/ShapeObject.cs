@@ -1,5 +1,4 @@
 using DotSpatial.Data;
-using GeoAPI.Geometries;
 using NetTopologySuite.Geometries;
 using System;
 using System.Collections.Generic;
@@ -120,11 +119,8 @@ namespace NorroRo.PDF
                 Poligonos.Add(pointPoly);
             }
 
-            // The cast fails to a null g if the geometry is not from NetTopologySuite, and the
-            // centroid step then throws.
-            var g = IFeature.Geometry as NetTopologySuite.Geometries.Geometry;
-            var c = new NetTopologySuite.Algorithm.Centroid(g);
-            Centroid = ShapeObjects.FixCoordinate(shapeBoundary, customBoundary, c.GetCentroid()); ;
+            // The centroid of the feature's geometry, where the state's name is written.
+            Centroid = ShapeObjects.FixCoordinate(shapeBoundary, customBoundary, IFeature.Geometry.Centroid.Coordinate);
         }
 
 

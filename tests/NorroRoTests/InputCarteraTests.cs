@@ -55,7 +55,7 @@ namespace NorroRoTests
         [Theory]
         [InlineData(false)]
         [InlineData(true)]
-        public void XlsxPortfolioIsDetectedAndConverted(bool colectiva)
+        public void XlsxPortfolioIsDetectedConvertedAndValidated(bool colectiva)
         {
             var hojas = new Dictionary<string, (string[], object[][])>
             {
@@ -98,6 +98,19 @@ namespace NorroRoTests
             TypeImportDB tipo = detectado.RawData;
             Assert.Equal((TYPE_FILE.SQLITE, TIPO_CARTERA.REGULATORIA, RAMO.SISMO, colectiva), (tipo.TypeFile, tipo.TipoCartera, tipo.Ramo, tipo.Capas));
             Assert.Equal((3, colectiva ? 2 : 0, colectiva ? 4 : 0), (tipo.TotalIncisos, tipo.TotalDatosGenerales, tipo.TotalCapas));
+
+            var valida = new ValidaAccessRegulatoriaSismo(NullLogger.Instance, tipo, false);
+            GenericResponse validado = valida.ValidaFile(sqlite, tipo);
+            List<FieldValidator> campos = validado.RawData;
+            Assert.NotNull(campos);
+            // Errors fail the file; the second item's empty class is only a warning.
+            Assert.False(validado.Success);
+            Assert.Contains(campos, f => f.Campo == "CLASE_SISMO" && f.Registro == 2 && f.Tipo == RVALIDACION.WARNING);
+            Assert.Equal(new[] { "COLOR", "2024" }, valida.CamposDinamicos);
+            if (colectiva)
+                Assert.Equal(new[] { "Coaseguro" }, campos.Where(f => f.Tipo == RVALIDACION.ERROR).Select(f => f.Campo));
+            else
+                Assert.Equal(new[] { ("INM_LIMITE_MAXIMO", 2) }, campos.Where(f => f.Tipo == RVALIDACION.ERROR).Select(f => (f.Campo, f.Registro)));
         }
 
         [Fact]

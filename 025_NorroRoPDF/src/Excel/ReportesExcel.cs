@@ -1,6 +1,7 @@
 using Microsoft.Extensions.Logging;
 using OfficeOpenXml;
 using NorroRo.Common;
+using NorroRo.Common.Evaluacion;
 using NorroRo.Common.ViewsModels;
 using NorroRo.Locale;
 using System;
