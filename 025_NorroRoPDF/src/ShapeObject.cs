@@ -119,8 +119,11 @@ namespace NorroRo.PDF
                 Poligonos.Add(pointPoly);
             }
 
-            // The centroid of the feature's geometry, where the state's name is written.
-            Centroid = ShapeObjects.FixCoordinate(shapeBoundary, customBoundary, IFeature.Geometry.Centroid.Coordinate);
+            // The cast fails to a null g if the geometry is not from NetTopologySuite, and the
+            // centroid step then throws.
+            var g = IFeature.Geometry as NetTopologySuite.Geometries.Geometry;
+            var c = new NetTopologySuite.Algorithm.Centroid(g);
+            Centroid = ShapeObjects.FixCoordinate(shapeBoundary, customBoundary, c.GetCentroid()); ;
         }
 
 

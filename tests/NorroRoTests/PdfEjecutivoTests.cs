@@ -17,12 +17,6 @@ namespace NorroRoTests
     /// </summary>
     public class PdfEjecutivoTests
     {
-        static PdfEjecutivoTests()
-        {
-            // System.Drawing on Linux (libgdiplus), as the host's runtime option sets it.
-            AppContext.SetSwitch("System.Drawing.EnableUnixSupport", true);
-        }
-
         [Fact]
         public void ExecutiveReportHasItsMapsChartsAndIndex()
         {

@@ -3,7 +3,6 @@ using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
 using Microsoft.Extensions.Logging.Abstractions;
 using NorroRo.Common;
-using NorroRo.Common.Evaluacion;
 using NorroRo.Common.Resultados;
 using NorroRo.Common.ViewsModels;
 using NorroRo.PDF.Excel;
@@ -46,7 +45,7 @@ namespace NorroRoTests
                 });
                 reporte.AgregaDatosZonas(new List<ZonaAgrupacion>
                 {
-                    new() { TotalRegistros = 2, ZAGR = "7", Asegurable = 5_000_000, Asegurada = 4_500_000, Retenida = 4_000_000, PMAX_T = 250_000, PMAX_R = 200_000, GroundUp = "260000" },
+                    new() { TotalRegistros = 2, ZAGR = "7", Asegurable = 5_000_000, Asegurada = 4_500_000, Retenida = 4_000_000, PMAX_T = 250_000, PMAX_R = 200_000, GroundUp = 260_000 },
                 });
                 reporte.CloseFile();
                 Stream libro = reporte.Save();
@@ -67,7 +66,7 @@ namespace NorroRoTests
                 Assert.Equal(new[] { "$2,000,000.00", "$1,600,000.00", "$100,000.00", "$80,000.00" }, ubicaciones[2][3..]);
                 var zonas = Filas(2);
                 Assert.Equal(new[] { "No. Registros", "Zona de Agrupación", "Valor Asegurable", "Valor Asegurado", "Valor Retenido", "Pérdida Esperada Total", "Pérdida Esperada Retenida", "Ground Up" }, zonas[0]);
-                Assert.Equal(new[] { "2", "7", "$5,000,000.00", "$4,500,000.00", "$4,000,000.00", "$250,000.00", "$200,000.00", "260000" }, zonas[1]);
+                Assert.Equal(new[] { "2", "7", "$5,000,000.00", "$4,500,000.00", "$4,000,000.00", "$250,000.00", "$200,000.00", "$260,000.00" }, zonas[1]);
             }
             finally
             {

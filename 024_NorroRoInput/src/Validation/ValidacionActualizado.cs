@@ -169,7 +169,7 @@ namespace NorroRo.Input.Validation
             }
 
             // This sorts the layers in ascending order of LimiteMaximo, and layers with a null
-            // limit sort first. Everything below depends on this order: in a MASIVA policy the
+            // limit sort first. Everything below depends on this order: in an EXCEDENTE policy the
             // layer with the lowest limit is taken as the deductible.
             capas = capas.OrderBy((i) => i.LimiteMaximo).ToList();
 
@@ -177,17 +177,17 @@ namespace NorroRo.Input.Validation
             var first = capas.First();
 
             // The policy type comes only from the first layer after sorting. If that layer has a
-            // Retencion, the policy is treated as PREALTA and no layer is taken as a deductible.
-            TIPO_POLIZA tipo = TIPO_POLIZA.MASIVA;
+            // Retencion, the policy is treated as RETENCION and no layer is taken as a deductible.
+            TIPO_POLIZA tipo = TIPO_POLIZA.EXCEDENTE;
             if (first.Retencion != null)
             {
-                tipo = TIPO_POLIZA.PREALTA;
+                tipo = TIPO_POLIZA.RETENCION;
             }
 
-            // Stays 0 for PREALTA policies, where no deductible layer is removed.
+            // Stays 0 for RETENCION policies, where no deductible layer is removed.
             double limiteMaxDeducible = 0;
 
-            if (tipo == TIPO_POLIZA.MASIVA)
+            if (tipo == TIPO_POLIZA.EXCEDENTE)
             {
                 // The deductible layer needs a policy number and a layer number like any other
                 // layer.
@@ -231,9 +231,9 @@ namespace NorroRo.Input.Validation
                 {
                     fields.Add(new FieldValidator("NumeroCapa", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.ERROR));
                 }
-                // Coaseguro is required only for MASIVA policies, and it must lie in 0..100
+                // Coaseguro is required only for EXCEDENTE policies, and it must lie in 0..100
                 // inclusive.
-                if (tipo == TIPO_POLIZA.MASIVA)
+                if (tipo == TIPO_POLIZA.EXCEDENTE)
                 {
                     if (capa.Coaseguro == null)
                     {
@@ -262,10 +262,10 @@ namespace NorroRo.Input.Validation
                     }
                 }
 
-                // In a MASIVA policy the first layer's limit must be strictly above the
+                // In a EXCEDENTE policy the first layer's limit must be strictly above the
                 // deductible. For example, with a deductible of 500, a first layer of 500 is
                 // flagged and a first layer of 501 passes.
-                if (i == 0 && tipo == TIPO_POLIZA.MASIVA)
+                if (i == 0 && tipo == TIPO_POLIZA.EXCEDENTE)
                 {
                     if (capa.LimiteMaximo <= limiteMaxDeducible)
                     {

@@ -1,7 +1,6 @@
 using Microsoft.Extensions.Logging;
 using OfficeOpenXml;
 using NorroRo.Common;
-using NorroRo.Common.Evaluacion;
 using NorroRo.Common.ViewsModels;
 using NorroRo.Locale;
 using System;

@@ -3,7 +3,6 @@ using DocumentFormat.OpenXml.Packaging;
 using DocumentFormat.OpenXml.Spreadsheet;
 using Microsoft.Extensions.Logging;
 using NorroRo.Common;
-using NorroRo.Common.Evaluacion;
 using NorroRo.Common.ViewsModels;
 using NorroRo.Locale;
 using System;
