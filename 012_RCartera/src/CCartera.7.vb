@@ -86,6 +86,7 @@ Partial Public Class CCartera
                     unaCapa.Retencion = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("RETENCION", TB_Capas.Columns))), 0, rowCapas(RegresaValorINges_Esp("RETENCION", TB_Capas.Columns)))
                     unaCapa.Limite = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("LIMITEMAXIMO", TB_Capas.Columns))), 0, rowCapas(RegresaValorINges_Esp("LIMITEMAXIMO", TB_Capas.Columns)))
                     unaCapa.Coaseguro = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("COASEGURO", TB_Capas.Columns))), 0, rowCapas(RegresaValorINges_Esp("COASEGURO", TB_Capas.Columns)))
+                    unaCapa.NumeroCapa = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("NUMEROCAPA", TB_Capas.Columns))), "", rowCapas(RegresaValorINges_Esp("NUMEROCAPA", TB_Capas.Columns)))
                     Dim capaEsXXXRara As ArrayList = unaCapa.ValidaCapa(tipo)
                     ' A layer with any validation message is not added to the policy. Its messages
                     ' become policy errors.
@@ -108,6 +109,7 @@ Partial Public Class CCartera
                         unaCapa.Retencion = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("RETENCION", TB_Capas.Columns))), 0, rowCapas(RegresaValorINges_Esp("RETENCION", TB_Capas.Columns)))
                         unaCapa.Limite = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("LIMITEMAXIMO", TB_Capas.Columns))), 0, rowCapas(RegresaValorINges_Esp("LIMITEMAXIMO", TB_Capas.Columns)))
                         unaCapa.Coaseguro = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("COASEGURO", TB_Capas.Columns))), 0, rowCapas(RegresaValorINges_Esp("COASEGURO", TB_Capas.Columns)))
+                        unaCapa.NumeroCapa = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("NUMEROCAPA", TB_Capas.Columns))), "", rowCapas(RegresaValorINges_Esp("NUMEROCAPA", TB_Capas.Columns)))
 
                         Dim capaEsXXXRara As ArrayList = unaCapa.ValidaCapa(tipo)
                         If capaEsXXXRara.Count > 0 Then

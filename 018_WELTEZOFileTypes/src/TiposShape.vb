@@ -14,6 +14,10 @@ Public Enum TiposShape
     PointM = 21
     PolyLineM = 23
     PolygonM = 25
+    ' Polygon records that carry more than the standard's coordinates: codes outside its range.
+    POLYGONZExtended = 115
+    POLYGONMExtended = 125
+    Polygon3DExtended = 135
 End Enum
 
 ''' <summary>

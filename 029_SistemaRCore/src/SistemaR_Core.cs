@@ -2614,11 +2614,9 @@ namespace Sistema_R_Core
                 case TiposShape.Polygon:
                 case TiposShape.PolygonM:
                 case TiposShape.PolygonZ:
-                // Waiting on part 018's TiposShape for POLYGONZExtended, POLYGONMExtended and
-                // Polygon3DExtended:
-                //case TiposShape.POLYGONZExtended:
-                //case TiposShape.POLYGONMExtended:
-                //case TiposShape.Polygon3DExtended:
+                case TiposShape.POLYGONZExtended:
+                case TiposShape.POLYGONMExtended:
+                case TiposShape.Polygon3DExtended:
 
                     break;
                 default:

@@ -108,7 +108,7 @@ namespace RCoreTests
         static void TablaMaestra(string archivo)
         {
             File.Delete(archivo);
-            var columnas = Carteras.ColumnasIncisos.Append("ZONA TEXT").ToArray();
+            var columnas = Carteras.ColumnasIncisosAccess.Append("ZONA TEXT").ToArray();
             Carteras.Tabla(archivo, "TB_Incisos", columnas,
                 Carteras.Inciso(1, "", -99.02, 19.0, 0.5, 0.5, 0.0, 0).Append("Z1").ToArray(),
                 Carteras.Inciso(2, "", -99.03, 19.01, 0.5, 0.5, 0.0, 0).Append("Z1").ToArray());

@@ -98,10 +98,11 @@ namespace RCoreTests
         public void LoadWritesTheReserveAndNormalPortfoliosAndTheirErrors()
         {
             Assert.True(m.Trabajos[0].codigo == 0, m.Trabajos[0].salida);
-            // normal pass: the individual policy's two buildings, the collective policy's two and the non-valuable risk
+            // normal pass: the individual policy's two buildings, the collective policy's two, the
+            // cluster's two buildings from its master table and the non-valuable risk
             var cartera = Cartera(m.Resultados);
-            Assert.Equal(2, cartera.NumPolizas);
-            Assert.Equal(4, cartera.NumEdificios);
+            Assert.Equal(3, cartera.NumPolizas);
+            Assert.Equal(6, cartera.NumEdificios);
             Assert.Single(cartera.DatosRiesgosNoValuables);
             // the reserve pass holds only the building marked RESERVA
             Assert.Equal(1, Cartera(m.Resultados, "_reserve").NumEdificios);
@@ -167,7 +168,7 @@ namespace RCoreTests
                 valores[zonas.GetCurrentValueOfField("ZONA_SISMO").ToString().Trim()] = ((double)zonas.GetCurrentValueOfField("VALASEG"), (double)zonas.GetCurrentValueOfField("PR_T"));
             }
             zonas.Close();
-            Assert.Equal(1200000 + 1000000, valores["Z1"].valor);
+            Assert.Equal(1200000 + 1000000 + 4000000, valores["Z1"].valor);
             Assert.Equal(2000000 + 1000000, valores["Z2"].valor);
             Assert.InRange((valores["Z1"].prima + valores["Z2"].prima) / (Datos.Frecuencia * total.Sum()), 0.995, 1.005);
         }
