@@ -76,7 +76,16 @@ namespace NorroRo.Common
 
     public enum TIPO_POLIZA
     {
+        /// <summary>
+        /// A collective policy whose lowest layer carries a retention (no deductible layer), as the
+        /// import stores it (023 InsertFile) and 022's writers read it; 024's validators name the
+        /// same kind RETENCION.
+        /// </summary>
         SEMIAGRUPADA = 1,
+        /// <summary>
+        /// A collective policy whose lowest layer is the deductible (no retention on it), as the
+        /// import stores it; 024's validators name the same kind EXCEDENTE.
+        /// </summary>
         AGRUPADA = 2,
         INDEPENDIENTE = 3,
         /// <summary>
