@@ -241,7 +241,7 @@ namespace NorroRo.Common.ViewsModels
         /// <summary>
         /// Lista de zonas de agrupacion
         /// </summary>
-        public List<Evaluacion.ZonaAgrupacion> zonasAgrupacion { get; set; }
+        public List<ZonasAgrupacion> zonasAgrupacion { get; set; }
         public string? ZonaAgrupacionSismo { get; set; }
         public string? ZonaAgrupacionHidro { get; set; }
         public bool Configuracion_Especial { get; set; }
