@@ -49,6 +49,8 @@ namespace NorroRo.PDF
                 // the largest value, maxmax, not the first one.
                 double PML = Leyenda(maximo, ref leyenda);
                 double MAXPML = Leyenda(maxmax, ref leyenda);
+                // Every point is divided by the unit of the largest value, the one the title names.
+                double unidad = MAXPML != 0 ? maxmax / MAXPML : 1;
                 // When the scaled range is under 10 units the step is a tenth of the range, e.g.
                 // 2.3 to 8.3 gives 0.6; otherwise it is a tenth of the top value.
                 if (MAXPML - PML < 10)
@@ -81,9 +83,6 @@ namespace NorroRo.PDF
                 series2.Color = System.Drawing.Color.Red;
                 series2.DashStyle = System.Drawing.Drawing2D.DashStyle.Solid;
 
-                // Points are scaled one at a time, so a value under 1000 stays unscaled while the
-                // axis may say Millones; the title holds only when every point shares the unit of
-                // the last row.
                 foreach (var item in reporteModel.Pml)
                 {
                     // Rows for year 0 are never plotted, though First() above may still read one
@@ -94,12 +93,12 @@ namespace NorroRo.PDF
                     series1.Points.Add(new WELTEZO.Chart.General.PointSerie
                     {
                         X = item.Anio,
-                        Y = (float)Math.Round(Leyenda(item.PML_Total_Real, ref leyenda), 0)
+                        Y = (float)Math.Round(item.PML_Total_Real / unidad, 0)
                     });
                     series2.Points.Add(new WELTEZO.Chart.General.PointSerie
                     {
                         X = item.Anio,
-                        Y = (float)Math.Round(Leyenda(item.PML_Retenida_Real, ref leyenda), 0)
+                        Y = (float)Math.Round(item.PML_Retenida_Real / unidad, 0)
                     });
                 }
                 chart.Series.Add(series1);
