@@ -1,5 +1,4 @@
 using DotSpatial.Data;
-using GeoAPI.Geometries;
 using NetTopologySuite.Geometries;
 using System;
 using System.Collections.Generic;
