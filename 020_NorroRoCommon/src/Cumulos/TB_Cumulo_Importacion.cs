@@ -7,7 +7,7 @@ namespace NorroRo.Common.Cumulos
     /// Aggregation import row; Display names and descriptions are resource keys, and renaming a
     /// property breaks its key.
     /// </summary>
-    public class TB_Cumulo_Importacion : ITB_Inciso_Importacion
+    public class TB_Cumulo_Importacion : Inciso_Importacion
     {
         [Display(Name = "INM_VALOR_ASEGURABLE", Description = "INM_VALOR_ASEGURABLE_D")]
         public double INM_VALOR_ASEGURABLE { get; set; }

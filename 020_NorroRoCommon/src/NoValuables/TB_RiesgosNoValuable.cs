@@ -7,7 +7,7 @@ namespace NorroRo.Common.NoValuables
     /// Import row for a policy with non-valuable risk. The Display names and descriptions are keys,
     /// not literal label text.
     /// </summary>
-    public class TB_RiesgosNoValuable : ITB_Inciso_Importacion
+    public class TB_RiesgosNoValuable : Inciso_Importacion
     {
         [Display(Name = "NUM_POLIZA", Description = "NUM_POLIZA_D")]
         public string NUM_POLIZA { get; set; }

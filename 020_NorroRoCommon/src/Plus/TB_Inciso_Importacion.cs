@@ -11,7 +11,7 @@ namespace NorroRo.Common.Plus
     /// flood (HIDRO) deductibles and coinsurance, and risk characteristics. Each Display Name is a
     /// label key, and its Description is the same key with a "_D" suffix.
     /// </summary>
-    public class TB_Inciso_Importacion : ITB_Inciso_Importacion
+    public class TB_Inciso_Importacion : Inciso_Importacion
     {
         [Display(Name = nameof(INM_VALOR_ASEGURABLE), Description = nameof(INM_VALOR_ASEGURABLE) + "_D")]
         public Double INM_VALOR_ASEGURABLE { get; set; }

@@ -13,7 +13,7 @@ namespace NorroRo.Common.Plus
     /// are nullable, so a trait left out of the import stays null rather than becoming zero.
     /// Display Name and Description carry resource keys rather than visible text.
     /// </summary>
-    public class TB_Inciso_Importacion_XML : ITB_Inciso_Importacion
+    public class TB_Inciso_Importacion_XML : Inciso_Importacion
     {
         /// <summary>
         /// Insurable values are non-nullable doubles, so a missing value reads as 0.0 and cannot be

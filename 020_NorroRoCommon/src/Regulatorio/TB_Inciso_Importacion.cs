@@ -6,7 +6,7 @@ namespace NorroRo.Common.Regulatorio
 	/// <summary>
 	/// Estructura de datos para la importación de incisos del sistema regulatorio.
 	/// </summary>
-	public class TB_Inciso_Importacion : ITB_Inciso_Importacion
+	public class TB_Inciso_Importacion : Inciso_Importacion
 	{
 		/// <summary>
 		/// INM_VALOR_ASEGURABLE - Valor asegurable del inmueble
