@@ -173,62 +173,67 @@ Namespace NewAttenuation.Parameters
     End Class
 
     ''' <summary>
-    ''' One of the integer keys of a table of options (key → description). The table is copied.
+    ''' A parameter whose value is one of the keys of a table of options (key → description). The
+    ''' table is copied.
     ''' </summary>
-    <Serializable()> <CLSCompliant(True)> Public Class ParEnumerated
+    <Serializable()> <CLSCompliant(True)> Public MustInherit Class ParConOpciones
         Inherits ParGeneral
         Private mvarOpciones As Hashtable
 
-        Public Sub New(ByVal Nombre As String, ByVal Opciones As Hashtable)
-            MyBase.New(Nombre, Nothing)
-            mvarOpciones = New Hashtable(Opciones)
-        End Sub
-
-        Public Sub New(ByVal Nombre As String, ByVal Opciones As Hashtable, ByVal PorDefecto As Integer)
+        Protected Sub New(ByVal Nombre As String, ByVal Opciones As Hashtable, ByVal PorDefecto As Object)
             MyBase.New(Nombre, PorDefecto)
             mvarOpciones = New Hashtable(Opciones)
         End Sub
 
-        Public Sub New(ByVal Viejo As ParEnumerated)
+        Protected Sub New(ByVal Viejo As ParConOpciones)
             MyBase.New(Viejo)
             mvarOpciones = New Hashtable(Viejo.mvarOpciones)
         End Sub
 
-        Public Overrides Function isEnumerated() As Boolean
-            Return True
-        End Function
         Public Overrides Function getOptions() As Hashtable
             Return mvarOpciones
         End Function
     End Class
 
-    ''' <summary>
-    ''' One of the text keys of a table of options (key → description). The table is copied.
-    ''' </summary>
-    <Serializable()> <CLSCompliant(True)> Public Class ParStrEnumerated
-        Inherits ParGeneral
-        Private mvarOpciones As Hashtable
+    ''' <summary>One of the integer keys of a table of options.</summary>
+    <Serializable()> <CLSCompliant(True)> Public Class ParEnumerated
+        Inherits ParConOpciones
 
         Public Sub New(ByVal Nombre As String, ByVal Opciones As Hashtable)
-            MyBase.New(Nombre, Nothing)
-            mvarOpciones = New Hashtable(Opciones)
+            MyBase.New(Nombre, Opciones, Nothing)
+        End Sub
+
+        Public Sub New(ByVal Nombre As String, ByVal Opciones As Hashtable, ByVal PorDefecto As Integer)
+            MyBase.New(Nombre, Opciones, PorDefecto)
+        End Sub
+
+        Public Sub New(ByVal Viejo As ParEnumerated)
+            MyBase.New(Viejo)
+        End Sub
+
+        Public Overrides Function isEnumerated() As Boolean
+            Return True
+        End Function
+    End Class
+
+    ''' <summary>One of the text keys of a table of options.</summary>
+    <Serializable()> <CLSCompliant(True)> Public Class ParStrEnumerated
+        Inherits ParConOpciones
+
+        Public Sub New(ByVal Nombre As String, ByVal Opciones As Hashtable)
+            MyBase.New(Nombre, Opciones, Nothing)
         End Sub
 
         Public Sub New(ByVal Nombre As String, ByVal Opciones As Hashtable, ByVal PorDefecto As String)
-            MyBase.New(Nombre, PorDefecto)
-            mvarOpciones = New Hashtable(Opciones)
+            MyBase.New(Nombre, Opciones, PorDefecto)
         End Sub
 
         Public Sub New(ByVal Viejo As ParStrEnumerated)
             MyBase.New(Viejo)
-            mvarOpciones = New Hashtable(Viejo.mvarOpciones)
         End Sub
 
         Public Overrides Function isStrEnumerated() As Boolean
             Return True
-        End Function
-        Public Overrides Function getOptions() As Hashtable
-            Return mvarOpciones
         End Function
     End Class
 
