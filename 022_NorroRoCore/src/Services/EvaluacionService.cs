@@ -64,6 +64,7 @@ namespace NorroRo.Core.Services
             TIPO_CARTERA tipoCartera = ConfigValidacion.Tipo_Resultados;
             TB_Cartera cartera = new TB_Cartera
             {
+                CarteraId = evaluacion.CarteraId,
                 TipoCartera = tipoCartera,
             };
 

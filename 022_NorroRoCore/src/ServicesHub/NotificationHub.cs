@@ -44,7 +44,7 @@ namespace NorroRo.Core.ServicesHub
                 }
             }
             var responseJson = SerializeNotification(notifications);
-            await Clients.All.SendAsync("NotificationMonitor", responseJson);
+            await Clients.Caller.SendAsync("NotificationMonitor", responseJson);
         }
 
         public async Task AddTask(string guidTask)
