@@ -10,7 +10,7 @@ namespace NorroRo.Core.Services;
 public class QueueService : BaseService
 {
     private readonly ILogger _logger;
-    private readonly string[] NombreProcesos = { "Sistema R Plus", "miniR", "Sistema R", "RH-Mex", "R_Core", "dotnet", "GaldeNor","Sistema_R_Core"};
+    private readonly string[] NombreProcesos = { "Sistema R Plus", "miniR", "Sistema R", "RH-Mex", "R_Core", "dotnet", "GaldeNor","Sistema_R_Core", "mono"};
 
     public QueueService(ILogger
         logger, ApplicationDbContext applicationDbContext) : base(applicationDbContext)
@@ -81,7 +81,7 @@ public class QueueService : BaseService
     {
         // The id alone is not enough, since process ids are reused; a match also needs one of the
         // names in NombreProcesos, compared exactly and case-sensitively with ProcessName, which
-        // carries no file extension.
+        // carries no file extension. Off Windows the engines run under mono, whose name they carry.
         return Process.GetProcesses().Any(x => x.Id == id && NombreProcesos.Contains(x.ProcessName));
     }
     public Task<List<TB_Queue>> ExistQueueTarifas(int carteraId)
