@@ -182,7 +182,7 @@ namespace NorroRo.Core.Access
                     }
                 case TIPO_CARTERA.REGULATORIA:
                     {
-                        // RegulatoriaHidro with Sismo uses the same WriterActualizada as Hidro
+                        // REGULATORIA with Sismo uses the same WriterActualizada as ACTUALIZADA
                         // portfolios. Every other ramo, including the default, gets
                         // WriterRegulatoriaHidro.
                         if (ramo == RAMO.SISMO)
@@ -258,7 +258,7 @@ namespace NorroRo.Core.Access
                                 }
                                 if (inicio == 1)
                                     writerAccess.BeginTransaction(oleDbConnection);
-                                // In Mixto policies each inciso goes under a suffixed policy
+                                // In AMBOS policies each inciso goes under a suffixed policy
                                 // number: "_S" for Sismo and "_H" for any other ramo. Policy
                                 // "1234" thus appears as "1234_S" and "1234_H" in the file.
                                 if (poliza.Ramo == RAMO.AMBOS)
@@ -273,7 +273,7 @@ namespace NorroRo.Core.Access
                                 inicio++;
                             }
                         }
-                        // This extra close step applies only to RegulatoriaHidro exports of the
+                        // This extra close step applies only to REGULATORIA exports of the
                         // Hidro ramo. It runs on the still-open connection before CloseWriter.
                         if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA && ramo == RAMO.HIDRO)
                             writerAccess.CloseWriterRHMex(oleDbConnection);
@@ -474,7 +474,7 @@ namespace NorroRo.Core.Access
         }
 
         /// <summary>
-        /// Loads the portfolio by id and writes only the incisos of ramo, including those in Mixto
+        /// Loads the portfolio by id and writes only the incisos of ramo, including those in AMBOS
         /// policies. No suffix is added to NumPoliza here. Every error reaches the caller; an
         /// InvalidOperationException becomes AccessServiceCarteraException.
         /// </summary>
@@ -529,7 +529,7 @@ namespace NorroRo.Core.Access
                                 // advances for skipped ones. Batch boundaries therefore follow
                                 // total_incisos, which counts every inciso of the selected
                                 // policies regardless of ramo. The policy query above has no ramo
-                                // filter, while totalI and totalC count only Mixto policies and
+                                // filter, while totalI and totalC count only AMBOS policies and
                                 // those of ramo.
                                 if (inciso.RAMO == ramo)
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza, oleDbConnection);

@@ -47,7 +47,7 @@ namespace NorroRo.Core.Access
         }
 
         /// <summary>
-        /// For AUTO, ramo is ignored. For other portfolio types, every ramo except MEX uses the
+        /// For AUTO, ramo is ignored. For other portfolio types, every ramo except HIDRO uses the
         /// same templates as AUTO.
         /// </summary>
         private bool CreateConnectionAccess(bool colectiva, NorroRo.Common.RAMO ramo = NorroRo.Common.RAMO.NA)

@@ -44,14 +44,14 @@ namespace NorroRo.Core.Access
             capas = capas.OrderBy(i => i.LimiteMaximo).ToList();
 
             string tableName = "TB_Capas";
-            // A MIXTO policy is written twice, as NumPoliza + "_S" and NumPoliza + "_H". These
+            // An AMBOS policy is written twice, as NumPoliza + "_S" and NumPoliza + "_H". These
             // keys match the two TB_DatosGenerales rows that WriteTB_DatosGenerales writes for the
             // same policy. Each layer therefore gets one row per key.
             if (poliza.Ramo == RAMO.AMBOS)
             {
                 for (int i = 0; i < capas.Count; i++)
                 {
-                    // For FACULTATIVO the lowest layer is written as "Capa 0" with only
+                    // For AGRUPADA the lowest layer is written as "Capa 0" with only
                     // LimiteMaximo, and no Retencion or Coaseguro. Every later layer keeps its
                     // zero-based index.
                     if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
@@ -88,11 +88,11 @@ namespace NorroRo.Core.Access
                     info = new List<string>();
                     colu = new List<string>();
                     addInfoToList("NumeroPoliza", poliza.NumPoliza + "_S");
-                    // AUTOMATICO numbers its layers from 1, giving "Capa 1", "Capa 2", and so on.
-                    // Other types use the zero-based index, so a FACULTATIVO policy with three
+                    // SEMIAGRUPADA numbers its layers from 1, giving "Capa 1", "Capa 2", and so on.
+                    // Other types use the zero-based index, so an AGRUPADA policy with three
                     // layers gets Capa 0, Capa 1 and Capa 2.
                     addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i));
-                    // Retencion, LimiteMaximo, and Coaseguro (for FACULTATIVO) are read with
+                    // Retencion, LimiteMaximo, and Coaseguro (for AGRUPADA) are read with
                     // !.Value. A null value on any layer that reaches this point throws
                     // InvalidOperationException partway through. Rows already written for earlier
                     // layers stay in the database.
@@ -122,11 +122,11 @@ namespace NorroRo.Core.Access
                         tableName, string.Join(",", colu), string.Join(",", info));
                     writerAccess.WriteRow(queryIncplu.ToString(), dbConnection as OleDbConnection);
                 }
-                // A MIXTO policy never falls through to the single-key loop below.
+                // An AMBOS policy never falls through to the single-key loop below.
                 return;
             }
             // Non-mixed policies write one row per layer under the plain NumPoliza, using the same
-            // numbering rules as the MIXTO branch.
+            // numbering rules as the AMBOS branch.
             for (int i = 0; i < capas.Count; i++)
             {
                 if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
@@ -168,8 +168,8 @@ namespace NorroRo.Core.Access
             string tableName = "TB_DatosGenerales";
             info = new List<string>();
             colu = new List<string>();
-            // A MIXTO policy becomes two general-data rows. The _S row is tagged TERREMOTO and the
-            // _H row is tagged HIDROMETEOROLOGICO, and the rest of the policy data is identical.
+            // An AMBOS policy becomes two general-data rows. The _S row is tagged SISMO and the
+            // _H row is tagged HIDRO, and the rest of the policy data is identical.
             if (poliza.Ramo == RAMO.AMBOS)
             {
                 addInfoToList("NumeroPoliza", poliza.NumPoliza + "_S");
@@ -225,7 +225,7 @@ namespace NorroRo.Core.Access
 
         /// <summary>
         /// Writes one general-data row under the plain NumPoliza with the peril given by the
-        /// caller. No _S or _H split happens here, even for a MIXTO policy.
+        /// caller. No _S or _H split happens here, even for an AMBOS policy.
         /// </summary>
         public void WriteTB_DatosGenerales(TB_Poliza poliza, RAMO ramo, DbConnection dbConnection)
         {
@@ -282,7 +282,7 @@ namespace NorroRo.Core.Access
             addInfoToList("IDENTIFICADOR", inciso.Id);
             addInfoToList("NUM_POLIZA", numPoliza);
             addInfoToList("RAMO", inciso.RAMO);
-            // Only COLECTIVO rows carry their own start and end dates, retention and limits.
+            // Only INDEPENDIENTE rows carry their own start and end dates, retention and limits.
             if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 addInfoToList("FECHA_INICIO", poliza.FechaInicio.ToString("#yyyy-MM-dd#"), false);
@@ -296,7 +296,7 @@ namespace NorroRo.Core.Access
 
             if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
-                // For COLECTIVO these values are read with !.Value, so a null throws
+                // For INDEPENDIENTE these values are read with !.Value, so a null throws
                 // InvalidOperationException. COMB_LIMITE_MAXIMO is the only optional one among
                 // them.
                 addInfoToList("PORCENTAJE_RETENCION", inciso.PORCENTAJE_RETENCION!.Value);
@@ -311,8 +311,8 @@ namespace NorroRo.Core.Access
                 addInfoToList("CONVENIO_LIMITE_MAXIMO", inciso.CONVENIO_LIMITE_MAXIMO!.Value);
             }
 
-            // Deductible and coinsurance are written for COLECTIVO and AUTOMATICO, and never for
-            // FACULTATIVO. The COMB_ values are optional. The INM, CONT, CONSEC and CONVENIO
+            // Deductible and coinsurance are written for INDEPENDIENTE and SEMIAGRUPADA, and never for
+            // AGRUPADA. The COMB_ values are optional. The INM, CONT, CONSEC and CONVENIO
             // values must be present.
             if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {

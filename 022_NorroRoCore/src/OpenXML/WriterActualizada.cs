@@ -296,8 +296,8 @@ namespace NorroRo.Core.OpenXML
         }
 
         /// <summary>
-        /// A mixed policy is split into two rows: "_S" with Ramo ESPECIALES and "_H" with Ramo
-        /// PATRIMONIAL. Any other Ramo produces one row under the plain policy number.
+        /// A mixed policy is split into two rows: "_S" with Ramo SISMO and "_H" with Ramo
+        /// HIDRO. Any other Ramo produces one row under the plain policy number.
         /// </summary>
         public void WriteTB_DatosGenerales(TB_Poliza poliza)
         {
@@ -535,7 +535,7 @@ namespace NorroRo.Core.OpenXML
             else
                 addInfoToList("LATITUD", "");
 
-            // For items in PATRIMONIAL or MIXTO these three columns always appear. For other
+            // For items in HIDRO or AMBOS these three columns always appear. For other
             // branches they appear only when the ASEGURADORA region is configured, and then they
             // are empty.
             if (inciso.RAMO == RAMO.HIDRO || inciso.RAMO == RAMO.AMBOS)

@@ -194,7 +194,7 @@ namespace NorroRo.Core.OpenXML
                         colu = new List<string>();
                         //seccion
                         addInfoToList("ID_CONTRATO", poliza.NumPoliza + "_S");
-                        // CatastrofePura numbers its layers from 1. Every other type numbers them
+                        // SEMIAGRUPADA numbers its layers from 1. Every other type numbers them
                         // from 0, which matches XL, where layer 0 is the base layer written above.
                         addInfoToList("NUMEROCAPA", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? cont + 1 : cont));
                         // Retencion, LimiteMaximo and Coaseguro (for XL) must be set on every
@@ -297,7 +297,7 @@ namespace NorroRo.Core.OpenXML
             colu = new List<string>();
 
             // An earthquake policy becomes two contracts with the same dates and type: "_S" under
-            // TerremotoSismo and "_H" under TerremotoHidro. Their ID_CONTRATO values must match
+            // SISMO and "_H" under HIDRO. Their ID_CONTRATO values must match
             // the suffixes used in WriteTB_Capas.
             if (poliza.Ramo == RAMO.AMBOS)
             {

@@ -351,7 +351,7 @@ namespace NorroRo.Core.OpenXML
             else
                 addInfoToList("LATITUD", "");
 
-            // For branches other than Hidrometereologico the four coastal and building-elevation
+            // For branches other than HIDRO the four coastal and building-elevation
             // columns are still written, but blank. This keeps the column count the same
             // regardless of branch.
             if (inciso.RAMO == Common.RAMO.HIDRO)

@@ -153,7 +153,7 @@ namespace NorroRo.Core.OpenXML
         /// Writes one row per layer, or two per layer for the combined Ramo, suffixed "_S" and "_H"
         /// with identical layer data. Layers are sorted by LimiteMaximo ascending first, so the
         /// "Capa" numbers follow limit order, not input order. LimiteMaximo, Retencion and, for
-        /// EXCESO, Coaseguro are read with .Value, which throws InvalidOperationException on null.
+        /// AGRUPADA, Coaseguro are read with .Value, which throws InvalidOperationException on null.
         /// A null capas throws; an empty one writes nothing, not even the header.
         /// </summary>
         public void WriteTB_Capas(TB_Poliza poliza,System.Collections.Generic.ICollection<TB_Capa> capas)
@@ -166,7 +166,7 @@ namespace NorroRo.Core.OpenXML
                 {
                     for (int j = 0; j < capas.Count; j++)
                     {
-                        // In an EXCESO policy the lowest layer is written as "Capa 0" with blank
+                        // In an AGRUPADA policy the lowest layer is written as "Capa 0" with blank
                         // Retencion and Coaseguro. Only its limit is reported, and its own
                         // Retencion and Coaseguro are never read.
                         if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && j == 0)
@@ -219,13 +219,13 @@ namespace NorroRo.Core.OpenXML
                             info = new List<string>();
                             colu = new List<string>();
                             addInfoToList("NumeroPoliza", poliza.NumPoliza + "_S");
-                            // PRIMER_RIESGO numbers layers from 1, other types from 0. Three
-                            // layers give "Capa 1..3" under PRIMER_RIESGO and "Capa 0..2" under
-                            // EXCESO.
+                            // SEMIAGRUPADA numbers layers from 1, other types from 0. Three
+                            // layers give "Capa 1..3" under SEMIAGRUPADA and "Capa 0..2" under
+                            // AGRUPADA.
                             addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? j + 1 : j));
                             addInfoToList("Retencion", capas.ElementAt(j).Retencion.Value);
                             addInfoToList("LimiteMaximo", capas.ElementAt(j).LimiteMaximo.Value);
-                            // Coinsurance is reported only for EXCESO layers; other types leave
+                            // Coinsurance is reported only for AGRUPADA layers; other types leave
                             // the column blank.
                             if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                                 addInfoToList("Coaseguro", capas.ElementAt(j).Coaseguro.Value);

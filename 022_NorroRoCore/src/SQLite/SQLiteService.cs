@@ -37,7 +37,7 @@ namespace NorroRo.Core.SQLite
         /// <summary>
         /// Builds the low-level SQLite writer for pathFile and wraps it in the writer that matches
         /// the portfolio type. For REGULATORIA the line of business picks the writer: Sismo gets
-        /// the Sismo writer, and any other value, including Desconocido, gets the Hidro one. Any
+        /// the Sismo writer, and any other value, including NA, gets the Hidro one. Any
         /// other portfolio type returns null.
         /// </summary>
         private IWriterData GetWriterSQLite(TIPO_CARTERA tipo, string pathFile, RAMO ramo = RAMO.NA)
@@ -60,7 +60,7 @@ namespace NorroRo.Core.SQLite
         }
 
         /// <summary>
-        /// Exports one portfolio for a single line of business. Policies of that line and Multiramo
+        /// Exports one portfolio for a single line of business. Policies of that line and AMBOS
         /// policies are included. It returns an empty ArchivosProceso when there is nothing to
         /// write, and null when any step throws.
         /// </summary>
@@ -133,17 +133,17 @@ namespace NorroRo.Core.SQLite
                                     transaction_started = false;
                                 }
                                 // The flag stops a second BeginTransaction while inicio is still 1
-                                // and the current location is skipped by the Multiramo filter
+                                // and the current location is skipped by the AMBOS filter
                                 // below.
                                 if (inicio == 1 && !transaction_started)
                                 {
                                     writerSQLite.BeginTransaction(sqliteConnection);
                                     transaction_started = true;
                                 }
-                                //Handle Multiramo 
+                                //Handle AMBOS 
                                 if (poliza.Ramo == RAMO.AMBOS && inciso.RAMO != ramo) continue;
 
-                                // Locations of a Multiramo policy get "_S" for Sismo or "_H"
+                                // Locations of an AMBOS policy get "_S" for Sismo or "_H"
                                 // otherwise appended to the policy number. This keeps the two
                                 // lines of the same policy apart in the output.
                                 if (poliza.Ramo == RAMO.AMBOS)
@@ -228,7 +228,7 @@ namespace NorroRo.Core.SQLite
                                     writerSQLite.BeginTransaction(sqliteConnection);
                                     transaction_started = true;
                                 }
-                                //Handle Multiramo 
+                                //Handle AMBOS 
                                 if (poliza.Ramo == RAMO.AMBOS && inciso.RAMO != ramo) continue;
 
                                 if (poliza.Ramo == RAMO.AMBOS)
@@ -262,7 +262,7 @@ namespace NorroRo.Core.SQLite
 
         /// <summary>
         /// Exports a whole portfolio with no filter on line of business. INDEPENDIENTE and
-        /// DESCONOCIDO policies go to the independent file. COLECTIVO and FLOTILLA policies go to
+        /// RNV policies go to the independent file. AGRUPADA and SEMIAGRUPADA policies go to
         /// the collective file.
         /// </summary>
         public async Task<ArchivosProceso> WriteCartera(TB_Cartera cartera, string pathDir, bool adicional = false)
@@ -316,7 +316,7 @@ namespace NorroRo.Core.SQLite
                                 if (inicio == 1) writerSQLite.BeginTransaction(sqliteConnection);
 
                                 // The line of business is not filtered here. Both lines of a
-                                // Multiramo policy are written, told apart by the suffix.
+                                // AMBOS policy are written, told apart by the suffix.
                                 if (poliza.Ramo == RAMO.AMBOS)
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), sqliteConnection);
                                 else
@@ -426,7 +426,7 @@ namespace NorroRo.Core.SQLite
                 // If no portfolio has this id, cartera is null and the count queries below throw.
                 var c = await _applicationDbContext.TB_Cartera.FirstOrDefaultAsync(i => i.CarteraId == carteraId);
                 var cartera = c;
-                // These counts include Multiramo policies and policies of the requested line.
+                // These counts include AMBOS policies and policies of the requested line.
                 var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE && (i.Ramo == RAMO.AMBOS || i.Ramo == ramo));
                 var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => i.CarteraId == cartera.CarteraId && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE && (i.Ramo == RAMO.AMBOS || i.Ramo == ramo));
 
@@ -572,8 +572,8 @@ namespace NorroRo.Core.SQLite
 
             try
             {
-                // INDEPENDIENTE and DESCONOCIDO policies go to the independent file. FLOTILLA and
-                // COLECTIVO policies go to the collective file. Other types are written to
+                // INDEPENDIENTE and RNV policies go to the independent file. SEMIAGRUPADA and
+                // AGRUPADA policies go to the collective file. Other types are written to
                 // neither.
                 var totalI = await _applicationDbContext.TB_Poliza.CountAsync(i => (i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || i.TipoPoliza == TIPO_POLIZA.RNV) && polizasId.Contains(i.PolizaId));
                 var totalC = await _applicationDbContext.TB_Poliza.CountAsync(i => (i.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA || i.TipoPoliza == TIPO_POLIZA.AGRUPADA) && polizasId.Contains(i.PolizaId));

@@ -45,8 +45,8 @@ public class WriterActualizada : IWriterData
     }
 
     /// <summary>
-    /// Writes one TB_Capas row per layer, or two rows per layer when the line is AUTOS. Retencion,
-    /// LimiteMaximo and, for Flotillas, Coaseguro are read with .Value, so a null in any of them
+    /// Writes one TB_Capas row per layer, or two rows per layer when the line is AMBOS. Retencion,
+    /// LimiteMaximo and, for AGRUPADA, Coaseguro are read with .Value, so a null in any of them
     /// throws InvalidOperationException.
     /// </summary>
     public void WriteTB_Capas(TB_Poliza poliza, ICollection<TB_Capa> capas, DbConnection dbConnection)
@@ -56,13 +56,13 @@ public class WriterActualizada : IWriterData
         // 200.
         capas = capas.OrderBy(i => i.LimiteMaximo).ToList();
         var tableName = "TB_Capas";
-        // An AUTOS policy is split into two record sets. Rows tagged "_S" and rows tagged "_H" get
+        // An AMBOS policy is split into two record sets. Rows tagged "_S" and rows tagged "_H" get
         // identical layer data, which matches the split in WriteTB_DatosGenerales.
         if (poliza.Ramo == RAMO.AMBOS)
         {
             for (int i = 0; i < capas.Count; i++)
             {
-                // For Flotillas the first, lowest layer is written as "Capa 0" with only its limit
+                // For AGRUPADA the first, lowest layer is written as "Capa 0" with only its limit
                 // and no retention or coinsurance. With the limits 50, 100 and 200 the rows become
                 // Capa 0 (limit 50), Capa 1 and Capa 2.
                 if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
@@ -86,7 +86,7 @@ public class WriterActualizada : IWriterData
                     sb = new StringBuilder();
                     sb.AppendFormat("insert into {0} ({1}) values ({2});", tableName, string.Join(",", colu), string.Join(",", info));
                     writerSQLite.WriteRow(sb.ToString(), dbConnection as SqliteConnection);
-                    // Skips the full-layer rows so that the first Flotillas layer is not written a
+                    // Skips the full-layer rows so that the first AGRUPADA layer is not written a
                     // second time.
                     continue;
                 }
@@ -94,8 +94,8 @@ public class WriterActualizada : IWriterData
                 info = new List<string>();
                 colu = new List<string>();
                 addInfoToList("NumeroPoliza", poliza.NumPoliza + "_S");
-                // Automaticos numbers layers from 1, while every other type numbers them from 0.
-                // Three Automaticos layers become Capa 1, 2 and 3.
+                // SEMIAGRUPADA numbers layers from 1, while every other type numbers them from 0.
+                // Three SEMIAGRUPADA layers become Capa 1, 2 and 3.
                 addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? (i + 1) : i));
                 addInfoToList(nameof(TB_Capa.Retencion),
                     capas.ElementAt(i).Retencion.Value);
@@ -154,8 +154,8 @@ public class WriterActualizada : IWriterData
         }
         else
         {
-            // Policies that are not AUTOS keep their policy number unchanged and get one row per
-            // layer. They follow the same Flotillas and Automaticos numbering rules as above.
+            // Policies that are not AMBOS keep their policy number unchanged and get one row per
+            // layer. They follow the same AGRUPADA and SEMIAGRUPADA numbering rules as above.
             for (int i = 0; i < capas.Count; i++)
             {
                 if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
@@ -202,8 +202,8 @@ public class WriterActualizada : IWriterData
     }
 
     /// <summary>
-    /// Writes the general policy row. An AUTOS policy gives two rows: "_S" is stored with line
-    /// INMUEBLES and "_H" with line CONTENIDO, whatever its own line is.
+    /// Writes the general policy row. An AMBOS policy gives two rows: "_S" is stored with line
+    /// SISMO and "_H" with line HIDRO, whatever its own line is.
     /// </summary>
     public void WriteTB_DatosGenerales(TB_Poliza poliza, DbConnection dbConnection)
     {
@@ -337,7 +337,7 @@ public class WriterActualizada : IWriterData
         if (inciso.LONGITUD != null) addInfoToList(nameof(TB_Inciso.LONGITUD), inciso.LONGITUD.Value);
         if (inciso.LATITUD != null) addInfoToList(nameof(TB_Inciso.LATITUD),inciso.LATITUD.Value);
        // The sea-front, lake-front and foundation-elevation fields are written only for the
-       // CONTENIDO line.
+       // HIDRO line.
        if (inciso.RAMO == RAMO.HIDRO)
         {
             if (inciso.PRIMERA_LINEA_MAR != null) addInfoToList(nameof(TB_Inciso.PRIMERA_LINEA_MAR), inciso.PRIMERA_LINEA_MAR.Value);
@@ -354,7 +354,7 @@ public class WriterActualizada : IWriterData
             if (inciso.TIPO_CUBIERTA != null) addInfoToList(nameof(TB_Inciso.TIPO_CUBIERTA), inciso.TIPO_CUBIERTA.Value);
             if (inciso.FORMA_CUBIERTA != null) addInfoToList(nameof(TB_Inciso.FORMA_CUBIERTA), inciso.FORMA_CUBIERTA.Value);
             // An option value of 3 is treated like null and the column is left out. The same rule
-            // applies to AZOTEA and to the INMUEBLES flags below.
+            // applies to AZOTEA and to the SISMO flags below.
             if (inciso.OBJETOS_CERCA != null && inciso.OBJETOS_CERCA.Value != 3) addInfoToList(nameof(TB_Inciso.OBJETOS_CERCA), inciso.OBJETOS_CERCA.Value);
             if (inciso.AZOTEA != null && inciso.AZOTEA.Value != 3) addInfoToList(nameof(TB_Inciso.AZOTEA), inciso.AZOTEA.Value);
             // The column name is spelled with Ñ here, so it cannot come from nameof on the
@@ -370,7 +370,7 @@ public class WriterActualizada : IWriterData
             if (inciso.MUROS_CONTENCION != null) addInfoToList(nameof(TB_Inciso.MUROS_CONTENCION), inciso.MUROS_CONTENCION.Value);
         }
         // The age, structural-irregularity, damage and retrofit fields are written only for the
-        // INMUEBLES line.
+        // SISMO line.
         if (inciso.RAMO == RAMO.SISMO)
         {
             if (inciso.ANIO_CONSTRUCCION != null) addInfoToList("AÑO_CONSTRUCCION", inciso.ANIO_CONSTRUCCION.Value);

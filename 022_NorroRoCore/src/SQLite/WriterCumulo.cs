@@ -12,7 +12,7 @@ using NorroRo.Core.CoreCommon;
 
 namespace NorroRo.Core.SQLite {
     /// <summary>
-    /// Writes accumulation data to SQLite. A policy whose Ramo is CATCHALL becomes two contracts,
+    /// Writes accumulation data to SQLite. A policy whose Ramo is AMBOS becomes two contracts,
     /// NumPoliza + "_S" and NumPoliza + "_H", and each is written with the same layers, dates and
     /// type.
     /// </summary>
@@ -45,11 +45,11 @@ namespace NorroRo.Core.SQLite {
             // position.
             capas = capas.OrderBy(i => i.LimiteMaximo).ToList();
             var tableName = "TB_Capas";
-            // A CATCHALL policy gets each layer twice, once for "_S" and once for "_H", with
+            // An AMBOS policy gets each layer twice, once for "_S" and once for "_H", with
             // matching numbers and values.
             if (poliza.Ramo == RAMO.AMBOS) {
                 for (int i = 0; i < capas.Count; i++) {
-                    // On a FACULTATIVO policy the lowest layer is written as "Capa 0" with only
+                    // On an AGRUPADA policy the lowest layer is written as "Capa 0" with only
                     // its limit. Retencion and Coaseguro are left out of that row.
                     if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0) {
                         info = new List<string>();
@@ -57,7 +57,7 @@ namespace NorroRo.Core.SQLite {
                         addInfoToList("ID_CONTRATO", poliza.NumPoliza + "_S");
                         addInfoToList("NumeroCapa", "Capa " + i.ToString());
                         // LimiteMaximo.Value throws if the limit is null. The sort above puts null
-                        // limits first, so a FACULTATIVO layer without a limit fails on this first
+                        // limits first, so an AGRUPADA layer without a limit fails on this first
                         // row.
                         addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
 
@@ -78,15 +78,15 @@ namespace NorroRo.Core.SQLite {
                         info = new List<string>();
                         colu = new List<string>();
                         addInfoToList("ID_CONTRATO", poliza.NumPoliza + "_S");
-                        // AUTOMATICO numbering starts at "Capa 1" because it has no layer 0.
-                        // FACULTATIVO keeps the index, so its second-lowest layer is "Capa 1".
-                        // Example: three AUTOMATICO layers become Capa 1, 2 and 3.
+                        // SEMIAGRUPADA numbering starts at "Capa 1" because it has no layer 0.
+                        // AGRUPADA keeps the index, so its second-lowest layer is "Capa 1".
+                        // Example: three SEMIAGRUPADA layers become Capa 1, 2 and 3.
                         addInfoToList("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i).ToString());
                         // Retencion.Value throws when Retencion is null, so every layer in this
                         // branch needs a value.
                         addInfoToList("Retencion", capas.ElementAt(i).Retencion.Value);
                         addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
-                        // Coaseguro is read only for FACULTATIVO, so other types may leave it
+                        // Coaseguro is read only for AGRUPADA, so other types may leave it
                         // null.
                         if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
 
@@ -108,7 +108,7 @@ namespace NorroRo.Core.SQLite {
                 }
             }
             else {
-                // Policies that are not CATCHALL use the same layer rules, but write one row under
+                // Policies that are not AMBOS use the same layer rules, but write one row under
                 // the plain NumPoliza.
                 for (int i = 0; i < capas.Count; i++) {
                     if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0) {
@@ -206,7 +206,7 @@ namespace NorroRo.Core.SQLite {
             addInfoToList("CONVENIO_VALOR_ASEGURABLE", inciso.CONVENIO_VALOR_ASEGURABLE);
 
             if (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA) {
-                // COMB_DEDUCIBLE and COMB_COASEGURO are written only for AUTOMATICO, and .Value
+                // COMB_DEDUCIBLE and COMB_COASEGURO are written only for SEMIAGRUPADA, and .Value
                 // throws if either is null there.
                 addInfoToList("DEDUCIBLE", inciso.COMB_DEDUCIBLE.Value);
                 addInfoToList("COASEGURO", inciso.COMB_COASEGURO.Value);

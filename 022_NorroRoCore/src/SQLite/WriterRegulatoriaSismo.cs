@@ -50,7 +50,7 @@ namespace NorroRo.Core.SQLite
 
             for (int i = 0; i < capas.Count; i++)
             {
-                // For RIESGO_CATASTROFICO policies the first layer after sorting is written as
+                // For AGRUPADA policies the first layer after sorting is written as
                 // "Capa 0" with only its limit, without retention or coinsurance.
                 if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                 {
@@ -82,7 +82,7 @@ namespace NorroRo.Core.SQLite
 
                     addInfoToList("NumeroPoliza", poliza.NumPoliza);
 
-                    // CATASTROFICA policies number their layers from "Capa 1", and every other
+                    // SEMIAGRUPADA policies number their layers from "Capa 1", and every other
                     // type numbers them from "Capa 0".
                     addInfoToList("NumeroCapa", $"Capa {((poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA) ? i + 1 : i)}");
 
@@ -92,7 +92,7 @@ namespace NorroRo.Core.SQLite
 
                     addInfoToList("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
 
-                    // Only RIESGO_CATASTROFICO layers carry a Coaseguro column.
+                    // Only AGRUPADA layers carry a Coaseguro column.
                     if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA)
                         addInfoToList("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
 

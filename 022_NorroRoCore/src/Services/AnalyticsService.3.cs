@@ -330,7 +330,7 @@ namespace NorroRo.Core.Services
         {
             if (ramo == RAMO.HIDRO)
             {
-                // For HURACAN the zona text must parse as an integer, or int.Parse throws; the
+                // For HIDRO the zona text must parse as an integer, or int.Parse throws; the
                 // result is the key of the first zh_cve entry whose value list contains that
                 // number, and null when no entry does. Other lines of business get zona back
                 // unchanged.

@@ -18,7 +18,7 @@ namespace NorroRo.Core.Services
     public partial class AnalyticsService : BaseService
     {
         /// <summary>
-        /// Builds one filter per custom field of the portfolio; returns NotFound when the portfolio
+        /// Builds one filter per custom field of the portfolio; returns NOT_EXIST when the portfolio
         /// is missing and Error on any exception, never throwing.
         /// </summary>
         public async Task<DataBaseResponse> GetFiltros(int carteraId)

@@ -127,7 +127,7 @@ namespace NorroRo.Core.Services
                 var cartera = await _applicationDbContext.TB_Cartera.FirstOrDefaultAsync(i => i.CarteraId == carteraId);
                 var Catalogo = CatalogosFactory.GetDetalleCatalogo(cartera.TipoCartera);
 
-                // Portfolio types other than PLUS and REGULATORIO keep the raw construction codes
+                // Portfolio types other than ACTUALIZADA and REGULATORIA keep the raw construction codes
                 // as labels.
                 if (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA)
                 {

@@ -31,7 +31,7 @@ namespace NorroRo.Core.Services {
             if (response.Count > 0) {
                 var cartera = await _applicationDbContext.TB_Cartera.FirstOrDefaultAsync(i => i.CarteraId == carteraId);
                 var catalogo = CatalogosFactory.GetDetalleCatalogo(cartera.TipoCartera);
-                // Labels are filled only for PLUS and REGULATORIO portfolios; other types keep
+                // Labels are filled only for ACTUALIZADA and REGULATORIA portfolios; other types keep
                 // Key_String as the Item constructor left it.
                 if (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA) {
                     var detalle = catalogo as NorroRo.Common.Plus.DetalleCatalogoPlus;

@@ -79,7 +79,7 @@ namespace NorroRo.Core.Services
                 if (tipo == TIPO_CALCULO.AFECTACION)
                 {
 
-                    // For CATN, the zones are ordered by retained probable maximum loss, highest
+                    // For AFECTACION, the zones are ordered by retained probable maximum loss, highest
                     // first.
                     return agrupados.OrderByDescending(i => i.PMAX_R).ToList();
 

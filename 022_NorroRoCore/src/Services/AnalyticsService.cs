@@ -97,7 +97,7 @@ namespace NorroRo.Core.Services
         }
 
         /// <summary>
-        /// Any value other than SISMO, including AMBOS and NINGUNO, falls through to the
+        /// Any value other than SISMO, including AMBOS and NA, falls through to the
         /// storm/flood charts.
         /// </summary>
         public Task<GraficaBarra> GetPolizasCharts(int carteraId, RAMO ramo, int option)

@@ -280,7 +280,7 @@ namespace NorroRo.Core.Services
                             if (response.Success)
                             {
                                 // A null resp from the upload would make the loop below throw; the
-                                // outer catch turns that into UnknownError.
+                                // outer catch turns that into ERROR.
                                 var tasksIds = response.RawData as List<ResponseGeoDir>;
                                 int timeout = 60;
                                 var second = 0;
@@ -327,7 +327,7 @@ namespace NorroRo.Core.Services
                                 }
                             }
                             // Reached when the upload or the download fails; this returns
-                            // UnknownError with no message.
+                            // ERROR with no message.
                             return new DataBaseResponse()
                             {
                                 dataBaseState = DataBaseState.ERROR

@@ -133,7 +133,7 @@ namespace NorroRo.Core.Services
         public async Task<DataBaseResponse> CreateUser(AppUser appUser, string password)
         {
             // Username match ignores case, so "Ana" and "ana" count as the same user. A match
-            // returns Existente without calling CreateAsync.
+            // returns DUPLICATED without calling CreateAsync.
             var user = await this._applicationDbContext.Users.FirstOrDefaultAsync(i => i.UserName.ToLower() == appUser.UserName.ToLower());
             if (user == null)
             {
@@ -346,9 +346,9 @@ namespace NorroRo.Core.Services
         {
             try
             {
-                // The query already keeps only ACTIVO users, so a SUSPENDIDO user gives
-                // NoEncontrado here rather than NoEncontradoSuspendido. Any exception is logged
-                // and also reported as NoEncontrado.
+                // The query already keeps only ACTIVO users, so an INACTIVO user gives
+                // NOT_EXIST here rather than DISABLED. Any exception is logged
+                // and also reported as NOT_EXIST.
                 var user = await this._applicationDbContext.Users.AsNoTracking().FirstOrDefaultAsync(i => i.NormalizedUserName == userName.ToUpper() && i.Estatus == ESTATUS.ACTIVO);
                 if (user == null) return new DataBaseResponse { dataBaseState = DataBaseState.NOT_EXIST, Mensaje = "Usuario no válido" };
                 if (user.Estatus == ESTATUS.INACTIVO) return new DataBaseResponse { dataBaseState = DataBaseState.DISABLED, RawData = user };
@@ -385,7 +385,7 @@ namespace NorroRo.Core.Services
         }
 
         /// <summary>
-        /// Marks the session as ended by setting IsLogin to SUSPENDIDO. LastLogin is also stamped,
+        /// Marks the session as ended by setting IsLogin to INACTIVO. LastLogin is also stamped,
         /// so it records the logout time.
         /// </summary>
         public async Task<bool> LogoutConcurrent(ClaimsPrincipal User) 

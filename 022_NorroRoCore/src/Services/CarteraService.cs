@@ -223,7 +223,7 @@ public class CarteraService : BaseService
         #region "Validar Permisos"
 
         // Licence checks run after the file is read because the portfolio type and line of
-        // business come from the file itself. Regulatory portfolios and the HIDROMETEO or AMBOS
+        // business come from the file itself. Regulatory portfolios and the HIDRO or AMBOS
         // lines need region 52 enabled.
         if (!ConfigManager.GetConfig().ACTUALIZADAS && typeAccess.TipoCartera == TIPO_CARTERA.ACTUALIZADA)
         {
@@ -570,7 +570,7 @@ public class CarteraService : BaseService
         {
             typeAccess = (TypeImportDB)response.RawData;
 
-            // This overload checks only the region rules, not the ACTUALIZADAS or REGULATORIAS
+            // This overload checks only the region rules, not the ACTUALIZADAS or REGULATORIA
             // configuration flags.
             if (
                 !ConfigManager.GetConfig().REGION.Contains(52)
@@ -859,7 +859,7 @@ public class CarteraService : BaseService
         if (!guid.Equals(Guid.Empty))
             carteras = carteras.Where(i => i.AppUserId.Equals(guid));
 
-        // SIN_DEFINIR means no type filter; the exclusion flags can further remove RNV and CUMULO.
+        // NA means no type filter; the exclusion flags can further remove RNV and CUMULOS.
         if (dataTable != null && dataTable.TIPO_CARTERA != TIPO_CARTERA.NA)
             carteras = carteras.Where(i => i.TipoCartera == dataTable.TIPO_CARTERA);
 
@@ -1288,7 +1288,7 @@ public class CarteraService : BaseService
 
         if (cartera != null)
         {
-            // Loads every policy with its incisos just to count them; returns NODATA when the
+            // Loads every policy with its incisos just to count them; returns NOT_EXIST when the
             // portfolio does not exist.
             int total = cartera.Polizas.Sum(i => i.Incisos.Count());
             return new DataBaseResponse
@@ -1379,7 +1379,7 @@ public class CarteraService : BaseService
 
         int total_Ramos = await ramos.CountAsync();
 
-        // Distinct Ramo values decide the result: two or more give AMBOS, none gives DESCONOCIDO,
+        // Distinct Ramo values decide the result: two or more give AMBOS, none gives NA,
         // otherwise the single value is returned. The last branch runs a second query to read it.
         if (total_Ramos > 1)
             return RAMO.AMBOS;

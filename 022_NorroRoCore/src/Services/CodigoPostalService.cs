@@ -32,7 +32,7 @@ namespace NorroRo.Core.Services
                     RawData = codigoPostal
                 };
             }
-            // Callers get NOT_FOUND with no RawData when the code is unknown.
+            // Callers get NOT_EXIST with no RawData when the code is unknown.
             return new DataBaseResponse(DataBaseState.NOT_EXIST);
         }
     }

@@ -46,7 +46,7 @@ namespace NorroRo.Core.Services
                 if (cartera.TipoCartera == TIPO_CARTERA.REGULATORIA)
                 {
                     // Several ramos in a colectiva cartera produce two exports, one for
-                    // PATRIMONIAL and one for REGULATORIAS, instead of one export for the single
+                    // SISMO and one for HIDRO, instead of one export for the single
                     // ramo found.
                     ramos = cartera.Polizas.GroupBy(i => i.Ramo).Select(i => i.Key).Distinct().ToList();
                     if (ramos.Count() > 1)
@@ -226,7 +226,7 @@ namespace NorroRo.Core.Services
                         }
                     }
 
-                    // The queue entry is always stored as INDIVIDUAL, whatever the cartera type.
+                    // The queue entry is always stored as ACTUALIZADA, whatever the cartera type.
                     if (await queueService.SetQueue(new TB_Queue
                     {
                         AppUserId = user.Id,

@@ -68,8 +68,8 @@ namespace NorroRo.Core.Services
                 TipoCartera = tipoCartera,
             };
 
-            // ACTUALIZADO picks the V2 path or the older path from the NEW_PROCESS flag.
-            // ACTUALIZADO_DANIOS always goes to V2.
+            // ACTUALIZADA picks the V2 path or the older path from the NEW_PROCESS flag.
+            // CUMULOS always goes to V2.
             if (cartera.TipoCartera == TIPO_CARTERA.ACTUALIZADA)
             {
                 if (ConfigManager.GetConfig().NEW_PROCESS)
@@ -157,8 +157,8 @@ namespace NorroRo.Core.Services
 
                 if (response.dataBaseState == DataBaseState.OK)
                 {
-                    // Both start as null. The branch blocks below set them: DANIOS runs earthquake
-                    // only and counts flood as done, VIDA runs flood only and counts earthquake as
+                    // Both start as null. The branch blocks below set them: SISMO runs earthquake
+                    // only and counts flood as done, HIDRO runs flood only and counts earthquake as
                     // done.
                     GenericResponse estatusSismo = null;
                     GenericResponse estatusHidro = null;
@@ -283,7 +283,7 @@ namespace NorroRo.Core.Services
 
         /// <summary>
         /// Writes the XML inputs, locks a PATM working folder, starts the earthquake calculation,
-        /// queues it and marks the evaluation PROCESANDO. The lock is released when the process
+        /// queues it and marks the evaluation EVALUANDO. The lock is released when the process
         /// does not start or when an exception is thrown.
         /// </summary>
         protected virtual async Task<GenericResponse> EjecutaEvaluacionSISMO(TB_Evaluacion evaluacion, TB_Cartera cartera, AppUser user, EvaluacionViewModel evaluacionViewModel)
@@ -296,7 +296,7 @@ namespace NorroRo.Core.Services
                 XMLService xmlService = new XMLService(_logger, _applicationDbContext);
                 //Generamos los XML's
                 ArchivosProceso archivosXML;
-                // Scopes other than CARTERA or POLIZAS return a failure that still carries the
+                // Scopes other than CARTERA or POLIZA return a failure that still carries the
                 // text "OK".
                 if (evaluacion.Scope == SCOPE_EVALUACION.CARTERA)
                     archivosXML = await xmlService.WriteCartera(cartera, rutas.User, RAMO.SISMO);

@@ -122,11 +122,11 @@ namespace NorroRo.Core.Services
                 var ramo = item.RAMO;
                 usoInmueble = "";
 
-                // PLUS and REGULATORIO resolve the use code through a catalog. HIDRO rows use the
+                // ACTUALIZADA and REGULATORIA resolve the use code through a catalog. HIDRO rows use the
                 // flood catalog and every other ramo uses the earthquake one.
                 if (tipoCartera == TIPO_CARTERA.ACTUALIZADA)
                 {
-                    // USO_INMUEBLE must have a value for PLUS and REGULATORIO rows. .Value throws
+                    // USO_INMUEBLE must have a value for ACTUALIZADA and REGULATORIA rows. .Value throws
                     // when it is null.
                     int usoInmuebleInt = item.USO_INMUEBLE.Value;
                     usoInmueble = ramo == RAMO.HIDRO ? uso_inmueble_p.GetUsoInmuebleHidro((short)usoInmuebleInt) : uso_inmueble_p.GetUsoInmueble((short)usoInmuebleInt); 
@@ -541,7 +541,7 @@ namespace NorroRo.Core.Services
 
         /// <summary>
         /// Like GetIncisoUI, but the import format comes from the policy's stored validation
-        /// summary (Tipo_Resultados), not from the portfolio type. Only PLUS and REGULATORIO are
+        /// summary (Tipo_Resultados), not from the portfolio type. Only ACTUALIZADA and REGULATORIA are
         /// supported.
         /// </summary>
         public async Task<DataBaseResponse> GetIncisoUICotizacion(NorroRo.Database.Models.Entity.TB_Poliza poliza, int incisoId)
@@ -578,7 +578,7 @@ namespace NorroRo.Core.Services
 
         /// <summary>
         /// Converts a stored location into the import object of its portfolio type, for editing.
-        /// Unknown portfolio types return ERROR_CRUD.
+        /// Unknown portfolio types return ERROR.
         /// </summary>
         public async Task<DataBaseResponse> GetIncisoUI(NorroRo.Database.Models.Entity.TB_Poliza poliza, int incisoId)
         {
@@ -1195,7 +1195,7 @@ namespace NorroRo.Core.Services
             // before each call.
             sismo.RAMO = ((tarificacion.Interfaces.ITB_Inciso_Importacion)inciso).RAMO;
             GetCommonC(ref sismo, inciso, poliza.TipoPoliza);
-            // Only INDIVIDUAL policies carry a deductible and coinsurance in the cumulo format,
+            // Only SEMIAGRUPADA policies carry a deductible and coinsurance in the cumulo format,
             // and both go into the combined (COMB_) columns.
             if (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {
@@ -1878,7 +1878,7 @@ namespace NorroRo.Core.Services
             inciso.CONT_VALOR_ASEGURABLE = (inciso_.CONT_VALOR_ASEGURABLE);
             inciso.CONSEC_VALOR_ASEGURABLE = (inciso_.CONSEC_VALOR_ASEGURABLE);
             inciso.CONVENIO_VALOR_ASEGURABLE = (inciso_.CONVENIO_VALOR_ASEGURABLE);
-            // Only INDIVIDUAL policies export the deductible and coinsurance, taken from the
+            // Only SEMIAGRUPADA policies export the deductible and coinsurance, taken from the
             // combined columns.
             if (tipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {

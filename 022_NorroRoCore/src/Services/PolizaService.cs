@@ -481,7 +481,7 @@ namespace NorroRo.Core.Services
 
         public async Task<DataBaseResponse> ValidaNumPoliza(string numPoliza, int carteraId)
         {
-            // Obtained means the number is free in this portfolio, and AlreadyExists means it is
+            // OK means the number is free in this portfolio, and DUPLICATED means it is
             // taken, case ignored.
             return await _applicationDbContext.TB_Poliza.FirstOrDefaultAsync(i => i.CarteraId == carteraId && i.NumPoliza.ToUpper().Equals(numPoliza.ToUpper())) is null ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.DUPLICATED);
         }

@@ -90,7 +90,7 @@ public class QueueService : BaseService
     }
     public async Task<bool> ExisteTarifaEjecutando(int carteraId)
     {
-        // ASIGNACION_TARIFAS is left out here although ExistQueueTarifas includes it, so only
+        // TARIFA_LANZA_CALCULO is left out here although ExistQueueTarifas includes it, so only
         // level calculation and recalculation count as running.
         return await _applicationDbContext.TB_Queue.Where(i => i.CarteraId == carteraId && (i.Tipo == TIPO_QUEUE.TARIFA_CALCULO_PROCESO || i.Tipo == TIPO_QUEUE.TARIFA_CALCULO_FINALIZADO)).CountAsync() > 0;
     }
@@ -125,7 +125,7 @@ public class QueueService : BaseService
     }
     public async Task<bool> DeleteQueue(Guid queueId)
     {
-        // CONCILIACION_MASIVA jobs are never deleted through this overload; the call returns false
+        // CARTERA_MONITOREANDO jobs are never deleted through this overload; the call returns false
         // as if the id were not found.
         var queue = await _applicationDbContext.TB_Queue.FirstOrDefaultAsync(i=>i.QueueId.Equals(queueId) && i.Tipo != TIPO_QUEUE.CARTERA_MONITOREANDO);
         if (queue == null)
@@ -151,7 +151,7 @@ public class QueueService : BaseService
     }
     public async Task<TB_Queue> GetQueueUsuario(Guid appUserId)
     {
-        // Returns any one queued job of the user other than RECALCULO_FINIQUITOS_TRADICIONALES, or
+        // Returns any one queued job of the user other than CARTERA_MONITOREANDO, or
         // null; no order is set, so which one is not fixed.
         return await _applicationDbContext.TB_Queue.FirstOrDefaultAsync(i => i.AppUserId.Equals(appUserId) && i.Tipo != TIPO_QUEUE.CARTERA_MONITOREANDO);
     }

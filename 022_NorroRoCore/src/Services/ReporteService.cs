@@ -160,8 +160,8 @@ namespace NorroRo.Core.Services
         #region Reportes Generales
 
         /// <summary>
-        /// Renders the evaluation PDF for a quotation. The currency is always pesos here. CNFE and
-        /// COFEMER portfolios use PDF_Plus, and all other portfolio types use PDF_Regulatorio.
+        /// Renders the evaluation PDF for a quotation. The currency is always pesos here. ACTUALIZADA and
+        /// CUMULOS portfolios use PDF_Plus, and all other portfolio types use PDF_Regulatorio.
         /// </summary>
         public async Task<DataBaseResponse> GeneraReporteEvaluacionCotizacion(ResultadosGenerales resultados_, int evaluacionId, TIPO_CARTERA tipoCartera)
         {

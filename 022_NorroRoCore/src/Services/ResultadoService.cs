@@ -85,8 +85,8 @@ namespace NorroRo.Core.Services
         }
 
         /// <summary>
-        /// Handles the analysis phase only. Each branch ends in AnalisisFinalizado, or in Error
-        /// when the results folder is missing. Any exception marks the evaluation ExcepcionInterna.
+        /// Handles the analysis phase only. Each branch ends in ANALIZADO, or in Error
+        /// when the results folder is missing. Any exception marks the evaluation ERROR.
         /// </summary>
         public async Task ProcesaAnalisis(TB_Queue queue, TB_Evaluacion evaluacion)
         {
@@ -174,7 +174,7 @@ namespace NorroRo.Core.Services
                     string path_resultados2 = null;
                     #region Select Resultados
                     // With both ramos, earthquake output is read from the Sismo folder and flood
-                    // output from the Hidrometerologico folder, whatever ramo the queue names.
+                    // output from the HIDRO folder, whatever ramo the queue names.
                     // path_resultados2 stays null for a single ramo, and the archive steps use
                     // that to pick the flat layout.
                     if (evaluacion.Ramos == RAMO.AMBOS)
@@ -300,7 +300,7 @@ namespace NorroRo.Core.Services
         }
 
         /// <summary>
-        /// Handles the final results phase and sets Finalizado on success. This overload takes the
+        /// Handles the final results phase and sets EVALUADO on success. This overload takes the
         /// evaluation directly; the one above loads it by queue.ReferenceId.
         /// </summary>
         public async Task ProcesaResultados(TB_Queue queue, TB_Evaluacion evaluacion)
@@ -389,7 +389,7 @@ namespace NorroRo.Core.Services
                         resultados.ZonasToGeoJSON(archivos_resultados, evaluacion.Ramos);
                     }
 
-                    // Both branches reach Finalizado. The finish date comes from the reader.
+                    // Both branches reach EVALUADO. The finish date comes from the reader.
                     evaluacion.Estatus = ESTATUS_EVALUACION.EVALUADO;
                     evaluacion.FechaFinalizacion = resultados.FechaFinalizacion;
                     _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
@@ -806,7 +806,7 @@ namespace NorroRo.Core.Services
 
         /// <summary>
         /// Builds Resultados.zip and copies the native result files next to it under fixed names.
-        /// Failures are logged and swallowed, so the evaluation can still be marked Finalizado
+        /// Failures are logged and swallowed, so the evaluation can still be marked EVALUADO
         /// without an archive.
         /// </summary>
         private void ProcesaArchivos(TB_Evaluacion evaluacion, string path_resultados, string path_resultados2 = null)

@@ -119,7 +119,7 @@ public class ValidacionService : BaseService
                     // Se reordena en orden creciente respecto al Límite Máximo
                     List<TB_Capa> capas = poliza.Capas.OrderBy(x => x.LimiteMaximo).ToList();
                     // After sorting ascending by LimiteMaximo, the first layer is the one with the
-                    // smallest limit. For COLECTIVA_ES_VACIA1 that layer is taken as the
+                    // smallest limit. For AGRUPADA that layer is taken as the
                     // deductible.
                     TB_Capa capa1 = capas.First();
                     TIPO_POLIZA tipo = poliza.TipoPoliza;
@@ -130,9 +130,9 @@ public class ValidacionService : BaseService
                                                                 + y.CONT_VALOR_ASEGURABLE
                                                                 + y.CONSEC_VALOR_ASEGURABLE
                                                                 + y.CONVENIO_VALOR_ASEGURABLE);
-                    // Stays 0 for COLECTIVA_ES_VACIA_RETENCION. Its first layer is then only
+                    // Stays 0 for SEMIAGRUPADA. Its first layer is then only
                     // compared against 0 in the deductible check, but that check only runs for
-                    // COLECTIVA_ES_VACIA1.
+                    // AGRUPADA.
                     double deducible = 0;
                     if (tipo == TIPO_POLIZA.AGRUPADA)
                     {
@@ -189,7 +189,7 @@ public class ValidacionService : BaseService
                             break;
                         }
 
-                        // Coinsurance is required only for COLECTIVA_ES_VACIA1, as a percentage
+                        // Coinsurance is required only for AGRUPADA, as a percentage
                         // from 0 to 100 inclusive.
                         if (tipo == TIPO_POLIZA.AGRUPADA)
                         {
@@ -376,8 +376,8 @@ public class ValidacionService : BaseService
         // Comprobación de capas en pólizas colectivas
         if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
         {
-            // COLECTIVA_ES_VACIA1 needs at least two layers, because the first is taken as the
-            // deductible and at least one coverage layer must remain. The NOT_FOUND response
+            // AGRUPADA needs at least two layers, because the first is taken as the
+            // deductible and at least one coverage layer must remain. The VALIDATION_CAPAS_ERROR response
             // carries no error list.
             if (poliza.Capas == null || poliza.Capas.Count == 0 || poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && poliza.Capas.Count == 1)
             {
@@ -393,7 +393,7 @@ public class ValidacionService : BaseService
                 // Se reordena en orden creciente respecto al Límite Máximo
                 List<TB_Capa> capas = poliza.Capas.OrderBy(i => i.LimiteMaximo).ToList();
                 // Same ordering rule as in ValidaCartera: the smallest limit comes first and is
-                // the deductible for COLECTIVA_ES_VACIA1.
+                // the deductible for AGRUPADA.
                 TB_Capa capa1 = capas.First();
                 TIPO_POLIZA tipo = poliza.TipoPoliza;
                 // Sum of the four insured value fields over all incisos, the upper bound for every
@@ -464,7 +464,7 @@ public class ValidacionService : BaseService
         poliza__.IsValid = true;
         _applicationDbContext.Entry(poliza__).State = EntityState.Modified;
 
-        // A save that reports no affected rows is returned as NO_COINCIDENCE, even though all
+        // A save that reports no affected rows is returned as ERROR, even though all
         // checks passed.
         return await _applicationDbContext.SaveChangesAsync() <= 0 ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
     }
@@ -647,7 +647,7 @@ public class ValidacionService : BaseService
             return new DataBaseResponse() { dataBaseState = DataBaseState.ERROR, Mensaje = $"Se encontraron diversos errores.", RawData = validadorRNV.fields };
         }
 
-        // A save with no affected rows is reported as NO_COINCIDENCE instead of success.
+        // A save with no affected rows is reported as ERROR instead of success.
         TB_Poliza poliza__ = await _applicationDbContext.TB_Poliza.FirstAsync(i => i.PolizaId == poliza.PolizaId);
         poliza__.IsValid = true;
         _applicationDbContext.Entry(poliza__).State = EntityState.Modified;
@@ -656,7 +656,7 @@ public class ValidacionService : BaseService
 
 
     /// <summary>
-    /// En un sola póliza (Colectiva o Individual) Regulatoria (No sigue los mismos puntos que una póliza RETAIL), Misma lógica que <seealso cref="ValidaCartera" /> con una sola póliza
+    /// En un sola póliza (Colectiva o Individual) Regulatoria (No sigue los mismos puntos que una póliza REGULATORIA), Misma lógica que <seealso cref="ValidaCartera" /> con una sola póliza
     /// </summary>
     /// <param name="poliza"><seealso cref="TB_Poliza" /> a Evaluar</param>
     /// <param name="cotizacion">Flag que se utiliza para inspeccionar las reservas de la cotización en caso de ser necesario</param>
@@ -716,7 +716,7 @@ public class ValidacionService : BaseService
 
         if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
         {
-            // One layer is not enough for COLECTIVA_ES_VACIA1 because that layer becomes the
+            // One layer is not enough for AGRUPADA because that layer becomes the
             // deductible.
             if (poliza.Capas == null || poliza.Capas.Count == 0 || poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && poliza.Capas.Count == 1)
             {

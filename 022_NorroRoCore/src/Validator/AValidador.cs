@@ -23,7 +23,7 @@ namespace NorroRo.Core.Validator
         }
 
         /// <summary>
-        /// Policy dates are required only for PRIMER_RIESGO policies. Other types pass with no
+        /// Policy dates are required only for INDEPENDIENTE policies. Other types pass with no
         /// findings.
         /// </summary>
         public void ValidaPoliza(Database.Models.Entity.TB_Poliza poliza)
@@ -133,7 +133,7 @@ namespace NorroRo.Core.Validator
 
         public void ValidaLocalizacion(Database.Models.Entity.TB_Inciso incisos)
         {
-            // Only TRANSPORTE checks the ground-floor elevation. A null value is skipped, and -10
+            // Only HIDRO checks the ground-floor elevation. A null value is skipped, and -10
             // and 10 are both accepted. Out-of-range values give a warning, not an error.
             if (incisos.RAMO == RAMO.HIDRO)
             {
@@ -148,7 +148,7 @@ namespace NorroRo.Core.Validator
             // this block is skipped entirely.
             if (incisos.LONGITUD == null || incisos.LATITUD == null)
             {
-                // The reported field name depends on the line: DANOS calls the code
+                // The reported field name depends on the line: SISMO calls the code
                 // CODIGO_LOCALIZACION, others call it CODIGO_POSTAL.
                 if (incisos.CODIGO_LOCALIZACION == null)
                 {

@@ -36,7 +36,7 @@ namespace NorroRo.Core.Validator
 
         public void ValidaFinancieros(Database.Models.Entity.TB_Poliza poliza, Database.Models.Entity.TB_Inciso incisos)
         {
-            // Only ESQUEMA_I policies get financial checks. Any other type records nothing here.
+            // Only SEMIAGRUPADA policies get financial checks. Any other type records nothing here.
             if (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
             {
                 ValidaPorcentaje("DEDUCIBLE", incisos.Id, incisos.COMB_DEDUCIBLE);

@@ -53,7 +53,7 @@ namespace NorroRo.Core.Validator
                 }
                 else
                 {
-                    // Zero passes the 0 to 100 range check below, so for Hogar_RH it gets its own
+                    // Zero passes the 0 to 100 range check below, so for HIDRO it gets its own
                     // error; other branches accept zero.
                     if (incisos.PORCENTAJE_RETENCION == 0 && incisos.RAMO == RAMO.HIDRO)
                     {
@@ -72,7 +72,7 @@ namespace NorroRo.Core.Validator
                 {
                     if (incisos.RAMO == RAMO.HIDRO)
                     {
-                        // For Hogar_RH the first-risk type is a single character; only "1" and "2"
+                        // For HIDRO the first-risk type is a single character; only "1" and "2"
                         // trigger limit checks, and any other single character passes without
                         // them.
                         if (incisos.TIPO_PRIMER_RIESGO.Length != 1)
@@ -121,7 +121,7 @@ namespace NorroRo.Core.Validator
                             }
                         }
                     }
-                    // For HogarMexico the first-risk type is four characters, one flag per
+                    // For SISMO the first-risk type is four characters, one flag per
                     // coverage; a '0' in a position turns on the limit and percentage checks for
                     // that coverage. Any other character skips them.
                     if (incisos.RAMO == RAMO.SISMO)
@@ -194,7 +194,7 @@ namespace NorroRo.Core.Validator
         }
 
         /// <summary>
-        /// This can change the item: a HogarMexico country code other than 52 is replaced with 52,
+        /// This can change the item: a SISMO country code other than 52 is replaced with 52,
         /// and only a warning is recorded.
         /// </summary>
         public void ValidaLocalizacion(TB_Inciso incisos)
@@ -235,7 +235,7 @@ namespace NorroRo.Core.Validator
         }
 
         /// <summary>
-        /// Has a side effect on items outside HogarMexico: a null TIPO_CONSTRUCCION becomes an
+        /// Has a side effect on items outside SISMO: a null TIPO_CONSTRUCCION becomes an
         /// empty string with no error, so later code sees a non-null value.
         /// </summary>
         public void ValidaEstructura(TB_Inciso incisos)

@@ -53,7 +53,7 @@ namespace NorroRo.Core.Validator
         /// <returns></returns>
         public int CountErrors()
         {
-            // Only ERROR and BLOCK entries count; warnings (AVISO) don't affect the result.
+            // Only ERROR and ERROR_WARNING entries count; warnings (WARNING) do not affect the result.
             return fields.Count(i => i.Tipo == RVALIDACION.ERROR || i.Tipo == RVALIDACION.ERROR_WARNING);
         }
 

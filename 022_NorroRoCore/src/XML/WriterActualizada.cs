@@ -37,7 +37,7 @@ namespace NorroRo.Core.XML
             writerXML.WriteElement("NUM_POLIZA", numPoliza);
             writerXML.WriteElement("RAMO", inciso.RAMO);
 
-            // Dates appear on the location record only for PRIMER_RIESGO. Other types carry them
+            // Dates appear on the location record only for INDEPENDIENTE. Other types carry them
             // only in TB_DatosGenerales.
             if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
@@ -52,7 +52,7 @@ namespace NorroRo.Core.XML
             if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
                 // Retention, first-risk type and per-coverage maximum limits exist only for
-                // PRIMER_RIESGO. Among these, only the combined limit may be missing.
+                // INDEPENDIENTE. Among these, only the combined limit may be missing.
                 writerXML.WriteElement("PORCENTAJE_RETENCION", inciso.PORCENTAJE_RETENCION.Value);
                 writerXML.WriteElement("TIPO_PRIMER_RIESGO", inciso.TIPO_PRIMER_RIESGO);
                 if(inciso.COMB_LIMITE_MAXIMO.HasValue) writerXML.WriteElement("COMB_LIMITE_MAXIMO", inciso.COMB_LIMITE_MAXIMO.Value);
@@ -62,8 +62,8 @@ namespace NorroRo.Core.XML
                 writerXML.WriteElement("CONVENIO_LIMITE_MAXIMO", inciso.CONVENIO_LIMITE_MAXIMO.Value);
             }
 
-            // Deductibles and coinsurance are written for PRIMER_RIESGO and BASICA but not for
-            // CAPAS, whose retention and coinsurance live in TB_Capas. The combined values are
+            // Deductibles and coinsurance are written for INDEPENDIENTE and SEMIAGRUPADA but not for
+            // AGRUPADA, whose retention and coinsurance live in TB_Capas. The combined values are
             // optional, the per-coverage ones are required.
             if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE
                 || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
@@ -86,7 +86,7 @@ namespace NorroRo.Core.XML
             if (inciso.LONGITUD.HasValue) writerXML.WriteElement("LONGITUD", inciso.LONGITUD.Value);
             if (inciso.LATITUD.HasValue) writerXML.WriteElement("LATITUD", inciso.LATITUD.Value);
 
-            //* RAMO RH
+            //* RAMO HIDRO
 
             if (inciso.RAMO == RAMO.HIDRO)
             {
@@ -100,7 +100,7 @@ namespace NorroRo.Core.XML
 
             if (inciso.USO_INMUEBLE.HasValue) writerXML.WriteElement("USO_INMUEBLE", inciso.USO_INMUEBLE.Value);
 
-            //* RAMO RH
+            //* RAMO HIDRO
             if (inciso.RAMO == RAMO.HIDRO)
             {
                 if (inciso.IRRE_PLANTA.HasValue) writerXML.WriteElement("IRRE_PLANTA", inciso.IRRE_PLANTA.Value);
@@ -120,7 +120,7 @@ namespace NorroRo.Core.XML
             }
 
 
-            //* RAMO TRC
+            //* RAMO SISMO
             if (inciso.RAMO == RAMO.SISMO)
             {
                 if (inciso.ANIO_CONSTRUCCION.HasValue) writerXML.WriteElement("ANIO_CONSTRUCCION", inciso.ANIO_CONSTRUCCION.Value);
@@ -150,12 +150,12 @@ namespace NorroRo.Core.XML
             {
                 for (int i = 0; i < capas.Count; i++)
                 {
-                    // On a CAPAS policy the lowest layer (i == 0) is written as "Capa 0" with only
+                    // On an AGRUPADA policy the lowest layer (i == 0) is written as "Capa 0" with only
                     // its limit, no Retencion or Coaseguro.
                     if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && i == 0)
                     {
                         writerXML.WriteItem("TB_Capas");
-                        // A combined TRC_RH_WEB policy is split into two records that share the
+                        // A combined AMBOS policy is split into two records that share the
                         // same layer data: "_S" for the earthquake side and "_H" for the hydro
                         // side. The suffixes must match the ones used in WriteTB_DatosGenerales.
                         writerXML.WriteElement("NumeroPoliza", $"{poliza.NumPoliza}_S");
@@ -173,12 +173,12 @@ namespace NorroRo.Core.XML
                     {
                         writerXML.WriteItem("TB_Capas");
                         writerXML.WriteElement("NumeroPoliza", $"{poliza.NumPoliza}_S");
-                        // BASICA numbers its layers from "Capa 1", while CAPAS keeps the index
+                        // SEMIAGRUPADA numbers its layers from "Capa 1", while AGRUPADA keeps the index
                         // because "Capa 0" is already taken by the first-layer record.
                         writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? i + 1 : i).ToString());
                         writerXML.WriteElement("Retencion", capas.ElementAt(i).Retencion.Value);
                         writerXML.WriteElement("LimiteMaximo", capas.ElementAt(i).LimiteMaximo.Value);
-                        // Coaseguro is only emitted for CAPAS, so on BASICA a null Coaseguro is
+                        // Coaseguro is only emitted for AGRUPADA, so on SEMIAGRUPADA a null Coaseguro is
                         // tolerated but Retencion and LimiteMaximo must have values.
                         if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) writerXML.WriteElement("Coaseguro", capas.ElementAt(i).Coaseguro.Value);
                         writerXML.CloseItem();

@@ -37,7 +37,7 @@ namespace NorroRo.Core.XML
             this.writerXML.WriteElement("NUM_POLIZA", numPoliza);
             this.writerXML.WriteElement("NUM_REGISTRO", numReg);
 
-            // The start and end dates repeat inside the record only for FLOTILLA. Other types
+            // The start and end dates repeat inside the record only for INDEPENDIENTE. Other types
             // carry them only in TB_DatosGeneralesCartera.
             if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
@@ -54,13 +54,13 @@ namespace NorroRo.Core.XML
 
             if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE)
             {
-                // PORCENTAJE_RETENCION is read without a null check, so every FLOTILLA inciso must
+                // PORCENTAJE_RETENCION is read without a null check, so every INDEPENDIENTE inciso must
                 // have it set.
                 this.writerXML.WriteElement("PORCENTAJE_RETENCION", inciso.PORCENTAJE_RETENCION.Value);
                 this.writerXML.WriteElement("TIPO_PRIMER_RIESGO", inciso.TIPO_PRIMER_RIESGO);
 
                 // A missing combined limit is written as "0" instead of being left out, so every
-                // FLOTILLA record always has MONTO_PRIMER_RIESGO.
+                // INDEPENDIENTE record always has MONTO_PRIMER_RIESGO.
                 if (!inciso.COMB_LIMITE_MAXIMO.HasValue)
                     this.writerXML.WriteElement("MONTO_PRIMER_RIESGO", "0");
                 else
@@ -81,7 +81,7 @@ namespace NorroRo.Core.XML
                     this.writerXML.WriteElement("CONVENIO_LIMITE_MAXIMO", inciso.CONVENIO_LIMITE_MAXIMO.Value);
             }
 
-            // Deductibles and coinsurance are read with .Value, so for FLOTILLA and INDIVIDUAL all
+            // Deductibles and coinsurance are read with .Value, so for INDEPENDIENTE and SEMIAGRUPADA all
             // eight must be non-null or the write throws. Other policy types leave these elements
             // out.
             if (poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
@@ -116,7 +116,7 @@ namespace NorroRo.Core.XML
 
             if (inciso.RAMO == RAMO.HIDRO)
             {
-                // In this RAMO2 block a value of 0 is treated the same as a missing one and no
+                // In this HIDRO block a value of 0 is treated the same as a missing one and no
                 // element is written. The nullable fields above this block still write a 0 when
                 // one is stored.
                 if (inciso.PISO.HasValue && inciso.PISO.Value != 0) this.writerXML.WriteElement("PISO", inciso.PISO.Value);
@@ -147,16 +147,16 @@ namespace NorroRo.Core.XML
             // upward. A capa whose LimiteMaximo is null sorts before every capa that has a value,
             // and its .Value read below then throws InvalidOperationException.
             capas = capas.OrderBy(i => i.LimiteMaximo).ToList();
-            // For RAMO3 every capa is written twice, once with the suffix "_S" and once with "_H"
+            // For AMBOS every capa is written twice, once with the suffix "_S" and once with "_H"
             // on the policy number. Each copy has the same values, so a consumer sees two records
             // per layer. Other ramos write one record per capa under the bare policy number.
             if (poliza.Ramo == RAMO.AMBOS)
             {
                 for (int c = 0; c < capas.Count; c++)
                 {
-                    // For COLECTIVA the first capa after sorting (layer 0, the lowest limit)
+                    // For AGRUPADA the first capa after sorting (layer 0, the lowest limit)
                     // carries only its limit, with no Retencion or Coaseguro. The capas that
-                    // follow keep their zero-based index, so a COLECTIVA policy with three capas
+                    // follow keep their zero-based index, so an AGRUPADA policy with three capas
                     // writes Capa 0, Capa 1 and Capa 2.
                     if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && c == 0)
                     {
@@ -175,16 +175,16 @@ namespace NorroRo.Core.XML
                     {
                         this.writerXML.WriteItem("TB_Capas");
                         this.writerXML.WriteElement("NumeroPoliza", poliza.NumPoliza + "_S");
-                        // INDIVIDUAL numbering starts at 1: the capas at c = 0, 1 and 2 come out
+                        // SEMIAGRUPADA numbering starts at 1: the capas at c = 0, 1 and 2 come out
                         // as Capa 1, Capa 2 and Capa 3. Any other policy type keeps the zero-based
                         // index.
                         this.writerXML.WriteElement("NumeroCapa", "Capa " + (poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA ? c + 1 : c));
-                        // Retencion has to have a value for every capa except the COLECTIVA layer
+                        // Retencion has to have a value for every capa except the AGRUPADA layer
                         // 0, or .Value throws.
                         this.writerXML.WriteElement("Retencion", capas.ElementAt(c).Retencion.Value);
                         this.writerXML.WriteElement("LimiteMaximo", capas.ElementAt(c).LimiteMaximo.Value);
 
-                        // Coaseguro is written only for COLECTIVA. For those capas it must be
+                        // Coaseguro is written only for AGRUPADA. For those capas it must be
                         // non-null, or .Value throws.
                         if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA) this.writerXML.WriteElement("Coaseguro", capas.ElementAt(c).Coaseguro.Value);
                         this.writerXML.CloseItem();

@@ -86,7 +86,7 @@ namespace NorroRo.Core.XML
             writerXML.WriteElement("TIPO_CONSTRUCCION", inciso.TIPO_CONSTRUCCION);
             if (inciso.USO_INMUEBLE.HasValue)
                 writerXML.WriteElement("USO_INMUEBLE", inciso.USO_INMUEBLE.Value);
-            // The building-vulnerability fields are written only for the RegulatoriaTecnica line
+            // The building-vulnerability fields are written only for the SISMO line
             // of business, and each one is skipped when it is null.
             if (inciso.RAMO == RAMO.SISMO)
             {
@@ -128,7 +128,7 @@ namespace NorroRo.Core.XML
             // how the caller ordered the collection; the sorted copy is local, so the caller's
             // collection is left unchanged.
             capas = capas.OrderBy(i => i.LimiteMaximo).ToList();
-            // For TerremotoHidro, each layer is written twice, under the policy number with the
+            // For AMBOS, each layer is written twice, under the policy number with the
             // suffix "_S" and then with "_H", with the same numbering and values.
             if (poliza.Ramo == RAMO.AMBOS)
             {
