@@ -184,6 +184,20 @@ namespace NorroRoTests
             // Given back, the copy is taken again.
             new EvaluacionService(configuracion, NullLogger.Instance, contexto).LiberaPATM(copia);
             Assert.False(File.Exists(Path.Combine(copia, PATM.ArchivoBloqueo)));
+
+            // The evaluated policies exported as the import workbooks, in a zip.
+            GenericResponse exportada = await new EvaluacionService(configuracion, NullLogger.Instance, contexto).ExportaInformacion(cartera.CarteraId, evaluacion.EvaluacionId);
+            Assert.True(exportada.Success, exportada.Mensaje);
+            using var zip = new System.IO.Compression.ZipArchive((Stream)exportada.RawData);
+            var libro = Assert.Single(zip.Entries);
+            Assert.Equal(Constants.File_Independiente_XLSX, libro.Name);
+            using var copiaLibro = new MemoryStream();
+            using (var entrada = libro.Open()) entrada.CopyTo(copiaLibro);
+            using var documento = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Open(copiaLibro, false);
+            var hoja = documento.WorkbookPart.Workbook.Descendants<DocumentFormat.OpenXml.Spreadsheet.Sheet>().Single();
+            Assert.Equal("TB_Incisos", hoja.Name.Value);
+            string celdas = string.Join("|", ((DocumentFormat.OpenXml.Packaging.WorksheetPart)documento.WorkbookPart.GetPartById(hoja.Id)).Worksheet.Descendants<DocumentFormat.OpenXml.Spreadsheet.Cell>().Select(c => c.InnerText));
+            Assert.Contains("P-1", celdas);
         }
 
         [Fact]
