@@ -78,28 +78,19 @@ namespace NorroRo.Common
     {
         /// <summary>
         /// A collective policy whose lowest layer carries a retention (no deductible layer), as the
-        /// import stores it (023 InsertFile) and 022's writers read it; 024's validators name the
-        /// same kind RETENCION.
+        /// import stores it (023 InsertFile), 022's writers read it and 024's validators tell it.
         /// </summary>
         SEMIAGRUPADA = 1,
         /// <summary>
         /// A collective policy whose lowest layer is the deductible (no retention on it), as the
-        /// import stores it; 024's validators name the same kind EXCEDENTE.
+        /// import stores it and 024's validators tell it.
         /// </summary>
         AGRUPADA = 2,
         INDEPENDIENTE = 3,
         /// <summary>
         /// RNV takes 0, the default value, so an uninitialised field reads as RNV.
         /// </summary>
-        RNV = 0,
-        /// <summary>
-        /// The policy's lowest layer is its deductible: the layers above it cover the excess.
-        /// </summary>
-        EXCEDENTE = 4,
-        /// <summary>
-        /// The policy's lowest layer carries a retention instead of being a deductible.
-        /// </summary>
-        RETENCION = 5
+        RNV = 0
     }
 
     public enum TIPO_INSPECCION

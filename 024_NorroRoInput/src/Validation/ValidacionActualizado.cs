@@ -169,7 +169,7 @@ namespace NorroRo.Input.Validation
             }
 
             // This sorts the layers in ascending order of LimiteMaximo, and layers with a null
-            // limit sort first. Everything below depends on this order: in an EXCEDENTE policy the
+            // limit sort first. Everything below depends on this order: in an AGRUPADA policy the
             // layer with the lowest limit is taken as the deductible.
             capas = capas.OrderBy((i) => i.LimiteMaximo).ToList();
 
@@ -177,17 +177,17 @@ namespace NorroRo.Input.Validation
             var first = capas.First();
 
             // The policy type comes only from the first layer after sorting. If that layer has a
-            // Retencion, the policy is treated as RETENCION and no layer is taken as a deductible.
-            TIPO_POLIZA tipo = TIPO_POLIZA.EXCEDENTE;
+            // Retencion, the policy is treated as SEMIAGRUPADA and no layer is taken as a deductible.
+            TIPO_POLIZA tipo = TIPO_POLIZA.AGRUPADA;
             if (first.Retencion != null)
             {
-                tipo = TIPO_POLIZA.RETENCION;
+                tipo = TIPO_POLIZA.SEMIAGRUPADA;
             }
 
-            // Stays 0 for RETENCION policies, where no deductible layer is removed.
+            // Stays 0 for SEMIAGRUPADA policies, where no deductible layer is removed.
             double limiteMaxDeducible = 0;
 
-            if (tipo == TIPO_POLIZA.EXCEDENTE)
+            if (tipo == TIPO_POLIZA.AGRUPADA)
             {
                 // The deductible layer needs a policy number and a layer number like any other
                 // layer.
@@ -231,9 +231,9 @@ namespace NorroRo.Input.Validation
                 {
                     fields.Add(new FieldValidator("NumeroCapa", string.Format("El campo se encuentra vacío, Póliza {0}.", capa.NumeroPoliza), RVALIDACION.ERROR));
                 }
-                // Coaseguro is required only for EXCEDENTE policies, and it must lie in 0..100
+                // Coaseguro is required only for AGRUPADA policies, and it must lie in 0..100
                 // inclusive.
-                if (tipo == TIPO_POLIZA.EXCEDENTE)
+                if (tipo == TIPO_POLIZA.AGRUPADA)
                 {
                     if (capa.Coaseguro == null)
                     {
@@ -262,10 +262,10 @@ namespace NorroRo.Input.Validation
                     }
                 }
 
-                // In a EXCEDENTE policy the first layer's limit must be strictly above the
+                // In an AGRUPADA policy the first layer's limit must be strictly above the
                 // deductible. For example, with a deductible of 500, a first layer of 500 is
                 // flagged and a first layer of 501 passes.
-                if (i == 0 && tipo == TIPO_POLIZA.EXCEDENTE)
+                if (i == 0 && tipo == TIPO_POLIZA.AGRUPADA)
                 {
                     if (capa.LimiteMaximo <= limiteMaxDeducible)
                     {

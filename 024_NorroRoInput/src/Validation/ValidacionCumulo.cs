@@ -88,13 +88,13 @@ namespace NorroRo.Input.Validation
             // priCapa.
             Capas = Capas.OrderBy(i => i.LimiteMaximo).ToList();
             Capa priCapa = Capas.First();
-            TIPO_POLIZA op = TIPO_POLIZA.EXCEDENTE;
-            // The lowest layer decides the policy type: a retention on it means RETENCION,
-            // otherwise it is the deductible layer (EXCEDENTE).
+            TIPO_POLIZA op = TIPO_POLIZA.AGRUPADA;
+            // The lowest layer decides the policy type: a retention on it means SEMIAGRUPADA,
+            // otherwise it is the deductible layer (AGRUPADA).
             if (priCapa.Retencion != null)
-                op = TIPO_POLIZA.RETENCION;
+                op = TIPO_POLIZA.SEMIAGRUPADA;
             double depu = 0;
-            if (op == TIPO_POLIZA.EXCEDENTE)
+            if (op == TIPO_POLIZA.AGRUPADA)
             {
                 if (String.IsNullOrEmpty(priCapa.NumeroPoliza))
                     this.fields.Add(new FieldValidator("ID_Contrato", $"El campo se encuentra vacío.", RVALIDACION.ERROR));
@@ -129,7 +129,7 @@ namespace NorroRo.Input.Validation
                 if (String.IsNullOrEmpty(Capa.NumeroCapa))
                     this.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {Capa.NumeroPoliza}.", RVALIDACION.ERROR));
 
-                if (op == TIPO_POLIZA.EXCEDENTE)
+                if (op == TIPO_POLIZA.AGRUPADA)
                 {
 
                     if (!Capa.Coaseguro.HasValue)
@@ -147,7 +147,7 @@ namespace NorroRo.Input.Validation
 
                 // Only the first remaining layer is compared with the deductible, since the later
                 // ones are already ordered above it.
-                if (i == 0 && op == TIPO_POLIZA.EXCEDENTE && Capa.LimiteMaximo <= depu)
+                if (i == 0 && op == TIPO_POLIZA.AGRUPADA && Capa.LimiteMaximo <= depu)
                     this.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {Capa.NumeroPoliza}, Capa {Capa.NumeroCapa}."
                         , RVALIDACION.ERROR));
                 // After sorting this can only fire for a null followed by a value never, as lifted

@@ -128,15 +128,15 @@ namespace NorroRo.Input.Validation
             // Layers with a null limit sort ahead of all others.
             Lista_Capa = Lista_Capa.OrderBy(i => i.LimiteMaximo).ToList();
             var FirstCapa = Lista_Capa.First();
-            var tipoPolizas = TIPO_POLIZA.EXCEDENTE;
+            var tipoPolizas = TIPO_POLIZA.AGRUPADA;
             // A retention on the lowest layer marks the whole policy as retention type; otherwise
             // the lowest layer is treated as the deductible layer and removed before the loop.
             if (FirstCapa.Retencion != null)
             {
-                tipoPolizas = TIPO_POLIZA.RETENCION;
+                tipoPolizas = TIPO_POLIZA.SEMIAGRUPADA;
             }
             double DeducibleTemp = 0;
-            if (tipoPolizas == TIPO_POLIZA.EXCEDENTE)
+            if (tipoPolizas == TIPO_POLIZA.AGRUPADA)
             {
                 if (string.IsNullOrEmpty(FirstCapa.NumeroPoliza))
                     fields.Add(new FieldValidator("NumeroPoliza", $"El campo se encuentra vacío.", RVALIDACION.ERROR));
@@ -162,7 +162,7 @@ namespace NorroRo.Input.Validation
                     fields.Add(new FieldValidator("NumeroPoliza", $"El campo se encuentra vacío.", RVALIDACION.ERROR));
                 if (string.IsNullOrEmpty(capas.NumeroCapa))
                     fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {capas.NumeroPoliza}.", RVALIDACION.ERROR));
-                if (tipoPolizas == TIPO_POLIZA.EXCEDENTE)
+                if (tipoPolizas == TIPO_POLIZA.AGRUPADA)
                 {
                     // Coinsurance is required per layer only for the deductible-layer type;
                     // retention-type policies skip it.
@@ -179,7 +179,7 @@ namespace NorroRo.Input.Validation
                 if (capas.Retencion < 0 || capas.Retencion > 100)
                     fields.Add(new FieldValidator("Retencion", $"El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {capas.NumeroPoliza},Capa {capas.NumeroCapa}.", RVALIDACION.ERROR));
                 //Validar limite Maximo
-                if (numCapa == 1 && tipoPolizas == TIPO_POLIZA.EXCEDENTE)
+                if (numCapa == 1 && tipoPolizas == TIPO_POLIZA.AGRUPADA)
                 {
                     // Only the first layer after the deductible is compared against it; later
                     // layers rely on the ascending-order check below.
