@@ -456,7 +456,7 @@ Partial Module Program
         Dim TBTemporalCartera As DataTable = ds.Tables("RRC1")
 
         Dim MisDatosTabla = From Rens In TBTemporalCartera
-                            Where Rens.Item(My.Resources.Multilenguaje.NUM_POLIZA) = NumeroPoliza AndAlso Rens.Item(My.Resources.Multilenguaje.NUM_REGISTRO) = 1
+                            Where Rens.Item(My.Resources.Multilenguaje.NUM_POLIZA) = NumeroPoliza
                             Select Rens
 
         'Carga la tabla en el DATASET

@@ -94,7 +94,7 @@ Public Class GaldeNorTrabajosTests
     ''' <summary>The program's output folder, where System/ and Ejemplo/ ship.</summary>
     Private Shared ReadOnly Programa As String = AppDomain.CurrentDomain.BaseDirectory
 
-    Private Shared Function Ejemplo(nombre As String) As String
+    Friend Shared Function Ejemplo(nombre As String) As String
         Return If(Path.IsPathRooted(nombre), nombre, Path.Combine(Programa, "Ejemplo", nombre))
     End Function
 
@@ -103,7 +103,7 @@ Public Class GaldeNorTrabajosTests
     End Function
 
     ''' <summary>A fresh results folder with a settings file for the sample portfolios given.</summary>
-    Private Shared Function Ajustes(escenario As String, ParamArray carteras() As (Tipo As Integer, Archivo As String)) As String
+    Friend Shared Function Ajustes(escenario As String, ParamArray carteras() As (Tipo As Integer, Archivo As String)) As String
         Dim carpeta = Path.Combine(Path.GetTempPath(), $"galdenor_{Guid.NewGuid():N}")
         Directory.CreateDirectory(carpeta)
         Dim lista = String.Join(",", carteras.Select(Function(c) $"{{""Type"":{c.Tipo},""FileName"":{Json(Ejemplo(c.Archivo))}}}"))
@@ -126,26 +126,26 @@ Public Class GaldeNorTrabajosTests
         End Try
     End Function
 
-    Private Shared Sub Corre(ajustes As String, tipo As String, Optional pIni As Integer = 1, Optional pTot As Integer = 1)
+    Friend Shared Sub Corre(ajustes As String, tipo As String, Optional pIni As Integer = 1, Optional pTot As Integer = 1)
         EnDominio(Function(e)
                       e.Ejecuta(ajustes, tipo, pIni, pTot)
                       Return True
                   End Function)
     End Sub
 
-    Private Shared Function Salida(ajustes As String, nombre As String) As String
+    Friend Shared Function Salida(ajustes As String, nombre As String) As String
         Return Path.Combine(Path.GetDirectoryName(ajustes), nombre)
     End Function
 
     ''' <summary>Value of row ID of a results XML written by the program (Valores.xml, Resultados.xml).</summary>
-    Private Shared Function ValorXml(archivo As String, id As Integer) As Double
+    Friend Shared Function ValorXml(archivo As String, id As Integer) As Double
         Dim ds As New DataSet()
         ds.ReadXml(archivo)
         Return CDbl(ds.Tables(0).Select($"ID = '{id}'")(0)("Valor"))
     End Function
 
     ''' <summary>The two leading Int32 of a chunk file (hazard, chunk) and its RES_PEL.</summary>
-    Private Shared Function Trozo(archivo As String) As (Peligro As Integer, Inicio As Integer, Res As Object)
+    Friend Shared Function Trozo(archivo As String) As (Peligro As Integer, Inicio As Integer, Res As Object)
         Using fs As New FileStream(archivo, FileMode.Open, FileAccess.Read)
             Dim br As New BinaryReader(fs)
             Dim peligro = br.ReadInt32()
@@ -154,7 +154,7 @@ Public Class GaldeNorTrabajosTests
         End Using
     End Function
 
-    Private Shared Sub CargaYTrozos(ajustes As String)
+    Friend Shared Sub CargaYTrozos(ajustes As String)
         Corre(ajustes, "L")
         Corre(ajustes, "LC", 1, 2)
         Corre(ajustes, "LC", 2, 2)
@@ -198,10 +198,11 @@ Public Class GaldeNorTrabajosTests
         Corre(a, "L")
 
         Dim reporte = File.ReadAllText(Salida(a, "Archivo de Errores.txt"))
-        Assert.Contains("Número de registros:1", reporte)
+        ' Both locations of the account (1,000,000 + 500,000 + 200,000 each).
+        Assert.Contains("Número de registros:2", reporte)
         Assert.Contains("Ubicaciones no evaluadas por errores:0", reporte)
         Assert.Contains("El campo 'Retencion' debe estar vacío en el renglón que tiene el menor límite máximo", reporte)
-        Assert.Equal(1700000.0, ValorXml(Salida(a, "Valores.xml"), 1))
+        Assert.Equal(2 * 1700000.0, ValorXml(Salida(a, "Valores.xml"), 1))
     End Sub
 
     <Fact>
