@@ -31,9 +31,9 @@ Public Class CIngresoDatos
     End Sub
 
     ''' <summary>
-    ''' Registers a type-1 policy whose buildings are numbered from 1. It sets neither ValorTotal,
-    ''' the layers nor the policy dates. Type 1 reads its dates and retention from each building
-    ''' row, so none of those header values are needed.
+    ''' Registers a type-1 policy whose buildings follow those already loaded. It sets neither
+    ''' ValorTotal, the layers nor the policy dates. Type 1 reads its dates and retention from each
+    ''' building row, so none of those header values are needed.
     ''' </summary>
     Public Sub CargaVarGlobCabecera(ByVal TablaCartera As DataTable)
 
@@ -46,7 +46,7 @@ Public Class CIngresoDatos
         ReDim Preserve G_CABEZA_POLIZA(G_NUM_POLIZAS)
 
         '* el edificio inicial de la poliza
-        G_CABEZA_POLIZA(G_NUM_POLIZAS).EdificioInicial = 1
+        G_CABEZA_POLIZA(G_NUM_POLIZAS).EdificioInicial = G_NUM_EDIFICIOS + 1
 
         '* numero de edificios de la poliza
         G_CABEZA_POLIZA(G_NUM_POLIZAS).NumEdificios = TablaCartera.Rows.Count
