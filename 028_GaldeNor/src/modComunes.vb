@@ -376,7 +376,10 @@ Partial Module modComunes
         'aqui vamos a calcular la pérdida total y por individuo sin correlación
         For k2 As Integer = 1 To vEscenarios
             If Banpeligro(kPel) Then
-                IniciaPeligro(kPel, Perdida(kPel), TipoCorrida)
+                ' The peril starts on a result of its own, so what Perdida(kPel) holds stays.
+                Dim PelEsc As RES_PEL
+                PelEsc.Initialize(cantEsc)
+                IniciaPeligro(kPel, PelEsc, TipoCorrida)
                 ' Both bounds are kEsc, so only that scenario is evaluated.
                 numEsc1 = kEsc
                 numEsc2 = kEsc

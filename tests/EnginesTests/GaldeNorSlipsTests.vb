@@ -62,4 +62,43 @@ Public Class GaldeNorSlipsTests
         Assert.Equal(Enumerable.Repeat("POL-001", 4).Concat(Enumerable.Repeat("POL-002", 4)), Ubicaciones(a).Select(Function(f) f(1)))
     End Sub
 
+    <Fact>
+    Public Sub LS_Pml_IsThePmlOfTheSummedChunkScenariosOfEveryHazard()
+        Dim a = T.Ajustes(Nothing, (1, "cartera.xml"))
+        T.CargaYTrozos(a)
+        T.Corre(a, "LS")
+
+        ' The scenarios of each hazard added up over the chunk files, as LS reads them.
+        Dim perdida(6) As RES_PEL, banPel(6) As Boolean
+        For pel = 3 To 6
+            perdida(pel).Initialize(1000)
+            banPel(pel) = True
+            For Each archivo In Directory.GetFiles(Path.GetDirectoryName(a), $"pRH{pel}_*.rhb")
+                Dim res = DirectCast(T.Trozo(archivo).Res, RES_PEL)
+                perdida(pel).NESC = res.NESC
+                For k = 1 To res.NESC
+                    perdida(pel).Frec(k) = res.Frec(k)
+                    perdida(pel).EsceTotal(k).Agrega(res.EsceTotal(k))
+                    perdida(pel).EsceRetenido(k).Agrega(res.EsceRetenido(k))
+                    perdida(pel).EsceGUP(k).Agrega(res.EsceGUP(k))
+                    perdida(pel).EsceCesion(k).Agrega(res.EsceCesion(k))
+                Next
+            Next
+        Next
+        Dim tr(7) As Double, pml(7) As TIPO_PRIMAS
+        GaldeNor.modPML.sacaTR(tr)
+        GaldeNor.modPML.PMLNuevo(500, perdida, tr, 7, pml, banPel, 0, 0)
+
+        Dim escrito As New DataSet()
+        escrito.ReadXml(T.Salida(a, "PML.xml"))
+        Dim filas = escrito.Tables("PML").Rows.Cast(Of DataRow)().ToList()
+        Assert.Equal(Enumerable.Range(1, 7).Select(Function(k) (tr(k), pml(k).Total)),
+                     filas.Select(Function(r) (CDbl(r("TR")), CDbl(r("Total")))))
+        ' Hail (hazard 4) keeps its premium in the project.
+        Dim granizo = Directory.GetFiles(Path.GetDirectoryName(a), "pRH4_*.rhb").Sum(Function(f) CDbl(T.Trozo(f).Res.PPAnual.Total))
+        Assert.True(granizo > 0)
+        Dim proyecto = T.Salida(a, "ProyectoResultado.resrh")
+        Assert.Equal(granizo, CDbl(T.EnDominio(Function(e) e.Consulta(proyecto, "SELECT PPAnualTot FROM TBPerdidaPeligro WHERE NumId = 4"))), 6)
+    End Sub
+
 End Class

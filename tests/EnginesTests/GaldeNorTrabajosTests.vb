@@ -114,7 +114,7 @@ Public Class GaldeNorTrabajosTests
     End Function
 
     ''' <summary>Calls the executor in an application domain of its own, as a fresh SistemaR.exe would run.</summary>
-    Private Shared Function EnDominio(Of T)(accion As Func(Of GaldeNorEjecutor, T)) As T
+    Friend Shared Function EnDominio(Of T)(accion As Func(Of GaldeNorEjecutor, T)) As T
         ' Without shadow copies, so that SQLite finds its native library beside its assembly.
         Dim preparacion = AppDomain.CurrentDomain.SetupInformation
         preparacion.ShadowCopyFiles = "false"
