@@ -91,6 +91,8 @@ Partial Module modComunes
             ' a previous call.
             Perdida(k).Initialize(cantEsc)
             If Banpeligro(k) Then
+                ' The building premiums of this hazard alone, saved with it.
+                Dim PrimasPeligro(G_NUM_EDIFICIOS) As DATOS_PERDIDA
                 contPeligros += 1
                 Select Case k
                     Case 1
@@ -265,6 +267,8 @@ Partial Module modComunes
                             PerdidaPromDesv(NumEdifCart).PrimaInd.AgregaPrima(PPInd)
                             If TipoCorrida = -1 Then G_PERDIDA(NumEdifCart).PrimaIndPeltodos.AgregaPrima(PPInd)
                             PerdidaPromDesv(NumEdifCart).PrimaIndPeltodos.AgregaPrima(PPInd)
+                            PrimasPeligro(NumEdifCart).PrimaInd.AgregaPrima(PPInd)
+                            PrimasPeligro(NumEdifCart).PrimaIndPeltodos.AgregaPrima(PPInd)
 
                             ' Hazard-level premium totals, later added into Perdida(0).
                             Perdida(k).PPAnual.AgregaPrima(PPInd)
@@ -305,7 +309,12 @@ Partial Module modComunes
                 ' because they are never reset.
                 MAXesc = New Integer() {posMaxPelTot, posMaxEscTot, posMaxPelRet, posMaxEscRet}
                 ' para grabar la  información de la cartera
-                saveBIN(k, pIni, Perdida(k), PerdidaPromDesv, MAXesc)
+                ' The file takes this hazard's premiums, with the building losses of the largest
+                ' scenario found so far.
+                For j As Integer = 0 To G_NUM_EDIFICIOS
+                    PrimasPeligro(j).PerdidasInd = PerdidaPromDesv(j).PerdidasInd
+                Next
+                saveBIN(k, pIni, Perdida(k), PrimasPeligro, MAXesc)
                 'agregando la información que nos interesa del peligro k
                 Perdida(0).PPAnual.Total += Perdida(k).PPAnual.Total
                 Perdida(0).PPDevengada.Total += Perdida(k).PPDevengada.Total

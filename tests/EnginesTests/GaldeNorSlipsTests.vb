@@ -5,36 +5,11 @@ Imports Xunit
 Imports T = EnginesTests.GaldeNorTrabajosTests
 
 ''' <summary>
-''' Runs SistemaR.exe's jobs as GaldeNorEjecutor does, with the OEDResults option of the licence on:
-''' Main sets VersionJalnoZo from it once the check has passed.
-''' </summary>
-Public Class GaldeNorEjecutorOED
-    Inherits GaldeNorEjecutor
-
-    Public Sub ConResultadosOED()
-        GaldeNor.MDeclaracionesGlobales.VersionJalnoZo = True
-    End Sub
-End Class
-
-''' <summary>
 ''' Part 028 (SistemaR.exe): the loads of several portfolio files and the sums of LS, over the
 ''' chunks and the hazards, through the jobs as Main runs them.
 ''' </summary>
 <Collection("GaldeNor")>
 Public Class GaldeNorSlipsTests
-
-    Private Shared Sub CorreOED(ajustes As String, tipo As String, Optional pIni As Integer = 1, Optional pTot As Integer = 1)
-        Dim preparacion = AppDomain.CurrentDomain.SetupInformation
-        preparacion.ShadowCopyFiles = "false"
-        Dim dominio = AppDomain.CreateDomain("GaldeNorOED", Nothing, preparacion)
-        Try
-            Dim e = CType(dominio.CreateInstanceAndUnwrap(GetType(GaldeNorEjecutorOED).Assembly.FullName, GetType(GaldeNorEjecutorOED).FullName), GaldeNorEjecutorOED)
-            e.ConResultadosOED()
-            e.Ejecuta(ajustes, tipo, pIni, pTot)
-        Finally
-            AppDomain.Unload(dominio)
-        End Try
-    End Sub
 
     ''' <summary>The rows of the fixed-width per-location file, split into their fields.</summary>
     Private Shared Function Ubicaciones(ajustes As String) As List(Of String())
@@ -99,6 +74,27 @@ Public Class GaldeNorSlipsTests
         Assert.True(granizo > 0)
         Dim proyecto = T.Salida(a, "ProyectoResultado.resrh")
         Assert.Equal(granizo, CDbl(T.EnDominio(Function(e) e.Consulta(proyecto, "SELECT PPAnualTot FROM TBPerdidaPeligro WHERE NumId = 4"))), 6)
+    End Sub
+
+    <Fact>
+    Public Sub LS_OedResults_PerPerilLocationPremiumsAddUpToEachPerilsPremium()
+        Dim a = T.Ajustes(Nothing, (1, "cartera.xml"))
+        T.Corre(a, "L", resultadosOED:=True)
+        T.Corre(a, "LC", 1, 2, resultadosOED:=True)
+        T.Corre(a, "LC", 2, 2, resultadosOED:=True)
+        T.Corre(a, "LS", resultadosOED:=True)
+
+        ' AAL_Peril.csv: one row a hazard (3 to 6) and the total; PremiumsLocByPeril.csv: one row a
+        ' building, four columns a hazard in the same order, the gross premium first.
+        Dim aal = Csv(a, "AAL_Peril.csv").Skip(1).Select(Function(f) Double.Parse(f(1), CultureInfo.InvariantCulture)).ToList()
+        Dim ubicaciones = Csv(a, "PremiumsLocByPeril.csv").Skip(1).ToList()
+        Assert.Equal(5, aal.Count)
+        Assert.Equal(4, ubicaciones.Count)
+        For pel = 0 To 3
+            Dim columna = 1 + 4 * pel
+            Assert.Equal(aal(pel), ubicaciones.Sum(Function(f) Double.Parse(f(columna), CultureInfo.InvariantCulture)), 6)
+        Next
+        Assert.Equal(aal(4), aal.Take(4).Sum(), 6)
     End Sub
 
 End Class

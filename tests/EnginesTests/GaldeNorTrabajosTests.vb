@@ -1,6 +1,7 @@
 Imports System.Globalization
 Imports System.IO
 Imports System.Reflection
+Imports System.Runtime.CompilerServices
 Imports System.Runtime.ExceptionServices
 Imports System.Threading
 Imports System.Runtime.Serialization.Formatters.Binary
@@ -29,7 +30,9 @@ Public Class GaldeNorEjecutor
         End Try
     End Function
 
-    Public Sub Ejecuta(ajustes As String, tipo As String, pIni As Integer, pTot As Integer)
+    ''' <param name="resultadosOED">What Main sets when the licence grants the option OEDResults.</param>
+    Public Sub Ejecuta(ajustes As String, tipo As String, pIni As Integer, pTot As Integer, Optional resultadosOED As Boolean = False)
+        GaldeNor.MDeclaracionesGlobales.VersionJalnoZo = resultadosOED
         Dim cultura = New CultureInfo("es-MX")
         Thread.CurrentThread.CurrentCulture = cultura
         Thread.CurrentThread.CurrentUICulture = cultura
@@ -115,6 +118,9 @@ Public Class GaldeNorTrabajosTests
 
     ''' <summary>Calls the executor in an application domain of its own, as a fresh SistemaR.exe would run.</summary>
     Friend Shared Function EnDominio(Of T)(accion As Func(Of GaldeNorEjecutor, T)) As T
+        ' Mono crashes when a domain sets up OpenXml's SpreadsheetDocument after another domain that
+        ' did so was unloaded, unless this domain did it first.
+        RuntimeHelpers.RunClassConstructor(GetType(SpreadsheetDocument).TypeHandle)
         ' Without shadow copies, so that SQLite finds its native library beside its assembly.
         Dim preparacion = AppDomain.CurrentDomain.SetupInformation
         preparacion.ShadowCopyFiles = "false"
@@ -126,9 +132,9 @@ Public Class GaldeNorTrabajosTests
         End Try
     End Function
 
-    Friend Shared Sub Corre(ajustes As String, tipo As String, Optional pIni As Integer = 1, Optional pTot As Integer = 1)
+    Friend Shared Sub Corre(ajustes As String, tipo As String, Optional pIni As Integer = 1, Optional pTot As Integer = 1, Optional resultadosOED As Boolean = False)
         EnDominio(Function(e)
-                      e.Ejecuta(ajustes, tipo, pIni, pTot)
+                      e.Ejecuta(ajustes, tipo, pIni, pTot, resultadosOED)
                       Return True
                   End Function)
     End Sub
