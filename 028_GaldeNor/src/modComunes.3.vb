@@ -205,6 +205,11 @@ Partial Module modComunes
 
         End If
         EvalPerdidaEscMAX(PelMAX, EscMAX, Cartera, Perdida, TipoCorrida, Banpeligro, 0, 0)
+        If VersionJalnoZo Then
+            EscribeArchivoPrimasTotales(Cartera.ArchPrimasIndivPeligro(0))
+        Else
+            EscribeArchivoPrimasTotalesOrg(Cartera.ArchPrimasIndivPeligro(0))
+        End If
 
         Rn = CByte(7)
         If VersionJalnoZo Then

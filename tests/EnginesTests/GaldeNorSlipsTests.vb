@@ -77,6 +77,18 @@ Public Class GaldeNorSlipsTests
     End Sub
 
     <Fact>
+    Public Sub LS_PerLocationFile_AddsUpToTheTotalPremiumOfEveryChunk()
+        Dim a = T.Ajustes(Nothing, (1, "cartera.xml"))
+        T.CargaYTrozos(a)
+        T.Corre(a, "LS")
+
+        Dim filas = Ubicaciones(a)
+        Assert.Equal(4, filas.Count)
+        ' Premiums are written to the cent.
+        Assert.Equal(T.ValorXml(T.Salida(a, "Resultados.xml"), 1), filas.Sum(Function(f) Moneda(f(5))), 0.01 * filas.Count)
+    End Sub
+
+    <Fact>
     Public Sub LS_OedResults_PerPerilLocationPremiumsAddUpToEachPerilsPremium()
         Dim a = T.Ajustes(Nothing, (1, "cartera.xml"))
         T.Corre(a, "L", resultadosOED:=True)
