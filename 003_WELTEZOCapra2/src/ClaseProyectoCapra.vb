@@ -111,6 +111,7 @@ Public Class ClaseProyectoCapra
         ReDim Vulnerabilidad(0)
         ReDim Exposicion(0)
         ReDim ExpoActiva(0)
+        ReDim ArchExpoEval(-1)
         ReDim MapasBaseVect(0)
         ReDim MapasBaseRast(0)
         ReDim MapasRiesgo(0)
@@ -245,6 +246,7 @@ Public Class ClaseProyectoCapra
         NumArch = Me.NumArchivosExpo
         ReDim Preserve Exposicion(NumArch + 1)
         ReDim Preserve ExpoActiva(NumArch + 1)
+        ReDim Preserve ArchExpoEval(NumArch)
         Exposicion(NumArch + 1) = newExpoFile
         ExpoActiva(NumArch + 1) = True
 
@@ -252,6 +254,7 @@ Public Class ClaseProyectoCapra
     Public Sub RemoveAllExpos()
         ReDim Exposicion(0)
         ReDim ExpoActiva(0)
+        ReDim ArchExpoEval(-1)
     End Sub
 
     Public Sub AddMapaRiesgo(ByVal newRiskMapFile As String)
