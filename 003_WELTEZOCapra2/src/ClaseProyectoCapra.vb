@@ -1407,7 +1407,7 @@ Public Class ClaseProyectoCapra
             Pmedia = LogMin + (i - 1) * Paso        'Nueva posición en el eje logarítmico
             Pmedia = System.Math.Exp(Pmedia)        'Esta es la nueva pérdida
             Resultados.PerdidaAbscisasFis(i) = Pmedia
-            VectPT = PMLFunctions.BetaAnu(Pmedia, ClaseDePerdida.Fisica, Resultados.PerdidasPorAmenaza, PLMin)
+            VectPT = PMLFunctions.BetaAnu(Pmedia, ClaseDePerdida.Total, Resultados.PerdidasPorAmenaza, PLMin)
             ' BetaAnu returns entries 0 to NumTemporalidades and all of them are stored, including
             ' index 0.
             For T = 0 To NumTemporalidades
@@ -1441,7 +1441,7 @@ Public Class ClaseProyectoCapra
             Next
         Next
 
-        Resultados.PeoresFisica = PeoresEscenarios(5, LossFunctions.ClaseDePerdida.Fisica)
+        Resultados.PeoresFisica = PeoresEscenarios(5, LossFunctions.ClaseDePerdida.Total)
         Resultados.PeoresHumana = PeoresEscenarios(5, LossFunctions.ClaseDePerdida.Humana)
 
     End Sub

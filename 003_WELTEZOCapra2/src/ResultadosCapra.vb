@@ -100,7 +100,7 @@ Public Class ResultadosCapra
 
         Dim texto As String
         Dim numTmp, numEsc, i, Archivo As Integer
-        ' For example, base "run" with the physical class writes "run_Fisica.res". OpenMode.Output
+        ' For example, base "run" with the physical class writes "run_Total.res". OpenMode.Output
         ' overwrites an existing file.
         Dim Archivo1 As String = ArchivoBase & "_" & clase.ToString & ".res"
 
@@ -178,7 +178,7 @@ Public Class ResultadosCapra
             Select Case clase
                 ' Column 0 is the total curve. The per-temporality columns follow only when
                 ' PMLPorAmenaza is set.
-                Case ClaseDePerdida.Fisica
+                Case ClaseDePerdida.Total
                     Print(Archivo, Format(PerdidaAbscisasFis(i), "scientific"), _
                       Format(PerdidaTasasFis(i, 0), "scientific") & "   ")
                 Case ClaseDePerdida.Humana
@@ -188,7 +188,7 @@ Public Class ResultadosCapra
 
             If PMLPorAmenaza Then
                 For numTmp = 1 To NumTemporalidades
-                    If clase = ClaseDePerdida.Fisica Then
+                    If clase = ClaseDePerdida.Total Then
                         Print(Archivo, Format(PerdidaTasasFis(i, numTmp), "scientific") & "   ")
                     ElseIf clase = ClaseDePerdida.Humana Then
                         Print(Archivo, Format(PerdidaTasasHum(i, numTmp), "scientific") & "   ")
@@ -227,7 +227,7 @@ Public Class ResultadosCapra
         For i = 1 To numEscenariosCriticosAImprimir
             Dim critico As New ResultadosEscenarioParciales(New PerdidaColectivaMultiple(), Nothing, "", Nothing, Nothing)
             Select Case clase
-                Case ClaseDePerdida.Fisica
+                Case ClaseDePerdida.Total
                     critico = CType(PeoresFisica(i - 1), ResultadosEscenarioParciales)
                 Case ClaseDePerdida.Humana
                     critico = CType(PeoresHumana(i - 1), ResultadosEscenarioParciales)
@@ -260,7 +260,7 @@ Public Class ResultadosCapra
         Dim i As Integer
         For i = 1 To Me.NumPuntosDeCurva
             Select Case clase
-                Case ClaseDePerdida.Fisica
+                Case ClaseDePerdida.Total
                     nu(i) = PerdidaAbscisasFis(i)
                     TasaExed(i) = PerdidaTasasFis(i, indexCurva)
                 Case ClaseDePerdida.Humana

@@ -986,12 +986,6 @@ Public Enum ClaseDePerdida
     Total = 1
     Retenida = 2
     Humana = 3
-    ''' <summary>Nombres con que las otras partes llaman a las clases de arriba.</summary>
-    Bruta = Total
-    Fisica = Total
-    claseHost = Total
-    claseRetenida = Retenida
-    claseHuman = Humana
 End Enum
 
 ''' <summary>

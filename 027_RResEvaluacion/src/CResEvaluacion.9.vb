@@ -32,8 +32,8 @@ Partial Public Class CResEvaluacion
     Public Sub generaTablasEscenariosCriticos(ByVal N As Integer, _
                                               ByRef TablaTotal As DataTable, _
                                               ByRef TablaRetenida As DataTable)
-        TablaTotal = EscenariosCriticos(N, ClaseDePerdida.claseHost)
-        TablaRetenida = EscenariosCriticos(N, ClaseDePerdida.claseRetenida)
+        TablaTotal = EscenariosCriticos(N, ClaseDePerdida.Total)
+        TablaRetenida = EscenariosCriticos(N, ClaseDePerdida.Retenida)
     End Sub
     Public Function generaPerdida(ByVal newTret As Single, ByVal clase As ClaseDePerdida) As Double
         ' Tr has indexes 0..1. Only index 1 is used, because CalculaPMLInverso starts at 1, and
@@ -257,9 +257,9 @@ Partial Public Class CResEvaluacion
 
         ' The three direct curves must exist before CalculaPMLInverso runs, because it reads them
         ' through GetX.
-        mvarPMLTotal = getDirectLossCurve(ClaseDePerdida.claseHost)
-        mvarPMLRetenido = getDirectLossCurve(ClaseDePerdida.claseRetenida)
-        mvarPMLHumano = getDirectLossCurve(ClaseDePerdida.claseHuman)
+        mvarPMLTotal = getDirectLossCurve(ClaseDePerdida.Total)
+        mvarPMLRetenido = getDirectLossCurve(ClaseDePerdida.Retenida)
+        mvarPMLHumano = getDirectLossCurve(ClaseDePerdida.Humana)
 
 
         mvarPMLInverso = CalculaPMLInverso(PeriodosRetornoDefault)
@@ -287,9 +287,9 @@ Partial Public Class CResEvaluacion
                 Cia = 0
                 n = 0
             End If
-            Dim LT As Double = NuaBeta(prob, mvarMaxExpuesto.Total, ClaseDePerdida.claseHost, mvarPerdidasPorAmenaza, mvarRho, H)
-            Dim LR As Double = NuaBeta(prob, mvarMaxExpuesto.Retenida, ClaseDePerdida.claseRetenida, mvarPerdidasPorAmenaza, mvarRho, Cia)
-            Dim LH As Double = NuaBeta(prob, mvarMaxExpuesto.Humana, ClaseDePerdida.claseHuman, mvarPerdidasPorAmenaza, mvarRho, n)
+            Dim LT As Double = NuaBeta(prob, mvarMaxExpuesto.Total, ClaseDePerdida.Total, mvarPerdidasPorAmenaza, mvarRho, H)
+            Dim LR As Double = NuaBeta(prob, mvarMaxExpuesto.Retenida, ClaseDePerdida.Retenida, mvarPerdidasPorAmenaza, mvarRho, Cia)
+            Dim LH As Double = NuaBeta(prob, mvarMaxExpuesto.Humana, ClaseDePerdida.Humana, mvarPerdidasPorAmenaza, mvarRho, n)
 
             Dim x As New PrimaMultiple(LT, LR, LH)
             pr(i) = New PrimaMultiple(LT, LR, LH)
