@@ -138,8 +138,6 @@ Partial Public Class CResEvaluacion
                         ' header chosen above.
                         If MostrarHumana Then escritor.Write(mvarPerdidasPorAmenaza(tmp).Perdida(esc).Humana.Expuesto.ToString("E2") & "|")
                         escritor.Write(mvarPerdidasPorAmenaza(tmp).NombreEscenario(esc) & "|")
-
-                        escritor.Write(mvarPerdidasPorAmenaza(tmp).NombreEscenario(esc) & "|")
                         escritor.WriteLine()
 
                         ' Progress events are raised only when Relojito allows it, so not every
