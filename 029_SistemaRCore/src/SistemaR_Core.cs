@@ -106,9 +106,10 @@ namespace Sistema_R_Core
                     if (checkConfig(args[0]))
                     {
                         // Reserve mode is switched on here for every run, whatever the
-                        // configuration says. The L, LC and LS branches below therefore always
-                        // take their reserve path.
+                        // configuration says. The L, LC and LS branches below therefore take
+                        // their reserve path whenever the licence enables reserves.
                         _analysis.reserve = true;
+                        validateConfig();
                         try
                         {
                             _analysis.ProcessType = args[1];
