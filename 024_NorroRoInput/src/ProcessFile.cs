@@ -353,7 +353,7 @@ namespace NorroRo.Input
                             return new GenericResponse()
                             {
                                 Success = false,
-                                Mensaje =string.Format("Existen campos duplicados ({0}) en la tabla {1}.",string.Join(",",repeat_Fields),typeDB.TB_Incisos)
+                                Mensaje =string.Format("Existen campos duplicados ({0}) en la tabla {1}.",string.Join(",",repeat_Fields),tb_incisos)
                             };
                         }
                         // A CLASE_SISMO column without TIPO_CONSTRUCCION marks an earthquake-only
