@@ -111,6 +111,7 @@ Public Class ClaseProyectoCapra
         ReDim Vulnerabilidad(0)
         ReDim Exposicion(0)
         ReDim ExpoActiva(0)
+        ReDim ArchExpoEval(-1)
         ReDim MapasBaseVect(0)
         ReDim MapasBaseRast(0)
         ReDim MapasRiesgo(0)
@@ -245,6 +246,7 @@ Public Class ClaseProyectoCapra
         NumArch = Me.NumArchivosExpo
         ReDim Preserve Exposicion(NumArch + 1)
         ReDim Preserve ExpoActiva(NumArch + 1)
+        ReDim Preserve ArchExpoEval(NumArch)
         Exposicion(NumArch + 1) = newExpoFile
         ExpoActiva(NumArch + 1) = True
 
@@ -252,6 +254,7 @@ Public Class ClaseProyectoCapra
     Public Sub RemoveAllExpos()
         ReDim Exposicion(0)
         ReDim ExpoActiva(0)
+        ReDim ArchExpoEval(-1)
     End Sub
 
     Public Sub AddMapaRiesgo(ByVal newRiskMapFile As String)
@@ -1404,7 +1407,7 @@ Public Class ClaseProyectoCapra
             Pmedia = LogMin + (i - 1) * Paso        'Nueva posición en el eje logarítmico
             Pmedia = System.Math.Exp(Pmedia)        'Esta es la nueva pérdida
             Resultados.PerdidaAbscisasFis(i) = Pmedia
-            VectPT = PMLFunctions.BetaAnu(Pmedia, ClaseDePerdida.Fisica, Resultados.PerdidasPorAmenaza, PLMin)
+            VectPT = PMLFunctions.BetaAnu(Pmedia, ClaseDePerdida.Total, Resultados.PerdidasPorAmenaza, PLMin)
             ' BetaAnu returns entries 0 to NumTemporalidades and all of them are stored, including
             ' index 0.
             For T = 0 To NumTemporalidades
@@ -1438,7 +1441,7 @@ Public Class ClaseProyectoCapra
             Next
         Next
 
-        Resultados.PeoresFisica = PeoresEscenarios(5, LossFunctions.ClaseDePerdida.Fisica)
+        Resultados.PeoresFisica = PeoresEscenarios(5, LossFunctions.ClaseDePerdida.Total)
         Resultados.PeoresHumana = PeoresEscenarios(5, LossFunctions.ClaseDePerdida.Humana)
 
     End Sub
