@@ -303,6 +303,8 @@ Friend Class XL
 
         Else
             TBCapas.Rows(PosicionRenglon).Delete()
+            ' Commits the deletion, so a row that ActualizaCapa accepted leaves the table too.
+            TBCapas.AcceptChanges()
         End If
 
     End Sub
@@ -468,7 +470,7 @@ Friend Class XL
                 If Double.IsNaN(M(p) * Val_Indem_Ret_G) Or Double.IsInfinity(M(p) * Val_Indem_Ret_G) Then
                     Y_ret(p) = FormatCurrency(0)
                 Else
-                    Y_ret(p) = FormatCurrency(M(p) * Val_Indem_Ret_G / 100)
+                    Y_ret(p) = M(p) * Val_Indem_Ret_G / 100
                 End If
 
                 ' Annual exceedance rate for the return period. Example: Tr = 345.79 gives about
@@ -857,7 +859,8 @@ Friend Class XL
     ''' Returns the part of a loss still kept after the layers. Every layer below the loss adds its
     ''' width times its retention percent. The layer holding the loss adds the slice above its floor
     ''' at its own retention. Example: Limites {0,100,300}, Retencion {_,20,50}, loss 200 gives
-    ''' 100*20/100 + 100*50/100 = 70.
+    ''' 100*20/100 + 100*50/100 = 70. What lies above the top limit is ceded to no layer and
+    ''' stays whole: with limits {0,100} at 100, a loss of 250 keeps 250.
     ''' </summary>
     Private Function BrutoAXL(ByVal Perdida As Double, ByVal Limites() As Double, ByVal Retencion() As Double) As Double
         Dim u As Integer
@@ -882,6 +885,7 @@ Friend Class XL
                 Suma += (Limites(i) - Limites(i - 1)) * Retencion(i) / 100
             End If
         Next i
+        If i > u Then Return Suma + (Perdida - Limites(u))
         BrutoAXL = Suma + (Perdida - Limites(layer)) * Retencion(layer + 1) / 100
     End Function
 

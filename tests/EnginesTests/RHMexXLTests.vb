@@ -1,0 +1,130 @@
+Imports System.Globalization
+Imports System.IO
+Imports System.Threading
+Imports Xunit
+
+' Part 008: the XL rules of RH_Mex.Utils over a .resrh that part 028's CProyecto writes: an
+' indemnity of 200 M and two perils of 3 and 2 scenarios, at rates as given or scaled below 1.
+<Collection("GaldeNor")>
+Public Class RHMexXLTests
+    Private Const Indemnizacion As Double = 200000000.0
+
+    Private ReadOnly systemPath As String = AppDomain.CurrentDomain.BaseDirectory
+
+    ' Peril index 0 stays empty as in 028; the rates of the five scenarios are scaled by escala.
+    Private Function EscribeResRH(ruta As String, escala As Double) As String
+        Dim frec()() As Double = {New Double() {0, 1.5, 0.05, 0.005}, New Double() {0, 0.2, 0.01}}
+        Dim ep()() As Double = {New Double() {0, 2000000.0, 10000000.0, 30000000.0}, New Double() {0, 5000000.0, 40000000.0}}
+        Dim sd()() As Double = {New Double() {0, 3000000.0, 10000000.0, 20000000.0}, New Double() {0, 5000000.0, 30000000.0}}
+        Dim pel(2) As GaldeNor.modTiposComunes.RES_PEL
+        pel(0).Initialize(0)
+        For k As Integer = 1 To 2
+            Dim n As Integer = frec(k - 1).Length - 1
+            pel(k).Initialize(n)
+            pel(k).NESC = n
+            For j As Integer = 1 To n
+                pel(k).EsceRetenido(j).Llena(ep(k - 1)(j), sd(k - 1)(j) ^ 2, 0, Indemnizacion, 0.1, 0)
+                pel(k).EsceTotal(j).Llena(ep(k - 1)(j), sd(k - 1)(j) ^ 2, 0, Indemnizacion, 0.1, 0)
+                pel(k).Frec(j) = escala * frec(k - 1)(j)
+            Next
+        Next
+        Dim resrh As String = Path.Combine(ruta, "ProyectoResultado.resrh")
+        File.Copy(Path.Combine(systemPath, "System", "ProyectoRH_Mex.sys"), resrh)
+        Dim proy As New GaldeNor.CProyecto
+        proy.sRutaProyecto = resrh
+        proy.pPerdidaPeligro = pel
+        proy.pTR = New Double() {0, 50, 100, 200, 500, 1000, 1500, 2500}
+        Dim pml(7) As GaldeNor.modTiposComunes.TIPO_PRIMAS
+        proy.pPML = pml
+        proy.pVal_Aseg_Total_G = Indemnizacion
+        proy.pVal_Indem_Ret_G = Indemnizacion
+        proy.pIndem_Ret_PC_G = 100
+        proy.pBanPel_G = New Boolean() {False, True, True}
+        proy.RutaCarteraIndep = "cartera.xml"
+        proy.RutaCarteraColect = ""
+        proy.FechaCorte = "31/12/2024"
+        proy.guardarProyecto()
+        proy.cerrarConexion()
+        Return resrh
+    End Function
+
+    ' Loads a fresh .resrh in es-MX (the currency format the tables use) and hands it to the test.
+    Private Sub ConProyecto(escala As Double, prueba As Action(Of RH_Mex.Utils.Utils))
+        Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("es-MX")
+        Dim ruta As String = Path.Combine(Path.GetTempPath(), "rhmexxl_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(ruta)
+        Try
+            Dim u As New RH_Mex.Utils.Utils(systemPath)
+            Assert.True(u.LoadResRH(EscribeResRH(ruta, escala)))
+            prueba(u)
+        Finally
+            Thread.CurrentThread.CurrentCulture = cultura
+            Try
+                Directory.Delete(ruta, True)
+            Catch
+            End Try
+        End Try
+    End Sub
+
+    Private Shared Function Moneda(s As Object) As Double
+        Return Double.Parse(CStr(s), NumberStyles.Currency)
+    End Function
+
+    ' Net PML (currency) and gross retained PML (percent of the indemnity) per return period.
+    Private Shared Function PML(u As RH_Mex.Utils.Utils) As Tuple(Of Double, Double)()
+        Return u.getDataTablePML().Rows.Cast(Of DataRow)().Select(
+            Function(r) Tuple.Create(Moneda(r("PMLdespuesXLMoneda")),
+                                     Double.Parse(CStr(r("PMLRetenido")).Replace("%", "").Trim()) * Indemnizacion / 100)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub PerdidaSobreLaUltimaCapaCuentaUnaVez()
+        ConProyecto(1, Sub(u)
+                           u.ActualizaCapa(1, 25000000.0, 100)
+                           Dim pml1 = PML(u)
+                           Assert.Equal(30, pml1.Length)
+                           Assert.True(pml1.Last().Item2 > 50000000.0)
+                           ' Kept whole below the limit, and above it no layer takes anything.
+                           For Each par In pml1
+                               Assert.InRange(par.Item1, par.Item2 - 20000, par.Item2 + 20000)
+                           Next
+                       End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub TasasMenoresQueUnoDanCurvasYReinstalaciones()
+        ConProyecto(0.5, Sub(u)
+                             Dim curva As Double(,) = u.getXLCurveTrs()
+                             Assert.Equal(7, curva.GetLength(0))
+                             For i As Integer = 1 To 6
+                                 Assert.True(curva(i, 1) >= curva(i - 1, 1))
+                             Next
+                             Assert.True(curva(6, 1) > 0)
+                             Dim tasas As Double(,) = u.getXLCurveTasas()
+                             Assert.Equal(10000.0, tasas(29, 0), 1)
+                             Dim fila As DataRow = u.getPrimas().Rows(0)
+                             Assert.True(Moneda(fila("PerdidaCapa")) > 0)
+                             Assert.False(IsDBNull(fila("Reinstalacion")))
+                             Assert.False(IsDBNull(fila("Reinstala_Promedio")))
+                         End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub EliminaCapaTrasActualizaCapaLaQuita()
+        ConProyecto(1, Sub(u)
+                           u.ActualizaCapa(1, 25000000.0, 100)
+                           u.AgregaCapa(100000000.0, 50)
+                           u.AgregaCapa(Indemnizacion, 0)
+                           u.ActualizaCapa(2, 100000000.0, 60)
+                           Assert.Equal(3, u.getPrimas().Rows.Count)
+                           ' Without the 60 % layer, everything above 25 M is ceded.
+                           u.EliminaCapa(1)
+                           Assert.Equal(2, u.getPrimas().Rows.Count)
+                           For Each par In PML(u)
+                               Dim esperado As Double = Math.Min(par.Item2, 25000000.0)
+                               Assert.InRange(par.Item1, esperado - 20000, esperado + 20000)
+                           Next
+                       End Sub)
+    End Sub
+End Class
