@@ -218,9 +218,11 @@ public class RHXLService : IXLService
 			// "$1,234.5" becomes 1234.5 and is rendered with C2 in the current culture. NaN is
 			// shown as "0".
 			prima.PrimaNeta= Double.IsNaN(Convert.ToDouble( dtRow[1].ToString().Replace("$", "").Replace(",", "")))?"0" : Convert.ToDouble( dtRow[1].ToString().Replace("$", "").Replace(",", "")).ToString("C2");
-			prima.PrimaBruta= Double.IsNaN(Convert.ToDouble(dtRow[2].ToString().Replace("$", "").Replace(",", "")))?"0" : Convert.ToDouble(dtRow[2].ToString().Replace("$", "").Replace(",", "")).ToString("C2");
+			// DBNull in the layer-loss, ROL or reinstatement columns (XL.Calcula leaves them empty
+			// when the loss curve can't be simulated) leaves the item's default value.
+			if(!dtRow[2].Equals(DBNull.Value))
+			    prima.PrimaBruta= Double.IsNaN(Convert.ToDouble(dtRow[2].ToString().Replace("$", "").Replace(",", "")))?"0" : Convert.ToDouble(dtRow[2].ToString().Replace("$", "").Replace(",", "")).ToString("C2");
 			
-			// DBNull in the ROL or reinstatement columns leaves the item's default value.
 			if(!dtRow[3].Equals(DBNull.Value))			
 			    prima.ROL = Double.IsNaN(Convert.ToDouble(dtRow[3].ToString().Replace("$", "").Replace(",", "")))? 0 : Convert.ToDouble(dtRow[3].ToString().Replace("$", "").Replace(",", "")) ;
 			
