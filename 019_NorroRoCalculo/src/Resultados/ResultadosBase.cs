@@ -457,7 +457,7 @@ namespace NorroRo.Calculo.Resultados
 
         /// <summary>
         /// Reads the headline figures from the general results workbook through the ACE OLE DB
-        /// provider, which exists only on Windows; hence the platform check. HDR=NO makes the first
+        /// provider. HDR=NO makes the first
         /// row of each range data, so Rows[0][0] is the top cell of the range asked for. Every cell
         /// address depends on the layout of the sheet. The regulatory layout (isRegulatorio other
         /// than INACTIVO) sits one row higher than the standard one. For example, the version is read
@@ -465,9 +465,6 @@ namespace NorroRo.Calculo.Resultados
         /// </summary>
         protected void ReadExcelResultados(ResultadoEvaluacion resultado, string PathResultados,bool cumulo = false, ESTATUS isRegulatorio = ESTATUS.INACTIVO)
         {
-            if (!RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
-                throw new PlatformNotSupportedException("Los resultados regulatorios sólo son soportados en Windows");
-
             // The path is concatenated into the connection string as is. A path containing ';' or
             // quotes would alter the connection properties.
             string connectionString = "Provider=Microsoft.ACE.OLEDB.12.0;" + "Data Source=" + PathResultados + ";Extended Properties='Excel 12.0 Xml;HDR=NO'";

@@ -193,13 +193,6 @@ namespace NorroRo.Calculo.Resultados.Plus
         /// </summary>
         private void ReadExcelResultados(CommonCalculo.ResultadoEvaluacion resultado, string PathResultados, bool cumulo = false, Common.ESTATUS isRegulatorio = Common.ESTATUS.INACTIVO)
         {
-            // The ACE OLEDB provider used below exists only on Windows, so other platforms are
-            // rejected before any connection is attempted.
-            if(!RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
-            {
-                throw new PlatformNotSupportedException("Los resultados regulatorios sólo son soportados en Windows");
-            }
-            else
             {
                 //LECTURA DE DATOS DE CONEXION A EXCEL*********************************************************
                 string connectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + PathResultados + ";Extended Properties='Excel 12.0 Xml;HDR=NO'";
@@ -358,11 +351,6 @@ namespace NorroRo.Calculo.Resultados.Plus
         /// </summary>
         private void ReadExcelResultadosPR(CommonCalculo.ResultadoEvaluacion resultado, string PathResultados, bool cumulo = false, Common.ESTATUS isRegulatorio = Common.ESTATUS.INACTIVO)
         {
-            if(!RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
-            {
-                throw new PlatformNotSupportedException("Los resultados regulatorios sólo son soportados en Windows");
-            }
-            else
             {
                 //LECTURA DE DATOS DE CONEXION A EXCEL*********************************************************
                 string connectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + PathResultados + ";Extended Properties='Excel 12.0 Xml;HDR=NO'";

@@ -386,10 +386,6 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
 
         private void Resultados_Excel(ArchivosResultados archivos, ResultadoEvaluacion resultado)
         {
-            // Solo se soporta en windows, el universal en windows10 pero en este momento pensamos soportar todo con .NETcore
-            if (!RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
-                throw new PlatformNotSupportedException("Los resultados regulatorios sólo son soportados en Windows");
-
             // HDR=NO makes the first row of each range data, so each single-cell range returns its
             // value in Rows[0][0].
             string conexion = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" + archivos.ResultadosHidro + ";" + "Extended Properties='Excel 12.0 Xml;HDR=NO'";

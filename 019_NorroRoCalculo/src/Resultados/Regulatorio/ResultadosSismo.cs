@@ -229,12 +229,6 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
         /// </summary>
         private void ReadExcelResultados(ResultadoEvaluacion resultado, string PathResultados)
         {
-            // The ACE OLE DB provider only exists on Windows, so other platforms fail here before
-            // a connection is attempted.
-            if (!RuntimeInformation.IsOSPlatform(OSPlatform.Windows))
-            {
-                throw new PlatformNotSupportedException("Los resultados regulatorios sólo son soportados en Windows");
-            }
             // HDR=NO makes the first cell of each range a data row rather than a header, so
             // Rows[0] is the cell itself.
             using (OleDbConnection connection = new OleDbConnection(
