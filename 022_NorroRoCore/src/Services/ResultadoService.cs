@@ -224,7 +224,7 @@ namespace NorroRo.Core.Services
 
                         // Receives both folders. When path_resultados2 is set, each folder becomes
                         // its own top-level entry in the zip.
-                        ProcesaArchivos(evaluacion, path_resultados, path_resultados2);
+                        ProcesaArchivosAnalisis(evaluacion, path_resultados, path_resultados2);
                         evaluacion.Estatus = ESTATUS_EVALUACION.ANALIZADO;
                         evaluacion.FechaFinalizacion = resultados.FechaFinalizacion;
                         _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
@@ -267,7 +267,7 @@ namespace NorroRo.Core.Services
                         resultados_hidro.DeleteBinariesRCore();
                         evaluacion.Resultados = ResultadoTools.SerializeResultados(resultado);
 
-                        ProcesaArchivos(evaluacion, path_resultados, path_resultados2);
+                        ProcesaArchivosAnalisis(evaluacion, path_resultados, path_resultados2);
                         if (evaluacion.Ramos == RAMO.AMBOS)
                         {
 
