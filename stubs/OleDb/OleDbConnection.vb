@@ -3,7 +3,8 @@
 ' The file named by "Data Source=" is a SQLite database, opened through Microsoft.Data.Sqlite. An Excel
 ' workbook ("Extended Properties=Excel ...") is the same kind of file with one table per sheet: the table's
 ' column names are row 1 of the sheet, its rows in rowid order are rows 2, 3, ..., its n-th column is
-' column letter n. Only the members that the project's files call are here.
+' column letter n; a workbook in the Office Open XML format (.xlsx) is read as such a file (LibroOpenXml).
+' Only the members that the project's files call are here.
 Imports System.Collections.Generic
 Imports System.Data.Common
 Imports System.IO
@@ -88,6 +89,10 @@ Namespace Global.System.Data.OleDb
             If _interna IsNot Nothing Then Throw New InvalidOperationException("The connection is already open.")
             Dim ruta = DataSource
             If Not File.Exists(ruta) Then Throw New OleDbException("Could not find file '" & ruta & "'.", Nothing)
+            If EsExcel AndAlso LibroOpenXml.EsPaquete(ruta) Then
+                _interna = LibroOpenXml.Abrir(ruta)
+                Return
+            End If
             Dim cadena As New Sqlite.SqliteConnectionStringBuilder()
             cadena.DataSource = ruta
             cadena.Mode = Sqlite.SqliteOpenMode.ReadWrite
