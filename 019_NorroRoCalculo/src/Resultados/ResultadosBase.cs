@@ -457,8 +457,8 @@ namespace NorroRo.Calculo.Resultados
 
         /// <summary>
         /// Reads the headline figures from the general results workbook through the ACE OLE DB
-        /// provider. HDR=NO makes the first
-        /// row of each range data, so Rows[0][0] is the top cell of the range asked for. Every cell
+        /// provider. HDR=NO makes the first row of each range data, so Rows[0][0] is the top cell
+        /// of the range asked for. Every cell
         /// address depends on the layout of the sheet. The regulatory layout (isRegulatorio other
         /// than INACTIVO) sits one row higher than the standard one. For example, the version is read
         /// from C37 in the standard layout and from C36 in the regulatory one.
