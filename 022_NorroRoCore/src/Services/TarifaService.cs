@@ -307,13 +307,13 @@ namespace NorroRo.Core.Services
         }
         private void BuscaPrimaPura(ref InformacionTarifa tarifa, Common.Tarifas.Localization localization)
         {
-            Boolean frente = GetFrente(localization.PRIMERA_LINEA_MAR, localization.TIPO_CONSTRUCCION);
+            Boolean frente = GetFrente(localization.PRIMERA_LINEA_MAR, GetTipoConstrutivoAMIS(localization.TIPO_CONSTRUCCION));
             String tipoEdificio = GetTipoEdificio(localization.TIPO_CONSTRUCCION);
-            // The seafront table is used when PRIMERA_LINEA_MAR is 0 or GetFrente is true;
-            // otherwise the interior table is used. For the same zone the choice can change the
-            // rate a lot: "a1 Peninsula de Yucatan" with Vivienda is 6.0 on the seafront and 3.5
-            // inland.
-            if (localization.PRIMERA_LINEA_MAR == 0 | frente)
+            // The seafront table is used when PRIMERA_LINEA_MAR is 1 (seafront, as the import's
+            // validator and the engines read it) or GetFrente is true; otherwise the interior
+            // table is used. For the same zone the choice can change the rate a lot:
+            // "a1 Peninsula de Yucatan" with Vivienda is 6.0 on the seafront and 3.5 inland.
+            if (localization.PRIMERA_LINEA_MAR == 1 | frente)
             {
                 foreach (string[] AMIS in hidroAMISFrenteMar)
                 {
@@ -342,7 +342,7 @@ namespace NorroRo.Core.Services
                     }
                 }
             }
-            else if (localization.PRIMERA_LINEA_MAR != 0 && !frente)
+            else if (localization.PRIMERA_LINEA_MAR != 1 && !frente)
             {
                 foreach (string[] AMIS in hidroAMISInterior)
                 {
@@ -370,10 +370,9 @@ namespace NorroRo.Core.Services
             }
         }
         private Boolean GetFrente(Int32 PrimeraLineaMar, String TipoEdificioAMIS) {
-            // True when the type is "Ligero", or when PrimeraLineaMar is 0 and the type is
-            // "Macizo"; every other combination gives false. The argument is compared as given, so
-            // only those exact strings count.
-            return (PrimeraLineaMar != 0 || !(TipoEdificioAMIS == "Macizo")) && !(TipoEdificioAMIS == "Ligero") ? false : true;
+            // True when the AMIS kind (GetTipoConstrutivoAMIS) is "Ligero", or when PrimeraLineaMar
+            // is 1 and the kind is "Macizo"; every other combination gives false.
+            return (PrimeraLineaMar != 1 || !(TipoEdificioAMIS == "Macizo")) && !(TipoEdificioAMIS == "Ligero") ? false : true;
         }
         private String GetTipoConstrutivoAMIS(String TipoConstructivo) {
             switch (TipoConstructivo)
