@@ -1250,8 +1250,9 @@ namespace NorroRo.Core.Services
 
             GetCommonA(ref sismo, inciso, poliza.TipoPoliza);
 
-            // First-risk policies leave the deductible and coinsurance columns untouched.
-            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
+            // AGRUPADA policies (their lowest layer is the deductible) leave the deductible and
+            // coinsurance columns untouched.
+            if (poliza.TipoPoliza != TIPO_POLIZA.AGRUPADA)
             {
                 sismo.COMB_DEDUCIBLE = (inciso.COMB_DEDUCIBLE_SISMO);
                 sismo.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE_SISMO);
@@ -1334,7 +1335,7 @@ namespace NorroRo.Core.Services
 
             GetCommonA_XML(ref inciso_, inciso, poliza.TipoPoliza);
 
-            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
+            if (poliza.TipoPoliza != TIPO_POLIZA.AGRUPADA)
             {
                 inciso_.COMB_DEDUCIBLE = (inciso.COMB_DEDUCIBLE);
                 inciso_.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE);
@@ -1401,13 +1402,13 @@ namespace NorroRo.Core.Services
 
         /// <summary>
         /// Writes a stored row into the XML PLUS format. Deductible and coinsurance are skipped for
-        /// first-risk policies.
+        /// AGRUPADA policies, whose lowest layer is the deductible.
         /// </summary>
         public void SetA_XML(TB_Poliza poliza, TB_Inciso inciso, ref tarificacion.Plus.TB_Inciso_Importacion_XML inciso_)
         {
             SetCommonA_XML(inciso, ref inciso_, poliza.TipoPoliza);
 
-            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
+            if (poliza.TipoPoliza != TIPO_POLIZA.AGRUPADA)
             {
                 inciso_.COMB_DEDUCIBLE = (inciso.COMB_DEDUCIBLE);
                 inciso_.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE);
@@ -1460,7 +1461,7 @@ namespace NorroRo.Core.Services
         private void SetSISMOA(NorroRo.Database.Models.Entity.TB_Poliza poliza, NorroRo.Database.Models.Entity.TB_Inciso inciso, ref tarificacion.Plus.TB_Inciso_Importacion sismo)
         {
             SetCommonA(inciso, ref sismo, poliza.TipoPoliza);
-            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
+            if (poliza.TipoPoliza != TIPO_POLIZA.AGRUPADA)
             {
                 sismo.COMB_DEDUCIBLE_SISMO = (inciso.COMB_DEDUCIBLE);
                 sismo.INM_DEDUCIBLE_SISMO = (inciso.INM_DEDUCIBLE);
@@ -1498,7 +1499,7 @@ namespace NorroRo.Core.Services
         {
             var hidro = new TB_Inciso();
             GetCommonR(ref hidro, inciso, poliza.TipoPoliza);
-            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
+            if (poliza.TipoPoliza != TIPO_POLIZA.AGRUPADA)
             {
                 hidro.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE);
                 hidro.CONT_DEDUCIBLE = (inciso.CONT_DEDUCIBLE);
@@ -1571,7 +1572,7 @@ namespace NorroRo.Core.Services
         private void SetHIDROR(NorroRo.Database.Models.Entity.TB_Poliza poliza, NorroRo.Database.Models.Entity.TB_Inciso inciso, ref tarificacion.Regulatorio.TB_Inciso_Importacion hidro)
         {
             SetCommonR(inciso, ref hidro, poliza.TipoPoliza);
-            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
+            if (poliza.TipoPoliza != TIPO_POLIZA.AGRUPADA)
             {
                 hidro.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE);
                 hidro.CONT_DEDUCIBLE = (inciso.CONT_DEDUCIBLE);
@@ -1642,7 +1643,7 @@ namespace NorroRo.Core.Services
             // GetCommonA may replace KeyPair, so for a paired row the import object must carry the
             // SISMO Id.
             GetCommonA(ref hidro, inciso, poliza.TipoPoliza);
-            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
+            if (poliza.TipoPoliza != TIPO_POLIZA.AGRUPADA)
             {
                 hidro.COMB_DEDUCIBLE = (inciso.COMB_DEDUCIBLE_HIDRO);
                 hidro.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE_HIDRO);
@@ -1715,7 +1716,7 @@ namespace NorroRo.Core.Services
         private void SetHIDROA(NorroRo.Database.Models.Entity.TB_Poliza poliza, NorroRo.Database.Models.Entity.TB_Inciso inciso, ref tarificacion.Plus.TB_Inciso_Importacion hidro)
         {
             SetCommonA(inciso, ref hidro, poliza.TipoPoliza);
-            if (poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
+            if (poliza.TipoPoliza != TIPO_POLIZA.AGRUPADA)
             {
                 hidro.COMB_DEDUCIBLE_HIDRO = (inciso.COMB_DEDUCIBLE);
                 hidro.INM_DEDUCIBLE_HIDRO = (inciso.INM_DEDUCIBLE);
@@ -1762,7 +1763,7 @@ namespace NorroRo.Core.Services
             inciso.CONT_VALOR_ASEGURABLE = (inciso_.CONT_VALOR_ASEGURABLE);
             inciso.CONSEC_VALOR_ASEGURABLE = (inciso_.CONSEC_VALOR_ASEGURABLE);
             inciso.CONVENIO_VALOR_ASEGURABLE = (inciso_.CONVENIO_VALOR_ASEGURABLE);
-            if (tipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
+            if (tipoPoliza != TIPO_POLIZA.AGRUPADA)
             {
                 inciso.COMB_DEDUCIBLE = (inciso_.COMB_DEDUCIBLE);
                 inciso.INM_DEDUCIBLE = (inciso_.INM_DEDUCIBLE);
@@ -1804,7 +1805,7 @@ namespace NorroRo.Core.Services
             inciso.CONT_VALOR_ASEGURABLE = (inciso_.CONT_VALOR_ASEGURABLE);
             inciso.CONSEC_VALOR_ASEGURABLE = (inciso_.CONSEC_VALOR_ASEGURABLE);
             inciso.CONVENIO_VALOR_ASEGURABLE = (inciso_.CONVENIO_VALOR_ASEGURABLE);
-            if (tipoPoliza != TIPO_POLIZA.INDEPENDIENTE)
+            if (tipoPoliza != TIPO_POLIZA.AGRUPADA)
             {
                 inciso.COMB_DEDUCIBLE = (inciso_.COMB_DEDUCIBLE);
                 inciso.INM_DEDUCIBLE = (inciso_.INM_DEDUCIBLE);

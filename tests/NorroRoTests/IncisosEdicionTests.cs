@@ -1,0 +1,66 @@
+using Microsoft.EntityFrameworkCore;
+using Microsoft.Extensions.Logging.Abstractions;
+using NorroRo.Common;
+using NorroRo.Core.Services;
+using NorroRo.Database.Models.Entity;
+using Xunit;
+
+namespace NorroRoTests
+{
+    /// <summary>
+    /// A location edited as the platform's form does (IncisoService): read into the import row of its
+    /// portfolio's kind with GetIncisoUI, changed, saved back in a later request.
+    /// </summary>
+    public class IncisosEdicionTests : ServiciosPg
+    {
+        /// <summary>An individual earthquake policy of one location with its deductibles (2%) and coinsurance (10%).</summary>
+        private TB_Poliza Poliza(TIPO_CARTERA tipo)
+        {
+            var cartera = new TB_Cartera { Cartera = "Cartera " + tipo, TipoCartera = tipo, AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Moneda = TIPO_MONEDA.PESOS, Estatus = ESTATUS.ACTIVO };
+            var poliza = new TB_Poliza
+            {
+                NumPoliza = "P-" + tipo, TipoPoliza = TIPO_POLIZA.INDEPENDIENTE, Ramo = RAMO.SISMO, IsValid = true, AppUserId = usuario.Id, Cartera = cartera,
+                FechaInicio = new DateTime(2024, 1, 1), FechaFin = new DateTime(2024, 12, 31),
+                Incisos = new List<TB_Inciso> { new TB_Inciso
+                {
+                    RAMO = RAMO.SISMO, IDENTIFICADOR = "I-1", CLAVE_PAIS = 52, CODIGO_LOCALIZACION = 52, LATITUD = 19.43, LONGITUD = -99.13,
+                    INM_VALOR_ASEGURABLE = 1_000_000, CONT_VALOR_ASEGURABLE = 100_000, PORCENTAJE_RETENCION = 100, TIPO_PRIMER_RIESGO = "0000",
+                    INM_LIMITE_MAXIMO = 1_000_000, CONT_LIMITE_MAXIMO = 100_000, CONSEC_LIMITE_MAXIMO = 0, CONVENIO_LIMITE_MAXIMO = 0,
+                    INM_DEDUCIBLE = 2, CONT_DEDUCIBLE = 2, CONSEC_DEDUCIBLE = 0, CONVENIO_DEDUCIBLE = 0, INM_COASEGURO = 10, CONT_COASEGURO = 10, CONSEC_COASEGURO = 0, CONVENIO_COASEGURO = 0,
+                    TIPO_CONSTRUCCION = "C2", USO_INMUEBLE = 1, NUM_PISOS = 3, ANIO_CONSTRUCCION = 1990,
+                } }
+            };
+            contexto.TB_Poliza.Add(poliza);
+            contexto.SaveChanges();
+            return poliza;
+        }
+
+        [Fact]
+        public async Task IndividualLocationKeepsItsDeductiblesThroughTheEdit()
+        {
+            // Regulatory: the form shows the deductibles and coinsurance, the save keeps them.
+            TB_Poliza poliza = Poliza(TIPO_CARTERA.REGULATORIA);
+            int id = poliza.Incisos.Single().Id;
+            var regulatoria = (NorroRo.Common.Regulatorio.TB_Inciso_Importacion)(await new IncisoService(NullLogger.Instance, contexto).GetIncisoUI(poliza, id)).RawData;
+            Assert.Equal((2.0, 2.0, 10.0, 10.0), (regulatoria.INM_DEDUCIBLE, regulatoria.CONT_DEDUCIBLE, regulatoria.INM_COASEGURO, regulatoria.CONT_COASEGURO));
+            regulatoria.NUM_PISOS = 5;
+            contexto.ChangeTracker.Clear();
+            DataBaseResponse guardada = await new IncisoService(NullLogger.Instance, contexto).SetIncisoRegulatorio(poliza, regulatoria);
+            Assert.True(guardada.dataBaseState == DataBaseState.OK, string.Join("; ", (guardada.RawData as List<FieldValidator>)?.Select(f => f.Campo + " " + f.Mensaje) ?? new string[0]));
+            TB_Inciso inciso = contexto.TB_Inciso.AsNoTracking().Single(i => i.Id == id);
+            Assert.Equal(((short?)5, 2.0, 10.0), (inciso.NUM_PISOS, inciso.INM_DEDUCIBLE, inciso.INM_COASEGURO));
+
+            // Updated portfolio (its earthquake fields): a changed deductible is stored.
+            contexto.ChangeTracker.Clear();
+            poliza = Poliza(TIPO_CARTERA.ACTUALIZADA);
+            id = poliza.Incisos.Single().Id;
+            var actualizada = (NorroRo.Common.Plus.TB_Inciso_Importacion)(await new IncisoService(NullLogger.Instance, contexto).GetIncisoUI(poliza, id)).RawData;
+            Assert.Equal((2.0, 10.0), (actualizada.INM_DEDUCIBLE_SISMO, actualizada.INM_COASEGURO_SISMO));
+            actualizada.INM_DEDUCIBLE_SISMO = 5;
+            contexto.ChangeTracker.Clear();
+            guardada = await new IncisoService(NullLogger.Instance, contexto).SetIncisoActualizado(poliza, actualizada);
+            Assert.Equal(DataBaseState.OK, guardada.dataBaseState);
+            Assert.Equal(5.0, contexto.TB_Inciso.AsNoTracking().Single(i => i.Id == id).INM_DEDUCIBLE);
+        }
+    }
+}
