@@ -109,7 +109,7 @@ namespace NorroRo.Core.Services
 
         public async Task<DetalleCotizacion> CalculaCotizacion(AppUser appUser, int cotizacionId)
         {
-            _evaluacionService = new EvaluacionService(_logger, _applicationDbContext);
+            _evaluacionService = new EvaluacionService(configuration, _logger, _applicationDbContext);
             var reponse = await _evaluacionService.CheckStatusEvaluationTariff(appUser.Id);
             if (reponse == ESTATUS_CHECK_EVALUACION.USUARIO)
             {
@@ -269,17 +269,12 @@ namespace NorroRo.Core.Services
                 _evaluacionService ??= new EvaluacionService(_logger, _applicationDbContext);
                 var reponse = await _evaluacionService.CheckStatusEvaluationTariff(appUser.Id);
 
-                if (reponse == ESTATUS_CHECK_EVALUACION.AVAILABLE)
-                {
-                    return (new DetalleCotizacion { Estatus = 1, Mensaje = "Sin ejecución de una cotización." });
-                }
-
                 if (reponse == ESTATUS_CHECK_EVALUACION.USUARIO)
                 {
                     return (new DetalleCotizacion { Estatus = 0, IDCotizacion = 0, Mensaje = "Ya se encuenta una evaluación ejecutandose." });
                 }
 
-                _evaluacionService = new EvaluacionService(_logger, _applicationDbContext);
+                _evaluacionService = new EvaluacionService(configuration, _logger, _applicationDbContext);
                 response = await _evaluacionService.ExisteEvaluacionCotizacion(poliza.PolizaId);
                 if (response.dataBaseState == DataBaseState.NOT_EXIST)
                 {
@@ -314,6 +309,7 @@ namespace NorroRo.Core.Services
             var aux = await _evaluacionService.EjecutaEvaluacionTariff(evaluacion.EvaluacionId, appUser, new EvaluacionViewModel
             {
                 Periodos = evaluacion.Periodos,
+                Temporalidades = new List<NorroRo.Common.Evaluacion.Temporalidad>(),
                 Recargo = evaluacion.Recargo.Value,
                 FechaCorte = evaluacion.FechaCorte
             });
@@ -590,7 +586,7 @@ namespace NorroRo.Core.Services
         }
         private bool SetInciso(Inciso_Tariff inciso)
         {
-            var x = _applicationDbContext.TB_Inciso.FirstOrDefault(i => i.NUM_REGISTRO == inciso.NUM_REGISTRO);
+            var x = _applicationDbContext.TB_Inciso.FirstOrDefault(i => i.Id == inciso.NUM_REGISTRO);
             if (x == null) return false;
             else
             {
