@@ -71,7 +71,7 @@ namespace NorroRo.Core.Services
 
             var grafica = new GraficaBarra
             {
-                Labels = items.Select(i => CultureHelper.GetValue(i.Key_Capitalize)).ToList(),
+                Labels = items.Select(i => GetLocaleValue(i.Key_String, "RAMO", typeof(RAMO))).ToList(),
                 Datasets = items.Select(i => i.Value).ToList()
             };
 
