@@ -87,8 +87,8 @@ namespace NorroRo.Config
         public virtual bool DISASTER_CASH => false;
         public virtual int NumeroPATM => 10;
         public virtual int NumeroLicencias => 10;//SOLO WELTEZO-AIS
-        //NEW PROCESS
-        public virtual bool NEW_PROCESS => false;
+        //NEW PROCESS: on where the setting (environment variable) NORRORO_NEW_PROCESS is true
+        public virtual bool NEW_PROCESS => bool.TryParse(System.Environment.GetEnvironmentVariable("NORRORO_NEW_PROCESS"), out bool activo) && activo;
         //FLAG-----------------OPENSOURCE
         /// <summary>
         /// Habilita la descarga de zonas para los niveles de exposición sísmicos en regulatorias (por amenaza)
