@@ -40,7 +40,8 @@ namespace NorroRo.Core.Services
 
         public string GeneraArchivoSim(XLViewModel xlViewModel)
         {
-            var tmpFile = System.IO.Path.GetTempFileName().Replace("tmp", "sim");
+            var tmpFile = System.IO.Path.GetTempFileName();
+            tmpFile = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(tmpFile), System.IO.Path.GetFileName(tmpFile).Replace("tmp", "sim"));
             if (Simulacion(RAMO.SISMO, xlViewModel, tmpFile))
                 return tmpFile;
             else
