@@ -459,9 +459,8 @@ Public Class CEvaluacion
                     sss = New StreamWriter(fSS)
                 End If
                 ' Each temporality is split on its own with chunksEscenarios, and this process
-                ' takes the range at index parteInicial - 1. parteInicial must be 1-based and
-                ' must not exceed the number of ranges returned, which can be less than
-                ' totalParts when a temporality has few scenarios.
+                ' takes the range at index parteInicial - 1 (1-based). A temporality with few
+                ' scenarios gives fewer ranges than totalParts; the parts beyond them skip it.
                 For numTempo = 1 To MD.NumTempos
 
                     ' TOTAL NUMBER OF SCENARIOS IN THIS TEMPORALITY
@@ -473,6 +472,10 @@ Public Class CEvaluacion
 
                     ' WE DIVIDE THE SCENARIOS IN NUMPARTES SUBSETS
                     Dim chunks As List(Of Tuple(Of Integer, Integer)) = chunksEscenarios(1, numEscenariosEnTempo, totalParts)
+                    ' A part beyond the ranges of this temporality has none of its scenarios.
+                    If parteInicial > chunks.Count Then
+                        Continue For
+                    End If
                     ' WE SELECT THE SUBSET CORRESPONDING TO parteINICIAL VARIABLE
                     Dim escToProcess As List(Of Integer) = Enumerable.Range(chunks(parteInicial - 1).Item1, chunks(parteInicial - 1).Item2 - chunks(parteInicial - 1).Item1 + 1).ToList()
                     Dim primasPorEdificio() As PrimaMultiple, prBrutas() As PrimaMultiple = Nothing
