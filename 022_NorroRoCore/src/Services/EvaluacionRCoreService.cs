@@ -4,7 +4,7 @@ using NorroRo.Calculo;
 using NorroRo.Common;
 using NorroRo.Common.Exceptions;
 using NorroRo.Common.ViewsModels;
-using NorroRo.Core.XML;
+using NorroRo.Core.SQLite;
 using NorroRo.Database.Models;
 using NorroRo.Database.Models.Entity;
 using NorroRo.Locale;
@@ -14,7 +14,8 @@ namespace NorroRo.Core.Services
 {
     /// <summary>
     /// Evaluations run by the evaluation core (R_Core, and SistemaR for the regulatory flood
-    /// runs), driven by a settings file in three steps: L loads the portfolio (started here), LC
+    /// runs), whose input portfolios are SQLite files (the engines load SQLite or Access), driven
+    /// by a settings file in three steps: L loads the portfolio (started here), LC
     /// computes each chunk (EjecutaCalculoRCore) and LS puts the chunks together
     /// (EjecutaIntegracionRCore); the queue row moves from CALCULO to INTEGRACION to ANALISIS.
     /// </summary>
@@ -42,13 +43,15 @@ namespace NorroRo.Core.Services
             PATM patm = null;
             try
             {
-                XMLService xmlService = new XMLService(_logger, _applicationDbContext);
+                SQLiteService sqliteService = new SQLiteService(_logger, _applicationDbContext);
                 RAMO ramoArchivos = cartera.TipoCartera == TIPO_CARTERA.REGULATORIA ? ramo : RAMO.NA;
                 ArchivosProceso archivos;
                 if (evaluacion.Scope == SCOPE_EVALUACION.POLIZA)
-                    archivos = await xmlService.WritePoliza(cartera.TipoCartera, evaluacion.Polizas, rutas.User, ramoArchivos);
+                    archivos = await sqliteService.WritePoliza(cartera.TipoCartera, evaluacion.Polizas, rutas.User, ramoArchivos);
+                else if (ramoArchivos == RAMO.NA)
+                    archivos = await sqliteService.WriteCartera(cartera, rutas.User, false);
                 else
-                    archivos = await xmlService.WriteCartera(cartera, rutas.User, ramoArchivos);
+                    archivos = await sqliteService.WriteCartera(cartera, rutas.User, ramoArchivos);
 
                 rutas.FechaCorte = (evaluacion.FechaCorte ?? DateTime.Now).ToString("yyyy-MM-dd");
                 rutas.ResultadosRegulatorios = evaluacion.Regulatoria == ESTATUS.ACTIVO;
@@ -93,7 +96,7 @@ namespace NorroRo.Core.Services
             {
                 if (patm != null && !string.IsNullOrEmpty(rutas.WorkingPATM))
                     patm.UnblockPATM(rutas.WorkingPATM);
-                if (ex is XmlServicePolizaException || ex is XmlServiceCarteraException)
+                if (ex is SQLiteServicePolizaException || ex is SQLiteServiceCarteraException)
                     return new GenericResponse(false, ex.Message);
                 _logger.LogError(ex, "Error al evaluar.");
                 return new GenericResponse(false, "Ha ocurrido un error desconocido. Por favor, contacte a WELTEZO.");
@@ -102,29 +105,37 @@ namespace NorroRo.Core.Services
 
         /// <summary>
         /// After the load step: one LC process per chunk of the run's settings file, each with its
-        /// own copy of the file (config_&lt;chunk&gt;.json); the queue row goes to INTEGRACION with
-        /// the last chunk's process.
+        /// own copy of the file (config_&lt;chunk&gt;.json); their ids are kept beside it
+        /// (chunks.pid) and the queue row goes to INTEGRACION with the last chunk's process.
         /// </summary>
         public override async Task<GenericResponse> EjecutaCalculoRCore(TB_Queue queue)
         {
             IConfigCalculoRCore config = ConfigDeCola(queue);
-            int pid = 0;
+            var pids = new List<int>();
             for (int chunk = 1; chunk <= config.configRCore.pTot; chunk++)
             {
                 config.WriteProcess(string.Format(Rutas(queue).FileConfig, "_" + chunk), TIPO_PROCESO.LC, chunk);
-                pid = Inicia(config);
+                int pid = Inicia(config);
                 if (pid == 0)
                     return new GenericResponse(false, CultureHelper.GetValue("ERROR_CALCULO_NO_EJECUTADO"));
+                pids.Add(pid);
             }
-            return await Avanza(queue, TIPO_QUEUE.INTEGRACION, pid);
+            File.WriteAllLines(ArchivoChunks(queue), pids.Select(i => i.ToString()));
+            return await Avanza(queue, TIPO_QUEUE.INTEGRACION, pids.Last());
         }
 
         /// <summary>
         /// After the chunks: the LS process that joins them; the queue row goes to ANALISIS, the
-        /// step that reads the results.
+        /// step that reads the results. While a chunk still runs (they end in any order), the row
+        /// stays at INTEGRACION with that chunk's process.
         /// </summary>
         public override async Task<GenericResponse> EjecutaIntegracionRCore(TB_Queue queue)
         {
+            string chunks = ArchivoChunks(queue);
+            int enCurso = File.Exists(chunks) ? File.ReadAllLines(chunks).Select(int.Parse).FirstOrDefault(queueService.ProcessExists) : 0;
+            if (enCurso != 0)
+                return await Avanza(queue, TIPO_QUEUE.INTEGRACION, enCurso);
+
             IConfigCalculoRCore config = ConfigDeCola(queue);
             config.WriteProcess(config.Path_Json_Config, TIPO_PROCESO.LS, 1);
             int pid = Inicia(config);
@@ -140,6 +151,8 @@ namespace NorroRo.Core.Services
                 dir = Path.Combine(dir, queue.Ramo.ToString());
             return new RutasPATM { User = dir, FileConfig = Path.Combine(dir, Constants.File_Config) };
         }
+
+        private string ArchivoChunks(TB_Queue queue) => Path.Combine(Rutas(queue).User, "chunks.pid");
 
         /// <summary>
         /// The settings the load step wrote (config_1.json), for the engine the run started.
