@@ -12,6 +12,9 @@ using NorroRo.Web;
 using WELTEZO.WebAuth.Models;
 using WELTEZO.WebAuth.Models.Entities;
 
+// SQLite through Debian's libsqlite3, which takes the double-quoted strings of 022's SQLite writers.
+SQLitePCL.raw.SetProvider(new SQLitePCL.SQLite3Provider_sqlite3());
+
 // 023's model stores local times (DateTime.Now), which Npgsql takes only with its legacy timestamps.
 AppContext.SetSwitch("Npgsql.EnableLegacyTimestampBehavior", true);
 
