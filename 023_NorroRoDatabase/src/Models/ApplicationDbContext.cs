@@ -18,7 +18,7 @@ using NorroRo.Common.Regulatorio;
 using NorroRo.Config;
 using NorroRo.Common.Config;
 using System.Data;
-using MySqlConnector;
+using MySql.Data.MySqlClient;
 using Newtonsoft.Json;
 
 namespace NorroRo.Database.Models
