@@ -89,12 +89,6 @@ namespace NorroRo.Common
         public string Key_String { get; set; }
         public short Key_Short { get; set; }
         public double Value { get; set; }
-
-        /// <summary>
-        /// Key_String with only its first letter in capitals ("SISMO" gives "Sismo"), the form of
-        /// the text keys.
-        /// </summary>
-        public string Key_Capitalize => string.IsNullOrEmpty(Key_String) ? Key_String : char.ToUpper(Key_String[0]) + Key_String.Substring(1).ToLower();
     }
 
     /// <summary>
