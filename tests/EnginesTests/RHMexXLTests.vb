@@ -127,4 +127,36 @@ Public Class RHMexXLTests
                            Next
                        End Sub)
     End Sub
+
+    ' Layer j takes at most its width from each simulated event above its floor; the events of one
+    ' simulated year add up, and PerdidaCapa is the worst year's sum (Reinstalacion: in whole widths).
+    <Fact>
+    Public Sub PerdidaCapaSumaLosEventosDeUnAnio()
+        ConProyecto(1, Sub(u)
+                           u.ActualizaCapa(1, 25000000.0, 100)
+                           u.AgregaCapa(100000000.0, 100)
+                           u.AgregaCapa(Indemnizacion, 100)
+                           Dim xl As Object = GetType(RH_Mex.Utils.Utils).GetField("objXL",
+                               Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(u)
+                           Dim puntos As Hashtable = xl.PuntosSimulacion
+                           Dim perdida() As Double = puntos("SimulacionesLoss")
+                           Dim tiempo() As Double = puntos("SimulacionesTime")
+                           Dim limites() As Double = {0, 25000000.0, 100000000.0, Indemnizacion}
+                           Dim filas As DataRowCollection = u.getPrimas().Rows
+                           Assert.Equal(3, filas.Count)
+                           For j As Integer = 1 To 3
+                               Dim ancho As Double = limites(j) - limites(j - 1)
+                               Dim anios As New Dictionary(Of Integer, Double)
+                               For i As Integer = 1 To perdida.Length - 1
+                                   If perdida(i) > limites(j - 1) Then
+                                       Dim anio As Integer = CInt(Math.Floor(tiempo(i)))
+                                       anios(anio) = If(anios.ContainsKey(anio), anios(anio), 0) + Math.Min(perdida(i) - limites(j - 1), ancho)
+                                   End If
+                               Next
+                               Dim peor As Double = anios.Values.Max()
+                               Assert.Equal(peor, Moneda(filas(j - 1)("PerdidaCapa")), 0.01)
+                               Assert.Equal(Math.Floor(peor / ancho), CDbl(filas(j - 1)("Reinstalacion")))
+                           Next
+                       End Sub)
+    End Sub
 End Class

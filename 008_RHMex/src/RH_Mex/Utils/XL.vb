@@ -496,13 +496,14 @@ Friend Class XL
                 Dim perdidas_simuladas()() As Double
                 Dim cont() As Integer
                 Dim aux As Short
-                Dim aux_ant As Short
+                Dim aux_ant() As Short
                 ReDim Reinstalacion(u)
                 ReDim Er(u)
                 '//creando los arreglos
                 ReDim prom_reinst(u)
                 ReDim perdidas_simuladas(u)
                 ReDim cont(u)
+                ReDim aux_ant(u)
 
                 ' Simulated arrays are 1-based. aux is the whole simulated year of the event.
                 For i = 1 To UBound(Loss)
@@ -513,14 +514,16 @@ Friend Class XL
                         ' 200) = 150 in layer 2.
                         If Loss(i) > Limites(j - 1) Then
                             cont(j) += 1
-                            ' Each layer's array grows by one per event that reaches it. Index 0
-                            ' is unused.
+                            ' Each layer's array grows by one per event that reaches it. An event
+                            ' in the same simulated year as the layer's previous one adds that
+                            ' one's entry, so each entry is the year's loss in the layer so far.
+                            ' Index 0 stays 0.
                             ReDim Preserve perdidas_simuladas(j)(cont(j))
                             perdidas_simuladas(j)(cont(j)) = Min(Loss(i) - Limites(j - 1), Limites(j) - Limites(j - 1))
-                            If aux = aux_ant Then perdidas_simuladas(j)(cont(j)) += Min(Loss(i) - Limites(j - 1), Limites(j) - Limites(j - 1))
+                            If aux = aux_ant(j) Then perdidas_simuladas(j)(cont(j)) += perdidas_simuladas(j)(cont(j) - 1)
+                            aux_ant(j) = aux
                         End If
                     Next
-                    aux_ant = aux
                 Next
                 For j = 1 To u
                     For i = 1 To cont(j)
