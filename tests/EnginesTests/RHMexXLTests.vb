@@ -159,4 +159,26 @@ Public Class RHMexXLTests
                            Next
                        End Sub)
     End Sub
+
+    ' After a deletion AgregaCapa checks a new layer against the layers left: one above the last
+    ' is added, and once the last row is reset to the whole indemnity, none below it is.
+    <Fact>
+    Public Sub AgregaCapaTrasEliminaCapaMiraLasCapasQueQuedan()
+        ConProyecto(1, Sub(u)
+                           u.ActualizaCapa(1, 25000000.0, 100)
+                           u.AgregaCapa(100000000.0, 50)
+                           u.AgregaCapa(Indemnizacion, 0)
+                           u.EliminaCapa(2)
+                           u.AgregaCapa(150000000.0, 0)
+                           Assert.Equal(3, u.getPrimas().Rows.Count)
+                           u.EliminaCapa(2)
+                           u.EliminaCapa(1)
+                           u.EliminaCapa(0)
+                           u.AgregaCapa(100000000.0, 50)
+                           Assert.Equal(1, u.getPrimas().Rows.Count)
+                           For Each par In PML(u)
+                               Assert.InRange(par.Item1, par.Item2 - 20000, par.Item2 + 20000)
+                           Next
+                       End Sub)
+    End Sub
 End Class

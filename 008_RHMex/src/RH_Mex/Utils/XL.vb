@@ -300,9 +300,12 @@ Friend Class XL
             DTBFila_TR.Item("Retencion") = 100
 
             DTBFila_TR.Item("LimiteMaximo") = Val_Indem_Ret_G
+            ArrCapas(1).retencion = 100
+            ArrCapas(1).LimiteSuperior = Val_Indem_Ret_G
 
         Else
             TBCapas.Rows(PosicionRenglon).Delete()
+            ArrCapas = ArrCapas.Where(Function(c, k) k <> PosicionRenglon + 1).ToArray()
             ' Commits the deletion, so a row that ActualizaCapa accepted leaves the table too.
             TBCapas.AcceptChanges()
         End If
