@@ -49,7 +49,7 @@ Public Class RHMexXLTests
     End Function
 
     ' Loads a fresh .resrh in es-MX (the currency format the tables use) and hands it to the test.
-    Private Sub ConProyecto(escala As Double, prueba As Action(Of RH_Mex.Utils.Utils))
+    Friend Sub ConProyecto(escala As Double, prueba As Action(Of RH_Mex.Utils.Utils))
         Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = New CultureInfo("es-MX")
         Dim ruta As String = Path.Combine(Path.GetTempPath(), "rhmexxl_" & Guid.NewGuid().ToString("N"))

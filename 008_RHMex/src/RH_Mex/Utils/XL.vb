@@ -520,19 +520,17 @@ Friend Class XL
                             ' Each layer's array grows by one per event that reaches it. An event
                             ' in the same simulated year as the layer's previous one adds that
                             ' one's entry, so each entry is the year's loss in the layer so far.
-                            ' Index 0 stays 0.
+                            ' Index 0 stays 0. The whole widths newly used that year add to the count.
                             ReDim Preserve perdidas_simuladas(j)(cont(j))
                             perdidas_simuladas(j)(cont(j)) = Min(Loss(i) - Limites(j - 1), Limites(j) - Limites(j - 1))
                             If aux = aux_ant(j) Then perdidas_simuladas(j)(cont(j)) += perdidas_simuladas(j)(cont(j) - 1)
+                            prom_reinst(j) += Int(perdidas_simuladas(j)(cont(j)) / (Limites(j) - Limites(j - 1))) - If(aux = aux_ant(j), Int(perdidas_simuladas(j)(cont(j) - 1) / (Limites(j) - Limites(j - 1))), 0)
                             aux_ant(j) = aux
                         End If
                     Next
                 Next
                 For j = 1 To u
                     For i = 1 To cont(j)
-                        If perdidas_simuladas(j)(i) > Limites(j) Then
-                            prom_reinst(j) += 1
-                        End If
                         If perdidas_simuladas(j)(i) > Er(j) Then
                             Er(j) = perdidas_simuladas(j)(i)
                         End If
