@@ -444,7 +444,7 @@ public class ValidacionService : BaseService
                     if (i < capas.Count - 1)
                         if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
-                    if (capa.LimiteMaximo > ValorAsegurable) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la {TipoPoliza.ToUpper()}, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                    if (capa.LimiteMaximo > ValorAsegurable) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser mayor al Valor Asegurable de la {TipoPoliza.ToUpper()}, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 }
 
                 if (validadorRetail.fields.Count > 0)
@@ -580,7 +580,7 @@ public class ValidacionService : BaseService
                     if (i < capas.Count - 1)
                         if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
-                    if (capa.LimiteMaximo > ValorAsegurable) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                    if (capa.LimiteMaximo > ValorAsegurable) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser mayor al Valor Asegurable de la Póliza, Póliza Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 }
 
                 if (validadorCumulos.fields.Count > 0)
@@ -779,7 +779,7 @@ public class ValidacionService : BaseService
                         if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
                     // Limits equal to the insured value pass; only larger ones fail.
-                    if (capa.LimiteMaximo > ValorAsegurable) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la {TipoPoliza.ToUpper()}, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                    if (capa.LimiteMaximo > ValorAsegurable) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser mayor al Valor Asegurable de la {TipoPoliza.ToUpper()}, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 }
 
                 if (validadorRegulatorio.fields.Count > 0)

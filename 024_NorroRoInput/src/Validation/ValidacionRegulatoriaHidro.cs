@@ -428,7 +428,7 @@ namespace NorroRo.Input.Validation
                 if (int.TryParse(data["PRIMERA_LINEA_MAR"].ToString(), out var PrimeraLineaMar))
                 {
                     if (PrimeraLineaMar < 1 || PrimeraLineaMar > 2)
-                        fields.Add(new FieldValidator("PRIMERA_LINEA_MAR", "El valor del campo debe ser 0 ó 1.", numReg, RVALIDACION.ERROR));
+                        fields.Add(new FieldValidator("PRIMERA_LINEA_MAR", "El valor del campo debe ser 1 ó 2.", numReg, RVALIDACION.ERROR));
                 }
                 else
                     fields.Add(new FieldValidator("PRIMERA_LINEA_MAR", "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
@@ -600,7 +600,7 @@ namespace NorroRo.Input.Validation
                 if (int.TryParse(data[Nombrecampo].ToString(), out var elevador))
                 {                 
                     if (elevador < 1 || elevador > 2)
-                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 0 ó 1.", numReg, RVALIDACION.ERROR));
+                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 1 ó 2.", numReg, RVALIDACION.ERROR));
                 }
                 else
                     fields.Add(new FieldValidator(Nombrecampo, "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
@@ -618,7 +618,7 @@ namespace NorroRo.Input.Validation
                 if (int.TryParse(data[Nombrecampo].ToString(), out var elevador))
                 {
                     if (elevador < 1 || elevador > 4)
-                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 0 ó 1.", numReg, RVALIDACION.ERROR));
+                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser entre 1 y 4.", numReg, RVALIDACION.ERROR));
                 }
                 else
                     fields.Add(new FieldValidator(Nombrecampo, "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
@@ -636,7 +636,7 @@ namespace NorroRo.Input.Validation
                 if (int.TryParse(data[Nombrecampo].ToString(), out var elevador))
                 {                  
                     if (elevador < 1 || elevador > 4)
-                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser 0 ó 1.", numReg, RVALIDACION.ERROR));
+                        fields.Add(new FieldValidator(Nombrecampo, "El valor del campo debe ser entre 1 y 4.", numReg, RVALIDACION.ERROR));
                 }
                 else
                     fields.Add(new FieldValidator(Nombrecampo, "El valor es incorrecto.", numReg, RVALIDACION.ERROR));
