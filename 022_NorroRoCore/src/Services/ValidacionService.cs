@@ -675,6 +675,7 @@ public class ValidacionService : BaseService
             TB_Poliza poliza_ = await _applicationDbContext.TB_Poliza.FirstAsync(i => i.PolizaId == poliza.PolizaId);
             poliza_.IsValid = false;
             _applicationDbContext.Entry(poliza_).State = EntityState.Modified;
+            await _applicationDbContext.SaveChangesAsync();
             return new DataBaseResponse() { dataBaseState = DataBaseState.NOT_INCISOS, Mensaje = $"La {TipoPoliza.ToLower()} no tiene Incisos.", RawData = validadorRegulatorio.fields };
         }
 
