@@ -442,7 +442,7 @@ public class ValidacionService : BaseService
                     // Only a strictly larger limit than the next layer fails; equal neighbours are
                     // accepted.
                     if (i < capas.Count - 1)
-                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser mayor al Limite Máximo de la siguiente capa., {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
                     if (capa.LimiteMaximo > ValorAsegurable) validadorRetail.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser mayor al Valor Asegurable de la {TipoPoliza.ToUpper()}, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 }
@@ -578,7 +578,7 @@ public class ValidacionService : BaseService
                         if (capa.LimiteMaximo <= deducible) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
                     if (i < capas.Count - 1)
-                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser mayor al Limite Máximo de la siguiente capa., Póliza Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
                     if (capa.LimiteMaximo > ValorAsegurable) validadorCumulos.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser mayor al Valor Asegurable de la Póliza, Póliza Póliza {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 }
@@ -777,7 +777,7 @@ public class ValidacionService : BaseService
                     // Equal limits on adjacent layers pass; only a decrease between neighbours
                     // fails.
                     if (i < capas.Count - 1)
-                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
+                        if (capa.LimiteMaximo > capas[i + 1].LimiteMaximo) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser mayor al Limite Máximo de la siguiente capa., {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
 
                     // Limits equal to the insured value pass; only larger ones fail.
                     if (capa.LimiteMaximo > ValorAsegurable) validadorRegulatorio.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser mayor al Valor Asegurable de la {TipoPoliza.ToUpper()}, {TipoPoliza.ToUpper()} {poliza.NumPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
