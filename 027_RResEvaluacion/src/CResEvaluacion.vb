@@ -531,7 +531,7 @@ Partial Public Class CResEvaluacion
             ' Takes the first element of the array returned by BetaAnu as the annual exceedance
             ' rate for that gross loss.
             Frecuencia(i1) = PMLFunctions.BetaAnu(retorno, _
-                        ClaseDePerdida.Total, mvarPerdidasPorAmenaza, mvarRho)(0)
+                        ClaseDePerdida.Retenida, mvarPerdidasPorAmenaza, mvarRho)(0)
         Next
         ' Calculamos el PML medio en neto.
         Dim pmlMedio As Double = 0
@@ -560,7 +560,7 @@ Partial Public Class CResEvaluacion
                 ' Frecuencia is reused from the grid above. Every point is rewritten for each
                 ' layer, so no values from the earlier grid survive.
                 Frecuencia(i1) = PMLFunctions.BetaAnu(retorno, _
-                            ClaseDePerdida.Total, mvarPerdidasPorAmenaza, mvarRho)(0)
+                            ClaseDePerdida.Retenida, mvarPerdidasPorAmenaza, mvarRho)(0)
             Next
             ' Calculamos la prima por capa.
             Prntc = 0
