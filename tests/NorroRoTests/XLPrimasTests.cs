@@ -55,5 +55,15 @@ namespace NorroRoTests
             // to the accuracy of the premium integral (50 points on a log scale: about 5 % over here)
             Assert.InRange(prima / (double)resultados.Prima.Retenida, 0.95, 1.1);
         }
+
+        [Fact]
+        public void LimpiaCapasLeavesTheModelsOneLayerAfterFourLayers()
+        {
+            Inicia((500000, 100), (1200000, 60), (2500000, 25), (6795000, 0));
+            Assert.True(servicio.LimpiaCapas(RAMO.SISMO));
+            var tabla = servicio.RecuperaTablaPrimas(RAMO.SISMO);
+            Assert.Equal(new[] { "Capa 1", "Retención" }, tabla.Select(f => f.Legenda));
+            Assert.Equal(tabla[0].PrimaBruta, tabla[0].PrimaNeta);
+        }
     }
 }

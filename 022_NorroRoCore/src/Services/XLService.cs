@@ -263,7 +263,7 @@ namespace NorroRo.Core.Services
                 var nCapas = _utils.NumCapas(ramo.ToString());
                 for (int i = 0; i < (nCapas); i++)
                 {
-                    _utils.EliminaCapa(ramo.ToString(), i + 1);
+                    _utils.EliminaCapa(ramo.ToString(), nCapas - i);
                 }
                 return true;
             }
