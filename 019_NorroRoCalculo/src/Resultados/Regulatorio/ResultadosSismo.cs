@@ -237,15 +237,15 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                 DataTable dt = new DataTable();
 
                 OleDbCommand cmd;
-                //Recupera Fecha de Corte
+                //Recupera Fecha de Evaluacion
                 cmd = new OleDbCommand("SELECT * FROM [Resultados Generales$D4:D4]", connection);
                 using (OleDbDataAdapter adapter = new OleDbDataAdapter())
                 {
                     adapter.SelectCommand = cmd;
                     adapter.Fill(dt);
                 }
-                resultado.FechaCorte = dt.Rows[0][0].ToString();
-                //Recupera Fecha de Evaluacion
+                resultado.FechaEvaluacion = dt.Rows[0][0].ToString();
+                //Recupera Fecha de Corte
                 cmd = new OleDbCommand("SELECT * FROM [Resultados Generales$D5:D5]", connection);
                 dt = new DataTable();
                 using (OleDbDataAdapter adapter = new OleDbDataAdapter())
@@ -253,7 +253,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                     adapter.SelectCommand = cmd;
                     adapter.Fill(dt);
                 }
-                resultado.FechaEvaluacion = dt.Rows[0][0].ToString();
+                resultado.FechaCorte = dt.Rows[0][0].ToString();
                 //Recupera Version
                 cmd = new OleDbCommand("SELECT * FROM [Resultados Generales$C36:C36]", connection);
                 dt = new DataTable();
