@@ -333,6 +333,7 @@ namespace NorroRo.Core.Services
 
                 reporteModel.Nombre_Empresa = string.IsNullOrEmpty(cartera.Cliente) ? CultureHelper.GetValue("Valor_No_Asignado") : cartera.Cliente.ToUpper();
                 reporteModel.Nombre_Cartera = resultadosView.Identificador.ToUpper();
+                reporteModel.Fecha_Corte = resultadosView.FechaCorte.ToString("dd/MM/yyyy");
                 reporteModel.OtrosConceptos = new List<Conceptos>();
 
                 // The order of these steps matters. Asegurables creates
