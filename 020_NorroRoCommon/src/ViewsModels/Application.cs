@@ -795,6 +795,10 @@ namespace NorroRo.Common.ViewsModels
         /// </summary>
         public string? NUM_REG { get; set; }
         /// <summary>
+        /// Columna NUMREG de las consultas: llena NUM_REG
+        /// </summary>
+        public int NUMREG { set => NUM_REG = value.ToString(); }
+        /// <summary>
         /// Valor numérico del Valor asegurable correspondiente a un inmueble
         /// </summary>
         public double TOTAL { get; set; }
