@@ -419,7 +419,7 @@ namespace NorroRo.Core.Services
                     #endregion
                     //Eliminar resultado- Solo cuando se va a reprocesar
                     await DeleteResultados(evaluacion.EvaluacionId, queue.Ramo);
-                    if (!Directory.Exists(path_resultados))
+                    if (!Directory.Exists(path_resultados) || !Directory.EnumerateFileSystemEntries(path_resultados).Any())
                     {
                         evaluacion.Estatus = ESTATUS_EVALUACION.ERROR;
                         _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
