@@ -165,8 +165,8 @@ namespace NorroRo.Core.GeoLOC
             var result = columnns.Intersect(cols);
 
             // One row per sheet record. Slot 0 holds a 1-based sequence number and slot 1 holds
-            // the address. Rows with empty addresses are skipped, so numbering has no gaps and any
-            // unused rows at the end stay null.
+            // the address. Rows with empty addresses are skipped, so numbering has no gaps, and only
+            // the rows filled are sent.
             string[,] Informacion = new string[totalRegistros, 2];
             if (columnns.Count == result.Count())
             {
@@ -206,6 +206,9 @@ namespace NorroRo.Core.GeoLOC
                         Informacion[index, 1] = direccion.ToString();
                         index++;
                     }
+                    string[,] llenas = new string[index, 2];
+                    Array.Copy(Informacion, llenas, index * 2);
+                    Informacion = llenas;
                 }
 
                 // The connection is closed before the geocoding call starts.
@@ -506,7 +509,7 @@ namespace NorroRo.Core.GeoLOC
 
                         TB_Localizacion localizacion_ = new TB_Localizacion()
                         {
-                            DireccionQuery = request.Informacion[0, 1],
+                            DireccionQuery = request.Informacion[j - 1, 1],
                             Direccion = row[1] == null ? "" : row[1].ToString(),
                             Latitud = row[2] == null || row[2].ToString() == "-" || row[2].ToString() == "*" ? 0 : double.Parse(row[2].ToString()),
                             Longitud = row[3] == null || row[3].ToString() == "-" || row[3].ToString() == "*" ? 0 : double.Parse(row[3].ToString()),
@@ -542,7 +545,7 @@ namespace NorroRo.Core.GeoLOC
 
                         TB_Localizacion localizacion_ = new TB_Localizacion()
                         {
-                            DireccionQuery = request.Informacion[0, 1],
+                            DireccionQuery = request.Informacion[j - 1, 1],
                             Direccion = row[1] == null ? "" : row[1].ToString(),
                             Latitud = row[2] == null || row[2].ToString() == "-" || row[2].ToString() == "*" ? 0 : double.Parse(row[2].ToString()),
                             Longitud = row[3] == null || row[3].ToString() == "-" || row[3].ToString() == "*" ? 0 : double.Parse(row[3].ToString()),
