@@ -431,10 +431,9 @@ namespace NorroRo.Core.Services
         {
             try
             {
-                // The address is inserted without URL encoding, so characters such as & or # in it
-                // change the query. The "1*" prefix is sent as shown. all={false} is rendered as
-                // "False".
-                string query = $"GEO_DIR?u={usuarioId}&q=1*{direccion}&all={false}";
+                // The address is escaped as a query value, so characters such as & or # in it stay
+                // in it. The "1*" prefix is sent as shown. all={false} is rendered as "False".
+                string query = $"GEO_DIR?u={usuarioId}&q=1*{Uri.EscapeDataString(direccion)}&all={false}";
                 HttpResponseMessage response = await client.GetAsync(query);
                 if (response.IsSuccessStatusCode)
                 {
