@@ -104,7 +104,7 @@ namespace NorroRoTests
     {
         private readonly string dir = Directory.CreateTempSubdirectory("norroro-geoloc").FullName;
         private readonly Process geoloc;
-        private readonly string uri;
+        internal readonly string uri;
 
         public ApiGeoLocServiceTests()
         {
