@@ -170,16 +170,19 @@ Partial Module modComunes
                             'calculando la perdida bruta por edificio
                             CalPerBruta(k, Edif, kEsc, PerdidaBrutaRub, PerdidaBruta, DatPol.Tipo)
 
-                            ' Produces per-building total and retained losses before any
-                            ' policy-level limit.
-                            AplicaSeguroIndividual(PerdidaBrutaRub, PerdidaBruta, DatPol.Tipo, Edif, PerdidaTotInd, PerdidaRetInd)
+                            ' Produces per-building total, retained, ground-up (Dummy1) and ceded
+                            ' (Dummy2) losses before any policy-level limit.
+                            AplicaSeguroIndividualGUPyCesion(PerdidaBrutaRub, PerdidaBruta, DatPol.Tipo, Edif, PerdidaTotInd, PerdidaRetInd, Dummy1, Dummy2)
 
                             PerdidaTotAg.Agrega(PerdidaTotInd)
                             PerdidaRetAg.Agrega(PerdidaRetInd)
+                            PerdidaTotAggroundUp.Agrega(Dummy1)
+                            PerdidaTotAgcesion.Agrega(Dummy2)
 
                             'para extraer las primas brutas por individuo
                             TipoPrimasInd(k1).Total = PerdidaTotInd.EP
                             TipoPrimasInd(k1).Retenida = PerdidaRetInd.EP
+                            TipoPrimasInd(k1).GroundUp = Dummy1.EP
 
                         Next k1
 
@@ -187,10 +190,13 @@ Partial Module modComunes
                         'Facultativos de la POLIZA a la perdida AGREGADA a NIVEL localidad
                         PerdidaTotAg.Var = (1 - CoefVarLambda) * PerdidaTotAg.Var + CoefVarLambda * PerdidaTotAg.SumaSigma ^ 2
                         PerdidaRetAg.Var = (1 - CoefVarLambda) * PerdidaRetAg.Var + CoefVarLambda * PerdidaRetAg.SumaSigma ^ 2
+                        PerdidaTotAggroundUp.Var = (1 - CoefVarLambda) * PerdidaTotAggroundUp.Var + CoefVarLambda * PerdidaTotAggroundUp.SumaSigma ^ 2
+                        PerdidaTotAgcesion.Var = (1 - CoefVarLambda) * PerdidaTotAgcesion.Var + CoefVarLambda * PerdidaTotAgcesion.SumaSigma ^ 2
 
                         ' Limits act on the policy aggregate, not on single buildings. The results
-                        ' arrive in MALimPerd (total) and MILimPerd (retained).
-                        AplicaLimitePoliza(DatPol.Tipo, PerdidaTotAg, PerdidaRetAg, MALimPerd, MILimPerd, DatPol)
+                        ' arrive in MALimPerd (total), MILimPerd (retained) and PerdidaCesionLim (ceded);
+                        ' the ground-up loss takes no policy limit.
+                        AplicaLimitePolizaGUPyCesion(DatPol.Tipo, PerdidaTotAg, PerdidaRetAg, MALimPerd, MILimPerd, DatPol, PerdidaTotAggroundUp, Dummy3, PerdidaTotAgcesion, PerdidaCesionLim)
 
                         ' maxMAPERD starts at 0 and is never reset between policies, scenarios or
                         ' hazards. The flag is True only when this policy beats every earlier one
@@ -261,6 +267,7 @@ Partial Module modComunes
                             ' scenarios. For example, EP 50,000 with Frec 0.002 adds 100.
                             PPInd.Total = TipoPrimasInd(k1).Total * Perdida(k).Frec(kEsc)
                             PPInd.Retenida = TipoPrimasInd(k1).Retenida * Perdida(k).Frec(kEsc)
+                            PPInd.GroundUp = TipoPrimasInd(k1).GroundUp * Perdida(k).Frec(kEsc)
 
                             ' PrimaInd and PrimaIndPeltodos receive the same amount here.
                             If TipoCorrida = -1 Then G_PERDIDA(NumEdifCart).PrimaInd.AgregaPrima(PPInd)
@@ -290,6 +297,7 @@ Partial Module modComunes
                         Perdida(k).EsceTotal(kEsc).Agrega(MALimPerd)
 
                         Perdida(k).EsceRetenido(kEsc).Agrega(MILimPerd)
+                        Perdida(k).EsceGUP(kEsc).Agrega(PerdidaTotAggroundUp)
 
                     Next NumPoliza 'NumPoliza
 
@@ -298,6 +306,8 @@ Partial Module modComunes
                         CoefVarLambda * Perdida(k).EsceTotal(kEsc).SumaSigma ^ 2
                     Perdida(k).EsceRetenido(kEsc).Var = (1 - CoefVarLambda) * Perdida(k).EsceRetenido(kEsc).Var +
                         CoefVarLambda * Perdida(k).EsceRetenido(kEsc).SumaSigma ^ 2
+                    Perdida(k).EsceGUP(kEsc).Var = (1 - CoefVarLambda) * Perdida(k).EsceGUP(kEsc).Var +
+                        CoefVarLambda * Perdida(k).EsceGUP(kEsc).SumaSigma ^ 2
                 Next kEsc
 
                 EscEspPerd += cuantasEsc
