@@ -115,10 +115,16 @@ Partial Module modComunes
                 IniciaPeligro(k, Perdida(k), TipoCorrida)
                 'determinar cuantos escenarios maximos va a haber a nivel peligros
                 EscCon += Perdida(k).NESC
-                ' Splits scenarios 1..NESC into pTot chunks. pIni is 1-based, hence the -1, and
-                ' must lie in 1..pTot. Item1 and Item2 are used as inclusive loop bounds.
+                ' Splits scenarios 1..NESC into pTot chunks. pIni is 1-based, hence the -1. A hazard
+                ' with few scenarios gives fewer ranges than pTot; the chunks beyond them skip it.
+                ' Item1 and Item2 are used as inclusive loop bounds.
                 Dim chunked_list As List(Of Tuple(Of Integer, Integer)) = chunksEscenarios(1, Perdida(k).NESC, pTot)
                 If TipoCorrida = 0 Then
+                    ' A chunk beyond the ranges of this hazard has none of its scenarios.
+                    If pIni > chunked_list.Count Then
+                        CierraPeligro(k)
+                        Continue For
+                    End If
                     numEsc = chunked_list(pIni - 1).Item1
                     cuantasEsc = chunked_list(pIni - 1).Item2
                 ElseIf TipoCorrida = -1 Then

@@ -24,4 +24,37 @@ Public Class GaldeNorCarterasTests
         Assert.All(filas, Sub(f) Assert.True(f.GroundUp >= f.Total, $"{f.GroundUp} < {f.Total}"))
     End Sub
 
+    <Fact>
+    Public Sub LS_TsunamiWithFewerRangesThanChunks_GivesTheSameTotalPremiumAsOneChunk()
+        ' The sample's System with a tsunami catalogue (the first hazard evaluated) of 12 scenarios: one
+        ' range for two chunks, while hail, flood and hurricane have two.
+        Dim sistema = Path.Combine(Path.GetTempPath(), $"galdenor_sistema_{Guid.NewGuid():N}")
+        Directory.CreateDirectory(Path.Combine(sistema, "System"))
+        For Each archivo In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "System"))
+            File.Copy(archivo, Path.Combine(sistema, "System", Path.GetFileName(archivo)))
+        Next
+        Dim tsunami = Path.Combine(sistema, "System", "WELTEZO-TS.bin")
+        Dim ts = File.ReadAllBytes(tsunami)
+        Dim nesc = BitConverter.ToInt32(ts, 0), npc = BitConverter.ToInt32(ts, 4)
+        Using bw As New BinaryWriter(File.Create(tsunami))
+            bw.Write(12)
+            bw.Write(npc)
+            bw.Write(ts, 8, 16 * 12)
+            bw.Write(ts, 8 + 16 * nesc, 8 * npc)
+            bw.Write(ts, 8 + 16 * nesc + 8 * npc, 4 * npc * 12)
+        End Using
+
+        Dim prima = Function(n As Integer)
+                        Dim a = T.Ajustes(Nothing, (1, "cartera.xml"))
+                        File.WriteAllText(a, File.ReadAllText(a).Replace($"""SystemPath"":""{AppDomain.CurrentDomain.BaseDirectory}""", $"""SystemPath"":""{sistema}"""))
+                        T.Corre(a, "L")
+                        For i = 1 To n
+                            T.Corre(a, "LC", i, n)
+                        Next
+                        T.Corre(a, "LS")
+                        Return T.ValorXml(T.Salida(a, "Resultados.xml"), 1)
+                    End Function
+        Assert.Equal(prima(1), prima(2), 6)
+    End Sub
+
 End Class
