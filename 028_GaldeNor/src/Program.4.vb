@@ -53,7 +53,7 @@ Partial Module Program
         If Not IsDBNull(TBResultados) Then
             Tamanio = TBResultados.Rows.Count
         End If
-        TBRegnew = LeerBDAccesDRead(RutaCartera(1), "TB_DatosGeneralesCartera")
+        TBRegnew = LeerBDXml(RutaCartera(1), Path.Combine(_analysis.SystemPath, "System", "Schema.xsd"), "TB_DatosGeneralesCartera")
         Dim count As Integer = TBRegnew.Rows.Count
         ' The general check may remove header rows from TBRegnew, and a drop in the count is taken
         ' as an error. In the reinsurance version there is no check and every row is kept.

@@ -428,12 +428,11 @@ Partial Module Program
         DStemp.ReadXmlSchema(RutaNombreArchivoXsd)
         DStemp.ReadXml(RutaNombreArchivoXml)
 
-        ' Only rows with NumeroRegistro equal to 1 are kept. Without Take, duplicate rows for the
-        ' same policy are all returned.
+        ' Every RRC1 row of the policy is kept: its locations.
         Dim TBTemporalCartera As DataTable = DStemp.Tables("RRC1")
         'escogiendo los datos
         Dim MisDatosTabla = From Rens In TBTemporalCartera
-                            Where Rens.Item("NumeroPoliza") = NumeroPoliza AndAlso Rens.Item("NumeroRegistro") = 1
+                            Where Rens.Item(My.Resources.Multilenguaje.NUM_POLIZA) = NumeroPoliza
                             Select Rens
 
         'Carga la tabla en el DATASET
@@ -486,7 +485,7 @@ Partial Module Program
         Dim TBTemporalCartera As DataTable = DStemp.Tables("RRC1")
         'escogiendo los datos
         Dim MisDatosTabla = From Rens In TBTemporalCartera
-                            Where Rens.Item("NumeroPoliza") = NumeroPoliza AndAlso Rens.Item("NumeroRegistro") = 1
+                            Where Rens.Item(My.Resources.Multilenguaje.NUM_POLIZA) = NumeroPoliza AndAlso Rens.Item(My.Resources.Multilenguaje.NUM_REGISTRO) = 1
                             Select Rens
                             Take 1
 

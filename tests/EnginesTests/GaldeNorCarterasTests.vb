@@ -57,4 +57,28 @@ Public Class GaldeNorCarterasTests
         Assert.Equal(prima(1), prima(2), 6)
     End Sub
 
+    <Fact>
+    Public Sub L_CollectiveXml_LoadsBothPolicies()
+        ' The sample's collective portfolio written as XML under the program's schema.
+        Dim datos As New DataSet()
+        datos.ReadXmlSchema(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "System", "Schema.xsd"))
+        Using con As New SqliteConnection("Data Source=" & T.Ejemplo("cartera_colectiva.sqlite") & ";Pooling=False")
+            con.Open()
+            For Each tabla As DataTable In datos.Tables
+                Using lector = New SqliteCommand("SELECT * FROM " & tabla.TableName, con).ExecuteReader()
+                    While lector.Read()
+                        tabla.Rows.Add(Enumerable.Range(0, lector.FieldCount).Select(Function(i) If("".Equals(lector(i)), DBNull.Value, lector(i))).ToArray())
+                    End While
+                End Using
+            Next
+        End Using
+        Dim xml = Path.Combine(Path.GetTempPath(), $"galdenor_colectiva_{Guid.NewGuid():N}.xml")
+        datos.WriteXml(xml)
+        Dim a = T.Ajustes(Nothing, (2, xml))
+        T.Corre(a, "L")
+
+        Assert.Contains("Ubicaciones no evaluadas por errores:0", File.ReadAllText(T.Salida(a, "Archivo de Errores.txt")))
+        Assert.Equal(3 * 1700000.0 + 2 * 17000000.0, T.ValorXml(T.Salida(a, "Valores.xml"), 1))
+    End Sub
+
 End Class
