@@ -362,7 +362,9 @@ Partial Module Program
 
                 Else
                     RegistrosTodosConErrores = True
-                    TBCartera = CargaTBCarteraconDSetQuery2(RutaCartera(1), Path.Combine(_analysis.SystemPath, "System", "Schema.xsd"), registro("NumeroPoliza"))
+                    Dim DSCartera As New DataSet
+                    DSCartera.Tables.Add(LeerBDAccesDRead(RutaCartera(1), "RRC1"))
+                    TBCartera = CargaTBCarteraconDSetQuery2SQlite(DSCartera, Path.Combine(_analysis.SystemPath, "System", "Schema.xsd"), registro("NumeroPoliza"))
                     If TBCartera.Rows.Count Then
                         TBCartera.Rows(0).Delete()
                         TBCartera.AcceptChanges()

@@ -81,4 +81,22 @@ Public Class GaldeNorCarterasTests
         Assert.Equal(3 * 1700000.0 + 2 * 17000000.0, T.ValorXml(T.Salida(a, "Valores.xml"), 1))
     End Sub
 
+    <Fact>
+    Public Sub L_CollectiveAccess_PolicyWithALayerError_LeavesTheNextPolicyLoaded()
+        ' The sample's collective portfolio as an Access file (the stand-in's format, dates missing as
+        ' Access gives them), POL-C01's top layer above its insured sum (3 x 1,700,000).
+        Dim accdb = Path.Combine(Path.GetTempPath(), $"galdenor_colectiva_{Guid.NewGuid():N}.accdb")
+        File.Copy(T.Ejemplo("cartera_colectiva.sqlite"), accdb)
+        Using con As New SqliteConnection("Data Source=" & accdb & ";Pooling=False")
+            con.Open()
+            Call New SqliteCommand("UPDATE RRC1 SET FECHA_INICIO = NULL, FECHA_FIN = NULL; " &
+                                   "UPDATE TB_Capas SET LimiteMaximo = 6000000 WHERE NumeroPoliza = 'POL-C01' AND NumeroCapa = 'Capa 2'", con).ExecuteNonQuery()
+        End Using
+        Dim a = T.Ajustes(Nothing, (2, accdb))
+        T.Corre(a, "L")
+
+        Assert.Contains("POL-C01", File.ReadAllText(T.Salida(a, "Archivo de Errores.txt")))
+        Assert.Equal(2 * 17000000.0, T.ValorXml(T.Salida(a, "Valores.xml"), 1))
+    End Sub
+
 End Class
