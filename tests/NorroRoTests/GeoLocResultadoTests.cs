@@ -17,8 +17,8 @@ using Xunit;
 namespace NorroRoTests
 {
     /// <summary>
-    /// 022's geocoding (GeoLocService on the GeolocDLL stand-in) and the results step of a run
-    /// that wrote nothing, on the PostgreSQL server named by NORRORO_PG.
+    /// 022's geocoding (GeoLocService on the GeolocDLL stand-in), on the PostgreSQL server named by
+    /// NORRORO_PG.
     /// </summary>
     public class GeoLocResultadoTests : IDisposable
     {
@@ -44,29 +44,6 @@ namespace NorroRoTests
             contexto.Database.EnsureDeleted();
             contexto.Dispose();
             Directory.Delete(dir, true);
-        }
-
-        [Fact]
-        public async Task RegulatoryRunThatLeftItsResultsFolderEmptyEndsInError()
-        {
-            var usuario = new AppUser { UserName = "eva", Nombre = "Eva" };
-            contexto.Users.Add(usuario);
-            contexto.SaveChanges();
-            var cartera = new TB_Cartera { Cartera = "Cartera 1", TipoCartera = TIPO_CARTERA.REGULATORIA, AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Moneda = TIPO_MONEDA.PESOS, Estatus = ESTATUS.ACTIVO };
-            contexto.TB_Cartera.Add(cartera);
-            contexto.SaveChanges();
-            var evaluacion = new TB_Evaluacion { CarteraId = cartera.CarteraId, Identificador = "E-1", AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Scope = SCOPE_EVALUACION.CARTERA, TipoEvaluacion = TIPO_CALCULO.REGULATORIA, Ramos = RAMO.SISMO, Estatus = ESTATUS_EVALUACION.EVALUANDO };
-            contexto.TB_Evaluacion.Add(evaluacion);
-            contexto.SaveChanges();
-            // The folder as PATM.RebootCarpetaResultados leaves it, and the engine stopped before writing.
-            Directory.CreateDirectory(Path.Combine(dir, usuario.Id.ToString(), "SISMO", "Resultados"));
-            var cola = new TB_Queue { AppUserId = usuario.Id, CarteraId = cartera.CarteraId, ReferenceId = evaluacion.EvaluacionId, FechaInicio = DateTime.Now, Tipo = TIPO_QUEUE.CALCULO, Ramo = RAMO.SISMO, TipoCartera = TIPO_CARTERA.REGULATORIA, Core = CORE_EVALUACION.RCORE };
-            var configuracion = new ConfigurationBuilder().AddInMemoryCollection(new Dictionary<string, string> { ["TMP_SISTEMA"] = dir }).Build();
-
-            await new ResultadoService(configuracion, NullLogger.Instance, contexto).ProcesaResultados(cola, evaluacion);
-
-            contexto.ChangeTracker.Clear();
-            Assert.Equal(ESTATUS_EVALUACION.ERROR, contexto.TB_Evaluacion.Single().Estatus);
         }
 
         [Fact]

@@ -115,6 +115,18 @@ namespace NorroRoTests
         }
 
         [Fact]
+        public async Task RegulatoryRunThatLeftItsResultsFolderEmptyEndsInError()
+        {
+            var (evaluacion, cola) = Evaluacion(RAMO.SISMO, TIPO_QUEUE.CALCULO);
+            // The folder as PATM.RebootCarpetaResultados leaves it, and the engine stopped before writing.
+            foreach (string archivo in Directory.GetFiles(Path.Combine(dir, usuario.Id.ToString(), "SISMO", "Resultados"))) File.Delete(archivo);
+
+            await new ResultadoService(configuracion, registro, contexto).ProcesaResultados(cola, evaluacion);
+
+            Assert.Equal(ESTATUS_EVALUACION.ERROR, Guardada(evaluacion.EvaluacionId).Item1.Estatus);
+        }
+
+        [Fact]
         public async Task FloodResultsStoreWhatSistemaRWrote()
         {
             var (evaluacion, cola) = Evaluacion(RAMO.HIDRO, TIPO_QUEUE.CALCULO);
