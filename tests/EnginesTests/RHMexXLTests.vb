@@ -49,7 +49,7 @@ Public Class RHMexXLTests
     End Function
 
     ' Loads a fresh .resrh in es-MX (the currency format the tables use) and hands it to the test.
-    Friend Sub ConProyecto(escala As Double, prueba As Action(Of RH_Mex.Utils.Utils))
+    Private Sub ConProyecto(escala As Double, prueba As Action(Of RH_Mex.Utils.Utils))
         Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
         Thread.CurrentThread.CurrentCulture = New CultureInfo("es-MX")
         Dim ruta As String = Path.Combine(Path.GetTempPath(), "rhmexxl_" & Guid.NewGuid().ToString("N"))
@@ -136,23 +136,12 @@ Public Class RHMexXLTests
                            u.ActualizaCapa(1, 25000000.0, 100)
                            u.AgregaCapa(100000000.0, 100)
                            u.AgregaCapa(Indemnizacion, 100)
-                           Dim xl As Object = GetType(RH_Mex.Utils.Utils).GetField("objXL",
-                               Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(u)
-                           Dim puntos As Hashtable = xl.PuntosSimulacion
-                           Dim perdida() As Double = puntos("SimulacionesLoss")
-                           Dim tiempo() As Double = puntos("SimulacionesTime")
                            Dim limites() As Double = {0, 25000000.0, 100000000.0, Indemnizacion}
                            Dim filas As DataRowCollection = u.getPrimas().Rows
                            Assert.Equal(3, filas.Count)
                            For j As Integer = 1 To 3
                                Dim ancho As Double = limites(j) - limites(j - 1)
-                               Dim anios As New Dictionary(Of Integer, Double)
-                               For i As Integer = 1 To perdida.Length - 1
-                                   If perdida(i) > limites(j - 1) Then
-                                       Dim anio As Integer = CInt(Math.Floor(tiempo(i)))
-                                       anios(anio) = If(anios.ContainsKey(anio), anios(anio), 0) + Math.Min(perdida(i) - limites(j - 1), ancho)
-                                   End If
-                               Next
+                               Dim anios As Dictionary(Of Integer, Double) = AniosDeCapa(u, limites(j - 1), ancho, Nothing)
                                Dim peor As Double = anios.Values.Max()
                                Assert.Equal(peor, Moneda(filas(j - 1)("PerdidaCapa")), 0.01)
                                Assert.Equal(Math.Floor(peor / ancho), CDbl(filas(j - 1)("Reinstalacion")))
@@ -178,6 +167,45 @@ Public Class RHMexXLTests
                            Assert.Equal(1, u.getPrimas().Rows.Count)
                            For Each par In PML(u)
                                Assert.InRange(par.Item1, par.Item2 - 20000, par.Item2 + 20000)
+                           Next
+                       End Sub)
+    End Sub
+
+    ' Each simulated year's loss in the layer above piso, of width ancho, from the simulated events
+    ' of the project's XL (each event capped at the width); ultimo is the last event's time.
+    Private Shared Function AniosDeCapa(u As RH_Mex.Utils.Utils, piso As Double, ancho As Double, ByRef ultimo As Double) As Dictionary(Of Integer, Double)
+        Dim xl As Object = GetType(RH_Mex.Utils.Utils).GetField("objXL",
+            Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(u)
+        Dim perdida() As Double = xl.PuntosSimulacion("SimulacionesLoss")
+        Dim tiempo() As Double = xl.PuntosSimulacion("SimulacionesTime")
+        ultimo = tiempo(perdida.Length - 1)
+        Dim anios As New Dictionary(Of Integer, Double)
+        For i As Integer = 1 To perdida.Length - 1
+            If perdida(i) > piso Then
+                Dim anio As Integer = CInt(Math.Floor(tiempo(i)))
+                anios(anio) = If(anios.ContainsKey(anio), anios(anio), 0) + Math.Min(perdida(i) - piso, ancho)
+            End If
+        Next
+        Return anios
+    End Function
+
+    ' Part 008's Reinstala_Promedio, the average reinstatements a year of each layer: a simulated
+    ' year counts the whole widths that its events use in the layer, once; the count is averaged
+    ' over the simulated years. A layer above the first counts its own widths too.
+    <Fact>
+    Public Sub ReinstalaPromedioCuentaLosAnchosUsadosEnElAnio()
+        ConProyecto(1, Sub(u)
+                           u.ActualizaCapa(1, 5000000.0, 100)
+                           u.AgregaCapa(15000000.0, 100)
+                           u.AgregaCapa(200000000.0, 100)
+                           Dim limites() As Double = {0, 5000000.0, 15000000.0, 200000000.0}
+                           Dim filas As DataRowCollection = u.getPrimas().Rows
+                           For j As Integer = 1 To 3
+                               Dim ancho As Double = limites(j) - limites(j - 1)
+                               Dim ultimo As Double
+                               Dim usados As Double = AniosDeCapa(u, limites(j - 1), ancho, ultimo).Values.Sum(Function(s) Math.Floor(s / ancho))
+                               If j = 2 Then Assert.True(usados > 0)
+                               Assert.Equal(usados / ultimo, CDbl(filas(j - 1)("Reinstala_Promedio")), 6)
                            Next
                        End Sub)
     End Sub
