@@ -1,5 +1,6 @@
 using System.Diagnostics;
 using System.Globalization;
+using System.IO.Compression;
 using System.Reflection;
 using System.Text.Json;
 using Microsoft.Extensions.Configuration;
@@ -54,19 +55,24 @@ namespace NorroRoTests
 
     /// <summary>
     /// 022's XLService, the XL layers of an earthquake evaluation, on the result project that R_Core
-    /// writes (part 046 reads it through 027), stored as the platform stores an evaluation's results.
+    /// writes (part 046 reads it through 027), stored as the platform stores an evaluation's results,
+    /// or opened from the project (InitXLServiceRCore): the layers' premiums, which 027's
+    /// generaPrimasXL prices on the retained loss, and clearing the layers.
     /// </summary>
     public class XLServiceTests : IClassFixture<ProyectoRCore>, IDisposable
     {
         private const int Evaluacion = 7;
         private readonly string dir = Directory.CreateTempSubdirectory("norroro-xl-store").FullName;
         private readonly XLService servicio;
+        private readonly XLService servicioRCore = new XLService(NullLogger.Instance);
+        private readonly ProyectoRCore proyecto;
         private readonly CultureInfo antes = CultureInfo.CurrentCulture, antesUI = CultureInfo.CurrentUICulture;
 
         public XLServiceTests(ProyectoRCore proyecto)
         {
             // 027 reads the culture's two-letter name, as the engines do; the web host runs in one.
             CultureInfo.CurrentCulture = CultureInfo.CurrentUICulture = new CultureInfo("es-MX");
+            this.proyecto = proyecto;
             string store = Path.Combine(dir, "Store", HashHelper.CreateMD5(Evaluacion.ToString()));
             Directory.CreateDirectory(store);
             File.Copy(proyecto.Archivo, Path.Combine(store, "Resultados.resSisR"));
@@ -171,6 +177,42 @@ namespace NorroRoTests
                 Assert.Equal(esperada, neta[i], 6);
             }
             Assert.True(bruta[0] < retencion && bruta[1] > retencion && bruta[3] < tope && bruta[4] > tope);
+        }
+
+        private void Inicia(params (double limite, double retencion)[] capas)
+        {
+            var pedido = new XLViewModel
+            {
+                Modelo = RAMO.SISMO,
+                Capas = capas.Select(c => new LayerViewModel { LimiteMaximo = c.limite, Retencion = c.retencion }).ToList(),
+                Config = new SimulacionConfig { NumeroSimulaciones = 2000, Semilla = 3 },
+            };
+            Assert.True(servicioRCore.InitXLServiceRCore(pedido, proyecto.Archivo).Sucess);
+        }
+
+        [Fact]
+        public void OneLayerOverTheRetainedValueIsPricedAtTheExpectedAnnualRetainedLoss()
+        {
+            // the model's results as 027 reads them from the project (022 takes 027 through 046, not for the tests' compile)
+            string datSave = Path.Combine(proyecto.Resultados, "SISMO-xl.datSave");
+            using (var zip = ZipFile.OpenRead(proyecto.Archivo))
+                zip.Entries.Single(e => e.FullName.Split('/', '\\').Last() == "SISMO.datSave").ExtractToFile(datSave, true);
+            dynamic resultados = Type.GetType("R.ResEvaluacion.CResEvaluacion, RResEvaluacion").GetMethod("cargarProyecto").Invoke(null, new object[] { datSave });
+
+            Inicia(((double)resultados.Valores.Retenida, 100));
+            double prima = double.Parse(servicioRCore.RecuperaTablaPrimas(RAMO.SISMO)[0].PrimaBruta, NumberStyles.Currency);
+            // to the accuracy of the premium integral (50 points on a log scale: about 5 % over here)
+            Assert.InRange(prima / (double)resultados.Prima.Retenida, 0.95, 1.1);
+        }
+
+        [Fact]
+        public void LimpiaCapasLeavesTheModelsOneLayerAfterFourLayers()
+        {
+            Inicia((500000, 100), (1200000, 60), (2500000, 25), (6795000, 0));
+            Assert.True(servicioRCore.LimpiaCapas(RAMO.SISMO));
+            var tabla = servicioRCore.RecuperaTablaPrimas(RAMO.SISMO);
+            Assert.Equal(new[] { "Capa 1", "Retención" }, tabla.Select(f => f.Legenda));
+            Assert.Equal(tabla[0].PrimaBruta, tabla[0].PrimaNeta);
         }
     }
 }
