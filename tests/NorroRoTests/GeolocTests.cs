@@ -5,6 +5,7 @@ using System.Net.Http.Headers;
 using System.Net.Sockets;
 using System.Reflection;
 using System.Text;
+using Microsoft.Data.Sqlite;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging.Abstractions;
@@ -25,6 +26,7 @@ namespace NorroRoTests
     {
         private static readonly string Servidor = Environment.GetEnvironmentVariable("NORRORO_PG") ?? "Host=127.0.0.1;Port=55432;Username=postgres";
         private readonly ApplicationDbContext contexto;
+        private readonly string dir = Directory.CreateTempSubdirectory("norroro-geores").FullName;
 
         static GeoLocServiceTests()
         {
@@ -43,6 +45,7 @@ namespace NorroRoTests
         {
             contexto.Database.EnsureDeleted();
             contexto.Dispose();
+            Directory.Delete(dir, true);
         }
 
         /// <summary>The rows of the CSV that WriteResultado names (Base64 of its name in the temp folder).</summary>
@@ -93,6 +96,42 @@ namespace NorroRoTests
             var fila = Assert.Single(Filas(coordenadas));
             Assert.Equal(new[] { "San Nicolás de los Garza", "Nuevo León" }, fila[8..10]);
         }
+
+        [Fact]
+        public async Task EachLocationIsSavedUnderItsOwnAddressAndFoundAgain()
+        {
+            var servicio = new GeoLocService(NullLogger<BaseService>.Instance, contexto);
+            await servicio.ProcesoResultado(new RequestGeoLoc { Direccion = true, Mexico = true, Informacion = new string[,] { { "1", "Jalisco, México" }, { "2", "Av. Constitución 100, 64000 Monterrey, N.L." } } }, "ana");
+
+            var otraVez = await servicio.ProcesoResultado(new RequestGeoLoc { Direccion = true, Mexico = true, Informacion = new string[,] { { "1", "Av. Constitución 100, 64000 Monterrey, N.L." } } }, "ana", true);
+
+            Assert.Equal("Nuevo León", Assert.Single(otraVez.Resultados).Estado);
+            Assert.Equal(2, contexto.TB_Localizacion.Count());
+            Assert.Equal(2, (await new ConfigurationService(NullLogger<BaseService>.Instance, contexto).GetTotalInfoGeoloc()).ActualItems);
+        }
+
+        [Fact]
+        public async Task AWorkbookWithAnEmptyAddressSendsOnlyTheFilledRows()
+        {
+            // A workbook as the OleDb stand-in reads one: a sheet Hoja1 with its DIRECCION column.
+            string libro = Path.Combine(dir, "direcciones.xlsx");
+            using (var conexion = new SqliteConnection($"Data Source={libro};Pooling=False"))
+            {
+                conexion.Open();
+                using var comando = conexion.CreateCommand();
+                comando.CommandText = "CREATE TABLE Hoja1 (DIRECCION TEXT); INSERT INTO Hoja1 VALUES ('Jalisco, México'), (NULL), ('Av. Constitución 100, 64000 Monterrey, N.L.');";
+                comando.ExecuteNonQuery();
+            }
+
+            var respuesta = await new GeoLocService(NullLogger<BaseService>.Instance, contexto).ProcessFile(new MemoryStream(File.ReadAllBytes(libro)), "ana");
+
+            Assert.True(respuesta.Success, respuesta.Mensaje);
+            string archivo = Path.Combine(Path.GetTempPath(), System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(respuesta.Mensaje)));
+            string[] lineas = File.ReadAllLines(archivo);
+            File.Delete(archivo);
+            Assert.Equal(new[] { "\"1\"", "\"2\"" }, lineas.Skip(1).Select(l => l.Split(',')[0]));
+            Assert.Equal(2, contexto.TB_Localizacion.Count());
+        }
     }
 
     /// <summary>
@@ -104,7 +143,7 @@ namespace NorroRoTests
     {
         private readonly string dir = Directory.CreateTempSubdirectory("norroro-geoloc").FullName;
         private readonly Process geoloc;
-        internal readonly string uri;
+        private readonly string uri;
 
         public ApiGeoLocServiceTests()
         {
@@ -196,6 +235,20 @@ namespace NorroRoTests
             Assert.False((await servicio.GetStatusGeoDir(2, trabajos[0])).Success);
             Assert.Equal("finished", (await servicio.GetStatusGeoDir(3, otro)).RawData);
             Assert.Equal("1", (await servicio.DeleteAllResultGeoDir(3)).RawData);
+        }
+
+        [Fact]
+        public async Task AnAddressWithAHashAndAnAmpersandReachesTheServiceWhole()
+        {
+            var servicio = new ApiGeoLocService(new ConfigurationBuilder().Build(), NullLogger<BaseService>.Instance);
+            var cliente = (HttpClient)typeof(ApiGeoLocService).GetField("client", BindingFlags.Static | BindingFlags.NonPublic).GetValue(null);
+            cliente.BaseAddress = new Uri(uri);
+            cliente.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
+
+            int id = (int)(await servicio.GeoDir("Calle Morelos #120 & Hidalgo, Col. Centro, 64000 Monterrey, N.L.", 2)).RawData;
+
+            var lugar = Assert.Single((List<ResponseItemGeoResult>)(await servicio.GetResultGeoDir(2, id)).RawData);
+            Assert.Equal(("Monterrey", "Nuevo León"), (lugar.datMunicipio, lugar.datEstado));
         }
     }
 }
