@@ -132,15 +132,10 @@ namespace NorroRoTests
             var cartera = new TB_Cartera { Cartera = "Cartera", TipoCartera = TIPO_CARTERA.REGULATORIA, AppUser = usuario, FechaCreacion = DateTime.Now, Moneda = TIPO_MONEDA.PESOS, Estatus = ESTATUS.ACTIVO };
             var inciso = new TB_Inciso { RAMO = RAMO.SISMO, IDENTIFICADOR = "1", TIPO_CONSTRUCCION = "C2", USO_INMUEBLE = 1, NUM_PISOS = 3 };
             contexto.TB_Poliza.Add(new TB_Poliza { NumPoliza = "POL-A", TipoPoliza = TIPO_POLIZA.INDEPENDIENTE, Ramo = RAMO.SISMO, AppUser = usuario, Cartera = cartera, Incisos = new List<TB_Inciso> { inciso } });
-            var linea = new ResultadoEvaluacion
-            {
-                ValorAsegurable = 2_000_000, ValorAsegurado = 2_000_000, ValorRetenido = 1_600_000, Prima_Total = 4_000, Prima_Retenida = 3_200, SP_Total = 1_000, SP_Retenido = 800,
-                Periodos = Periodos.GetPeriodosDefault().Select(p => { p.Total = 100 * p.Anio; p.Retenido = p.Total / 2; return p; }).ToList(),
-            };
             var evaluacion = new TB_Evaluacion
             {
                 Cartera = cartera, Identificador = "Evaluación", AppUser = usuario, FechaCreacion = DateTime.Now, FechaCorte = new DateTime(2025, 3, 31), Ramos = RAMO.SISMO,
-                TipoEvaluacion = TIPO_CALCULO.REGULATORIA, Resultados = ResultadoTools.SerializeResultados(new Resultado { SISMO = linea }),
+                TipoEvaluacion = TIPO_CALCULO.REGULATORIA, Resultados = ResultadoTools.SerializeResultados(new Resultado { SISMO = Linea(2_000_000, 250_000) }),
             };
             contexto.TB_Evaluacion.Add(evaluacion);
             contexto.SaveChanges();
