@@ -362,9 +362,7 @@ Partial Module Program
 
                 Else
                     RegistrosTodosConErrores = True
-                    Dim DSCartera As New DataSet
-                    DSCartera.Tables.Add(LeerBDAccesDRead(RutaCartera(1), "RRC1"))
-                    TBCartera = CargaTBCarteraconDSetQuery2SQlite(DSCartera, Path.Combine(_analysis.SystemPath, "System", "Schema.xsd"), registro("NumeroPoliza"))
+                    TBCartera = CargaTBCarteraconDSetQuery2SQlite(TBCartera.DataSet, Path.Combine(_analysis.SystemPath, "System", "Schema.xsd"), registro("NumeroPoliza"))
                     If TBCartera.Rows.Count Then
                         TBCartera.Rows(0).Delete()
                         TBCartera.AcceptChanges()
