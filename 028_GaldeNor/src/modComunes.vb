@@ -189,6 +189,7 @@ Partial Module modComunes
                             TipoPrimasInd(k1).Total = PerdidaTotInd.EP
                             TipoPrimasInd(k1).Retenida = PerdidaRetInd.EP
                             TipoPrimasInd(k1).GroundUp = Dummy1.EP
+                            TipoPrimasInd(k1).Cesion = Dummy2.EP
 
                         Next k1
 
@@ -233,7 +234,8 @@ Partial Module modComunes
                             FactorPerLimCesionXEv = 1
                         Else
                             FactorPerLimRetXEv = MILimPerd.EP / PerdidaRetAg.EP
-                            FactorPerLimCesionXEv = PerdidaCesionLim.EP / PerdidaTotAgcesion.EP
+                            ' Nothing ceded by the buildings keeps factor 1, so their ceded premium stays 0.
+                            If PerdidaTotAgcesion.EP = 0 Then FactorPerLimCesionXEv = 1 Else FactorPerLimCesionXEv = PerdidaCesionLim.EP / PerdidaTotAgcesion.EP
                         End If
 
                         ' A zero aggregate keeps factor 1 and avoids dividing by zero.
@@ -274,6 +276,7 @@ Partial Module modComunes
                             PPInd.Total = TipoPrimasInd(k1).Total * Perdida(k).Frec(kEsc)
                             PPInd.Retenida = TipoPrimasInd(k1).Retenida * Perdida(k).Frec(kEsc)
                             PPInd.GroundUp = TipoPrimasInd(k1).GroundUp * Perdida(k).Frec(kEsc)
+                            PPInd.Cesion = TipoPrimasInd(k1).Cesion * Perdida(k).Frec(kEsc)
 
                             ' PrimaInd and PrimaIndPeltodos receive the same amount here.
                             If TipoCorrida = -1 Then G_PERDIDA(NumEdifCart).PrimaInd.AgregaPrima(PPInd)
@@ -304,6 +307,7 @@ Partial Module modComunes
 
                         Perdida(k).EsceRetenido(kEsc).Agrega(MILimPerd)
                         Perdida(k).EsceGUP(kEsc).Agrega(PerdidaTotAggroundUp)
+                        Perdida(k).EsceCesion(kEsc).Agrega(PerdidaCesionLim)
 
                     Next NumPoliza 'NumPoliza
 
@@ -314,6 +318,8 @@ Partial Module modComunes
                         CoefVarLambda * Perdida(k).EsceRetenido(kEsc).SumaSigma ^ 2
                     Perdida(k).EsceGUP(kEsc).Var = (1 - CoefVarLambda) * Perdida(k).EsceGUP(kEsc).Var +
                         CoefVarLambda * Perdida(k).EsceGUP(kEsc).SumaSigma ^ 2
+                    Perdida(k).EsceCesion(kEsc).Var = (1 - CoefVarLambda) * Perdida(k).EsceCesion(kEsc).Var +
+                        CoefVarLambda * Perdida(k).EsceCesion(kEsc).SumaSigma ^ 2
                 Next kEsc
 
                 EscEspPerd += cuantasEsc

@@ -1,3 +1,4 @@
+Imports System.Globalization
 Imports System.IO
 Imports Microsoft.Data.Sqlite
 Imports Xunit
@@ -11,17 +12,22 @@ Imports T = EnginesTests.GaldeNorTrabajosTests
 Public Class GaldeNorCarterasTests
 
     <Fact>
-    Public Sub LS_GroundUpPml_IsAtLeastTheTotalPmlAtEveryPeriod()
+    Public Sub LS_GroundUpPml_IsAtLeastTheTotalPmlAtEveryPeriod_AndTheCededLossIsGrossLessRetained()
         ' Two collective policies: the ground-up loss takes neither their deductibles nor their layers.
         Dim a = T.Ajustes(Nothing, (2, "cartera_colectiva.sqlite"))
         T.CargaYTrozos(a)
-        T.Corre(a, "LS")
+        T.Corre(a, "LS", resultadosOED:=True)
 
         Dim pml As New DataSet()
         pml.ReadXml(T.Salida(a, "PML.xml"))
         Dim filas = pml.Tables("PML").Rows.Cast(Of DataRow)().Select(Function(r) (Total:=CDbl(r("Total")), GroundUp:=CDbl(r("GroundUp")))).ToList()
         Assert.True(filas.Last().Total > 0)
         Assert.All(filas, Sub(f) Assert.True(f.GroundUp >= f.Total, $"{f.GroundUp} < {f.Total}"))
+        ' The ceded loss is what the policies' layers take from the gross one, hazard by hazard; the
+        ' tsunami's is 0 (not NaN), although its gross loss is not.
+        For Each f In File.ReadAllLines(T.Salida(a, "AAL_Peril.csv")).Skip(1).Select(Function(l) l.Split(","c).Skip(1).Select(Function(v) Double.Parse(v, CultureInfo.InvariantCulture)).ToArray())
+            Assert.Equal(f(0) - f(1), f(3), 2)
+        Next
     End Sub
 
     <Fact>
