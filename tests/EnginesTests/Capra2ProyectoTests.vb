@@ -9,36 +9,14 @@ Imports Xunit
 ''' A project of part 003 read from its file and run as the program runs it: Lee, ComputeRisk, WriteResults.
 Public Class Capra2ProyectoTests
 
-    ''' A hazard of the given type with two scenarios whose mean intensity is the same everywhere
-    ''' on a 3 x 3 grid over -100..-98, 18..20 (dispersion 0.5).
-    Private Shared Sub EscribeAmenaza(ByVal archivo As String, ByVal tipo As TipoAmenaza, ByVal media As Double)
-        Dim ame As New AMENormal(tipo, 1, 2, TipoDistribucion.LogNormal, Enumeraciones.TipoVariable.TipoDouble, New WELTEZO.MetadatosCAPRA.MetaDatosCAPRA)
-        ame.OpenWrite(archivo)
-        For Each f As Double In {0.01, 0.002}
-            Dim esc As New EscenarioNormal
-            esc.Name = "E" & f
-            esc.Frecuencia = f
-            ReDim esc.mvarGrids(1, 2)
-            For m As Integer = 1 To 2
-                esc.mvarGrids(1, m) = New ModGRN(Enumeraciones.TipoVariable.TipoDouble, 3, 3, -100, -98, 18, 20, 1.0E+20, -1.0E+20)
-                For i As Integer = 1 To 3
-                    For j As Integer = 1 To 3
-                        esc.mvarGrids(1, m).SetZValue(i, j, If(m = 2, 0.5, media))
-                    Next
-                Next
-            Next
-            ame.AddScenario(esc)
-        Next
-        ame.Close()
-    End Sub
-
     <Fact>
     Public Sub ProjectReadFromItsFileComputesTheRiskAndNamesItsResultsByLossClass()
         Dim d As String = Path.Combine(Path.GetTempPath(), "capra_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(d)
         Dim viento As String = Path.Combine(d, "viento.ame"), inunda As String = Path.Combine(d, "inunda.ame")
-        EscribeAmenaza(viento, TipoAmenaza.Viento, 100)
-        EscribeAmenaza(inunda, TipoAmenaza.Inundación, 3)
+        ' Two scenarios each, of the same mean intensity everywhere (dispersion 0.5)
+        HazardTests.EscribeAMENormal(viento, TipoAmenaza.Viento, {0.01, 0.002}, 100)
+        HazardTests.EscribeAMENormal(inunda, TipoAmenaza.Inundación, {0.01, 0.002}, 3)
         ' Classes MUR and TEC: physical loss I / 1000 of the value, human loss I / 100000 of the occupants
         File.WriteAllText(Path.Combine(d, "f.fvu"), "F" & vbCrLf & "2" & vbCrLf & "0 0 0 0 0" & vbCrLf & "1000, 1, 0, 0.01, 0" & vbCrLf)
         File.WriteAllText(Path.Combine(d, "vul.dat"), "Clases" & vbCrLf & "2" & vbCrLf & "MUR,1,f.fvu" & vbCrLf & "TEC,1,f.fvu" & vbCrLf)

@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Reflection
-Imports System.Runtime.ExceptionServices
 Imports Xunit
 
 ''' <summary>
@@ -9,19 +7,6 @@ Imports Xunit
 ''' </summary>
 <Collection("GaldeNor")>
 Public Class GaldeNorTests
-
-    ''' <summary>
-    ''' Calls a member of the module Program by name, as Main does (most of them are Private).
-    ''' </summary>
-    Friend Shared Function Programa(nombre As String, ParamArray args() As Object) As Object
-        Dim metodo = GetType(GaldeNor.Program).GetMethod(nombre, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
-        Try
-            Return metodo.Invoke(Nothing, args)
-        Catch ex As TargetInvocationException
-            ExceptionDispatchInfo.Capture(ex.InnerException).Throw()
-            Return Nothing
-        End Try
-    End Function
 
     Private Shared Function Ajustes(json As String) As String
         Dim archivo = Path.Combine(Path.GetTempPath(), $"galdenor_{Guid.NewGuid():N}.json")
@@ -33,7 +18,7 @@ Public Class GaldeNorTests
     Public Sub CheckConfig_ReadsGoodSettings_AndRejectsBadOnes()
         Dim bueno = Ajustes("{""CutOffDate"":""2024-06-30T00:00:00"",""Portfolios"":[{""Type"":1,""FileName"":""cartera.sqlite""}]," &
                             """ResultsPath"":""/tmp/res"",""SystemPath"":""/tmp/sys"",""Scenario"":""esc.est""}")
-        Assert.True(CBool(Programa("checkConfig", bueno)))
+        Assert.True(CBool(GaldeNorEjecutor.Programa("checkConfig", bueno)))
         Dim analisis = GaldeNor.Program._analysis
         Assert.Equal(New Date(2024, 6, 30), analisis.CutOffDate)
         Assert.Equal(GaldeNor.portfolioType.ind, analisis.Portfolios(0).Type)
@@ -41,8 +26,8 @@ Public Class GaldeNorTests
         Assert.Equal("/tmp/sys", analisis.SystemPath)
 
         ' System.Text.Json takes ISO-8601 dates only, and a missing file is a bad settings file too.
-        Assert.False(CBool(Programa("checkConfig", Ajustes("{""CutOffDate"":""30/06/2024""}"))))
-        Assert.False(CBool(Programa("checkConfig", Path.Combine(Path.GetTempPath(), "no_existe_galdenor.json"))))
+        Assert.False(CBool(GaldeNorEjecutor.Programa("checkConfig", Ajustes("{""CutOffDate"":""30/06/2024""}"))))
+        Assert.False(CBool(GaldeNorEjecutor.Programa("checkConfig", Path.Combine(Path.GetTempPath(), "no_existe_galdenor.json"))))
     End Sub
 
     <Fact>
@@ -50,10 +35,10 @@ Public Class GaldeNorTests
         Dim analisis As New GaldeNor.Assessment With {.Portfolios = New List(Of GaldeNor.Portfolio) From {
             New GaldeNor.Portfolio With {.FileName = "a.db"}, New GaldeNor.Portfolio With {.FileName = "b.db"}}}
         GaldeNor.Program._analysis = analisis
-        Assert.Equal(1, CInt(Programa("checkPortfolios")))
+        Assert.Equal(1, CInt(GaldeNorEjecutor.Programa("checkPortfolios")))
 
         analisis.Portfolios(1).FileName = "b.csv"
-        Assert.ThrowsAny(Of Exception)(Sub() Programa("checkPortfolios"))
+        Assert.ThrowsAny(Of Exception)(Sub() GaldeNorEjecutor.Programa("checkPortfolios"))
     End Sub
 
     <Fact>

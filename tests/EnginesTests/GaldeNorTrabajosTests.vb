@@ -20,7 +20,10 @@ Imports Xunit
 Public Class GaldeNorEjecutor
     Inherits MarshalByRefObject
 
-    Private Shared Function Programa(nombre As String, ParamArray args() As Object) As Object
+    ''' <summary>
+    ''' Calls a member of the module Program by name, as Main does (most of them are Private).
+    ''' </summary>
+    Friend Shared Function Programa(nombre As String, ParamArray args() As Object) As Object
         Dim metodo = GetType(GaldeNor.Program).GetMethod(nombre, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic)
         Try
             Return metodo.Invoke(Nothing, args)

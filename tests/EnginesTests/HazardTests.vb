@@ -17,7 +17,7 @@ Public Class HazardTests
 
     ''' One earthquake scenario on a 3 x 3 grid over -100..-98, 18..20: mean 100 i + j, dispersion 0.5.
     ''' With a mean given, every scenario holds that mean everywhere instead.
-    Private Shared Sub EscribeAMENormal(ByVal archivo As String, Optional ByVal tipo As TipoAmenaza = TipoAmenaza.Sismo,
+    Friend Shared Sub EscribeAMENormal(ByVal archivo As String, Optional ByVal tipo As TipoAmenaza = TipoAmenaza.Sismo,
                                         Optional ByVal frecuencias() As Double = Nothing, Optional ByVal media As Double = 0)
         Dim ame As New AMENormal(tipo, 1, 2, TipoDistribucion.LogNormal, Enumeraciones.TipoVariable.TipoDouble, New WELTEZO.MetadatosCAPRA.MetaDatosCAPRA)
         ame.OpenWrite(archivo)

@@ -49,7 +49,7 @@ Public Class RHMexTests
         Return resrh
     End Function
 
-    Private Shared Function Moneda(s As Object) As Double
+    Friend Shared Function Moneda(s As Object) As Double
         Return Double.Parse(CStr(s), NumberStyles.Currency)
     End Function
 
@@ -57,11 +57,11 @@ Public Class RHMexTests
         Return u.getPrimas().Rows.Cast(Of DataRow)().Select(Function(r) Moneda(r("Prima"))).ToArray()
     End Function
 
-    ' Net PML (currency) and gross retained PML (percent of ValIndemRet) per return period.
-    Private Shared Function PML(u As RH_Mex.Utils.Utils) As Tuple(Of Double, Double)()
+    ' Net PML (currency) and gross retained PML (percent of the indemnity) per return period.
+    Friend Shared Function PML(u As RH_Mex.Utils.Utils, indemnizacion As Double) As Tuple(Of Double, Double)()
         Return u.getDataTablePML().Rows.Cast(Of DataRow)().Select(
             Function(r) Tuple.Create(Moneda(r("PMLdespuesXLMoneda")),
-                                     Double.Parse(CStr(r("PMLRetenido")).Replace("%", "").Trim()) * ValIndemRet / 100)).ToArray()
+                                     Double.Parse(CStr(r("PMLRetenido")).Replace("%", "").Trim()) * indemnizacion / 100)).ToArray()
     End Function
 
     <Fact>
@@ -80,7 +80,7 @@ Public Class RHMexTests
             Assert.Single(p0)
             ' About the mean annual loss of the scenarios, sum of Frec * EP.
             Assert.InRange(p0(0), 0.9 * 3650000.0, 1.1 * 3650000.0)
-            Dim pml0 = PML(u)
+            Dim pml0 = PML(u, ValIndemRet)
             Assert.Equal(30, pml0.Length)
             For Each par In pml0
                 Assert.InRange(par.Item1, par.Item2 - 10000, par.Item2 + 10000)
@@ -102,7 +102,7 @@ Public Class RHMexTests
             Assert.InRange(p1(2), 0, 0.000001 * p0(0))
             Assert.True(p1(0) > 0 AndAlso p1(1) > 0)
             Assert.True(p1(0) + p1(1) < p0(0))
-            Dim pml1 = PML(u)
+            Dim pml1 = PML(u, ValIndemRet)
             For Each par In pml1
                 Dim g As Double = par.Item2
                 Dim esperado As Double = If(g <= L1, g, L1 + 0.5 * (Math.Min(g, L2) - L1))
@@ -120,7 +120,7 @@ Public Class RHMexTests
             Assert.Equal(2, p2.Length)
             Assert.Equal(p1(0), p2(0), 2)
             Assert.InRange(p2(1), 0, 0.000001 * p0(0))
-            For Each par In PML(u)
+            For Each par In PML(u, ValIndemRet)
                 Assert.InRange(par.Item1, Math.Min(par.Item2, L1) - 10000, Math.Min(par.Item2, L1) + 10000)
             Next
             Dim curva2 As Double(,) = u.getXLCurveTrs()

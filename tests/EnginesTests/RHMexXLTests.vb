@@ -67,22 +67,11 @@ Public Class RHMexXLTests
         End Try
     End Sub
 
-    Private Shared Function Moneda(s As Object) As Double
-        Return Double.Parse(CStr(s), NumberStyles.Currency)
-    End Function
-
-    ' Net PML (currency) and gross retained PML (percent of the indemnity) per return period.
-    Private Shared Function PML(u As RH_Mex.Utils.Utils) As Tuple(Of Double, Double)()
-        Return u.getDataTablePML().Rows.Cast(Of DataRow)().Select(
-            Function(r) Tuple.Create(Moneda(r("PMLdespuesXLMoneda")),
-                                     Double.Parse(CStr(r("PMLRetenido")).Replace("%", "").Trim()) * Indemnizacion / 100)).ToArray()
-    End Function
-
     <Fact>
     Public Sub PerdidaSobreLaUltimaCapaCuentaUnaVez()
         ConProyecto(1, Sub(u)
                            u.ActualizaCapa(1, 25000000.0, 100)
-                           Dim pml1 = PML(u)
+                           Dim pml1 = RHMexTests.PML(u, Indemnizacion)
                            Assert.Equal(30, pml1.Length)
                            Assert.True(pml1.Last().Item2 > 50000000.0)
                            ' Kept whole below the limit, and above it no layer takes anything.
@@ -104,7 +93,7 @@ Public Class RHMexXLTests
                              Dim tasas As Double(,) = u.getXLCurveTasas()
                              Assert.Equal(10000.0, tasas(29, 0), 1)
                              Dim fila As DataRow = u.getPrimas().Rows(0)
-                             Assert.True(Moneda(fila("PerdidaCapa")) > 0)
+                             Assert.True(RHMexTests.Moneda(fila("PerdidaCapa")) > 0)
                              Assert.False(IsDBNull(fila("Reinstalacion")))
                              Assert.False(IsDBNull(fila("Reinstala_Promedio")))
                          End Sub)
@@ -121,7 +110,7 @@ Public Class RHMexXLTests
                            ' Without the 60 % layer, everything above 25 M is ceded.
                            u.EliminaCapa(1)
                            Assert.Equal(2, u.getPrimas().Rows.Count)
-                           For Each par In PML(u)
+                           For Each par In RHMexTests.PML(u, Indemnizacion)
                                Dim esperado As Double = Math.Min(par.Item2, 25000000.0)
                                Assert.InRange(par.Item1, esperado - 20000, esperado + 20000)
                            Next
@@ -143,7 +132,7 @@ Public Class RHMexXLTests
                                Dim ancho As Double = limites(j) - limites(j - 1)
                                Dim anios As Dictionary(Of Integer, Double) = AniosDeCapa(u, limites(j - 1), ancho, Nothing)
                                Dim peor As Double = anios.Values.Max()
-                               Assert.Equal(peor, Moneda(filas(j - 1)("PerdidaCapa")), 0.01)
+                               Assert.Equal(peor, RHMexTests.Moneda(filas(j - 1)("PerdidaCapa")), 0.01)
                                Assert.Equal(Math.Floor(peor / ancho), CDbl(filas(j - 1)("Reinstalacion")))
                            Next
                        End Sub)
@@ -165,7 +154,7 @@ Public Class RHMexXLTests
                            u.EliminaCapa(0)
                            u.AgregaCapa(100000000.0, 50)
                            Assert.Equal(1, u.getPrimas().Rows.Count)
-                           For Each par In PML(u)
+                           For Each par In RHMexTests.PML(u, Indemnizacion)
                                Assert.InRange(par.Item1, par.Item2 - 20000, par.Item2 + 20000)
                            Next
                        End Sub)

@@ -1,15 +1,12 @@
 using System.Diagnostics;
 using System.Text.Json;
 using Microsoft.Data.Sqlite;
-using Microsoft.EntityFrameworkCore;
-using Microsoft.Extensions.Configuration;
 using Microsoft.Extensions.Logging.Abstractions;
 using NorroRo.Calculo;
 using NorroRo.Common;
 using NorroRo.Common.Evaluacion;
 using NorroRo.Common.ViewsModels;
 using NorroRo.Core.Services;
-using NorroRo.Database.Models;
 using NorroRo.Database.Models.Entity;
 using NorroRo.Locale;
 using Sistema_R_Core.Common;
@@ -25,42 +22,8 @@ namespace NorroRoTests
     /// queue row), and the evaluation core's settings files through PATM and EvaluacionRCoreService.
     /// The engine copies are files named as the engines; the process started is mono on them.
     /// </summary>
-    public class CoreServiciosTests : IDisposable
+    public class CoreServiciosTests : ServiciosPg
     {
-        private static readonly string Servidor = Environment.GetEnvironmentVariable("NORRORO_PG") ?? "Host=127.0.0.1;Port=55432;Username=postgres";
-        private readonly string dir = Directory.CreateTempSubdirectory("norroro-core").FullName;
-        private readonly ApplicationDbContext contexto;
-        private readonly IConfiguration configuracion;
-        private readonly AppUser usuario = new AppUser { UserName = "ana", Nombre = "Ana" };
-
-        static CoreServiciosTests()
-        {
-            AppContext.SetSwitch("Npgsql.EnableLegacyTimestampBehavior", true);
-            Environment.SetEnvironmentVariable("NORRORO_DB_SERVER", "POSTGRESQL");
-        }
-
-        public CoreServiciosTests()
-        {
-            var opciones = new DbContextOptionsBuilder<ApplicationDbContext>().UseNpgsql($"{Servidor};Database=norroro_{Guid.NewGuid():N}").Options;
-            contexto = new ApplicationDbContext(opciones);
-            contexto.Database.Migrate();
-            contexto.Users.Add(usuario);
-            contexto.SaveChanges();
-            configuracion = new ConfigurationBuilder().AddInMemoryCollection(new Dictionary<string, string>
-            {
-                ["TMP_SISTEMA"] = Path.Combine(dir, "tmp"),
-                ["PATM"] = Path.Combine(dir, "PATM"),
-            }).Build();
-        }
-
-        public void Dispose()
-        {
-            contexto.Database.EnsureDeleted();
-            contexto.Dispose();
-            SqliteConnection.ClearAllPools();
-            Directory.Delete(dir, true);
-        }
-
         private TB_Cartera NuevaCartera(TIPO_CARTERA tipo)
         {
             var cartera = new TB_Cartera { Cartera = "Cartera " + tipo + " " + contexto.TB_Cartera.Count(), TipoCartera = tipo, AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Moneda = TIPO_MONEDA.PESOS, Estatus = ESTATUS.ACTIVO };
@@ -83,9 +46,9 @@ namespace NorroRoTests
             try { using var proceso = Process.GetProcessById(pid); proceso.WaitForExit(30000); } catch (ArgumentException) { }
         }
 
-        private byte[] CarteraRNV(params object[][] filas)
+        /// <summary>A non-valued-risk portfolio file (SQLite, TB_RNV) at archivo, with its bytes.</summary>
+        internal static byte[] CarteraRNV(string archivo, params object[][] filas)
         {
-            string archivo = Path.Combine(dir, Guid.NewGuid() + ".db");
             using (var conexion = new SqliteConnection($"Data Source={archivo}"))
             {
                 conexion.Open();
@@ -109,7 +72,7 @@ namespace NorroRoTests
         public async Task PortfolioFileIsImportedIntoItsPortfolioOrRefused()
         {
             var cartera = NuevaCartera(TIPO_CARTERA.RNV);
-            byte[] archivo = CarteraRNV(
+            byte[] archivo = CarteraRNV(Path.Combine(dir, Guid.NewGuid() + ".db"),
                 new object[] { 1, "R-1", 3, 12, "2024-01-01", "2025-01-01", 500_000, 1_200, 100 },
                 new object[] { 2, "R-2", 4, 7, "2024-01-01", "2025-01-01", 300_000, 600, 50 });
             var servicio = new CarteraService(NullLogger.Instance, contexto);
@@ -127,7 +90,7 @@ namespace NorroRoTests
             Assert.Equal(0, contexto.TB_Poliza.Count(i => i.CarteraId == otra.CarteraId));
 
             // A file with a bad row gives the validation errors as a file, named in Base64.
-            byte[] malo = CarteraRNV(new object[] { 1, "R-9", "x", 12, "2024-06-01", "2024-01-01", 800_000, 900, 130 });
+            byte[] malo = CarteraRNV(Path.Combine(dir, Guid.NewGuid() + ".db"), new object[] { 1, "R-9", "x", 12, "2024-06-01", "2024-01-01", 800_000, 900, 130 });
             DataBaseResponse invalida = await servicio.ImportaCartera(otra = NuevaCartera(TIPO_CARTERA.RNV), usuario.Id, malo, TYPE_FILE.SQLITE);
             Assert.Equal(DataBaseState.VALIDATION_ERROR, invalida.dataBaseState);
             string errores = Path.Combine(Path.GetTempPath(), System.Text.Encoding.UTF8.GetString(Convert.FromBase64String((string)invalida.RawData)));

@@ -54,24 +54,11 @@ namespace NorroRoTests
             var cartera = new TB_Cartera { Cartera = "Cartera RNV", TipoCartera = TIPO_CARTERA.RNV, AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Moneda = TIPO_MONEDA.PESOS, Estatus = ESTATUS.ACTIVO };
             contexto.TB_Cartera.Add(cartera);
             contexto.SaveChanges();
-            using (var conexion = new SqliteConnection($"Data Source={archivo}"))
-            {
-                conexion.Open();
-                var crea = conexion.CreateCommand();
-                crea.CommandText = "CREATE TABLE TB_RNV (NUM_REGISTRO, NUM_POLIZA, TIPO_RIESGO, DESCRIPCION, FECHA_INICIO, FECHA_FIN, SUMA_ASEGURADA, PRIMA_EMITIDA, FACTOR_RETENCION)";
-                crea.ExecuteNonQuery();
-                foreach (var fila in new[] { new object[] { 1, "R-1", 3, 12, "2024-01-01", "2025-01-01", 500_000, 1_200, 100 }, new object[] { 2, "R-2", 4, 7, "2024-01-01", "2025-01-01", 300_000, 600, 50 } })
-                {
-                    var inserta = conexion.CreateCommand();
-                    inserta.CommandText = "INSERT INTO TB_RNV VALUES ($a, $b, $c, $d, $e, $f, $g, $h, $i)";
-                    for (int i = 0; i < fila.Length; i++)
-                        inserta.Parameters.AddWithValue("$" + (char)('a' + i), fila[i]);
-                    inserta.ExecuteNonQuery();
-                }
-            }
-            SqliteConnection.ClearAllPools();
+            byte[] datos = CoreServiciosTests.CarteraRNV(archivo,
+                new object[] { 1, "R-1", 3, 12, "2024-01-01", "2025-01-01", 500_000, 1_200, 100 },
+                new object[] { 2, "R-2", 4, 7, "2024-01-01", "2025-01-01", 300_000, 600, 50 });
 
-            DataBaseResponse importada = await new CarteraService(NullLogger.Instance, contexto).ImportaCartera(cartera, usuario.Id, File.ReadAllBytes(archivo), TYPE_FILE.SQLITE);
+            DataBaseResponse importada = await new CarteraService(NullLogger.Instance, contexto).ImportaCartera(cartera, usuario.Id, datos, TYPE_FILE.SQLITE);
 
             Assert.Equal(DataBaseState.OK, importada.dataBaseState);
             contexto.ChangeTracker.Clear();
