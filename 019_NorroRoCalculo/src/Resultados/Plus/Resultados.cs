@@ -35,8 +35,11 @@ namespace NorroRo.Calculo.Resultados.Plus
                 archivos.AdvertenciasErrores = Path.Combine(DirResultados, "ErroresAdvertenciasXML.xml");
             }
 
-            //Se recupera la fecha de corte con la que se realizo la carga del archivo
-            FechaFinalizacion = File.GetCreationTime(archivos.Notificaciones);
+            if (File.Exists(archivos.Notificaciones))
+            {
+                //Se recupera la fecha de corte con la que se realizo la carga del archivo
+                FechaFinalizacion = File.GetCreationTime(archivos.Notificaciones);
+            }
             return archivos;
         }
 
