@@ -30,9 +30,9 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 archivos.AdvertenciasErrores = Path.Combine(this.DirResultados, "Archivo de Errores.txt");
             }
 
-            // When none of the three files exists, AdvertenciasErrores remains unset, and this
-            // timestamp comes from whatever that value resolves to.
-            FechaFinalizacion = File.GetCreationTime(archivos.AdvertenciasErrores);
+            // When none of the three files exists, AdvertenciasErrores remains unset, and the
+            // current time is used for this timestamp.
+            FechaFinalizacion = File.Exists(archivos.AdvertenciasErrores) ? File.GetCreationTime(archivos.AdvertenciasErrores) : DateTime.Now;
             return archivos;
         }
         public override ArchivosResultados FixFiles(RAMO ramo, string suffix = "")
@@ -67,10 +67,12 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 var resultadosNew = @"Resultados por ubicación Ver 1.0.4_tmp.res";
                 if (File.Exists(Path.Combine(this.DirResultados, "Resultados por ubicación.res")))
                 {
+                    File.Delete(Path.Combine(this.DirResultados, resultadosOld));
                     File.Move(Path.Combine(this.DirResultados, "Resultados por ubicación.res"), Path.Combine(this.DirResultados, resultadosOld));
                 }
                 if (File.Exists(Path.Combine(this.DirResultados, "ResultsbyLocation.res")))                
                 {
+                    File.Delete(Path.Combine(this.DirResultados, resultadosOld));
                     File.Move(Path.Combine(this.DirResultados, "ResultsbyLocation.res"), Path.Combine(this.DirResultados, resultadosOld));
                 }
 
@@ -82,8 +84,8 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 }
 
 
-                // Throws if none of the source names existed, because the renamed file is opened
-                // without a check.
+                // Skipped if none of the source names existed.
+                if (File.Exists(Path.Combine(this.DirResultados, resultadosOld)))
                 using (var fileToFix = new StreamReader(Path.Combine(this.DirResultados, resultadosOld), Encoding.UTF8))
                 {
                     var fileFixed = true;
@@ -152,6 +154,14 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 if (File.Exists(Path.Combine(this.DirResultados, "Values.xml")))
                 {
                     archivos.TecnicasHidro = Path.Combine(this.DirResultados, "Values.xml");
+                }
+                if (File.Exists(Path.Combine(this.DirResultados, "Resultados.xml")))
+                {
+                    archivos.ResultadosHidro = Path.Combine(this.DirResultados, "Resultados.xml");
+                }
+                if (File.Exists(Path.Combine(this.DirResultados, "Valores.xml")))
+                {
+                    archivos.TecnicasHidro = Path.Combine(this.DirResultados, "Valores.xml");
                 }
                 if (File.Exists(Path.Combine(this.DirResultados, "PML.xml")))
                 {
@@ -275,7 +285,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
                             // even when the outer loop keeps going.
                             if (resultado.Mensajes.Count(i => i.Nivel == TIPO_MENSAJE.ERROR) >= 11)
                             {
-                                break;
+                                continue;
                             }
                             resultado.Mensajes.Add(new MensajePATM() { Nivel = TIPO_MENSAJE.ERROR, Mensaje = rto + lineas[i], Ramo = RAMO.HIDRO });
                             // The count includes error messages already in the list, so messages
@@ -285,7 +295,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
                                 // This notice has no Ramo, so the RemoveAll at the top of the next
                                 // call does not clear it; repeated calls can pile these up.
                                 resultado.Mensajes.Add(new MensajePATM { Mensaje = "El numero de errores supera la cantidad de 10. Se sugiere descargar el archivo de resultados para consultar la totalidad de errores.", Nivel = TIPO_MENSAJE.ERROR });
-                                break;
+                                continue;
                             }
                         } while (lineas[i + 1] != "");
                         // Skips the blank line that ends a block and lands on the line before the
