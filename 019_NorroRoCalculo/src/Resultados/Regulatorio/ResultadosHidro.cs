@@ -73,7 +73,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                 if (File.Exists(Path.Combine(DirResultados, "General results.xlsx")))
                     File.Move(Path.Combine(DirResultados, "General results.xlsx"), Path.Combine(DirResultados, "Resultados Generales.xlsx"));
                 if (File.Exists(Path.Combine(DirResultados, "File of Errors.txt")))
-                    File.Move(Path.Combine(DirResultados, "File of Errors.txt"), Path.Combine(DirResultados, "Archivos de Errores.txt"));
+                    File.Move(Path.Combine(DirResultados, "File of Errors.txt"), Path.Combine(DirResultados, "Archivo de Errores.txt"));
 
                 // These XML files are deleted here, so ValidaArchivosResultados must run before
                 // FixFiles or the values and PML will not be found.
@@ -283,10 +283,10 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                             resultado.Mensajes.Add(new MensajePATM { Mensaje = "El numero de errores supera la cantidad de 10. Se sugiere descargar el archivo de resultados para consultar la totalidad de errores.", Nivel = TIPO_MENSAJE.ERROR });
                             return;
                         }
-                    } while (mensajes[i + 1] != "");
+                    } while (i + 1 < mensajes.Count() && mensajes[i + 1] != "");
 
                     i += 2;
-                } while (mensajes[i + 1] != "");
+                } while (i + 1 < mensajes.Count() && mensajes[i + 1] != "");
             }
 
             if (tieneErrores)
@@ -297,7 +297,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                 do
                 {
                     i++;
-                    if (mensajes.Count == i) break;// No se si en algún caso quedan advertencias ocultas por el de errores
+                    if (mensajes.Count <= i) break;// No se si en algún caso quedan advertencias ocultas por el de errores
                     string[] parts = mensajes[i].Split(new char[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
                     string registro = "Registro: " + parts[parts.Length - 2] + " - ";
                     do
