@@ -370,11 +370,10 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                 resultado.FechaCorte = doc.SelectSingleNode("//Fecha_Corte").InnerXml;
                 resultado.FechaEvaluacion = doc.SelectSingleNode("//Fecha_Evaluacion").InnerXml;
                 resultado.Version = doc.SelectSingleNode("//Version").InnerXml;
-                if (doc.SelectSingleNode("//Primas/Prima_GroundUp") != null)
+                if (doc.SelectSingleNode("//PML/PML_GroundUp") != null)
                 {
-                    // This is gated on the Prima_GroundUp node but reads //PML/PML_Total, so that
-                    // node must exist whenever Prima_GroundUp does.
-                    resultado.PML_GroundUp = Convert.ToDouble(QuitaMoneda(doc.SelectSingleNode("//PML/PML_Total").InnerXml));
+                    // This is gated on the same PML_GroundUp node that it reads.
+                    resultado.PML_GroundUp = Convert.ToDouble(QuitaMoneda(doc.SelectSingleNode("//PML/PML_GroundUp").InnerXml));
                 }
                 if (doc.SelectSingleNode("//SP") != null)
                 {
