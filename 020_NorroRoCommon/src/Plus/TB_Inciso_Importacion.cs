@@ -82,11 +82,11 @@ namespace NorroRo.Common.Plus
         [Display(Name = "CONSEC_DEDUCIBLE", Description = "CONSEC_DEDUCIBLE_D")]
         public Double? CONSEC_DEDUCIBLE_SISMO { 
             get => DDS == null ? 0 : Math.Round((Double)(DDS), 4); 
-            // A written percentage is kept only while DDS is null or 0. Once DDS holds a nonzero
-            // value, from either this setter or DIAS_DEDUCIBLE_SISMO, later writes here are
-            // ignored. When both properties arrive, as during deserialization, the days value wins
-            // if it is set first.
-            set => DDS = DDS == null || DDS == 0 ? value : DDS; }
+            // A nonzero percentage written here always replaces DDS. A null or 0 is kept only while
+            // DDS is null or 0, so it does not clear a value set through DIAS_DEDUCIBLE_SISMO.
+            // When both properties arrive, as during deserialization, the exact percentage wins
+            // over the rounded days.
+            set => DDS = DDS == null || DDS == 0 || (value != null && value != 0) ? value : DDS; }
 
         [Display(Name = "CONVENIO_DEDUCIBLE", Description = "CONVENIO_DEDUCIBLE_D")]
         public Double? CONVENIO_DEDUCIBLE_SISMO { get; set; }
@@ -111,7 +111,7 @@ namespace NorroRo.Common.Plus
         [Display(Name = "CONSEC_COASEGURO", Description = "CONSEC_COASEGURO_D")]
         public Double? CONSEC_COASEGURO_SISMO { 
             get => DCS == null ? 0 : Math.Round((Double)(DCS),4); 
-            set => DCS = DCS == null || DCS == 0 ? value : DCS; }
+            set => DCS = DCS == null || DCS == 0 || (value != null && value != 0) ? value : DCS; }
 
         [Display(Name = "CONVENIO_COASEGURO", Description = "CONVENIO_COASEGURO_D")]
         public Double? CONVENIO_COASEGURO_SISMO { get; set; }
@@ -138,7 +138,7 @@ namespace NorroRo.Common.Plus
         [Display(Name = "CONSEC_DEDUCIBLE", Description = "CONSEC_DEDUCIBLE_D")]
         public Double? CONSEC_DEDUCIBLE_HIDRO { 
             get => DDH == null ? 0 : Math.Round((Double)(DDH), 4); 
-            set => DDH = DDH == null || DDH == 0 ? value : DDH;
+            set => DDH = DDH == null || DDH == 0 || (value != null && value != 0) ? value : DDH;
         }
         [Display(Name = "CONVENIO_DEDUCIBLE", Description = "CONVENIO_DEDUCIBLE_D")]
         public Double? CONVENIO_DEDUCIBLE_HIDRO { get; set; }
@@ -163,7 +163,7 @@ namespace NorroRo.Common.Plus
         [Display(Name = "CONSEC_COASEGURO", Description = "CONSEC_COASEGURO_D")]
         public Double? CONSEC_COASEGURO_HIDRO { 
             get => DCH == null ? 0 : Math.Round((Double)(DCH), 4); 
-            set => DCH = DCH == null || DCH == 0 ? value : DCH; }
+            set => DCH = DCH == null || DCH == 0 || (value != null && value != 0) ? value : DCH; }
 
         [Display(Name = "CONVENIO_COASEGURO", Description = "CONVENIO_COASEGURO_D")]
         public Double? CONVENIO_COASEGURO_HIDRO { get; set; }
