@@ -7,6 +7,7 @@ using NorroRo.Core.CoreCommon;
 using NorroRo.Database.Models.Entity;
 using System.Data.Common;
 using System.Data.OleDb;
+using System.Globalization;
 using System.Net.Http.Headers;
 using System.Text;
 
@@ -258,12 +259,11 @@ namespace NorroRo.Core.Access
             // Only strings and RAMO values get quoted, and only when forceString is true. Any
             // embedded double quote is doubled, so a value like 5"A becomes "5""A". Numbers, and
             // anything passed with forceString false, are written as-is. The formatting uses the
-            // current culture, so a decimal separator that is not a dot changes the literal that
-            // gets written.
+            // invariant culture, so the decimal separator written is always a dot.
             if (((value is string || value is RAMO)) && forceString)
                 info.Add(string.Format("\"{0}\"", value.ToString()!.Replace("\"", "\"\"")));
             else
-                info.Add(string.Format("{0}", value));
+                info.Add(string.Format(CultureInfo.InvariantCulture, "{0}", value));
         }
 
         /// <summary>
