@@ -1,5 +1,6 @@
 using System;
 using System.Text;
+using System.Globalization;
 using System.Data.Common;
 using System.Data.OleDb;
 using NorroRo.Common;
@@ -127,8 +128,8 @@ public class WriterRegulatoriaHidro : IWriterData
 
     /// <summary>
     /// Adds a column and its SQL literal. Strings and RAMO values are wrapped in double quotes,
-    /// with any embedded quote doubled; other values use their default ToString, so decimals follow
-    /// the current culture's separator.
+    /// with any embedded quote doubled; other values are formatted with the invariant culture, so
+    /// decimals always use a point separator.
     /// </summary>
     private void addInfoToList(string key, object value, bool forceString = true)
     {
@@ -136,7 +137,7 @@ public class WriterRegulatoriaHidro : IWriterData
         if ((value is string || value is RAMO) && forceString)
             info.Add(string.Format("\"{0}\"", value.ToString().Replace("\"", "\"\"")));
         else
-            info.Add(string.Format("{0}", value));
+            info.Add(string.Format(CultureInfo.InvariantCulture, "{0}", value));
     }
 
     /// <summary>
