@@ -46,7 +46,7 @@ namespace NorroRo.Core.Services
         {
             var amenazas = new Monitoreo.Amenazas(_logger, pathMonitoreo);
             var amenaza = await amenazas.GetAllAmenazas();
-            return amenaza.FirstOrDefault(i => i.GetNameEscenario == nombreEvento);
+            return amenaza?.FirstOrDefault(i => i.GetNameEscenario == nombreEvento);
         }
 
         public async Task<GenericResponse> GetAllAmenazas()
@@ -196,7 +196,17 @@ namespace NorroRo.Core.Services
                         // File.Exists checks return before reaching here in that case.
                         using (var outputFileStream = new FileStream(request.RutaAME, FileMode.CreateNew))
                         {
-                            await fileStream.CopyToAsync(outputFileStream);
+                            try
+                            {
+                                await fileStream.CopyToAsync(outputFileStream);
+                            }
+                            catch
+                            {
+                                // An incomplete copy is removed so a later call downloads it again.
+                                outputFileStream.Dispose();
+                                File.Delete(request.RutaAME);
+                                throw;
+                            }
                         }
 
                     }
