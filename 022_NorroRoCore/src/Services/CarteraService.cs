@@ -124,9 +124,26 @@ public class CarteraService : BaseService
         IHubService noticationService = null,
         ITarifaService tarifaService = null)
     {
+        List<string> tempFiles = new List<string>();
+        try
+        {
+            return await ImportaCarteraExistente(tempFiles, cartera, AppUserId, streamedFileContent, typeFile, noticationService, tarifaService);
+        }
+        finally
+        {
+            DeleteTempFiles(tempFiles);
+        }
+    }
+
+    private async Task<DataBaseResponse> ImportaCarteraExistente(List<string> tempFiles, Database.Models.Entity.TB_Cartera cartera,
+        Guid AppUserId, byte[] streamedFileContent, TYPE_FILE typeFile,
+        IHubService noticationService,
+        ITarifaService tarifaService)
+    {
         // Everything is read from a temporary file because the processors and validators take a
         // path, not bytes.
         string file_tmp = Path.GetTempFileName();
+        tempFiles.Add(file_tmp);
 
         try
         {
@@ -153,6 +170,7 @@ public class CarteraService : BaseService
             {
                 InfoFileImportZip info = response.RawData as InfoFileImportZip;
                 file_tmp = info.pathFile;
+                tempFiles.Add(file_tmp);
                 typeFile = info.type;
             }
             else
@@ -181,6 +199,7 @@ public class CarteraService : BaseService
                     // validators always read a database file. A null path means the conversion
                     // failed.
                     file_tmp = excelToSqlite.Convert(file_tmp, typeImportDB, "");
+                    tempFiles.Add(file_tmp);
                     if (file_tmp == null)
                         return new DataBaseResponse
                         {
@@ -485,7 +504,24 @@ public class CarteraService : BaseService
         IHubService noticationService = null,
         ITarifaService tarifaService = null)
     {
+        List<string> tempFiles = new List<string>();
+        try
+        {
+            return await ImportaCarteraNueva(tempFiles, modelRequest, AppUserId, streamedFileContent, typeFile, noticationService, tarifaService);
+        }
+        finally
+        {
+            DeleteTempFiles(tempFiles);
+        }
+    }
+
+    private async Task<DataBaseResponse> ImportaCarteraNueva(List<string> tempFiles, CarteraCreateViewModel modelRequest,
+        Guid AppUserId, byte[] streamedFileContent, TYPE_FILE typeFile,
+        IHubService noticationService,
+        ITarifaService tarifaService)
+    {
         string file_tmp = Path.GetTempFileName();
+        tempFiles.Add(file_tmp);
 
         try
         {
@@ -510,6 +546,7 @@ public class CarteraService : BaseService
             {
                 InfoFileImportZip info = response.RawData as InfoFileImportZip;
                 file_tmp = info.pathFile;
+                tempFiles.Add(file_tmp);
                 typeFile = info.type;
             }
             else
@@ -540,6 +577,7 @@ public class CarteraService : BaseService
                     try
                     {
                         file_tmp = excelToSqlite.Convert(file_tmp, typeImportDB, "");
+                        tempFiles.Add(file_tmp);
                         if (file_tmp == null)
                             return new DataBaseResponse
                             {
@@ -717,7 +755,6 @@ public class CarteraService : BaseService
         try
         {
             InfoFileImportZip datofinal = new InfoFileImportZip();
-            string path_tmp = Path.GetTempFileName();
             using (var archive = ZipFile.Open(pathFile, ZipArchiveMode.Read))
             {
                 // Exactly one entry is allowed; empty and multi-file archives are rejected before
@@ -762,6 +799,7 @@ public class CarteraService : BaseService
                     }
                 }
 
+                string path_tmp = Path.GetTempFileName();
                 fileToProcess.ExtractToFile(path_tmp, overwrite: true);
 
                 datofinal.pathFile = path_tmp;
@@ -785,6 +823,22 @@ public class CarteraService : BaseService
             .Include(i => i.Polizas)
             .ThenInclude(i => i.Incisos)
             .FirstOrDefaultAsync(i => i.CarteraId == CarteraId);
+    }
+
+    private void DeleteTempFiles(List<string> paths)
+    {
+        foreach (var path in paths)
+        {
+            try
+            {
+                if (path != null && File.Exists(path))
+                    File.Delete(path);
+            }
+            catch (Exception ex)
+            {
+                _logger.LogWarning(ex, "No se pudo eliminar el archivo temporal.");
+            }
+        }
     }
 
     #endregion
@@ -1679,8 +1733,16 @@ public class CarteraService : BaseService
         var First_Poliza = await ts.OrderBy(i => i.FechaInicio).FirstOrDefaultAsync();
 
         // Both queries run over the same filter, so when ts matches nothing First_Poliza and
-        // Last_Poliza are null and this dereference throws; the method assumes at least one valid
-        // policy exists. Equal dates mean the whole range collapses to one day.
+        // Last_Poliza are null and an error response is returned. Equal dates mean the whole range
+        // collapses to one day.
+        if (First_Poliza == null || Last_Poliza == null)
+        {
+            return new DataBaseResponse
+            {
+                Mensaje = "No existen pólizas válidas para evaluar."
+            };
+        }
+
         if (First_Poliza.FechaInicio.Date == Last_Poliza.FechaFin.Date)
         {
             return new DataBaseResponse
