@@ -328,8 +328,8 @@ namespace NorroRo.Core.Services
                 patm.RebootCarpetaResultados();
                 var pid = patm.Calcula();
 
-                // A PID of 0 means no process started, so the lock is released. The queue entry
-                // below is still written with PID 0.
+                // A PID of 0 means no process started, so the lock is released and nothing is
+                // queued.
                 if (pid == 0)
                 {
                     if (patm != null)
@@ -337,6 +337,7 @@ namespace NorroRo.Core.Services
                         if (!string.IsNullOrEmpty(rutas.WorkingPATM))
                             patm.UnblockPATM(rutas.WorkingPATM);
                     }
+                    return new GenericResponse(false, CultureHelper.GetValue("ERROR_CALCULO_NO_EJECUTADO")) { RawData = null };
                 }
 
                 //Out Queue Server
@@ -428,7 +429,7 @@ namespace NorroRo.Core.Services
                 patm.RebootCarpetaResultados();
                 var pid = patm.Calcula();
 
-                // The same PID-0 release as the earthquake run. The queue entry is still written.
+                // The same PID-0 release as the earthquake run. Nothing is queued.
                 if (pid == 0)
                 {
                     if (patm != null)
@@ -436,6 +437,7 @@ namespace NorroRo.Core.Services
                         if (!string.IsNullOrEmpty(rutas.WorkingPATM))
                             patm.UnblockPATM(rutas.WorkingPATM);
                     }
+                    return new GenericResponse(false, CultureHelper.GetValue("ERROR_CALCULO_NO_EJECUTADO")) { RawData = null };
                 }
 
                 //Out Queue Server
