@@ -56,15 +56,14 @@ public class QueueService : BaseService
     }
 
     /// <summary>
-    /// Returns how many distinct Ramo values the matching jobs cover. With referenceId 0 the
-    /// DistinctBy runs before ToList, so it must translate into the query; otherwise the rows are
+    /// Returns how many distinct Ramo values the matching jobs cover. In both cases the rows are
     /// loaded and DistinctBy runs in memory.
     /// </summary>
     public int ProcesosQueueRamos(List<TIPO_QUEUE> tipos, int referenceId = 0)
     {
         IList<TB_Queue> by;
         if (referenceId == 0)        
-            by = _applicationDbContext.TB_Queue.Where(i => tipos.Contains(i.Tipo)).DistinctBy(i=>i.Ramo).ToList();            
+            by = _applicationDbContext.TB_Queue.Where(i => tipos.Contains(i.Tipo)).AsEnumerable().DistinctBy(i=>i.Ramo).ToList();            
         else
             by = _applicationDbContext.TB_Queue.Where(i => tipos.Contains(i.Tipo) && i.ReferenceId == referenceId).ToList();
      
