@@ -77,6 +77,7 @@ public class RHXLService : IXLService
         _utils = new RH_Mex.Utils.Utils(pathRcore);
 
         LoadProject(pathFile);
+        if (!isLoadedProject) return new XLResponseViewModel{Sucess=false, Mensaje="Error al iniciar XL Service."};
 
         bool exitoCarga =  CargaCapas(xlViewModel.Modelo, xlViewModel.Capas);
         
@@ -88,15 +89,16 @@ public class RHXLService : IXLService
 
      
     /// <summary>
-    /// Load failures are only logged. isLoadedProject is set only when LoadResRH returns without
-    /// throwing, and the caller goes on to set up layers either way.
+    /// Load failures are only logged. isLoadedProject is true only when LoadResRH returns true
+    /// without throwing, and the caller does not set up layers otherwise.
     /// </summary>
     private void LoadProject(string path){
 
+        isLoadedProject=false;
         try
         {
             bool exito =  _utils.LoadResRH(path);
-            isLoadedProject=true;  
+            isLoadedProject=exito;  
         }
         catch (Exception ex)
         {
