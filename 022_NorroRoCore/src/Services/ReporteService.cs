@@ -269,13 +269,16 @@ namespace NorroRo.Core.Services
                     zip.CreateEntryFromFile(tempZipFileReporte, "reporte_sismo.pdf", CompressionLevel.Optimal);
                     File.WriteAllBytes(tempZipFileReporte, (byte[])reporteHidro.RawData);
                     zip.CreateEntryFromFile(tempZipFileReporte, "reporte_hidro.pdf", CompressionLevel.Optimal);
+                    File.Delete(tempZipFileReporte);
                 }
                 // The zip is read only after the using block has disposed the archive. Disposal
                 // writes the archive's central directory, and reading the file earlier would
                 // return an incomplete archive.
+                var zipBytes = File.ReadAllBytes(tempZipFile);
+                File.Delete(tempZipFile);
                 return new DataBaseResponse()
                 {
-                    RawData = File.ReadAllBytes(tempZipFile),
+                    RawData = zipBytes,
                     dataBaseState = DataBaseState.OK,
                     Mensaje = "application/octet-stream"
                 };
@@ -1039,7 +1042,7 @@ namespace NorroRo.Core.Services
             if (number >= 1000)
                 pesos += Math.Round(number % 1000, 2).ToString("N2").PadLeft(6, '0');
             else
-                pesos += Math.Round(number % 100, 2).ToString("N2");
+                pesos += Math.Round(number % 1000, 2).ToString("N2");
             if (moneda == "MXN")
             {
                 pesos += " pesos";
