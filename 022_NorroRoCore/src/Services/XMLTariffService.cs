@@ -212,7 +212,7 @@ namespace NorroRo.Core.Services
                             }
                             else
                             {
-                                safeValue = (nodos.Item(ni).ChildNodes[tgn].InnerXml == null) ? null : Convert.ChangeType(nodos.Item(ni).ChildNodes[tgn].InnerXml, t);
+                                safeValue = (nodos.Item(ni).ChildNodes[tgn].InnerXml == null || (nodos.Item(ni).ChildNodes[tgn].InnerXml.Length == 0 && t != typeof(string))) ? null : Convert.ChangeType(nodos.Item(ni).ChildNodes[tgn].InnerXml, t);
                                 tarea.SetValue(to, safeValue);
                             }
 
@@ -226,6 +226,7 @@ namespace NorroRo.Core.Services
             catch (Exception e)
             {
                 _logger.LogError(e, nameof(Incisos));
+                throw;
             }
         }
 
@@ -246,7 +247,7 @@ namespace NorroRo.Core.Services
                         if (tarea != null)
                         {
                             Type t = Nullable.GetUnderlyingType(tarea.PropertyType) ?? tarea.PropertyType;
-                            object safeValue = (nodos.Item(ni).ChildNodes[tgn].InnerXml == null) ? null : Convert.ChangeType(nodos.Item(ni).ChildNodes[tgn].InnerXml, t);
+                            object safeValue = (nodos.Item(ni).ChildNodes[tgn].InnerXml == null || (nodos.Item(ni).ChildNodes[tgn].InnerXml.Length == 0 && t != typeof(string))) ? null : Convert.ChangeType(nodos.Item(ni).ChildNodes[tgn].InnerXml, t);
                             tarea.SetValue(to, safeValue);
                         }
                     }
@@ -257,6 +258,7 @@ namespace NorroRo.Core.Services
             catch (Exception e)
             {
                 _logger.LogError(e, nameof(Incisos));
+                throw;
             }
         }
     }
