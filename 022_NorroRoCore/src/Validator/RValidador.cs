@@ -94,8 +94,8 @@ namespace NorroRo.Core.Validator
                                 {
                                     fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", "El limite máximo no pueder ser mayor al asegurable.", incisos.Id, RVALIDACION.ERROR));
                                 }
-                                // The range is tested on INM_LIMITE_MAXIMO, while the error is
-                                // reported under CONSEC_PERIODO_COBERTURA.
+                                // A HIDRO item keeps its CONSEC_PERIODO_COBERTURA (days) in
+                                // INM_LIMITE_MAXIMO, as IncisoService stores it.
                                 if (incisos.INM_LIMITE_MAXIMO > 365 || incisos.INM_LIMITE_MAXIMO < 0)
                                 {
                                     fields.Add(new FieldValidator("CONSEC_PERIODO_COBERTURA", "El rango de valor es de 0 a 365 días.", incisos.Id, RVALIDACION.ERROR));
@@ -152,24 +152,24 @@ namespace NorroRo.Core.Validator
                                 ValidaPorcentaje("CONT_DEDUCIBLE", incisos.Id, incisos.CONT_DEDUCIBLE);
                                 ValidaPorcentaje("CONT_COASEGURO", incisos.Id, incisos.CONT_COASEGURO);
                             }
-                            // Position 2 checks the CONVENIO limit together with the CONSEC
+                            // Position 2 checks the CONSEC limit together with the CONSEC
                             // percentages.
                             if (incisos.TIPO_PRIMER_RIESGO[2] == '0')
-                            {
-                                if (incisos.CONVENIO_LIMITE_MAXIMO > incisos.CONVENIO_VALOR_ASEGURABLE)
-                                {
-                                    fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", "El limite máximo no pueder ser mayor al asegurable.", incisos.Id, RVALIDACION.ERROR));
-                                }
-                                ValidaPorcentaje("CONSEC_DEDUCIBLE", incisos.Id, incisos.CONSEC_DEDUCIBLE);
-                                ValidaPorcentaje("CONSEC_COASEGURO", incisos.Id, incisos.CONSEC_COASEGURO);
-                            }
-                            // Position 3 checks the CONSEC limit together with the CONVENIO
-                            // percentages.
-                            if (incisos.TIPO_PRIMER_RIESGO[3] == '0')
                             {
                                 if (incisos.CONSEC_LIMITE_MAXIMO > incisos.CONSEC_VALOR_ASEGURABLE)
                                 {
                                     fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", "El limite máximo no pueder ser mayor al asegurable.", incisos.Id, RVALIDACION.ERROR));
+                                }
+                                ValidaPorcentaje("CONSEC_DEDUCIBLE", incisos.Id, incisos.CONSEC_DEDUCIBLE);
+                                ValidaPorcentaje("CONSEC_COASEGURO", incisos.Id, incisos.CONSEC_COASEGURO);
+                            }
+                            // Position 3 checks the CONVENIO limit together with the CONVENIO
+                            // percentages.
+                            if (incisos.TIPO_PRIMER_RIESGO[3] == '0')
+                            {
+                                if (incisos.CONVENIO_LIMITE_MAXIMO > incisos.CONVENIO_VALOR_ASEGURABLE)
+                                {
+                                    fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", "El limite máximo no pueder ser mayor al asegurable.", incisos.Id, RVALIDACION.ERROR));
                                 }
                                 ValidaPorcentaje("CONVENIO_DEDUCIBLE", incisos.Id, incisos.CONVENIO_DEDUCIBLE);
                                 ValidaPorcentaje("CONVENIO_COASEGURO", incisos.Id, incisos.CONVENIO_COASEGURO);
