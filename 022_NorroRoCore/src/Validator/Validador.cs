@@ -36,7 +36,7 @@ namespace NorroRo.Core.Validator
         }
 
         /// <summary>
-        /// Records an error only when the value is null, and always returns 0.
+        /// Records an error only when the value is null; returns the value, or 0 when it is null.
         /// </summary>
         protected double? ValidaValorAsegurable(string NombreCampo, int incisoId, double? Valor)
         {
@@ -44,7 +44,7 @@ namespace NorroRo.Core.Validator
             {
                 fields.Add(new FieldValidator(NombreCampo, "El campo es obligatorio.", incisoId, RVALIDACION.ERROR));
             }
-            return 0;
+            return Valor ?? 0;
         }
 
         /// <summary>
