@@ -149,9 +149,8 @@ namespace NorroRo.Database.Data
                 inciso.PORCENTAJE_CRISTAL_FACHADAS = GetShortValue(data["PORCENTAJE_CRISTAL_FACHADAS"], true);
                 inciso.PORCENTAJE_DOMOS = GetShortValue(data["PORCENTAJE_DOMOS"], true);
                 inciso.FACHADA = GetShortValue(data["OTROS_FACHADA"], true);
-                // short.Parse throws on empty or non-numeric text, which fails the whole row,
-                // while the other trait columns go through the nullable helper.
-                inciso.MUROS_CONTENCION = !data["MUROS_CONTENCION"].Equals(DBNull.Value) ? (short?)short.Parse(data["MUROS_CONTENCION"].ToString()) : null;
+                // Like the other trait columns, this one goes through the nullable helper.
+                inciso.MUROS_CONTENCION = GetShortValue(data["MUROS_CONTENCION"], true);
                 // Extra columns are captured only after all the mapped fields have parsed.
                 inciso.EXTRA_DATA = GuardaCamposDinamicos(data, numReg);
 
