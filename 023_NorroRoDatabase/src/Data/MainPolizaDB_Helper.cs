@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Text;
 
 using NorroRo.Database.Models;
@@ -382,7 +383,7 @@ namespace NorroRo.Database.Data
             colu.Add(key);
 
             if (useSipleQuotes)  info.Add(string.Format("'{0}'", value.ToString()?.Replace("\\", "\\\\").Replace("'", "''")));
-            else  info.Add(value.ToString());
+            else  info.Add(Convert.ToString(value, CultureInfo.InvariantCulture));
         }
 
         public override string CapaQueryBuilder(List<string> colu, List<string> info)
@@ -467,7 +468,7 @@ namespace NorroRo.Database.Data
             colu.Add($"\"{key}\"");
 
             if(useSipleQuotes)  info.Add(string.Format("'{0}'", value.ToString()?.Replace("'", "''")));
-            else  info.Add(value.ToString());
+            else  info.Add(Convert.ToString(value, CultureInfo.InvariantCulture));
             
         }
 
