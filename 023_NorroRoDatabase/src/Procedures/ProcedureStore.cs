@@ -86,7 +86,7 @@ namespace NorroRo.Database.Procedures
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NOT NULL
                         Group BY KeyPair
-                        UNION
+                        UNION ALL
                         SELECT
                         COUNT(*) as Total
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
@@ -98,7 +98,7 @@ namespace NorroRo.Database.Procedures
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NOT NULL AND [TB_Poliza].PolizaId = @PolizaId
                         Group BY KeyPair
-                        UNION
+                        UNION ALL
                         SELECT
                         COUNT(*) as Total
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
@@ -112,7 +112,7 @@ namespace NorroRo.Database.Procedures
                             FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                             WHERE KeyPair IS NOT NULL AND [TB_Poliza].CarteraId = @CarteraId
                             Group BY KeyPair
-                            UNION
+                            UNION ALL
                             SELECT
                             COUNT(*) as Total
                             FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
@@ -124,7 +124,7 @@ namespace NorroRo.Database.Procedures
                             FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                             WHERE KeyPair IS NOT NULL AND [TB_Poliza].CarteraId = @CarteraId AND [TB_Inciso].RAMO = @Ramo
                             Group BY KeyPair
-                            UNION
+                            UNION ALL
                             SELECT
                             COUNT(*) as Total
                             FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
@@ -136,7 +136,7 @@ namespace NorroRo.Database.Procedures
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NOT NULL AND [TB_Poliza].PolizaId = @PolizaId AND [TB_Poliza].CarteraId = @CarteraId
                         Group BY KeyPair
-                        UNION
+                        UNION ALL
                         SELECT
                         COUNT(*) as Total
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
@@ -309,7 +309,7 @@ namespace NorroRo.Database.Procedures
 										THEN 1
 									ELSE 0
 								END = 1
-							GROUP BY TB_Inciso.KeyPair,[TB_Poliza].PolizaId,[TB_Poliza].NumPoliza,[TB_Poliza].TipoPoliza,[TB_Poliza].Ramo,[TB_Poliza].FechaInicio,[TB_Poliza].FechaFin,[TB_Poliza].IsValid,[TB_Poliza].ValidationResumen,[TB_Poliza].CarteraId,[TB_Inciso].CONSEC_VALOR_ASEGURABLE,[TB_Inciso].CONT_VALOR_ASEGURABLE,[TB_Inciso].CONVENIO_VALOR_ASEGURABLE,[TB_Inciso].INM_VALOR_ASEGURABLE)
+							GROUP BY TB_Inciso.KeyPair,CASE WHEN TB_Inciso.KeyPair IS NULL THEN [TB_Inciso].Id END,[TB_Poliza].PolizaId,[TB_Poliza].NumPoliza,[TB_Poliza].TipoPoliza,[TB_Poliza].Ramo,[TB_Poliza].FechaInicio,[TB_Poliza].FechaFin,[TB_Poliza].IsValid,[TB_Poliza].ValidationResumen,[TB_Poliza].CarteraId,[TB_Inciso].CONSEC_VALOR_ASEGURABLE,[TB_Inciso].CONT_VALOR_ASEGURABLE,[TB_Inciso].CONVENIO_VALOR_ASEGURABLE,[TB_Inciso].INM_VALOR_ASEGURABLE)
 						as R
 						GROUP BY R.PolizaId,
 						R.NumPoliza,
@@ -360,7 +360,7 @@ namespace NorroRo.Database.Procedures
 										THEN 1
 									ELSE 0
 								END = 1
-							GROUP BY TB_Inciso.KeyPair,[TB_Poliza].PolizaId,[TB_Poliza].NumPoliza,[TB_Poliza].TipoPoliza,[TB_Poliza].Ramo,[TB_Poliza].FechaInicio,[TB_Poliza].FechaFin,[TB_Poliza].IsValid,[TB_Poliza].ValidationResumen,[TB_Poliza].CarteraId,[TB_Inciso].CONSEC_VALOR_ASEGURABLE,[TB_Inciso].CONT_VALOR_ASEGURABLE,[TB_Inciso].CONVENIO_VALOR_ASEGURABLE,[TB_Inciso].INM_VALOR_ASEGURABLE)
+							GROUP BY TB_Inciso.KeyPair,CASE WHEN TB_Inciso.KeyPair IS NULL THEN [TB_Inciso].Id END,[TB_Poliza].PolizaId,[TB_Poliza].NumPoliza,[TB_Poliza].TipoPoliza,[TB_Poliza].Ramo,[TB_Poliza].FechaInicio,[TB_Poliza].FechaFin,[TB_Poliza].IsValid,[TB_Poliza].ValidationResumen,[TB_Poliza].CarteraId,[TB_Inciso].CONSEC_VALOR_ASEGURABLE,[TB_Inciso].CONT_VALOR_ASEGURABLE,[TB_Inciso].CONVENIO_VALOR_ASEGURABLE,[TB_Inciso].INM_VALOR_ASEGURABLE)
 						as R
 						GROUP BY R.PolizaId,
 						R.NumPoliza,
@@ -386,7 +386,7 @@ namespace NorroRo.Database.Procedures
 						R.ValidationResumen,
 						R.CarteraId,
 						SUM(R.Asegurable) as ValorAsegurable
-							FROM (SELECT [TB_Inciso].Id,
+							FROM (SELECT MIN([TB_Inciso].Id) as Id,
 							[TB_Poliza].PolizaId,
 							[TB_Poliza].NumPoliza,
 							('-') as Propietario,
@@ -412,7 +412,7 @@ namespace NorroRo.Database.Procedures
 										THEN 1
 									ELSE 0
 								END = 1
-							GROUP BY [TB_Inciso].Id,TB_Inciso.KeyPair,[TB_Poliza].PolizaId,[TB_Poliza].NumPoliza,[TB_Poliza].TipoPoliza,[TB_Poliza].Ramo,[TB_Poliza].FechaInicio,[TB_Poliza].FechaFin,[TB_Poliza].IsValid,[TB_Poliza].ValidationResumen,[TB_Poliza].CarteraId,[TB_Inciso].CONSEC_VALOR_ASEGURABLE,[TB_Inciso].CONT_VALOR_ASEGURABLE,[TB_Inciso].CONVENIO_VALOR_ASEGURABLE,[TB_Inciso].INM_VALOR_ASEGURABLE)
+							GROUP BY TB_Inciso.KeyPair,CASE WHEN TB_Inciso.KeyPair IS NULL THEN [TB_Inciso].Id END,[TB_Poliza].PolizaId,[TB_Poliza].NumPoliza,[TB_Poliza].TipoPoliza,[TB_Poliza].Ramo,[TB_Poliza].FechaInicio,[TB_Poliza].FechaFin,[TB_Poliza].IsValid,[TB_Poliza].ValidationResumen,[TB_Poliza].CarteraId,[TB_Inciso].CONSEC_VALOR_ASEGURABLE,[TB_Inciso].CONT_VALOR_ASEGURABLE,[TB_Inciso].CONVENIO_VALOR_ASEGURABLE,[TB_Inciso].INM_VALOR_ASEGURABLE)
 						as R
 						GROUP BY R.PolizaId,
 						R.NumPoliza,
@@ -463,7 +463,7 @@ namespace NorroRo.Database.Procedures
 										THEN 1
 									ELSE 0
 								END = 1
-							GROUP BY TB_Inciso.KeyPair,[TB_Poliza].PolizaId,[TB_Poliza].NumPoliza,[TB_Poliza].TipoPoliza,[TB_Poliza].Ramo,[TB_Poliza].FechaInicio,[TB_Poliza].FechaFin,[TB_Poliza].IsValid,[TB_Poliza].ValidationResumen,[TB_Poliza].CarteraId,[TB_Inciso].CONSEC_VALOR_ASEGURABLE,[TB_Inciso].CONT_VALOR_ASEGURABLE,[TB_Inciso].CONVENIO_VALOR_ASEGURABLE,[TB_Inciso].INM_VALOR_ASEGURABLE)
+							GROUP BY TB_Inciso.KeyPair,CASE WHEN TB_Inciso.KeyPair IS NULL THEN [TB_Inciso].Id END,[TB_Poliza].PolizaId,[TB_Poliza].NumPoliza,[TB_Poliza].TipoPoliza,[TB_Poliza].Ramo,[TB_Poliza].FechaInicio,[TB_Poliza].FechaFin,[TB_Poliza].IsValid,[TB_Poliza].ValidationResumen,[TB_Poliza].CarteraId,[TB_Inciso].CONSEC_VALOR_ASEGURABLE,[TB_Inciso].CONT_VALOR_ASEGURABLE,[TB_Inciso].CONVENIO_VALOR_ASEGURABLE,[TB_Inciso].INM_VALOR_ASEGURABLE)
 						as R
 						GROUP BY R.PolizaId,
 						R.NumPoliza,
@@ -489,7 +489,7 @@ namespace NorroRo.Database.Procedures
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NULL
                         Group BY TB_Inciso.Id) as R
-                        UNION SELECT count(*) AS Total FROM (SELECT KeyPair
+                        UNION ALL SELECT count(*) AS Total FROM (SELECT KeyPair
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NOT NULL
                         Group BY KeyPair) as C) as T
@@ -498,7 +498,7 @@ namespace NorroRo.Database.Procedures
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NULL AND UPPER(IDENTIFICADOR) LIKE UPPER('%'+@Identificador+'%')
                         Group BY TB_Inciso.Id) as R
-                        UNION SELECT count(*) AS Total FROM (SELECT KeyPair
+                        UNION ALL SELECT count(*) AS Total FROM (SELECT KeyPair
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NOT NULL AND UPPER(IDENTIFICADOR) LIKE UPPER('%'+@Identificador+'%')
                         Group BY KeyPair) as C) as T
@@ -508,7 +508,7 @@ namespace NorroRo.Database.Procedures
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NULL AND  [TB_Poliza].PolizaId = @Poliza
                         Group BY TB_Inciso.Id) as R
-                        UNION SELECT count(*) AS Total FROM (SELECT KeyPair
+                        UNION ALL SELECT count(*) AS Total FROM (SELECT KeyPair
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NOT NULL AND  [TB_Poliza].PolizaId = @Poliza
                         Group BY KeyPair) as C) as T
@@ -517,7 +517,7 @@ namespace NorroRo.Database.Procedures
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NULL AND  [TB_Poliza].PolizaId = @Poliza  AND UPPER(IDENTIFICADOR) LIKE UPPER('%'+@Identificador+'%')
                         Group BY TB_Inciso.Id) as R
-                        UNION SELECT count(*) AS Total FROM (SELECT KeyPair
+                        UNION ALL SELECT count(*) AS Total FROM (SELECT KeyPair
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NOT NULL AND  [TB_Poliza].PolizaId = @Poliza  AND UPPER(IDENTIFICADOR) LIKE UPPER('%'+@Identificador+'%')
                         Group BY KeyPair) as C) as T
@@ -544,7 +544,7 @@ namespace NorroRo.Database.Procedures
                         [TB_Inciso].EXTRA_DATA
                         FROM [TB_Inciso] INNER JOIN [TB_Poliza] ON [TB_Poliza].PolizaId = [TB_Inciso].PolizaId
                         WHERE KeyPair IS NOT NULL
-                        Group BY KeyPair,[TB_Inciso].Id,INM_VALOR_ASEGURABLE,CONT_VALOR_ASEGURABLE,CONSEC_VALOR_ASEGURABLE,CONVENIO_VALOR_ASEGURABLE, [TB_Poliza].PolizaId,IDENTIFICADOR,[TB_Poliza].RAMO,NUM_PISOS,USO_INMUEBLE,EXTRA_DATA
+                        Group BY KeyPair,INM_VALOR_ASEGURABLE,CONT_VALOR_ASEGURABLE,CONSEC_VALOR_ASEGURABLE,CONVENIO_VALOR_ASEGURABLE, [TB_Poliza].PolizaId,IDENTIFICADOR,[TB_Poliza].RAMO,NUM_PISOS,USO_INMUEBLE,EXTRA_DATA
                         UNION
                         SELECT
                         [TB_Poliza].PolizaId,
