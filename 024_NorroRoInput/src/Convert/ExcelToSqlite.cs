@@ -6,6 +6,7 @@ using Microsoft.Extensions.Logging;
 using NorroRo.Common;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 
@@ -269,10 +270,10 @@ namespace NorroRo.Input.Convert
                             if (!string.IsNullOrEmpty(dateTimeFormat))
                             {
                                 excelCellWithType.IsDateTimeType = true;
-                                if (!string.IsNullOrEmpty(value))
+                                if (!string.IsNullOrEmpty(value) && (cell.DataType == null || cell.DataType == CellValues.Number))
                                 {
                                     // Comprobamos que es una celda numérica
-                                    if (double.TryParse(value, out double result))
+                                    if (double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, out double result))
                                     {
                                         value = DateTime.FromOADate(result).ToString("yyyy-MM-dd HH:mm:ss");
                                         addInfoToList(fields, value);
