@@ -68,7 +68,7 @@ namespace NorroRo.Input
                     }
                     else if (c.DataType != null)
                     {
-                        arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.InnerXml, DataType = c.DataType });
+                        arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.CellValue == null ? c.InnerText : c.CellValue.Text, DataType = c.DataType });
                     }
                 
                 }
