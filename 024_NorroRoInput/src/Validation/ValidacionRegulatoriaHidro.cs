@@ -142,8 +142,7 @@ namespace NorroRo.Input.Validation
                     fields.Add(new FieldValidator("NumeroPoliza", $"El campo se encuentra vacío.", RVALIDACION.ERROR));
                 if (string.IsNullOrEmpty(FirstCapa.NumeroCapa))
                     fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {FirstCapa.NumeroPoliza}.", RVALIDACION.ERROR));
-                // A null LimiteMaximo compares false here, so it is not reported, and the cast
-                // below then throws.
+                // A null LimiteMaximo compares false here and is taken below as a deductible of 0.
                 if (FirstCapa.LimiteMaximo > ValorAsegurable)
                 {
                     fields.Add(new FieldValidator("Capa0", $"El deducible no puede ser mayor al Valor Asegurable de la Póliza.", RVALIDACION.ERROR));
@@ -151,7 +150,7 @@ namespace NorroRo.Input.Validation
                 }
                 // The deductible layer's limit is kept to check that the first remaining layer
                 // starts above it.
-                DeducibleTemp = (double)FirstCapa.LimiteMaximo;
+                DeducibleTemp = FirstCapa.LimiteMaximo ?? 0;
                 Lista_Capa.Remove(FirstCapa);
             }
             var numCapa = 1;
