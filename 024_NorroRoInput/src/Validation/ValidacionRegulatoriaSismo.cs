@@ -117,7 +117,7 @@ namespace NorroRo.Input.Validation
 				// In an excess policy the lowest layer is the deductible: its limit becomes the
 				// floor the next layer must exceed, and it is removed so the loop below checks
 				// only the real coverage layers.
-				Deducible = capaInicial.LimiteMaximo!.Value;
+				Deducible = capaInicial.LimiteMaximo ?? 0;
 				//Eliminamos la cap inicial que siempre tendra valores de pimas como 0,0,0,0
 				capas.Remove(capaInicial);
 			}
