@@ -251,8 +251,10 @@ namespace NorroRo.PDF.Excel
             writer2.WriteEndElement();
             writer2.WriteEndElement();
             writer2.Close();
-            // Saving flushes the package into ms; the document itself is never disposed here.
+            // Saving flushes the package into ms; disposing the document finishes the package but
+            // leaves ms open.
             document.Save();
+            document.Dispose();
         }
         /// <summary>
         /// Returns the same stream on every call, with no copy and no rewind, so the caller should
