@@ -162,11 +162,11 @@ namespace NorroRo.PDF
                 Documento.Close();
                 Documento.Close();
                 pdfWriter.Close();
-                ms.Close();
+                ms?.Close();
             }
             catch (Exception ex)
             {
-                logger.LogDebug(ex, "Stream PDF");
+                logger?.LogDebug(ex, "Stream PDF");
             }
             return null;
         }
@@ -187,7 +187,7 @@ namespace NorroRo.PDF
             }
             catch (Exception ex)
             {
-                logger.LogDebug(ex, "byte[] PDF");
+                logger?.LogDebug(ex, "byte[] PDF");
             }
             return null;
         }
@@ -214,7 +214,7 @@ namespace NorroRo.PDF
         {
             Documento.Close();
             pdfWriter.Close();
-            ms.Close();
+            ms?.Close();
         }
         /// <summary>
         /// Flattens an object's public properties into name/value strings; null values become "",
