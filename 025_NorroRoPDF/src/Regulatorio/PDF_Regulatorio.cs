@@ -317,15 +317,15 @@ namespace NorroRo.PDF.Regulatorio
             {
                 Periodo pml_hidro = null;
                 // The same rule as the earthquake branch applies: an empty Pml_P2 leaves no custom
-                // row, and the other values are parsed without a fallback.
+                // row, and an empty total, retained or ground-up value becomes zero.
                 if (!String.IsNullOrEmpty(resultados_.Pml_P2))
                 {
                     pml_hidro = new Periodo
                     {
                         Anio = int.Parse(resultados_.Pml_P2),
-                        Total = Double.Parse(resultados_.Pml_T2),
-                        Retenido = Double.Parse(resultados_.Pml_R2),
-                        GroundUp = Double.Parse(resultados_.Pml_G2)
+                        Total = Double.Parse(String.IsNullOrEmpty(resultados_.Pml_T2) ? "0" : resultados_.Pml_T2),
+                        Retenido = Double.Parse(String.IsNullOrEmpty(resultados_.Pml_R2) ? "0" : resultados_.Pml_R2),
+                        GroundUp = Double.Parse(String.IsNullOrEmpty(resultados_.Pml_G2) ? "0" : resultados_.Pml_G2)
                     };
                 }
                 PDF_DetalleCotizacion_SISMOHIDRO(RAMO.HIDRO, evaluacion.ResumenResultados.HIDRO, evaluacion.TecnicosHidro, false);
