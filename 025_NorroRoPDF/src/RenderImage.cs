@@ -95,8 +95,9 @@ namespace NorroRo.PDF
         /// </summary>
         public void RotateImage(float grades)
         {
-            drawing.TranslateTransform(image.Width / 2f, image.Height / 2f);
+            drawing.TranslateTransform(-image.Width / 2f, -image.Height / 2f, MatrixOrder.Append);
             drawing.RotateTransform(grades, MatrixOrder.Append);
+            drawing.TranslateTransform(image.Width / 2f, image.Height / 2f, MatrixOrder.Append);
         }
         /// <summary>
         /// The bitmap is larger than the drawable area by the margins, e.g. 800x600 with default
