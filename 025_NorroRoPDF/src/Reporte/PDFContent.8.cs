@@ -78,10 +78,10 @@ namespace NorroRo.PDF.Reporte
                     {
                         new Chunk("Tabla " + indice_tabla, Font10),
                         new Chunk(dinamicText.Nombre_Cartera, Font10BoldRed),
-                        new Chunk(ordered[0].Estado, Font10BoldRed),
-                        new Chunk(ordered[1].Estado, Font10BoldRed),
-                        new Chunk(ordered[2].Estado, Font10BoldRed),
-                        new Chunk(Math.Round(((ordered[0].PR_R_Real + ordered[1].PR_R_Real + ordered[2].PR_R_Real) / dinamicText.sumasAsegurables.Totales.PR_R_Real * 100)).ToString("N2"), Font10BoldRed),
+                        new Chunk(ordered.Count > 0 ? ordered[0].Estado : "", Font10BoldRed),
+                        new Chunk(ordered.Count > 1 ? ordered[1].Estado : "", Font10BoldRed),
+                        new Chunk(ordered.Count > 2 ? ordered[2].Estado : "", Font10BoldRed),
+                        new Chunk(Math.Round((ordered.Take(3).Sum(i => i.PR_R_Real) / dinamicText.sumasAsegurables.Totales.PR_R_Real * 100)).ToString("N2"), Font10BoldRed),
                         Por_Ciento
                     };
 
