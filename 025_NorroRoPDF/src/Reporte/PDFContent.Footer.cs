@@ -350,7 +350,12 @@ namespace NorroRo.PDF.Reporte
                 HorizontalAlignment = PdfPCell.ALIGN_RIGHT
             });
 
-            TablaTexto.AddCell(new PdfPCell(new Phrase((dinamicText.sumasAsegurables.Totales.PR_R_Real / dinamicText.sumasAsegurables.Totales.SumaRetenida_Real * 1000).ToString("N3"), Font8Bold))
+            double AM = dinamicText.sumasAsegurables.Totales.PR_R_Real / dinamicText.sumasAsegurables.Totales.SumaRetenida_Real * 1000;
+
+            if (double.IsNaN(AM))
+                AM = 0;
+
+            TablaTexto.AddCell(new PdfPCell(new Phrase(AM.ToString("N3"), Font8Bold))
             {
                 Border = 0,
                 PaddingTop = PaddingTop,
