@@ -250,10 +250,10 @@ namespace NorroRo.PDF.Reporte
 
                 var val2 = val.ToString("N2") + "%";
 
-                // First() throws on an empty ResultadoTop. The sentence describes the largest
+                // FirstOrDefault() gives null on an empty ResultadoTop. The sentence describes the largest
                 // loss, so it relies on the list already being sorted with the biggest retained
                 // loss first.
-                var mayor_perdida_registro = dinamicText.Escenario_SISMO.reporteEscenario.ResultadoTop.First();
+                var mayor_perdida_registro = dinamicText.Escenario_SISMO.reporteEscenario.ResultadoTop.FirstOrDefault();
 
                 // Each '?' is filled by the chunks below, in order, so there must be eleven chunks
                 // in exactly this order. An extra or missing chunk shifts every later value into
@@ -273,12 +273,12 @@ namespace NorroRo.PDF.Reporte
                 // ResultadoTop. It is not computed from the data.
                 chunks.Add(new Chunk("cuatro mil dólares", Font10Bold));
                 chunks.Add(new Chunk(val2, Font10Bold));
-                chunks.Add(new Chunk(mayor_perdida_registro.NumPoliza, Font10Bold));
-                chunks.Add(new Chunk(mayor_perdida_registro.Tipo_Construccion, Font10Bold));
-                chunks.Add(new Chunk(mayor_perdida_registro.Pisos, Font10Bold));
-                chunks.Add(new Chunk(mayor_perdida_registro.Uso, Font10Bold));
-                chunks.Add(new Chunk(mayor_perdida_registro.Estado, Font10Bold));
-                chunks.Add(new Chunk(mayor_perdida_registro.ValorPerdidaRetenidaMoneda, Font10Bold));
+                chunks.Add(new Chunk(mayor_perdida_registro?.NumPoliza ?? "", Font10Bold));
+                chunks.Add(new Chunk(mayor_perdida_registro?.Tipo_Construccion ?? "", Font10Bold));
+                chunks.Add(new Chunk(mayor_perdida_registro?.Pisos ?? "", Font10Bold));
+                chunks.Add(new Chunk(mayor_perdida_registro?.Uso ?? "", Font10Bold));
+                chunks.Add(new Chunk(mayor_perdida_registro?.Estado ?? "", Font10Bold));
+                chunks.Add(new Chunk(mayor_perdida_registro?.ValorPerdidaRetenidaMoneda ?? "", Font10Bold));
 
 
                 var paragraph = BuildString(cadena_general, Font10, chunks, Element.ALIGN_JUSTIFIED);
