@@ -96,9 +96,9 @@ namespace NorroRo.PDF
             Poligonos = new List<PointF[]>();
             
             
-            //Recorremos el número de geometrias del Shape
+            //Recorremos cada parte (anillo) del Shape
             //Si es un Multipolígono, entonces vendrá más de una
-            for (int i = 0; i < IFeature.Geometry.NumGeometries; i++)
+            for (int i = 0; i < IFeature.ShapeIndex.Parts.Count; i++)
             {
                 //Extraemos cada parte (poígono)
                 PartRange part = IFeature.ShapeIndex.Parts[i];
