@@ -297,12 +297,12 @@ namespace NorroRo.Calculo.Resultados.R_Core
                                 resultado.Mensajes.Add(new MensajePATM { Mensaje = "El numero de errores supera la cantidad de 10. Se sugiere descargar el archivo de resultados para consultar la totalidad de errores.", Nivel = TIPO_MENSAJE.ERROR });
                                 continue;
                             }
-                        } while (lineas[i + 1] != "");
+                        } while (i + 1 < lineas.Count() && lineas[i + 1] != "");
                         // Skips the blank line that ends a block and lands on the line before the
                         // next header, because the outer loop increments first.
                         i = i + 2;
                     }
-                    while (lineas[i + 1] != "");
+                    while (i + 1 < lineas.Count() && lineas[i + 1] != "");
                 }
             }
             if (hayAdv)
@@ -314,6 +314,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 do
                 {
                     i++;
+                    if (lineas.Count <= i) break;
                     var rtoMpio = lineas[i].Split(new[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
                     var rto = "Registro: " + rtoMpio[rtoMpio.Length - 2] + " - ";
                     do
