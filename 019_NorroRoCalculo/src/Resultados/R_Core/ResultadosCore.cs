@@ -34,8 +34,8 @@ namespace NorroRo.Calculo.Resultados.R_Core
             {
                 archivos.AdvertenciasErrores = Path.Combine(DirResultados, "PortfolioErrors.txt");
             }
-            // The finish time comes from the creation time of the warnings file.
-            FechaFinalizacion = File.GetCreationTime(archivos.AdvertenciasErrores);
+            // The finish time comes from the creation time of the warnings file, else the current time.
+            FechaFinalizacion = File.Exists(archivos.AdvertenciasErrores) ? File.GetCreationTime(archivos.AdvertenciasErrores) : DateTime.Now;
             return archivos;
         }
 
