@@ -46,9 +46,9 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                     File.Move(Path.Combine(DirResultados, "File Sources Retained.dat"), Path.Combine(DirResultados, "ERNFTSR.sqm"));
 
                 if (File.Exists(Path.Combine(DirResultados, "Resultados por ubicación.res")))
-                    File.Move(Path.Combine(DirResultados, "Resultados por ubicación.res"), Path.Combine(DirResultados, "Resultados por ubicación Ver 1.0.4.res"));
+                    File.Move(Path.Combine(DirResultados, "Resultados por ubicación.res"), Path.Combine(DirResultados, "Resultados por ubicación Ver 1.0.4.res"), true);
                 if (File.Exists(Path.Combine(DirResultados, "ResultsbyLocation.res")))
-                    File.Move(Path.Combine(DirResultados, "ResultsbyLocation.res"), Path.Combine(DirResultados, "Resultados por ubicación Ver 1.0.4.res"));
+                    File.Move(Path.Combine(DirResultados, "ResultsbyLocation.res"), Path.Combine(DirResultados, "Resultados por ubicación Ver 1.0.4.res"), true);
                 // The per-location file is rewritten from UTF-8 to ASCII through a temporary file;
                 // characters outside ASCII become '?'.
                 string ubicaciones = "Resultados por ubicación Ver 1.0.4.res";
