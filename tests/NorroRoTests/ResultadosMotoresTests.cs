@@ -158,5 +158,57 @@ namespace NorroRoTests
             using var zip = System.IO.Compression.ZipFile.OpenRead(archivo);
             Assert.Contains(zip.Entries, e => e.Name == "Resultados Generales_SISMO.xls");
         }
+
+        [Theory]
+        [InlineData(RAMO.SISMO, "PortfolioErrors.txt")]
+        [InlineData(RAMO.HIDRO, "Archivo de Errores.txt")]
+        public async Task AnalysisOfARunThatLeftNoErrorFileEndsAnalysed(RAMO ramo, string errores)
+        {
+            // R_Core.exe writes PortfolioErrors.txt only for a run with reserve.
+            var (evaluacion, cola) = Evaluacion(ramo, TIPO_QUEUE.ANALISIS);
+            File.Delete(Path.Combine(dir, usuario.Id.ToString(), ramo.ToString(), "Resultados", errores));
+
+            await new ResultadoService(configuracion, registro, contexto).ProcesaAnalisis(cola, evaluacion);
+
+            Assert.True(Guardada(evaluacion.EvaluacionId).Item1.Estatus == ESTATUS_EVALUACION.ANALIZADO, string.Join("\n", registro.Errores));
+        }
+
+        /// <summary>
+        /// SistemaR.exe's Archivo de Errores.txt as it lays it out: the summary, each record's
+        /// heading and codes, then the warnings' section (here with at most one warning, of record 20).
+        /// </summary>
+        private static List<string> Reporte(int registros, int codigos, string advertencia)
+        {
+            string raya = new string('-', 107), cabecera = "Clave   Descripción del error   Número de póliza   No. registro   Nombre de la tabla";
+            var lineas = new List<string> { "Reporte de errores", "Con fecha de evaluación: domingo, 30 de junio de 2024", "", "Número de registros:20", "Ubicaciones evaluadas:14",
+                $"Ubicaciones no evaluadas por errores:{registros}", "Ubicaciones evaluadas con advertencias:0", "", "", "E R R O R E S", raya, cabecera, raya };
+            for (int r = 1; r <= registros; r++)
+            {
+                lineas.Add($"   {codigos} error   POL-{r:000}   {r}   RRC1");
+                for (int c = 1; c <= codigos; c++) lineas.Add($"  33{c}  El valor {c} está fuera de límites");
+                lineas.AddRange(new[] { "", raya });
+            }
+            lineas.AddRange(new[] { "", "", "A D V E R T E N C I A S", raya, cabecera, raya });
+            if (advertencia != null) lineas.AddRange(new[] { "   1 advertencia   POL-020   20   RRC1", advertencia, "", raya });
+            return lineas;
+        }
+
+        [Theory]
+        [InlineData(1, 1, null, 1)]
+        // Ten errors and the notice that there are more; the warning after them is still read.
+        [InlineData(6, 2, "  245  El código postal pertenece a un estado diferente al especificado", 11)]
+        public async Task FloodAnalysisReadsSistemaRsErrorReport(int registros, int codigos, string advertencia, int errores)
+        {
+            var (evaluacion, cola) = Evaluacion(RAMO.HIDRO, TIPO_QUEUE.ANALISIS);
+            File.WriteAllLines(Path.Combine(dir, usuario.Id.ToString(), "HIDRO", "Resultados", "Archivo de Errores.txt"), Reporte(registros, codigos, advertencia));
+
+            await new ResultadoService(configuracion, registro, contexto).ProcesaAnalisis(cola, evaluacion);
+
+            var (guardada, resultado) = Guardada(evaluacion.EvaluacionId);
+            Assert.True(guardada.Estatus == ESTATUS_EVALUACION.ANALIZADO, string.Join("\n", registro.Errores));
+            Assert.Equal(errores, resultado.MensajesAnalisis.Count(m => m.Nivel == TIPO_MENSAJE.ERROR));
+            Assert.Equal(advertencia == null ? new string[0] : new[] { "Registro: 20 - " + advertencia },
+                resultado.MensajesAnalisis.Where(m => m.Nivel == TIPO_MENSAJE.ADVERTENCIA).Select(m => m.Mensaje));
+        }
     }
 }
