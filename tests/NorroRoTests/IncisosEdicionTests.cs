@@ -1,3 +1,4 @@
+using System.Text.Json;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Logging.Abstractions;
 using NorroRo.Common;
@@ -61,6 +62,24 @@ namespace NorroRoTests
             guardada = await new IncisoService(NullLogger.Instance, contexto).SetIncisoActualizado(poliza, actualizada);
             Assert.Equal(DataBaseState.OK, guardada.dataBaseState);
             Assert.Equal(5.0, contexto.TB_Inciso.AsNoTracking().Single(i => i.Id == id).INM_DEDUCIBLE);
+        }
+
+        [Fact]
+        public async Task ConsequentialPercentagesSurviveTheFormsRoundTrip()
+        {
+            // Updated portfolio: the row goes to the page as JSON and comes back unchanged; the
+            // consequential deductible (10%, 36.5 days) and coinsurance (5%, 18.25 days) stay as stored.
+            TB_Poliza poliza = Poliza(TIPO_CARTERA.ACTUALIZADA);
+            TB_Inciso guardado = poliza.Incisos.Single();
+            (guardado.CONSEC_DEDUCIBLE, guardado.CONSEC_COASEGURO) = (10, 5);
+            contexto.SaveChanges();
+            object leida = (await new IncisoService(NullLogger.Instance, contexto).GetIncisoUI(poliza, guardado.Id)).RawData;
+            var devuelta = JsonSerializer.Deserialize<NorroRo.Common.Plus.TB_Inciso_Importacion>(JsonSerializer.Serialize(leida));
+            contexto.ChangeTracker.Clear();
+            DataBaseResponse guardada = await new IncisoService(NullLogger.Instance, contexto).SetIncisoActualizado(poliza, devuelta);
+            Assert.Equal(DataBaseState.OK, guardada.dataBaseState);
+            TB_Inciso inciso = contexto.TB_Inciso.AsNoTracking().Single(i => i.Id == guardado.Id);
+            Assert.Equal((10.0, 5.0), (inciso.CONSEC_DEDUCIBLE, inciso.CONSEC_COASEGURO));
         }
     }
 }
