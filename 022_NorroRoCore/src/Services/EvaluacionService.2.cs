@@ -206,8 +206,7 @@ namespace NorroRo.Core.Services
                     patm.RebootCarpetaResultados();
                     int pid = patm.Calcula();
                     // A pid of 0 means the calculation process did not start. The folder is
-                    // released and its input files are removed, but the queue entry below is still
-                    // attempted with pid 0.
+                    // released, its input files are removed and nothing is queued.
                     if (pid == 0)
                     {
                         if (patm != null)
@@ -224,6 +223,7 @@ namespace NorroRo.Core.Services
                         {
                             if (!string.IsNullOrEmpty(rutas.WorkingPATM)) periodos.DeleteArchivoADV(rutas.WorkingPATM);
                         }
+                        return new GenericResponse(false, CultureHelper.GetValue("ERROR_CALCULO_NO_EJECUTADO")) { RawData = null };
                     }
 
                     // The queue entry is always stored as ACTUALIZADA, whatever the cartera type.
@@ -435,6 +435,7 @@ namespace NorroRo.Core.Services
                         {
                             if (!string.IsNullOrEmpty(rutas.WorkingPATM)) patm.UnblockPATM(rutas.WorkingPATM);
                         }
+                        return new GenericResponse(false, CultureHelper.GetValue("ERROR_CALCULO_NO_EJECUTADO")) { RawData = null };
                     }
 
                     if (await queueService.SetQueue(new TB_Queue
