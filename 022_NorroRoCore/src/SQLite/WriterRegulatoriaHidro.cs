@@ -10,6 +10,7 @@ namespace NorroRo.Core.SQLite
     using System.Collections.Generic;
     using System.Data;
     using System.Data.Common;
+    using System.Globalization;
     using System.Linq;
     using System.Text;
     using NorroRo.Core.CoreCommon;
@@ -40,7 +41,7 @@ namespace NorroRo.Core.SQLite
         {
             colu.Add(key);
             if (isdouble)
-                info.Add(string.Format("{0}", value));
+                info.Add(string.Format(CultureInfo.InvariantCulture, "{0}", value));
             else
                 info.Add(string.Format("\"{0}\"", Convert.ToString(value)?.Replace("\"", "\"\"")));
         }
