@@ -100,6 +100,28 @@ namespace NorroRoTests
         }
 
         [Fact]
+        public async Task ImportIntoANewOrAnExistingPortfolioLeavesNoTemporaryFile()
+        {
+            // The file's policy number is held as is by the file, by the unzipped copy and by the
+            // zip stored without compression: no temporary file may hold it after the imports.
+            string marca = "R-" + Guid.NewGuid().ToString("N")[..12];
+            byte[] archivo = CarteraRNV(Path.Combine(dir, Guid.NewGuid() + ".db"), new object[] { 1, marca, 3, 12, "2024-01-01", "2025-01-01", 500_000, 1_200, 100 });
+            using var zip = new MemoryStream();
+            using (var archivoZip = new System.IO.Compression.ZipArchive(zip, System.IO.Compression.ZipArchiveMode.Create, true))
+            using (var entrada = archivoZip.CreateEntry("cartera.db", System.IO.Compression.CompressionLevel.NoCompression).Open())
+                entrada.Write(archivo);
+            var servicio = new CarteraService(NullLogger.Instance, contexto);
+
+            Assert.Equal(DataBaseState.OK, (await servicio.ImportaCartera(NuevaCartera(TIPO_CARTERA.RNV), usuario.Id, zip.ToArray(), TYPE_FILE.ZIP)).dataBaseState);
+            Assert.Equal(DataBaseState.OK, (await servicio.ImportaCartera(new CarteraCreateViewModel { Cartera = "Nueva " + marca, Moneda = TIPO_MONEDA.PESOS }, usuario.Id, archivo, TYPE_FILE.SQLITE)).dataBaseState);
+            byte[] bytes = System.Text.Encoding.ASCII.GetBytes(marca);
+            Assert.DoesNotContain(Directory.GetFiles(Path.GetTempPath(), "tmp*.tmp"), f =>
+            {
+                try { return File.ReadAllBytes(f).AsSpan().IndexOf(bytes) >= 0; } catch (Exception) { return false; }
+            });
+        }
+
+        [Fact]
         public async Task RegulatoryEarthquakeEvaluationStartsTheEngineInATakenCopy()
         {
             var cartera = NuevaCartera(TIPO_CARTERA.REGULATORIA);
