@@ -1,0 +1,64 @@
+using Microsoft.Extensions.Logging.Abstractions;
+using NorroRo.Common;
+using NorroRo.Common.Evaluacion;
+using NorroRo.Common.ViewsModels;
+using NorroRo.Core.Services;
+using NorroRo.Database.Models.Entity;
+using Xunit;
+
+namespace NorroRoTests
+{
+    /// <summary>The tests that take mono off the process's PATH run alone.</summary>
+    [CollectionDefinition(nameof(SinMono), DisableParallelization = true)]
+    public class SinMono { }
+
+    /// <summary>
+    /// EvaluacionService where the engine process does not start (no mono on the PATH), on the
+    /// PostgreSQL server named by NORRORO_PG.
+    /// </summary>
+    [Collection(nameof(SinMono))]
+    public class EvaluacionServiceTests : ServiciosPg
+    {
+        [Fact]
+        public async Task EvaluationWhoseEngineDoesNotStartFailsAndQueuesNothing()
+        {
+            var cartera = new TB_Cartera { Cartera = "Cartera", TipoCartera = TIPO_CARTERA.REGULATORIA, AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Moneda = TIPO_MONEDA.PESOS, Estatus = ESTATUS.ACTIVO };
+            contexto.TB_Cartera.Add(cartera);
+            contexto.SaveChanges();
+            contexto.TB_Poliza.Add(new TB_Poliza
+            {
+                NumPoliza = "P-1", TipoPoliza = TIPO_POLIZA.INDEPENDIENTE, Ramo = RAMO.SISMO, IsValid = true, AppUserId = usuario.Id, CarteraId = cartera.CarteraId,
+                FechaInicio = new DateTime(2024, 1, 1), FechaFin = new DateTime(2024, 12, 31),
+                Incisos = new List<TB_Inciso> { new TB_Inciso
+                {
+                    RAMO = RAMO.SISMO, IDENTIFICADOR = "I-1", CLAVE_PAIS = 52, INM_VALOR_ASEGURABLE = 1_000_000, CONT_VALOR_ASEGURABLE = 100_000,
+                    PORCENTAJE_RETENCION = 100, TIPO_PRIMER_RIESGO = "0000", INM_LIMITE_MAXIMO = 1_000_000, CONT_LIMITE_MAXIMO = 100_000, CONSEC_LIMITE_MAXIMO = 0, CONVENIO_LIMITE_MAXIMO = 0,
+                    INM_DEDUCIBLE = 2, CONT_DEDUCIBLE = 2, CONSEC_DEDUCIBLE = 0, CONVENIO_DEDUCIBLE = 0, INM_COASEGURO = 10, CONT_COASEGURO = 10, CONSEC_COASEGURO = 0, CONVENIO_COASEGURO = 0,
+                    TIPO_CONSTRUCCION = "C2", NUM_PISOS = 3,
+                } }
+            });
+            var evaluacion = new TB_Evaluacion { CarteraId = cartera.CarteraId, Identificador = "E-1", AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Scope = SCOPE_EVALUACION.CARTERA, TipoEvaluacion = TIPO_CALCULO.REGULATORIA };
+            contexto.TB_Evaluacion.Add(evaluacion);
+            contexto.SaveChanges();
+            var pedido = new EvaluacionViewModel { FechaCorte = new DateTime(2024, 6, 30), Periodos = new List<Periodo>(), Temporalidades = new List<Temporalidad>() };
+
+            string path = Environment.GetEnvironmentVariable("PATH");
+            GenericResponse lanzada;
+            try
+            {
+                Environment.SetEnvironmentVariable("PATH", dir);
+                lanzada = await new EvaluacionService(configuracion, NullLogger.Instance, contexto).EjecutaEvaluacion(evaluacion.EvaluacionId, usuario, pedido);
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("PATH", path);
+            }
+
+            Assert.False(lanzada.Success);
+            Assert.Empty(contexto.TB_Queue);
+            contexto.ChangeTracker.Clear();
+            Assert.NotEqual(ESTATUS_EVALUACION.EVALUANDO, contexto.TB_Evaluacion.Single().Estatus);
+            Assert.False(File.Exists(Path.Combine(dir, "PATM", "1", PATM.ArchivoBloqueo)));
+        }
+    }
+}
