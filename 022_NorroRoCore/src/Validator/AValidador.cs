@@ -184,6 +184,8 @@ namespace NorroRo.Core.Validator
                                 {
                                     coordenadas[1] = tB_CodigoPostal.LatitudFPL;
                                     coordenadas[0] = tB_CodigoPostal.LongitudFPL;
+                                    incisos.LATITUD = coordenadas[1];
+                                    incisos.LONGITUD = coordenadas[0];
                                 }
                             }
                         }
