@@ -392,14 +392,16 @@ namespace NorroRo.Core.Services
 
             var info_ = service.ProcesoXMLCotizacion(node);
             node = service.GetNode(cotizacion.xml_cotizacion, "/");
+            InfoCotizacion procesada;
             if (info_.TipoCartera == "3")
             {
-                service.ProcesoXMLIndependiente(node, info_);
+                procesada = service.ProcesoXMLIndependiente(node, info_);
             }
             else
             {
-                service.ProcesoXMLColectiva(node, info_);
+                procesada = service.ProcesoXMLColectiva(node, info_);
             }
+            if (procesada == null) return new InfoCotizacion { Estatus = 0, Mensaje = "Ocurrio un error con el formato del XML" };
             
             info_.Moneda = info_.Moneda;
             info_.Estatus = 1;
