@@ -102,6 +102,21 @@ namespace NorroRoTests
             Assert.InRange(respuesta.Curvas.PerdidasNeta[6].Y, 1e6 - 1, 1e6 + 1);
         });
 
+        [Fact]
+        public void UnreadableProjectFailsTheStart()
+        {
+            string store = Path.Combine(dir, "Store", HashHelper.CreateMD5("8"));
+            Directory.CreateDirectory(store);
+            File.WriteAllText(Path.Combine(store, "ProyectoResultado.resrh"), "no es un proyecto");
+            var configuracion = new ConfigurationBuilder().AddInMemoryCollection(new Dictionary<string, string>
+            {
+                ["TMP_SISTEMA"] = dir, ["PATM"] = Path.Combine(dir, "PATM"),
+            }).Build();
+
+            var inicio = new RHXLService(NullLogger.Instance, configuracion).InitXLService(new XLViewModel { EvaluacionId = 8, Modelo = RAMO.HIDRO, Capas = new List<LayerViewModel>() });
+            Assert.Equal((false, "Error al iniciar XL Service."), (inicio.Sucess, inicio.Mensaje));
+        }
+
         /// <summary>
         /// The premium table as 008 leaves it when the loss curve can't be simulated (a project
         /// whose PML is the same at every period): the layer-loss and reinstatement columns empty.
