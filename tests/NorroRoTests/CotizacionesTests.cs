@@ -48,6 +48,20 @@ namespace NorroRoTests
         }
 
         [Fact]
+        public async Task EmptyValueIsNoValueAndAWrongOneRefusesTheQuotation()
+        {
+            byte[] Con(string anio) => Encoding.UTF8.GetBytes(Encoding.UTF8.GetString(Xml).Replace("<NUM_PISOS>3</NUM_PISOS>", $"<NUM_PISOS>3</NUM_PISOS><ANIO_CONSTRUCCION>{anio}</ANIO_CONSTRUCCION>"));
+
+            DetalleCotizacion mala = await Api().AltaCotizacion(new AltaCotizacionModel { Ramo = "sismo", xml_cotizacion = Con("s/d") }, usuario);
+            Assert.Equal((0, "Ocurrio un error con el formato del XML"), (mala.Estatus, mala.Mensaje));
+            Assert.Empty(contexto.TB_Cartera);
+
+            DetalleCotizacion alta = await Api().AltaCotizacion(new AltaCotizacionModel { Ramo = "sismo", xml_cotizacion = Con("") }, usuario);
+            Assert.Equal((1, "La cotización se esta evaluando."), (alta.Estatus, alta.Mensaje));
+            Assert.Null(contexto.TB_Inciso.AsNoTracking().Single().ANIO_CONSTRUCCION);
+        }
+
+        [Fact]
         public async Task QuotationKeepsItsDeductiblesSoItIsEvaluated()
         {
             await Api().AltaCotizacion(new AltaCotizacionModel { Ramo = "sismo", xml_cotizacion = Xml }, usuario);
