@@ -140,6 +140,55 @@ namespace NorroRoTests
             Assert.Equal(5, context.TB_Poliza.Count());
         }
 
+        [Fact]
+        public void ImportingARegulatoryFloodFileKeepsTheCoveragePeriodAndTakesAnEmptyRetainingWall()
+        {
+            using var scope = servicios.CreateScope();
+            var context = scope.ServiceProvider.GetRequiredService<ApplicationDbContext>();
+            context.Database.Migrate();
+            var usuario = new AppUser { UserName = "ana", Nombre = "Ana" };
+            Assert.True(scope.ServiceProvider.GetRequiredService<UserManager<AppUser>>().CreateAsync(usuario, "Ana-2024").Result.Succeeded);
+            var cartera = new TB_Cartera { Cartera = "Regulatoria", TipoCartera = TIPO_CARTERA.REGULATORIA, AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Moneda = TIPO_MONEDA.PESOS, Estatus = ESTATUS.ACTIVO };
+            context.TB_Cartera.Add(cartera);
+            context.SaveChanges();
+
+            // The flood location table of a regulatory file, laid out as 022's SQLite writer lays
+            // it out: the coverage period goes to INM_LIMITE_MAXIMO; the retaining wall is empty text.
+            var valores = new Dictionary<string, string> { ["NUM_POLIZA"] = "H-1", ["NUM_REGISTRO"] = "1", ["INM_VALOR_ASEGURABLE"] = "1000", ["CONT_VALOR_ASEGURABLE"] = "500", ["CONSEC_VALOR_ASEGURABLE"] = "0", ["CONVENIO_VALOR_ASEGURABLE"] = "0", ["CONSEC_PERIODO_COBERTURA"] = "30", ["USO_INMUEBLE"] = "1", ["NUM_PISOS"] = "2" };
+            var archivo = Portafolio("regulatoria.db", new Dictionary<string, string[][]>
+            {
+                ["rrc1"] = new[] { ColumnasRegulatoriaHidro, ColumnasRegulatoriaHidro.Select(c => valores.GetValueOrDefault(c, "")).ToArray() },
+            });
+            using (var conexion = new SqliteConnection($"Data Source={archivo}"))
+            {
+                conexion.Open();
+                using var vacia = conexion.CreateCommand();
+                vacia.CommandText = "UPDATE rrc1 SET MUROS_CONTENCION = ''";
+                vacia.ExecuteNonQuery();
+            }
+            var tipo = new TypeImportDB { TypeFile = TYPE_FILE.SQLITE, TipoCartera = TIPO_CARTERA.REGULATORIA, Ramo = RAMO.HIDRO, TB_Incisos = "rrc1", TotalIncisos = 1 };
+            var respuesta = new InsertRegulatorioHidro(NullLogger.Instance, cartera, tipo, context, null) { CamposDinamicos = new List<string>() }.InsertaFile(archivo);
+            Assert.True(respuesta.Success, respuesta.Mensaje);
+            var inciso = context.TB_Inciso.AsNoTracking().Single();
+            Assert.Equal(30, inciso.INM_LIMITE_MAXIMO);
+            Assert.Null(inciso.CONT_LIMITE_MAXIMO);
+            Assert.Null(inciso.MUROS_CONTENCION);
+        }
+
+        /// <summary>The columns of the flood location table (rrc1) of a regulatory portfolio.</summary>
+        private static readonly string[] ColumnasRegulatoriaHidro =
+        {
+            "NUM_POLIZA", "NUM_REGISTRO", "FECHA_INICIO", "FECHA_FIN", "INM_VALOR_ASEGURABLE", "CONT_VALOR_ASEGURABLE",
+            "CONSEC_VALOR_ASEGURABLE", "CONVENIO_VALOR_ASEGURABLE", "PORCENTAJE_RETENCION", "TIPO_PRIMER_RIESGO",
+            "MONTO_PRIMER_RIESGO", "CONSEC_LIMITE_MAXIMO", "CONSEC_PERIODO_COBERTURA", "CONVENIO_LIMITE_MAXIMO",
+            "INM_DEDUCIBLE", "CONT_DEDUCIBLE", "CONSEC_DEDUCIBLE", "CONVENIO_DEDUCIBLE", "INM_COASEGURO", "CONT_COASEGURO",
+            "CONSEC_COASEGURO", "CONVENIO_COASEGURO", "CLAVE_ESTADO", "CODIGO_POSTAL", "LONGITUD", "LATITUD",
+            "PRIMERA_LINEA_MAR", "PRIMERA_LINEA_LAGO", "SOBREELEVACION_DESPLANTE", "RUGOSIDAD", "USO_INMUEBLE", "NUM_PISOS",
+            "PISO", "TIPO_CUBIERTA", "FORMA_CUBIERTA", "IRRE_PLANTA", "OBJETOS_CERCA", "AZOTEA", "TAMAÑO_CRISTAL",
+            "TIPO_VENTANAS", "TIPO_DOMOS", "SOPORTE_VENTANA", "PORCENTAJE_CRISTAL_FACHADAS", "PORCENTAJE_DOMOS",
+            "OTROS_FACHADA", "MUROS_CONTENCION", "IDENTIFICADOR"
+        };
+
         /// <summary>The columns of a location table of an updated portfolio, as the importer reads them.</summary>
         private static readonly string[] ColumnasIncisos =
         {
