@@ -208,7 +208,7 @@ namespace NorroRo.Input.Validation
                 }
                 else
                 {
-                    limiteMaxDeducible = first.LimiteMaximo!.Value;
+                    limiteMaxDeducible = first.LimiteMaximo ?? 0;
                 }
                 // The deductible is taken out of the list, so that in the loop below index 0 is
                 // the first real layer above it.
