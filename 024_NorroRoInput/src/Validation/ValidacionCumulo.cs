@@ -101,8 +101,7 @@ namespace NorroRo.Input.Validation
                 if (String.IsNullOrEmpty(priCapa.NumeroCapa))
                     this.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {priCapa.NumeroCapa}.", RVALIDACION.ERROR));
 
-                // A null LimiteMaximo compares false here, so the check passes and the following
-                // .Value throws.
+                // A null LimiteMaximo compares false here and is taken below as a deductible of 0.
                 if (priCapa.LimiteMaximo > ValorAsegurable)
                 {
                     this.fields.Add(new FieldValidator("Capa0", $"El deducible no puede ser mayor al Valor Asegurable de la Póliza."
@@ -115,7 +114,7 @@ namespace NorroRo.Input.Validation
                 // The deductible layer is kept as depu and removed, so the loop below sees only
                 // the layers above it; for example limits 1000, 5000, 9000 give depu 1000 and a
                 // loop over 5000 and 9000.
-                depu = priCapa.LimiteMaximo.Value;
+                depu = priCapa.LimiteMaximo ?? 0;
                 Capas.Remove(priCapa);
             }
 
