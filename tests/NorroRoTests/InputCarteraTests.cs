@@ -149,6 +149,44 @@ namespace NorroRoTests
             Assert.Equal(new[] { ("FECHA_FIN", 2), ("TIPO_RIESGO", 2), ("FACTOR_RETENCION", 2) }, campos.Select(f => (f.Campo, f.Registro)));
         }
 
+        [Fact]
+        public void XlsxDateFormattedCellsKeepTheirDateOrText()
+        {
+            // A date serial with a fraction and a text, both in a date format (id 14), read where
+            // the decimal separator is a comma.
+            string xlsx = Path.Combine(dir, "fechas.xlsx");
+            using (var documento = SpreadsheetDocument.Create(xlsx, SpreadsheetDocumentType.Workbook))
+            {
+                var libro = documento.AddWorkbookPart();
+                libro.Workbook = new Workbook(new Sheets());
+                libro.AddNewPart<WorkbookStylesPart>().Stylesheet = new Stylesheet(new CellFormats(new CellFormat { NumberFormatId = 0 }, new CellFormat { NumberFormatId = 14 }));
+                libro.AddNewPart<SharedStringTablePart>().SharedStringTable = new SharedStringTable(new SharedStringItem(new Text("FECHA_INICIO")), new SharedStringItem(new Text("NOTA")), new SharedStringItem(new Text("pendiente")));
+                var parte = libro.AddNewPart<WorksheetPart>();
+                parte.Worksheet = new Worksheet(new SheetData(
+                    new Row(new Cell { CellReference = "A1", DataType = CellValues.SharedString, CellValue = new CellValue("0") }, new Cell { CellReference = "B1", DataType = CellValues.SharedString, CellValue = new CellValue("1") }),
+                    new Row(new Cell { CellReference = "A2", StyleIndex = 1, CellValue = new CellValue("45292.5") }, new Cell { CellReference = "B2", StyleIndex = 1, DataType = CellValues.SharedString, CellValue = new CellValue("2") })));
+                libro.Workbook.Sheets.AppendChild(new Sheet { Id = libro.GetIdOfPart(parte), SheetId = 1, Name = "TB_Incisos" });
+            }
+
+            var cultura = System.Globalization.CultureInfo.CurrentCulture;
+            System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("es-ES");
+            string sqlite;
+            try
+            {
+                sqlite = new ExcelToSqlite(NullLogger.Instance).Convert(xlsx, new TypeImportDB { TypeFile = TYPE_FILE.EXCEL, TB_Incisos = "TB_Incisos" }, Path.Combine(dir, "fechas.db"));
+            }
+            finally
+            {
+                System.Globalization.CultureInfo.CurrentCulture = cultura;
+            }
+            Assert.NotNull(sqlite);
+            using var conexion = new SqliteConnection($"Data Source={sqlite}");
+            conexion.Open();
+            using var lee = new SqliteCommand("SELECT FECHA_INICIO, NOTA FROM TB_Incisos", conexion).ExecuteReader();
+            Assert.True(lee.Read());
+            Assert.Equal(("2024-01-01 12:00:00", "pendiente"), (lee.GetString(0), lee.GetString(1)));
+        }
+
         /// <summary>
         /// Writes a workbook with one sheet per entry: a header row, then the rows; text goes to
         /// the shared strings, numbers stay numeric cells.
