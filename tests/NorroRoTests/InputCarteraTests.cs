@@ -188,6 +188,29 @@ namespace NorroRoTests
         }
 
         /// <summary>
+        /// The layer check of each layered portfolio type on an excess policy whose lowest layer
+        /// (no retention: the deductible) has an empty limit, as the import reads it as 0.
+        /// </summary>
+        [Theory]
+        [InlineData(typeof(ValidacionRegulatoriaSismo), "NumeroPoliza")]
+        [InlineData(typeof(ValidacionRegulatoriaHidro), "NumeroPoliza")]
+        [InlineData(typeof(ValidacionActualizado), "NumeroPoliza")]
+        [InlineData(typeof(ValidacionCumulo), "ID_Contrato")]
+        public void LayersWithAnEmptyDeductibleLimitAreChecked(Type tipo, string poliza)
+        {
+            var capas = new System.Data.DataTable("TB_Capas");
+            foreach (string columna in new[] { poliza, "NumeroCapa", "Retencion", "LimiteMaximo", "Coaseguro" })
+                capas.Columns.Add(columna);
+            capas.Rows.Add("P-1", "0", "", "", "");
+            capas.Rows.Add("P-1", "1", "100", "900000", "150");
+            var valida = (IAccessValidador)Activator.CreateInstance(tipo, NullLogger.Instance, new TypeImportDB())!;
+
+            valida.ValidaCapas(capas, 1_000_000);
+
+            Assert.Equal(new[] { "Coaseguro" }, valida.GetFields().Where(f => f.Tipo == RVALIDACION.ERROR).Select(f => f.Campo));
+        }
+
+        /// <summary>
         /// Writes a workbook with one sheet per entry: a header row, then the rows; text goes to
         /// the shared strings, numbers stay numeric cells.
         /// </summary>
