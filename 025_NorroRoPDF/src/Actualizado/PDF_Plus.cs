@@ -202,9 +202,9 @@ namespace NorroRo.PDF.Actualizado
                 Documento.Add(Chunk.Newline);
 
                 Periodo custom = null;
-                // Only the year string decides whether a custom row exists. In this branch any
-                // empty amount falls back to "0", while the other branches parse the amounts
-                // directly and throw on an empty or non-numeric value.
+                // Only the year string decides whether a custom row exists. In this branch and the
+                // flood-only one any empty amount falls back to "0", while the other blocks parse
+                // the amounts directly and throw on an empty or non-numeric value.
                 if (!string.IsNullOrEmpty(resultados_.Pml_P))
                     custom = new Periodo()
                     {
@@ -281,9 +281,9 @@ namespace NorroRo.PDF.Actualizado
                     custom = new Periodo()
                     {
                         Anio = int.Parse(resultados_.Pml_P2),
-                        Total = double.Parse(resultados_.Pml_T2),
-                        Retenido = double.Parse(resultados_.Pml_R2),
-                        GroundUp = double.Parse(resultados_.Pml_G2),
+                        Total = double.Parse(string.IsNullOrEmpty(resultados_.Pml_T2) ? "0" : resultados_.Pml_T2),
+                        Retenido = double.Parse(string.IsNullOrEmpty(resultados_.Pml_R2) ? "0" : resultados_.Pml_R2),
+                        GroundUp = double.Parse(string.IsNullOrEmpty(resultados_.Pml_G2) ? "0" : resultados_.Pml_G2),
                     };
 
                 PDF_DetalleCotizacion_SISMOHIDRO(RAMO.HIDRO, evaluacion.ResumenResultados.HIDRO, evaluacion.TecnicosHidro, false);
