@@ -68,5 +68,40 @@ namespace NorroRoTests
                 (CultureInfo.CurrentCulture, CultureInfo.CurrentUICulture) = antes;
             }
         }
+
+        [Theory]
+        [InlineData("Plus")]
+        [InlineData("Regulatorio")]
+        public void FloodReportTakesABlankCustomPeriodAmountAsZero(string version)
+        {
+            var antes = (CultureInfo.CurrentCulture, CultureInfo.CurrentUICulture);
+            CultureInfo.CurrentCulture = CultureInfo.CurrentUICulture = new CultureInfo("es-MX");
+            try
+            {
+                IRCloud_PDF pdf = version == "Plus" ? new PDF_Plus(NullLogger.Instance) : new PDF_Regulatorio(NullLogger.Instance);
+                pdf.SetCurrencyFormat(new CurrencyFormat(TIPO_MONEDA.PESOS));
+                pdf.PDF_ReporteEvaluacion(
+                    new ResultadosGenerales { Pml_P2 = "300", Pml_T2 = "54000", Pml_R2 = "", Pml_G2 = "" },
+                    new ResultadosViewModel
+                    {
+                        Ramo = RAMO.HIDRO,
+                        Identificador = "COT-2024-18",
+                        Moneda = TIPO_MONEDA.PESOS,
+                        TipoCartera = TIPO_CARTERA.REGULATORIA,
+                        ResumenResultados = new SimpleResultadosViewModel { HIDRO = new ResultadoModel { ValorAsegurable = 8_765_432, PMLTotal = 98_700, CTT = "0.75 al millar" } },
+                        PeriodosHidro = new List<Periodo> { new(1, 100) { Total = 45_000 } },
+                        TecnicosHidro = new List<ItemTecnico>(),
+                    });
+
+                using var documento = PdfDocument.Open(pdf.PDF());
+                string texto = string.Concat(documento.GetPages().Select(p => p.Text));
+                Assert.Contains("$8,765,432.00", texto);
+                Assert.Contains("$54,000.00", texto);
+            }
+            finally
+            {
+                (CultureInfo.CurrentCulture, CultureInfo.CurrentUICulture) = antes;
+            }
+        }
     }
 }
