@@ -95,8 +95,8 @@ namespace NorroRo.Core.Validator
                         if (incisos.TIPO_PRIMER_RIESGO.ElementAt(2) == '0')
                         {
 
-                            if (incisos.CONVENIO_LIMITE_MAXIMO > incisos.CONVENIO_VALOR_ASEGURABLE)
-                                fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", "El limite máximo no pueder ser mayor al asegurable.", incisos.Id, RVALIDACION.ERROR));
+                            if (incisos.CONSEC_LIMITE_MAXIMO > incisos.CONSEC_VALOR_ASEGURABLE)
+                                fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", "El limite máximo no pueder ser mayor al asegurable.", incisos.Id, RVALIDACION.ERROR));
 
                             ValidaPorcentaje("CONSEC_DEDUCIBLE", incisos.Id, incisos.CONSEC_DEDUCIBLE);
                             ValidaPorcentaje("CONSEC_COASEGURO", incisos.Id, incisos.CONSEC_COASEGURO);
@@ -106,8 +106,8 @@ namespace NorroRo.Core.Validator
                         if (incisos.TIPO_PRIMER_RIESGO.ElementAt(3) == '0')
                         {
 
-                            if (incisos.CONSEC_LIMITE_MAXIMO > incisos.CONSEC_VALOR_ASEGURABLE)
-                                fields.Add(new FieldValidator("CONSEC_LIMITE_MAXIMO", "El limite máximo no pueder ser mayor al asegurable.", incisos.Id, RVALIDACION.ERROR));
+                            if (incisos.CONVENIO_LIMITE_MAXIMO > incisos.CONVENIO_VALOR_ASEGURABLE)
+                                fields.Add(new FieldValidator("CONVENIO_LIMITE_MAXIMO", "El limite máximo no pueder ser mayor al asegurable.", incisos.Id, RVALIDACION.ERROR));
 
                             ValidaPorcentaje("CONVENIO_DEDUCIBLE", incisos.Id, incisos.CONVENIO_DEDUCIBLE);
                             ValidaPorcentaje("CONVENIO_COASEGURO", incisos.Id, incisos.CONVENIO_COASEGURO);
