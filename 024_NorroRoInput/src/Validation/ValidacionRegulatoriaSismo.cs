@@ -328,7 +328,7 @@ namespace NorroRo.Input.Validation
 							}
 						}
 					}
-					if (TIPO_PRIMER_RIESGO.ElementAt(2) == '0')
+					if (TIPO_PRIMER_RIESGO.ElementAt(3) == '0')
 					{
 						if (double.TryParse(data["CONVENIO_VALOR_ASEGURABLE"].ToString(), out double ValConvenio))
 						{
@@ -347,7 +347,7 @@ namespace NorroRo.Input.Validation
 						}
 
 					}
-					if (TIPO_PRIMER_RIESGO.ElementAt(3) == '0')
+					if (TIPO_PRIMER_RIESGO.ElementAt(2) == '0')
 					{
 						if (double.TryParse(data["CONSEC_VALOR_ASEGURABLE"].ToString(), out double ValConsecuenciales))
 						{
