@@ -382,7 +382,7 @@ namespace NorroRo.Input.Validation
                     string tipoprimerriesgo = data["TIPO_PRIMER_RIESGO"].ToString();
 
                     // TIPO_PRIMER_RIESGO must be exactly four characters. Each position stands for
-                    // one value, in this order: building, contents, agreement and consequential.
+                    // one value, in this order: building, contents, consequential and agreement.
                     if (tipoprimerriesgo.Length != 4)
                     {
                         fields.Add(new FieldValidator("TIPO_PRIMER_RIESGO", "El formato del campo es incorrecto.", numReg, RVALIDACION.ERROR));
@@ -391,7 +391,7 @@ namespace NorroRo.Input.Validation
                     {
                         // A '0' in a position means that value's limit must not exceed its insured
                         // value. The check runs only if the insured value parsed. For example,
-                        // "0100" checks building, agreement and consequential, but not contents.
+                        // "0100" checks building, consequential and agreement, but not contents.
                         if (tipoprimerriesgo.ElementAt(0) == '0' && double.TryParse(data["INM_VALOR_ASEGURABLE"].ToString(), out double inmvalor))
                         {
                             // In a checked position, a missing or unreadable limit counts as a
@@ -425,7 +425,7 @@ namespace NorroRo.Input.Validation
                             }
                         }
 
-                        if (tipoprimerriesgo.ElementAt(2) == '0' && double.TryParse(data["CONVENIO_VALOR_ASEGURABLE"].ToString(), out double convvalor))
+                        if (tipoprimerriesgo.ElementAt(3) == '0' && double.TryParse(data["CONVENIO_VALOR_ASEGURABLE"].ToString(), out double convvalor))
                         {
                             if (double.TryParse(data["CONVENIO_LIMITE_MAXIMO"].ToString(), out double convlimite))
                             {
@@ -440,7 +440,7 @@ namespace NorroRo.Input.Validation
                             }
                         }
 
-                        if (tipoprimerriesgo.ElementAt(3) == '0' && double.TryParse(data["CONSEC_VALOR_ASEGURABLE"].ToString(), out double consvalor))
+                        if (tipoprimerriesgo.ElementAt(2) == '0' && double.TryParse(data["CONSEC_VALOR_ASEGURABLE"].ToString(), out double consvalor))
                         {
                             if (double.TryParse(data["CONSEC_LIMITE_MAXIMO"].ToString(), out double conslimite))
                             {
