@@ -1,5 +1,5 @@
 ' Stand-in for Microsoft.Office.Interop.Excel: Excel automation, which these machines lack. Only the members
-' that CResEvaluacion.5.vb calls are here: open a workbook, take a sheet, set the font colour and weight of
+' that CResEvaluacion.ArchivoCNSFExcel.vb calls are here: open a workbook, take a sheet, set the font colour and weight of
 ' a cell, save, close and quit. A workbook is the file that the OLE DB stand-in (stubs/OleDb) reads as one:
 ' a SQLite database with one table per sheet, sheet n being the n-th table. Fonts have no place in that
 ' layout, so Save writes them to the table "_Fuentes" (sheet, cell, ColorIndex, Bold) of the same file.
