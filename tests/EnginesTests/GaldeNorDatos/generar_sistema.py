@@ -2,8 +2,9 @@
 """Writes the small data set that part 028 (SistemaR.exe) ships under 028_GaldeNor/System and the
 scenario samples under 028_GaldeNor/Ejemplo, in the layouts that the program's readers expect
 (claseLocaliza, modTopo, FnPoligonos, modTsunami, ModGranizo, modInundacion, modHuracan,
-modComunes.9/10). A made-up area around Monterrey (state 19): three computation points, a few
-scenarios a hazard, enough for two chunks (at least ten scenarios a chunk).
+modComunes.ResultadosGeneralesExcel.vb and modComunes.CeldasExcelYFnPoligonos.vb). A made-up area
+around Monterrey (state 19): three computation points, a few scenarios a hazard, enough for two
+chunks (at least ten scenarios a chunk).
 
 Run from the repository root:  python3 tests/EnginesTests/GaldeNorDatos/generar_sistema.py
 """
@@ -173,7 +174,7 @@ def huracan():
 
 
 def plantilla_excel():
-    """ERNCVASEG.xlsx: one sheet whose rows hold every cell that modComunes.10 fills."""
+    """ERNCVASEG.xlsx: one sheet whose rows hold every cell that modComunes.CeldasExcelYFnPoligonos.vb fills."""
     celdas = {4: 'F', 6: 'F', 8: 'F', 12: 'D', 13: 'D', 56: 'C'}
     filas = {r: set(c) for r, c in celdas.items()}
     for r in range(22, 27):
