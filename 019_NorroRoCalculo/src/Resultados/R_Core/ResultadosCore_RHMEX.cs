@@ -88,11 +88,11 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 if (File.Exists(Path.Combine(this.DirResultados, resultadosOld)))
                 using (var fileToFix = new StreamReader(Path.Combine(this.DirResultados, resultadosOld), Encoding.UTF8))
                 {
-                    var fileFixed = true;
+                    var agregar = true;
                     String line;
                     // Opened in append mode, so running this again on the same folder adds to the
                     // existing _tmp file. Non-ASCII characters are replaced when written.
-                    using (var sw = new StreamWriter(Path.Combine(this.DirResultados, resultadosNew), fileFixed, Encoding.ASCII))
+                    using (var sw = new StreamWriter(Path.Combine(this.DirResultados, resultadosNew), agregar, Encoding.ASCII))
                     {
                         while ((line = fileToFix.ReadLine()) != null)
                         {
@@ -275,8 +275,8 @@ namespace NorroRo.Calculo.Resultados.R_Core
                         // Each block starts with a header line whose second-to-last
                         // whitespace-separated token is used as the record number in every message
                         // of that block.
-                        var rtoMpio = lineas[i].Split(new[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
-                        var rto = "Registro: " + rtoMpio[rtoMpio.Length - 2] + " - ";
+                        var tokensEncabezado = lineas[i].Split(new[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
+                        var rto = "Registro: " + tokensEncabezado[tokensEncabezado.Length - 2] + " - ";
                         do
                         {
                             i++;
@@ -315,8 +315,8 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 {
                     i++;
                     if (lineas.Count <= i) break;
-                    var rtoMpio = lineas[i].Split(new[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
-                    var rto = "Registro: " + rtoMpio[rtoMpio.Length - 2] + " - ";
+                    var tokensEncabezado = lineas[i].Split(new[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
+                    var rto = "Registro: " + tokensEncabezado[tokensEncabezado.Length - 2] + " - ";
                     do
                     {
                         i++;
@@ -345,8 +345,8 @@ namespace NorroRo.Calculo.Resultados.R_Core
                     do
                     {
                         i++;
-                        var rtoMpio = lineas[i].Split(new[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
-                        var rto = "Registro: " + rtoMpio[rtoMpio.Length - 2] + " - ";
+                        var tokensEncabezado = lineas[i].Split(new[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
+                        var rto = "Registro: " + tokensEncabezado[tokensEncabezado.Length - 2] + " - ";
                         do
                         {
                             i++;
@@ -419,26 +419,26 @@ namespace NorroRo.Calculo.Resultados.R_Core
             XmlNodeList node = xDoc.SelectNodes("//PML");
             foreach (XmlNode periodo in node)
             {
-                var everyperiod = new NorroRo.Common.Evaluacion.Periodo();
+                var nuevoPeriodo = new NorroRo.Common.Evaluacion.Periodo();
                 // Numero counts only the periods that were kept, so it stays continuous even when
                 // rows with Tr 0 are dropped.
-                everyperiod.Numero = numero_periodos;
-                everyperiod.Anio = Convert.ToInt32(periodo.SelectSingleNode("./Tr").InnerText);
-                everyperiod.Total = Convert.ToDouble(periodo.SelectSingleNode("./Total").InnerText);
-                everyperiod.Retenido = Convert.ToDouble(periodo.SelectSingleNode("./Retained").InnerText);
-                if (everyperiod.Anio != 0)
+                nuevoPeriodo.Numero = numero_periodos;
+                nuevoPeriodo.Anio = Convert.ToInt32(periodo.SelectSingleNode("./Tr").InnerText);
+                nuevoPeriodo.Total = Convert.ToDouble(periodo.SelectSingleNode("./Total").InnerText);
+                nuevoPeriodo.Retenido = Convert.ToDouble(periodo.SelectSingleNode("./Retained").InnerText);
+                if (nuevoPeriodo.Anio != 0)
                 {
-                    resultado.HIDRO.Periodos.Add(everyperiod);
+                    resultado.HIDRO.Periodos.Add(nuevoPeriodo);
                     numero_periodos++;
                 }
             }
             // The 1500-year return period fills the headline PML; if none exists, the earlier
             // values are kept.
-            var niveles = resultado.HIDRO.Periodos.FirstOrDefault(x => x.Anio == 1500);
-            if (niveles != null)
+            var periodo1500 = resultado.HIDRO.Periodos.FirstOrDefault(x => x.Anio == 1500);
+            if (periodo1500 != null)
             {
-                resultado.HIDRO.PML_Total = niveles.Total;
-                resultado.HIDRO.PML_Retenido = niveles.Retenido;
+                resultado.HIDRO.PML_Total = periodo1500.Total;
+                resultado.HIDRO.PML_Retenido = periodo1500.Retenido;
             }
             
             
@@ -478,7 +478,7 @@ namespace NorroRo.Calculo.Resultados.R_Core
             // block are insurable value, retained value, total loss and retained loss. A trailing
             // partial block throws out of range, and so does any field with spaces, as it shifts
             // the token positions.
-            int lineas = 10;
+            int inicioBloque = 10;
             try
             {
                 double va = 0;
@@ -489,12 +489,12 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 if (!String.IsNullOrEmpty(archivos.Ubicacion))
                 {
                     string[] txt = File.ReadAllText(archivos.Ubicacion).Split((string[])null, StringSplitOptions.RemoveEmptyEntries);                    
-                    for (;lineas < txt.Length; lineas += 10)
+                    for (;inicioBloque < txt.Length; inicioBloque += 10)
                     {                       
-                        va += double.IsNaN(Convert.ToDouble(txt[lineas + 3].Replace("$", ""))) ? 0 : Convert.ToDouble(txt[lineas + 3].Replace("$", ""));
-                        vr += double.IsNaN(Convert.ToDouble(txt[lineas + 4].Replace("$", ""))) ? 0 : Convert.ToDouble(txt[lineas + 4].Replace("$", ""));
-                        pt += double.IsNaN(Convert.ToDouble(txt[lineas + 5].Replace("$", ""))) ? 0 : Convert.ToDouble(txt[lineas + 5].Replace("$", ""));
-                        pr += double.IsNaN(Convert.ToDouble(txt[lineas + 7].Replace("$", ""))) ? 0 : Convert.ToDouble(txt[lineas + 7].Replace("$", ""));
+                        va += double.IsNaN(Convert.ToDouble(txt[inicioBloque + 3].Replace("$", ""))) ? 0 : Convert.ToDouble(txt[inicioBloque + 3].Replace("$", ""));
+                        vr += double.IsNaN(Convert.ToDouble(txt[inicioBloque + 4].Replace("$", ""))) ? 0 : Convert.ToDouble(txt[inicioBloque + 4].Replace("$", ""));
+                        pt += double.IsNaN(Convert.ToDouble(txt[inicioBloque + 5].Replace("$", ""))) ? 0 : Convert.ToDouble(txt[inicioBloque + 5].Replace("$", ""));
+                        pr += double.IsNaN(Convert.ToDouble(txt[inicioBloque + 7].Replace("$", ""))) ? 0 : Convert.ToDouble(txt[inicioBloque + 7].Replace("$", ""));
                     }
                     resultado.ESCENARIO = new ResultadoEscenario()
                     {
