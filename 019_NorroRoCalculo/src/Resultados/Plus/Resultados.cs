@@ -596,7 +596,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                 {
                     // InnerXml keeps any child markup inside <Mensaje> as literal text in the
                     // stored message.
-                    resultado.Mensajes.Add(new CommonCalculo.MensajePATM() { Mensaje = mensajes.Item(i).InnerXml.ToString(), Nivel = Common.TIPO_MENSAJE.NOTIFICACION });
+                    resultado.Mensajes.Add(new CommonCalculo.MensajePATM() { Mensaje = mensajes.Item(i).InnerXml, Nivel = Common.TIPO_MENSAJE.NOTIFICACION });
                 }
             }
         }
@@ -615,7 +615,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                 System.Xml.XmlNodeList advertencias = doc.SelectNodes("//Advertencia");
                 for (int i = 0; i < advertencias.Count; i++)
                 {
-                    resultado.Mensajes.Add(new CommonCalculo.MensajePATM() { Mensaje = advertencias.Item(i).InnerXml.ToString(), Nivel = Common.TIPO_MENSAJE.ADVERTENCIA });
+                    resultado.Mensajes.Add(new CommonCalculo.MensajePATM() { Mensaje = advertencias.Item(i).InnerXml, Nivel = Common.TIPO_MENSAJE.ADVERTENCIA });
                     // When i == 9 the tenth warning has just been added. If more exist, one notice
                     // replaces the rest. For example, 14 warnings produce 10 messages plus the
                     // notice, 11 entries in total. Errors are capped separately below, so both
@@ -630,7 +630,7 @@ namespace NorroRo.Calculo.Resultados.Plus
                 System.Xml.XmlNodeList errores = doc.SelectNodes("//Error");
                 for (int i = 0; i < errores.Count; i++)
                 {
-                    resultado.Mensajes.Add(new CommonCalculo.MensajePATM() { Mensaje = errores.Item(i).InnerXml.ToString(), Nivel = Common.TIPO_MENSAJE.ERROR });
+                    resultado.Mensajes.Add(new CommonCalculo.MensajePATM() { Mensaje = errores.Item(i).InnerXml, Nivel = Common.TIPO_MENSAJE.ERROR });
                     if (i == 9 && errores.Count > 10)
                     {
                         resultado.Mensajes.Add(new CommonCalculo.MensajePATM() { Mensaje = "El numero de errores supera la cantidad de 10. Se sugiere descargar el archivo de resultados para consultar la totalidad de errores.", Nivel = Common.TIPO_MENSAJE.ERROR });

@@ -478,7 +478,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                 {
                     resultado.Mensajes.Add(new MensajePATM()
                     {
-						Mensaje = nodeList.Item(i).InnerXml.ToString(),
+						Mensaje = nodeList.Item(i).InnerXml,
                         Nivel = TIPO_MENSAJE.NOTIFICACION, 
                         Ramo = RAMO.SISMO
                     });
@@ -507,7 +507,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                 {
                     resultado.Mensajes.Add(new MensajePATM()
                     {
-                        Mensaje = nodeList.Item(i).InnerXml.ToString(),
+                        Mensaje = nodeList.Item(i).InnerXml,
                         Nivel = TIPO_MENSAJE.ADVERTENCIA,
                         Ramo = RAMO.SISMO
                     });
@@ -530,7 +530,7 @@ namespace NorroRo.Calculo.Resultados.Regulatorio
                 {
                     resultado.Mensajes.Add(new MensajePATM()
                     {
-                        Mensaje = nodeList.Item(i).InnerXml.ToString(),
+                        Mensaje = nodeList.Item(i).InnerXml,
                         Nivel = TIPO_MENSAJE.ERROR,
                         Ramo = RAMO.SISMO
                     });
