@@ -75,18 +75,18 @@ namespace NorroRo.Common.Plus
         [Display(Name = "CONSEC_DEDUCIBLE_DIAS", Description = "CONSEC_DEDUCIBLE_DIAS_D")]
         public Int32? DIAS_DEDUCIBLE_SISMO {
             get => CONSEC_DEDUCIBLE_SISMO == null ? 0 : Int32.Parse(Math.Round((Double)(CONSEC_DEDUCIBLE_SISMO / 100 * 365)).ToString());
-            // Writing days stores the percentage in DDS, computed in float arithmetic: 30 days
-            // becomes 30 / 365 * 100, about 8.2192. Null clears DDS. This setter overwrites DDS
+            // Writing days stores the percentage in deducibleConsecSismo, computed in float arithmetic: 30 days
+            // becomes 30 / 365 * 100, about 8.2192. Null clears deducibleConsecSismo. This setter overwrites deducibleConsecSismo
             // even when a percentage is already stored.
-            set => DDS = value == null ? null : value / 365F * 100; }
+            set => deducibleConsecSismo = value == null ? null : value / 365F * 100; }
         [Display(Name = "CONSEC_DEDUCIBLE", Description = "CONSEC_DEDUCIBLE_D")]
         public Double? CONSEC_DEDUCIBLE_SISMO { 
-            get => DDS == null ? 0 : Math.Round((Double)(DDS), 4); 
-            // A nonzero percentage written here always replaces DDS. A null or 0 is kept only while
-            // DDS is null or 0, so it does not clear a value set through DIAS_DEDUCIBLE_SISMO.
+            get => deducibleConsecSismo == null ? 0 : Math.Round((Double)(deducibleConsecSismo), 4); 
+            // A nonzero percentage written here always replaces deducibleConsecSismo. A null or 0 is kept only while
+            // deducibleConsecSismo is null or 0, so it does not clear a value set through DIAS_DEDUCIBLE_SISMO.
             // When both properties arrive, as during deserialization, the exact percentage wins
             // over the rounded days.
-            set => DDS = DDS == null || DDS == 0 || (value != null && value != 0) ? value : DDS; }
+            set => deducibleConsecSismo = deducibleConsecSismo == null || deducibleConsecSismo == 0 || (value != null && value != 0) ? value : deducibleConsecSismo; }
 
         [Display(Name = "CONVENIO_DEDUCIBLE", Description = "CONVENIO_DEDUCIBLE_D")]
         public Double? CONVENIO_DEDUCIBLE_SISMO { get; set; }
@@ -100,18 +100,18 @@ namespace NorroRo.Common.Plus
         [Display(Name = "CONT_COASEGURO", Description = "CONT_COASEGURO_D")]
         public Double? CONT_COASEGURO_SISMO { get; set; }
         /// <summary>
-        /// Days equivalent of CONSEC_COASEGURO_SISMO, stored in DCS. It follows the same rules as
+        /// Days equivalent of CONSEC_COASEGURO_SISMO, stored in coaseguroConsecSismo. It follows the same rules as
         /// DIAS_DEDUCIBLE_SISMO: percent × 365 / 100, rounded to even, with 0 when there is no
         /// value.
         /// </summary>
         [Display(Name = "CONSEC_COASEGURO_DIAS", Description = "CONSEC_COASEGURO_DIAS_D")]
         public Int32? DIAS_COASEGURO_SISMO {
             get => CONSEC_COASEGURO_SISMO == null ? 0 : Int32.Parse(Math.Round((Double)(CONSEC_COASEGURO_SISMO / 100 * 365)).ToString());
-            set => DCS = value == null ? null : value / 365F * 100; }
+            set => coaseguroConsecSismo = value == null ? null : value / 365F * 100; }
         [Display(Name = "CONSEC_COASEGURO", Description = "CONSEC_COASEGURO_D")]
         public Double? CONSEC_COASEGURO_SISMO { 
-            get => DCS == null ? 0 : Math.Round((Double)(DCS),4); 
-            set => DCS = DCS == null || DCS == 0 || (value != null && value != 0) ? value : DCS; }
+            get => coaseguroConsecSismo == null ? 0 : Math.Round((Double)(coaseguroConsecSismo),4); 
+            set => coaseguroConsecSismo = coaseguroConsecSismo == null || coaseguroConsecSismo == 0 || (value != null && value != 0) ? value : coaseguroConsecSismo; }
 
         [Display(Name = "CONVENIO_COASEGURO", Description = "CONVENIO_COASEGURO_D")]
         public Double? CONVENIO_COASEGURO_SISMO { get; set; }
@@ -127,18 +127,18 @@ namespace NorroRo.Common.Plus
         [Display(Name = "CONT_DEDUCIBLE", Description = "CONT_DEDUCIBLE_D")]
         public Double? CONT_DEDUCIBLE_HIDRO { get; set; }
         /// <summary>
-        /// Days equivalent of CONSEC_DEDUCIBLE_HIDRO, stored in DDH. Reading rounds percent × 365 /
+        /// Days equivalent of CONSEC_DEDUCIBLE_HIDRO, stored in deducibleConsecHidro. Reading rounds percent × 365 /
         /// 100 to the nearest day, so 5 gives 18.25, which becomes 18. Writing converts days back
         /// to a percentage of the year.
         /// </summary>
         [Display(Name = "CONSEC_DEDUCIBLE_DIAS", Description = "CONSEC_DEDUCIBLE_DIAS_D")]
         public Int32? DIAS_DEDUCIBLE_HIDRO {
             get => CONSEC_DEDUCIBLE_HIDRO == null ? 0 : Int32.Parse(Math.Round((Double)(CONSEC_DEDUCIBLE_HIDRO / 100 * 365)).ToString());
-            set => DDH = value == null ? null : value / 365F * 100; }
+            set => deducibleConsecHidro = value == null ? null : value / 365F * 100; }
         [Display(Name = "CONSEC_DEDUCIBLE", Description = "CONSEC_DEDUCIBLE_D")]
         public Double? CONSEC_DEDUCIBLE_HIDRO { 
-            get => DDH == null ? 0 : Math.Round((Double)(DDH), 4); 
-            set => DDH = DDH == null || DDH == 0 || (value != null && value != 0) ? value : DDH;
+            get => deducibleConsecHidro == null ? 0 : Math.Round((Double)(deducibleConsecHidro), 4); 
+            set => deducibleConsecHidro = deducibleConsecHidro == null || deducibleConsecHidro == 0 || (value != null && value != 0) ? value : deducibleConsecHidro;
         }
         [Display(Name = "CONVENIO_DEDUCIBLE", Description = "CONVENIO_DEDUCIBLE_D")]
         public Double? CONVENIO_DEDUCIBLE_HIDRO { get; set; }
@@ -153,17 +153,17 @@ namespace NorroRo.Common.Plus
         public Double? CONT_COASEGURO_HIDRO { get; set; }
 
         /// <summary>
-        /// Days equivalent of CONSEC_COASEGURO_HIDRO, stored in DCH. It uses the same 365-day
+        /// Days equivalent of CONSEC_COASEGURO_HIDRO, stored in coaseguroConsecHidro. It uses the same 365-day
         /// conversion and rounding as the other days properties.
         /// </summary>
         [Display(Name = "CONSEC_COASEGURO_DIAS", Description = "CONSEC_COASEGURO_DIAS_D")]
         public Int32? DIAS_COASEGURO_HIDRO {
             get => CONSEC_COASEGURO_HIDRO == null ? 0 : Int32.Parse(Math.Round((Double)(CONSEC_COASEGURO_HIDRO / 100 * 365)).ToString());
-            set => DCH = value == null ? null : value / 365F * 100; }
+            set => coaseguroConsecHidro = value == null ? null : value / 365F * 100; }
         [Display(Name = "CONSEC_COASEGURO", Description = "CONSEC_COASEGURO_D")]
         public Double? CONSEC_COASEGURO_HIDRO { 
-            get => DCH == null ? 0 : Math.Round((Double)(DCH), 4); 
-            set => DCH = DCH == null || DCH == 0 || (value != null && value != 0) ? value : DCH; }
+            get => coaseguroConsecHidro == null ? 0 : Math.Round((Double)(coaseguroConsecHidro), 4); 
+            set => coaseguroConsecHidro = coaseguroConsecHidro == null || coaseguroConsecHidro == 0 || (value != null && value != 0) ? value : coaseguroConsecHidro; }
 
         [Display(Name = "CONVENIO_COASEGURO", Description = "CONVENIO_COASEGURO_D")]
         public Double? CONVENIO_COASEGURO_HIDRO { get; set; }
@@ -173,10 +173,10 @@ namespace NorroRo.Common.Plus
         /// Backing percentages shared by each CONSEC/DIAS pair. Both properties of a pair read and
         /// write the same field, so they always describe one value in two units.
         /// </summary>
-        private Double? DDS;
-        private Double? DCS;
-        private Double? DDH;
-        private Double? DCH;
+        private Double? deducibleConsecSismo;
+        private Double? coaseguroConsecSismo;
+        private Double? deducibleConsecHidro;
+        private Double? coaseguroConsecHidro;
 
         #region caracteristicas del riesgo
         [Display(Name = nameof(CLAVE_PAIS), Description = nameof(CLAVE_PAIS)+"_D")]
