@@ -85,24 +85,24 @@ namespace NorroRo.Input.Validation
             }
 
             // Nulls sort first under OrderBy on double?, so a layer without LimiteMaximo becomes
-            // priCapa.
+            // capaInicial.
             Capas = Capas.OrderBy(i => i.LimiteMaximo).ToList();
-            Capa priCapa = Capas.First();
-            TIPO_POLIZA op = TIPO_POLIZA.AGRUPADA;
+            Capa capaInicial = Capas.First();
+            TIPO_POLIZA tipoPoliza = TIPO_POLIZA.AGRUPADA;
             // The lowest layer decides the policy type: a retention on it means SEMIAGRUPADA,
             // otherwise it is the deductible layer (AGRUPADA).
-            if (priCapa.Retencion != null)
-                op = TIPO_POLIZA.SEMIAGRUPADA;
-            double depu = 0;
-            if (op == TIPO_POLIZA.AGRUPADA)
+            if (capaInicial.Retencion != null)
+                tipoPoliza = TIPO_POLIZA.SEMIAGRUPADA;
+            double deducible = 0;
+            if (tipoPoliza == TIPO_POLIZA.AGRUPADA)
             {
-                if (String.IsNullOrEmpty(priCapa.NumeroPoliza))
+                if (String.IsNullOrEmpty(capaInicial.NumeroPoliza))
                     this.fields.Add(new FieldValidator("ID_Contrato", $"El campo se encuentra vacío.", RVALIDACION.ERROR));
-                if (String.IsNullOrEmpty(priCapa.NumeroCapa))
-                    this.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {priCapa.NumeroCapa}.", RVALIDACION.ERROR));
+                if (String.IsNullOrEmpty(capaInicial.NumeroCapa))
+                    this.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {capaInicial.NumeroCapa}.", RVALIDACION.ERROR));
 
                 // A null LimiteMaximo compares false here and is taken below as a deductible of 0.
-                if (priCapa.LimiteMaximo > ValorAsegurable)
+                if (capaInicial.LimiteMaximo > ValorAsegurable)
                 {
                     this.fields.Add(new FieldValidator("Capa0", $"El deducible no puede ser mayor al Valor Asegurable de la Póliza."
                         , RVALIDACION.ERROR));
@@ -111,55 +111,55 @@ namespace NorroRo.Input.Validation
                     return;
                 }
 
-                // The deductible layer is kept as depu and removed, so the loop below sees only
-                // the layers above it; for example limits 1000, 5000, 9000 give depu 1000 and a
+                // The deductible layer is kept as deducible and removed, so the loop below sees only
+                // the layers above it; for example limits 1000, 5000, 9000 give deducible 1000 and a
                 // loop over 5000 and 9000.
-                depu = priCapa.LimiteMaximo ?? 0;
-                Capas.Remove(priCapa);
+                deducible = capaInicial.LimiteMaximo ?? 0;
+                Capas.Remove(capaInicial);
             }
 
             // Messages here carry no row number because they describe a layer set, not a reader
             // row.
             for (int i = 0; i < Capas.Count; i++)
             {
-                Capa Capa = Capas[i];
-                if (String.IsNullOrEmpty(Capa.NumeroPoliza))
+                Capa capa = Capas[i];
+                if (String.IsNullOrEmpty(capa.NumeroPoliza))
                     this.fields.Add(new FieldValidator("ID_Contrato", $"El campo se encuentra vacío.", RVALIDACION.ERROR));
-                if (String.IsNullOrEmpty(Capa.NumeroCapa))
-                    this.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {Capa.NumeroPoliza}.", RVALIDACION.ERROR));
+                if (String.IsNullOrEmpty(capa.NumeroCapa))
+                    this.fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {capa.NumeroPoliza}.", RVALIDACION.ERROR));
 
-                if (op == TIPO_POLIZA.AGRUPADA)
+                if (tipoPoliza == TIPO_POLIZA.AGRUPADA)
                 {
 
-                    if (!Capa.Coaseguro.HasValue)
-                        this.fields.Add(new FieldValidator("Coaseguro", $"El campo se encuentra vacío, Póliza {Capa.NumeroPoliza}.", RVALIDACION.ERROR));
-                    else if (Capa.Coaseguro < 0 || Capa.Coaseguro > 100)
-                        this.fields.Add(new FieldValidator("Coaseguro", $"El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {Capa.NumeroPoliza},Capa {Capa.NumeroCapa}."
+                    if (!capa.Coaseguro.HasValue)
+                        this.fields.Add(new FieldValidator("Coaseguro", $"El campo se encuentra vacío, Póliza {capa.NumeroPoliza}.", RVALIDACION.ERROR));
+                    else if (capa.Coaseguro < 0 || capa.Coaseguro > 100)
+                        this.fields.Add(new FieldValidator("Coaseguro", $"El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {capa.NumeroPoliza},Capa {capa.NumeroCapa}."
                             , RVALIDACION.ERROR));
                 }
-                if (!Capa.Retencion.HasValue)
-                    this.fields.Add(new FieldValidator("Retencion", $"El campo se encuentra vacío, Póliza {Capa.NumeroCapa}."
+                if (!capa.Retencion.HasValue)
+                    this.fields.Add(new FieldValidator("Retencion", $"El campo se encuentra vacío, Póliza {capa.NumeroCapa}."
                         , RVALIDACION.ERROR));
-                else if (Capa.Retencion < 0 || Capa.Retencion > 100)
-                    this.fields.Add(new FieldValidator("Retencion", $"El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {Capa.NumeroPoliza},Capa {Capa.NumeroCapa}."
+                else if (capa.Retencion < 0 || capa.Retencion > 100)
+                    this.fields.Add(new FieldValidator("Retencion", $"El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {capa.NumeroPoliza},Capa {capa.NumeroCapa}."
                         , RVALIDACION.ERROR));
 
                 // Only the first remaining layer is compared with the deductible, since the later
                 // ones are already ordered above it.
-                if (i == 0 && op == TIPO_POLIZA.AGRUPADA && Capa.LimiteMaximo <= depu)
-                    this.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {Capa.NumeroPoliza}, Capa {Capa.NumeroCapa}."
+                if (i == 0 && tipoPoliza == TIPO_POLIZA.AGRUPADA && capa.LimiteMaximo <= deducible)
+                    this.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {capa.NumeroPoliza}, Capa {capa.NumeroCapa}."
                         , RVALIDACION.ERROR));
                 // After sorting this can only fire for a null followed by a value never, as lifted
                 // comparisons with null are false; equal limits also pass despite the message
                 // wording.
-                if (i < Capas.Count - 1 && Capa.LimiteMaximo > Capas[i + 1].LimiteMaximo)
-                    this.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {Capa.NumeroPoliza}, Capa {Capa.NumeroCapa}."
+                if (i < Capas.Count - 1 && capa.LimiteMaximo > Capas[i + 1].LimiteMaximo)
+                    this.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {capa.NumeroPoliza}, Capa {capa.NumeroCapa}."
                           , RVALIDACION.ERROR));
 
                 // Equality with the insured value is accepted; only a strictly larger limit is
                 // reported.
-                if (Capa.LimiteMaximo > ValorAsegurable)
-                    this.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {Capa.NumeroPoliza}, Capa {Capa.NumeroCapa}."
+                if (capa.LimiteMaximo > ValorAsegurable)
+                    this.fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {capa.NumeroPoliza}, Capa {capa.NumeroCapa}."
                         , RVALIDACION.ERROR));
             }
         }

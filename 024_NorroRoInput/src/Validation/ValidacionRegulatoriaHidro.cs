@@ -128,15 +128,15 @@ namespace NorroRo.Input.Validation
             // Layers with a null limit sort ahead of all others.
             Lista_Capa = Lista_Capa.OrderBy(i => i.LimiteMaximo).ToList();
             var FirstCapa = Lista_Capa.First();
-            var tipoPolizas = TIPO_POLIZA.AGRUPADA;
+            var tipoPoliza = TIPO_POLIZA.AGRUPADA;
             // A retention on the lowest layer marks the whole policy as retention type; otherwise
             // the lowest layer is treated as the deductible layer and removed before the loop.
             if (FirstCapa.Retencion != null)
             {
-                tipoPolizas = TIPO_POLIZA.SEMIAGRUPADA;
+                tipoPoliza = TIPO_POLIZA.SEMIAGRUPADA;
             }
             double DeducibleTemp = 0;
-            if (tipoPolizas == TIPO_POLIZA.AGRUPADA)
+            if (tipoPoliza == TIPO_POLIZA.AGRUPADA)
             {
                 if (string.IsNullOrEmpty(FirstCapa.NumeroPoliza))
                     fields.Add(new FieldValidator("NumeroPoliza", $"El campo se encuentra vacío.", RVALIDACION.ERROR));
@@ -156,44 +156,44 @@ namespace NorroRo.Input.Validation
             var numCapa = 1;
             for (int i = 0; i < Lista_Capa.Count; i++)
             {
-                var capas = Lista_Capa[i];
-                if (string.IsNullOrEmpty(capas.NumeroPoliza))
+                var capa = Lista_Capa[i];
+                if (string.IsNullOrEmpty(capa.NumeroPoliza))
                     fields.Add(new FieldValidator("NumeroPoliza", $"El campo se encuentra vacío.", RVALIDACION.ERROR));
-                if (string.IsNullOrEmpty(capas.NumeroCapa))
-                    fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {capas.NumeroPoliza}.", RVALIDACION.ERROR));
-                if (tipoPolizas == TIPO_POLIZA.AGRUPADA)
+                if (string.IsNullOrEmpty(capa.NumeroCapa))
+                    fields.Add(new FieldValidator("NumeroCapa", $"El campo se encuentra vacío, Póliza {capa.NumeroPoliza}.", RVALIDACION.ERROR));
+                if (tipoPoliza == TIPO_POLIZA.AGRUPADA)
                 {
                     // Coinsurance is required per layer only for the deductible-layer type;
                     // retention-type policies skip it.
-                    if (capas.Coaseguro == null)
-                        fields.Add(new FieldValidator("Coaseguro", $"El campo se encuentra vacío, Póliza {capas.NumeroPoliza}.", RVALIDACION.ERROR));
+                    if (capa.Coaseguro == null)
+                        fields.Add(new FieldValidator("Coaseguro", $"El campo se encuentra vacío, Póliza {capa.NumeroPoliza}.", RVALIDACION.ERROR));
                     else
-                    if (capas.Coaseguro < 0 || capas.Coaseguro > 100)
-                        fields.Add(new FieldValidator("Coaseguro", $"El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {capas.NumeroPoliza},Capa {capas.NumeroCapa}.", RVALIDACION.ERROR));
+                    if (capa.Coaseguro < 0 || capa.Coaseguro > 100)
+                        fields.Add(new FieldValidator("Coaseguro", $"El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {capa.NumeroPoliza},Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 }
                 //Validar Retencion
-                if (capas.Retencion == null)
-                    fields.Add(new FieldValidator("Retencion", $"El campo se encuentra vacío, Póliza {capas.NumeroCapa}.", RVALIDACION.ERROR));
+                if (capa.Retencion == null)
+                    fields.Add(new FieldValidator("Retencion", $"El campo se encuentra vacío, Póliza {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 else
-                if (capas.Retencion < 0 || capas.Retencion > 100)
-                    fields.Add(new FieldValidator("Retencion", $"El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {capas.NumeroPoliza},Capa {capas.NumeroCapa}.", RVALIDACION.ERROR));
+                if (capa.Retencion < 0 || capa.Retencion > 100)
+                    fields.Add(new FieldValidator("Retencion", $"El valor del campo no puede ser menor a 0 o mayor a 100, Póliza {capa.NumeroPoliza},Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 //Validar limite Maximo
-                if (numCapa == 1 && tipoPolizas == TIPO_POLIZA.AGRUPADA)
+                if (numCapa == 1 && tipoPoliza == TIPO_POLIZA.AGRUPADA)
                 {
                     // Only the first layer after the deductible is compared against it; later
                     // layers rely on the ascending-order check below.
-                    if (capas.LimiteMaximo <= DeducibleTemp)
-                        fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {capas.NumeroPoliza}, Capa {capas.NumeroCapa}.", RVALIDACION.ERROR));
+                    if (capa.LimiteMaximo <= DeducibleTemp)
+                        fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al deducible, Póliza {capa.NumeroPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 }
                 // Since the list is already sorted, this check can only report layers whose limits
                 // are null or out of order through ties in sorting.
                 if (i < Lista_Capa.Count - 1)
-                    if (capas.LimiteMaximo > Lista_Capa[i + 1].LimiteMaximo)
-                        fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {capas.NumeroPoliza}, Capa {capas.NumeroCapa}.", RVALIDACION.ERROR));
+                    if (capa.LimiteMaximo > Lista_Capa[i + 1].LimiteMaximo)
+                        fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o mayor Limite Máximo de la siguiente capa., Póliza Póliza {capa.NumeroPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 // Each layer's limit is capped by the policy's insurable value, for both policy
                 // types.
-                if (capas.LimiteMaximo > ValorAsegurable)
-                    fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {capas.NumeroPoliza}, Capa {capas.NumeroCapa}.", RVALIDACION.ERROR));
+                if (capa.LimiteMaximo > ValorAsegurable)
+                    fields.Add(new FieldValidator("LimiteMaximo", $"El Límite Máximo de la capa no puede ser igual o menor al Valor Asegurable de la Póliza, Póliza Póliza {capa.NumeroPoliza}, Capa {capa.NumeroCapa}.", RVALIDACION.ERROR));
                 numCapa++;
             }
 

@@ -87,14 +87,14 @@ namespace NorroRo.Input.Validation
 			// null limits sort ahead of every value. An empty table makes First throw
 			// InvalidOperationException. The policy is treated as AGRUPADA unless that lowest
 			// layer carries a Retencion, in which case it is SEMIAGRUPADA.
-			TIPO_POLIZA tp = TIPO_POLIZA.AGRUPADA;
+			TIPO_POLIZA tipoPoliza = TIPO_POLIZA.AGRUPADA;
 			if (capaInicial.Retencion != null)
 			{
-				tp = TIPO_POLIZA.SEMIAGRUPADA;
+				tipoPoliza = TIPO_POLIZA.SEMIAGRUPADA;
 			}
 
 			double Deducible = 0;
-			if (tp == TIPO_POLIZA.AGRUPADA)
+			if (tipoPoliza == TIPO_POLIZA.AGRUPADA)
 			{
 				if (string.IsNullOrEmpty(capaInicial.NumeroPoliza))
 				{
@@ -139,7 +139,7 @@ namespace NorroRo.Input.Validation
 
 				// Coaseguro is checked only for excess policies; Retencion is checked for both
 				// types, as a percentage from 0 to 100.
-				if (tp == TIPO_POLIZA.AGRUPADA)
+				if (tipoPoliza == TIPO_POLIZA.AGRUPADA)
 				{
 					if (!capa.Coaseguro.HasValue)
 					{
@@ -167,7 +167,7 @@ namespace NorroRo.Input.Validation
 				// Index 0 here is the first real layer, because the deductible layer was already
 				// removed for AGRUPADA. For example, a deductible of 500000 means this layer's
 				// limit must be above 500000.
-				if (i == 0 && tp == TIPO_POLIZA.AGRUPADA)
+				if (i == 0 && tipoPoliza == TIPO_POLIZA.AGRUPADA)
 				{
 					if (capa.LimiteMaximo <= Deducible)
 					{
