@@ -193,7 +193,6 @@ namespace NorroRo.Input.Convert
         {
             const int MaxRows = 100000;
             int numRows = 1;
-            int taskNum = MaxRows;
             bool isFirst = true;
             List<string> fields = new List<string>();
             SharedStringItem item = null;
@@ -236,7 +235,7 @@ namespace NorroRo.Input.Convert
                     // Cargamos la celda
                     var cell = (Cell)reader.LoadCurrentElement();
                     // Averiguamos en qué columna se encuentra la celda.
-                    var referenceCell = (int)OpenXMLTools.GetColumnIndexFromName(OpenXMLTools.GetColumnName(cell.CellReference)!)!;
+                    var referenceCell = (int)OpenXMLTools.GetColumnIndexFromName(OpenXMLTools.GetColumnName(cell.CellReference));
                     // Puede haber columnas vacías, así que rellenamos las posiciones anteriores de la fila
                     referenceCell--;
                     // Sparse rows leave out empty cells, so gaps are filled to keep every value
@@ -353,7 +352,7 @@ namespace NorroRo.Input.Convert
                     InsertRow(sqliteConnection, table, fields, NumColumnasCabecera);
                     numRows++;
                     // Si pasamos del máximo de filas hacemos commit
-                    if (numRows == taskNum)
+                    if (numRows == MaxRows)
                     {
                         CommitTransaction();
                         hasOpenTransaction = false;
