@@ -17,7 +17,7 @@ namespace NorroRo.Input
         /// </summary>
         public static List<ColumnInfo_OPENXML> GetCellOpenXML(SheetData sheetdata, WorkbookPart workbookPart, int colIndex, string nameColumn, string filterValue = "")
         {
-            List<ColumnInfo_OPENXML> arregloExcel = new List<ColumnInfo_OPENXML>();
+            List<ColumnInfo_OPENXML> celdas = new List<ColumnInfo_OPENXML>();
 
             bool cabecera = true;
             foreach (Row r in sheetdata.Elements<Row>())
@@ -46,15 +46,15 @@ namespace NorroRo.Input
                             {
                                 // RowIndex is always 0 here, so callers cannot recover the row
                                 // from an entry. Only the list order gives it.
-                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, DataType = c.DataType });
+                                celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, DataType = c.DataType });
                             }
                             else if (ssi.InnerText != null)
                             {
-                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, DataType = c.DataType });
+                                celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, DataType = c.DataType });
                             }
                             else if (ssi.InnerXml != null)
                             {
-                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerXml, DataType = c.DataType });
+                                celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerXml, DataType = c.DataType });
                             }
                         }
                     }
@@ -64,16 +64,16 @@ namespace NorroRo.Input
                         // "0001-01-01 00:00:00" with no error.
                         DateTime dt;
                         c.CellValue.TryGetDateTime(out dt);
-                        arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = dt.ToString("yyyy-MM-dd HH:mm:ss"), DataType = c.DataType });
+                        celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = dt.ToString("yyyy-MM-dd HH:mm:ss"), DataType = c.DataType });
                     }
                     else if (c.DataType != null)
                     {
-                        arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.CellValue == null ? c.InnerText : c.CellValue.Text, DataType = c.DataType });
+                        celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.CellValue == null ? c.InnerText : c.CellValue.Text, DataType = c.DataType });
                     }
                 
                 }
             }
-            return arregloExcel;
+            return celdas;
         }
 
         /// <summary>
@@ -82,7 +82,7 @@ namespace NorroRo.Input
         /// </summary>
         public static List<ColumnInfo_OPENXML> GetColumnsOpenXML(WorksheetPart worksheetPart, WorkbookPart workbookPart)
         {
-            List<ColumnInfo_OPENXML> arregloExcel = new List<ColumnInfo_OPENXML>();
+            List<ColumnInfo_OPENXML> celdas = new List<ColumnInfo_OPENXML>();
 
             OpenXmlReader reader = OpenXmlReader.Create(worksheetPart, false);
             int colIndex = 0;
@@ -98,15 +98,15 @@ namespace NorroRo.Input
                             SharedStringItem ssi = workbookPart.SharedStringTablePart.SharedStringTable.Elements<SharedStringItem>().ElementAt(id);
                             if (ssi.Text != null)
                             {
-                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex});
+                                celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex});
                             }
                             else if (ssi.InnerText != null)
                             {
-                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex });
+                                celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex });
                             }
                             else if (ssi.InnerXml != null)
                             {
-                                arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerXml, ColIndex = colIndex});
+                                celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerXml, ColIndex = colIndex});
                             }
                         }
                     }                    
@@ -114,13 +114,13 @@ namespace NorroRo.Input
                     {
                         DateTime dt;
                         c.CellValue.TryGetDateTime(out dt);
-                        arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = dt.ToString("yyyy-MM-dd HH:mm:ss"), ColIndex = colIndex });
+                        celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = dt.ToString("yyyy-MM-dd HH:mm:ss"), ColIndex = colIndex });
                     }                    
                     else
                     {
                         // Any other header cell, a number (untyped) among them, is taken by its
                         // text, so there is one entry per header cell, as ExcelToSqlite inserts.
-                        arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.InnerText, ColIndex = colIndex });
+                        celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.InnerText, ColIndex = colIndex });
                     }
                     colIndex++;
 
@@ -132,7 +132,7 @@ namespace NorroRo.Input
                 }
             }
 
-            return arregloExcel;
+            return celdas;
         }
 
         /// <summary>
@@ -140,7 +140,7 @@ namespace NorroRo.Input
         /// </summary>
         public static List<ColumnInfo_OPENXML> GetColumnsOpenXML(WorksheetPart worksheetPart, WorkbookPart workbookPart, out int totalRegistros)
         {
-            List<ColumnInfo_OPENXML> arregloExcel = new List<ColumnInfo_OPENXML>();
+            List<ColumnInfo_OPENXML> celdas = new List<ColumnInfo_OPENXML>();
 
             OpenXmlReader reader = OpenXmlReader.Create(worksheetPart, false);
             int colIndex = 0;
@@ -166,15 +166,15 @@ namespace NorroRo.Input
                                 SharedStringItem ssi = workbookPart.SharedStringTablePart.SharedStringTable.Elements<SharedStringItem>().ElementAt(id);
                                 if (ssi.Text != null)
                                 {
-                                    arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex });
+                                    celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex });
                                 }
                                 else if (ssi.InnerText != null)
                                 {
-                                    arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex });
+                                    celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = colIndex });
                                 }
                                 else if (ssi.InnerXml != null)
                                 {
-                                    arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerXml, ColIndex = colIndex });
+                                    celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerXml, ColIndex = colIndex });
                                 }
                             }
                         }
@@ -182,11 +182,11 @@ namespace NorroRo.Input
                         {
                             DateTime dt;
                             c.CellValue.TryGetDateTime(out dt);
-                            arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = dt.ToString("yyyy-MM-dd HH:mm:ss"), ColIndex = colIndex });
+                            celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = dt.ToString("yyyy-MM-dd HH:mm:ss"), ColIndex = colIndex });
                         }
                         else if (c.DataType != null)
                         {
-                            arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.InnerText, ColIndex = colIndex });
+                            celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.InnerText, ColIndex = colIndex });
                         }
                         colIndex++;
                     }
@@ -199,7 +199,7 @@ namespace NorroRo.Input
                 }                
             }
             totalRegistros = i;
-            return arregloExcel;
+            return celdas;
         }
 
         /// <summary>
@@ -209,7 +209,7 @@ namespace NorroRo.Input
         public static List<ColumnInfo_OPENXML> GetColumnsOpenXML(SheetData sheetdata, WorkbookPart workbookPart)
         {
             Row r = sheetdata.Elements<Row>().ElementAt(0); //obtenemos la primera fila que corresponde a la cabecera
-            List<ColumnInfo_OPENXML> arregloExcel = new List<ColumnInfo_OPENXML>();
+            List<ColumnInfo_OPENXML> celdas = new List<ColumnInfo_OPENXML>();
 
             int i = 0;
             foreach (Cell c in r)
@@ -221,15 +221,15 @@ namespace NorroRo.Input
                         SharedStringItem ssi = workbookPart.SharedStringTablePart.SharedStringTable.Elements<SharedStringItem>().ElementAt(id);
                         if (ssi.Text != null)                        
                         {
-                            arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = i });
+                            celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = i });
                         }
                         else if (ssi.InnerText != null)
                         {
-                            arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = i });
+                            celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerText, ColIndex = i });
                         }
                         else if (ssi.InnerXml != null)
                         {
-                            arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerXml, ColIndex = i});
+                            celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = id, Value = ssi.InnerXml, ColIndex = i});
                         }
                     }                    
                 }
@@ -237,15 +237,15 @@ namespace NorroRo.Input
                 {
                     DateTime dt;
                     c.CellValue.TryGetDateTime(out dt);
-                    arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = dt.ToString("yyyy-MM-dd HH:mm:ss"), ColIndex = i });
+                    celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = dt.ToString("yyyy-MM-dd HH:mm:ss"), ColIndex = i });
                 }
                 else if (c.DataType != null)
                 {
-                    arregloExcel.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.InnerText, ColIndex = i });
+                    celdas.Add(new ColumnInfo_OPENXML { RowIndex = 0, SharedStringItemId = 0, Value = c.InnerText, ColIndex = i });
                 }
                 i += 1;
             }
-            return arregloExcel;
+            return celdas;
         }
 
         /// <summary>
@@ -255,13 +255,12 @@ namespace NorroRo.Input
         /// </summary>
         public static int? GetColumnIndexFromName(string columnName)
         {
-            string name = columnName;
             int number = 0;
             int pow = 1;
-            for (int i = (name.Length - 1); i >= 0; i--)
+            for (int i = (columnName.Length - 1); i >= 0; i--)
             {
                 // Each step multiplies pow by 26, so long names overflow int silently.
-                number += ((int)name[i] - 64) * pow;
+                number += (columnName[i] - 'A' + 1) * pow;
                 pow *= 26;
             }
 
