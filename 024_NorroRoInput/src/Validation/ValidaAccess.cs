@@ -401,8 +401,8 @@ public abstract class ValidaAccess
 
         // Applies the same uniqueness rule as ValidaCumulo, keyed on NumeroPoliza.
         string query = $"SELECT COUNT(*) as Total FROM [{type.TB_DatosGenerales}] GROUP BY NumeroPoliza HAVING  COUNT(*) > 1";
-        var adapter = this.GetDbCommand(query, dbConnection, type);
-        using (DbDataReader dr = adapter.ExecuteReader())
+        var dbCommand = this.GetDbCommand(query, dbConnection, type);
+        using (DbDataReader dr = dbCommand.ExecuteReader())
         {
             if (dr.HasRows)
             {
@@ -419,8 +419,8 @@ public abstract class ValidaAccess
 
         int countIncisos = 1;
         query = $"SELECT * FROM [{type.TB_DatosGenerales}] WHERE [NumeroPoliza]<>''";
-        adapter = this.GetDbCommand(query, dbConnection, type);
-        using (DbDataReader dr = adapter.ExecuteReader())
+        dbCommand = this.GetDbCommand(query, dbConnection, type);
+        using (DbDataReader dr = dbCommand.ExecuteReader())
         {
             double _totalCartera = type.TotalDatosGenerales;
             int index = 1;
@@ -440,11 +440,11 @@ public abstract class ValidaAccess
                 // Items link to the policy through NUM_POLIZA, while layers link through
                 // NumeroPoliza.
                 query = $"SELECT * FROM [{type.TB_Incisos}] WHERE NUM_POLIZA = @valor";
-                adapter = this.GetDbCommand(query, dbConnection, type);
-                AddParameter(adapter, _poliza);
+                dbCommand = this.GetDbCommand(query, dbConnection, type);
+                AddParameter(dbCommand, _poliza);
 
                 double tivFilter = 0;
-                using (DbDataReader drInciso = adapter.ExecuteReader())
+                using (DbDataReader drInciso = dbCommand.ExecuteReader())
                 {
                     while (drInciso.Read())
                     {
@@ -453,12 +453,12 @@ public abstract class ValidaAccess
                 }
 
                 query = $"SELECT * FROM [{type.TB_Capas}] WHERE NumeroPoliza = @valor";
-                adapter = this.GetDbCommand(query, dbConnection, type);
-                AddParameter(adapter, _poliza);
+                dbCommand = this.GetDbCommand(query, dbConnection, type);
+                AddParameter(dbCommand, _poliza);
 
                 DataTable dtSchema = new DataTable(type.TB_Capas);
-                var tableAdapter = GetDbAdapter(adapter, type);
-                tableAdapter.Fill(dtSchema);
+                var adapter = GetDbAdapter(dbCommand, type);
+                adapter.Fill(dtSchema);
 
                 if (dtSchema.Rows.Count == 0)
                 {
