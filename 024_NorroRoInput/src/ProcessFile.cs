@@ -171,7 +171,7 @@ namespace NorroRo.Input
                     // RNV first, then the regulatory flood sheet, then cúmulos, then incisos. A
                     // later branch is reached only if every earlier sheet is absent.
                     // ProcesaDbConnection keeps the same order.
-                    if ((Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_rnv.ToLower())) != null)
+                    if (lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_rnv.ToLower())) != null)
                     {
                         List<string> repeat_Fields=null;
 
@@ -179,7 +179,7 @@ namespace NorroRo.Input
                         typeDB.TB_Incisos = tb_rnv;
                         typeDB.Ramo = RAMO.NA;
                         int total = 0;
-                        var sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_rnv.ToLower()));
+                        var sheet = lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_rnv.ToLower()));
                         // A header is reported as duplicated when two or more columns share the
                         // same text. For example, headers NUM_POLIZA, CP, CP give "CP". Any
                         // duplicate stops the check before the table can be imported.
@@ -199,7 +199,7 @@ namespace NorroRo.Input
                             RawData = typeDB
                         };
                     }
-                    else if ((Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(hidro_incisos_regulatoria.ToLower())) != null)
+                    else if (lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(hidro_incisos_regulatoria.ToLower())) != null)
                     {
                         List<string> repeat_Fields=null;
 
@@ -207,7 +207,7 @@ namespace NorroRo.Input
                         typeDB.TB_Incisos = hidro_incisos_regulatoria;
                         typeDB.Ramo = RAMO.HIDRO;
                         int total = 0;
-                        var sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(hidro_incisos_regulatoria.ToLower()));
+                        var sheet = lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(hidro_incisos_regulatoria.ToLower()));
                         repeat_Fields = OpenXMLTools.GetColumnsOpenXML((WorksheetPart)workbookPart.GetPartById(sheet.Id), workbookPart).GroupBy(info => info.Value).Where(g => (g.Count()>1)).Select(g=>g.Key).ToList();
                         if(repeat_Fields.Count>0)
                         {
@@ -221,10 +221,10 @@ namespace NorroRo.Input
                         // The general-data and layer sheets are optional for the flood portfolio.
                         // When the general-data sheet is missing, Capas is false and the layer
                         // sheet is not looked at.
-                        if ((Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(hidro_datosgenerales_regulatoria.ToLower())) != null)
+                        if (lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(hidro_datosgenerales_regulatoria.ToLower())) != null)
                         {
                             typeDB.TB_DatosGenerales = hidro_datosgenerales_regulatoria;
-                            sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(hidro_datosgenerales_regulatoria.ToLower()));
+                            sheet = lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(hidro_datosgenerales_regulatoria.ToLower()));
                             repeat_Fields = OpenXMLTools.GetColumnsOpenXML((WorksheetPart)workbookPart.GetPartById(sheet.Id), workbookPart).GroupBy(info => info.Value).Where(g => (g.Count()>1)).Select(g=>g.Key).ToList();
                             if(repeat_Fields.Count>0)
                             {
@@ -239,7 +239,7 @@ namespace NorroRo.Input
                             typeDB.TB_Capas = tb_capas;
                             typeDB.Capas = true;
                             typeDB.TotalDatosGenerales = total;
-                            sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_capas.ToLower()));
+                            sheet = lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_capas.ToLower()));
                             repeat_Fields = OpenXMLTools.GetColumnsOpenXML((WorksheetPart)workbookPart.GetPartById(sheet.Id), workbookPart).GroupBy(info => info.Value).Where(g => (g.Count()>1)).Select(g=>g.Key).ToList();
                             if(repeat_Fields.Count>0)
                             {
@@ -261,7 +261,7 @@ namespace NorroRo.Input
                             RawData = typeDB
                         };
                     }
-                    else if ((Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_cumulos.ToLower())) != null)
+                    else if (lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_cumulos.ToLower())) != null)
                     {
                         typeDB.TipoCartera = TIPO_CARTERA.CUMULOS;
                         typeDB.TB_Incisos = tb_cumulos;
@@ -271,12 +271,12 @@ namespace NorroRo.Input
                         int total = 0;
                         // A cúmulos workbook must also contain TB_DatosGenerales. If it does not,
                         // the check fails instead of carrying on without layers.
-                        if ((Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_datosgenerales.ToLower())) != null)
+                        if (lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_datosgenerales.ToLower())) != null)
                         {
                             typeDB.TB_Capas = tb_capas;
                             typeDB.TB_DatosGenerales = tb_datosgenerales;
                             typeDB.Capas = true;
-                            sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_datosgenerales.ToLower()));
+                            sheet = lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_datosgenerales.ToLower()));
                             lstColumns = OpenXMLTools.GetColumnsOpenXML((WorksheetPart)workbookPart.GetPartById(sheet.Id), workbookPart);
                             repeat_Fields = lstColumns.GroupBy(info => info.Value).Where(g => (g.Count()>1)).Select(g=>g.Key).ToList();
                             if(repeat_Fields.Count>0)
@@ -291,7 +291,7 @@ namespace NorroRo.Input
                             typeDB.TB_DatosGenerales = tb_datosgenerales;
                             typeDB.Capas = true;
                             typeDB.TotalDatosGenerales = total;
-                            sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_capas.ToLower()));
+                            sheet = lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_capas.ToLower()));
                             lstColumns = OpenXMLTools.GetColumnsOpenXML((WorksheetPart)workbookPart.GetPartById(sheet.Id), workbookPart);
                             repeat_Fields = lstColumns.GroupBy(info => info.Value).Where(g => (g.Count()>1)).Select(g=>g.Key).ToList();
                             if(repeat_Fields.Count>0)
@@ -313,7 +313,7 @@ namespace NorroRo.Input
                                 Mensaje = "No existe la tabla " + tb_datosgenerales + ". El archivo es de cúmulos."
                             };
                         }
-                        sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_cumulos.ToLower()));
+                        sheet = lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_cumulos.ToLower()));
                         lstColumns = OpenXMLTools.GetColumnsOpenXML((WorksheetPart)workbookPart.GetPartById(sheet.Id), workbookPart);
                         repeat_Fields = lstColumns.GroupBy(info => info.Value).Where(g => (g.Count()>1)).Select(g=>g.Key).ToList();
                         if(repeat_Fields.Count>0)
@@ -342,10 +342,10 @@ namespace NorroRo.Input
                             RawData = typeDB
                         };
                     }
-                    else if ((Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_incisos.ToLower())) != null)
+                    else if (lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_incisos.ToLower())) != null)
                     {
                         int total = 0;
-                        var sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_incisos.ToLower()));
+                        var sheet = lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_incisos.ToLower()));
                         List<ColumnInfo_OPENXML> lstColumns = OpenXMLTools.GetColumnsOpenXML((WorksheetPart)workbookPart.GetPartById(sheet.Id), workbookPart);
                         List<string> repeat_Fields = lstColumns.GroupBy(info => info.Value).Where(g => (g.Count()>1)).Select(g=>g.Key).ToList();;
                         if(repeat_Fields.Count>0)
@@ -387,10 +387,10 @@ namespace NorroRo.Input
                         }
                         typeDB.TB_Incisos = tb_incisos;
                         typeDB.TotalIncisos = total;
-                        if ((Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_datosgenerales.ToLower())) != null)
+                        if (lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_datosgenerales.ToLower())) != null)
                         {
                             typeDB.TB_DatosGenerales = tb_datosgenerales;
-                            sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_datosgenerales.ToLower()));
+                            sheet = lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_datosgenerales.ToLower()));
                             lstColumns = OpenXMLTools.GetColumnsOpenXML((WorksheetPart)workbookPart.GetPartById(sheet.Id), workbookPart);
                             repeat_Fields = lstColumns.GroupBy(info => info.Value).Where(g => (g.Count()>1)).Select(g=>g.Key).ToList();
                             if(repeat_Fields.Count>0)
@@ -404,7 +404,7 @@ namespace NorroRo.Input
                             typeDB.TB_Capas = tb_capas;
                             typeDB.Capas = true;
                             typeDB.TotalDatosGenerales = total;
-                            sheet = (Sheet)lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_capas.ToLower()));
+                            sheet = lstSheet.FirstOrDefault(i => i.Name.Value.ToLower().Equals(tb_capas.ToLower()));
                             lstColumns = OpenXMLTools.GetColumnsOpenXML((WorksheetPart)workbookPart.GetPartById(sheet.Id), workbookPart);
                             repeat_Fields = lstColumns.GroupBy(info => info.Value).Where(g => (g.Count()>1)).Select(g=>g.Key).ToList();
                             if(repeat_Fields.Count>0)
