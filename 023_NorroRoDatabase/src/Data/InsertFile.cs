@@ -289,12 +289,12 @@ namespace NorroRo.Database.Data
             }
         }
 
-        private GenericResponse InsertaCumulo(DbConnection oleDbConnection, bool generic)
+        private GenericResponse InsertaCumulo(DbConnection dbConnection, bool generic)
         {
             // Rows with an empty ID_Contrato are skipped. Each remaining row is one contract whose
             // incisos and capas are fetched by that id.
             string strSelectTbDG = $"SELECT * FROM [{_type.TB_DatosGenerales}] WHERE [ID_Contrato]<>''"; //Se seleccionan todos los registros de la tabla
-            using (DbDataReader drSourceTbDG = GetDbCommand(strSelectTbDG, oleDbConnection).ExecuteReader()) //Se obtiene un IDataReader con el objeto necesario y la query.
+            using (DbDataReader drSourceTbDG = GetDbCommand(strSelectTbDG, dbConnection).ExecuteReader()) //Se obtiene un IDataReader con el objeto necesario y la query.
             {
                 // Cumulus and collective imports commit in blocks of at most 10,000 policies,
                 // since each policy pulls its own incisos and capas.
@@ -378,7 +378,7 @@ namespace NorroRo.Database.Data
                         // SISMO / HIDRO
 
                         strSelectTbDG = $"SELECT * FROM [{_type.TB_Incisos}] WHERE ID_Contrato = @num_poliza"; //Todos los incisos que corresponden a la póliza
-                        DbCommand cmdSourceRamo = GetDbCommand(strSelectTbDG, oleDbConnection);
+                        DbCommand cmdSourceRamo = GetDbCommand(strSelectTbDG, dbConnection);
                         AddParameter(cmdSourceRamo, "@num_poliza", num_poliza);
                         using (DbDataReader drSourceRamo = cmdSourceRamo.ExecuteReader())
                         {
@@ -394,7 +394,7 @@ namespace NorroRo.Database.Data
                         TIPO_POLIZA oPoliza = TIPO_POLIZA.AGRUPADA;
 
                         strSelectTbDG = $"SELECT * FROM [{_type.TB_Capas}] WHERE ID_Contrato = @num_poliza"; //Todos los capas que corresponden a la póliza
-                        DbCommand cmdSourceCapas = GetDbCommand(strSelectTbDG, oleDbConnection);
+                        DbCommand cmdSourceCapas = GetDbCommand(strSelectTbDG, dbConnection);
                         AddParameter(cmdSourceCapas, "@num_poliza", num_poliza);
                         tB_Poliza.Capas = new List<TB_Capa>();
                         using (DbDataReader drSourceTbCapas = cmdSourceCapas.ExecuteReader())
@@ -514,12 +514,12 @@ namespace NorroRo.Database.Data
             command.Parameters.Add(parameter);
         }
 
-        protected GenericResponse InsertaColectiva(DbConnection oleDbConnection, bool generic)
+        protected GenericResponse InsertaColectiva(DbConnection dbConnection, bool generic)
         {
             // Ordering by NumeroPoliza gives a stable policy order across runs. Rows with an empty
             // number are skipped.
             string strSelectTbDG = $"SELECT * FROM [{_type.TB_DatosGenerales}] WHERE [NumeroPoliza]<>'' ORDER BY NumeroPoliza"; //Se seleccionan todos los registros de la tabla
-            using (DbDataReader drSourceTbDG = GetDbCommand(strSelectTbDG, oleDbConnection).ExecuteReader()) //Se obtiene un IDataReader con el objeto necesario y la query.
+            using (DbDataReader drSourceTbDG = GetDbCommand(strSelectTbDG, dbConnection).ExecuteReader()) //Se obtiene un IDataReader con el objeto necesario y la query.
             {
                 int numTransacciones = _type.TotalDatosGenerales < 10_000 ? _type.TotalDatosGenerales : 10_000;
                 int numReg = 1;
@@ -596,7 +596,7 @@ namespace NorroRo.Database.Data
                         // SISMO / HIDRO
 
                         strSelectTbDG = $"SELECT * FROM [{_type.TB_Incisos}] WHERE NUM_POLIZA = @num_poliza"; //Todos los incisos que corresponden a la póliza
-                        DbCommand cmdSourceRamo = GetDbCommand(strSelectTbDG, oleDbConnection);
+                        DbCommand cmdSourceRamo = GetDbCommand(strSelectTbDG, dbConnection);
                         AddParameter(cmdSourceRamo, "@num_poliza", num_poliza);
                         using (DbDataReader drSourceRamo = cmdSourceRamo.ExecuteReader())
                         {
@@ -617,7 +617,7 @@ namespace NorroRo.Database.Data
                         }
 
                         strSelectTbDG = $"SELECT * FROM [{_type.TB_Capas}] WHERE NumeroPoliza = @num_poliza"; //Todos los capas que corresponden a la póliza
-                        DbCommand cmdSourceCapas = GetDbCommand(strSelectTbDG, oleDbConnection);
+                        DbCommand cmdSourceCapas = GetDbCommand(strSelectTbDG, dbConnection);
                         AddParameter(cmdSourceCapas, "@num_poliza", num_poliza);
                         tB_Poliza.Capas = new List<TB_Capa>();
                         using (DbDataReader drSourceTbCapas = cmdSourceCapas.ExecuteReader())
