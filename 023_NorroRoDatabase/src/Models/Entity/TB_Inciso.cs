@@ -15,7 +15,7 @@ namespace NorroRo.Database.Models.Entity
         public int Id { get; set; }
 
         /// <summary>
-        /// No rule for KeyPair is given by the code shown.
+        /// On a HIDRO row paired with a SISMO row of the same location, the Id of that SISMO row; 0 otherwise.
         /// </summary>
         public int KeyPair { get; set; }
 
