@@ -132,8 +132,8 @@ namespace NorroRo.Database.Data
                 // format has no construction column. USO_INMUEBLE is read twice, so a null there
                 // fails the row in either place.
                 inciso.TIPO_CONSTRUCCION = catalogo.GetConstruccionHidroRegulatorio((int)GetShortValue(data["USO_INMUEBLE"], false).Value);
-                inciso.USO_INMUEBLE = (short)GetShortValue(data["USO_INMUEBLE"], false).Value;
-                inciso.NUM_PISOS = (short)GetShortValue(data["NUM_PISOS"], false).Value;
+                inciso.USO_INMUEBLE = GetShortValue(data["USO_INMUEBLE"], false).Value;
+                inciso.NUM_PISOS = GetShortValue(data["NUM_PISOS"], false).Value;
                 inciso.IRRE_PLANTA = GetShortValue(data["IRRE_PLANTA"], true);
                 inciso.PISO = GetShortValue(data["PISO"], true);
                 inciso.RUGOSIDAD = GetShortValue(data["RUGOSIDAD"], true);

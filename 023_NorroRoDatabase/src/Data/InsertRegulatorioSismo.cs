@@ -121,8 +121,8 @@ namespace NorroRo.Database.Data
                 inciso.LATITUD = GetDoubleValue(data["LATITUD"], true);
                 // A null CLASE_SISMO becomes an empty string, not null.
                 inciso.TIPO_CONSTRUCCION = data["CLASE_SISMO"].ToString().Trim();
-                inciso.USO_INMUEBLE = (short)GetShortValue(data["USO_INMUEBLE"], false).Value;
-                inciso.NUM_PISOS = (short)GetShortValue(data["NUM_PISOS"], false).Value;
+                inciso.USO_INMUEBLE = GetShortValue(data["USO_INMUEBLE"], false).Value;
+                inciso.NUM_PISOS = GetShortValue(data["NUM_PISOS"], false).Value;
                 inciso.IRRE_PLANTA = GetShortValue(data["IRRE_PLANTA"], true);
                 inciso.ANIO_CONSTRUCCION = GetShortValue(data["AÑO_CONSTRUCCION"], true);
                 inciso.COLUMNAS_CORTAS = GetShortValue(data["COLUMNAS_CORTAS"], true);
