@@ -391,7 +391,7 @@ namespace NorroRo.Database.Data
                             }
                         }
 
-                        TIPO_POLIZA oPoliza = TIPO_POLIZA.AGRUPADA;
+                        TIPO_POLIZA tipoPoliza = TIPO_POLIZA.AGRUPADA;
 
                         strSelectTbDG = $"SELECT * FROM [{_type.TB_Capas}] WHERE ID_Contrato = @num_poliza"; //Todos los capas que corresponden a la póliza
                         DbCommand cmdSourceCapas = GetDbCommand(strSelectTbDG, dbConnection);
@@ -410,7 +410,7 @@ namespace NorroRo.Database.Data
                         tB_Poliza.Capas = tB_Poliza.Capas.OrderBy(i => i.LimiteMaximo).ToList();
 
                         //Hacemos la comprobacion de si la capa maxima tiene retencion para pasar con los demas registros para confirmar la validez de los registros
-                        oPoliza = tB_Poliza.Capas.First().Retencion == null ? TIPO_POLIZA.AGRUPADA : TIPO_POLIZA.SEMIAGRUPADA;
+                        tipoPoliza = tB_Poliza.Capas.First().Retencion == null ? TIPO_POLIZA.AGRUPADA : TIPO_POLIZA.SEMIAGRUPADA;
 
                         //Agregamos el valor de NumeroCapa basandonos en los valores de LimiteMaximo
                         var cont = 0;
@@ -422,7 +422,7 @@ namespace NorroRo.Database.Data
                             cont++;
                         }
 
-                        tB_Poliza.TipoPoliza = oPoliza;
+                        tB_Poliza.TipoPoliza = tipoPoliza;
 
                         tB_Polizas.Add(tB_Poliza);
 
@@ -629,18 +629,18 @@ namespace NorroRo.Database.Data
                             }
                         }
 
-                        TIPO_POLIZA oPoliza = TIPO_POLIZA.AGRUPADA;
+                        TIPO_POLIZA tipoPoliza = TIPO_POLIZA.AGRUPADA;
                         // TipoPoliza must be 1 (SEMIAGRUPADA) or 2 (AGRUPADA). Any other
                         // value, including empty or non-numeric text that parses to 0, stops the
                         // import with this policy's number.
-                        int.TryParse(drSourceTbDG["TipoPoliza"].ToString(), out int tpp);
-                        if (tpp == 1)
+                        int.TryParse(drSourceTbDG["TipoPoliza"].ToString(), out int valorTipoPoliza);
+                        if (valorTipoPoliza == 1)
                         {
-                            oPoliza = TIPO_POLIZA.SEMIAGRUPADA;
+                            tipoPoliza = TIPO_POLIZA.SEMIAGRUPADA;
                         }
-                        else if (tpp == 2)
+                        else if (valorTipoPoliza == 2)
                         {
-                            oPoliza = TIPO_POLIZA.AGRUPADA;
+                            tipoPoliza = TIPO_POLIZA.AGRUPADA;
                         }
                         else
                         {
@@ -656,7 +656,7 @@ namespace NorroRo.Database.Data
                             cont++;
                         }
 
-                        tB_Poliza.TipoPoliza = oPoliza;
+                        tB_Poliza.TipoPoliza = tipoPoliza;
 
                         tB_Polizas.Add(tB_Poliza);
 
@@ -1211,23 +1211,23 @@ namespace NorroRo.Database.Data
             var carteraID = ToGuid(cartera.CarteraId);
             string name = _type.Capas ? "colectiva.mdb" : "independiente.mdb";
             string filename = _type.Capas ? "colectiva.zip" : "independiente.zip";
-            var tmp_tron = Path.Combine(TMP_SISTEMA, "tmp_mdb_h", carteraID.ToString());
+            var carpetaCartera = Path.Combine(TMP_SISTEMA, "tmp_mdb_h", carteraID.ToString());
 
             try
             {
-                if (!Directory.Exists(tmp_tron))
+                if (!Directory.Exists(carpetaCartera))
                 {
-                    Directory.CreateDirectory(tmp_tron);
+                    Directory.CreateDirectory(carpetaCartera);
                 }
 
                 // An existing archive means this kind of file was already imported into the
                 // portfolio, so false is returned and nothing is overwritten.
-                if (System.IO.File.Exists(Path.Combine(tmp_tron, filename)))
+                if (System.IO.File.Exists(Path.Combine(carpetaCartera, filename)))
                 {
                     return false;
                 }
 
-                return ZipAccess(name, pathfile, Path.Combine(tmp_tron, filename));
+                return ZipAccess(name, pathfile, Path.Combine(carpetaCartera, filename));
             }
             catch (Exception ex)
             {
