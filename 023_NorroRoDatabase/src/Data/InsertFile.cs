@@ -634,11 +634,11 @@ namespace NorroRo.Database.Data
                         // value, including empty or non-numeric text that parses to 0, stops the
                         // import with this policy's number.
                         int.TryParse(drSourceTbDG["TipoPoliza"].ToString(), out int valorTipoPoliza);
-                        if (valorTipoPoliza == 1)
+                        if (valorTipoPoliza == (int)TIPO_POLIZA.SEMIAGRUPADA)
                         {
                             tipoPoliza = TIPO_POLIZA.SEMIAGRUPADA;
                         }
-                        else if (valorTipoPoliza == 2)
+                        else if (valorTipoPoliza == (int)TIPO_POLIZA.AGRUPADA)
                         {
                             tipoPoliza = TIPO_POLIZA.AGRUPADA;
                         }
