@@ -54,8 +54,7 @@ namespace NorroRo.Database.Models
                                 // makes Convert.ToInt32 throw OverflowException.
                                 if (value != null && value.GetType() == typeof(System.Int64) && property.PropertyType == typeof(System.Int32))
                                 {
-                                    int val = Convert.ToInt32(value);
-                                    property.SetValue(entity, val, null);
+                                    property.SetValue(entity, Convert.ToInt32(value), null);
                                 }
                                 else
                                     property.SetValue(entity, value, null);
