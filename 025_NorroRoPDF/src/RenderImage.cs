@@ -93,10 +93,10 @@ namespace NorroRo.PDF
         /// Turns the later drawing around the image center; only calls after this are rotated, so
         /// call it before drawing the shapes.
         /// </summary>
-        public void RotateImage(float grades)
+        public void RotateImage(float degrees)
         {
             drawing.TranslateTransform(-image.Width / 2f, -image.Height / 2f, MatrixOrder.Append);
-            drawing.RotateTransform(grades, MatrixOrder.Append);
+            drawing.RotateTransform(degrees, MatrixOrder.Append);
             drawing.TranslateTransform(image.Width / 2f, image.Height / 2f, MatrixOrder.Append);
         }
         /// <summary>

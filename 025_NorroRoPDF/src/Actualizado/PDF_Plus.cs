@@ -183,18 +183,18 @@ namespace NorroRo.PDF.Actualizado
                 var a = new Anchor(CultureHelper.GetValue("Ir_Sismo"), TituloLink) { Reference = "#sismo" };
                 var p7 = new Paragraph();
                 p7.Add(a);
-                Paragraph jjj = p7;
-                jjj.Alignment = 1;// 0 = Left, 1 = Centre, 2 = Right, 3 = Justified
-                Documento.Add(jjj);
+                Paragraph enlace = p7;
+                enlace.Alignment = 1;// 0 = Left, 1 = Centre, 2 = Right, 3 = Justified
+                Documento.Add(enlace);
 
                 Documento.Add(Chunk.Newline);
 
                 a = new Anchor(CultureHelper.GetValue("Ir_Hidro"), TituloLink) { Reference = "#hidro" };
                 var p1 = new Paragraph();
                 p1.Add(a);
-                jjj = p1;
-                jjj.Alignment = 1;// 0 = Left, 1 = Centre, 2 = Right, 3 = Justified
-                Documento.Add(jjj);
+                enlace = p1;
+                enlace.Alignment = 1;// 0 = Left, 1 = Centre, 2 = Right, 3 = Justified
+                Documento.Add(enlace);
                 // In the combined report each hazard starts on its own page. That page carries the
                 // anchor named "sismo" or "hidro" that the links above jump to.
                 PDF_DetalleCotizacion_SISMOHIDRO(RAMO.SISMO, evaluacion.ResumenResultados.SISMO, evaluacion.TecnicosSismo, true);

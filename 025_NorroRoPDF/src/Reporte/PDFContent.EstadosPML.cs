@@ -189,7 +189,7 @@ namespace NorroRo.PDF.Reporte
                 // dereferences PML_200 unguarded, so the Pml data must contain a 200-year row or
                 // this getter throws NullReferenceException.
                 var PML_200 = dinamicText.Pml.FirstOrDefault((i) => i.Anio == 200);
-                var Parrafo_14 = new Paragraph();
+                var contenido = new Paragraph();
                 // The table number is read without incrementing here and only advanced when the
                 // caption below is built, so the sentence and the caption refer to the same table.
                 var P4 = "La evaluación de la cartera de ?, arrojó para el PML con ? años de periodo de retorno, una pérdida máxima probable de ? a valores totales, que equivale al ? ? de la suma asegurada total de esta cartera, en tanto que la pérdida máxima probable a valores retenidos resultó de ?, que equivale al ? ? de la suma retenida total de la cartera. La Tabla " + indice_tabla.ToString() + " presenta los PML de la cartera, para nueve periodos de retorno.";
@@ -206,14 +206,14 @@ namespace NorroRo.PDF.Reporte
                 };
                 // BuildString fills each "?" in order from the chunk list, so the list must keep
                 // the same count and order as the placeholders: eight here.
-                Parrafo_14.Add(BuildString(P4, Font10, list, 3));
-                Parrafo_14.Add(new Paragraph(" ", Font10));
+                contenido.Add(BuildString(P4, Font10, list, 3));
+                contenido.Add(new Paragraph(" ", Font10));
                 //table de resultados;
                 P4 = "? Pérdida Máxima Probable para distintos periodos de retorno de la cartera ?."; ;
                 // The post-increment makes this caption use the current number and hands the next
                 // number to the following table.
-                Parrafo_14.Add(BuildString(P4, Font9, new List<Chunk>() { new Chunk("Tabla " + (indice_tabla++).ToString(), Font9Bold), new Chunk($"(Valores {dinamicText.Moneda.ToString()})", Font9) }, 1));
-                Parrafo_14.Add(new Paragraph(" ", Font7));
+                contenido.Add(BuildString(P4, Font9, new List<Chunk>() { new Chunk("Tabla " + (indice_tabla++).ToString(), Font9Bold), new Chunk($"(Valores {dinamicText.Moneda.ToString()})", Font9) }, 1));
+                contenido.Add(new Paragraph(" ", Font7));
 
 
                 var table2 = new PdfPTable(5);
@@ -242,9 +242,9 @@ namespace NorroRo.PDF.Reporte
                     table2.AddCell(new PdfPCell(new Phrase(dinamicText.Pml[i].PML_Retenida_P.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.Pml.Count - 1 ? 1 : 0, HorizontalAlignment = 1 });
                 }
 
-                Parrafo_14.Add(table2);
-                Parrafo_14.SetLeading(1, 1);
-                return Parrafo_14;
+                contenido.Add(table2);
+                contenido.SetLeading(1, 1);
+                return contenido;
             }
         }
 

@@ -262,7 +262,7 @@ namespace NorroRo.PDF.Reporte
         {
             // Reused for both per-mille rates. Each value is written to its cell before it is
             // overwritten.
-            double AM = 0.0;
+            double tasaAlMillar = 0.0;
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(sumasAsegurables.PR_T_Real.ToString(decimals ? "C2" : "C0"), Font8))
             {
@@ -274,14 +274,14 @@ namespace NorroRo.PDF.Reporte
 
             // Per-mille rate = premium / sum × 1000. For example, 1,500 / 2,000,000 × 1000 = 0.75,
             // shown as "0.750".
-            AM = sumasAsegurables.PR_T_Real / sumasAsegurables.SumaAsegurada_Real * 1000;
+            tasaAlMillar = sumasAsegurables.PR_T_Real / sumasAsegurables.SumaAsegurada_Real * 1000;
 
             // A zero premium over a zero sum gives NaN in double arithmetic. That case is shown as
             // 0 rather than the text "NaN".
-            if (double.IsNaN(AM))
-                AM = 0;
+            if (double.IsNaN(tasaAlMillar))
+                tasaAlMillar = 0;
 
-            TablaTexto.AddCell(new PdfPCell(new Phrase(AM.ToString("N3"), Font8))
+            TablaTexto.AddCell(new PdfPCell(new Phrase(tasaAlMillar.ToString("N3"), Font8))
             {
                 Border = 0,
                 PaddingTop = 3,
@@ -299,12 +299,12 @@ namespace NorroRo.PDF.Reporte
 
             // Same rate, computed against the retained sum, so it can differ from the
             // total-premium rate when part of the sum is not retained.
-            AM = sumasAsegurables.PR_R_Real / sumasAsegurables.SumaRetenida_Real * 1000;
+            tasaAlMillar = sumasAsegurables.PR_R_Real / sumasAsegurables.SumaRetenida_Real * 1000;
 
-            if (double.IsNaN(AM))
-                AM = 0;
+            if (double.IsNaN(tasaAlMillar))
+                tasaAlMillar = 0;
 
-            TablaTexto.AddCell(new PdfPCell(new Phrase(AM.ToString("N3"), Font8))
+            TablaTexto.AddCell(new PdfPCell(new Phrase(tasaAlMillar.ToString("N3"), Font8))
             {
                 Border = 0,
                 PaddingTop = 3,
@@ -350,12 +350,12 @@ namespace NorroRo.PDF.Reporte
                 HorizontalAlignment = PdfPCell.ALIGN_RIGHT
             });
 
-            double AM = dinamicText.sumasAsegurables.Totales.PR_R_Real / dinamicText.sumasAsegurables.Totales.SumaRetenida_Real * 1000;
+            double tasaAlMillar = dinamicText.sumasAsegurables.Totales.PR_R_Real / dinamicText.sumasAsegurables.Totales.SumaRetenida_Real * 1000;
 
-            if (double.IsNaN(AM))
-                AM = 0;
+            if (double.IsNaN(tasaAlMillar))
+                tasaAlMillar = 0;
 
-            TablaTexto.AddCell(new PdfPCell(new Phrase(AM.ToString("N3"), Font8Bold))
+            TablaTexto.AddCell(new PdfPCell(new Phrase(tasaAlMillar.ToString("N3"), Font8Bold))
             {
                 Border = 0,
                 PaddingTop = PaddingTop,

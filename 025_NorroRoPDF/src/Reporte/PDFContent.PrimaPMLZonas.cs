@@ -37,9 +37,9 @@ namespace NorroRo.PDF.Reporte
                     input = "La ? o ? por amenaza sísmica para la ? fue de ? lo que corresponde al ? ? y para la parte retenida el valor obtenido fue de ?, correspondiente al ? ?.";
                 else
                     input = "La ? o ? por fenómenos hidrometeorológicos para la ? fue de ? lo que corresponde al ? ? y para la parte retenida el valor obtenido fue de ?, correspondiente al ? ?.";
-                double AM = dinamicText.sumasAsegurables.Totales.PR_R_Real / dinamicText.sumasAsegurables.Totales.SumaRetenida_Real * 1000;
-                if (double.IsNaN(AM))
-                    AM = 0;
+                double tasaAlMillar = dinamicText.sumasAsegurables.Totales.PR_R_Real / dinamicText.sumasAsegurables.Totales.SumaRetenida_Real * 1000;
+                if (double.IsNaN(tasaAlMillar))
+                    tasaAlMillar = 0;
                 // The nine chunks follow the nine ? marks in order: three labels, the total
                 // premium, its rate per thousand and unit, the retained premium, and its rate per
                 // thousand and unit.
@@ -52,7 +52,7 @@ namespace NorroRo.PDF.Reporte
                     new Chunk((dinamicText.sumasAsegurables.Totales.PR_T_Real / dinamicText.sumasAsegurables.Totales.SumaAsegurada_Real * 1000).ToString("N3"), Font10BoldRed),
                     Al_Millar,
                     new Chunk(dinamicText.sumasAsegurables.Totales.PR_R, Font10BoldRed),
-                    new Chunk(AM.ToString("N3"), Font10BoldRed),
+                    new Chunk(tasaAlMillar.ToString("N3"), Font10BoldRed),
                     Al_Millar,
                 };
 

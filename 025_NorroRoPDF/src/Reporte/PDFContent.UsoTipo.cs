@@ -179,9 +179,9 @@ namespace NorroRo.PDF.Reporte
                     // This re-sorts by record count, not by retained sum. So para1 and para2 can
                     // differ from Value_Filtro and Value_Filtro_2 used above. The table further
                     // down still uses the original list order.
-                    var four_tipos = otroConcepto.SumasAsegurables.OrderByDescending(i => i.Numero_Registros_Real).ToList();
-                    NorroRoPDFData.SumasAsegurables para1 = four_tipos[0];
-                    NorroRoPDFData.SumasAsegurables para2 = four_tipos[1];
+                    var tiposPorRegistros = otroConcepto.SumasAsegurables.OrderByDescending(i => i.Numero_Registros_Real).ToList();
+                    NorroRoPDFData.SumasAsegurables para1 = tiposPorRegistros[0];
+                    NorroRoPDFData.SumasAsegurables para2 = tiposPorRegistros[1];
 
                     Chunks = new List<Chunk>
                     {

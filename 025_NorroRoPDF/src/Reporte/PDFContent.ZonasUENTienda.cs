@@ -118,13 +118,13 @@ namespace NorroRo.PDF.Reporte
         {
             var conceptoPrima = dinamicText.OtrosConceptos.FirstOrDefault(i => i.Name == "ZONA_FHN");
             // Needs at least three zones, because indices 0 to 2 are read below.
-            var zonaTevs = conceptoPrima.SumasAsegurables.OrderByDescending(i => i.PR_R_Real).ToList();
+            var zonasFhn = conceptoPrima.SumasAsegurables.OrderByDescending(i => i.PR_R_Real).ToList();
             iTextSharp.text.Paragraph parrafo = new iTextSharp.text.Paragraph();
 
             string parrafo_formato = $"En la Tabla {indice_tabla.ToString()} se muestra la distribución por Zona_FHN de la prima retenida correspondiente a la cartera ?, en dichos elementos se observa que ?, ? y ?; presentan el mayor monto en prima retenida, quienes juntas aportan el ? ? de la prima total retenida de esa cartera.";
             // For example, (400 + 250 + 150) / 1600 * 100 gives "50.00". The divisor is the
             // portfolio's total retained premium.
-            List<iTextSharp.text.Chunk> result = new List<iTextSharp.text.Chunk>() { new iTextSharp.text.Chunk(dinamicText!.Nombre_Cartera!, Font10BoldRed), new iTextSharp.text.Chunk(zonaTevs[0].Value_Filtro ?? "", Font10BoldRed), new iTextSharp.text.Chunk(zonaTevs[1].Value_Filtro ?? "", Font10BoldRed), new iTextSharp.text.Chunk(zonaTevs[2].Value_Filtro ?? "", Font10BoldRed), new iTextSharp.text.Chunk(Math.Round((zonaTevs[0].PR_R_Real + zonaTevs[1].PR_R_Real + zonaTevs[2].PR_R_Real) / dinamicText.sumasAsegurables.Totales.PR_R_Real * 100d, 2).ToString("N2"), Font10BoldRed), Por_Ciento };
+            List<iTextSharp.text.Chunk> result = new List<iTextSharp.text.Chunk>() { new iTextSharp.text.Chunk(dinamicText!.Nombre_Cartera!, Font10BoldRed), new iTextSharp.text.Chunk(zonasFhn[0].Value_Filtro ?? "", Font10BoldRed), new iTextSharp.text.Chunk(zonasFhn[1].Value_Filtro ?? "", Font10BoldRed), new iTextSharp.text.Chunk(zonasFhn[2].Value_Filtro ?? "", Font10BoldRed), new iTextSharp.text.Chunk(Math.Round((zonasFhn[0].PR_R_Real + zonasFhn[1].PR_R_Real + zonasFhn[2].PR_R_Real) / dinamicText.sumasAsegurables.Totales.PR_R_Real * 100d, 2).ToString("N2"), Font10BoldRed), Por_Ciento };
 
             parrafo.Add(BuildString(parrafo_formato, Font10, result, format: 3));
             parrafo.Add(new iTextSharp.text.Paragraph(" ", Font10));
@@ -156,9 +156,9 @@ namespace NorroRo.PDF.Reporte
 
             //Body
             var paddingbody = 3;
-            for (int i = 0; i < zonaTevs.Count; i++)
+            for (int i = 0; i < zonasFhn.Count; i++)
             {
-                celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(zonaTevs[i].Value_Filtro, Font7));
+                celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(zonasFhn[i].Value_Filtro, Font7));
                 celda.Border = 0;
                 celda.BorderWidthRight = 1;
                 celda.PaddingTop = paddingbody;
@@ -166,7 +166,7 @@ namespace NorroRo.PDF.Reporte
                 // Labels are left-aligned here, while the TEV table centres them.
                 celda.HorizontalAlignment = iTextSharp.text.Element.ALIGN_LEFT;
                 tabla.AddCell(celda);
-                AddBodyPrimaTable(ref tabla, zonaTevs[i], false);
+                AddBodyPrimaTable(ref tabla, zonasFhn[i], false);
             }
 
             //Footer
@@ -291,12 +291,12 @@ namespace NorroRo.PDF.Reporte
 
             var conceptoPrima = dinamicText.OtrosConceptos.FirstOrDefault(i => i.Name == "UEN");
             // This template names only two entries, so at least two UEN rows are required.
-            var zonaTevs = conceptoPrima.SumasAsegurables.OrderByDescending(i => i.PR_R_Real).ToList();
+            var uens = conceptoPrima.SumasAsegurables.OrderByDescending(i => i.PR_R_Real).ToList();
             iTextSharp.text.Paragraph parrafo = new iTextSharp.text.Paragraph();
 
             string parrafo_formato = $"En la Tabla {indice_tabla.ToString()} se muestra la distribución por UEN de la prima retenida correspondiente a la cartera ?, en dichos elementos se observa que ? y ?; presentan el mayor monto en prima retenida, quienes juntas aportan el ? ? de la prima total retenida de esa cartera.";
             // Only the top two are summed. For example, (600 + 400) / 2500 * 100 gives "40.00".
-            List<iTextSharp.text.Chunk> result = new List<iTextSharp.text.Chunk>() { new iTextSharp.text.Chunk(dinamicText!.Nombre_Cartera!, Font10BoldRed), new iTextSharp.text.Chunk(zonaTevs[0].Value_Filtro ?? "", Font10BoldRed), new iTextSharp.text.Chunk(zonaTevs[1].Value_Filtro ?? "", Font10BoldRed), new iTextSharp.text.Chunk(Math.Round((zonaTevs[0].PR_R_Real + zonaTevs[1].PR_R_Real ) / dinamicText.sumasAsegurables.Totales.PR_R_Real * 100d, 2).ToString("N2"), Font10BoldRed), Por_Ciento };
+            List<iTextSharp.text.Chunk> result = new List<iTextSharp.text.Chunk>() { new iTextSharp.text.Chunk(dinamicText!.Nombre_Cartera!, Font10BoldRed), new iTextSharp.text.Chunk(uens[0].Value_Filtro ?? "", Font10BoldRed), new iTextSharp.text.Chunk(uens[1].Value_Filtro ?? "", Font10BoldRed), new iTextSharp.text.Chunk(Math.Round((uens[0].PR_R_Real + uens[1].PR_R_Real ) / dinamicText.sumasAsegurables.Totales.PR_R_Real * 100d, 2).ToString("N2"), Font10BoldRed), Por_Ciento };
 
             parrafo.Add(BuildString(parrafo_formato, Font10, result, format: 3));
             parrafo.Add(new iTextSharp.text.Paragraph(" ", Font10));
@@ -327,16 +327,16 @@ namespace NorroRo.PDF.Reporte
 
             //Body
             var paddingbody = 3;
-            for (int i = 0; i < zonaTevs.Count; i++)
+            for (int i = 0; i < uens.Count; i++)
             {
-                celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(zonaTevs[i].Value_Filtro, Font7));
+                celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(uens[i].Value_Filtro, Font7));
                 celda.Border = 0;
                 celda.BorderWidthRight = 1;
                 celda.PaddingTop = paddingbody;
                 celda.PaddingBottom = paddingbody;
                 celda.HorizontalAlignment = iTextSharp.text.Element.ALIGN_CENTER;
                 tabla.AddCell(celda);
-                AddBodyPrimaTable(ref tabla, zonaTevs[i], false);
+                AddBodyPrimaTable(ref tabla, uens[i], false);
             }
 
             //Footer
