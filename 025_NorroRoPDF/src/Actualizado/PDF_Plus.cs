@@ -53,7 +53,7 @@ namespace NorroRo.PDF.Actualizado
                 PdfPCell celda_titulo = new PdfPCell(new Phrase(CultureHelper.GetValue("Gastos"), FormatoTitulo));
                 celda_titulo.Colspan = 3;
                 celda_titulo.Border = 0;
-                celda_titulo.HorizontalAlignment = 1;
+                celda_titulo.HorizontalAlignment = Element.ALIGN_CENTER;
                 table.AddCell(celda_titulo);
 
                 // This is another name for the same table, not a second table, so the spacer row
@@ -69,39 +69,39 @@ namespace NorroRo.PDF.Actualizado
 
                 tableEspaciado.AddCell(celdaFila_espaciado);
 
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Ambito"), FormatoTitulo)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PrimaTotal"), FormatoTitulo)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PrimaRetenida"), FormatoTitulo)) { HorizontalAlignment = 1 });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Ambito"), FormatoTitulo)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PrimaTotal"), FormatoTitulo)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PrimaRetenida"), FormatoTitulo)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
                 //Comision
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Comision") + " " + gasto["Comision"] + "%", FormatoTitulo)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["ComisionT"], false), FormatoText)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["ComisionR"], false), FormatoText)) { HorizontalAlignment = 1 });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Comision") + " " + gasto["Comision"] + "%", FormatoTitulo)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["ComisionT"], false), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["ComisionR"], false), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
                 //Comision
 
                 //Utilidad
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Utilidad") + " " + gasto["Utilidad"] + "%", FormatoTitulo)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["UtilidadT"], false), FormatoText)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["UtilidadR"], false), FormatoText)) { HorizontalAlignment = 1 });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Utilidad") + " " + gasto["Utilidad"] + "%", FormatoTitulo)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["UtilidadT"], false), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["UtilidadR"], false), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
                 //Utilidad
 
                 //Gasto Operacin
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Operacion") + " " + gasto["Operacion"] + "%", FormatoTitulo)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["OperacionT"], false), FormatoText)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["OperacionR"], false), FormatoText)) { HorizontalAlignment = 1 });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Operacion") + " " + gasto["Operacion"] + "%", FormatoTitulo)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["OperacionT"], false), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["OperacionR"], false), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
                 //Gasto Operacion
 
 
                 //Costo XL
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Costo_XL") + " " + gasto["Costo"] + "%", FormatoTitulo)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["CostoT"], false), FormatoText)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["CostoR"], false), FormatoText)) { HorizontalAlignment = 1 });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Costo_XL") + " " + gasto["Costo"] + "%", FormatoTitulo)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["CostoT"], false), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["CostoR"], false), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
                 //Costo
 
                 //Total
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Total"), FormatoTitulo)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["TotalT"], false), FormatoText)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["TotalR"], false), FormatoText)) { HorizontalAlignment = 1 });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Total"), FormatoTitulo)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["TotalT"], false), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["TotalR"], false), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
                 //Total
 
                 Documento.Add(table);
@@ -128,7 +128,7 @@ namespace NorroRo.PDF.Actualizado
             PdfPCell celda_titulo = new PdfPCell(new Phrase(CultureHelper.GetValue("Resultados_PML"), FormatoTitulo));
             celda_titulo.Colspan = 4;
             celda_titulo.Border = 0;
-            celda_titulo.HorizontalAlignment = 1;
+            celda_titulo.HorizontalAlignment = Element.ALIGN_CENTER;
             table.AddCell(celda_titulo);
 
             PdfPTable tableEspaciado = table;
@@ -140,28 +140,28 @@ namespace NorroRo.PDF.Actualizado
 
             tableEspaciado.AddCell(celdaFila_espaciado);
 
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Periodo_Retorno"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Total"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Retenido"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_GroundUp"), FormatoTitTex)) { HorizontalAlignment = 1 });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Periodo_Retorno"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Total"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Retenido"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_GroundUp"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
             foreach (Periodo p in periodos)
             {
-                var celdaTitulo = new PdfPCell(new Phrase(string.Format("{0} {1}", p.Anio, CultureHelper.GetValue("Anios")), FormatoText)) { HorizontalAlignment = 1 };
+                var celdaTitulo = new PdfPCell(new Phrase(string.Format("{0} {1}", p.Anio, CultureHelper.GetValue("Anios")), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
                 // Equals on the same instance picks out the custom row for the yellow highlight.
                 // Every other row gets a white background.
                 celdaTitulo.BackgroundColor = custom != null && p.Equals(custom) ? WebColors.GetRgbColor("#FFFF00") : WebColors.GetRgbColor("#FFFFFF");
                 table.AddCell(celdaTitulo);
 
-                var celdaTotal = new PdfPCell(new Phrase(CF.GetCurrency(p.Total), FormatoText)) { HorizontalAlignment = 1 };
+                var celdaTotal = new PdfPCell(new Phrase(CF.GetCurrency(p.Total), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
                 celdaTotal.BackgroundColor = custom != null && p.Equals(custom) ? WebColors.GetRgbColor("#FFFF00") : WebColors.GetRgbColor("#FFFFFF");
                 table.AddCell(celdaTotal);
 
-                var celdaRetenido = new PdfPCell(new Phrase(CF.GetCurrency(p.Retenido), FormatoText)) { HorizontalAlignment = 1 };
+                var celdaRetenido = new PdfPCell(new Phrase(CF.GetCurrency(p.Retenido), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
                 celdaRetenido.BackgroundColor = custom != null && p.Equals(custom) ? WebColors.GetRgbColor("#FFFF00") : WebColors.GetRgbColor("#FFFFFF");
                 table.AddCell(celdaRetenido);
 
-                var celdaGroundUP = new PdfPCell(new Phrase(CF.GetCurrency(p.GroundUp), FormatoText)) { HorizontalAlignment = 1 };
+                var celdaGroundUP = new PdfPCell(new Phrase(CF.GetCurrency(p.GroundUp), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
                 celdaGroundUP.BackgroundColor = custom != null && p.Equals(custom) ? WebColors.GetRgbColor("#FFFF00") : WebColors.GetRgbColor("#FFFFFF");
                 table.AddCell(celdaGroundUP);
             }
@@ -184,7 +184,7 @@ namespace NorroRo.PDF.Actualizado
                 var p7 = new Paragraph();
                 p7.Add(a);
                 Paragraph enlace = p7;
-                enlace.Alignment = 1;// 0 = Left, 1 = Centre, 2 = Right, 3 = Justified
+                enlace.Alignment = Element.ALIGN_CENTER;
                 Documento.Add(enlace);
 
                 Documento.Add(Chunk.Newline);
@@ -193,7 +193,7 @@ namespace NorroRo.PDF.Actualizado
                 var p1 = new Paragraph();
                 p1.Add(a);
                 enlace = p1;
-                enlace.Alignment = 1;// 0 = Left, 1 = Centre, 2 = Right, 3 = Justified
+                enlace.Alignment = Element.ALIGN_CENTER;
                 Documento.Add(enlace);
                 // In the combined report each hazard starts on its own page. That page carries the
                 // anchor named "sismo" or "hidro" that the links above jump to.
@@ -321,8 +321,8 @@ namespace NorroRo.PDF.Actualizado
                 width = logo.Width * factor;
 
                 logo.BorderWidth = 0;
-                // Alignment 2 places the logo on the right.
-                logo.Alignment = 2;
+                // Image.RIGHT_ALIGN places the logo on the right.
+                logo.Alignment = Image.RIGHT_ALIGN;
                 logo.ScaleAbsolute(width / 2, _h / 2);
 
                 Documento.Add(new Paragraph(DateTime.Today.ToShortDateString(), FormatoDate));
@@ -334,7 +334,7 @@ namespace NorroRo.PDF.Actualizado
                 p4.Add(new Anchor(CultureHelper.GetValue("Resultados_Riesgo") + " " + (ramo == RAMO.SISMO ? CultureHelper.GetValue("Sismo").ToUpper() : CultureHelper.GetValue("Hidro").ToUpper()), PDFConfig.titleFont) { Name = ramo == RAMO.SISMO ? "sismo" : "hidro" });
 
                 Paragraph p1 = p4;
-                p1.Alignment = 1;// 0 = Left, 1 = Centre, 2 = Right, 3 = Justified
+                p1.Alignment = Element.ALIGN_CENTER;
                 Documento.Add(p1);
 
                 Documento.Add(Chunk.Newline);
@@ -351,7 +351,7 @@ namespace NorroRo.PDF.Actualizado
             celdaTitulo = new PdfPCell(new Phrase(CultureHelper.GetValue("Resultados_Tarifas_Tecnicas"), FormatoTitulo));
             celdaTitulo.Colspan = 3;
             celdaTitulo.Border = 0;
-            celdaTitulo.HorizontalAlignment = 1;
+            celdaTitulo.HorizontalAlignment = Element.ALIGN_CENTER;
             table.AddCell(celdaTitulo);
 
             PdfPTable tableEspaciado = table;
@@ -365,40 +365,40 @@ namespace NorroRo.PDF.Actualizado
 
             //Valor asegurable-cobertura-Valor retenido
 
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Valor_Asegurable"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Valor_Asegurado_Total"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Valor_Asegurado_Retenido"), FormatoTitTex)) { HorizontalAlignment = 1 });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Valor_Asegurable"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Valor_Asegurado_Total"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Valor_Asegurado_Retenido"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.ValorAsegurable), FormatoText)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.ValorAsegurado), FormatoText)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.ValorRetenido), FormatoText)) { HorizontalAlignment = 1 });
-
-            //Se genera los encabezados de tabla para muestro de claolo de cuota variable detalle de resultados
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Desviacion_Total"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Desviacion_Retenida"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Desviacion_GroundUP"), FormatoTitTex)) { HorizontalAlignment = 1 });
-
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.SPTotal), FormatoText)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.SPRetenido), FormatoText)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.SPGroundUp), FormatoText)) { HorizontalAlignment = 1 });
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.ValorAsegurable), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.ValorAsegurado), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.ValorRetenido), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
             //Se genera los encabezados de tabla para muestro de claolo de cuota variable detalle de resultados
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Total"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Retenida"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_GroundUP"), FormatoTitTex)) { HorizontalAlignment = 1 });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Desviacion_Total"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Desviacion_Retenida"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Desviacion_GroundUP"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PrimaTotal), FormatoText)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PrimaRetenida), FormatoText)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PrimaGrounUp), FormatoText)) { HorizontalAlignment = 1 });
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.SPTotal), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.SPRetenido), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.SPGroundUp), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
             //Se genera los encabezados de tabla para muestro de claolo de cuota variable detalle de resultados
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Total"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Retenido"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_GroundUp"), FormatoTitTex)) { HorizontalAlignment = 1 });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Total"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Retenida"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_GroundUP"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PMLTotal), FormatoText)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PMLRetenido), FormatoText)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PMLGroundUp), FormatoText)) { HorizontalAlignment = 1 });
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PrimaTotal), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PrimaRetenida), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PrimaGrounUp), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+
+            //Se genera los encabezados de tabla para muestro de claolo de cuota variable detalle de resultados
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Total"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Retenido"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_GroundUp"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PMLTotal), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PMLRetenido), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PMLGroundUp), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
             Documento.Add(table);
 
@@ -407,19 +407,19 @@ namespace NorroRo.PDF.Actualizado
             table.WidthPercentage = 100f;
 
             //Se genera los encabezados de tabla para muestro de claolo de cuota variable detalle de resultados
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Total"), FormatoTitTex)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Retenida"), FormatoTitTex)) { HorizontalAlignment = 1 });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Total"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Retenida"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
             // CTT and CTR are already-formatted strings and are placed in the table unchanged.
-            table.AddCell(new PdfPCell(new Phrase(resultados.CTT, FormatoText)) { HorizontalAlignment = 1 });
-            table.AddCell(new PdfPCell(new Phrase(resultados.CTR, FormatoText)) { HorizontalAlignment = 1 });
+            table.AddCell(new PdfPCell(new Phrase(resultados.CTT, FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+            table.AddCell(new PdfPCell(new Phrase(resultados.CTR, FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
             // The surcharge rows are emitted only for a nonzero Recargo. Each pair adds exactly
             // two cells, so the two-column table stays aligned.
             if (Recargo != 0)
             {
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Total_Cargos") + "(" + Recargo.ToString() + "%)  ", FormatoTitTex)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Retenida_Cargos") + "(" + Recargo.ToString() + "%)  ", FormatoTitTex)) { HorizontalAlignment = 1 });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Total_Cargos") + "(" + Recargo.ToString() + "%)  ", FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Retenida_Cargos") + "(" + Recargo.ToString() + "%)  ", FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
                 // Recargo is a percentage, so the premium factor is 1 + Recargo/100; for example,
                 // a Recargo of 15 gives 1.15, and a total premium of 2,000 becomes 2,300.
@@ -432,18 +432,18 @@ namespace NorroRo.PDF.Actualizado
                 double CQTF = (TTF / resultados.ValorAsegurable) * 1000;
                 double CQTRF = (TRF / resultados.ValorRetenido) * 1000;
 
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(TTF.ToString(), true), FormatoText)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(TRF.ToString(), true), FormatoText)) { HorizontalAlignment = 1 });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(TTF.ToString(), true), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(TRF.ToString(), true), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Total_Cargos") + "(" + Recargo.ToString() + "%)", FormatoTitTex)) { HorizontalAlignment = 1 });
-                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Retenida_Cargos") + "(" + Recargo.ToString() + "%) ", FormatoTitTex)) { HorizontalAlignment = 1 });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Total_Cargos") + "(" + Recargo.ToString() + "%)", FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Retenida_Cargos") + "(" + Recargo.ToString() + "%) ", FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER });
 
                 table.AddCell(new PdfPCell(new Phrase(double.IsNaN(CQTF) || double.IsInfinity(CQTF)
                                                     ? CultureHelper.GetValue("Sin_Cuota")
-                                                    : Math.Round(CQTF, 4).ToString() + " " + CultureHelper.GetValue("Al_Millar"), FormatoText)) { HorizontalAlignment = 1 });
+                                                    : Math.Round(CQTF, 4).ToString() + " " + CultureHelper.GetValue("Al_Millar"), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
                 table.AddCell(new PdfPCell(new Phrase(double.IsNaN(CQTRF) || double.IsInfinity(CQTRF)
                                                     ? CultureHelper.GetValue("Sin_Cuota")
-                                                    : Math.Round(CQTRF, 4).ToString() + " " + CultureHelper.GetValue("Al_Millar"), FormatoText)) { HorizontalAlignment = 1 });
+                                                    : Math.Round(CQTRF, 4).ToString() + " " + CultureHelper.GetValue("Al_Millar"), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER });
             }
             Documento.Add(table);
             #endregion
@@ -458,7 +458,7 @@ namespace NorroRo.PDF.Actualizado
             PdfPCell celdaTitulo = new PdfPCell(new Phrase(CultureHelper.GetValue("Datos_Referencia"), FormatoTitulo));
             celdaTitulo.Colspan = 4;
             celdaTitulo.Border = 0;
-            celdaTitulo.HorizontalAlignment = 1;
+            celdaTitulo.HorizontalAlignment = Element.ALIGN_CENTER;
             table.AddCell(celdaTitulo);
 
             PdfPTable tableEspaciado = table;
@@ -470,37 +470,37 @@ namespace NorroRo.PDF.Actualizado
 
             tableEspaciado.AddCell(celdaFila_espaciado);
 
-            PdfPCell cellCotizacion = new PdfPCell(new Phrase(CultureHelper.GetValue("Cotizacion"), FormatoTitTex)) { HorizontalAlignment = 1 };
-            PdfPCell cellCobertura = new PdfPCell(new Phrase(CultureHelper.GetValue("Cobertura"), FormatoTitTex)) { HorizontalAlignment = 1 };
-            PdfPCell cellMoneda = new PdfPCell(new Phrase(CultureHelper.GetValue("Moneda"), FormatoTitTex)) { HorizontalAlignment = 1 };
-            PdfPCell cellTipoCartera = new PdfPCell(new Phrase(CultureHelper.GetValue("Tipo_Cartera"), FormatoTitTex)) { HorizontalAlignment = 1 };
+            PdfPCell cellCotizacion = new PdfPCell(new Phrase(CultureHelper.GetValue("Cotizacion"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER };
+            PdfPCell cellCobertura = new PdfPCell(new Phrase(CultureHelper.GetValue("Cobertura"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER };
+            PdfPCell cellMoneda = new PdfPCell(new Phrase(CultureHelper.GetValue("Moneda"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER };
+            PdfPCell cellTipoCartera = new PdfPCell(new Phrase(CultureHelper.GetValue("Tipo_Cartera"), FormatoTitTex)) { HorizontalAlignment = Element.ALIGN_CENTER };
 
             table.AddCell(cellCotizacion);
             table.AddCell(cellCobertura);
             table.AddCell(cellMoneda);
             table.AddCell(cellTipoCartera);
 
-            cellCotizacion = new PdfPCell(new Phrase(evaluacion.Identificador, FormatoText)) { HorizontalAlignment = 1 };
+            cellCotizacion = new PdfPCell(new Phrase(evaluacion.Identificador, FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
 
             // If Ramo matches none of these values, the cell keeps the "Cobertura" header instead
             // of a value.
             if (evaluacion.Ramo == RAMO.SISMO)
             {
-                cellCobertura = new PdfPCell(new Phrase(CultureHelper.GetValue("Sismo").ToUpper(), FormatoText)) { HorizontalAlignment = 1 };
+                cellCobertura = new PdfPCell(new Phrase(CultureHelper.GetValue("Sismo").ToUpper(), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
             }
             else if (evaluacion.Ramo == RAMO.HIDRO)
             {
-                cellCobertura = new PdfPCell(new Phrase(CultureHelper.GetValue("Hidro").ToUpper(), FormatoText)) { HorizontalAlignment = 1 };
+                cellCobertura = new PdfPCell(new Phrase(CultureHelper.GetValue("Hidro").ToUpper(), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
             }
             else if (evaluacion.Ramo == RAMO.AMBOS)
             {
-                cellCobertura = new PdfPCell(new Phrase(CultureHelper.GetValue("Ambos").ToUpper(), FormatoText)) { HorizontalAlignment = 1 };
+                cellCobertura = new PdfPCell(new Phrase(CultureHelper.GetValue("Ambos").ToUpper(), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
             }
 
             // The currency enum name is turned into title case (for example "DOLARES" becomes
             // "Dolares") and used as a localization key. This depends on the current UI culture.
-            cellMoneda = new PdfPCell(new Phrase(CultureHelper.GetValue(CultureHelper.GetCurrentUICulture().TextInfo.ToTitleCase((evaluacion.Moneda).ToString().ToLower())), FormatoText)) { HorizontalAlignment = 1 };
-            cellTipoCartera = new PdfPCell(new Phrase(CultureHelper.GetValue(evaluacion.TipoCartera.ToString()), FormatoText)) { HorizontalAlignment = 1 };
+            cellMoneda = new PdfPCell(new Phrase(CultureHelper.GetValue(CultureHelper.GetCurrentUICulture().TextInfo.ToTitleCase((evaluacion.Moneda).ToString().ToLower())), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
+            cellTipoCartera = new PdfPCell(new Phrase(CultureHelper.GetValue(evaluacion.TipoCartera.ToString()), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
 
             table.AddCell(cellCotizacion);
             table.AddCell(cellCobertura);
@@ -524,7 +524,7 @@ namespace NorroRo.PDF.Actualizado
             width = logo.Width * factor;
 
             logo.BorderWidth = 0;
-            logo.Alignment = 2;
+            logo.Alignment = Image.RIGHT_ALIGN;
             logo.ScaleAbsolute(width / 2, _h / 2);
 
             Documento.Add(new Paragraph(DateTime.Today.ToShortDateString(), FormatoDate));

@@ -56,7 +56,7 @@ namespace NorroRo.PDF.Regulatorio
             {
                 Colspan = 3,
                 Border = 0,
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             };
             table.AddCell(titulo_gasto_cell);
             // An empty borderless row spanning all columns, used only as vertical spacing under
@@ -64,63 +64,63 @@ namespace NorroRo.PDF.Regulatorio
             table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 3, Border = 0, MinimumHeight = 10 });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Comision") + " " + gasto["Comision"] + "%", FormatoTitulo))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["ComisionT"], false), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["ComisionR"], false), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Utilidad") + " " + gasto["Utilidad"] + "%", FormatoTitulo))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["UtilidadT"], false), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["UtilidadR"], false), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Operacion") + " " + gasto["Operacion"] + "%", FormatoTitulo))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["OperacionT"], false), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["OperacionR"], false), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Costo_XL") + " " + gasto["Costo"] + "%", FormatoTitulo))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["CostoT"], false), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["CostoR"], false), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Total"), FormatoTitulo))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["TotalT"], false), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(gasto["TotalR"], false), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             Documento.Add(table);
         }
@@ -147,21 +147,21 @@ namespace NorroRo.PDF.Regulatorio
             {
                 Colspan = 4,
                 Border = 0,
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             };
             table.AddCell(titulo_pml_cell);
             table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 4, Border = 0, MinimumHeight = 10 });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Periodo_Retorno"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Total"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Retenido"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             // Each row writes exactly three cells. This must match the three columns, or the rows
             // shift into the next line.
@@ -171,17 +171,17 @@ namespace NorroRo.PDF.Regulatorio
                 {
                     // The highlight depends on p.Equals(custom). When custom is null, every row
                     // stays white.
-                    HorizontalAlignment = 1,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
                     BackgroundColor = p.Equals(custom) ? WebColors.GetRgbColor("#FFFF00") : WebColors.GetRgbColor("#FFFFFF")//0=Left, 1=Centre, 2=Right
                 });
                 table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(p.Total), FormatoText))
                 {
-                    HorizontalAlignment = 1,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
                     BackgroundColor = p.Equals(custom) ? WebColors.GetRgbColor("#FFFF00") : WebColors.GetRgbColor("#FFFFFF")//0=Left, 1=Centre, 2=Right
                 });
                 table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(p.Retenido), FormatoText))
                 {
-                    HorizontalAlignment = 1,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
                     BackgroundColor = p.Equals(custom) ? WebColors.GetRgbColor("#FFFF00") : WebColors.GetRgbColor("#FFFFFF")//0=Left, 1=Centre, 2=Right
                 });
             }
@@ -391,35 +391,35 @@ namespace NorroRo.PDF.Regulatorio
             {
                 Colspan = 3,
                 Border = 0,
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             };
             table.AddCell(titulo_cell);
             table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 3, Border = 0, MinimumHeight = 10 });
 
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Valor_Asegurable"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Valor_Asegurado_Total"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Valor_Asegurado_Retenido"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
 
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.ValorAsegurable), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.ValorAsegurado), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.ValorRetenido), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             Documento.Add(table);
 
@@ -430,35 +430,35 @@ namespace NorroRo.PDF.Regulatorio
 
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Total"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Retenida"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PrimaTotal), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PrimaRetenida), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Total"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("PML_Retenido"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PMLTotal), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(resultados.PMLRetenido), FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             Documento.Add(table);
 
@@ -466,21 +466,21 @@ namespace NorroRo.PDF.Regulatorio
             table.WidthPercentage = 100;
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Total"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Retenida"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             // CTT and CTR are shown as the text already held in the model; they are not recomputed
             // here. Only the rates in the Recargo block are derived in this method.
             table.AddCell(new PdfPCell(new Phrase(resultados.CTT, FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             table.AddCell(new PdfPCell(new Phrase(resultados.CTR, FormatoText))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             });
             // A zero Recargo leaves the table with just the rate rows. Otherwise, four header
             // cells and four value cells are added, keeping rows complete in the two-column table.
@@ -489,11 +489,11 @@ namespace NorroRo.PDF.Regulatorio
                 table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Total_Cargos") + "(" + Recargo.ToString() + "%)  "
                     , FormatoTitTex))
                 {
-                    HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                    HorizontalAlignment = Element.ALIGN_CENTER
                 });
                 table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Prima_Retenida_Cargos") + "(" + Recargo.ToString() + "%)  ", FormatoTitTex))
                 {
-                    HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                    HorizontalAlignment = Element.ALIGN_CENTER
                 });
                 // Recargo is a percentage, turned into a divisor. For example, Recargo 20 gives
                 // 1.2, so a PrimaTotal of 1200 is shown as 1000.
@@ -508,31 +508,31 @@ namespace NorroRo.PDF.Regulatorio
 
                 table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(PrimaT_cargo.ToString(), true), FormatoText))
                 {
-                    HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                    HorizontalAlignment = Element.ALIGN_CENTER
                 });
                 table.AddCell(new PdfPCell(new Phrase(CF.GetCurrency(PrimaR_cargo.ToString(), true), FormatoText))
                 {
-                    HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                    HorizontalAlignment = Element.ALIGN_CENTER
                 });
                 table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Total_Cargos")
                     + "(" + Recargo.ToString() + "%)", FormatoTitTex))
                 {
-                    HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                    HorizontalAlignment = Element.ALIGN_CENTER
                 });
                 table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Cuota_Retenida_Cargos")
                     + "(" + Recargo.ToString() + "%) ", FormatoTitTex))
                 {
-                    HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                    HorizontalAlignment = Element.ALIGN_CENTER
                 });
                 // A NaN or infinite rate is replaced by the Sin_Cuota text. Valid rates are
                 // rounded to 4 decimals and followed by the per-thousand label.
                 table.AddCell(new PdfPCell(new Phrase(!(Double.IsNaN(CTT_cargo) || Double.IsInfinity(CTT_cargo)) ? Math.Round(CTT_cargo, 4).ToString() + " " + CultureHelper.GetValue("Al_Millar") : CultureHelper.GetValue("Sin_Cuota"), FormatoText))
                 {
-                    HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                    HorizontalAlignment = Element.ALIGN_CENTER
                 });
                 table.AddCell(new PdfPCell(new Phrase(!(Double.IsNaN(CTR_cargo) || Double.IsInfinity(CTR_cargo)) ? Math.Round(CTR_cargo, 4).ToString() + " " + CultureHelper.GetValue("Al_Millar") : CultureHelper.GetValue("Sin_Cuota"), FormatoText))
                 {
-                    HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                    HorizontalAlignment = Element.ALIGN_CENTER
                 });
             }
             Documento.Add(table);
@@ -550,50 +550,50 @@ namespace NorroRo.PDF.Regulatorio
             {
                 Colspan = 4,
                 Border = 0,
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             };
             table.AddCell(grafico_resultados);
             table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 4, Border = 0, MinimumHeight = 10 });
 
             PdfPCell cotizacion = new PdfPCell(new Phrase(CultureHelper.GetValue("Cotizacion"), FormatoTitTex))
             {
-                HorizontalAlignment = 1// Element.ALIGN_CENTER
+                HorizontalAlignment = Element.ALIGN_CENTER
             };
             PdfPCell ramo = new PdfPCell(new Phrase(CultureHelper.GetValue("Cobertura"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             };
             PdfPCell moneda = new PdfPCell(new Phrase(CultureHelper.GetValue("Moneda"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             };
             PdfPCell cartera = new PdfPCell(new Phrase(CultureHelper.GetValue("Tipo_Cartera"), FormatoTitTex))
             {
-                HorizontalAlignment = 1//0=Left, 1=Centre, 2=Right
+                HorizontalAlignment = Element.ALIGN_CENTER
             };
             table.AddCell(cotizacion);
             table.AddCell(ramo);
             table.AddCell(moneda);
             table.AddCell(cartera);
 
-            cotizacion = new PdfPCell(new Phrase(evaluacion.Identificador, FormatoText)) { HorizontalAlignment = 1 };//0=Left, 1=Centre, 2=Right
+            cotizacion = new PdfPCell(new Phrase(evaluacion.Identificador, FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
             // If Ramo is none of the three handled values, ramo still holds the header cell built
             // above, so the header text is repeated in the value row.
             if (evaluacion.Ramo == RAMO.SISMO)
             {
-                ramo = new PdfPCell(new Phrase(CultureHelper.GetValue("Sismo").ToUpper(), FormatoText)) { HorizontalAlignment = 1 };//0=Left, 1=Centre, 2=Right
+                ramo = new PdfPCell(new Phrase(CultureHelper.GetValue("Sismo").ToUpper(), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
             }
             else if (evaluacion.Ramo == RAMO.HIDRO)
             {
-                ramo = new PdfPCell(new Phrase(CultureHelper.GetValue("Hidro").ToUpper(), FormatoText)) { HorizontalAlignment = 1 };//0=Left, 1=Centre, 2=Right
+                ramo = new PdfPCell(new Phrase(CultureHelper.GetValue("Hidro").ToUpper(), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
             }
             else if (evaluacion.Ramo == RAMO.AMBOS)
             {
-                ramo = new PdfPCell(new Phrase(CultureHelper.GetValue("Ambos").ToUpper(), FormatoText)) { HorizontalAlignment = 1 };//0=Left, 1=Centre, 2=Right
+                ramo = new PdfPCell(new Phrase(CultureHelper.GetValue("Ambos").ToUpper(), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
             }
             // The currency is shown through its localized resource, looked up by the enum's name.
-            moneda = new PdfPCell(new Phrase(CultureHelper.GetValue(evaluacion.Moneda.ToString()), FormatoText)) { HorizontalAlignment = 1 };//0=Left, 1=Centre, 2=Right
-            cartera = new PdfPCell(new Phrase(CultureHelper.GetValue("REGULATORIA"), FormatoText)) { HorizontalAlignment = 1 };//0=Left, 1=Centre, 2=Right
+            moneda = new PdfPCell(new Phrase(CultureHelper.GetValue(evaluacion.Moneda.ToString()), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
+            cartera = new PdfPCell(new Phrase(CultureHelper.GetValue("REGULATORIA"), FormatoText)) { HorizontalAlignment = Element.ALIGN_CENTER };
             table.AddCell(cotizacion);
             table.AddCell(ramo);
             table.AddCell(moneda);

@@ -457,18 +457,18 @@ namespace NorroRo.PDF.Reporte
                 // The cells take only horizontal rules. The outer left and right borders are
                 // zeroed, and the top border is set to 1 on the header, so the table is open at
                 // the sides.
-                PdfPCell cellHeaderCartera = new PdfPCell(new Phrase("Cartera", Font9Bold)) { HorizontalAlignment = 1, Padding = 3f };
+                PdfPCell cellHeaderCartera = new PdfPCell(new Phrase("Cartera", Font9Bold)) { HorizontalAlignment = Element.ALIGN_CENTER, Padding = 3f };
                 cellHeaderCartera.BorderWidthTop = 1;
                 cellHeaderCartera.BorderWidthLeft = 0;
                 cell = cellHeaderCartera;
 
-                PdfPCell cellHeaderRegistros = new PdfPCell(new Phrase("Registros", Font9Bold)) { HorizontalAlignment = 1, Padding = 3f };
+                PdfPCell cellHeaderRegistros = new PdfPCell(new Phrase("Registros", Font9Bold)) { HorizontalAlignment = Element.ALIGN_CENTER, Padding = 3f };
                 cellHeaderRegistros.BorderWidthTop = 1;
                 cellHeaderRegistros.BorderWidthRight = 0;
                 // Both names point to the same cell object, not a copy. A change made through
                 // either one changes the cell that is added.
                 PdfPCell cellHeaderRegistrosSumaAsegurable = cellHeaderRegistros;
-                PdfPCell cellHeaderSumaAsegurable = new PdfPCell(new Phrase("Suma Asegurable", Font9Bold)) { HorizontalAlignment = 1, Padding = 3f };
+                PdfPCell cellHeaderSumaAsegurable = new PdfPCell(new Phrase("Suma Asegurable", Font9Bold)) { HorizontalAlignment = Element.ALIGN_CENTER, Padding = 3f };
                 cellHeaderSumaAsegurable.BorderWidthTop = 1;
                 cellHeaderSumaAsegurable.BorderWidthRight = 0;
                 cellHeaderSumaAsegurable.BorderWidthLeft = 0;
@@ -480,14 +480,14 @@ namespace NorroRo.PDF.Reporte
 
                 // Body row. Bottom borders are zeroed so that only the footer's bottom rule closes
                 // the table.
-                PdfPCell cellBodyCartera = new PdfPCell(new Phrase(dinamicText.Nombre_Cartera, Font9)) { HorizontalAlignment = 1, Padding = 3f };
+                PdfPCell cellBodyCartera = new PdfPCell(new Phrase(dinamicText.Nombre_Cartera, Font9)) { HorizontalAlignment = Element.ALIGN_CENTER, Padding = 3f };
                 cellBodyCartera.BorderWidthLeft = 0;
                 cellBodyCartera.BorderWidthBottom = 0;
                 cell = cellBodyCartera;
-                PdfPCell cellBodyRegistros = new PdfPCell(new Phrase(dinamicText.Errores.Total_Errores, Font9)) { HorizontalAlignment = 1, Padding = 3f };
+                PdfPCell cellBodyRegistros = new PdfPCell(new Phrase(dinamicText.Errores.Total_Errores, Font9)) { HorizontalAlignment = Element.ALIGN_CENTER, Padding = 3f };
                 cellBodyRegistros.BorderWidthRight = 0;
                 cellBodyRegistros.BorderWidthBottom = 0;
-                PdfPCell cellBodySumaAsegurable = new PdfPCell(new Phrase(dinamicText.Errores.SumaAsegurable, Font9Red)) { HorizontalAlignment = 1, Padding = 3f };
+                PdfPCell cellBodySumaAsegurable = new PdfPCell(new Phrase(dinamicText.Errores.SumaAsegurable, Font9Red)) { HorizontalAlignment = Element.ALIGN_CENTER, Padding = 3f };
                 cellBodySumaAsegurable.BorderWidthRight = 0;
                 cellBodySumaAsegurable.BorderWidthLeft = 0;
                 cellBodySumaAsegurable.BorderWidthBottom = 0;
@@ -499,17 +499,17 @@ namespace NorroRo.PDF.Reporte
 
                 // Footer row. The bottom width of 1 draws the closing rule, and a zero top width
                 // stops a second line forming between body and footer.
-                PdfPCell cellFooterTotal = new PdfPCell(new Phrase("Total", Font9Bold)) { HorizontalAlignment = 1, Padding = 3f };
+                PdfPCell cellFooterTotal = new PdfPCell(new Phrase("Total", Font9Bold)) { HorizontalAlignment = Element.ALIGN_CENTER, Padding = 3f };
                 cellFooterTotal.BorderWidthBottom = 1;
                 cellFooterTotal.BorderWidthLeft = 0;
                 cellFooterTotal.BorderWidthTop = 0;
                 cell = cellFooterTotal;
-                PdfPCell cellFooterTotalRegistros = new PdfPCell(new Phrase(dinamicText.Errores.Total_Errores, Font9BoldRed)) { HorizontalAlignment = 1, Padding = 3f };
+                PdfPCell cellFooterTotalRegistros = new PdfPCell(new Phrase(dinamicText.Errores.Total_Errores, Font9BoldRed)) { HorizontalAlignment = Element.ALIGN_CENTER, Padding = 3f };
                 cellFooterTotalRegistros.BorderWidthBottom = 1;
                 cellFooterTotalRegistros.BorderWidthTop = 0;
                 cellFooterTotalRegistros.BorderWidthRight = 0;
                 PdfPCell cellFooterTotalRegistrosSumaAsegurable = cellFooterTotalRegistros;
-                PdfPCell cellFooterTotalSumaAsegurable = new PdfPCell(new Phrase(dinamicText.Errores.SumaAsegurable, Font9BoldRed)) { HorizontalAlignment = 1, Padding = 3f };
+                PdfPCell cellFooterTotalSumaAsegurable = new PdfPCell(new Phrase(dinamicText.Errores.SumaAsegurable, Font9BoldRed)) { HorizontalAlignment = Element.ALIGN_CENTER, Padding = 3f };
                 cellFooterTotalSumaAsegurable.BorderWidthBottom = 1;
                 cellFooterTotalSumaAsegurable.BorderWidthRight = 0;
                 cellFooterTotalSumaAsegurable.BorderWidthLeft = 0;
@@ -558,7 +558,7 @@ namespace NorroRo.PDF.Reporte
                 PdfPCell tableHeaderDireccion = new PdfPCell(new Phrase("Tipo de Error", Font7Bold))
                 {
                     Colspan = 3,
-                    HorizontalAlignment = 1,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
                     Padding = 3f,
                     BorderWidthLeft = 0,
                     BorderWidthTop = 1
@@ -567,7 +567,7 @@ namespace NorroRo.PDF.Reporte
                 PdfPCell tableHeaderCoincidencias = new PdfPCell(new Phrase("No. Registros", Font7Bold))
                 {
                     Colspan = 1,
-                    HorizontalAlignment = 1,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
                     Padding = 3f,
                     BorderWidthRight = 0,
                     BorderWidthTop = 1

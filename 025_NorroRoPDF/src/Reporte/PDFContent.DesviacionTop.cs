@@ -78,9 +78,8 @@ namespace NorroRo.PDF.Reporte
                 values.Add(Por_Ciento); // % sign
                 // The template has five '?' and gets five chunks, in this order: count, total,
                 // retained, percentage, then the percent sign. That puts the sign right after the
-                // number, as in "12.34 %". The alignment argument 3 is passed as a raw integer
-                // rather than a named Element constant.
-                text.Add(BuildString(sentence, Font10, values, 3));
+                // number, as in "12.34 %".
+                text.Add(BuildString(sentence, Font10, values, Element.ALIGN_JUSTIFIED));
 
                 text.Add(new Paragraph(" ", Font10));
 
@@ -169,7 +168,7 @@ namespace NorroRo.PDF.Reporte
                 values.Add(Por_Ciento); // % sign
                 // Same five-placeholder layout as the policy ranking: count, total, retained,
                 // percentage, percent sign.
-                text.Add(BuildString(sentence, Font10, values, 3));
+                text.Add(BuildString(sentence, Font10, values, Element.ALIGN_JUSTIFIED));
 
                 text.Add(new Paragraph(" ", Font10));
 

@@ -19,7 +19,7 @@ namespace NorroRo.PDF.Reporte
                 var P2_titulo = "? Distribución de registros evaluados, sumas y promedio de asegurables de la Cartera.";
                 // The table number is post-incremented, so this caption takes the current value
                 // and later tables and text see the next one.
-                Parrafo_27.Add(BuildString(P2_titulo, Font9, new List<Chunk>() { new Chunk("Tabla " + (indice_tabla++).ToString(), Font9Bold) }, 1));
+                Parrafo_27.Add(BuildString(P2_titulo, Font9, new List<Chunk>() { new Chunk("Tabla " + (indice_tabla++).ToString(), Font9Bold) }, Element.ALIGN_CENTER));
                 Parrafo_27.Add(new Paragraph(" ", Font7));
 
                 var table2 = new PdfPTable(9);
@@ -28,8 +28,8 @@ namespace NorroRo.PDF.Reporte
                 table2.HeaderRows = 1;
                 table2.SetWidths(new float[] { 2, 3, 2, 3, 2, 3, 2, 3, 2 });
 
-                table2.AddCell(new PdfPCell(new Phrase("Clave", Font7Bold)) { BorderWidthTop = 1, BorderWidthLeft = 0, BorderWidthRight = 0, HorizontalAlignment = 1 });
-                table2.AddCell(new PdfPCell(new Phrase("Estado", Font7Bold)) { BorderWidthTop = 1, BorderWidthLeft = 0, BorderWidthRight = 1, HorizontalAlignment = 1 });
+                table2.AddCell(new PdfPCell(new Phrase("Clave", Font7Bold)) { BorderWidthTop = 1, BorderWidthLeft = 0, BorderWidthRight = 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                table2.AddCell(new PdfPCell(new Phrase("Estado", Font7Bold)) { BorderWidthTop = 1, BorderWidthLeft = 0, BorderWidthRight = 1, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 // The header helper is expected to add exactly seven cells so that, with Clave and
                 // Estado, a row fills the nine columns; a different count shifts every later cell
@@ -40,14 +40,14 @@ namespace NorroRo.PDF.Reporte
                 for (var i = 0; i < dinamicText.sumasAsegurables.SumasAsegurables.Count; i++)
                 {
 
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.SumasAsegurables[i].CVE, Font7)) { Border = 0, PaddingTop = paddingTop, PaddingBottom = paddingTop, HorizontalAlignment = 1 });
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.SumasAsegurables[i].Estado, Font7)) { Border = 0, BorderWidthRight = 1, PaddingTop = paddingTop, PaddingBottom = paddingTop, HorizontalAlignment = 1 });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.SumasAsegurables[i].CVE, Font7)) { Border = 0, PaddingTop = paddingTop, PaddingBottom = paddingTop, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.SumasAsegurables[i].Estado, Font7)) { Border = 0, BorderWidthRight = 1, PaddingTop = paddingTop, PaddingBottom = paddingTop, HorizontalAlignment = Element.ALIGN_CENTER });
                     // AddBody must likewise add seven cells per record so each state stays on its
                     // own row.
                     AddBody(ref table2, dinamicText.sumasAsegurables.SumasAsegurables[i]);
                 }
-                table2.AddCell(new PdfPCell(new Phrase("", Font6)) { Border = 0, PaddingTop = paddingTop, PaddingBottom = paddingTop, BorderWidthBottom = 1, HorizontalAlignment = 1 });
-                table2.AddCell(new PdfPCell(new Phrase("Total", Font6Bold)) { Border = 0, BorderWidthRight = 1, PaddingTop = paddingTop, PaddingBottom = paddingTop, BorderWidthBottom = 1, HorizontalAlignment = 1 });
+                table2.AddCell(new PdfPCell(new Phrase("", Font6)) { Border = 0, PaddingTop = paddingTop, PaddingBottom = paddingTop, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
+                table2.AddCell(new PdfPCell(new Phrase("Total", Font6Bold)) { Border = 0, BorderWidthRight = 1, PaddingTop = paddingTop, PaddingBottom = paddingTop, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 // The footer helper must add seven cells to complete the Total row started by the
                 // blank and label cells above; with no records the table holds only header and
@@ -95,7 +95,7 @@ namespace NorroRo.PDF.Reporte
                 // that follows is announced here without its own caption, so the next table
                 // caption reuses this number.
                 var list = new List<Chunk> { new Chunk("Tabla " + indice_tabla.ToString(), Font9Bold), new Chunk("probabilidad de ruina ", Font9Bold) };
-                Parrafo_28.Add(BuildString(P4, Font9, list, 3));
+                Parrafo_28.Add(BuildString(P4, Font9, list, Element.ALIGN_JUSTIFIED));
                 Contenido.Add(Parrafo_28);
 
                 Contenido.Add(new Paragraph(" ", Font7));
@@ -109,26 +109,26 @@ namespace NorroRo.PDF.Reporte
                 table2.HeaderRows = 2;
                 table2.SetWidths(new float[] { 1, 1, 1, 1, 1 });
 
-                table2.AddCell(new PdfPCell(new Phrase("Periodo de Retorno", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthLeft = 0, BorderWidthRight = .5f, BorderWidthBottom = .5f, HorizontalAlignment = 1 });
-                table2.AddCell(new PdfPCell(new Phrase("PML Total %", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = 1 });
+                table2.AddCell(new PdfPCell(new Phrase("Periodo de Retorno", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthLeft = 0, BorderWidthRight = .5f, BorderWidthBottom = .5f, HorizontalAlignment = Element.ALIGN_CENTER });
+                table2.AddCell(new PdfPCell(new Phrase("PML Total %", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = Element.ALIGN_CENTER });
                 // The column labels 50, 150 and 500 must stay aligned with the Get50, Get150 and
                 // Get500 values added per row.
-                table2.AddCell(new PdfPCell(new Phrase("50", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = 1 });
-                table2.AddCell(new PdfPCell(new Phrase("150", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = 1 });
-                table2.AddCell(new PdfPCell(new Phrase("500", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = 1 });
+                table2.AddCell(new PdfPCell(new Phrase("50", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = Element.ALIGN_CENTER });
+                table2.AddCell(new PdfPCell(new Phrase("150", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = Element.ALIGN_CENTER });
+                table2.AddCell(new PdfPCell(new Phrase("500", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 for (var i = 0; i < dinamicText.probabilidad_Ruina.Count; i++)
                 {
 
                     // Only the last row draws a bottom border, closing the table; with an empty
                     // list no closing rule is drawn.
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.probabilidad_Ruina[i].Anio.ToString("N0"), Font8)) { Padding = 3, BorderWidthTop = 0, BorderWidthLeft = 0, BorderWidthRight = .5f, BorderWidthBottom = i == dinamicText.probabilidad_Ruina.Count - 1 ? 1 : 0, HorizontalAlignment = 1 });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.probabilidad_Ruina[i].Anio.ToString("N0"), Font8)) { Padding = 3, BorderWidthTop = 0, BorderWidthLeft = 0, BorderWidthRight = .5f, BorderWidthBottom = i == dinamicText.probabilidad_Ruina.Count - 1 ? 1 : 0, HorizontalAlignment = Element.ALIGN_CENTER });
                     // The "P2" format multiplies by 100, so values are expected as fractions:
                     // 0.0325 prints as 3.25 % under the current culture.
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.probabilidad_Ruina[i].PMLTotal.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.probabilidad_Ruina.Count - 1 ? 1 : 0, HorizontalAlignment = 1 });
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.probabilidad_Ruina[i].Get50.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.probabilidad_Ruina.Count - 1 ? 1 : 0, HorizontalAlignment = 1 });
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.probabilidad_Ruina[i].Get150.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.probabilidad_Ruina.Count - 1 ? 1 : 0, HorizontalAlignment = 1 });
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.probabilidad_Ruina[i].Get500.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.probabilidad_Ruina.Count - 1 ? 1 : 0, HorizontalAlignment = 1 });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.probabilidad_Ruina[i].PMLTotal.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.probabilidad_Ruina.Count - 1 ? 1 : 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.probabilidad_Ruina[i].Get50.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.probabilidad_Ruina.Count - 1 ? 1 : 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.probabilidad_Ruina[i].Get150.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.probabilidad_Ruina.Count - 1 ? 1 : 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.probabilidad_Ruina[i].Get500.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.probabilidad_Ruina.Count - 1 ? 1 : 0, HorizontalAlignment = Element.ALIGN_CENTER });
                 }
 
                 Contenido.Add(table2);
@@ -156,14 +156,14 @@ namespace NorroRo.PDF.Reporte
                 P4 = "? Gráfica representando las pérdidas para 50,150 y 500 años.";
                 // The figure number is post-incremented so the next figure caption gets the
                 // following number.
-                Parrafo_39 = BuildString(P4, Font9, new List<Chunk> { new Chunk($"Figura {indice_figura++}", Font9Bold) }, 3);
+                Parrafo_39 = BuildString(P4, Font9, new List<Chunk> { new Chunk($"Figura {indice_figura++}", Font9Bold) }, Element.ALIGN_JUSTIFIED);
 
                 // Image and caption share a one-column table so they are laid out together as a
                 // single block.
                 var table = new PdfPTable(1);
                 var imageCell = new PdfPCell(imagen);
                 var paradesc = new PdfPCell(Parrafo_39);
-                imageCell.HorizontalAlignment = 1; paradesc.HorizontalAlignment = 1;
+                imageCell.HorizontalAlignment = Element.ALIGN_CENTER; paradesc.HorizontalAlignment = Element.ALIGN_CENTER;
                 imageCell.Border = 0; paradesc.Border = 0;
                 table.AddCell(imageCell);
                 table.AddCell(paradesc);
@@ -173,7 +173,7 @@ namespace NorroRo.PDF.Reporte
                 P4 = "Los resultados que se muestran en esta sección corresponden a la evaluación de la Cartera ? proporcionada por ? con fecha de corte al ?.";
                 // The comma is appended to the portfolio name chunk because the template has no
                 // comma after its placeholder.
-                Contenido.Add(BuildString(P4, Font10, new List<Chunk> { new Chunk(this.dinamicText.Nombre_Cartera + ",", Font10BoldRed), new Chunk(this.dinamicText.Nombre_Empresa, Font10BoldRed), new Chunk(this.dinamicText.Fecha_Corte, Font10BoldRed) }, 3));
+                Contenido.Add(BuildString(P4, Font10, new List<Chunk> { new Chunk(this.dinamicText.Nombre_Cartera + ",", Font10BoldRed), new Chunk(this.dinamicText.Nombre_Empresa, Font10BoldRed), new Chunk(this.dinamicText.Fecha_Corte, Font10BoldRed) }, Element.ALIGN_JUSTIFIED));
                 return Contenido;
             }
         }
@@ -206,13 +206,13 @@ namespace NorroRo.PDF.Reporte
                 };
                 // BuildString fills each "?" in order from the chunk list, so the list must keep
                 // the same count and order as the placeholders: eight here.
-                contenido.Add(BuildString(P4, Font10, list, 3));
+                contenido.Add(BuildString(P4, Font10, list, Element.ALIGN_JUSTIFIED));
                 contenido.Add(new Paragraph(" ", Font10));
                 //table de resultados;
                 P4 = "? Pérdida Máxima Probable para distintos periodos de retorno de la cartera ?."; ;
                 // The post-increment makes this caption use the current number and hands the next
                 // number to the following table.
-                contenido.Add(BuildString(P4, Font9, new List<Chunk>() { new Chunk("Tabla " + (indice_tabla++).ToString(), Font9Bold), new Chunk($"(Valores {dinamicText.Moneda.ToString()})", Font9) }, 1));
+                contenido.Add(BuildString(P4, Font9, new List<Chunk>() { new Chunk("Tabla " + (indice_tabla++).ToString(), Font9Bold), new Chunk($"(Valores {dinamicText.Moneda.ToString()})", Font9) }, Element.ALIGN_CENTER));
                 contenido.Add(new Paragraph(" ", Font7));
 
 
@@ -224,22 +224,22 @@ namespace NorroRo.PDF.Reporte
                 table2.HeaderRows = 2;
                 table2.SetWidths(new float[] { 1, 1, 1, 1, 1 });
 
-                table2.AddCell(new PdfPCell(new Phrase("PML - CARTERA", Font8Bold)) { Padding = 3, BorderWidthTop = 1f, BorderWidthBottom = .5f, BorderWidthLeft = 0f, BorderWidthRight = 0, HorizontalAlignment = 1, Colspan = 5 });
-                table2.AddCell(new PdfPCell(new Phrase("Periodo de Retorno", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthLeft = 0, BorderWidthRight = .5f, BorderWidthBottom = .5f, HorizontalAlignment = 1 });
-                table2.AddCell(new PdfPCell(new Phrase("PML Total", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = 1 });
-                table2.AddCell(new PdfPCell(new Phrase("PML Total %", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = 1 });
-                table2.AddCell(new PdfPCell(new Phrase("PML Retenida", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = 1 });
-                table2.AddCell(new PdfPCell(new Phrase("PML Retenida %", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = 1 });
+                table2.AddCell(new PdfPCell(new Phrase("PML - CARTERA", Font8Bold)) { Padding = 3, BorderWidthTop = 1f, BorderWidthBottom = .5f, BorderWidthLeft = 0f, BorderWidthRight = 0, HorizontalAlignment = Element.ALIGN_CENTER, Colspan = 5 });
+                table2.AddCell(new PdfPCell(new Phrase("Periodo de Retorno", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthLeft = 0, BorderWidthRight = .5f, BorderWidthBottom = .5f, HorizontalAlignment = Element.ALIGN_CENTER });
+                table2.AddCell(new PdfPCell(new Phrase("PML Total", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = Element.ALIGN_CENTER });
+                table2.AddCell(new PdfPCell(new Phrase("PML Total %", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = Element.ALIGN_CENTER });
+                table2.AddCell(new PdfPCell(new Phrase("PML Retenida", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = Element.ALIGN_CENTER });
+                table2.AddCell(new PdfPCell(new Phrase("PML Retenida %", Font8Bold)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = .5f, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 for (var i = 0; i < dinamicText.Pml.Count; i++)
                 {
 
                     // Only the final row gets a 1-point bottom border that closes the table.
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.Pml[i].Anio.ToString(), Font8)) { Padding = 3, BorderWidthTop = 0, BorderWidthLeft = 0, BorderWidthRight = .5f, BorderWidthBottom = i == dinamicText.Pml.Count - 1 ? 1 : 0, HorizontalAlignment = 1 });
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.Pml[i].PML_Total, Font8)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = i == dinamicText.Pml.Count - 1 ? 1 : 0, HorizontalAlignment = 1 });
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.Pml[i].PML_Total_P.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.Pml.Count - 1 ? 1 : 0, HorizontalAlignment = 1 });
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.Pml[i].PML_Retenida, Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.Pml.Count - 1 ? 1 : 0, HorizontalAlignment = 1 });
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.Pml[i].PML_Retenida_P.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.Pml.Count - 1 ? 1 : 0, HorizontalAlignment = 1 });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.Pml[i].Anio.ToString(), Font8)) { Padding = 3, BorderWidthTop = 0, BorderWidthLeft = 0, BorderWidthRight = .5f, BorderWidthBottom = i == dinamicText.Pml.Count - 1 ? 1 : 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.Pml[i].PML_Total, Font8)) { Padding = 3, BorderWidthTop = 0, BorderWidthRight = 0, BorderWidthLeft = 0, BorderWidthBottom = i == dinamicText.Pml.Count - 1 ? 1 : 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.Pml[i].PML_Total_P.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.Pml.Count - 1 ? 1 : 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.Pml[i].PML_Retenida, Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.Pml.Count - 1 ? 1 : 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.Pml[i].PML_Retenida_P.ToString("P2"), Font8)) { Padding = 3, BorderWidthTop = 0f, BorderWidthRight = 0f, BorderWidthLeft = 0f, BorderWidthBottom = i == dinamicText.Pml.Count - 1 ? 1 : 0, HorizontalAlignment = Element.ALIGN_CENTER });
                 }
 
                 contenido.Add(table2);
@@ -260,7 +260,7 @@ namespace NorroRo.PDF.Reporte
                 var list = new List<Chunk>();
                 list.Add(new Chunk(dinamicText.Nombre_Empresa, Font10BoldRed));
                 list.Add(new Chunk(dinamicText.Nombre_Cartera, Font10BoldRed));
-                Parrafo_17 = BuildString(P4, Font10, list, 3);
+                Parrafo_17 = BuildString(P4, Font10, list, Element.ALIGN_JUSTIFIED);
                 Parrafo_17.SetLeading(1, 1);
                 return Parrafo_17;
             }

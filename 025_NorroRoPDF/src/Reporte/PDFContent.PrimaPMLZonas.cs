@@ -27,7 +27,7 @@ namespace NorroRo.PDF.Reporte
                 // The single ? in the text takes the single bold chunk. Every chunk list here has
                 // one entry per ?, in order, so adding or moving a ? means changing the list at
                 // the same position.
-                paragraph.Add(BuildString(input, Font10, toBold, 3));
+                paragraph.Add(BuildString(input, Font10, toBold, Element.ALIGN_JUSTIFIED));
                 // A paragraph holding one space acts as a blank line between the two texts.
                 paragraph.Add(new Paragraph(" ", Font10));
 
@@ -56,7 +56,7 @@ namespace NorroRo.PDF.Reporte
                     Al_Millar,
                 };
 
-                paragraph.Add(BuildString(input, Font10, toBold, 3));
+                paragraph.Add(BuildString(input, Font10, toBold, Element.ALIGN_JUSTIFIED));
                 // SetLeading(1f, 1f) sets the leading to 1 point plus 1 times the font size, so
                 // line spacing follows the font in use.
                 paragraph.SetLeading(1f, 1f);
@@ -88,7 +88,7 @@ namespace NorroRo.PDF.Reporte
                         Por_Ciento
                     };
 
-                paragraph.Add(BuildString(input, Font10, toBold, 3));
+                paragraph.Add(BuildString(input, Font10, toBold, Element.ALIGN_JUSTIFIED));
 
                 return paragraph;
             }
@@ -218,7 +218,7 @@ namespace NorroRo.PDF.Reporte
                     new Chunk("Tabla " + indice_tabla++, Font9Bold),
                     new Chunk("(Valores " + dinamicText.Moneda.ToString() + ")", Font9)
                 };
-                paragraph.Add(BuildString(inputText_16, Font9, toBold, 1));
+                paragraph.Add(BuildString(inputText_16, Font9, toBold, Element.ALIGN_CENTER));
                 paragraph.Add(new Paragraph(" ", Font7));
 
                 PdfPTable PMLTable = new PdfPTable(8)

@@ -53,8 +53,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthTop = 1,
                     BorderWidthLeft = 1,
                     BorderWidthRight = 1,
-                    HorizontalAlignment = 1,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -63,13 +63,13 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthTop = 1,
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
-                    HorizontalAlignment = 1,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom=padding,
                     PaddingTop = padding
                 });
-                // Header cells for the amounts are right-aligned (HorizontalAlignment 2), matching
-                // the right-aligned figures below them. VerticalAlignment 5 centres the text
+                // Header cells for the amounts are right-aligned (Element.ALIGN_RIGHT), matching
+                // the right-aligned figures below them. Element.ALIGN_MIDDLE centres the text
                 // vertically, so wrapped and single-line headers share a middle line.
                 table.AddCell(new PdfPCell(new Phrase("VALOR ASEGURABLE ("+dinamicText.Moneda.ToString()+")", Font6Bold))
                 {
@@ -77,8 +77,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     
-                    HorizontalAlignment = 2,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom=padding,
                     PaddingTop=padding
                 });
@@ -89,8 +89,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     
-                    HorizontalAlignment = 2,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop= padding
                 });
@@ -101,8 +101,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     
-                    HorizontalAlignment = 2,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -112,8 +112,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     
-                    HorizontalAlignment = 2,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom=padding,
                     PaddingTop= padding
                 });
@@ -123,8 +123,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     
-                    HorizontalAlignment = 2,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom= padding,
                     PaddingTop = padding
                 });
@@ -134,8 +134,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     
-                    HorizontalAlignment = 2,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -153,7 +153,7 @@ namespace NorroRo.PDF.Reporte
                         PaddingTop = padding,
                         BorderWidthRight = 1,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 1,
+                        HorizontalAlignment = Element.ALIGN_CENTER,
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.TotalRegistros, Font7))
                     {
@@ -161,7 +161,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 1,
+                        HorizontalAlignment = Element.ALIGN_CENTER,
                     });
                     // Amounts in the per-state rows are strings that are already formatted; only
                     // the "$" prefix is added here. The "$" sign is printed whatever currency
@@ -172,7 +172,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 2,
+                        HorizontalAlignment = Element.ALIGN_RIGHT,
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorAsegurado, Font7))
                     {
@@ -180,7 +180,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 2,
+                        HorizontalAlignment = Element.ALIGN_RIGHT,
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorRetenido, Font7))
                     {
@@ -188,7 +188,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 2,
+                        HorizontalAlignment = Element.ALIGN_RIGHT,
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorPerdidaTotal, Font7))
                     {
@@ -196,7 +196,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 2,
+                        HorizontalAlignment = Element.ALIGN_RIGHT,
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorPerdidaRetenida, Font7))
                     {
@@ -204,7 +204,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 2,
+                        HorizontalAlignment = Element.ALIGN_RIGHT,
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.Porcentaje, Font7))
                     {
@@ -212,7 +212,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 2,
+                        HorizontalAlignment = Element.ALIGN_RIGHT,
                     });
                 }
 
@@ -225,7 +225,7 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthBottom = 1,
                     BorderWidthLeft = 1,
                     BorderWidthRight = 1,
-                    HorizontalAlignment = 1,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
                 });
                 // Unlike the per-state rows, the totals row formats the numbers itself with "N0",
                 // so it shows thousands separators and no decimals. The count comes from
@@ -238,7 +238,7 @@ namespace NorroRo.PDF.Reporte
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
                     BorderWidthRight = 1,
-                    HorizontalAlignment = 1,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
                 });
                 table.AddCell(new PdfPCell(new Phrase("$" + dinamicText.Escenario_SISMO.reporteEscenario.ValorAsegurable.ToString("N0"), Font7))
                 {
@@ -247,7 +247,7 @@ namespace NorroRo.PDF.Reporte
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
                     BorderWidthRight = 1,
-                    HorizontalAlignment = 2,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
                 });
                 table.AddCell(new PdfPCell(new Phrase("$" + dinamicText.Escenario_SISMO.reporteEscenario.ValorAsegurado.ToString("N0"), Font7))
                 {
@@ -256,7 +256,7 @@ namespace NorroRo.PDF.Reporte
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
                     BorderWidthRight = 1,
-                    HorizontalAlignment = 2,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
                 });
                 // The totals use the "_Real" fields of reporteEscenario for retained value and
                 // both losses, while the insurable and insured totals use the plain fields. Keep
@@ -268,7 +268,7 @@ namespace NorroRo.PDF.Reporte
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
                     BorderWidthRight = 1,
-                    HorizontalAlignment = 2,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
                 });
                 table.AddCell(new PdfPCell(new Phrase("$" + dinamicText.Escenario_SISMO.reporteEscenario.ValorPerdidaTotal_Real.ToString("N0"), Font7))
                 {
@@ -277,7 +277,7 @@ namespace NorroRo.PDF.Reporte
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
                     BorderWidthRight = 1,
-                    HorizontalAlignment = 2,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
                 });
                 table.AddCell(new PdfPCell(new Phrase("$" + dinamicText.Escenario_SISMO.reporteEscenario.ValorPerdidaRetenida_Real.ToString("N0"), Font7))
                 {
@@ -286,7 +286,7 @@ namespace NorroRo.PDF.Reporte
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
                     BorderWidthRight = 1,
-                    HorizontalAlignment = 2,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
                 });
                 // The percentage total is the fixed text "100.0%", not a sum of the state rows.
                 // Rounding in each a.Porcentaje can make the visible column add to slightly more
@@ -298,7 +298,7 @@ namespace NorroRo.PDF.Reporte
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
                     BorderWidthRight = 1,
-                    HorizontalAlignment = 2,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
                 });
                 paragraph.Add(table);
                 // A fixed leading of 1 plus a multiplier of 1 sets the paragraph's line spacing
@@ -347,8 +347,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 1,
                     BorderWidthRight = 1,
                     BorderWidthBottom=1,
-                    HorizontalAlignment = 1,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -360,8 +360,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     BorderWidthBottom = 1,
-                    HorizontalAlignment = 1,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -371,8 +371,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     BorderWidthBottom = 1,
-                    HorizontalAlignment = 1,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -382,8 +382,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     BorderWidthBottom = 1,
-                    HorizontalAlignment = 1,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -393,8 +393,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     BorderWidthBottom = 1,
-                    HorizontalAlignment = 1,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_CENTER,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -405,8 +405,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     BorderWidthBottom = 1,
-                    HorizontalAlignment = 2,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -417,8 +417,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     BorderWidthBottom = 1,
-                    HorizontalAlignment = 2,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -428,8 +428,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     BorderWidthBottom = 1,
-                    HorizontalAlignment = 2,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -439,8 +439,8 @@ namespace NorroRo.PDF.Reporte
                     BorderWidthLeft = 0,
                     BorderWidthRight = 1,
                     BorderWidthBottom= 1,
-                    HorizontalAlignment = 2,
-                    VerticalAlignment = 5,
+                    HorizontalAlignment = Element.ALIGN_RIGHT,
+                    VerticalAlignment = Element.ALIGN_MIDDLE,
                     PaddingBottom = padding,
                     PaddingTop = padding
                 });
@@ -460,7 +460,7 @@ namespace NorroRo.PDF.Reporte
                         PaddingTop = padding,
                         BorderWidthRight = 1,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 1,
+                        HorizontalAlignment = Element.ALIGN_CENTER,
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.Estado, Font7))
                     {
@@ -469,7 +469,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 1,
+                        HorizontalAlignment = Element.ALIGN_CENTER,
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.Tipo_Construccion, Font7))
                     {
@@ -478,7 +478,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 1,
+                        HorizontalAlignment = Element.ALIGN_CENTER,
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.Uso, Font7))
                     {
@@ -487,7 +487,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 1,
+                        HorizontalAlignment = Element.ALIGN_CENTER,
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.Pisos, Font7))
                     {
@@ -496,7 +496,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 1,
+                        HorizontalAlignment = Element.ALIGN_CENTER,
                     });
                     // As in the per-state table, amounts arrive as preformatted strings and only
                     // the "$" prefix is added.
@@ -507,7 +507,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 2,
+                        HorizontalAlignment = Element.ALIGN_RIGHT,
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorRetenido, Font7))
                     {
@@ -516,7 +516,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 2,
+                        HorizontalAlignment = Element.ALIGN_RIGHT,
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorPerdidaTotal, Font7))
                     {
@@ -525,7 +525,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 2,
+                        HorizontalAlignment = Element.ALIGN_RIGHT,
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorPerdidaRetenida, Font7))
                     {
@@ -534,7 +534,7 @@ namespace NorroRo.PDF.Reporte
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
-                        HorizontalAlignment = 2,
+                        HorizontalAlignment = Element.ALIGN_RIGHT,
                     });
                 }
 

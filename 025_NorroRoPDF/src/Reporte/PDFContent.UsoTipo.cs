@@ -44,7 +44,7 @@ namespace NorroRo.PDF.Reporte
                     Por_Ciento
                 };
 
-                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, 3));
+                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, Element.ALIGN_JUSTIFIED));
 
                 // The single-space paragraph serves as a blank line between blocks of text.
                 l_Paragraph.Add(new iTextSharp.text.Paragraph(" ", Font10));
@@ -59,7 +59,7 @@ namespace NorroRo.PDF.Reporte
                 Chunks = new List<Chunk>();
                 Chunks.Add(new Chunk(otroConceptoUso.SumasAsegurables.Count.ToString(), Font10BoldRed));
                 Chunks.Add(new Chunk(dinamicText.Nombre_Empresa, Font10BoldRed));
-                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, 3));
+                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, Element.ALIGN_JUSTIFIED));
                 l_Paragraph.Add(new iTextSharp.text.Paragraph(" ", Font10));
 
                 iTextSharp.text.pdf.PdfPTable l_PdfPTable = new iTextSharp.text.pdf.PdfPTable(8);
@@ -85,24 +85,24 @@ namespace NorroRo.PDF.Reporte
                 indice_tabla++;
                 Chunks.Add(new Chunk("(Valores " + dinamicText.Moneda.ToString() + ")", Font9));
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, 3)) { Colspan = 9, Border = 0, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_JUSTIFIED)) { Colspan = 9, Border = 0, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 // This cell is added before AddHeaderTable. It takes the first column of the
                 // header row, under the concept's own label, and the header cells fill the rest.
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConceptoUso.Label, Font7Bold)) { BorderWidthTop = 1f, BorderWidthLeft = 0f, BorderWidthRight = 1f, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConceptoUso.Label, Font7Bold)) { BorderWidthTop = 1f, BorderWidthLeft = 0f, BorderWidthRight = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 AddHeaderTable(ref l_PdfPTable);
                 for (int i = 0; i < otroConceptoUso.SumasAsegurables.Count; i++)
                 {
                     // Each data row starts with the group name in the first column. AddBody
                     // supplies the remaining cells for that group.
-                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConceptoUso.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = 1 });
+                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConceptoUso.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_CENTER });
                     AddBody(ref l_PdfPTable, otroConceptoUso.SumasAsegurables[i]);
                 }
 
                 // The "Total" cell opens the closing row. AddFooterTable must follow directly so
                 // the totals line up beneath their columns.
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterTable(ref l_PdfPTable);
 
                 l_Paragraph.Add(l_PdfPTable);
@@ -169,7 +169,7 @@ namespace NorroRo.PDF.Reporte
                         Por_Ciento
                     };
                 }
-                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, 3));
+                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, Element.ALIGN_JUSTIFIED));
                 l_Paragraph.Add(new iTextSharp.text.Paragraph(" ", Font10));
 
                 if (otroConcepto.SumasAsegurables.Count > 1)
@@ -204,7 +204,7 @@ namespace NorroRo.PDF.Reporte
                         Por_Ciento
                     };
                 }
-                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, 3));
+                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, Element.ALIGN_JUSTIFIED));
 
                 l_Paragraph.Add(new iTextSharp.text.Paragraph(" ", Font10));
 
@@ -222,21 +222,21 @@ namespace NorroRo.PDF.Reporte
                 indice_tabla++;
                 Chunks.Add(new Chunk("(Valores " + dinamicText.Moneda.ToString() + ")", Font9));
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, 3)) { Colspan = 9, Border = 0, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_JUSTIFIED)) { Colspan = 9, Border = 0, HorizontalAlignment = Element.ALIGN_CENTER });
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.Label, Font7Bold)) { BorderWidthTop = 1f, BorderWidthLeft = 0f, BorderWidthRight = 1f, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.Label, Font7Bold)) { BorderWidthTop = 1f, BorderWidthLeft = 0f, BorderWidthRight = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 AddHeaderTable(ref l_PdfPTable);
                 for (int i = 0; i < otroConcepto.SumasAsegurables.Count; i++)
                 {
                     // Structural-type names are left-aligned in the first column, while the use
                     // and TEV tables center them.
-                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = 0 });
+                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_LEFT });
                     AddBody(ref l_PdfPTable, otroConcepto.SumasAsegurables[i]);
                 }
 
                 // The Total label here uses a 6-point bold font, smaller than in the other tables.
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font6Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font6Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterTable(ref l_PdfPTable);
 
                 l_Paragraph.Add(l_PdfPTable);
@@ -272,7 +272,7 @@ namespace NorroRo.PDF.Reporte
                     Por_Ciento
                 };
 
-                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, 3));
+                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, Element.ALIGN_JUSTIFIED));
 
                 l_Paragraph.Add(new iTextSharp.text.Paragraph(" ", Font10));
 
@@ -286,7 +286,7 @@ namespace NorroRo.PDF.Reporte
                     new Chunk(System.Math.Round((otroConcepto.Total_Filtro_1 + otroConcepto.Total_Filtro_2) / (double)dinamicText.Registros_Valuables_Real * 100d,2).ToString("N2"), Font10BoldRed),
                     Por_Ciento
                 };
-                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, 3));
+                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, Element.ALIGN_JUSTIFIED));
 
                 l_Paragraph.Add(new iTextSharp.text.Paragraph(" ", Font10));
 
@@ -302,18 +302,18 @@ namespace NorroRo.PDF.Reporte
                 indice_tabla++;
                 Chunks.Add(new Chunk("(Valores " + dinamicText.Moneda.ToString() + ")", Font9));
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, 3)) { Colspan = 9, Border = 0, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_JUSTIFIED)) { Colspan = 9, Border = 0, HorizontalAlignment = Element.ALIGN_CENTER });
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.Label, Font7Bold)) { BorderWidthTop = 1f, BorderWidthLeft = 0f, BorderWidthRight = 1f, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.Label, Font7Bold)) { BorderWidthTop = 1f, BorderWidthLeft = 0f, BorderWidthRight = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 AddHeaderTable(ref l_PdfPTable);
                 for (int i = 0; i < otroConcepto.SumasAsegurables.Count; i++)
                 {
-                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = 1 });
+                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_CENTER });
                     AddBody(ref l_PdfPTable, otroConcepto.SumasAsegurables[i]);
                 }
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterTable(ref l_PdfPTable);
 
                 l_Paragraph.Add(l_PdfPTable);
@@ -347,7 +347,7 @@ namespace NorroRo.PDF.Reporte
                     Por_Ciento
                 };
 
-                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, 3));
+                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, Element.ALIGN_JUSTIFIED));
 
                 l_Paragraph.Add(new iTextSharp.text.Paragraph(" ", Font10));
 
@@ -361,7 +361,7 @@ namespace NorroRo.PDF.Reporte
                     new Chunk(System.Math.Round((otroConcepto.Total_Filtro_1 + otroConcepto.Total_Filtro_2) / (double)dinamicText.Registros_Valuables_Real * 100d,2).ToString("N2"), Font10BoldRed),
                     Por_Ciento
                 };
-                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, 3));
+                l_Paragraph.Add(BuildString(Label_Indice, Font10, Chunks, Element.ALIGN_JUSTIFIED));
 
                 l_Paragraph.Add(new iTextSharp.text.Paragraph(" ", Font10));
 
@@ -381,18 +381,18 @@ namespace NorroRo.PDF.Reporte
 
                 // The caption is built with a last argument of 1 here, where the other sections
                 // pass 3.
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, 1)) { Colspan = 9, Border = 0, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_CENTER)) { Colspan = 9, Border = 0, HorizontalAlignment = Element.ALIGN_CENTER });
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.Label, Font7Bold)) { BorderWidthTop = 1f, BorderWidthLeft = 0f, BorderWidthRight = 1f, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.Label, Font7Bold)) { BorderWidthTop = 1f, BorderWidthLeft = 0f, BorderWidthRight = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 AddHeaderTable(ref l_PdfPTable);
                 for (int i = 0; i < otroConcepto.SumasAsegurables.Count; i++)
                 {
-                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = 0 });
+                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_LEFT });
                     AddBody(ref l_PdfPTable, otroConcepto.SumasAsegurables[i]);
                 }
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = 1 });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterTable(ref l_PdfPTable);
 
                 l_Paragraph.Add(l_PdfPTable);
