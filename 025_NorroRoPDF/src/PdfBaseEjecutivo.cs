@@ -194,12 +194,11 @@ namespace NorroRo.PDF
                 // The writer is closed before reading so the buffer holds a complete PDF; reading
                 // an unfinished buffer would fail.
                 var reader = new PdfReader(fileName);
-                var tpag = reader.NumberOfPages;
-                var pages = (int)reader.NumberOfPages;
+                var pages = reader.NumberOfPages;
                 // With N pages the range is "1,N, 2-(N-1)": first page stays first, the last page
                 // moves to second place, the rest follow in order. Example: N=5 gives "1,5, 2-4" →
                 // pages 1,5,2,3,4.
-                var range = string.Format("1,{0}, 2-{1}", tpag, pages - 1);
+                var range = string.Format("1,{0}, 2-{1}", pages, pages - 1);
                 reader.SelectPages(range);
                 var fileName2 = Path.GetTempFileName();
                 fs = new FileStream(fileName2, FileMode.Create, FileAccess.Write, FileShare.None);

@@ -285,8 +285,8 @@ namespace NorroRo.PDF.Excel
             while (dividend > 0)
             {
                 modulo = (dividend - 1) % 26;
-                columnName = Convert.ToChar(65 + modulo).ToString() + columnName;
-                dividend = (int)((dividend - modulo) / 26);
+                columnName = Convert.ToChar('A' + modulo).ToString() + columnName;
+                dividend = (dividend - modulo) / 26;
             }
 
             return columnName;

@@ -145,7 +145,7 @@ namespace NorroRo.PDF.Reporte
                 // Scales by height only so the aspect ratio is kept: a 1000x800 image gives
                 // 500/800 = 0.625 and a width of 625, and halving both yields a 312.5x250 image.
                 float heightPercent = newHeight / imagen.Height;
-                newWidth = (float)imagen.Width * heightPercent;
+                newWidth = imagen.Width * heightPercent;
                 imagen.BorderWidth = 0f;
                 // Both dimensions are halved after the ratio is applied, so the printed height is
                 // always 250 points whatever the source size.

@@ -182,13 +182,13 @@ namespace NorroRo.PDF.Reporte
                     "epicentro son ? latitud N y ? longitud W, fue de una profundidad de ?.";
                 List<Chunk> chunks = new List<Chunk>();
 
-                chunks.Add(new Chunk((string)dinamicText.Escenario_SISMO.Fecha, Font10));
-                chunks.Add(new Chunk((string)dinamicText.Escenario_SISMO.Magnitud, Font10));
-                chunks.Add(new Chunk((string)dinamicText.Escenario_SISMO.Epicentro, Font10));
-                chunks.Add(new Chunk((string)dinamicText.Escenario_SISMO.Hora, Font10));
+                chunks.Add(new Chunk(dinamicText.Escenario_SISMO.Fecha, Font10));
+                chunks.Add(new Chunk(dinamicText.Escenario_SISMO.Magnitud, Font10));
+                chunks.Add(new Chunk(dinamicText.Escenario_SISMO.Epicentro, Font10));
+                chunks.Add(new Chunk(dinamicText.Escenario_SISMO.Hora, Font10));
                 chunks.Add(new Chunk(dinamicText.Escenario_SISMO.Latitud.ToString(), Font10));
                 chunks.Add(new Chunk(dinamicText.Escenario_SISMO.Longitud.ToString(), Font10));
-                chunks.Add(new Chunk((string)dinamicText.Escenario_SISMO.Profundidad, Font10));
+                chunks.Add(new Chunk(dinamicText.Escenario_SISMO.Profundidad, Font10));
 
                 var paragraph = BuildString(cadena_general, Font10, chunks, Element.ALIGN_JUSTIFIED);
                 // SetLeading(1f, 1f) sets the line spacing to one point plus one times the font
@@ -219,10 +219,10 @@ namespace NorroRo.PDF.Reporte
                     "En la siguiente tabla se muestra la distribución de la pérdida en los estados afectados.";
                 List<Chunk> chunks = new List<Chunk>();
 
-                chunks.Add(new Chunk((string)dinamicText.Escenario_SISMO.reporteEscenario.ValorPerdidaRetenida, Font10Bold));
-                chunks.Add(new Chunk((string)total_estados.ToString(), Font10));
-                chunks.Add(new Chunk((string)estado_mayor_perdida.Estado, Font10Bold));
-                chunks.Add(new Chunk((string)estado_mayor_perdida.Porcentaje, Font10Bold));
+                chunks.Add(new Chunk(dinamicText.Escenario_SISMO.reporteEscenario.ValorPerdidaRetenida, Font10Bold));
+                chunks.Add(new Chunk(total_estados.ToString(), Font10));
+                chunks.Add(new Chunk(estado_mayor_perdida.Estado, Font10Bold));
+                chunks.Add(new Chunk(estado_mayor_perdida.Porcentaje, Font10Bold));
 
                 var paragraph = BuildString(cadena_general, Font10, chunks, Element.ALIGN_JUSTIFIED);
                 paragraph.SetLeading(1f, 1f);
