@@ -138,11 +138,10 @@ namespace NorroRo.PDF.Reporte
             // Fuentes de Tablas
             Font7 = FontFactory.GetFont("Arial", 7.0F);
             Font7Red = FontFactory.GetFont("Arial", 7.0F, BaseColor.Black);
-            // The bare 1 is the style argument, and it is equal to Font.BOLD in iTextSharp.
-            Font7Bold = FontFactory.GetFont("Arial", 7.0F, 1);
-            Font7BoldRed = FontFactory.GetFont("Arial", 7.0F, 1, BaseColor.Black);
+            Font7Bold = FontFactory.GetFont("Arial", 7.0F, Font.BOLD);
+            Font7BoldRed = FontFactory.GetFont("Arial", 7.0F, Font.BOLD, BaseColor.Black);
             Font6 = FontFactory.GetFont("Arial", 6.0F);
-            Font6Bold = FontFactory.GetFont("Arial", 6.0F, 1);
+            Font6Bold = FontFactory.GetFont("Arial", 6.0F, Font.BOLD);
         }
 
         /// <summary>
