@@ -52,7 +52,7 @@ namespace NorroRo.PDF.Actualizado
 
                 PdfPCell celda_titulo = new PdfPCell(new Phrase(CultureHelper.GetValue("Gastos"), FormatoTitulo));
                 celda_titulo.Colspan = 3;
-                celda_titulo.Border = 0;
+                celda_titulo.Border = Rectangle.NO_BORDER;
                 celda_titulo.HorizontalAlignment = Element.ALIGN_CENTER;
                 table.AddCell(celda_titulo);
 
@@ -62,7 +62,7 @@ namespace NorroRo.PDF.Actualizado
 
                 PdfPCell celdaFila_espaciado = new PdfPCell(new Phrase(""));
                 celdaFila_espaciado.Colspan = 3;
-                celdaFila_espaciado.Border = 0;
+                celdaFila_espaciado.Border = Rectangle.NO_BORDER;
                 // The spacer has no text, so MinimumHeight is what gives the row its 10-point
                 // height.
                 celdaFila_espaciado.MinimumHeight = 10f;
@@ -127,7 +127,7 @@ namespace NorroRo.PDF.Actualizado
 
             PdfPCell celda_titulo = new PdfPCell(new Phrase(CultureHelper.GetValue("Resultados_PML"), FormatoTitulo));
             celda_titulo.Colspan = 4;
-            celda_titulo.Border = 0;
+            celda_titulo.Border = Rectangle.NO_BORDER;
             celda_titulo.HorizontalAlignment = Element.ALIGN_CENTER;
             table.AddCell(celda_titulo);
 
@@ -135,7 +135,7 @@ namespace NorroRo.PDF.Actualizado
 
             PdfPCell celdaFila_espaciado = new PdfPCell(new Phrase(""));
             celdaFila_espaciado.Colspan = 4;
-            celdaFila_espaciado.Border = 0;
+            celdaFila_espaciado.Border = Rectangle.NO_BORDER;
             celdaFila_espaciado.MinimumHeight = 10f;
 
             tableEspaciado.AddCell(celdaFila_espaciado);
@@ -350,7 +350,7 @@ namespace NorroRo.PDF.Actualizado
 
             celdaTitulo = new PdfPCell(new Phrase(CultureHelper.GetValue("Resultados_Tarifas_Tecnicas"), FormatoTitulo));
             celdaTitulo.Colspan = 3;
-            celdaTitulo.Border = 0;
+            celdaTitulo.Border = Rectangle.NO_BORDER;
             celdaTitulo.HorizontalAlignment = Element.ALIGN_CENTER;
             table.AddCell(celdaTitulo);
 
@@ -358,7 +358,7 @@ namespace NorroRo.PDF.Actualizado
 
             PdfPCell celdaFila_espaciado = new PdfPCell(new Phrase(""));
             celdaFila_espaciado.Colspan = 3;
-            celdaFila_espaciado.Border = 0;
+            celdaFila_espaciado.Border = Rectangle.NO_BORDER;
             celdaFila_espaciado.MinimumHeight = 10f;
 
             tableEspaciado.AddCell(celdaFila_espaciado);
@@ -457,7 +457,7 @@ namespace NorroRo.PDF.Actualizado
 
             PdfPCell celdaTitulo = new PdfPCell(new Phrase(CultureHelper.GetValue("Datos_Referencia"), FormatoTitulo));
             celdaTitulo.Colspan = 4;
-            celdaTitulo.Border = 0;
+            celdaTitulo.Border = Rectangle.NO_BORDER;
             celdaTitulo.HorizontalAlignment = Element.ALIGN_CENTER;
             table.AddCell(celdaTitulo);
 
@@ -465,7 +465,7 @@ namespace NorroRo.PDF.Actualizado
 
             PdfPCell celdaFila_espaciado = new PdfPCell(new Phrase(""));
             celdaFila_espaciado.Colspan = 4;
-            celdaFila_espaciado.Border = 0;
+            celdaFila_espaciado.Border = Rectangle.NO_BORDER;
             celdaFila_espaciado.MinimumHeight = 10f;
 
             tableEspaciado.AddCell(celdaFila_espaciado);

@@ -55,13 +55,13 @@ namespace NorroRo.PDF.Regulatorio
             PdfPCell titulo_gasto_cell = new PdfPCell(new Phrase(CultureHelper.GetValue("Gastos"), FormatoTitulo))
             {
                 Colspan = 3,
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 HorizontalAlignment = Element.ALIGN_CENTER
             };
             table.AddCell(titulo_gasto_cell);
             // An empty borderless row spanning all columns, used only as vertical spacing under
             // the title.
-            table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 3, Border = 0, MinimumHeight = 10 });
+            table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 3, Border = Rectangle.NO_BORDER, MinimumHeight = 10 });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Comision") + " " + gasto["Comision"] + "%", FormatoTitulo))
             {
                 HorizontalAlignment = Element.ALIGN_CENTER
@@ -146,11 +146,11 @@ namespace NorroRo.PDF.Regulatorio
             PdfPCell titulo_pml_cell = new PdfPCell(new Phrase(CultureHelper.GetValue("Resultados_PML"), FormatoTitulo))
             {
                 Colspan = 4,
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 HorizontalAlignment = Element.ALIGN_CENTER
             };
             table.AddCell(titulo_pml_cell);
-            table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 4, Border = 0, MinimumHeight = 10 });
+            table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 4, Border = Rectangle.NO_BORDER, MinimumHeight = 10 });
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Periodo_Retorno"), FormatoTitTex))
             {
                 HorizontalAlignment = Element.ALIGN_CENTER
@@ -390,11 +390,11 @@ namespace NorroRo.PDF.Regulatorio
             titulo_cell = new PdfPCell(new Phrase(CultureHelper.GetValue("Resultados_Tarifas_Tecnicas"), FormatoTitulo))
             {
                 Colspan = 3,
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 HorizontalAlignment = Element.ALIGN_CENTER
             };
             table.AddCell(titulo_cell);
-            table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 3, Border = 0, MinimumHeight = 10 });
+            table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 3, Border = Rectangle.NO_BORDER, MinimumHeight = 10 });
 
             table.AddCell(new PdfPCell(new Phrase(CultureHelper.GetValue("Valor_Asegurable"), FormatoTitTex))
             {
@@ -549,11 +549,11 @@ namespace NorroRo.PDF.Regulatorio
             PdfPCell grafico_resultados = new PdfPCell(new Phrase(CultureHelper.GetValue("Datos_Referencia"), FormatoTitulo))
             {
                 Colspan = 4,
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 HorizontalAlignment = Element.ALIGN_CENTER
             };
             table.AddCell(grafico_resultados);
-            table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 4, Border = 0, MinimumHeight = 10 });
+            table.AddCell(new PdfPCell(new Phrase("")) { Colspan = 4, Border = Rectangle.NO_BORDER, MinimumHeight = 10 });
 
             PdfPCell cotizacion = new PdfPCell(new Phrase(CultureHelper.GetValue("Cotizacion"), FormatoTitTex))
             {

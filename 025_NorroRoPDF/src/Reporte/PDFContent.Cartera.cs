@@ -449,7 +449,7 @@ namespace NorroRo.PDF.Reporte
                 {
                     Padding = 3f,
                     Colspan = 3,
-                    Border = 0,
+                    Border = Rectangle.NO_BORDER,
                     HorizontalAlignment = Element.ALIGN_CENTER
                 };
                 tableResumen.AddCell(cell);
@@ -550,7 +550,7 @@ namespace NorroRo.PDF.Reporte
                 {
                     Padding = 3f,
                     Colspan = 4,
-                    Border = 0,
+                    Border = Rectangle.NO_BORDER,
                     HorizontalAlignment = Element.ALIGN_CENTER
                 };
                 table.AddCell(cellCaption);

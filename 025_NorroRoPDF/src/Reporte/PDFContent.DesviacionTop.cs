@@ -34,23 +34,23 @@ namespace NorroRo.PDF.Reporte
                 sentence = "Cartera ?";
                 Paragraph name = BuildString(sentence, Font9Bold, new System.Collections.Generic.List<Chunk>() { new Chunk(dinamicText.Nombre_Cartera, Font9BoldRed) }, Element.ALIGN_CENTER);
                 // Colspan = 3 fills the whole first row, so this single cell is the header row.
-                table.AddCell(new PdfPCell(name) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 1, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER, Colspan = 3 });
+                table.AddCell(new PdfPCell(name) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 1, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER, Colspan = 3 });
 
-                table.AddCell(new PdfPCell(new Phrase(" ", Font9)) { Border = 0, BorderWidthRight = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Total", Font9)) { Border = 0,  BorderWidthBottom = 0.5f ,Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Retenida", Font9)) { Border = 0, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(" ", Font9)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Total", Font9)) { Border = Rectangle.NO_BORDER,  BorderWidthBottom = 0.5f ,Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Retenida", Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
 
-                table.AddCell(new PdfPCell(new Phrase("Pérdida Anual Esperada", Font9)) { Border = 0, BorderWidthRight = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_LEFT });
+                table.AddCell(new PdfPCell(new Phrase("Pérdida Anual Esperada", Font9)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_LEFT });
                 // "C0" uses the current culture's currency symbol and rounds to whole units.
                 // Figures from C2 elsewhere will show cents.
-                table.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.Totales.PR_T_Real.ToString("C0"), Font9)) { Border = 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.Totales.PR_R_Real.ToString("C0"), Font9)) { Border = 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.Totales.PR_T_Real.ToString("C0"), Font9)) { Border = Rectangle.NO_BORDER, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.Totales.PR_R_Real.ToString("C0"), Font9)) { Border = Rectangle.NO_BORDER, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
 
-                table.AddCell(new PdfPCell(new Phrase("Desviación Estándar", Font9)) { Border = 0, BorderWidthRight = 0.5f, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_LEFT });
+                table.AddCell(new PdfPCell(new Phrase("Desviación Estándar", Font9)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 0.5f, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_LEFT });
                 // The deviation figures arrive as text and are printed without formatting. Unlike
                 // the numeric cells, any currency or decimal style must already be in the string.
-                table.AddCell(new PdfPCell(new Phrase(dinamicText.desviacion.Total, Font9)) { Border = 0, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase(dinamicText.desviacion.Retenida, Font9)) { Border = 0, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(dinamicText.desviacion.Total, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase(dinamicText.desviacion.Retenida, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 text.Add(table);
 
@@ -121,13 +121,13 @@ namespace NorroRo.PDF.Reporte
                 table.SetWidths(widths);
                 float padding = 3;
 
-                table.AddCell(new PdfPCell(new Phrase("Póliza", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, BorderWidthRight = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Zona", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Pisos", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Tipo Estructural", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Uso", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Prima Total", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Prima Retenida", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Póliza", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, BorderWidthRight = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Zona", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Pisos", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Tipo Estructural", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Uso", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Prima Total", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Prima Retenida", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 // Seven cells are added per row, in header order. Changing the column count means
                 // changing the header, the widths and this loop together.
@@ -136,13 +136,13 @@ namespace NorroRo.PDF.Reporte
                     // Only the last data row gets the heavier bottom rule that closes the table.
                     // With an empty items list there is no closing line, and the table shows only
                     // its header.
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Num_Poliza, Font9)) { Border = 0, BorderWidthRight = 0.5f, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Estado, Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Num_Pisos, Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Tipo_Construc, Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Uso_Inmueb, Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Total.ToString("C2"), Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Retenida.ToString("C2"), Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Num_Poliza, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 0.5f, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Estado, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Num_Pisos, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Tipo_Construc, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Uso_Inmueb, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Total.ToString("C2"), Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.top.items[i].Retenida.ToString("C2"), Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.top.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
                 }
 
                 text.Add(table);
@@ -205,25 +205,25 @@ namespace NorroRo.PDF.Reporte
                 table.SetWidths(widths);
                 float padding = 3;
 
-                table.AddCell(new PdfPCell(new Phrase("Número de registro", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, BorderWidthRight = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Zona", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Pisos", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Tipo Estructural", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Uso", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Prima Total", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                table.AddCell(new PdfPCell(new Phrase("Prima Retenida", Font7Bold)) { Border = 0, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Número de registro", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, BorderWidthRight = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Zona", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Pisos", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Tipo Estructural", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Uso", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Prima Total", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Prima Retenida", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthTop = 1, BorderWidthBottom = 0.5f, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 for (int i = 0; i < dinamicText.topIncisos.items.Count; i++)
                 {
                     // The last row alone gets a 1-point bottom border. An empty topIncisos list
                     // leaves just the header with no closing rule.
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Num_Reg, Font9)) { Border = 0, BorderWidthRight = 0.5f, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Estado, Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Num_Pisos, Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Tipo_Construc, Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Uso_Inmueb, Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Total.ToString("C2"), Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Retenida.ToString("C2"), Font9)) { Border = 0, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Num_Reg, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 0.5f, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Estado, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Num_Pisos, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Tipo_Construc, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Uso_Inmueb, Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Total.ToString("C2"), Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(dinamicText.topIncisos.items[i].Retenida.ToString("C2"), Font9)) { Border = Rectangle.NO_BORDER, BorderWidthBottom = i == dinamicText.topIncisos.items.Count - 1 ? 1 : 0, Padding = padding, HorizontalAlignment = Element.ALIGN_CENTER });
                 }
 
                 text.Add(table);

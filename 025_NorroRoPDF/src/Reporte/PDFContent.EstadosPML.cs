@@ -40,14 +40,14 @@ namespace NorroRo.PDF.Reporte
                 for (var i = 0; i < dinamicText.sumasAsegurables.SumasAsegurables.Count; i++)
                 {
 
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.SumasAsegurables[i].CVE, Font7)) { Border = 0, PaddingTop = paddingTop, PaddingBottom = paddingTop, HorizontalAlignment = Element.ALIGN_CENTER });
-                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.SumasAsegurables[i].Estado, Font7)) { Border = 0, BorderWidthRight = 1, PaddingTop = paddingTop, PaddingBottom = paddingTop, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.SumasAsegurables[i].CVE, Font7)) { Border = Rectangle.NO_BORDER, PaddingTop = paddingTop, PaddingBottom = paddingTop, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table2.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.SumasAsegurables[i].Estado, Font7)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = paddingTop, PaddingBottom = paddingTop, HorizontalAlignment = Element.ALIGN_CENTER });
                     // AddBody must likewise add seven cells per record so each state stays on its
                     // own row.
                     AddBody(ref table2, dinamicText.sumasAsegurables.SumasAsegurables[i]);
                 }
-                table2.AddCell(new PdfPCell(new Phrase("", Font6)) { Border = 0, PaddingTop = paddingTop, PaddingBottom = paddingTop, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
-                table2.AddCell(new PdfPCell(new Phrase("Total", Font6Bold)) { Border = 0, BorderWidthRight = 1, PaddingTop = paddingTop, PaddingBottom = paddingTop, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
+                table2.AddCell(new PdfPCell(new Phrase("", Font6)) { Border = Rectangle.NO_BORDER, PaddingTop = paddingTop, PaddingBottom = paddingTop, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
+                table2.AddCell(new PdfPCell(new Phrase("Total", Font6Bold)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = paddingTop, PaddingBottom = paddingTop, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 // The footer helper must add seven cells to complete the Total row started by the
                 // blank and label cells above; with no records the table holds only header and
@@ -164,7 +164,7 @@ namespace NorroRo.PDF.Reporte
                 var imageCell = new PdfPCell(imagen);
                 var paradesc = new PdfPCell(Parrafo_39);
                 imageCell.HorizontalAlignment = Element.ALIGN_CENTER; paradesc.HorizontalAlignment = Element.ALIGN_CENTER;
-                imageCell.Border = 0; paradesc.Border = 0;
+                imageCell.Border = Rectangle.NO_BORDER; paradesc.Border = Rectangle.NO_BORDER;
                 table.AddCell(imageCell);
                 table.AddCell(paradesc);
 

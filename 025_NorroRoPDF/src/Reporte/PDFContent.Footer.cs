@@ -81,7 +81,7 @@ namespace NorroRo.PDF.Reporte
             // with no number format.
             TablaTexto.AddCell(new PdfPCell(new Phrase(sumasAsegurables.Numero_Registros, Font6))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = 3,
                 PaddingBottom = 3,
                 HorizontalAlignment = PdfPCell.ALIGN_CENTER
@@ -91,7 +91,7 @@ namespace NorroRo.PDF.Reporte
             // 1234.56 shows as 1,235 with that culture's symbol and grouping.
             TablaTexto.AddCell(new PdfPCell(new Phrase(sumasAsegurables.SumaAsegurable_Real.ToString("C0"), Font6))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = 3,
                 PaddingBottom = 3,
                 HorizontalAlignment = PdfPCell.ALIGN_CENTER
@@ -99,7 +99,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(sumasAsegurables.AVGSumaAsegurabe_Real.ToString("C0"), Font6))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = 3,
                 PaddingBottom = 3,
                 HorizontalAlignment = PdfPCell.ALIGN_CENTER
@@ -107,7 +107,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(sumasAsegurables.SumaAsegurada_Real.ToString("C0"), Font6))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = 3,
                 PaddingBottom = 3,
                 HorizontalAlignment = PdfPCell.ALIGN_CENTER
@@ -115,7 +115,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(sumasAsegurables.AVGSumaAsegurada_Real.ToString("C0"), Font6))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = 3,
                 PaddingBottom = 3,
                 HorizontalAlignment = PdfPCell.ALIGN_CENTER
@@ -123,7 +123,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(sumasAsegurables.SumaRetenida_Real.ToString("C0"), Font6))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = 3,
                 PaddingBottom = 3,
                 HorizontalAlignment = PdfPCell.ALIGN_CENTER
@@ -131,7 +131,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(sumasAsegurables.AVGSumaRetenida_Real.ToString("C0"), Font6))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = 3,
                 PaddingBottom = 3,
                 HorizontalAlignment = PdfPCell.ALIGN_CENTER
@@ -151,7 +151,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.Totales.Numero_Registros, Font6Bold))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = PaddingTop,
                 PaddingBottom = PaddingTop,
                 BorderWidthBottom = 1,
@@ -160,7 +160,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.Totales.SumaAsegurable_Real.ToString("C0"), Font6Bold))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = PaddingTop,
                 PaddingBottom = PaddingTop,
                 BorderWidthBottom = 1,
@@ -169,7 +169,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.Totales.AVGSumaAsegurabe_Real.ToString("C0"), Font6Bold))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = PaddingTop,
                 PaddingBottom = PaddingTop,
                 BorderWidthBottom = 1,
@@ -178,7 +178,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.Totales.SumaAsegurada_Real.ToString("C0"), Font6Bold))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = PaddingTop,
                 PaddingBottom = PaddingTop,
                 BorderWidthBottom = 1,
@@ -187,7 +187,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.Totales.AVGSumaAsegurada_Real.ToString("C0"), Font6Bold))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = PaddingTop,
                 PaddingBottom = PaddingTop,
                 BorderWidthBottom = 1,
@@ -196,7 +196,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.Totales.SumaRetenida_Real.ToString("C0"), Font6Bold))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = PaddingTop,
                 PaddingBottom = PaddingTop,
                 BorderWidthBottom = 1,
@@ -206,7 +206,7 @@ namespace NorroRo.PDF.Reporte
             TablaTexto.AddCell(new PdfPCell(new Phrase(dinamicText.sumasAsegurables.Totales.AVGSumaRetenida_Real.ToString("C0"), Font6Bold))
             {
                 // Only this last cell uses a bottom padding of 4 instead of the shared value.
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = PaddingTop,
                 PaddingBottom = 4,
                 BorderWidthBottom = 1,
@@ -266,7 +266,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(sumasAsegurables.PR_T_Real.ToString(decimals ? "C2" : "C0"), Font8))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = 3,
                 PaddingBottom = 3,
                 HorizontalAlignment = PdfPCell.ALIGN_RIGHT
@@ -283,7 +283,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(tasaAlMillar.ToString("N3"), Font8))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = 3,
                 PaddingBottom = 3,
                 HorizontalAlignment = PdfPCell.ALIGN_RIGHT
@@ -291,7 +291,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(sumasAsegurables.PR_R_Real.ToString(decimals ? "C2" : "C0"), Font8))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = 3,
                 PaddingBottom = 3,
                 HorizontalAlignment = PdfPCell.ALIGN_RIGHT
@@ -306,7 +306,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(tasaAlMillar.ToString("N3"), Font8))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = 3,
                 PaddingBottom = 3,
                 HorizontalAlignment = PdfPCell.ALIGN_RIGHT
@@ -324,7 +324,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase($"{dinamicText.sumasAsegurables.Totales.PR_T_Real:C0}", Font8Bold))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = PaddingTop,
                 PaddingBottom = PaddingTop,
                 BorderWidthBottom = 1,
@@ -334,7 +334,7 @@ namespace NorroRo.PDF.Reporte
             // Unlike the body rows, this value has no NaN check before it is formatted.
             TablaTexto.AddCell(new PdfPCell(new Phrase((dinamicText.sumasAsegurables.Totales.PR_T_Real / dinamicText.sumasAsegurables.Totales.SumaAsegurada_Real * 1000).ToString("N3"), Font8Bold))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = PaddingTop,
                 PaddingBottom = PaddingTop,
                 BorderWidthBottom = 1,
@@ -343,7 +343,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase($"{dinamicText.sumasAsegurables.Totales.PR_R_Real:C0}", Font8Bold))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = PaddingTop,
                 PaddingBottom = PaddingTop,
                 BorderWidthBottom = 1,
@@ -357,7 +357,7 @@ namespace NorroRo.PDF.Reporte
 
             TablaTexto.AddCell(new PdfPCell(new Phrase(tasaAlMillar.ToString("N3"), Font8Bold))
             {
-                Border = 0,
+                Border = Rectangle.NO_BORDER,
                 PaddingTop = PaddingTop,
                 PaddingBottom = PaddingTop,
                 BorderWidthBottom = 1,

@@ -143,12 +143,12 @@ namespace NorroRo.PDF.Reporte
                 //Contenido de la tabla.
                 foreach (ResultadoEstado a in p)
                 {
-                    // Border = 1 is the top-edge flag of iTextSharp's Rectangle, so each data row
+                    // Border = Rectangle.TOP_BORDER keeps only the top edge, so each data row
                     // draws a line above itself. Only the first cell adds left and right widths to
                     // close the outer left edge. The later cells set only the right width.
                     table.AddCell(new PdfPCell(new Phrase(a.Estado, Font7))
                     {
-                        Border = 1,
+                        Border = Rectangle.TOP_BORDER,
                         BorderWidthLeft = 1,
                         PaddingTop = padding,
                         BorderWidthRight = 1,
@@ -157,7 +157,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.TotalRegistros, Font7))
                     {
-                        Border = 1,
+                        Border = Rectangle.TOP_BORDER,
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
@@ -168,7 +168,7 @@ namespace NorroRo.PDF.Reporte
                     // dinamicText.Moneda names in the header.
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorAsegurable, Font7))
                     {
-                        Border = 1,
+                        Border = Rectangle.TOP_BORDER,
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
@@ -176,7 +176,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorAsegurado, Font7))
                     {
-                        Border = 1,
+                        Border = Rectangle.TOP_BORDER,
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
@@ -184,7 +184,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorRetenido, Font7))
                     {
-                        Border = 1,
+                        Border = Rectangle.TOP_BORDER,
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
@@ -192,7 +192,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorPerdidaTotal, Font7))
                     {
-                        Border = 1,
+                        Border = Rectangle.TOP_BORDER,
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
@@ -200,7 +200,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorPerdidaRetenida, Font7))
                     {
-                        Border = 1,
+                        Border = Rectangle.TOP_BORDER,
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
@@ -208,7 +208,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.Porcentaje, Font7))
                     {
-                        Border = 1,
+                        Border = Rectangle.TOP_BORDER,
                         BorderWidthRight = 1,
                         PaddingTop = padding,
                         PaddingBottom = padding,
@@ -219,7 +219,7 @@ namespace NorroRo.PDF.Reporte
                 // Final de acumulaciones
                 table.AddCell(new PdfPCell(new Phrase("TOTAL", Font7))
                 {
-                    Border = 1,
+                    Border = Rectangle.TOP_BORDER,
                     PaddingTop = padding,
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
@@ -233,7 +233,7 @@ namespace NorroRo.PDF.Reporte
                 // If that count and the rows disagree, the table will not add up.
                 table.AddCell(new PdfPCell(new Phrase((dinamicText.Escenario_SISMO.reporteEscenario.Total_Incisos_Perdidas_Real).ToString("N0"), Font7))
                 {
-                    Border = 1,
+                    Border = Rectangle.TOP_BORDER,
                     PaddingTop = padding,
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
@@ -242,7 +242,7 @@ namespace NorroRo.PDF.Reporte
                 });
                 table.AddCell(new PdfPCell(new Phrase("$" + dinamicText.Escenario_SISMO.reporteEscenario.ValorAsegurable.ToString("N0"), Font7))
                 {
-                    Border = 1,
+                    Border = Rectangle.TOP_BORDER,
                     PaddingTop = padding,
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
@@ -251,7 +251,7 @@ namespace NorroRo.PDF.Reporte
                 });
                 table.AddCell(new PdfPCell(new Phrase("$" + dinamicText.Escenario_SISMO.reporteEscenario.ValorAsegurado.ToString("N0"), Font7))
                 {
-                    Border = 1,
+                    Border = Rectangle.TOP_BORDER,
                     PaddingTop = padding,
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
@@ -263,7 +263,7 @@ namespace NorroRo.PDF.Reporte
                 // each total on the field that matches what the state rows hold.
                 table.AddCell(new PdfPCell(new Phrase("$" + dinamicText.Escenario_SISMO.reporteEscenario.ValorRetenido_Real.ToString("N0"), Font7))
                 {
-                    Border = 1,
+                    Border = Rectangle.TOP_BORDER,
                     PaddingTop = padding,
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
@@ -272,7 +272,7 @@ namespace NorroRo.PDF.Reporte
                 });
                 table.AddCell(new PdfPCell(new Phrase("$" + dinamicText.Escenario_SISMO.reporteEscenario.ValorPerdidaTotal_Real.ToString("N0"), Font7))
                 {
-                    Border = 1,
+                    Border = Rectangle.TOP_BORDER,
                     PaddingTop = padding,
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
@@ -281,7 +281,7 @@ namespace NorroRo.PDF.Reporte
                 });
                 table.AddCell(new PdfPCell(new Phrase("$" + dinamicText.Escenario_SISMO.reporteEscenario.ValorPerdidaRetenida_Real.ToString("N0"), Font7))
                 {
-                    Border = 1,
+                    Border = Rectangle.TOP_BORDER,
                     PaddingTop = padding,
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
@@ -293,7 +293,7 @@ namespace NorroRo.PDF.Reporte
                 // or less than 100.
                 table.AddCell(new PdfPCell(new Phrase("100.0%", Font7))
                 {
-                    Border = 1,
+                    Border = Rectangle.TOP_BORDER,
                     PaddingTop = padding,
                     PaddingBottom = padding,
                     BorderWidthBottom = 1,
@@ -449,12 +449,12 @@ namespace NorroRo.PDF.Reporte
                 //Contenido de la tabla.
                 foreach (ResultadoRegistrosTop a in p)
                 {
-                    // Border = 0 clears every edge first, then the bottom and right widths draw a
+                    // Border = Rectangle.NO_BORDER clears every edge first, then the bottom and right widths draw a
                     // grid line under each row. The first cell also adds the left edge, so the
                     // table closes on the left without a separate closing row.
                     table.AddCell(new PdfPCell(new Phrase(a.NumPoliza, Font7))
                     {
-                        Border = 0,
+                        Border = Rectangle.NO_BORDER,
                         BorderWidthLeft = 1,
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
@@ -464,7 +464,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.Estado, Font7))
                     {
-                        Border = 0,
+                        Border = Rectangle.NO_BORDER,
                         BorderWidthRight = 1,
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
@@ -473,7 +473,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.Tipo_Construccion, Font7))
                     {
-                        Border = 0,
+                        Border = Rectangle.NO_BORDER,
                         BorderWidthRight = 1,
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
@@ -482,7 +482,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.Uso, Font7))
                     {
-                        Border = 0,
+                        Border = Rectangle.NO_BORDER,
                         BorderWidthRight = 1,
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
@@ -491,7 +491,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase(a.Pisos, Font7))
                     {
-                        Border = 0,
+                        Border = Rectangle.NO_BORDER,
                         BorderWidthRight = 1,
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
@@ -502,7 +502,7 @@ namespace NorroRo.PDF.Reporte
                     // the "$" prefix is added.
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorAsegurable , Font7))
                     {
-                        Border = 0,
+                        Border = Rectangle.NO_BORDER,
                         BorderWidthRight = 1,
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
@@ -511,7 +511,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorRetenido, Font7))
                     {
-                        Border = 0,
+                        Border = Rectangle.NO_BORDER,
                         BorderWidthRight = 1,
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
@@ -520,7 +520,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorPerdidaTotal, Font7))
                     {
-                        Border = 0,
+                        Border = Rectangle.NO_BORDER,
                         BorderWidthRight = 1,
                         BorderWidthBottom = 1,
                         PaddingTop = padding,
@@ -529,7 +529,7 @@ namespace NorroRo.PDF.Reporte
                     });
                     table.AddCell(new PdfPCell(new Phrase("$" + a.ValorPerdidaRetenida, Font7))
                     {
-                        Border = 0,
+                        Border = Rectangle.NO_BORDER,
                         BorderWidthRight = 1,
                         BorderWidthBottom = 1,
                         PaddingTop = padding,

@@ -54,10 +54,10 @@ namespace NorroRo.PDF.Reporte
                 var fontSize = 3f;
                 for (int i = 0; i < DataList.Count; i++)
                 {
-                    table.AddCell(new PdfPCell(new Phrase(DataList[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(DataList[i].Value_Filtro, Font7)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, HorizontalAlignment = Element.ALIGN_CENTER });
                     AddBodyPrimaTable(ref table, DataList[i], true);
                 };
-                table.AddCell(new PdfPCell(new Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Total", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterPrimaTable(ref table);
                 // The table is nested inside the returned paragraph, so callers add the whole
                 // section as a single element.
@@ -123,10 +123,10 @@ namespace NorroRo.PDF.Reporte
                 // order.
                 for (int i = 0; i < sucursal.SumasAsegurables.Count; i++)
                 {
-                    table.AddCell(new PdfPCell(new Phrase(sucursal.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1, PaddingTop = 3, PaddingBottom = 3, HorizontalAlignment = Element.ALIGN_LEFT });
+                    table.AddCell(new PdfPCell(new Phrase(sucursal.SumasAsegurables[i].Value_Filtro, Font7)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = 3, PaddingBottom = 3, HorizontalAlignment = Element.ALIGN_LEFT });
                     AddBody(ref table, sucursal.SumasAsegurables[i]);
                 }
-                table.AddCell(new PdfPCell(new Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1, PaddingTop = 3, PaddingBottom = 3, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Total", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = 3, PaddingBottom = 3, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterTable(ref table);
                 MyParagraph.Add(table);
                 // Leading becomes a fixed 1 point plus 1 times the font size.
@@ -171,10 +171,10 @@ namespace NorroRo.PDF.Reporte
                 var fontSize = 3f;
                 for (int i = 0; i < DataList.Count; i++)
                 {
-                    table.AddCell(new PdfPCell(new Phrase(DataList[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(DataList[i].Value_Filtro, Font7)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, HorizontalAlignment = Element.ALIGN_CENTER });
                     AddBodyPrimaTable(ref table, DataList[i], true);
                 };
-                table.AddCell(new PdfPCell(new Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Total", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterPrimaTable(ref table);
                 Parrafo.Add(table);
 
@@ -233,10 +233,10 @@ namespace NorroRo.PDF.Reporte
                 // match the caption.
                 for (int i = 0; i < oficina.SumasAsegurables.Count; i++)
                 {
-                    table.AddCell(new PdfPCell(new Phrase(oficina.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1, PaddingTop = 3, PaddingBottom = 3, HorizontalAlignment = Element.ALIGN_LEFT });
+                    table.AddCell(new PdfPCell(new Phrase(oficina.SumasAsegurables[i].Value_Filtro, Font7)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = 3, PaddingBottom = 3, HorizontalAlignment = Element.ALIGN_LEFT });
                     AddBody(ref table, oficina.SumasAsegurables[i]);
                 }
-                table.AddCell(new PdfPCell(new Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1, PaddingTop = 3, PaddingBottom = 3, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Total", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = 3, PaddingBottom = 3, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterTable(ref table);
                 MyParagraph.Add(table);
                 MyParagraph.SetLeading(1, 1);
@@ -280,10 +280,10 @@ namespace NorroRo.PDF.Reporte
                 var fontSize = 3f;
                 for (int i = 0; i < DataList.Count; i++)
                 {
-                    table.AddCell(new PdfPCell(new Phrase(DataList[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, HorizontalAlignment = Element.ALIGN_CENTER });
+                    table.AddCell(new PdfPCell(new Phrase(DataList[i].Value_Filtro, Font7)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, HorizontalAlignment = Element.ALIGN_CENTER });
                     AddBodyPrimaTable(ref table, DataList[i], true);
                 };
-                table.AddCell(new PdfPCell(new Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
+                table.AddCell(new PdfPCell(new Phrase("Total", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1, PaddingTop = fontSize, PaddingBottom = fontSize, BorderWidthBottom = 1, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterPrimaTable(ref table);
                 Parrafo.Add(table);
 

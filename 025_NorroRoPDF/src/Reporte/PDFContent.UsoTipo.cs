@@ -85,7 +85,7 @@ namespace NorroRo.PDF.Reporte
                 indice_tabla++;
                 Chunks.Add(new Chunk("(Valores " + dinamicText.Moneda.ToString() + ")", Font9));
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_JUSTIFIED)) { Colspan = 9, Border = 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_JUSTIFIED)) { Colspan = 9, Border = Rectangle.NO_BORDER, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 // This cell is added before AddHeaderTable. It takes the first column of the
                 // header row, under the concept's own label, and the header cells fill the rest.
@@ -96,13 +96,13 @@ namespace NorroRo.PDF.Reporte
                 {
                     // Each data row starts with the group name in the first column. AddBody
                     // supplies the remaining cells for that group.
-                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConceptoUso.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_CENTER });
+                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConceptoUso.SumasAsegurables[i].Value_Filtro, Font7)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_CENTER });
                     AddBody(ref l_PdfPTable, otroConceptoUso.SumasAsegurables[i]);
                 }
 
                 // The "Total" cell opens the closing row. AddFooterTable must follow directly so
                 // the totals line up beneath their columns.
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterTable(ref l_PdfPTable);
 
                 l_Paragraph.Add(l_PdfPTable);
@@ -222,7 +222,7 @@ namespace NorroRo.PDF.Reporte
                 indice_tabla++;
                 Chunks.Add(new Chunk("(Valores " + dinamicText.Moneda.ToString() + ")", Font9));
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_JUSTIFIED)) { Colspan = 9, Border = 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_JUSTIFIED)) { Colspan = 9, Border = Rectangle.NO_BORDER, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.Label, Font7Bold)) { BorderWidthTop = 1f, BorderWidthLeft = 0f, BorderWidthRight = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
 
@@ -231,12 +231,12 @@ namespace NorroRo.PDF.Reporte
                 {
                     // Structural-type names are left-aligned in the first column, while the use
                     // and TEV tables center them.
-                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_LEFT });
+                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_LEFT });
                     AddBody(ref l_PdfPTable, otroConcepto.SumasAsegurables[i]);
                 }
 
                 // The Total label here uses a 6-point bold font, smaller than in the other tables.
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font6Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font6Bold)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterTable(ref l_PdfPTable);
 
                 l_Paragraph.Add(l_PdfPTable);
@@ -302,18 +302,18 @@ namespace NorroRo.PDF.Reporte
                 indice_tabla++;
                 Chunks.Add(new Chunk("(Valores " + dinamicText.Moneda.ToString() + ")", Font9));
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_JUSTIFIED)) { Colspan = 9, Border = 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_JUSTIFIED)) { Colspan = 9, Border = Rectangle.NO_BORDER, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.Label, Font7Bold)) { BorderWidthTop = 1f, BorderWidthLeft = 0f, BorderWidthRight = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 AddHeaderTable(ref l_PdfPTable);
                 for (int i = 0; i < otroConcepto.SumasAsegurables.Count; i++)
                 {
-                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_CENTER });
+                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_CENTER });
                     AddBody(ref l_PdfPTable, otroConcepto.SumasAsegurables[i]);
                 }
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterTable(ref l_PdfPTable);
 
                 l_Paragraph.Add(l_PdfPTable);
@@ -381,18 +381,18 @@ namespace NorroRo.PDF.Reporte
 
                 // The caption is built with a last argument of 1 here, where the other sections
                 // pass 3.
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_CENTER)) { Colspan = 9, Border = 0, HorizontalAlignment = Element.ALIGN_CENTER });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(BuildString(Label_Indice, Font9, Chunks, Element.ALIGN_CENTER)) { Colspan = 9, Border = Rectangle.NO_BORDER, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.Label, Font7Bold)) { BorderWidthTop = 1f, BorderWidthLeft = 0f, BorderWidthRight = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
 
                 AddHeaderTable(ref l_PdfPTable);
                 for (int i = 0; i < otroConcepto.SumasAsegurables.Count; i++)
                 {
-                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_LEFT });
+                    l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(otroConcepto.SumasAsegurables[i].Value_Filtro, Font7)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, HorizontalAlignment = Element.ALIGN_LEFT });
                     AddBody(ref l_PdfPTable, otroConcepto.SumasAsegurables[i]);
                 }
 
-                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = 0, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
+                l_PdfPTable.AddCell(new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold)) { Border = Rectangle.NO_BORDER, BorderWidthRight = 1f, PaddingTop = 3f, PaddingBottom = 3f, BorderWidthBottom = 1f, HorizontalAlignment = Element.ALIGN_CENTER });
                 AddFooterTable(ref l_PdfPTable);
 
                 l_Paragraph.Add(l_PdfPTable);

@@ -77,7 +77,7 @@ namespace NorroRo.PDF.Reporte
                     // The cell uses the raw Value_Filtro, unlike the text above, which falls back
                     // to "" when it is null.
                     celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(zonaTevs[i].Value_Filtro, Font7));
-                    celda.Border = 0;
+                    celda.Border = iTextSharp.text.Rectangle.NO_BORDER;
                     celda.BorderWidthRight = 1;
                     celda.PaddingTop = paddingbody;
                     celda.PaddingBottom = paddingbody;
@@ -89,7 +89,7 @@ namespace NorroRo.PDF.Reporte
 
                 //Footer
                 celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold));
-                celda.Border = 0;
+                celda.Border = iTextSharp.text.Rectangle.NO_BORDER;
                 celda.BorderWidthRight = 1;
                 celda.PaddingTop = paddingbody;
                 celda.PaddingBottom = paddingbody;
@@ -159,7 +159,7 @@ namespace NorroRo.PDF.Reporte
             for (int i = 0; i < zonasFhn.Count; i++)
             {
                 celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(zonasFhn[i].Value_Filtro, Font7));
-                celda.Border = 0;
+                celda.Border = iTextSharp.text.Rectangle.NO_BORDER;
                 celda.BorderWidthRight = 1;
                 celda.PaddingTop = paddingbody;
                 celda.PaddingBottom = paddingbody;
@@ -171,7 +171,7 @@ namespace NorroRo.PDF.Reporte
 
             //Footer
             celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold));
-            celda.Border = 0;
+            celda.Border = iTextSharp.text.Rectangle.NO_BORDER;
             celda.BorderWidthRight = 1;
             celda.PaddingTop = paddingbody;
             celda.PaddingBottom = paddingbody;
@@ -249,7 +249,7 @@ namespace NorroRo.PDF.Reporte
                 for (int i = 0; i < conceptoUEN.SumasAsegurables.Count; i++)
                 {
                     celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(conceptoUEN.SumasAsegurables[i].Value_Filtro, Font7));
-                    celda.Border = 0;
+                    celda.Border = iTextSharp.text.Rectangle.NO_BORDER;
                     celda.BorderWidthRight = 1;
                     celda.PaddingTop = paddingbody;
                     celda.PaddingBottom = paddingbody;
@@ -260,7 +260,7 @@ namespace NorroRo.PDF.Reporte
 
                 //Footer
                 celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold));
-                celda.Border = 0;
+                celda.Border = iTextSharp.text.Rectangle.NO_BORDER;
                 celda.BorderWidthRight = 1;
                 celda.PaddingTop = paddingbody;
                 celda.PaddingBottom = paddingbody;
@@ -330,7 +330,7 @@ namespace NorroRo.PDF.Reporte
             for (int i = 0; i < uens.Count; i++)
             {
                 celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(uens[i].Value_Filtro, Font7));
-                celda.Border = 0;
+                celda.Border = iTextSharp.text.Rectangle.NO_BORDER;
                 celda.BorderWidthRight = 1;
                 celda.PaddingTop = paddingbody;
                 celda.PaddingBottom = paddingbody;
@@ -341,7 +341,7 @@ namespace NorroRo.PDF.Reporte
 
             //Footer
             celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold));
-            celda.Border = 0;
+            celda.Border = iTextSharp.text.Rectangle.NO_BORDER;
             celda.BorderWidthRight = 1;
             celda.PaddingTop = paddingbody;
             celda.PaddingBottom = paddingbody;
@@ -414,7 +414,7 @@ namespace NorroRo.PDF.Reporte
                 for (int i = 0; i < conceptoTienda.SumasAsegurables.Count; i++)
                 {
                     celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase(conceptoTienda.SumasAsegurables[i].Value_Filtro, Font7));
-                    celda.Border = 0;
+                    celda.Border = iTextSharp.text.Rectangle.NO_BORDER;
                     celda.BorderWidthRight = 1;
                     celda.PaddingTop = paddingbody;
                     celda.PaddingBottom = paddingbody;
@@ -425,7 +425,7 @@ namespace NorroRo.PDF.Reporte
 
                 //Footer
                 celda = new iTextSharp.text.pdf.PdfPCell(new iTextSharp.text.Phrase("Total", Font7Bold));
-                celda.Border = 0;
+                celda.Border = iTextSharp.text.Rectangle.NO_BORDER;
                 celda.BorderWidthRight = 1;
                 celda.PaddingTop = paddingbody;
                 celda.PaddingBottom = paddingbody;

@@ -130,8 +130,8 @@ namespace NorroRo.PDF.Reporte
                 PdfPCell pieimage1 = new PdfPCell(Pie1);
                 cell1.HorizontalAlignment = Element.ALIGN_CENTER;
                 pieimage1.HorizontalAlignment = Element.ALIGN_CENTER;
-                cell1.Border = 0;
-                pieimage1.Border = 0;
+                cell1.Border = Rectangle.NO_BORDER;
+                pieimage1.Border = Rectangle.NO_BORDER;
 
                 Tabla1.AddCell(cell1);
                 Tabla1.AddCell(pieimage1);
@@ -179,8 +179,8 @@ namespace NorroRo.PDF.Reporte
                 pieimage1 = new PdfPCell(Pie1);
                 cell1.HorizontalAlignment = Element.ALIGN_CENTER;
                 pieimage1.HorizontalAlignment = Element.ALIGN_CENTER;
-                cell1.Border = 0;
-                pieimage1.Border = 0;
+                cell1.Border = Rectangle.NO_BORDER;
+                pieimage1.Border = Rectangle.NO_BORDER;
 
                 Tabla1.AddCell(cell1);
                 Tabla1.AddCell(pieimage1);
@@ -420,8 +420,8 @@ namespace NorroRo.PDF.Reporte
             PdfPCell pieimage1 = new PdfPCell(Pie1);
             cell1.HorizontalAlignment = Element.ALIGN_CENTER;
             pieimage1.HorizontalAlignment = Element.ALIGN_CENTER;
-            cell1.Border = 0;
-            pieimage1.Border = 0;
+            cell1.Border = Rectangle.NO_BORDER;
+            pieimage1.Border = Rectangle.NO_BORDER;
 
             Tabla1.AddCell(cell1);
             Tabla1.AddCell(pieimage1);
@@ -484,8 +484,8 @@ namespace NorroRo.PDF.Reporte
             PdfPCell pieimage2 = new PdfPCell(Pie2);
             cell2.HorizontalAlignment = Element.ALIGN_CENTER;
             pieimage2.HorizontalAlignment = Element.ALIGN_CENTER;
-            cell2.Border = 0;
-            pieimage2.Border = 0;
+            cell2.Border = Rectangle.NO_BORDER;
+            pieimage2.Border = Rectangle.NO_BORDER;
 
             Tabla2.AddCell(cell2);
             Tabla2.AddCell(pieimage2);
@@ -662,8 +662,8 @@ namespace NorroRo.PDF.Reporte
             PdfPCell pieimage1 = new PdfPCell(Pie1);
             cell1.HorizontalAlignment = Element.ALIGN_CENTER;
             pieimage1.HorizontalAlignment = Element.ALIGN_CENTER;
-            cell1.Border = 0;
-            pieimage1.Border = 0;
+            cell1.Border = Rectangle.NO_BORDER;
+            pieimage1.Border = Rectangle.NO_BORDER;
 
             Tabla1.AddCell(cell1);
             Tabla1.AddCell(pieimage1);
@@ -692,8 +692,8 @@ namespace NorroRo.PDF.Reporte
             pieimage1 = new PdfPCell(Pie1);
             cell1.HorizontalAlignment = Element.ALIGN_CENTER;
             pieimage1.HorizontalAlignment = Element.ALIGN_CENTER;
-            cell1.Border = 0;
-            pieimage1.Border = 0;
+            cell1.Border = Rectangle.NO_BORDER;
+            pieimage1.Border = Rectangle.NO_BORDER;
 
             Tabla1.AddCell(cell1);
             Tabla1.AddCell(pieimage1);
@@ -772,8 +772,8 @@ namespace NorroRo.PDF.Reporte
             PdfPCell pieimage1 = new PdfPCell(Pie1);
             cell1.HorizontalAlignment = Element.ALIGN_CENTER;
             pieimage1.HorizontalAlignment = Element.ALIGN_CENTER;
-            cell1.Border = 0;
-            pieimage1.Border = 0;
+            cell1.Border = Rectangle.NO_BORDER;
+            pieimage1.Border = Rectangle.NO_BORDER;
 
             Tabla1.AddCell(cell1);
             Tabla1.AddCell(pieimage1);
