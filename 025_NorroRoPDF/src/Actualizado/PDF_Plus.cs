@@ -333,9 +333,8 @@ namespace NorroRo.PDF.Actualizado
                 // Write_Resultados, or those links go nowhere.
                 p4.Add(new Anchor(CultureHelper.GetValue("Resultados_Riesgo") + " " + (ramo == RAMO.SISMO ? CultureHelper.GetValue("Sismo").ToUpper() : CultureHelper.GetValue("Hidro").ToUpper()), PDFConfig.titleFont) { Name = ramo == RAMO.SISMO ? "sismo" : "hidro" });
 
-                Paragraph p1 = p4;
-                p1.Alignment = Element.ALIGN_CENTER;
-                Documento.Add(p1);
+                p4.Alignment = Element.ALIGN_CENTER;
+                Documento.Add(p4);
 
                 Documento.Add(Chunk.Newline);
                 #endregion
