@@ -13,7 +13,7 @@ namespace NorroRo.Core.Services
 {
     /// <summary>
     /// The evaluations of a portfolio: stored runs (TB_Evaluacion), the engine runs that start
-    /// them (EvaluacionService.cs, EvaluacionService.2.cs) and their stored results. The engine
+    /// them (EvaluacionService.cs, EvaluacionService.Escenarios.cs) and their stored results. The engine
     /// folders come from the settings TMP_SISTEMA (each user's working folder) and PATM (the engine
     /// copies), the hazard events from EVENTOS and MONITOR.
     /// </summary>
