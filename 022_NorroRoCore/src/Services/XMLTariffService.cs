@@ -66,19 +66,19 @@ namespace NorroRo.Core.Services
             }
         }
 
-        public InfoCotizacion ProcesoXMLCotizacion(XmlNode TB_Cotizacion)
+        public InfoCotizacion ProcesoXMLCotizacion(XmlNode nodoCotizacion)
         {
             try
             {
                 int IDCLiente = 0;
-                if (TB_Cotizacion.SelectSingleNode("//TB_Cotizaciones/IDCliente") != null)
-                    int.TryParse(TB_Cotizacion.SelectSingleNode("//TB_Cotizaciones/IDCliente").InnerText.ToString(), out IDCLiente);
+                if (nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/IDCliente") != null)
+                    int.TryParse(nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/IDCliente").InnerText.ToString(), out IDCLiente);
                 InfoCotizacion info = new InfoCotizacion()
                 {
-                    Cotizacion = TB_Cotizacion.SelectSingleNode("//TB_Cotizaciones/Cotizacion").InnerText.ToString(),
-                    FechaCreacion = TB_Cotizacion.SelectSingleNode("//TB_Cotizaciones/FechaCreacion").InnerText.ToString(),
-                    Moneda = TB_Cotizacion.SelectSingleNode("//TB_Cotizaciones/Moneda").InnerText.ToString(),
-                    TipoCartera = TB_Cotizacion.SelectSingleNode("//TB_Cotizaciones/TipoCartera").InnerText.ToString(),
+                    Cotizacion = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/Cotizacion").InnerText.ToString(),
+                    FechaCreacion = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/FechaCreacion").InnerText.ToString(),
+                    Moneda = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/Moneda").InnerText.ToString(),
+                    TipoCartera = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/TipoCartera").InnerText.ToString(),
                     IDCliente = IDCLiente
                 };
                 return info;
@@ -123,7 +123,7 @@ namespace NorroRo.Core.Services
             }
             catch (Exception e)
             {
-                _logger.LogError(e, nameof(ProcesoXMLIncisos));
+                _logger.LogError(e, nameof(ProcesoXMLIndependiente));
                 return null;
             }
         }
@@ -145,42 +145,42 @@ namespace NorroRo.Core.Services
             }
             catch (Exception e)
             {
-                _logger.LogError(e, nameof(ProcesoXMLIncisos));
+                _logger.LogError(e, nameof(ProcesoXMLColectiva));
                 return null;
             }
         }
 
-        public void ObtenVigenciasIndependiente(XmlNode tbInciso, InfoCotizacion cotizacion)
+        public void ObtenVigenciasIndependiente(XmlNode rootNode, InfoCotizacion cotizacion)
         {
             try
             {
                 DateTime FechaInicio = DateTime.Now;
-                DateTime.TryParse(tbInciso.SelectSingleNode("//TB_Incisos/FECHA_INICIO").InnerText, out FechaInicio);
+                DateTime.TryParse(rootNode.SelectSingleNode("//TB_Incisos/FECHA_INICIO").InnerText, out FechaInicio);
                 DateTime FechaFin = DateTime.Now;
-                DateTime.TryParse(tbInciso.SelectSingleNode("//TB_Incisos/FECHA_FIN").InnerText, out FechaFin);
+                DateTime.TryParse(rootNode.SelectSingleNode("//TB_Incisos/FECHA_FIN").InnerText, out FechaFin);
                 cotizacion.FechaInicio = FechaInicio;
                 cotizacion.FechaFin = FechaFin;
             }
             catch (Exception e)
             {
-                _logger.LogError(e, nameof(ProcesoXMLCotizacion));
+                _logger.LogError(e, nameof(ObtenVigenciasIndependiente));
             }
         }
 
-        public void ObtenVigenciasColectiva(XmlNode tbInciso, InfoCotizacion cotizacion)
+        public void ObtenVigenciasColectiva(XmlNode rootNode, InfoCotizacion cotizacion)
         {
             try
             {
                 DateTime FechaInicio = DateTime.Now;
-                DateTime.TryParse(tbInciso.SelectSingleNode("//TB_DatosGenerales/FechaInicio").InnerText, out FechaInicio);
+                DateTime.TryParse(rootNode.SelectSingleNode("//TB_DatosGenerales/FechaInicio").InnerText, out FechaInicio);
                 DateTime FechaFin = DateTime.Now;
-                DateTime.TryParse(tbInciso.SelectSingleNode("//TB_DatosGenerales/FechaFin").InnerText, out FechaFin);
+                DateTime.TryParse(rootNode.SelectSingleNode("//TB_DatosGenerales/FechaFin").InnerText, out FechaFin);
                 cotizacion.FechaInicio = FechaInicio;
                 cotizacion.FechaFin = FechaFin;
             }
             catch (Exception e)
             {
-                _logger.LogError(e, nameof(ProcesoXMLCotizacion));
+                _logger.LogError(e, nameof(ObtenVigenciasColectiva));
             }
         }
 
@@ -196,24 +196,24 @@ namespace NorroRo.Core.Services
                     for (; tgn < nodos.Item(ni).ChildNodes.Count; tgn++)
                     {
                         var nombreCampo = nodos.Item(ni).ChildNodes[tgn].Name.Replace("Ñ", "NI");
-                        PropertyInfo tarea;
-                        tarea = type.GetProperty(nombreCampo);
-                        if (tarea != null)
+                        PropertyInfo propiedad;
+                        propiedad = type.GetProperty(nombreCampo);
+                        if (propiedad != null)
                         {
-                            Type t = Nullable.GetUnderlyingType(tarea.PropertyType) ?? tarea.PropertyType;
+                            Type t = Nullable.GetUnderlyingType(propiedad.PropertyType) ?? propiedad.PropertyType;
                             object safeValue = null;
                             if (nombreCampo == "RAMO")
                             {
                                 safeValue = nodos.Item(ni).ChildNodes[tgn].InnerXml;
                                 if (safeValue.Equals("SISMO"))
-                                    tarea.SetValue(to, RAMO.SISMO);
+                                    propiedad.SetValue(to, RAMO.SISMO);
                                 if (safeValue.Equals("HIDRO"))
-                                    tarea.SetValue(to, RAMO.HIDRO);
+                                    propiedad.SetValue(to, RAMO.HIDRO);
                             }
                             else
                             {
                                 safeValue = (nodos.Item(ni).ChildNodes[tgn].InnerXml == null || (nodos.Item(ni).ChildNodes[tgn].InnerXml.Length == 0 && t != typeof(string))) ? null : Convert.ChangeType(nodos.Item(ni).ChildNodes[tgn].InnerXml, t);
-                                tarea.SetValue(to, safeValue);
+                                propiedad.SetValue(to, safeValue);
                             }
 
                         }
@@ -230,7 +230,7 @@ namespace NorroRo.Core.Services
             }
         }
 
-        private void Capas(XmlNodeList nodos, List<Capa_Tariff> incisos)
+        private void Capas(XmlNodeList nodos, List<Capa_Tariff> capas)
         {
             int ni = 0, tgn = 0;
             try
@@ -242,22 +242,22 @@ namespace NorroRo.Core.Services
                     for (; tgn < nodos.Item(ni).ChildNodes.Count; tgn++)
                     {
                         var nombreCampo = nodos.Item(ni).ChildNodes[tgn].Name.Replace("Ñ", "NI");
-                        PropertyInfo tarea;
-                        tarea = type.GetProperty(nombreCampo);
-                        if (tarea != null)
+                        PropertyInfo propiedad;
+                        propiedad = type.GetProperty(nombreCampo);
+                        if (propiedad != null)
                         {
-                            Type t = Nullable.GetUnderlyingType(tarea.PropertyType) ?? tarea.PropertyType;
+                            Type t = Nullable.GetUnderlyingType(propiedad.PropertyType) ?? propiedad.PropertyType;
                             object safeValue = (nodos.Item(ni).ChildNodes[tgn].InnerXml == null || (nodos.Item(ni).ChildNodes[tgn].InnerXml.Length == 0 && t != typeof(string))) ? null : Convert.ChangeType(nodos.Item(ni).ChildNodes[tgn].InnerXml, t);
-                            tarea.SetValue(to, safeValue);
+                            propiedad.SetValue(to, safeValue);
                         }
                     }
                     tgn = 0;
-                    incisos.Add(to);
+                    capas.Add(to);
                 }
             }
             catch (Exception e)
             {
-                _logger.LogError(e, nameof(Incisos));
+                _logger.LogError(e, nameof(Capas));
                 throw;
             }
         }
