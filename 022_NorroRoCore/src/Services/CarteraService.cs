@@ -1289,7 +1289,7 @@ public class CarteraService : BaseService
         }
         catch (Exception ex)
         {
-            _logger.LogError(ex, $"{nameof(DeleteCarteraDatabase)}");
+            _logger.LogError(ex, $"{nameof(DeleteCarteraFromStore)}");
             return 0;
         }
     }

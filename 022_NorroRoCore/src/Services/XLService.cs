@@ -190,7 +190,7 @@ namespace NorroRo.Core.Services
             }
             catch (Exception e)
             {
-                _logger.LogError(e, nameof(CargaCapas));
+                _logger.LogError(e, nameof(Simulacion));
                 return false;
             }
         }
@@ -249,7 +249,7 @@ namespace NorroRo.Core.Services
             }
             catch (Exception e)
             {
-                _logger.LogError(e, nameof(GetCurvaPerdidaBruta));
+                _logger.LogError(e, nameof(AgregaCapa));
                 return null;
             }
         }
@@ -269,7 +269,7 @@ namespace NorroRo.Core.Services
             }
             catch (Exception e)
             {
-                _logger.LogError(e, nameof(GetCurvaPerdidaBruta));
+                _logger.LogError(e, nameof(LimpiaCapas));
                 return false;
             }
         }
