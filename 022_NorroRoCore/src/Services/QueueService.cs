@@ -61,13 +61,13 @@ public class QueueService : BaseService
     /// </summary>
     public int ProcesosQueueRamos(List<TIPO_QUEUE> tipos, int referenceId = 0)
     {
-        IList<TB_Queue> by;
+        IList<TB_Queue> procesos;
         if (referenceId == 0)        
-            by = _applicationDbContext.TB_Queue.Where(i => tipos.Contains(i.Tipo)).AsEnumerable().DistinctBy(i=>i.Ramo).ToList();            
+            procesos = _applicationDbContext.TB_Queue.Where(i => tipos.Contains(i.Tipo)).AsEnumerable().DistinctBy(i=>i.Ramo).ToList();            
         else
-            by = _applicationDbContext.TB_Queue.Where(i => tipos.Contains(i.Tipo) && i.ReferenceId == referenceId).ToList();
+            procesos = _applicationDbContext.TB_Queue.Where(i => tipos.Contains(i.Tipo) && i.ReferenceId == referenceId).ToList();
      
-        return by.DistinctBy(i=> i.Ramo).Count();
+        return procesos.DistinctBy(i=> i.Ramo).Count();
     }
     public Task<TB_Queue> GetProcesosQueue(List<TIPO_QUEUE> tipos, int referenceId = 0)
     {
