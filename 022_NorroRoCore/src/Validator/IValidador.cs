@@ -8,9 +8,9 @@ namespace NorroRo.Core.Validator;
 /// </summary>
 public interface IValidador
 {
-    void ValidaEstructura(TB_Inciso incisos);
-    void ValidaFinancieros(TB_Poliza poliza, TB_Inciso incisos);
-    void ValidaLocalizacion(TB_Inciso incisos);
+    void ValidaEstructura(TB_Inciso inciso);
+    void ValidaFinancieros(TB_Poliza poliza, TB_Inciso inciso);
+    void ValidaLocalizacion(TB_Inciso inciso);
     void ValidaPoliza(TB_Poliza poliza);
     int CountErrors();
     void ResetErrors();

@@ -36,18 +36,18 @@ namespace NorroRo.Core.Validator
         /// These checks run for every policy type. The insurable-value columns are reported as
         /// SUMA_ASEGURADA and PRIMA_EMITIDA.
         /// </summary>
-        public void ValidaFinancieros(Database.Models.Entity.TB_Poliza poliza, Database.Models.Entity.TB_Inciso incisos)
+        public void ValidaFinancieros(Database.Models.Entity.TB_Poliza poliza, Database.Models.Entity.TB_Inciso inciso)
         {
-            ValidaValorAsegurable("SUMA_ASEGURADA", incisos.Id, incisos.INM_VALOR_ASEGURABLE);
-            ValidaValorAsegurable("PRIMA_EMITIDA", incisos.Id, incisos.CONT_VALOR_ASEGURABLE);
+            ValidaValorAsegurable("SUMA_ASEGURADA", inciso.Id, inciso.INM_VALOR_ASEGURABLE);
+            ValidaValorAsegurable("PRIMA_EMITIDA", inciso.Id, inciso.CONT_VALOR_ASEGURABLE);
 
-            ValidaPorcentaje("FACTOR_RETENCION", incisos.Id, incisos.PORCENTAJE_RETENCION);
+            ValidaPorcentaje("FACTOR_RETENCION", inciso.Id, inciso.PORCENTAJE_RETENCION);
         }
 
         /// <summary>
         /// This business line has no location checks, so nothing is recorded here.
         /// </summary>
-        public void ValidaLocalizacion(Database.Models.Entity.TB_Inciso incisos)
+        public void ValidaLocalizacion(Database.Models.Entity.TB_Inciso inciso)
         {
           
         }
@@ -55,15 +55,15 @@ namespace NorroRo.Core.Validator
         /// <summary>
         /// Each null field adds a separate error under the reported name shown.
         /// </summary>
-        public void ValidaEstructura(Database.Models.Entity.TB_Inciso incisos)
+        public void ValidaEstructura(Database.Models.Entity.TB_Inciso inciso)
         {
-            if (incisos.NUM_PISOS == null)
+            if (inciso.NUM_PISOS == null)
             {
-                fields.Add(new FieldValidator("TIPO_RIESGO", "El campo es obligatorio", incisos.Id, RVALIDACION.ERROR));
+                fields.Add(new FieldValidator("TIPO_RIESGO", "El campo es obligatorio", inciso.Id, RVALIDACION.ERROR));
             }
-            if (incisos.USO_INMUEBLE == null)
+            if (inciso.USO_INMUEBLE == null)
             {
-                fields.Add(new FieldValidator("DESCRIPCION", "El campo es obligatorio", incisos.Id, RVALIDACION.ERROR));
+                fields.Add(new FieldValidator("DESCRIPCION", "El campo es obligatorio", inciso.Id, RVALIDACION.ERROR));
             }
         }
     }
