@@ -171,7 +171,6 @@ namespace NorroRo.Core.Validator
                     }
                     else
                     {
-                        double[] coordenadas = new double[2];
                         if (inciso.RAMO == RAMO.SISMO)
                         {
                             if (inciso.LATITUD == null || inciso.LONGITUD == null || inciso.LATITUD == 0 || inciso.LONGITUD == 0)
@@ -182,10 +181,8 @@ namespace NorroRo.Core.Validator
                                 Database.Models.Entity.TB_CodigoPostal tB_CodigoPostal = _applicationDbContext.TB_CodigoPostal.AsNoTracking().FirstOrDefault(i => i.CP == inciso.CODIGO_LOCALIZACION);
                                 if (tB_CodigoPostal != null)
                                 {
-                                    coordenadas[1] = tB_CodigoPostal.LatitudFPL;
-                                    coordenadas[0] = tB_CodigoPostal.LongitudFPL;
-                                    inciso.LATITUD = coordenadas[1];
-                                    inciso.LONGITUD = coordenadas[0];
+                                    inciso.LATITUD = tB_CodigoPostal.LatitudFPL;
+                                    inciso.LONGITUD = tB_CodigoPostal.LongitudFPL;
                                 }
                             }
                         }
