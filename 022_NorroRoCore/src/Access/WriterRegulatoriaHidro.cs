@@ -191,21 +191,21 @@ public class WriterRegulatoriaHidro : IWriterData
         if (inciso.RUGOSIDAD.HasValue) addInfoToList("RUGOSIDAD", inciso.RUGOSIDAD!.Value, forceString: true);
         if (inciso.NUM_PISOS.HasValue) addInfoToList("NUM_PISOS", inciso.NUM_PISOS!.Value, forceString: true);
         if (inciso.USO_INMUEBLE.HasValue) addInfoToList("USO_INMUEBLE", inciso.USO_INMUEBLE!.Value, forceString: true);
-        if (inciso.IRRE_PLANTA.HasValue && inciso.IRRE_PLANTA.HasValue) addInfoToList("IRRE_PLANTA", inciso.IRRE_PLANTA.Value, forceString: true);
-        if (inciso.PISO.HasValue && inciso.PISO.HasValue) addInfoToList("PISO", inciso.PISO.Value, forceString: true);
-        if (inciso.TIPO_CUBIERTA.HasValue && inciso.TIPO_CUBIERTA.HasValue) addInfoToList("TIPO_CUBIERTA", inciso.TIPO_CUBIERTA.Value, forceString: true);
-        if (inciso.FORMA_CUBIERTA.HasValue && inciso.FORMA_CUBIERTA.HasValue) addInfoToList("FORMA_CUBIERTA", inciso.FORMA_CUBIERTA.Value, forceString: true);
+        if (inciso.IRRE_PLANTA.HasValue) addInfoToList("IRRE_PLANTA", inciso.IRRE_PLANTA.Value, forceString: true);
+        if (inciso.PISO.HasValue) addInfoToList("PISO", inciso.PISO.Value, forceString: true);
+        if (inciso.TIPO_CUBIERTA.HasValue) addInfoToList("TIPO_CUBIERTA", inciso.TIPO_CUBIERTA.Value, forceString: true);
+        if (inciso.FORMA_CUBIERTA.HasValue) addInfoToList("FORMA_CUBIERTA", inciso.FORMA_CUBIERTA.Value, forceString: true);
         // A value of 3 is left out, just as if the field were missing.
-        if (inciso.OBJETOS_CERCA.HasValue && (inciso.OBJETOS_CERCA.HasValue && inciso.OBJETOS_CERCA.Value != 3)) addInfoToList("OBJETOS_CERCA", inciso.OBJETOS_CERCA.Value, forceString: true);
-        if (inciso.AZOTEA.HasValue && (inciso.AZOTEA.HasValue && inciso.AZOTEA.Value != 3)) addInfoToList("AZOTEA", inciso.AZOTEA.Value, forceString: true);
-        if (inciso.TAMANIO_CRISTAL.HasValue && inciso.TAMANIO_CRISTAL.HasValue) addInfoToList("TAMAÑO_CRISTAL", inciso.TAMANIO_CRISTAL.Value, forceString: true);
-        if (inciso.TIPO_VENTANAS.HasValue && inciso.TIPO_VENTANAS.HasValue) addInfoToList("TIPO_VENTANAS", inciso.TIPO_VENTANAS.Value, forceString: true);
-        if (inciso.TIPO_DOMOS.HasValue && inciso.TIPO_DOMOS.HasValue) addInfoToList("TIPO_DOMOS", inciso.TIPO_DOMOS.Value, forceString: true);
-        if (inciso.SOPORTE_VENTANA.HasValue && inciso.SOPORTE_VENTANA.HasValue) addInfoToList("SOPORTE_VENTANA", inciso.SOPORTE_VENTANA.Value, forceString: true);
-        if (inciso.PORCENTAJE_CRISTAL_FACHADAS.HasValue && inciso.PORCENTAJE_CRISTAL_FACHADAS.HasValue) addInfoToList("PORCENTAJE_CRISTAL_FACHADAS", inciso.PORCENTAJE_CRISTAL_FACHADAS.Value, forceString: true);
-        if (inciso.PORCENTAJE_DOMOS.HasValue && inciso.PORCENTAJE_DOMOS.HasValue) addInfoToList("PORCENTAJE_DOMOS", inciso.PORCENTAJE_DOMOS.Value, forceString: true);
-        if (inciso.FACHADA.HasValue && inciso.FACHADA.HasValue) addInfoToList("OTROS_FACHADA", inciso.FACHADA.Value, forceString: true);
-        if (inciso.MUROS_CONTENCION.HasValue && inciso.MUROS_CONTENCION.HasValue) addInfoToList("MUROS_CONTENCION", inciso.MUROS_CONTENCION.Value, forceString: true);
+        if (inciso.OBJETOS_CERCA.HasValue && inciso.OBJETOS_CERCA.Value != 3) addInfoToList("OBJETOS_CERCA", inciso.OBJETOS_CERCA.Value, forceString: true);
+        if (inciso.AZOTEA.HasValue && inciso.AZOTEA.Value != 3) addInfoToList("AZOTEA", inciso.AZOTEA.Value, forceString: true);
+        if (inciso.TAMANIO_CRISTAL.HasValue) addInfoToList("TAMAÑO_CRISTAL", inciso.TAMANIO_CRISTAL.Value, forceString: true);
+        if (inciso.TIPO_VENTANAS.HasValue) addInfoToList("TIPO_VENTANAS", inciso.TIPO_VENTANAS.Value, forceString: true);
+        if (inciso.TIPO_DOMOS.HasValue) addInfoToList("TIPO_DOMOS", inciso.TIPO_DOMOS.Value, forceString: true);
+        if (inciso.SOPORTE_VENTANA.HasValue) addInfoToList("SOPORTE_VENTANA", inciso.SOPORTE_VENTANA.Value, forceString: true);
+        if (inciso.PORCENTAJE_CRISTAL_FACHADAS.HasValue) addInfoToList("PORCENTAJE_CRISTAL_FACHADAS", inciso.PORCENTAJE_CRISTAL_FACHADAS.Value, forceString: true);
+        if (inciso.PORCENTAJE_DOMOS.HasValue) addInfoToList("PORCENTAJE_DOMOS", inciso.PORCENTAJE_DOMOS.Value, forceString: true);
+        if (inciso.FACHADA.HasValue) addInfoToList("OTROS_FACHADA", inciso.FACHADA.Value, forceString: true);
+        if (inciso.MUROS_CONTENCION.HasValue) addInfoToList("MUROS_CONTENCION", inciso.MUROS_CONTENCION.Value, forceString: true);
 
         StringBuilder insertQuery = new StringBuilder();
         insertQuery.AppendFormat("insert into {0} ({1}) values ({2});", tabla,

@@ -174,33 +174,33 @@ namespace NorroRo.Core.SQLite
                 addInfoToList("NUM_PISOS", inciso.NUM_PISOS!.Value, false);
             if (inciso.USO_INMUEBLE.HasValue)
                 addInfoToList("USO_INMUEBLE", inciso.USO_INMUEBLE!.Value, false);
-            if (inciso.IRRE_PLANTA.HasValue && inciso.IRRE_PLANTA.HasValue)
+            if (inciso.IRRE_PLANTA.HasValue)
                 addInfoToList("IRRE_PLANTA", inciso.IRRE_PLANTA!.Value, false);
-            if (inciso.PISO.HasValue && inciso.PISO.HasValue)
+            if (inciso.PISO.HasValue)
                 addInfoToList("PISO", inciso.PISO!.Value, false);
-            if (inciso.TIPO_CUBIERTA.HasValue && inciso.TIPO_CUBIERTA.HasValue)
+            if (inciso.TIPO_CUBIERTA.HasValue)
                 addInfoToList("TIPO_CUBIERTA", inciso.TIPO_CUBIERTA!.Value, false);
-            if (inciso.FORMA_CUBIERTA.HasValue && inciso.FORMA_CUBIERTA.HasValue)
+            if (inciso.FORMA_CUBIERTA.HasValue)
                 addInfoToList("FORMA_CUBIERTA", inciso.FORMA_CUBIERTA!.Value, false);
-            if (inciso.OBJETOS_CERCA.HasValue && (inciso.OBJETOS_CERCA.HasValue && inciso.OBJETOS_CERCA.Value != 3))
+            if (inciso.OBJETOS_CERCA.HasValue && inciso.OBJETOS_CERCA.Value != 3)
                 addInfoToList("OBJETOS_CERCA", inciso.OBJETOS_CERCA.Value, false);
-            if (inciso.AZOTEA.HasValue && (inciso.AZOTEA.HasValue && inciso.AZOTEA.Value != 3))
+            if (inciso.AZOTEA.HasValue && inciso.AZOTEA.Value != 3)
                 addInfoToList("AZOTEA", inciso.AZOTEA.Value, false);
-            if (inciso.TAMANIO_CRISTAL.HasValue && inciso.TAMANIO_CRISTAL.HasValue)
+            if (inciso.TAMANIO_CRISTAL.HasValue)
                 addInfoToList("TAMAÑO_CRISTAL", inciso.TAMANIO_CRISTAL!.Value, false);
-            if (inciso.TIPO_VENTANAS.HasValue && inciso.TIPO_VENTANAS.HasValue)
+            if (inciso.TIPO_VENTANAS.HasValue)
                 addInfoToList("TIPO_VENTANAS", inciso.TIPO_VENTANAS!.Value, false);
-            if (inciso.TIPO_DOMOS.HasValue && inciso.TIPO_DOMOS.HasValue)
+            if (inciso.TIPO_DOMOS.HasValue)
                 addInfoToList("TIPO_DOMOS", inciso.TIPO_DOMOS!.Value, false);
-            if (inciso.SOPORTE_VENTANA.HasValue && inciso.SOPORTE_VENTANA.HasValue)
+            if (inciso.SOPORTE_VENTANA.HasValue)
                 addInfoToList("SOPORTE_VENTANA", inciso.SOPORTE_VENTANA!.Value, false);
-            if (inciso.PORCENTAJE_CRISTAL_FACHADAS.HasValue && inciso.PORCENTAJE_CRISTAL_FACHADAS.HasValue)
+            if (inciso.PORCENTAJE_CRISTAL_FACHADAS.HasValue)
                 addInfoToList("PORCENTAJE_CRISTAL_FACHADAS", inciso.PORCENTAJE_CRISTAL_FACHADAS!.Value, false);
-            if (inciso.PORCENTAJE_DOMOS.HasValue && inciso.PORCENTAJE_DOMOS.HasValue)
+            if (inciso.PORCENTAJE_DOMOS.HasValue)
                 addInfoToList("PORCENTAJE_DOMOS", inciso.PORCENTAJE_DOMOS!.Value, false);
-            if (inciso.FACHADA.HasValue && inciso.FACHADA.HasValue)
+            if (inciso.FACHADA.HasValue)
                 addInfoToList("OTROS_FACHADA", inciso.FACHADA!.Value, false);
-            if (inciso.MUROS_CONTENCION.HasValue && inciso.MUROS_CONTENCION.HasValue)
+            if (inciso.MUROS_CONTENCION.HasValue)
                 addInfoToList("MUROS_CONTENCION", inciso.MUROS_CONTENCION!.Value, false);
 
             StringBuilder sb = new StringBuilder();
