@@ -241,8 +241,8 @@ namespace NorroRo.Core.Services
                     break;
                 }
             }
-            firstPart = string.Join('/'.ToString(), splt.Take(pos));
-            secondPart = string.Join('/'.ToString(), splt.Skip(pos));
+            firstPart = string.Join("/", splt.Take(pos));
+            secondPart = string.Join("/", splt.Skip(pos));
         }
         private string? UnificaAMEs(string AME_Viento, string AME_Inunda, string AME_Marea)
         {
