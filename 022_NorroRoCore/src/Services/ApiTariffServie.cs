@@ -403,7 +403,6 @@ namespace NorroRo.Core.Services
             }
             if (procesada == null) return new InfoCotizacion { Estatus = 0, Mensaje = "Ocurrio un error con el formato del XML" };
             
-            info_.Moneda = info_.Moneda;
             info_.Estatus = 1;
             info_.Ramo = cotizacion.Ramo.ToUpper();
             return info_;
