@@ -785,32 +785,32 @@ namespace NorroRo.Core.Services
         /// </summary>
         public async Task<DataBaseResponse> SetIncisoCumulo(NorroRo.Database.Models.Entity.TB_Poliza poliza, NorroRo.Common.Cumulos.TB_Cumulo_Importacion inciso)
         {
-            var svalidador = new CValidador(_applicationDbContext);
+            var cvalidador = new CValidador(_applicationDbContext);
 
             List<TB_Inciso> incisos = await ProcesaCumulo(poliza, inciso);
 
-            svalidador.ValidaPoliza(poliza);
+            cvalidador.ValidaPoliza(poliza);
 
             foreach (var item in incisos)
             {
-                if (svalidador.fields.Count > 100)
+                if (cvalidador.fields.Count > 100)
                 {
-                    svalidador.fields.Add(
+                    cvalidador.fields.Add(
                         new FieldValidator("-", "Existen más errores de los que se pueden mostrar. Por favor, de revisar la estructura completa", RVALIDACION.INFO)
                     );
                     break;
                 }
-                svalidador.ValidaFinancieros(poliza, item);
-                svalidador.ValidaEstructura(item);
+                cvalidador.ValidaFinancieros(poliza, item);
+                cvalidador.ValidaEstructura(item);
             }
 
-            if (svalidador.fields.Count > 0)
+            if (cvalidador.fields.Count > 0)
             {
                 return new DataBaseResponse()
                 {
                     dataBaseState = DataBaseState.ERROR,
                     Mensaje = "Se encontraron diversos errores.",
-                    RawData = svalidador.fields
+                    RawData = cvalidador.fields
                 };
             }
 
