@@ -31,8 +31,8 @@ public class LoginEncryptService : BaseService
     {
         try
         {
-            using var _certificate = GetCertificateAsync();
-            using var rsa = _certificate.GetRSAPrivateKey();
+            using var certificate = GetCertificateAsync();
+            using var rsa = certificate.GetRSAPrivateKey();
             var decrypted = Encoding.UTF8.GetString(rsa.Decrypt(Convert.FromBase64String(wrapperJson.EncryptedMessageJson), System.Security.Cryptography.RSAEncryptionPadding.Pkcs1));
 
             return decrypted;
@@ -66,11 +66,11 @@ public class LoginEncryptService : BaseService
     {
         try
         {
-            using var _certificate = GetCertificateAsync();
+            using var certificate = GetCertificateAsync();
 
             var encrypted_as_bytes = Convert.FromBase64String(encrypted_password);
 
-            using var rsa = _certificate.GetRSAPrivateKey();
+            using var rsa = certificate.GetRSAPrivateKey();
             var decrypted = rsa.Decrypt(encrypted_as_bytes, System.Security.Cryptography.RSAEncryptionPadding.Pkcs1);
             var decrypted_base64 = Convert.FromBase64String(Convert.ToBase64String(decrypted));
 
@@ -93,8 +93,8 @@ public class LoginEncryptService : BaseService
     {
         try
         {
-            using var _certificate = GetCertificateAsync();
-            using var rsa = _certificate.GetRSAPrivateKey();
+            using var certificate = GetCertificateAsync();
+            using var rsa = certificate.GetRSAPrivateKey();
 
             var plain_password_bytes = Encoding.UTF8.GetBytes(plain_password);
             var encrypted_password = rsa.Encrypt(plain_password_bytes, System.Security.Cryptography.RSAEncryptionPadding.Pkcs1);
