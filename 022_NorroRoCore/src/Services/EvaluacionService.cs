@@ -99,7 +99,6 @@ namespace NorroRo.Core.Services
                 carteraService = new CarteraService(_logger, _applicationDbContext);
                 ConfigurationService _configurationService = new ConfigurationService(_logger, _applicationDbContext);
                 var validacionExhaustiva = await _configurationService.GetConfigValidateExhaustive();
-                //validacion:00253
                 var polizas = await carteraService.PolizasInvalidas(evaluacion.CarteraId, evaluacion.Polizas);
                 // Invalid policies block the run only when exhaustive validation is on. Otherwise
                 // they are tolerated. The single & evaluates both sides, which are plain values
@@ -126,8 +125,6 @@ namespace NorroRo.Core.Services
                 if (ConfigManager.GetConfig().GetType().Name != typeof(Config.Configs.Config_Regulatorio).Name)
                 {
                     // Obtiene Cat de Sismo - Validacion Agregada para Exhaustiva Multi-Amparos en Calculo Regulatorio.
-                    // 24At2023 - Multi-Amparos => Validar Agregar Polizas.
-                    // Tipo Validacion: 00800
                     if (evaluacion.Ramos == RAMO.SISMO || evaluacion.Ramos == RAMO.AMBOS)
                     {
                         // Same split as the branch lookup: whole portfolio, or just the listed
