@@ -140,7 +140,7 @@ namespace NorroRo.Core.OpenXML
                 writer.WriteStartElement(new Cell(), oxa);
                 // This is the only substitution for missing data here. An empty string from
                 // addInfoToList also becomes " ".
-                writer.WriteElement(new CellValue(string.IsNullOrEmpty(rowItems[i]) ? " " : (string)rowItems[i]));
+                writer.WriteElement(new CellValue(string.IsNullOrEmpty(rowItems[i]) ? " " : rowItems[i]));
 
                 writer.WriteEndElement();
             }

@@ -72,13 +72,13 @@ namespace NorroRo.Core.Services
             {
                 int IDCLiente = 0;
                 if (nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/IDCliente") != null)
-                    int.TryParse(nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/IDCliente").InnerText.ToString(), out IDCLiente);
+                    int.TryParse(nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/IDCliente").InnerText, out IDCLiente);
                 InfoCotizacion info = new InfoCotizacion()
                 {
-                    Cotizacion = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/Cotizacion").InnerText.ToString(),
-                    FechaCreacion = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/FechaCreacion").InnerText.ToString(),
-                    Moneda = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/Moneda").InnerText.ToString(),
-                    TipoCartera = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/TipoCartera").InnerText.ToString(),
+                    Cotizacion = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/Cotizacion").InnerText,
+                    FechaCreacion = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/FechaCreacion").InnerText,
+                    Moneda = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/Moneda").InnerText,
+                    TipoCartera = nodoCotizacion.SelectSingleNode("//TB_Cotizaciones/TipoCartera").InnerText,
                     IDCliente = IDCLiente
                 };
                 return info;
