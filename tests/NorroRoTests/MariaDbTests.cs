@@ -1,3 +1,4 @@
+using System.Globalization;
 using Microsoft.Data.Sqlite;
 using Microsoft.EntityFrameworkCore;
 using Microsoft.Extensions.Logging.Abstractions;
@@ -26,6 +27,7 @@ namespace NorroRoTests
     {
         private static readonly string Servidor = Environment.GetEnvironmentVariable("NORRORO_MYSQL") ?? "Server=127.0.0.1;Port=53306;User=norroro";
         private readonly string servidorAntes = Environment.GetEnvironmentVariable("NORRORO_DB_SERVER");
+        private readonly CultureInfo culturaAntes = CultureInfo.CurrentCulture;
         private readonly string archivo = Path.Combine(Path.GetTempPath(), $"norroro_{Guid.NewGuid():N}.db");
         private readonly ApplicationDbContext contexto;
 
@@ -39,6 +41,7 @@ namespace NorroRoTests
 
         public void Dispose()
         {
+            CultureInfo.CurrentCulture = culturaAntes;
             contexto.Database.EnsureDeleted();
             contexto.Dispose();
             SqliteConnection.ClearAllPools();
@@ -49,13 +52,15 @@ namespace NorroRoTests
         [Fact]
         public async Task PortfolioFileIsImportedWithItsPoliciesAndLocations()
         {
+            // Under a culture whose decimal separator is a comma, the amounts keep their decimals.
+            CultureInfo.CurrentCulture = new CultureInfo("es-ES");
             var usuario = new AppUser { UserName = "eva", Nombre = "Eva" };
             contexto.Users.Add(usuario);
             var cartera = new TB_Cartera { Cartera = "Cartera RNV", TipoCartera = TIPO_CARTERA.RNV, AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Moneda = TIPO_MONEDA.PESOS, Estatus = ESTATUS.ACTIVO };
             contexto.TB_Cartera.Add(cartera);
             contexto.SaveChanges();
             byte[] datos = CoreServiciosTests.CarteraRNV(archivo,
-                new object[] { 1, "R-1", 3, 12, "2024-01-01", "2025-01-01", 500_000, 1_200, 100 },
+                new object[] { 1, "R-1", 3, 12, "2024-01-01", "2025-01-01", 500_000.5, 1_200.25, 0.5 },
                 new object[] { 2, "R-2", 4, 7, "2024-01-01", "2025-01-01", 300_000, 600, 50 });
 
             DataBaseResponse importada = await new CarteraService(NullLogger.Instance, contexto).ImportaCartera(cartera, usuario.Id, datos, TYPE_FILE.SQLITE);
@@ -64,6 +69,8 @@ namespace NorroRoTests
             contexto.ChangeTracker.Clear();
             Assert.Equal(new[] { "R-1", "R-2" }, contexto.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId).Select(i => i.NumPoliza).OrderBy(i => i).ToArray());
             Assert.Equal(2, contexto.TB_Inciso.Count(i => i.Poliza.CarteraId == cartera.CarteraId));
+            var inciso = contexto.TB_Inciso.Single(i => i.Poliza.NumPoliza == "R-1" && i.Poliza.CarteraId == cartera.CarteraId);
+            Assert.Equal((500_000.5, 1_200.25, 0.5), (inciso.INM_VALOR_ASEGURABLE, inciso.CONT_VALOR_ASEGURABLE, inciso.PORCENTAJE_RETENCION));
         }
     }
 }
