@@ -198,8 +198,9 @@ public class CarteraService : BaseService
                     // The Excel file is converted to SQLite and then processed as SQLite, so the
                     // validators always read a database file. A null path means the conversion
                     // failed.
-                    file_tmp = excelToSqlite.Convert(file_tmp, typeImportDB, "");
-                    tempFiles.Add(file_tmp);
+                    string sqlite_tmp = Path.GetTempFileName();
+                    tempFiles.Add(sqlite_tmp);
+                    file_tmp = excelToSqlite.Convert(file_tmp, typeImportDB, sqlite_tmp);
                     if (file_tmp == null)
                         return new DataBaseResponse
                         {
@@ -576,8 +577,9 @@ public class CarteraService : BaseService
 
                     try
                     {
-                        file_tmp = excelToSqlite.Convert(file_tmp, typeImportDB, "");
-                        tempFiles.Add(file_tmp);
+                        string sqlite_tmp = Path.GetTempFileName();
+                        tempFiles.Add(sqlite_tmp);
+                        file_tmp = excelToSqlite.Convert(file_tmp, typeImportDB, sqlite_tmp);
                         if (file_tmp == null)
                             return new DataBaseResponse
                             {
