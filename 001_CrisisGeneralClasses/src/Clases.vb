@@ -1959,7 +1959,7 @@ salto:
             End If
 
             Nformas = S.ShapeType()
-            If Nformas <> 5 Then        'Polígonos
+            If Nformas <> TiposShape.Polygon Then        'Polígonos
                 MsgBox("File " & ArchMapa & " does not contain polygons", MsgBoxStyle.Critical, "Reading shape file")
                 S.Close()
                 Return False
@@ -2295,7 +2295,7 @@ salto:
             End If
 
             Ntipo = S.ShapeType()
-            If Not Ntipo = 1 Then       'Puntos
+            If Not Ntipo = TiposShape.Point Then       'Puntos
                 MsgBox("File " & ArchSitios & " does not contain points", MsgBoxStyle.Critical, "Reading shape file")
                 S.Close()
                 Return False

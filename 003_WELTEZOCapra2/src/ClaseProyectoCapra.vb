@@ -493,7 +493,7 @@ Public Class ClaseProyectoCapra
         Dim spdoinfo As Integer = xmlGuardar.addKE("spdoinfo", "", p, True)
         ' Shapefile types 3 and 5 (polyline, polygon) are described as vector; everything else as
         ' point.
-        If RiskShape.ShapeType = 5 Or RiskShape.ShapeType = 3 Then
+        If RiskShape.ShapeType = TiposShape.Polygon Or RiskShape.ShapeType = TiposShape.PolyLine Then
 
             xmlGuardar.addKE("direct", "Vector", spdoinfo, False)
 
@@ -951,7 +951,7 @@ Public Class ClaseProyectoCapra
         'Verificar el tipo de geometría
 
         Select Case shapInfo.ShapeType
-            Case 1, 3, 5, 11, 13, 15
+            Case TiposShape.Point, TiposShape.PolyLine, TiposShape.Polygon, TiposShape.PointZ, TiposShape.PolyLineZ, TiposShape.PolygonZ
             Case Else
                 errores.Add("El archivo de exposición " & NombExp & " no es del tipo punto, polilínea o polígono")
         End Select

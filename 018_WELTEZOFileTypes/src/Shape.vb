@@ -861,17 +861,17 @@ Public Class Shape
         fsSHP.Position = off
         mvarCurrentRecord = index
         Select Case HeaderSHP.ShapeType
-            Case 1
+            Case TiposShape.Point
                 mvarRecordSHP.LeePoint(fsSHP)
-            Case 3, 5
+            Case TiposShape.PolyLine, TiposShape.Polygon
                 mvarRecordSHP.LeePolygonPolyLine(fsSHP)
-            Case 8
+            Case TiposShape.MultiPoint
                 mvarRecordSHP.LeeMultiPoint(fsSHP)
-            Case 11
+            Case TiposShape.PointZ
                 mvarRecordSHP.LeePointZ(fsSHP)
-            Case 18
+            Case TiposShape.MultiPointZ
                 mvarRecordSHP.LeeMultiPointZ(fsSHP)
-            Case 13, 15
+            Case TiposShape.PolyLineZ, TiposShape.PolygonZ
                 mvarRecordSHP.LeePolygonPolylineZ(fsSHP)
             ' For any other type the buffer becomes Nothing, and RecordSHP returns Nothing
             ' afterwards.
@@ -1138,7 +1138,7 @@ Public Class Shape
 
     Public Function InsideShape(ByVal Sitio As PointType) As Boolean
         Select Case HeaderSHP.ShapeType
-            Case 5, 15, 25
+            Case TiposShape.Polygon, TiposShape.PolygonZ, TiposShape.PolygonM
             Case Else
                 Return False
         End Select
@@ -1239,7 +1239,7 @@ Public Class Shape
     Public Function SacaAtributo(ByVal Sitio As PointType) As DBFRecord
         Dim n As Integer
         Select Case HeaderSHP.ShapeType
-            Case 5, 15, 25
+            Case TiposShape.Polygon, TiposShape.PolygonZ, TiposShape.PolygonM
             Case Else
                 Return Nothing
         End Select
@@ -1272,7 +1272,7 @@ Public Class Shape
     Public Function SacaAtributoV3(ByVal Sitio As PointType) As DBFRecord
         Dim n As Integer
         Select Case HeaderSHP.ShapeType
-            Case 5, 15, 25
+            Case TiposShape.Polygon, TiposShape.PolygonZ, TiposShape.PolygonM
             Case Else
                 Return Nothing
         End Select
@@ -1309,7 +1309,7 @@ Public Class Shape
         Static snc As New DBFRecord(True, Me.NumCampos)
 
         Select Case HeaderSHP.ShapeType
-            Case 5, 15, 25
+            Case TiposShape.Polygon, TiposShape.PolygonZ, TiposShape.PolygonM
             Case Else
                 Return Nothing
         End Select
@@ -1648,7 +1648,7 @@ Public Class Shape
         ' Only point files (type 1) are accepted. The operation name is case-insensitive, but
         ' the field name must match exactly. A failed check returns Nothing before any map is
         ' created.
-        If Me.ShapeType <> 1 Then
+        If Me.ShapeType <> TiposShape.Point Then
             Return Nothing
         End If
         If Operador <> "SUMA" AndAlso Operador <> "PROMEDIO" Then

@@ -24,7 +24,7 @@ Imports Crisis.Geometry
         Errores = New ArrayList
 
         Select Case shapecompleto.shapeType
-            Case 5, 15, 25
+            Case TiposShape.Polygon, TiposShape.PolygonZ, TiposShape.PolygonM
             Case Else
                 Errores.Add("El shape pasado no puede convertirse a esta clase")
                 Return Nothing
