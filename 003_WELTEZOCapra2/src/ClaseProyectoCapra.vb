@@ -942,9 +942,8 @@ Public Class ClaseProyectoCapra
         Dim errores As New ArrayList
         Dim shapInfo As New Shape
         'Verificar que existe
-        Dim NombExp As String = FileName
-        If Not shapInfo.OpenRead(NombExp) Then
-            errores.Add("Imposible leer archivo " & NombExp)
+        If Not shapInfo.OpenRead(FileName) Then
+            errores.Add("Imposible leer archivo " & FileName)
             Return errores
         End If
 
@@ -953,7 +952,7 @@ Public Class ClaseProyectoCapra
         Select Case shapInfo.ShapeType
             Case TiposShape.Point, TiposShape.PolyLine, TiposShape.Polygon, TiposShape.PointZ, TiposShape.PolyLineZ, TiposShape.PolygonZ
             Case Else
-                errores.Add("El archivo de exposición " & NombExp & " no es del tipo punto, polilínea o polígono")
+                errores.Add("El archivo de exposición " & FileName & " no es del tipo punto, polilínea o polígono")
         End Select
 
         'Verificar que tiene los campos necesarios
@@ -965,7 +964,7 @@ Public Class ClaseProyectoCapra
         For j As Integer = 1 To n
             ' GetFieldIndex returns 0 when the field is absent.
             If shapInfo.GetFieldIndex(camposObligatorios(j)) = 0 Then
-                errores.Add("No existe el campo " & camposObligatorios(j) & " en el archivo " & NombExp)
+                errores.Add("No existe el campo " & camposObligatorios(j) & " en el archivo " & FileName)
             End If
         Next
 

@@ -55,10 +55,9 @@ Public Class TableDFSubduccion
     Public Overrides Function Validate() As System.Collections.ArrayList
         Dim val As ArrayList = MyBase.Validate()
 
-        Dim mared As TableDFSubduccion = Me
         ' The table is reread from the file on every validation, and its messages are appended to
         ' the base messages.
-        Dim valres As ArrayList = mared.LeeTablaAtenuacion
+        Dim valres As ArrayList = Me.LeeTablaAtenuacion
 
         For i As Integer = 0 To valres.Count - 1
             val.Add(valres(i).ToString)

@@ -264,9 +264,8 @@ Partial Public Class CCartera
             ' processed.
             TieneErrores = False
 
-            Dim ralentizador As Relojito = rr
-            If ralentizador.Dice() Then
-                RaiseEvent Avance(ralentizador.Mensaje(numRegistro), ralentizador.AvancePorcentaje(numRegistro))
+            If rr.Dice() Then
+                RaiseEvent Avance(rr.Mensaje(numRegistro), rr.AvancePorcentaje(numRegistro))
             End If
             RaiseEvent NumeroPolizas(String.Format(My.Resources.Idioma.NumPoliza, ConsecutivoPoliza))                      ' Número de Póliza
             RaiseEvent AvanceRegistros(String.Format(My.Resources.Idioma.RegistrosNdeM, numRegistro, dt.Rows.Count), String.Format(My.Resources.Idioma.RegistrosConErrores, NumErroresGlobal))
