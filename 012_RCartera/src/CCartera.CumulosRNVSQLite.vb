@@ -87,10 +87,10 @@ Partial Public Class CCartera
                     unaCapa.Limite = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("LIMITEMAXIMO", TB_Capas.Columns))), 0, rowCapas(RegresaValorINges_Esp("LIMITEMAXIMO", TB_Capas.Columns)))
                     unaCapa.Coaseguro = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("COASEGURO", TB_Capas.Columns))), 0, rowCapas(RegresaValorINges_Esp("COASEGURO", TB_Capas.Columns)))
                     unaCapa.NumeroCapa = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("NUMEROCAPA", TB_Capas.Columns))), "", rowCapas(RegresaValorINges_Esp("NUMEROCAPA", TB_Capas.Columns)))
-                    Dim capaEsXXXRara As ArrayList = unaCapa.ValidaCapa(tipo)
+                    Dim erroresCapa As ArrayList = unaCapa.ValidaCapa(tipo)
                     ' A layer with any validation message is not added to the policy. Its messages
                     ' become policy errors.
-                    If capaEsXXXRara.Count > 0 Then
+                    If erroresCapa.Count > 0 Then
                         ErroresEnPoliza_EnCumulos.AddRange(unaCapa.ValidaCapa(tipo))
                     Else
                         unaCabezaPoliza.AgregaCapa(unaCapa)
@@ -111,8 +111,8 @@ Partial Public Class CCartera
                         unaCapa.Coaseguro = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("COASEGURO", TB_Capas.Columns))), 0, rowCapas(RegresaValorINges_Esp("COASEGURO", TB_Capas.Columns)))
                         unaCapa.NumeroCapa = VBUtils.IIf(VBUtils.IsDBNull(rowCapas(RegresaValorINges_Esp("NUMEROCAPA", TB_Capas.Columns))), "", rowCapas(RegresaValorINges_Esp("NUMEROCAPA", TB_Capas.Columns)))
 
-                        Dim capaEsXXXRara As ArrayList = unaCapa.ValidaCapa(tipo)
-                        If capaEsXXXRara.Count > 0 Then
+                        Dim erroresCapa As ArrayList = unaCapa.ValidaCapa(tipo)
+                        If erroresCapa.Count > 0 Then
                             ErroresEnPoliza_EnCumulos.AddRange(unaCapa.ValidaCapa(tipo))
                         Else
                             unaCabezaPoliza.Capas(1) = unaCapa

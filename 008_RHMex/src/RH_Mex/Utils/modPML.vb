@@ -187,7 +187,7 @@ Module modPML
     Function NuaBeta(ByVal Yobj As Double, ByVal perdida() As RES_PEL, ByVal Lim As Double) As TIPO_PRIMAS
         Dim b As Double, a As Double, C As Double, Cnuevo As Double
         Dim Y As Double, Yrea As Double, YrealM1 As Double
-        Dim error_Renamed As Double
+        Dim errorRelativo As Double
         Dim j As Single
         Y = 0
         b = 1.0E-08
@@ -219,8 +219,8 @@ Module modPML
             ' rate keeps it finite and below the bracket.
             If Yrea = 0 Then Yrea = 0.9 * a
             'SE MODIFICA EL CRITERIO DE CONVERGENCIA PARA OBTENER MAS DECIMALES: 20/06/04
-            error_Renamed = Math.Abs(Cnuevo - YrealM1) / YrealM1
-            If Math.Abs(Yrea - Yobj) / Yobj < 0.00000001 Or error_Renamed < 0.00000001 Then Exit Do
+            errorRelativo = Math.Abs(Cnuevo - YrealM1) / YrealM1
+            If Math.Abs(Yrea - Yobj) / Yobj < 0.00000001 Or errorRelativo < 0.00000001 Then Exit Do
             YrealM1 = Cnuevo
             ' Both rates are above the target, so the low-loss end moves. Otherwise the high-loss
             ' end moves, and the root stays bracketed.
@@ -252,8 +252,8 @@ Total:
             Next
             If Yrea = 0 Then Yrea = 0.9 * a
             'SE MODIFICA EL CRITERIO DE CONVERGENCIA PARA OBTENER MAS DECIMALES: 20/06/04
-            error_Renamed = Math.Abs(Cnuevo - YrealM1) / YrealM1
-            If Math.Abs(Yrea - Yobj) / Yobj < 0.00000001 Or error_Renamed < 0.00000001 Then Exit Do
+            errorRelativo = Math.Abs(Cnuevo - YrealM1) / YrealM1
+            If Math.Abs(Yrea - Yobj) / Yobj < 0.00000001 Or errorRelativo < 0.00000001 Then Exit Do
             YrealM1 = Cnuevo
             If (Yrea - Yobj) * (Y - Yobj) > 0 Then Y = Yrea : b = Cnuevo Else a = Yrea : C = Cnuevo
         Loop
