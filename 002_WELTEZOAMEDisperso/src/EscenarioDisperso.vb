@@ -231,11 +231,11 @@ Imports WELTEZO.FileTypes
 
         ' Field order and types must match ReadBinary exactly, since the file carries no field
         ' tags.
-        bw.Write(CInt(NumIntensities))
-        bw.Write(CInt(NumMoments))
-        bw.Write(CInt(NumPuntos))
-        bw.Write(CDbl(Frecuencia))
-        bw.Write(CStr(Nombre))
+        bw.Write(NumIntensities)
+        bw.Write(NumMoments)
+        bw.Write(NumPuntos)
+        bw.Write(Frecuencia)
+        bw.Write(Nombre)
         bw.Write(mvarR0)
 
         With mvarGridHeader
