@@ -150,13 +150,13 @@ Public Class BoundingBox
         '   La rectangular del terreno es mas ancha que el Canvas
         If DeltaX / DeltaY < iken Then
             ' xc/yc = xfc/yfc = iken
-            Dim yt As Double = iken * DeltaY
-            Dim espy As Double = Math.Abs(yt - DeltaX)
-            x1 = x1 - espy / 2 : x2 = x2 + espy / 2
+            Dim xt As Double = iken * DeltaY
+            Dim espx As Double = Math.Abs(xt - DeltaX)
+            x1 = x1 - espx / 2 : x2 = x2 + espx / 2
         Else
-            Dim xt As Double = ikep * DeltaX
-            Dim espx As Double = Math.Abs(xt - DeltaY)
-            y1 = y1 - espx / 2 : y2 = y2 + espx / 2
+            Dim yt As Double = ikep * DeltaX
+            Dim espy As Double = Math.Abs(yt - DeltaY)
+            y1 = y1 - espy / 2 : y2 = y2 + espy / 2
         End If
         Return New Geometry.BoundingBox(x1, x2, y1, y2)
     End Function
