@@ -1766,7 +1766,7 @@ salto:
                 If Nla < 1 Then
                     I = 0
                     List1.Items.Add("Wrong number of lines of the grid of sites, in the latitude direction")
-                    Letrero = Letrero & "Wrong number of lines of the grid of sites, in the latitude direction" & Chr(13)
+                    Letrero = Letrero & "Wrong number of lines of the grid of sites, in the latitude direction" & vbCr
                 Else
                     I = 1
                 End If
@@ -1777,7 +1777,7 @@ salto:
                     If mvarDla <= 0 Then
                         I = 0
                         List1.Items.Add("Wrong latitude increment in the grid of sites")
-                        Letrero = Letrero & "Wrong latitude increment in the grid of sites" & Chr(13)
+                        Letrero = Letrero & "Wrong latitude increment in the grid of sites" & vbCr
                     Else
                         I = 1
                     End If
@@ -1788,7 +1788,7 @@ salto:
                 If Nlo < 1 Then
                     I = 0
                     List1.Items.Add("Wrong number of lines of the grid of sites, in the longitude direction")
-                    Letrero = Letrero & "Wrong number of lines of the grid of sites, in the longitude direction" & Chr(13)
+                    Letrero = Letrero & "Wrong number of lines of the grid of sites, in the longitude direction" & vbCr
                 Else
                     I = 1
                 End If
@@ -1799,7 +1799,7 @@ salto:
                     If mvarDlo <= 0 Then
                         I = 0
                         List1.Items.Add("Wrong longitude increment in the grid of sites")
-                        Letrero = Letrero & "Wrong longitude increment in the grid of sites" & Chr(13)
+                        Letrero = Letrero & "Wrong longitude increment in the grid of sites" & vbCr
                     Else
                         I = 1
                     End If
@@ -1812,7 +1812,7 @@ salto:
                 If Not Site_List.LeeArchSitios() Then
                     I = 0
                     List1.Items.Add("File with list of computation sites cannot be found or contains no computation sites")
-                    Letrero = Letrero & "File with list of computation sites cannot be found or contains no computation sites" & Chr(13)
+                    Letrero = Letrero & "File with list of computation sites cannot be found or contains no computation sites" & vbCr
                 Else
                     I = 4
                 End If

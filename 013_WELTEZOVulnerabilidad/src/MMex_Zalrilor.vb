@@ -97,7 +97,7 @@ Imports WELTEZO.CopiaProfunda
 
             Return Salida
         Catch e As Exception
-            Salida.Add(My.Resources.Mensajes.ErrorInstancia & Me.ToString & Chr(13) & Chr(10) & e.Message)
+            Salida.Add(My.Resources.Mensajes.ErrorInstancia & Me.ToString & vbCrLf & e.Message)
             Return Salida
         End Try
     End Function

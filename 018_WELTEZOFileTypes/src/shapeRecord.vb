@@ -889,7 +889,7 @@ SiguienteParte:
         Dim k, jinic, jfin, numpuntos As Integer
         Dim vlr As String
         Dim B As String
-        B = Chr(34)
+        B = ControlChars.Quote
         For i = 1 To Me.NumParts
             jinic = Me.Parts(i - 1)
             If i = Me.NumParts Then
@@ -1075,7 +1075,7 @@ Public Class DBFFieldDescriptor
         Dim i As Integer
         Dim Blanks() As Char = New Char(0 To 10) {}
         Do
-            Blanks(i) = Chr(0)
+            Blanks(i) = ControlChars.NullChar
             i = i + 1
         Loop Until i > 10
         FieldName = New Char(0 To 10) {}
