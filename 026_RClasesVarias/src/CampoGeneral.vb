@@ -97,14 +97,14 @@ End Class
 
         ' A name containing CLASE has every "CLASE_" removed and is then compared with the
         ' TipoAmenaza member names ignoring case, so "clase_x" picks a member named X.
-        Dim sss As String = Oldpar.Name.ToUpper
+        Dim nombreMayusculas As String = Oldpar.Name.ToUpper
 
-        If sss.Contains("CLASE") Then
-            Dim lloco As String = sss.Replace("CLASE_", "")
+        If nombreMayusculas.Contains("CLASE") Then
+            Dim nombreClase As String = nombreMayusculas.Replace("CLASE_", "")
             Dim miTipoAmenaza As TipoAmenaza
 
             For Each miTipoAmenaza In [Enum].GetValues(GetType(TipoAmenaza))
-                If lloco = miTipoAmenaza.ToString.ToUpper Then
+                If nombreClase = miTipoAmenaza.ToString.ToUpper Then
                     Me.mvarTipoAmenaza = miTipoAmenaza
                     Exit For
                 End If

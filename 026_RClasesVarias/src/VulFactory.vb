@@ -62,10 +62,10 @@ Imports WELTEZO.Herramientas
     ''' found by earlier calls remain.
     ''' </summary>
     Public Shared Function AgregaClases(ByVal dirIni As String) As Hashtable
-        Dim aaa As System.Reflection.Assembly
+        Dim ensamblado As System.Reflection.Assembly
         Dim todoslosficheros() As String = IO.Directory.GetFiles(dirIni, libreria + ".dll")
         Dim a As Integer
-        Dim t As System.Type()
+        Dim tipos As System.Type()
         Dim b As Integer
 
         clasesValidas.Clear()
@@ -75,27 +75,27 @@ Imports WELTEZO.Herramientas
 
             Try
                 fichero = System.IO.Path.GetFileNameWithoutExtension(todoslosficheros(a).ToString)
-                aaa = System.Reflection.Assembly.LoadFrom(todoslosficheros(a))
-                t = aaa.GetExportedTypes
+                ensamblado = System.Reflection.Assembly.LoadFrom(todoslosficheros(a))
+                tipos = ensamblado.GetExportedTypes
             Catch ex As Exception
                 ' An assembly that cannot be loaded gives an empty type list and is skipped
                 ' without error.
-                ReDim t(-1)
+                ReDim tipos(-1)
             End Try
 
 
-            For b = 0 To VBUtils.UBound(t)
-                If t(b).IsClass And t(b).IsPublic Then
+            For b = 0 To VBUtils.UBound(tipos)
+                If tipos(b).IsClass And tipos(b).IsPublic Then
                     ' Each public class is created through its parameterless constructor. Classes
                     ' that fail to build or do not implement IVul raise an exception here and are
                     ' left out.
                     Try
-                        Dim iVir As IVul = CType(aaa.CreateInstance(t(b).FullName), IVul)
+                        Dim iVir As IVul = CType(ensamblado.CreateInstance(tipos(b).FullName), IVul)
 
-                        If clasesValidas.ContainsKey(t(b).Name) = False Then
+                        If clasesValidas.ContainsKey(tipos(b).Name) = False Then
                             ' Keys are simple class names, and getVul and ClasesAmenaza look
                             ' entries up by them.
-                            clasesValidas.Add(t(b).Name, iVir)
+                            clasesValidas.Add(tipos(b).Name, iVir)
                             ' Countries are keyed by Pais.ToString, and the first instance seen is
                             ' kept.
                             If mvar_PaisesEncontrados.ContainsKey(iVir.Pais.ToString) = False Then

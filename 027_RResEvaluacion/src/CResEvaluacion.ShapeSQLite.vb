@@ -166,20 +166,20 @@ Partial Public Class CResEvaluacion
             If ExisteEnDTColumns = True Or ExisteEnColumnsIncisosColectivas = True Then
 
 
-                Dim ttt As Type = Nothing
+                Dim tipoColumna As Type = Nothing
 
                 ' When both tables have the column, its type comes from the independents
                 ' table.
                 If Not ColumnasIncisos Is Nothing And Not ColumnasIncisosColectivas Is Nothing Then
                     If ExisteEnDTColumns = True Then
-                        ttt = ColumnasIncisos.Item(Valor).DataType
+                        tipoColumna = ColumnasIncisos.Item(Valor).DataType
                     Else
-                        ttt = ColumnasIncisosColectivas.Item(Valor).DataType
+                        tipoColumna = ColumnasIncisosColectivas.Item(Valor).DataType
                     End If
                 ElseIf Not ColumnasIncisos Is Nothing And ColumnasIncisosColectivas Is Nothing Then
-                    ttt = ColumnasIncisos.Item(Valor).DataType
+                    tipoColumna = ColumnasIncisos.Item(Valor).DataType
                 ElseIf ColumnasIncisos Is Nothing And Not ColumnasIncisosColectivas Is Nothing Then
-                    ttt = ColumnasIncisosColectivas.Item(Valor).DataType
+                    tipoColumna = ColumnasIncisosColectivas.Item(Valor).DataType
                 End If
 
                 Dim EncuentraCampo As Boolean = False
@@ -191,7 +191,7 @@ Partial Public Class CResEvaluacion
                 ' Repeats until GetCampo yields a name not already used, so two source columns
                 ' never map to the same field.
                 While EncuentraCampo = False
-                    NuevoCampo = GetCampo(nombre_aux, ttt)
+                    NuevoCampo = GetCampo(nombre_aux, tipoColumna)
                     If ht_NOS.Contains(NuevoCampo.Nombre) Then
                         nombre_aux = Valor.Substring(0, 8) & iguales.ToString("N2")
                         iguales += 1
@@ -201,7 +201,7 @@ Partial Public Class CResEvaluacion
                 End While
 
                 Dim Nombre_Genera_Nombre_Raro As String = NombreCampoRaro(NuevoCampo.Nombre)
-                NuevoCampo = GetCampo(Nombre_Genera_Nombre_Raro, ttt)
+                NuevoCampo = GetCampo(Nombre_Genera_Nombre_Raro, tipoColumna)
 
                 camposShape.Add(NuevoCampo)
                 ' ht_NOS maps each written field name to its source column name. The
