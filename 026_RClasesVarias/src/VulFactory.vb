@@ -105,9 +105,6 @@ Imports WELTEZO.Herramientas
                         End If
 
                     Catch ex As Exception
-                        Dim a1 As Exception
-
-                        a1 = ex
                     End Try
 
                 End If
