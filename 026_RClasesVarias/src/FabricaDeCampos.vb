@@ -276,7 +276,7 @@ Public Class FabricaDeCampos
                             ' same fixed ±1.0E+20 pair.
                             par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, -1.0E+20, 1.0E+20)
                         Else
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, CStr(valorDefecto), -1.0E+20, 1.0E+20)
+                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, valorDefecto, -1.0E+20, 1.0E+20)
                         End If
                     Case "ENUMERATED"
                         Dim tabla As New Hashtable
@@ -395,7 +395,7 @@ Public Class FabricaDeCampos
                             If valorDefecto.Trim.ToUpper = "NULL" Then
                                 par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, -1.0E+20, 1.0E+20)
                             Else
-                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, CStr(valorDefecto), -1.0E+20, 1.0E+20)
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, valorDefecto, -1.0E+20, 1.0E+20)
                             End If
                         Case "ENUMERATED"
                             Dim tabla As New Hashtable
