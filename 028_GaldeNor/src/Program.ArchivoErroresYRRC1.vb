@@ -122,8 +122,7 @@ Partial Module Program
 
     ''' <summary>
     ''' The TipoError and ClaveError columns may each hold a comma-separated list, and the two lists
-    ''' are read in step. vlClaveError holds the TipoError column and vlTipoError holds the
-    ''' ClaveError column. Any exception is only logged, so a record can end up with only some of
+    ''' are read in step. Any exception is only logged, so a record can end up with only some of
     ''' its codes written.
     ''' </summary>
     Private Sub GuardarResultadosErroresAdvertencias(ByRef sw As StreamWriter, DRowResultados As DataRow)
@@ -133,11 +132,11 @@ Partial Module Program
                 Dim IndEstadoCamb As Long
                 Dim j As Integer
                 Dim NumError As Byte
-                Dim vlClaveError As String = CType(DRowResultados(My.Resources.Multilenguaje.TipoError), String)
-                Dim vlTipoError As String = CType(DRowResultados(My.Resources.Multilenguaje.ClaveError), String)
+                Dim vlTipoError As String = CType(DRowResultados(My.Resources.Multilenguaje.TipoError), String)
+                Dim vlClaveError As String = CType(DRowResultados(My.Resources.Multilenguaje.ClaveError), String)
                 Const PuntoNum As Char = ","c
 
-                Dim hm As Integer = OCHerramientas.NumCaracteresRepeti2(vlClaveError, PuntoNum)
+                Dim hm As Integer = OCHerramientas.NumCaracteresRepeti2(vlTipoError, PuntoNum)
                 If hm = 0 Then
                     ' A single code goes straight to Byte and Long. A TipoError above 255
                     ' overflows, and that ends up in the log.
@@ -150,17 +149,17 @@ Partial Module Program
                     ' example, TipoError "1,3" with ClaveError "5,2" gives hm=1 and writes (1,5)
                     ' and then (3,2).
                     For j = 1 To hm
-                        NumError = OCHerramientas.SeparacionString(vlClaveError, PuntoNum)
-                        IndEstadoCamb = OCHerramientas.SeparacionString(vlTipoError, PuntoNum)
+                        NumError = OCHerramientas.SeparacionString(vlTipoError, PuntoNum)
+                        IndEstadoCamb = OCHerramientas.SeparacionString(vlClaveError, PuntoNum)
                         AgregarErrorArchivo(sw, NumError, IndEstadoCamb, arrErrores)
                         ' Strips through the first comma so that the next SeparacionString call
                         ' sees the next item. Both lists must have the same number of items, or
                         ' the pairs drift apart.
-                        vlClaveError = vlClaveError.Substring(vlClaveError.ToString.IndexOf(",") + 1)
                         vlTipoError = vlTipoError.Substring(vlTipoError.ToString.IndexOf(",") + 1)
+                        vlClaveError = vlClaveError.Substring(vlClaveError.ToString.IndexOf(",") + 1)
                         If j = hm Then
-                            NumError = OCHerramientas.SeparacionString(vlClaveError, PuntoNum)
-                            IndEstadoCamb = OCHerramientas.SeparacionString(vlTipoError, PuntoNum)
+                            NumError = OCHerramientas.SeparacionString(vlTipoError, PuntoNum)
+                            IndEstadoCamb = OCHerramientas.SeparacionString(vlClaveError, PuntoNum)
 
                             AgregarErrorArchivo(sw, NumError, IndEstadoCamb, arrErrores)
                         End If
