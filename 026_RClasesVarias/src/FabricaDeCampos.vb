@@ -288,7 +288,7 @@ Public Class FabricaDeCampos
                         Dim numopciones As Integer = CInt(camposClase(9).Trim)
                         For o As Integer = 1 To numopciones
                             Dim s As String = camposClase(9 + o).Trim
-                            tabla.Add(CInt(s), "Opcion " & s.ToString)
+                            tabla.Add(CInt(s), "Opcion " & s)
                         Next
                         If valorDefecto.Trim.ToUpper = "NULL" Then
                             par = New Crisis2008.NewAttenuation.Parameters.ParEnumerated(pevento, tabla)
@@ -300,7 +300,7 @@ Public Class FabricaDeCampos
                         Dim numopciones As Integer = CInt(camposClase(9).Trim)
                         For o As Integer = 1 To numopciones
                             Dim s As String = camposClase(9 + o).Trim
-                            tabla.Add(s, "Opcion " & s.ToString)
+                            tabla.Add(s, "Opcion " & s)
                         Next
                         If valorDefecto.Trim.ToUpper = "NULL" Then
                             par = New Crisis2008.NewAttenuation.Parameters.ParStrEnumerated(pevento, tabla)
@@ -402,7 +402,7 @@ Public Class FabricaDeCampos
                             Dim numopciones As Integer = CInt(camposClase(9).Trim)
                             For o As Integer = 1 To numopciones
                                 Dim s As String = camposClase(9 + o).Trim
-                                tabla.Add(CInt(s), "Opcion " & s.ToString)
+                                tabla.Add(CInt(s), "Opcion " & s)
                             Next
                             If valorDefecto.Trim.ToUpper = "NULL" Then
                                 par = New Crisis2008.NewAttenuation.Parameters.ParEnumerated(pevento, tabla)
@@ -414,7 +414,7 @@ Public Class FabricaDeCampos
                             Dim numopciones As Integer = CInt(camposClase(9).Trim)
                             For o As Integer = 1 To numopciones
                                 Dim s As String = camposClase(9 + o).Trim
-                                tabla.Add(s, "Opcion " & s.ToString)
+                                tabla.Add(s, "Opcion " & s)
                             Next
                             If valorDefecto.Trim.ToUpper = "NULL" Then
                                 par = New Crisis2008.NewAttenuation.Parameters.ParStrEnumerated(pevento, tabla)
@@ -530,7 +530,7 @@ Public Class FabricaDeCampos
                             Dim numopciones As Integer = CInt(camposClase(11).Trim)
                             For o As Integer = 1 To numopciones
                                 Dim s As String = camposClase(11 + o).Trim
-                                tabla.Add(CInt(s), "Opcion " & s.ToString)
+                                tabla.Add(CInt(s), "Opcion " & s)
                             Next
                             If medida.Trim.ToUpper = "NULL" Then
                                 par = New Crisis2008.NewAttenuation.Parameters.ParEnumerated(pevento, tabla)
@@ -542,7 +542,7 @@ Public Class FabricaDeCampos
                             Dim numopciones As Integer = CInt(camposClase(11).Trim)
                             For o As Integer = 1 To numopciones
                                 Dim s As String = camposClase(11 + o).Trim
-                                tabla.Add(s, "Opcion " & s.ToString)
+                                tabla.Add(s, "Opcion " & s)
                             Next
                             If medida.Trim.ToUpper = "NULL" Then
                                 par = New Crisis2008.NewAttenuation.Parameters.ParStrEnumerated(pevento, tabla)

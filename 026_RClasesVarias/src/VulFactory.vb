@@ -74,7 +74,7 @@ Imports WELTEZO.Herramientas
             Dim fichero As String = ""
 
             Try
-                fichero = System.IO.Path.GetFileNameWithoutExtension(todoslosficheros(a).ToString)
+                fichero = System.IO.Path.GetFileNameWithoutExtension(todoslosficheros(a))
                 ensamblado = System.Reflection.Assembly.LoadFrom(todoslosficheros(a))
                 tipos = ensamblado.GetExportedTypes
             Catch ex As Exception

@@ -475,10 +475,10 @@ Public Class CHerramientas
         'FUNCIÓN QUE DEVUELVE LA CADENA INICIAL DEL CARACTER DADO PARAMETROS
         'Cadena: cadena de caracteres SeparacionString("IRRITANTE GRADO 1.", ".")
         'REGRESA LA CADENA "IRRITANTE GRADO 1"
-        If Not Cadena.ToString.IndexOf(Caracter) = -1 Then
+        If Not Cadena.IndexOf(Caracter) = -1 Then
             ' Keeps the text before the first occurrence of Caracter. When Caracter is absent,
             ' Cadena comes back unchanged.
-            Cadena = Cadena.Substring(0, Cadena.ToString.IndexOf(Caracter))
+            Cadena = Cadena.Substring(0, Cadena.IndexOf(Caracter))
         End If
         SeparacionString = Cadena
 

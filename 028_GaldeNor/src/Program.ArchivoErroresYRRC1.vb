@@ -155,8 +155,8 @@ Partial Module Program
                         ' Strips through the first comma so that the next SeparacionString call
                         ' sees the next item. Both lists must have the same number of items, or
                         ' the pairs drift apart.
-                        vlTipoError = vlTipoError.Substring(vlTipoError.ToString.IndexOf(",") + 1)
-                        vlClaveError = vlClaveError.Substring(vlClaveError.ToString.IndexOf(",") + 1)
+                        vlTipoError = vlTipoError.Substring(vlTipoError.IndexOf(",") + 1)
+                        vlClaveError = vlClaveError.Substring(vlClaveError.IndexOf(",") + 1)
                         If j = hm Then
                             NumError = OCHerramientas.SeparacionString(vlTipoError, PuntoNum)
                             IndEstadoCamb = OCHerramientas.SeparacionString(vlClaveError, PuntoNum)
