@@ -241,12 +241,12 @@ Partial Public Class CResEvaluacion
 		Dim colorCurva As Color
 		Try
 			For Each valor As Object In Años
-				Dim int As Integer = 0
+				Dim año As Integer = 0
 				' Entries that do not parse as integers, or that parse as 0, are dropped. Negative
 				' values are kept.
-				Integer.TryParse(valor, int)
-				If int <> 0 Then
-					AÑosInt.Add(int)
+				Integer.TryParse(valor, año)
+				If año <> 0 Then
+					AÑosInt.Add(año)
 				End If
 			Next
 			colorCurva = Nothing
@@ -319,10 +319,10 @@ Partial Public Class CResEvaluacion
 		Try
 
 			For Each valor As Object In Años
-				Dim int As Integer = 0
-				Integer.TryParse(valor, int)
-				If int <> 0 Then
-					AÑosInt.Add(int)
+				Dim año As Integer = 0
+				Integer.TryParse(valor, año)
+				If año <> 0 Then
+					AÑosInt.Add(año)
 				End If
 			Next
 
