@@ -199,41 +199,41 @@ Module modTopo
                 ' Single-byte values are unsigned, 0 to 255. The file is reopened on every call,
                 ' and nothing is cached between calls.
                 Dim Farch As IO.FileStream
-                Dim aa As IO.BinaryReader
+                Dim lector As IO.BinaryReader
                 Dim b1, b2, b3, b4 As Byte
                 Farch = New IO.FileStream(MT_Mallas(ncel).Archivo, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-                aa = New IO.BinaryReader(Farch)
-                aa.BaseStream.Position = aj
-                b1 = aa.ReadByte
-                aa.BaseStream.Position = aj + NoBytesDato
-                b2 = aa.ReadByte
+                lector = New IO.BinaryReader(Farch)
+                lector.BaseStream.Position = aj
+                b1 = lector.ReadByte
+                lector.BaseStream.Position = aj + NoBytesDato
+                b2 = lector.ReadByte
                 ' z1 is node (jx, jy) and z2 the next value to the right. z3 is one row up and one
                 ' to the right (Nx + 1 values on), z4 one row up (Nx values on). Rows run in
                 ' increasing y.
-                aa.BaseStream.Position = aj + (MT_Mallas(ncel).Cabeza.Nx + 1) * NoBytesDato
-                b3 = aa.ReadByte
-                aa.BaseStream.Position = aj + MT_Mallas(ncel).Cabeza.Nx * NoBytesDato
-                b4 = aa.ReadByte
+                lector.BaseStream.Position = aj + (MT_Mallas(ncel).Cabeza.Nx + 1) * NoBytesDato
+                b3 = lector.ReadByte
+                lector.BaseStream.Position = aj + MT_Mallas(ncel).Cabeza.Nx * NoBytesDato
+                b4 = lector.ReadByte
                 z1 = b1
                 z2 = b2
                 z3 = b3
                 z4 = b4
-                aa.Close()
+                lector.Close()
                 Farch.Close()
             Else 'si Nbytes = 2
                 Dim Farch As IO.FileStream
-                Dim aa As IO.BinaryReader
+                Dim lector As IO.BinaryReader
                 Farch = New IO.FileStream(MT_Mallas(ncel).Archivo, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-                aa = New IO.BinaryReader(Farch)
-                aa.BaseStream.Position = aj
-                z1 = aa.ReadInt16
-                aa.BaseStream.Position = aj + NoBytesDato
-                z2 = aa.ReadInt16
-                aa.BaseStream.Position = aj + (MT_Mallas(ncel).Cabeza.Nx + 1) * NoBytesDato
-                z3 = aa.ReadInt16
-                aa.BaseStream.Position = aj + MT_Mallas(ncel).Cabeza.Nx * NoBytesDato
-                z4 = aa.ReadInt16
-                aa.Close()
+                lector = New IO.BinaryReader(Farch)
+                lector.BaseStream.Position = aj
+                z1 = lector.ReadInt16
+                lector.BaseStream.Position = aj + NoBytesDato
+                z2 = lector.ReadInt16
+                lector.BaseStream.Position = aj + (MT_Mallas(ncel).Cabeza.Nx + 1) * NoBytesDato
+                z3 = lector.ReadInt16
+                lector.BaseStream.Position = aj + MT_Mallas(ncel).Cabeza.Nx * NoBytesDato
+                z4 = lector.ReadInt16
+                lector.Close()
                 Farch.Close()
             End If
             '
