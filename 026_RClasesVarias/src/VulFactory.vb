@@ -126,14 +126,11 @@ Imports WELTEZO.Herramientas
     End Sub
 
     Public Shared Function getVul(ByVal ID As String) As IVul
-        Dim objetoV As IVul
-
         ' The key must match exactly, case-sensitive; ID is trimmed only for the message. The
         ' stored instance itself is returned, so any state it holds is shared by all callers.
         ' Unknown names raise InvalidCastException.
         If clasesValidas.Contains(ID) Then
-            objetoV = (CType(clasesValidas(ID), IVul))
-            Return objetoV
+            Return CType(clasesValidas(ID), IVul)
         Else
             Throw New InvalidCastException(String.Format(My.Resources.Textos.FuncVulNoExiste, chr(34) + Trim(ID) + chr(34)))
         End If

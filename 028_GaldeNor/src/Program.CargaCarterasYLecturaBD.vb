@@ -365,7 +365,6 @@ Partial Module Program
     ''' <returns></returns>
     Public Function LeerBDXml(ByVal RutaNombreArchivoXml As System.String, ByVal RutaNombreArchivoXsd As System.String, ByVal NombreTabla As String) As DataTable
         Try
-            Dim OTablaCartera As DataTable
             Dim OCartera As New DataSet
             ' The schema is read first, so column types come from the XSD and not from inference
             ' on the XML data.
@@ -373,8 +372,7 @@ Partial Module Program
             OCartera.ReadXml(RutaNombreArchivoXml)
             ' If no table has this name, the result is Nothing. Callers must check for Nothing in
             ' both this case and the failure case.
-            OTablaCartera = OCartera.Tables.Item(NombreTabla)
-            Return OTablaCartera
+            Return OCartera.Tables.Item(NombreTabla)
         Catch ex As Exception
             Console.WriteLine("Occurs an error trying attempt to read the XML file:" & ex.Message)
             ErrorLog("Occurs an error trying attempt to read the XML file:" & ex.Message)
