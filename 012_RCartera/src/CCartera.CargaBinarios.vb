@@ -88,12 +88,12 @@ Partial Public Class CCartera
       '
       'Leemos los limites
       Dim XMin As Double = bs.ReadDouble
-      Dim YMin As Double = bs.ReadDouble
       Dim XMax As Double = bs.ReadDouble
+      Dim YMin As Double = bs.ReadDouble
       Dim YMax As Double = bs.ReadDouble
       Dim ZMin As Double = bs.ReadDouble
       Dim ZMax As Double = bs.ReadDouble
-      mvarLimites = New Crisis.Geometry.BoundingBox(XMin, YMin, XMax, YMax)
+      mvarLimites = New Crisis.Geometry.BoundingBox(XMin, XMax, YMin, YMax)
       '
       Dim idx As Integer = 0
       Do
