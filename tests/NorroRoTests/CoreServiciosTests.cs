@@ -121,6 +121,15 @@ namespace NorroRoTests
             });
         }
 
+        /// <summary>An independent earthquake location of a regulatory portfolio, with its financial fields.</summary>
+        internal static TB_Inciso IncisoSismo() => new TB_Inciso
+        {
+            RAMO = RAMO.SISMO, IDENTIFICADOR = "I-1", CLAVE_PAIS = 52, INM_VALOR_ASEGURABLE = 1_000_000, CONT_VALOR_ASEGURABLE = 100_000,
+            PORCENTAJE_RETENCION = 100, TIPO_PRIMER_RIESGO = "0000", INM_LIMITE_MAXIMO = 1_000_000, CONT_LIMITE_MAXIMO = 100_000, CONSEC_LIMITE_MAXIMO = 0, CONVENIO_LIMITE_MAXIMO = 0,
+            INM_DEDUCIBLE = 2, CONT_DEDUCIBLE = 2, CONSEC_DEDUCIBLE = 0, CONVENIO_DEDUCIBLE = 0, INM_COASEGURO = 10, CONT_COASEGURO = 10, CONSEC_COASEGURO = 0, CONVENIO_COASEGURO = 0,
+            TIPO_CONSTRUCCION = "C2", NUM_PISOS = 3,
+        };
+
         [Fact]
         public async Task RegulatoryEarthquakeEvaluationStartsTheEngineInATakenCopy()
         {
@@ -129,13 +138,7 @@ namespace NorroRoTests
             {
                 NumPoliza = "P-1", TipoPoliza = TIPO_POLIZA.INDEPENDIENTE, Ramo = RAMO.SISMO, IsValid = true, AppUserId = usuario.Id, CarteraId = cartera.CarteraId,
                 FechaInicio = new DateTime(2024, 1, 1), FechaFin = new DateTime(2024, 12, 31),
-                Incisos = new List<TB_Inciso> { new TB_Inciso
-                {
-                    RAMO = RAMO.SISMO, IDENTIFICADOR = "I-1", CLAVE_PAIS = 52, INM_VALOR_ASEGURABLE = 1_000_000, CONT_VALOR_ASEGURABLE = 100_000,
-                    PORCENTAJE_RETENCION = 100, TIPO_PRIMER_RIESGO = "0000", INM_LIMITE_MAXIMO = 1_000_000, CONT_LIMITE_MAXIMO = 100_000, CONSEC_LIMITE_MAXIMO = 0, CONVENIO_LIMITE_MAXIMO = 0,
-                    INM_DEDUCIBLE = 2, CONT_DEDUCIBLE = 2, CONSEC_DEDUCIBLE = 0, CONVENIO_DEDUCIBLE = 0, INM_COASEGURO = 10, CONT_COASEGURO = 10, CONSEC_COASEGURO = 0, CONVENIO_COASEGURO = 0,
-                    TIPO_CONSTRUCCION = "C2", NUM_PISOS = 3,
-                } }
+                Incisos = new List<TB_Inciso> { IncisoSismo() }
             };
             contexto.TB_Poliza.Add(poliza);
             var evaluacion = new TB_Evaluacion { CarteraId = cartera.CarteraId, Identificador = "E-1", AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Scope = SCOPE_EVALUACION.CARTERA, TipoEvaluacion = TIPO_CALCULO.REGULATORIA };
