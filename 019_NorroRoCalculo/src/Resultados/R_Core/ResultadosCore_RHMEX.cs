@@ -67,13 +67,11 @@ namespace NorroRo.Calculo.Resultados.R_Core
                 var resultadosNew = @"Resultados por ubicación Ver 1.0.4_tmp.res";
                 if (File.Exists(Path.Combine(this.DirResultados, "Resultados por ubicación.res")))
                 {
-                    File.Delete(Path.Combine(this.DirResultados, resultadosOld));
-                    File.Move(Path.Combine(this.DirResultados, "Resultados por ubicación.res"), Path.Combine(this.DirResultados, resultadosOld));
+                    File.Move(Path.Combine(this.DirResultados, "Resultados por ubicación.res"), Path.Combine(this.DirResultados, resultadosOld), true);
                 }
                 if (File.Exists(Path.Combine(this.DirResultados, "ResultsbyLocation.res")))                
                 {
-                    File.Delete(Path.Combine(this.DirResultados, resultadosOld));
-                    File.Move(Path.Combine(this.DirResultados, "ResultsbyLocation.res"), Path.Combine(this.DirResultados, resultadosOld));
+                    File.Move(Path.Combine(this.DirResultados, "ResultsbyLocation.res"), Path.Combine(this.DirResultados, resultadosOld), true);
                 }
 
                 // Runs the same move again; it only has an effect if a file with this name turns
