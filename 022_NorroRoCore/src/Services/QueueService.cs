@@ -63,7 +63,7 @@ public class QueueService : BaseService
     {
         IList<TB_Queue> procesos;
         if (referenceId == 0)        
-            procesos = _applicationDbContext.TB_Queue.Where(i => tipos.Contains(i.Tipo)).AsEnumerable().DistinctBy(i=>i.Ramo).ToList();            
+            procesos = _applicationDbContext.TB_Queue.Where(i => tipos.Contains(i.Tipo)).ToList();            
         else
             procesos = _applicationDbContext.TB_Queue.Where(i => tipos.Contains(i.Tipo) && i.ReferenceId == referenceId).ToList();
      
