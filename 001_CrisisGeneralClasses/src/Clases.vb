@@ -907,6 +907,8 @@ salto:
             Dim M0Ref As Double = DatPoiss.M0
 
             For iT = 1 To Nt
+                Array.Clear(OutFocRecursiva, 0, OutFocRecursiva.Length)
+                Array.Clear(SVARSR, 0, SVARSR.Length)
                 For ifo = 1 To NFoc
                     Epi = Epis.Focos(ifo).SacaProf(SitioActualKN)
                     For Pool = 1 To Nbeta
@@ -942,6 +944,7 @@ salto:
                                     SVAR2(ia) = Pesos(ia) * MeanM1
 
                                     If FileEps = 1 Then
+                                        Dim VarAtModelo As VariableAleatoria = VarAt(ia)
                                         For IEpsilon = 1 To Neps
                                             ' Epsilon levels start at 1 and rise by 0.5.
                                             ' IEpsilon=1 gives 1.0 and IEpsilon=3 gives 2.0.
@@ -956,6 +959,7 @@ salto:
                                             MeanM1 = VarAt(ia).ProbEx(IL)
                                             PesosEps(ia, IEpsilon) = MeanM1 * Distup
                                         Next IEpsilon
+                                        VarAt(ia) = VarAtModelo
                                     End If
 
                                 Next ia
@@ -1870,10 +1874,10 @@ salto:
             Dim Sx As Single
             Dim Sy As Single
 
+            If IsEmpty() Then Exit Sub
+
             Dim SBr As New SolidBrush(Nrelleno)
             Dim PPe As New Pen(Nfrontera)
-
-            If IsEmpty() Then Exit Sub
 
             ' Drawing transforms a clone, so the stored path stays in world coordinates.
             Dim mSubRegionPath As GraphicsPath = ClonaRegion()
@@ -2249,6 +2253,7 @@ salto:
                 Profu = New PointType(Spunto.x, Spunto.y, 0)
                 Datici = New DatoCiudad(Profu, "", "")
                 AddSitio(Datici)
+                If i > NumerodeSitios Then Exit For
                 Dim Nestado As String
 
                 Dim Nciudad As String
@@ -2354,7 +2359,7 @@ salto:
                     Input(archi, Estado)
                     Input(archi, Spunto.x)
                     Input(archi, Spunto.y)
-                    Datici = New DatoCiudad(Spunto, Estado, Ciudad)
+                    Datici = New DatoCiudad(Spunto, Ciudad, Estado)
                     AddSitio(Datici)
                 Next
 
