@@ -567,8 +567,7 @@ Public Class HazardModel
                             Case TipoSource.ZonaPuntual
                                 'Puntos 
                                 VectAux(nesc + k).Foco.Centroide = cuchar(NumFoc)
-                                VectAux(nesc + k).RegTri.Vertices.AddVertice(1, triangulos(NumFoc).Vertice(1))
-                                VectAux(nesc + k).RegTri.Vertices.AddVertice(2, triangulos(NumFoc).Vertice(2))
+                                VectAux(nesc + k).RegTri.Vertices.AddVertice(1, cuchar(NumFoc))
                         End Select
                         VectAux(nesc + k).RegTri.Triangula()
                     Next NM
@@ -713,8 +712,8 @@ Public Class HazardModel
         RDesMax = RMAX
 
 
-        ' The magnitude range is still growing inside this loop. SacaConcentracionesMu receives
-        ' the range gathered up to the current source.
+        ' The magnitude range is gathered over all sources first. SacaConcentracionesMu then
+        ' receives the full range.
         For i = 1 To Nreg
             If Reg(i).Model = TipoProceso.Poisson Then
                 If Reg(i).DatPoiss.Emu > msup Then
@@ -731,6 +730,9 @@ Public Class HazardModel
                     minf = Reg(i).DatCarac.M0
                 End If
             End If
+        Next i
+
+        For i = 1 To Nreg
             If Reg(i).Model = TipoProceso.Poisson Then
                 Reg(i).SacaConcentracionesMu(minf, msup)
                 Reg(i).SacaConcentracionesBeta()
