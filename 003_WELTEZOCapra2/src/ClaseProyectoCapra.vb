@@ -166,7 +166,7 @@ Public Class ClaseProyectoCapra
         For T As Integer = 1 To NumTemporalidades
             incluidaCadaT(T) = False
             For IAme As Integer = 1 To NumAmenazas
-                If Me.mvarTemporalidades(IAme)(T) Then
+                If vTempo(IAme, T) Then
                     incluidaCadaT(T) = True
                     Exit For
                 End If
@@ -548,10 +548,10 @@ Public Class ClaseProyectoCapra
                         vudom = "Valores de pérdida humana, en número de víctimas, para la temporalidad " & day
                     Case "PRF"
                         vattrdef = "Pérdida Relativa Física-Temporalidad " & day
-                        vudom = "Valores de pérdida relativa física en unidades monetarias para la temporalidad "
-                    Case "PRU"
+                        vudom = "Valores de pérdida relativa física en unidades monetarias para la temporalidad " & day
+                    Case "PRU", "PRH"
                         vattrdef = "Pérdida Relativa Humana-Temporalidad " & day
-                        vudom = "Valores de pérdida relativa humana, en número de víctimas, para la temporalidad "
+                        vudom = "Valores de pérdida relativa humana, en número de víctimas, para la temporalidad " & day
 
                 End Select
 
@@ -597,6 +597,7 @@ Public Class ClaseProyectoCapra
         xmlGuardar.addKE("mettc", Date.Now.ToString, metainfo, False)
 
         Dim arch As String = RiskShape.FileName & ".xml"
+        RiskShape.Close()
 
         xmlGuardar.writeXML(arch)
 
@@ -818,6 +819,7 @@ Public Class ClaseProyectoCapra
                         Case ".BMP", ".JPG", ".JPEG"
                             Try
                                 Dim nImage As New System.Drawing.Bitmap(Ras(i))
+                                nImage.Dispose()
                                 Me.AddRaster(Ras(i))
                             Catch ex As Exception
                                 AddErrorUU("Imposible leer archivo " & Ras(i), errores)
@@ -1495,6 +1497,7 @@ Public Class ClaseProyectoCapra
             ' A non-empty list from CreaDeShape is returned as the error list, and no record is
             ' loaded.
             If ListaPoligonos.Count > 0 Then
+                mvarPolReductor.Close()
                 Return ListaPoligonos
 
             End If
@@ -1514,9 +1517,9 @@ Public Class ClaseProyectoCapra
                 End Try
             Next
 
-            ' Per-exposure unit totals are kept only in physical-scenario mode. Each exposure gets
+            ' Per-exposure unit totals are kept only in physical- and human-scenario modes. Each exposure gets
             ' its own deep copy of the name table.
-            If mvar_CalEscenario = ClaseProyectoCapra.CalculandoEsc.EscFisico Then
+            If mvar_CalEscenario = ClaseProyectoCapra.CalculandoEsc.EscFisico Or mvar_CalEscenario = ClaseProyectoCapra.CalculandoEsc.EscHumana Then
                 ReDim Preserve mvar_P_ACUM_F(Id_Expo)
                 ReDim Preserve mvar_P_ACUM_H(Id_Expo)
                 mvar_P_ACUM_F(Id_Expo) = CopiaProfunda.CopiaProfunda.SuperClon(Of Hashtable)(NombresEstados)
@@ -1648,6 +1651,7 @@ Public Class ClaseProyectoCapra
             If mvar_DetenerEvaluacion Then
                 ' Stopping here returns before the multipoint file is written and before the unit
                 ' list is cached.
+                If mvarNombrePolReductor <> "" Then mvarPolReductor.Close()
                 Return MissName
             End If
         Next
@@ -1996,7 +2000,7 @@ Public Class ClaseProyectoCapra
                         ' the multiplication below cancels and the field holds the raw scenario
                         ' loss. Example: loss 500 at frequency 0.01 becomes 50,000 here and 500 in
                         ' PF_Tn.
-                        If inicioCiclo = finCiclo Then primaTotal = primaTotal * (1 / Peligro(IAPrincipal).currentScenarioFrequency)
+                        If Escenario <> 0 Then primaTotal = primaTotal * (1 / Peligro(IAPrincipal).currentScenarioFrequency)
                         resPorIE.SetEPEdificio(noPuntos, primaTotal, 1, 1)
 
                         'Actualizar el cálculo de la prima esperada
@@ -2189,10 +2193,12 @@ Public Class ClaseProyectoCapra
                 Next
                 If mvar_DetenerEvaluacion = True Then
                     FileClose(IFileLog)
+                    mvarExpo.Close()
                     Return Errores
                 End If
                 If ErroresFV = True Then
                     FileClose(IFileLog)
+                    mvarExpo.Close()
                     Return Errores
                 End If
                 PrintLine(IFileLog, "Cargo archivo Expo " & Id_expo, TAB(50), Timer)
@@ -2318,7 +2324,7 @@ Public Class ClaseProyectoCapra
                 mvarExpo.Close()
                 PrintLine(IFileLog, "Escribo archivo de riesgo " & Id_expo, TAB(50), Timer)
 
-                Me.WriteRiskMetadata(Id_expo, IIf(Escenario = 0, "Probabilista", "Escenario " & Escenario).ToString)
+                Errores.AddRange(Me.WriteRiskMetadata(NumArchivosRiesgo, IIf(Escenario = 0, "Probabilista", "Escenario " & Escenario).ToString))
             End If
             RaiseEvent TerminoProcesarExposicion(Id_expo / NumArchivosExpo * 100)
 
