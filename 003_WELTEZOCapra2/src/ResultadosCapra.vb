@@ -107,6 +107,7 @@ Public Class ResultadosCapra
 
         Archivo = FreeFile()
         FileOpen(Archivo, Archivo1, OpenMode.Output, OpenAccess.Write)
+        Try
 
         PrintLine(Archivo, "No. de temporalidades:             " & NumTemporalidades)
         PrintLine(Archivo, "No. de puntos:               " & NumPuntosDeCurva)
@@ -242,7 +243,9 @@ Public Class ResultadosCapra
                    & critico.Nombre)
         Next i
 
-        FileClose(Archivo)
+        Finally
+            FileClose(Archivo)
+        End Try
     End Sub
 
 
