@@ -269,6 +269,7 @@ Imports System.IO
         Dim formato As String = "dat"
         Dim f As New StreamReader(archivo)
         Dim s As String = f.ReadLine
+        f.Close()
         ' The check is case-sensitive and looks only at the first line. A DAT description
         ' containing "xml" is sent to the XML reader. An empty file gives Nothing here and the
         ' call throws.
@@ -277,7 +278,6 @@ Imports System.IO
         Else
             formato = "dat"
         End If
-        f.Close()
         Select Case formato
             Case "dat"
                 Return Me.LeeDat(archivo)
