@@ -30,7 +30,7 @@ Public Class VulnerabilidadCapraRW
             ' "wall.fvu" gives "C:\data\wall.fvu".
             If Path.IsPathRooted(archivo) Then
             Else
-                archivo = Path.GetDirectoryName(archivoRW) + "\" + archivo
+                archivo = Path.Combine(If(Path.GetDirectoryName(archivoRW), ""), archivo)
             End If
             Dim elemento As VulnerabilityItem
 
