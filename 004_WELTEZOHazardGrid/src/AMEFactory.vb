@@ -76,7 +76,7 @@ tryagain:
         Else
             ' Text-based files name their class on the first line.
             Dim sr As New StreamReader(filename, False)
-            kind = sr.ReadLine
+            kind = If(sr.ReadLine, "")
             sr.Close()
             If (clasesValidas.Contains(kind)) Then
                 Dim kind2 As String = clasesValidas(kind).ToString()
