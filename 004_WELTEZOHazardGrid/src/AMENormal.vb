@@ -185,6 +185,7 @@ Public Class AMENormal
 		End If
 
 		mvarFileName = ""
+		mvarCurrentScenarioNumber = 0
 		mvarScenario.Close()
 		mvarNombreEscenarios = New String(0) {}
 		mvarFrecuencias = New Double(0) {}
