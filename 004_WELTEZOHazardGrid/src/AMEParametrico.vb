@@ -279,10 +279,11 @@ Partial Public Class AMEParametrico
                 mvarFs.Position = 0
                 Dim bw As BinaryWriter = New BinaryWriter(mvarFs)
                 Me.WriteHead(bw)
-                mvarFs.Close()
             End If
+            mvarFs.Close()
         End If
         mvarFileName = ""
+        mvarCurrentScenarioNumber = 0
         Me.mvarEscPar.Close()
         ' Pointers become an empty array. The name and frequency arrays keep a single unused
         ' slot.
@@ -298,39 +299,44 @@ Partial Public Class AMEParametrico
 
         mvarFileName = Archivo
         mvarFs = New FileStream(Archivo, FileMode.Open, FileAccess.Read, FileShare.Read)
-        Dim br As BinaryReader = New BinaryReader(mvarFs)
-        Me.ReadHead(br)
-        Dim i As Integer
-        For i = 1 To NUM_MODBI
-            MODBI(i).Initialize(i)
-        Next
-        Atenua.Read(br, mvarNumIntensities)
-        mvarEscPar = New EscenarioParametrico(Atenua)
+        Try
+            Dim br As BinaryReader = New BinaryReader(mvarFs)
+            Me.ReadHead(br)
+            Dim i As Integer
+            For i = 1 To NUM_MODBI
+                MODBI(i).Initialize(i)
+            Next
+            Atenua.Read(br, mvarNumIntensities)
+            mvarEscPar = New EscenarioParametrico(Atenua)
 
-        ReDim mvarPointers(mvarNumScenarios + 1)
-        ReDim mvarFrecuencias(mvarNumScenarios)
-        ReDim mvarNombreEscenarios(mvarNumScenarios)
-        mvarPointers(1) = mvarFs.Position + 1
-        Dim lenght As Long
-        For i = 1 To mvarNumScenarios
-            ' Pointers are stored as byte offset plus one, so every seek subtracts one.
-            ' mvarPointers(i + 1) is written for the last scenario, which is why the array
-            ' holds NumScenarios + 1 entries.
-            mvarFs.Position = mvarPointers(i) - 1
-            ' Scenario i + 1 starts where scenario i ends, so each offset depends on the one
-            ' before it. Name and Frequency are taken from mvarEscPar right after this call,
-            ' so they must stay after it.
-            lenght = mvarEscPar.GetLengthNextScenario(mvarFs)
+            ReDim mvarPointers(mvarNumScenarios + 1)
+            ReDim mvarFrecuencias(mvarNumScenarios)
+            ReDim mvarNombreEscenarios(mvarNumScenarios)
+            mvarPointers(1) = mvarFs.Position + 1
+            Dim lenght As Long
+            For i = 1 To mvarNumScenarios
+                ' Pointers are stored as byte offset plus one, so every seek subtracts one.
+                ' mvarPointers(i + 1) is written for the last scenario, which is why the array
+                ' holds NumScenarios + 1 entries.
+                mvarFs.Position = mvarPointers(i) - 1
+                ' Scenario i + 1 starts where scenario i ends, so each offset depends on the one
+                ' before it. Name and Frequency are taken from mvarEscPar right after this call,
+                ' so they must stay after it.
+                lenght = mvarEscPar.GetLengthNextScenario(mvarFs)
 
-            mvarPointers(i + 1) = mvarPointers(i) + lenght
-            mvarNombreEscenarios(i) = mvarEscPar.Name
-            mvarFrecuencias(i) = mvarEscPar.Frequency
-        Next
+                mvarPointers(i + 1) = mvarPointers(i) + lenght
+                mvarNombreEscenarios(i) = mvarEscPar.Name
+                mvarFrecuencias(i) = mvarEscPar.Frequency
+            Next
 
-        ' The first scenario is loaded so that the grid headers are available at once. With
-        ' zero scenarios this call does nothing.
-        ReadScenario(1)
-        mvarRandomType = TipoDistribucion.LogNormal
+            ' The first scenario is loaded so that the grid headers are available at once. With
+            ' zero scenarios this call does nothing.
+            ReadScenario(1)
+            mvarRandomType = TipoDistribucion.LogNormal
+        Catch ex As Exception
+            mvarFs.Close()
+            Throw
+        End Try
         Return True
     End Function
 
