@@ -283,9 +283,8 @@ Partial Public Class HazardGridAntiguo
 
     mvarFile = newHG.mvarFile
     mvarFs = newHG.mvarFs
-    ' Because the current scenario number is copied, the copy will not reload that scenario on its
-    ' own.
-    mvarCurrentScenario = newHG.mvarCurrentScenario
+    ' The copy starts with no scenario loaded, so the next read loads it from the shared file.
+    mvarCurrentScenario = 0
 
     If mvarModo = TipoAME.Parametrico Then
       ReDim mvarAtMod(VBUtils.UBound(newHG.mvarAtMod))
@@ -563,7 +562,7 @@ Partial Public Class HazardGridAntiguo
     MetaDatos.SouthBound = System.Math.Min(newBounds.Ymax, newBounds.Ymin)
     MetaDatos.NorthBound = System.Math.Max(newBounds.Ymax, newBounds.Ymin)
 
-    mvarFs.Position = 0
+    mvarFs.Position = mvarFs.Length
     Dim binaryWriter As System.IO.BinaryWriter = New System.IO.BinaryWriter(mvarFs)
     MetaDatos.escribirBinario(binaryWriter)
     ' Closing the BinaryWriter also closes mvarFs, so this has to be the last write to the file.
@@ -868,6 +867,7 @@ Partial Public Class HazardGridAntiguo
         mapas(ireturn) = Nothing
       End If
     Next
+    newAME.Close()
     Return mapas
   End Function
 
@@ -996,6 +996,7 @@ Partial Public Class HazardGridAntiguo
       binaryWriter.Write(mvarFrequency(j))
       ReDim ByteController(NumBytesNombre - 1)
       For k = 1 To Math.Min(NumBytesNombre, mvarScenarioName(j).Length)
+        ByteController(k - 1) = CByte(Asc(mvarScenarioName(j).Chars(k - 1)))
       Next
       binaryWriter.Write(ByteController)
     Next 'j
@@ -1056,7 +1057,11 @@ Partial Public Class HazardGridAntiguo
 
     NumPos = 5
 
-    z_normalizada = (Z - Zmin) / (Zmax - Zmin)
+    If Zmax > Zmin Then
+      z_normalizada = (Z - Zmin) / (Zmax - Zmin)
+    Else
+      z_normalizada = 0.0
+    End If
     ' Clamping keeps the stop index between 2 and 6, so C(i - 1) and C(i) always exist.
     If z_normalizada < 0.0 Then z_normalizada = 0.0
     If z_normalizada > 1.0 Then z_normalizada = 1.0
