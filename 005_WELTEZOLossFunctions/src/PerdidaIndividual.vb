@@ -464,7 +464,7 @@ Public Class PerdidaIndividual
                 Return 0.0#
             Else
                 If a = 0 And b = 0 Then
-                    Return 0
+                    Return mvarP1
                 Else
                     ' P(loss > v) = 1 - [P0 + (1 - P0 - P1) * I_{v/exposure}(a,b)].
                     Return 1 - (mvarP0 + (1 - mvarP0 - mvarP1) * BetaAcumulada(a, b, ValorRelativo))
