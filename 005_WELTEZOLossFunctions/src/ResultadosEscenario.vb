@@ -61,9 +61,9 @@ Public Class ResultadosEscenario
     Private Sub AsignarCultura()
         ' Inyecta la cultura y la fija para ese hilo ***
         Dim s As String = CultureInfo.CurrentCulture.Name
-        ' A culture name shorter than two characters makes Substring throw. Any language other
+        ' A culture name shorter than two characters is kept as it is. Any language other
         ' than English falls back to Spanish.
-        s = s.Substring(0, 2)
+        If s.Length >= 2 Then s = s.Substring(0, 2)
         ' Obtiene las dos primeras letras del Lenguaje
 
         s = s.ToLower()
@@ -413,9 +413,9 @@ Public Class ResultadosEscenario
             Next
         Loop While Not CumpleEn And (intentos <= MIntentos)
 
-        ' The loop allows up to 21 passes. The message appears whenever 20 or more passes ran, and
+        ' The loop allows up to 21 passes. The message appears only when the last pass still failed, and
         ' Imax is the grid point where the last pass stopped.
-        If intentos >= MIntentos Then
+        If Not CumpleEn Then
             Return "Se excedió el número de iteraciones en AjustaIntegrabilidad, con I=" & CStr(Imax)
         Else
             Return ""
