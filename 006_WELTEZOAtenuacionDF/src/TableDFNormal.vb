@@ -413,7 +413,7 @@ Imports System.Drawing
                         If i1 < 0 Then
                             ' A negative entry is recorded as an error, and loading continues.
                             Errores.Add("Null acceleration value found for element " & n2 & "," & n1 & "," & n & "in file " & FileName)
-                            mvarAcel(n2).Value(n1, n) = 10 ^ -20
+                            mvarAcel(n2).Value(n1, n) = Math.Log(10 ^ -20)
                         Else
                             mvarAcel(n2).Value(n1, n) = Math.Log(i1)
                         End If
