@@ -330,9 +330,9 @@ Private Structure Tabla2d
                 For j = 1 To mvarNMag
                     For k = 1 To mvarNr
                         Input(iu, sl)
-                        If sl < 0.0 Then
+                        If sl <= 0.0 Then
                             message.Add("Null acceleration value found for element " & m & "," & j & "," & k & "in file " & strValue)
-                            mvarAcel(m).Value(j, k) = 1.0E-20
+                            mvarAcel(m).Value(j, k) = Log(1.0E-20)
                         Else : mvarAcel(m).Value(j, k) = Log(sl)
                         End If
                     Next
