@@ -448,7 +448,7 @@ Public Class AMEAnidado
 
             For i = 0 To ImaxSubAME
                 'Lee las dimensiones de cada uno de los SubAMES
-                If TieneInfoAME(mvarSubAmes(i), NumIntensities, NumMoment) Then
+                If TieneInfoAME(mvarSubAmes(i), NumIntensity, NumMoment) Then
                     Grid = mvarSubAmes(i).CurrentScenarioGridHeader(NumIntensity, NumMoment)
                     xmin = Math.Min(xmin, Grid.Xlo)
                     ymin = Math.Min(ymin, Grid.Ylo)
