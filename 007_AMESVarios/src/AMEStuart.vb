@@ -82,9 +82,14 @@ Public Class AMEStuart
 
 
         'Leyendo
-        cad = br.ReadString
-        mvarMetaDatos.leerBinario(br)
-        mvarNumScenarios = br.ReadInt32
+        Try
+            cad = br.ReadString
+            mvarMetaDatos.leerBinario(br)
+            mvarNumScenarios = br.ReadInt32
+        Catch
+            mvarFs.Close()
+            Throw
+        End Try
         mvarFileName = Archivo
 
         ' Everything but the scenario count is fixed rather than read from the file.
@@ -95,6 +100,7 @@ Public Class AMEStuart
         mvarNumMoments = 2
 
         ReDim mvarMom(2)
+        mvarCurrentScenarioNumber = 0
 
 
         ReDim mvarFrecuencias(mvarNumScenarios)
