@@ -4,6 +4,7 @@ Imports WELTEZO.MetadatosCAPRA
 Imports WELTEZO.RandomFunctions
 Imports Crisis.Geometry
 Imports System.IO
+Imports System.Collections.Generic
 Imports System.Xml.Serialization
 Imports WELTEZO.FileTypes.Enumeraciones
 
@@ -142,7 +143,8 @@ Public Class AMETortuga
                     Dim vArchivos = CType(mvarArchivos(NumScenario - 1), String(,))
 
                     'Assigning to ModGRN properties
-                    mvarMallas(ContInt, ContMom).ReadGRNFromFile(GridFileName(NumScenario, ContInt, ContMom))
+                    Dim errLectura = mvarMallas(ContInt, ContMom).ReadGRNFromFile(GridFileName(NumScenario, ContInt, ContMom))
+                    If errLectura <> "" Then Throw New Exception(errLectura)
 
                     'Some adjustments
                     Select Case ContMom
@@ -235,7 +237,7 @@ Public Class AMETortuga
             mvarMetaDatos = t.METADATOS
             ' Relative grid names are resolved against the folder of the index file. Rooted names
             ' are kept as written.
-            Dim newDir = Path.GetDirectoryName(Archivo) & "\"
+            Dim newDir = Path.GetDirectoryName(Path.GetFullPath(Archivo)) & "\"
 
             ' Hashtable.Add throws on a key that already exists, so entries from a previous open
             ' must be removed first.
@@ -324,6 +326,7 @@ Public Class AMETortuga
             ' The grid matrix is allocated only after validation succeeds. ReadScenario depends on
             ' it.
             ReDim mvarMallas(t.NumIntensities, t.NumMoments)
+            mvarCurrentScenarioNumber = 0
             ReadScenario(1)
 
             Return True
@@ -427,14 +430,14 @@ Public Class AMETortuga
 
         ReDim T.ESCENARIOS(Ame.NumScenarios - 1)
         For i = 1 To Ame.NumScenarios
-            Dim j As Integer = 0
+            Dim j As Integer = -1
             T.ESCENARIOS(i - 1) = New EscenarioTortuga
             T.ESCENARIOS(i - 1).Frequency = Ame.Frequency(i)
             T.ESCENARIOS(i - 1).Name = Ame.ScenarioName(i)
             T.ESCENARIOS(i - 1).id = i
-            ' The array holds NumIntensities × NumMoments + 1 slots. j is incremented before use,
-            ' so slot 0 stays empty. For example, 2 × 2 gives 5 slots with 1–4 filled.
-            ReDim T.ESCENARIOS(i - 1).Malla(Ame.NumIntensities * Ame.NumMoments)
+            ' The array holds NumIntensities × NumMoments slots. j starts at -1 and is incremented
+            ' before use, so slots fill from 0. For example, 2 × 2 gives 4 slots with 0–3 filled.
+            ReDim T.ESCENARIOS(i - 1).Malla(Ame.NumIntensities * Ame.NumMoments - 1)
             For k = 1 To Ame.NumIntensities
                 For n = 1 To Ame.NumMoments
                     ' For example, scenario 3, intensity 1, moment 2 becomes SC3_I1_M2.grd. It is
@@ -474,10 +477,24 @@ Public Class AMETortuga
         End If
         Dim amefile As String = directory & "\" &
                     Path.GetFileNameWithoutExtension(origFile) & ".AME"
-        'Delete all files in directory
+        'Delete the files in directory that this copy will write, except source grids
+        Dim Origenes As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim Destinos As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Destinos.Add(Path.GetFullPath(amefile))
+        For ns = 1 To NumScenarios
+            For ni = 1 To NumIntensities
+                For nm = 1 To NumMoments
+                    Dim g = GridFileName(ns, ni, nm)
+                    Origenes.Add(Path.GetFullPath(g))
+                    Destinos.Add(Path.GetFullPath(directory & "\" & Path.GetFileName(g)))
+                Next
+            Next
+        Next
         Dim Archivos = IO.Directory.GetFiles(directory)
         For Each archivo As String In Archivos
-            File.Delete(archivo)
+            If Destinos.Contains(Path.GetFullPath(archivo)) AndAlso Not Origenes.Contains(Path.GetFullPath(archivo)) Then
+                File.Delete(archivo)
+            End If
         Next
 
         'Copy Grid Files
@@ -489,7 +506,9 @@ Public Class AMETortuga
                     Dim newGridfile = directory & "\" & Path.GetFileName(gridFile)
                     ' Grids from different folders that share a file name collide here, because
                     ' Copy does not overwrite and throws.
-                    File.Copy(gridFile, newGridfile)
+                    If Not String.Equals(Path.GetFullPath(gridFile), Path.GetFullPath(newGridfile), StringComparison.OrdinalIgnoreCase) Then
+                        File.Copy(gridFile, newGridfile)
+                    End If
                 Next
             Next
         Next
