@@ -83,12 +83,13 @@ Public Class AMETortugaRW
     ''' </summary>
     Public Shared Function ImportFromXml(ByVal fileName As String) As AMETortugaRW
 
-        Dim SR As StreamReader = New StreamReader(fileName)
-        Dim xs As XmlSerializer = New XmlSerializer(GetType(AMETortugaRW))
-        Dim t = CType(xs.Deserialize(SR), AMETortugaRW)
-        SR.Close()
+        Using SR As StreamReader = New StreamReader(fileName)
+            Dim xs As XmlSerializer = New XmlSerializer(GetType(AMETortugaRW))
+            Dim t = CType(xs.Deserialize(SR), AMETortugaRW)
+            SR.Close()
 
-        Return t
+            Return t
+        End Using
     End Function
 
     ''' <summary>
