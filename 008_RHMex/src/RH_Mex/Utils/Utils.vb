@@ -311,6 +311,8 @@ Public Class Utils
             ' Every failure comes out as a plain Exception with the 13020 prefix. The original
             ' exception type is lost.
             Throw New Exception("13020: " & ex.Message)
+        Finally
+            If Not objConn Is Nothing Then objConn.Dispose()
         End Try
 
     End Function
@@ -731,8 +733,10 @@ Public Class Utils
             directorio = "."
         End If
 
+        Dim inputstream As ICSharpCode.SharpZipLib.Zip.ZipInputStream = Nothing
+        Dim streamWriter As FileStream = Nothing
         Try
-            Dim inputstream As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(System.IO.File.OpenRead(zipFic))
+            inputstream = New ICSharpCode.SharpZipLib.Zip.ZipInputStream(System.IO.File.OpenRead(zipFic))
             Dim entrada As ICSharpCode.SharpZipLib.Zip.ZipEntry
 
             Do While True
@@ -746,7 +750,7 @@ Public Class Utils
                 ' other in directorio.
                 ficheroFinal = Path.Combine(directorio, Path.GetFileName(entrada.Name))
 
-                Dim streamWriter As FileStream
+                streamWriter = Nothing
                 Try
                     streamWriter = File.Create(ficheroFinal)
                 Catch ex As System.IO.DirectoryNotFoundException
@@ -777,6 +781,9 @@ Public Class Utils
             inputstream.Close()
         Catch ex As Exception
             Throw New Exception("Unzip 13018: " & ex.Message)
+        Finally
+            If Not streamWriter Is Nothing Then streamWriter.Close()
+            If Not inputstream Is Nothing Then inputstream.Close()
         End Try
 
         If renombrar = True Then
