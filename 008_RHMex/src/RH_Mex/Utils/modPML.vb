@@ -90,12 +90,14 @@ Module modPML
             ' positive infinity.
             Tr(7) = 1 / SumTR
             PML(7) = NuaBeta(SumTR, perdida, Lim)
+            PML(7).TR = Tr(7)
         ElseIf TipoEspecifico = 3 Then
             For i = 1 To UBound(perdida)
                 SumTR = SumTR + BetaAnu(ValorTipoEspecifico, perdida(i).EsceTotal, perdida(i).NESC, perdida(i).Frec)
             Next
             Tr(7) = 1 / SumTR
             PML(7) = NuaBeta(SumTR, perdida, Lim)
+            PML(7).TR = Tr(7)
         End If
 
     End Sub
