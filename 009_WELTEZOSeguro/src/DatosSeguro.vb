@@ -37,15 +37,15 @@ Imports WELTEZO.Herramientas.Utiles
 
 	''' <summary>
 	''' Only the first two letters of the current culture are used, and anything other than "en"
-	''' falls back to Spanish. The culture's Name must have at least two characters; the invariant
-	''' culture's empty name makes Substring throw. The resource culture is shared, so every new
+	''' falls back to Spanish. A culture Name shorter than two characters, such as the invariant
+	''' culture's empty name, also falls back to Spanish. The resource culture is shared, so every new
 	''' instance resets it for all users of Idioma.
 	''' </summary>
 	Private Sub AsignarCultura()
 		Dim CurrentCul As String
 		Dim Loc As System.Globalization.CultureInfo
 		CurrentCul = System.Globalization.CultureInfo.CurrentCulture.Name
-		CurrentCul = CurrentCul.Substring(0, 2)
+		If CurrentCul.Length >= 2 Then CurrentCul = CurrentCul.Substring(0, 2)
 		CurrentCul = CurrentCul.ToLower
 		Loc = New System.Globalization.CultureInfo("es")
 		If CurrentCul = "en" Then
