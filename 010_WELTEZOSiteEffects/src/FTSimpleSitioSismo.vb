@@ -170,6 +170,7 @@ Public Class FTSitioSismo : Implements IREfectosSitio
     ''' </summary>
     Public Sub Iguala(ByVal ES As FTSitioSismo)
         Me.mvarTs = ES.mvarTs
+        Me.mvarSuelo = ES.mvarSuelo
         ' The arrays are reallocated and copied element by element, so later changes to ES do not
         ' reach this object.
         ReDim Me.mvarFT(ES.NumTiposSismo, ES.NumNiveles, ES.NumPeriodos)
@@ -374,15 +375,22 @@ Public Class FTSitioSismo : Implements IREfectosSitio
         Set(ByVal value As List(Of FTSimple))
 
             ' The number of quake types comes from the largest IDTipoSismo, but level and period
-            ' counts are kept from the current mvarFT, so it must already have its final shape. An
+            ' counts are kept from the current mvarFT, or taken from the level and period arrays
+            ' when mvarFT is not yet allocated. An
             ' empty list leaves no quake types and raises nothing.
+            Dim newNumNiveles As Integer = Me.NumNiveles
+            Dim newNumPeriodos As Integer = Me.NumPeriodos
+            If mvarFT Is Nothing Then
+                If mvarAcel IsNot Nothing Then newNumNiveles = UBound(mvarAcel)
+                If mvarPeriodos IsNot Nothing Then newNumPeriodos = UBound(mvarPeriodos)
+            End If
             Dim newNumTipos = 0
             For Each fimple In value
                 newNumTipos = Math.Max(newNumTipos, fimple.IDTipoSismo)
             Next
 
             ' ReDim without Preserve discards every previous value.
-            ReDim mvarFT(newNumTipos, Me.NumNiveles, Me.NumPeriodos)
+            ReDim mvarFT(newNumTipos, newNumNiveles, newNumPeriodos)
 
             ' compruebo que es coherente
             Dim tFTcomprobada(newNumTipos, Me.NumNiveles, Me.NumPeriodos) As Boolean
