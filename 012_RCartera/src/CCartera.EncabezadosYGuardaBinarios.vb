@@ -571,7 +571,7 @@ Partial Public Class CCartera
     Public Sub guardaEdificios(ByVal rutaArchivo As String)
 
         Dim fs As FileStream = Nothing
-        Dim fsidx As IO.FileStream
+        Dim fsidx As IO.FileStream = Nothing
         Dim w As BinaryWriter = Nothing
 
         Try
@@ -633,6 +633,7 @@ Partial Public Class CCartera
             Throw New Win32Exception("9105: " + ex.Message) '(15/06/09) Se modifica, no se guarda el archivo de trabajo
 
         Finally
+            If fsidx IsNot Nothing Then fsidx.Close()
             If fs IsNot Nothing Then fs.Close()
             If w IsNot Nothing Then w.Close()
 
