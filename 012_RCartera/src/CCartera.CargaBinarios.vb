@@ -129,7 +129,8 @@ Partial Public Class CCartera
       Throw New IO.FileNotFoundException("9004 " & My.Resources.Idioma.ArchivoNoExiste)
 
     Try
-      fs = New System.IO.FileStream(archivoBinario, IO.FileMode.Open)
+      fs = New System.IO.FileStream(archivoBinario, IO.FileMode.Open,
+                                    IO.FileAccess.Read, IO.FileShare.Read)
       bs = New System.IO.BinaryReader(fs)
 
       Dim fields As Integer = bs.ReadInt32
@@ -303,6 +304,8 @@ Partial Public Class CCartera
         dicEdis.Add(numEdi, offset)
       Next
     Catch ex As Exception
+      If Not (fs Is Nothing) Then fs.Close()
+      If Not (bs Is Nothing) Then bs.Close()
       Throw New Exception("91009: idx file | " & ex.Message)
     End Try
     Try
