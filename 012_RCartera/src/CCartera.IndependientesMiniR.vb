@@ -122,6 +122,7 @@ Partial Public Class CCartera
                 ' AlmacenaAmenazas, so nothing from this load is registered.
                 If Me.Matar Then
                     EscribeErroresAdvertencias(archivoErrores, TipoErrAd, 0)
+                    objBD_NumReg.CerrarConexion()
                     Exit Sub
                 Else
                     RaiseEvent Avance(rlj.Mensaje(NumPolizasRevisadas), rlj.AvancePorcentaje(NumPolizasRevisadas))
@@ -148,7 +149,7 @@ Partial Public Class CCartera
                 End Try
 
                 If LimiteMaxEdificio > ValorAsegEdificio Then
-                    mvarErrores.Add("TB_Incisos" & "*" & My.Resources.Idioma.CarteraIndependiente & String.Format(My.Resources.Idioma.SumaAsegMayorValAseg, strNumPoliza))
+                    mvarErrores.Add(nombreTabla & "*" & My.Resources.Idioma.CarteraIndependiente & String.Format(My.Resources.Idioma.SumaAsegMayorValAseg, strNumPoliza))
                     mvarErroresIndependientes.Add(String.Format(My.Resources.Idioma.SumaAsegMayorValAseg, strNumPoliza))
                     NumErroresGlobal += 1
                     NumErrIndependientes += 1
@@ -161,12 +162,14 @@ Partial Public Class CCartera
                     Dim valorReserva As Byte = 0
                     Try
                         ' A DBNull reserve cannot become a string and throws, so it lands in the
-                        ' catch. That record is then skipped without being counted. Empty,
+                        ' catch. That record is then skipped and counted as an error. Empty,
                         ' non-numeric or out-of-range text leaves valorReserva at 0.
                         Byte.TryParse(drInd("RESERVA"), valorReserva)
                     Catch ex As Exception
                         mvarErrores.Add(nombreTabla & "*" & My.Resources.Idioma.CarteraIndependiente & String.Format(My.Resources.Idioma.NoCampoReserva, strNumPoliza))
                         mvarErroresIndependientes.Add(String.Format(My.Resources.Idioma.NoCampoReserva, strNumPoliza))
+                        NumErroresGlobal += 1
+                        NumErrIndependientes += 1
                         Continue For
                     End Try
 
@@ -404,10 +407,9 @@ Partial Public Class CCartera
                         mvarErroresIndependientes.Add(String.Format(My.Resources.Idioma.NoCampoReserva, strNumPoliza))
                         NumErroresGlobal += 1
                         NumErrIndependientes += 1
-                        ' A reserve field that cannot be read ends the whole loop, not just this
-                        ' record. Later rows are never read, yet the policy and the hazards are
-                        ' still registered below with the buildings loaded so far.
-                        Exit For
+                        ' A reserve field that cannot be read skips only this record; later rows
+                        ' are still read.
+                        Continue For
                     End Try
 
                     ' Same reserve filter as the Access path, but it applies whatever the version,
