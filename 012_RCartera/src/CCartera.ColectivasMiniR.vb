@@ -99,6 +99,7 @@ Partial Public Class CCartera
             Exit Sub
         End If
         Dim edificiosProcesados As Integer = 0
+        Dim registrosTotales As Integer = 0
         Dim reloj As New Relojito(tablaIncisos.Rows.Count, My.Resources.Idioma.CargandoColectivas)
         For p As Integer = 1 To NumPolizas
             edificiosProcesados = 0
@@ -133,6 +134,8 @@ Partial Public Class CCartera
                         mvarErrores.Add("TB_Incisos*" & My.Resources.Idioma.CarteraColectiva & String.Format(My.Resources.Idioma.NoCampoReserva, NPoliza))
                         'Realizamos las separaciones de los errores y advertencias para las polizas colectivas
                         mvarErroresColectivas.Add(String.Format(My.Resources.Idioma.NoCampoReserva, NPoliza))
+                        NumErroresGlobal += 1
+                        NumErrColectivas += 1
                         Continue For
                     End Try
                     If VersionCompleta Then
@@ -184,6 +187,7 @@ Partial Public Class CCartera
                     ' These counters include records that failed validation, but not rows dropped
                     ' by the RESERVA filter or its Catch.
                     edificiosProcesados += 1
+                    registrosTotales += 1
                     NumRevisadasGlobal += 1
                     TieneErrores = False
 
@@ -191,7 +195,7 @@ Partial Public Class CCartera
                     'Verificamos si es momento de actualizar los números de registros procesados, errores y advertencias
                     'en la consola que le sirve de interfaz al usuario
                     If reloj.Dice Then
-                        RaiseEvent Avance(reloj.Mensaje(edificiosProcesados), reloj.AvancePorcentaje(edificiosProcesados))
+                        RaiseEvent Avance(reloj.Mensaje(registrosTotales), reloj.AvancePorcentaje(registrosTotales))
                     End If
                     ' These three events fire for every record. Only Avance is limited by
                     ' reloj.Dice.
@@ -344,6 +348,8 @@ Partial Public Class CCartera
                         mvarErrores.Add("TB_Incisos*" & My.Resources.Idioma.CarteraColectiva & String.Format(My.Resources.Idioma.NoCampoReserva, NPoliza))
                         'Realizamos las separaciones de los errores y advertencias para las polizas colectivas
                         mvarErroresColectivas.Add(String.Format(My.Resources.Idioma.NoCampoReserva, NPoliza))
+                        NumErroresGlobal += 1
+                        NumErrColectivas += 1
                         Continue For
                     End Try
                     If VersionCompleta Then
