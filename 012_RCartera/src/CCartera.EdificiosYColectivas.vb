@@ -283,7 +283,7 @@ Partial Public Class CCartera
             For Each rnInciso As DataRow In tablaIncisos.Rows
                 Dim reservaBit As Byte
                 ' A RESERVA value that is null or cannot be parsed counts as 0.
-                Byte.TryParse(rnInciso.Item("RESERVA"), reservaBit)
+                Byte.TryParse(rnInciso.Item("RESERVA").ToString(), reservaBit)
                 If VersionCompleta Then
                     If Not RealizandoEvalEsc And Not RealizandoVerificacion Then
                         'Revisar si el inciso corresponde a la corrida que se está haciendo actualmente
