@@ -246,6 +246,7 @@ Partial Public Class CCartera
                 NumErrIndependientes += 1
                 TieneErrores = True
                 If Matar Then
+                    BD2.CerrarConexion()
                     EscribeErroresAdvertencias(archivoErrores, TipoErrAd, 0)
                     Exit Sub
                 End If
@@ -271,7 +272,7 @@ Partial Public Class CCartera
             ' example, limits 100+50+0+0 = 150 against values 120+20+10+0 = 150 pass, while 151 is
             ' rejected.
             If sInc > sEdi Then
-                mvarErrores.Add("TB_Incisos*" & My.Resources.Idioma.CarteraIndependiente & String.Format(My.Resources.Idioma.SumaAsegMayorValAseg, poliz))
+                mvarErrores.Add(nombreTablaInde & "*" & My.Resources.Idioma.CarteraIndependiente & String.Format(My.Resources.Idioma.SumaAsegMayorValAseg, poliz))
                 mvarErroresIndependientes.Add(String.Format(My.Resources.Idioma.SumaAsegMayorValAseg, poliz))
                 NumErroresGlobal += 1
                 NumErrIndependientes += 1
@@ -290,6 +291,8 @@ Partial Public Class CCartera
                 Catch ex As Exception
                     mvarErrores.Add(nombreTablaInde & "*" & My.Resources.Idioma.CarteraIndependiente & String.Format(My.Resources.Idioma.NoCampoReserva, poliz))
                     mvarErroresIndependientes.Add(String.Format(My.Resources.Idioma.NoCampoReserva, poliz))
+                    NumErroresGlobal += 1
+                    NumErrIndependientes += 1
                     GoTo Siguiente
                 End Try
 
@@ -356,6 +359,7 @@ Partial Public Class CCartera
                 RaiseEvent NumAdvertencias(String.Format(My.Resources.Idioma.RegistrosAdvertencia, CStr(Me.NumAdvertenciasGlobal)))
 
                 If Matar Then
+                    BD2.CerrarConexion()
                     EscribeErroresAdvertencias(archivoErrores, TipoErrAd, 0)
                     Exit Sub
                 End If
@@ -378,6 +382,7 @@ Siguiente:
         Next
 
         fila = Nothing
+        BD2.CerrarConexion()
         BD2 = Nothing
 
         ClearMemory()
