@@ -41,7 +41,7 @@ Public Class VMex_Industria_01
     Return CopiaProfunda.CopiaProfunda.SuperClon(Me)
   End Function
   ''' <summary>
-  ''' Not declared as part of IVul, so it is reachable only through this class type.
+  ''' Declared as part of IVul, so it is reachable through the interface as well as this class type.
   ''' </summary>
   Public ReadOnly Property Amenaza() As TipoAmenaza Implements IVul.Amenaza
     Get
