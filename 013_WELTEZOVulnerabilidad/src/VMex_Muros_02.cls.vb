@@ -41,7 +41,7 @@ Public Class VMex_Muros_02
     Return CopiaProfunda.CopiaProfunda.SuperClon(Me)
   End Function
   ''' <summary>
-  ''' Not declared as part of IVul, so it is reachable only through this class type.
+  ''' Hazard type of this function, declared as part of IVul.
   ''' </summary>
   Public ReadOnly Property Amenaza() As TipoAmenaza Implements IVul.Amenaza
     Get
