@@ -402,13 +402,13 @@ Imports Crisis.GeneralFunctions.Enumerations
                                     Input(Nordx1, Avec)
                                     ' Non-positive intensities are replaced by 1e-20 before the
                                     ' logarithm, so the logarithm is always of a positive number.
-                                    If Avec <= 0.0 Then Avec = 1.0E-20
                                     If Avec <= 0.0# Then
                                         If Not ModeloModif Then
                                             Mensajes = Mensajes & vbCrLf & NumMensaje(6) & NMF
                                             ModeloModif = True
-                                            Acel(Nper).Valor(J, K) = 1.0E-20
                                         End If
+                                        Avec = 1.0E-20
+                                        Acel(Nper).Valor(J, K) = Math.Log(Avec)
                                     Else
                                         ' Intensities are kept as natural logarithms. Calaca and
                                         ' WriteTablaBinaria both depend on this.
@@ -540,9 +540,9 @@ Imports Crisis.GeneralFunctions.Enumerations
                                     ' Rsup is reused as scratch for each intensity. The file holds
                                     ' linear values, and they are stored as natural logarithms.
                                     Rsup = br.ReadDouble
-                                    If Rsup < 0 Then
-                                        Lista.Add("Negative value found in attenuation table. J, K, L = " & NP & ", " & I & ", " & J)
-                                        Acel(NP).Valor(I, J) = 1.0E-20
+                                    If Rsup <= 0 Then
+                                        Lista.Add("Negative or zero value found in attenuation table. J, K, L = " & NP & ", " & I & ", " & J)
+                                        Acel(NP).Valor(I, J) = Math.Log(1.0E-20)
                                     Else
                                         Acel(NP).Valor(I, J) = Math.Log(Rsup)
                                     End If
@@ -843,7 +843,8 @@ Imports Crisis.GeneralFunctions.Enumerations
         ''' <summary>
         ''' Returns the lower index of the period interval that holds Tdeseado. Periodos must be
         ''' ascending from index 1. Below the first period it returns 1, and at or above the last it
-        ''' returns NumPeriodos-1, so the caller always gets a full interval to extrapolate from.
+        ''' returns NumPeriodos-1, or 1 when there is a single period, so the caller gets a full
+        ''' interval to extrapolate from whenever one exists.
         ''' </summary>
         Private Function SacaPeriodosInterpolacion(ByVal Tdeseado As Double) As Integer
 
@@ -853,7 +854,7 @@ Imports Crisis.GeneralFunctions.Enumerations
                 Case Is <= Periodos(1)
                     Return 1
                 Case Is >= Periodos(NumPeriodos)
-                    Return NumPeriodos - 1
+                    Return Math.Max(NumPeriodos - 1, 1)
                 Case Else
                     ' The first period greater than Tdeseado closes the interval. A value equal to
                     ' an inner period therefore starts the interval at that period.
