@@ -22,30 +22,34 @@ Public Class BDClass
         OConn.Open()
     End Sub
     Public Sub CerrarConexion()
+        CerrarLector()
         OCmd.Dispose()
         OConn.Dispose()
         ODa.Dispose()
         ODs.Dispose()
         OConn.Close()
 
-        OCmd = Nothing
+        OCmd = New OleDbCommand
         OConn = Nothing
-        ODa = Nothing
-        ODs = Nothing
+        ODa = New OleDbDataAdapter
+        ODs = New DataSet
         OConn = Nothing
     End Sub
     Public Sub ObtenerTabla(ByVal NombreTablaAcceess As String, ByRef TablaCartera As DataTable)
+        CerrarLector()
         OCmd.CommandText = "SELECT * FROM " & NombreTablaAcceess
         OCmd.Connection = OConn
         ODa.SelectCommand = OCmd
         ' The adapter fills the shared DataSet under the table's own name. The table handed
         ' back is the one held there, not a separate copy.
+        If ODs.Tables.Contains(NombreTablaAcceess) Then ODs.Tables(NombreTablaAcceess).Clear()
         ODa.Fill(ODs, NombreTablaAcceess)
         TablaCartera = ODs.Tables(NombreTablaAcceess)
     End Sub
     Public Sub Obtener_NumReg(ByVal NombreTablaAcceess As String)
         Dim Query As String = "SELECT * FROM " & NombreTablaAcceess
         OCmd = New OleDbCommand(Query, OConn)
+        CerrarLector()
         ODr = OCmd.ExecuteReader()
         ' Counts by reading every row. The count is added to the current NumReg value and is
         ' not reset here.
@@ -58,10 +62,14 @@ Public Class BDClass
         Dim Query As String = "SELECT COUNT(*) FROM " & NombreTablaAcceess
         OCmd = New OleDbCommand(Query, OConn)
         Dim Huehuehue As String
+        CerrarLector()
         Huehuehue = OCmd.ExecuteScalar.ToString
         ' Unlike Obtener_NumReg, this replaces NumReg instead of adding to it. CInt throws if
         ' the count is past the Integer range.
         mvar_Nfilas = CInt(Huehuehue)
+    End Sub
+    Private Sub CerrarLector()
+        If ODr IsNot Nothing AndAlso Not ODr.IsClosed Then ODr.Close()
     End Sub
     Public ReadOnly Property NumReg() As Integer
         Get
@@ -78,6 +86,7 @@ Public Class BDClass
         OCmd = New OleDbCommand(Query, OConn)
         ' The reader is left open on purpose. ObtenerRegistro later reads rows from this same
         ' reader.
+        CerrarLector()
         ODr = OCmd.ExecuteReader()
 
         With ODr
