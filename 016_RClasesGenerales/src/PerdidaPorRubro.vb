@@ -27,13 +27,12 @@ Imports WELTEZO.Seguro
         mvarHumana.IgualaCon(humana)
     End Sub
     Public Sub IgualaCon(ByVal newPr As PerdidaPorRubro)
-        ' Unlike the constructor, this assigns the fields directly instead of calling IgualaCon on
-        ' each one.
-        mvarEdificio = newPr.mvarEdificio
-        mvarContenidos = newPr.mvarContenidos
-        mvarConsecuencial = newPr.mvarConsecuencial
-        mvarConvenio = newPr.mvarConvenio
-        mvarHumana = newPr.mvarHumana
+        ' As in the constructor, this calls IgualaCon on each field.
+        mvarEdificio.IgualaCon(newPr.mvarEdificio)
+        mvarContenidos.IgualaCon(newPr.mvarContenidos)
+        mvarConsecuencial.IgualaCon(newPr.mvarConsecuencial)
+        mvarConvenio.IgualaCon(newPr.mvarConvenio)
+        mvarHumana.IgualaCon(newPr.mvarHumana)
     End Sub
 
     Public Sub Clear()
@@ -118,7 +117,13 @@ Imports WELTEZO.Seguro
         ' Runs even when no line is in the LUC group; the pool is then an empty PerdidaIndividual.
         pPrBrutaPorAntesRetencionLUC = pPrBrutaLUC.BrutaANeta(Seguro.Seguro(6))
         pPrBrutaEconomicaPorProporcion += pPrBrutaPorAntesRetencionLUC
-        pPrBrutaAntesRetencionEconomica += pPrBrutaPorAntesRetencionLUC.SacaTotal(Seguro.Seguro(6).Retencion / 100)
+        If Seguro.Seguro(6).Retencion = 0 Then
+            Seguro.Seguro(6).SetRetencion(100)
+            pPrBrutaAntesRetencionEconomica += pPrBrutaLUC.BrutaANeta(Seguro.Seguro(6))
+            Seguro.Seguro(6).SetRetencion(0)
+        Else
+            pPrBrutaAntesRetencionEconomica += pPrBrutaPorAntesRetencionLUC.SacaTotal(Seguro.Seguro(6).Retencion / 100)
+        End If
 
         ' The human loss is returned with no policy terms applied.
         pPrBrutaPorRubro = Me.Perdida(TiposRubro.Humana)
