@@ -210,6 +210,7 @@ Partial Public Class Poligono
         '   Open file
         Dim fsp As System.IO.FileStream = New System.IO.FileStream(Archivo, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.None)
         Dim drp As System.IO.BinaryReader = New System.IO.BinaryReader(fsp)
+        Try
         Dim Npols As Integer = drp.ReadInt32()
         Dim ptrpols(Npols) As Integer
         ' An out-of-range Kpol returns 0 before Clear, leaving this polygon unchanged.
@@ -249,6 +250,9 @@ Partial Public Class Poligono
         drp.Close()
         fsp.Dispose()
         Return respuesta
+        Finally
+            fsp.Close()
+        End Try
     End Function
     Public Shared Function LeeVariosPoligonos2D(ByVal Archivo As String) As Poligono()
         Dim Npols As Integer
@@ -277,6 +281,7 @@ Partial Public Class Poligono
         Dim NombrePol As String = ""
         ReDim Polis(0)
         FileOpen(UnidadLibre, Archivo, OpenMode.Input)
+        Try
         Npol = 0
         Do While Not EOF(UnidadLibre)
             Npol = Npol + 1
@@ -299,7 +304,9 @@ Partial Public Class Poligono
                 Polis(Npol).mvarVertice(I) = New PointType(x, y, 0)
             Next I
         Loop
-        FileClose(UnidadLibre)
+        Finally
+            FileClose(UnidadLibre)
+        End Try
         Return Npol
     End Function
     Public Function InternalCosineAtVertex(ByVal index As Integer) As Double
@@ -394,7 +401,7 @@ Partial Public Class Poligono
     End Sub
     Public Sub QuitaDuplicados(Optional ByVal incluyeZ As Boolean = True)
         Dim I As Integer
-        If Nver <= 0 Then Exit Sub
+        If Nver <= 1 Then Exit Sub
         I = 1
         ' Only adjacent pairs are compared; the last vertex is not compared with the first.
         Do
@@ -402,11 +409,13 @@ Partial Public Class Poligono
                 ' Whole points, z included, are compared with the PointType = operator.
                 If mvarVertice(I) = mvarVertice(I + 1) Then
                     Me.RemoveVertice(I)
+                    I = I - 1
                 End If
             Else
                 If mvarVertice(I).x = mvarVertice(I + 1).x And _
                    mvarVertice(I).y = mvarVertice(I + 1).y Then
                     Me.RemoveVertice(I)
+                    I = I - 1
                 End If
             End If
             I = I + 1
