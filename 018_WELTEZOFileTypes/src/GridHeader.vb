@@ -302,9 +302,9 @@ Imports System.Drawing
         ' The text layout is the id line, then counts, X, Y and Z pairs separated by three spaces.
         sr.WriteLine("DSAA")
         sr.WriteLine(Nx.ToString + "   " + Ny.ToString)
-        sr.WriteLine(Xlo.ToString + "   " + Xhi.ToString)
-        sr.WriteLine(Ylo.ToString + "   " + Yhi.ToString)
-        sr.WriteLine(Zlo.ToString + "   " + Zhi.ToString)
+        sr.WriteLine(Xlo.ToString(Globalization.CultureInfo.InvariantCulture) + "   " + Xhi.ToString(Globalization.CultureInfo.InvariantCulture))
+        sr.WriteLine(Ylo.ToString(Globalization.CultureInfo.InvariantCulture) + "   " + Yhi.ToString(Globalization.CultureInfo.InvariantCulture))
+        sr.WriteLine(Zlo.ToString(Globalization.CultureInfo.InvariantCulture) + "   " + Zhi.ToString(Globalization.CultureInfo.InvariantCulture))
     End Sub
 
     ''' <summary>
@@ -439,18 +439,18 @@ Imports System.Drawing
 
         ' Coordenadas X
         tokens = st.ReadLine.Split(New Char() {" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
-        mvarXlo = Double.Parse(tokens(0))
-        mvarXhi = Double.Parse(tokens(1))
+        mvarXlo = Double.Parse(tokens(0), Globalization.CultureInfo.InvariantCulture)
+        mvarXhi = Double.Parse(tokens(1), Globalization.CultureInfo.InvariantCulture)
 
         ' Coordenadas Y
         tokens = st.ReadLine.Split(New Char() {" "c, ControlChars.Tab, ","c}, StringSplitOptions.RemoveEmptyEntries)
-        mvarYlo = Double.Parse(tokens(0))
-        mvarYhi = Double.Parse(tokens(1))
+        mvarYlo = Double.Parse(tokens(0), Globalization.CultureInfo.InvariantCulture)
+        mvarYhi = Double.Parse(tokens(1), Globalization.CultureInfo.InvariantCulture)
 
         ' Coordenadas Z
         tokens = st.ReadLine.Split(New Char() {" "c, ","c}, StringSplitOptions.RemoveEmptyEntries)
-        mvarZlo = Double.Parse(tokens(0))
-        mvarZhi = Double.Parse(tokens(1))
+        mvarZlo = Double.Parse(tokens(0), Globalization.CultureInfo.InvariantCulture)
+        mvarZhi = Double.Parse(tokens(1), Globalization.CultureInfo.InvariantCulture)
 
         mvarVersion = VersionesGRNSoportadas.Surfer6ASCII
 
