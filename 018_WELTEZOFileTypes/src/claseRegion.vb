@@ -86,9 +86,11 @@ Imports Crisis.Geometry
                     Next
                     ' Shrinks the array to the l vertices kept.
                     ReDim Preserve jj(k)(l - 1)
-                    Dim myGraphicsPath As New GraphicsPath()
-                    myGraphicsPath.AddPolygon(jj(k))
-                    Dim myRegion As New Region(myGraphicsPath)
+                    Dim myRegion As Region
+                    Using myGraphicsPath As New GraphicsPath()
+                        myGraphicsPath.AddPolygon(jj(k))
+                        myRegion = New Region(myGraphicsPath)
+                    End Using
                     ' Each part gets its own copy of the record, so a record with three parts
                     ' yields three entries.
                     Dim LocalDBFRecord As New DBFRecord(CByte(0), 0)
