@@ -182,6 +182,9 @@ Public Class ShapeRecord
         Dim Cx As Double
         Dim Cy As Double
         Dim R As New PointType
+        If Me.Area() = 0 Then
+            Throw New InvalidOperationException("El polígono no tiene superficie donde generar puntos")
+        End If
         ' Points are drawn uniformly from the bounding box and kept only when
         ' InsideShapePolygon accepts them. Rnd returns values in [0, 1), so Xmax and Ymax
         ' themselves are never sampled.
@@ -448,12 +451,13 @@ SiguienteParte:
         Select Case Me.ShapeType
             Case TiposShape.Polygon, TiposShape.PolygonZ
                 For cont2 = 1 To Me.NumParts
-                    For cont1 = 1 To Me.NumPointsOfPart(cont2) - 1
+                    For cont1 = 1 To Me.NumPointsOfPart(cont2)
                         punto1 = Me.GetPoint(cont1, cont2)
-                        punto2 = Me.GetPoint(cont1 + 1, cont2)
-                        Areato += PointType.DistanceKm(punto1, punto2)
+                        punto2 = Me.GetPoint(cont1 Mod Me.NumPointsOfPart(cont2) + 1, cont2)
+                        Areato += punto1.x * punto2.y - punto2.x * punto1.y
                     Next
                 Next
+                Areato = Math.Abs(Areato) / 2
             Case TiposShape.MultiPoint
                 Areato = 1.0
             Case Else
