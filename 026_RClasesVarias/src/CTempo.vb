@@ -38,7 +38,7 @@ Public Class CTempo
         Dim CulturaActual As String
 
         CulturaActual = Globalization.CultureInfo.CurrentCulture.Name
-        CulturaActual = CulturaActual.Substring(0, 2)
+        CulturaActual = Strings.Left(CulturaActual, 2)
         CulturaActual = CulturaActual.ToLower
         objCultura = New System.Globalization.CultureInfo("es")
         If CulturaActual = "en" Then
