@@ -91,6 +91,7 @@ Public Class CULEncrypt
                 linea = srRead.ReadLine
                 swEncrypted.WriteLine(linea)
             End While
+            srRead.Close()
             swEncrypted.Close()
 
             csEncrypted.Close()
@@ -99,8 +100,10 @@ Public Class CULEncrypt
 
         Catch exCrypto As CryptographicException
             Console.WriteLine("A Cryptographic error occurred: {0}", exCrypto.Message)
+            Throw
         Catch exFile As UnauthorizedAccessException
             Console.WriteLine("A file error occurred: {0}", exFile.Message)
+            Throw
         End Try
 
     End Sub
@@ -113,12 +116,13 @@ Public Class CULEncrypt
     ''' <remarks>Formato CSV dentro del archivo:
     ''' Efecto|X1|Y1|X2|Y2</remarks>
     Public Function DecryptCUL(ByVal CULBin As String) As Hashtable
+        Dim fsOut As FileStream = Nothing
         Try
             'Tabla hash que se va a devolver
             Dim tabla As New Hashtable
 
             'File que se va a leer (cifrado)
-            Dim fsOut As FileStream = File.Open(CULBin, FileMode.OpenOrCreate, FileAccess.Read, FileShare.Read)
+            fsOut = File.Open(CULBin, FileMode.Open, FileAccess.Read, FileShare.Read)
 
             'Crea el stream y lo cabecea con la clave y el iv
             'Se le pasa como parámetro todo lo necesario para el TDES a partir de la variable de clase
@@ -163,6 +167,8 @@ Public Class CULEncrypt
         Catch exFile As UnauthorizedAccessException
             Console.WriteLine("A file error occurred: {0}", exFile.Message)
             Return Nothing
+        Finally
+            If fsOut IsNot Nothing Then fsOut.Close()
         End Try
 
     End Function
