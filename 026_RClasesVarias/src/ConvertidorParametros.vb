@@ -22,7 +22,7 @@ Imports System.Drawing
     End Function 'ConvertFrom
 
     Public Overrides Function CanConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal destinationType As System.Type) As Boolean
-        If (destinationType Is GetType(Color)) Then
+        If (destinationType Is GetType(Integer)) Then
             Return True
         End If
         Return MyBase.CanConvertTo(context, destinationType)
