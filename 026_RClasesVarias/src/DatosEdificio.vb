@@ -98,7 +98,7 @@ Public Class DatosEdificio
   Private Sub AsignarCultura()
     'asignación de la cultura a los textos de recursos
     Dim cul As String = System.Globalization.CultureInfo.CurrentCulture.Name
-    cul = cul.Substring(0, 2)
+    If cul.Length >= 2 Then cul = cul.Substring(0, 2)
     cul = cul.ToLower
     Dim nCulture As New System.Globalization.CultureInfo("es")
     If cul = "en" Then
