@@ -225,6 +225,7 @@ Public Class FabricaDeCampos
         Dim fic As Integer = FreeFile()
 
         FileOpen(fic, fileCSV, OpenMode.Input, OpenAccess.Read)
+        Try
         ' The header row is discarded. Since EOF is tested only after the body, the file must
         ' contain at least one data row.
         Dim str As String = LineInput(fic)
@@ -338,7 +339,9 @@ Public Class FabricaDeCampos
                 Errores.Add(ex.Message)
             End Try
         Loop Until EOF(fic)
-        FileClose(fic)
+        Finally
+            FileClose(fic)
+        End Try
         Return tablaCampos
     End Function
 
@@ -510,10 +513,10 @@ Public Class FabricaDeCampos
                             Dim pinf As Double = CDbl(camposClase(9).Trim)
                             Dim psup As Double
                             ' The upper bound is parsed with en-US, so it needs a point as
-                            ' decimal separator. If it does not parse, TryParse leaves psup at
-                            ' 0 without raising an error. The lower bound still goes through
+                            ' decimal separator. If it does not parse, the row is recorded as
+                            ' an error. The lower bound still goes through
                             ' CDbl.
-                            Double.TryParse(camposClase(10).Trim, Globalization.NumberStyles.Any, Globalization.CultureInfo.GetCultureInfo("en-US"), psup)
+                            psup = Double.Parse(camposClase(10).Trim, Globalization.NumberStyles.Any, Globalization.CultureInfo.GetCultureInfo("en-US"))
                             If medida.Trim.ToUpper = "NULL" Then
                                 par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TDouble, pinf, psup)
                             Else
