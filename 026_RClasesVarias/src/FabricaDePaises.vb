@@ -6,12 +6,13 @@ Imports WELTEZO.FileTypes
 Public Class FabricaDePaises
     Private Shared mvarPaisesCargados As ArrayList = New ArrayList()
     ''' <summary>
-    ''' Each construction appends another Mexico model, so constructing twice leaves two entries
-    ''' with the same Clave. paisesDisponibles then throws on the repeated key.
+    ''' Each construction replaces the loaded models with a new Mexico model built from DirIni,
+    ''' so every Clave appears once in the list.
     ''' </summary>
     Public Sub New(ByVal DirIni As String)
         Dim NewMexico As Mexico
         NewMexico = New Mexico(DirIni)
+        mvarPaisesCargados.Clear()
         mvarPaisesCargados.Add(NewMexico)
     End Sub
 
