@@ -133,6 +133,7 @@ Imports WELTEZO.FileTypes.VBUtils
             GuardarArchivo.Close()
         Catch ex As Exception
             'cualquier error
+            If GuardarArchivo IsNot Nothing Then GuardarArchivo.Close()
         End Try
     End Sub
     Private Sub ImprimeParametroSimple(ByVal Nombre As String, ByVal Valor As Object, ByVal Tipo As Type)
@@ -450,7 +451,9 @@ Imports WELTEZO.FileTypes.VBUtils
                                             Case "Boolean"
                                                 propiedadComp.SetValue(Vul, CBool(ValorPropiedad), Nothing)
                                             Case "String"
-                                                propiedadComp.SetValue(Vul, CStr(ValorPropiedad), Nothing)
+                                                Dim Cadena As String = CStr(ValorPropiedad)
+                                                If Cadena.Length >= 2 AndAlso Cadena.StartsWith(Chr(34)) AndAlso Cadena.EndsWith(Chr(34)) Then Cadena = Cadena.Substring(1, Cadena.Length - 2)
+                                                propiedadComp.SetValue(Vul, Cadena, Nothing)
 
                                                 ' ARREGLOS 1D
                                             Case "Double[]"
