@@ -146,7 +146,7 @@ Public Class Mexico : Inherits PaisBase : Implements Ipais
         Dim cul As System.Globalization.CultureInfo            'Establecer el lenguaje de la aplicación
         Dim lang As String                'la cultura por defecto es español
         lang = System.Globalization.CultureInfo.CurrentCulture.Name
-        lang = lang.Substring(0, 2)
+        If lang.Length > 2 Then lang = lang.Substring(0, 2)
         lang = lang.ToLower
         cul = New System.Globalization.CultureInfo("es")
         If lang = "en" Then _
