@@ -208,6 +208,9 @@ Public Class LeerShapeCs
         ' is then 0.
         If Not rec Is Nothing Then
             Dim inde As Integer = Buscar_HeaderIndex(AñoConstr, Grupo)
+            If inde < 0 Then
+                Return 0.0F
+            End If
             ' The column is chosen by year and group, and the record by the polygon that holds
             ' the coordinate.
             Return CSng(rec.Valor(inde))
@@ -245,7 +248,7 @@ Public Class LeerShapeCs
                                         Optional ByVal TipoSuelo As Integer = -1) As Integer
 
         Dim cont As Integer = 0
-        Dim i As Integer
+        Dim i As Integer = -1
 
         For Each dato As Encabezados In mvar_PeriodosTiempo
             If dato.FechaInicio <= AñoConstr And dato.FechaFin >= AñoConstr Then
