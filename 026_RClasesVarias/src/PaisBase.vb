@@ -51,9 +51,9 @@ Public Class PaisBase : Implements IPaisGeneral
         mvarEfectosSitio.Add(clave, m)
     End Sub
     ''' <summary>
-    ''' Collects one grid per counter value, starting at 0. The scan stops at the first counter with
-    ''' no matching key, and keys are matched by substring. Returns an empty list when nothing
-    ''' matches.
+    ''' Collects one grid per counter value, starting at 0. The scan goes through every counter up
+    ''' to the number of grids loaded, and keys are matched by substring. Returns an empty list
+    ''' when nothing matches.
     ''' </summary>
     Default ReadOnly Property MallasEfectosSitio(ByVal amenaza As WELTEZO.HazardGrid.TipoAmenaza) As ArrayList
         Get
@@ -69,7 +69,7 @@ Public Class PaisBase : Implements IPaisGeneral
                     End If
                 Next
                 v += 1
-                If Not Flag Then Exit While
+                If v >= mvarEfectosSitio.Count Then Exit While
                 Flag = False
             End While
             Return Arr
@@ -151,8 +151,8 @@ Public Class PaisBase : Implements IPaisGeneral
     ''' </summary>
     Public Sub Close() Implements IPaisGeneral.Close
         For Each kv As DictionaryEntry In mvarShapesAgrupacion
-            Dim shp As Shape = kv.Value
-            shp.Close()
+            Dim shp As Shape = TryCast(kv.Value, Shape)
+            If shp IsNot Nothing Then shp.Close()
         Next
         mvarShapesAgrupacion.Clear()
         mvarShapePais.Close()
