@@ -285,8 +285,10 @@ Public Class MiniEdificio
                 ' value otherwise.
                 If RespectoTotal Then
                     PrimaRetenidaAM = mvarPrima.Retenida / mvarValAseg * 1000
-                Else
+                ElseIf mvarValRet > 0 Then
                     PrimaRetenidaAM = mvarPrima.Retenida / mvarValRet * 1000
+                Else
+                    PrimaRetenidaAM = 0
                 End If
             Else
                 PrimaRetenidaAM = 0
