@@ -62,8 +62,8 @@ Partial Public Class CResEvaluacion
 		'Se va a calcular que porcentaje de perdidas quedan por encima del
 		'exceso de perdida de la poliza. Esto sirve para acotar el numero de
 		'simulaciones necesarias. Al hacer asi nos hacemos mas conservadores.
-		ReDim VectorSimPerdidas(Me.mvarPMLRetenido.NumPuntos)
-		ReDim VectorAcumulaSim(Me.mvarPMLRetenido.NumPuntos)
+		ReDim VectorSimPerdidas(Me.mvarPMLRetenido.NumPuntos + 1)
+		ReDim VectorAcumulaSim(Me.mvarPMLRetenido.NumPuntos + 1)
 		NumSim = 0
 		NumSim = 1
 		' Slot 1 anchors the curve at (Perdida, IntensidadMedia). Slot 0 is never filled, and the
@@ -126,7 +126,7 @@ Partial Public Class CResEvaluacion
 			' insurer's share after the excess-of-loss cover.
 			SimPerdidasXL = 10 ^ (SimPerdidas)
 			PerdidaXL = cabpol.BrutaANeta(SimPerdidasXL, QuienPaga.Aseguradora)
-			SWSim.WriteLine(i.ToString("N7") & " " & AcumSim.ToString("E2") & "  " & SimPerdidasXL.ToString("E2") & "  " & PerdidaXL.ToString("E2"))
+			SWSim.WriteLine(i.ToString("D7") & " " & AcumSim.ToString("E2") & "  " & SimPerdidasXL.ToString("E2") & "  " & PerdidaXL.ToString("E2"))
 			For j As Integer = 1 To NumSim
 				' The gross count uses a strict > and the net count uses >=, so a net loss exactly
 				' on a threshold is counted but a gross one is not.
@@ -171,7 +171,7 @@ Partial Public Class CResEvaluacion
 					End If
 					' The vertical axis is loss as a percentage of the retained value. A point of
 					' 2e6 with Retenida = 1e8 is plotted at 2.
-					VectorSimMediasPerdidas(j) = Me.mvarPMLRetenido.X(j) / Me.mvarValores.Retenida * 100
+					VectorSimMediasPerdidas(j) = 10 ^ VectorSimPerdidas(j) / Me.mvarValores.Retenida * 100
 					' Keeps the index just before the first threshold whose return period reaches
 					' Xhi, and passes it to SetValues as the start point. It stays 0 if no
 					' threshold gets there.
@@ -479,7 +479,7 @@ Partial Public Class CResEvaluacion
 			If esColectivas Or esIndependiente Then
 				Dim Tipo As System.Type = Nothing
 				If camposTablaIndependientes IsNot Nothing And camposTablaColectivas IsNot Nothing Then
-					Tipo = camposTablaIndependientes(campoExtra).DataType
+					If esIndependiente Then Tipo = camposTablaIndependientes(campoExtra).DataType Else Tipo = camposTablaColectivas(campoExtra).DataType
 				ElseIf camposTablaIndependientes IsNot Nothing And camposTablaColectivas Is Nothing Then
 					Tipo = camposTablaIndependientes(campoExtra).DataType
 				ElseIf camposTablaIndependientes Is Nothing And camposTablaColectivas IsNot Nothing Then
@@ -496,7 +496,7 @@ Partial Public Class CResEvaluacion
 				While AcabadoConId = False
 					campoDBF = GetCampo(NombreCampo, Tipo)
 					If camposRepetidos.Contains(campoDBF.Nombre) Then
-						NombreCampo = campoExtra.Substring(0, 8) & Contador.ToString("N2")
+						NombreCampo = campoExtra.Substring(0, System.Math.Min(8, campoExtra.Length)) & Contador.ToString("D2")
 						Contador += 1
 					Else
 						AcabadoConId = True
@@ -737,7 +737,7 @@ Partial Public Class CResEvaluacion
 				If Relojito.Dice() Then RaiseEvent AvanceCalculo(Relojito.Mensaje(PasoGlobal), Relojito.AvancePorcentaje(PasoGlobal))
 			Next edificio
 
-			PasoGlobal += miCartera.Poliza(POLIZA).Numedificios
+			If miCartera.Poliza(POLIZA).EsCumulo = True Then PasoGlobal += miCartera.Poliza(POLIZA).Numedificios
 			If Relojito.Dice() Then RaiseEvent AvanceCalculo(Relojito.Mensaje(PasoGlobal), Relojito.AvancePorcentaje(PasoGlobal))
 		Next POLIZA
 
