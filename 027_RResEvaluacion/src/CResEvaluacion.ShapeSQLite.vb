@@ -67,6 +67,8 @@ Partial Public Class CResEvaluacion
                 ' A dataset whose Item1 is 1 must exist; with none, FirstOrDefault returns
                 ' Nothing and reading Item2 throws outside any Try.
                 dataTBIncisos = datasets.Where(Function(f) f.Item1 = 1).FirstOrDefault.Item2.Tables("TB_Incisos")
+            Else
+                dataTBIncisos = datasets.Where(Function(f) f.Item1 = 1).FirstOrDefault.Item2.Tables(nombreTablaUsada)
             End If
 
             ColumnasIncisos = dataTBIncisos.Columns
@@ -284,6 +286,8 @@ Partial Public Class CResEvaluacion
 
 
         For ii As Integer = 1 To miCartera.NumPolizas
+
+            Dim contadorInicialPoliza As Integer = contadorDeRelojito
 
             Dim prima_Total_Poliza As Double = 0
             Dim Retenido_Total As Double = 0
@@ -699,7 +703,7 @@ Partial Public Class CResEvaluacion
 
                         ' A failure affects only this building. The message goes to the
                         ' portfolio's error list, and the loop moves on to the next building.
-                        miCartera.Errores.Add(String.Format("generaShapePrimas - Póliza [{0}] NUM_REGISTRO [{1}] Error - {2}", miCartera.Poliza(ii).Clave, miEdificio.NumRegistro, ex.Message))
+                        miCartera.Errores.Add(String.Format("generaShapePrimas - Póliza [{0}] NUM_REGISTRO [{1}] Error - {2}", miCartera.Poliza(ii).Clave, If(miEdificio IsNot Nothing, CObj(miEdificio.NumRegistro), CObj("")), ex.Message))
 
                     End Try
 
@@ -712,7 +716,7 @@ Partial Public Class CResEvaluacion
 
             End Try
 
-            contadorDeRelojito += miCartera.Poliza(ii).Numedificios
+            contadorDeRelojito = contadorInicialPoliza + miCartera.Poliza(ii).Numedificios
             If relojillo.Dice Then
                 RaiseEvent AvanceCalculo(relojillo.Mensaje(contadorDeRelojito), relojillo.AvancePorcentaje(contadorDeRelojito))
             End If
