@@ -45,6 +45,7 @@ Partial Public Class CResEvaluacion
         Dim ColorCld2_Antes As Integer = 0
         Dim ColorCld3_Antes As Integer = 0
         Dim ColorCld4_Antes As Integer = 0
+        Dim primeraParteCompleta As Boolean = False
 
         ' Starting from Nothing lets the Finally block skip Close when the failure came before any
         ' connection existed.
@@ -63,12 +64,12 @@ Partial Public Class CResEvaluacion
             ' Finally block.
             If Not File.Exists(pathNameBinFile) Then Exit Sub
 
-            ' An empty name falls back to ERNCVASEG.xls in systemPath. The extension check is
-            ' case-sensitive, so "Report.XLS" becomes "Report.XLS.xls".
+            ' An empty name falls back to ERNCVASEG.xls in systemPath. The extension check
+            ' ignores case, so "Report.XLS" is kept as given.
             If archivoExcel.Length <= 0 Then
                 archivoExcel = Path.Combine(systemPath, "ERNCVASEG.xls")
             Else
-                If Not archivoExcel.EndsWith(".xls") Then
+                If Not archivoExcel.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
                     archivoExcel &= ".xls"
                 End If
             End If
@@ -411,6 +412,8 @@ Partial Public Class CResEvaluacion
                 Command.ExecuteNonQuery()
             End If
 
+            primeraParteCompleta = True
+
         Catch ex As Exception
             ' Callers receive a SystemException carrying only the original message. The original
             ' exception type and stack trace are not passed on.
@@ -420,10 +423,10 @@ Partial Public Class CResEvaluacion
             ' through a new connection.
             If mvarOleDbConnection IsNot Nothing Then mvarOleDbConnection.Close()
 
-            ' This pass sits in the Finally block, so it runs whenever the full version is asked
-            ' for. That includes runs where the first block has thrown or has left through Exit
-            ' Sub. An exception raised here takes the place of any earlier one.
-            If VersionCompleta Then
+            ' This pass sits in the Finally block, so it runs when the full version is asked
+            ' for and the first block has finished. It is skipped when the first block has
+            ' thrown or has left through Exit Sub.
+            If VersionCompleta AndAlso primeraParteCompleta Then
 
                 Dim excelAppCompleto As Microsoft.Office.Interop.Excel.Application
                 Dim excelWBCompleto As Microsoft.Office.Interop.Excel.Workbook = Nothing
