@@ -950,14 +950,14 @@ Partial Public Class CResEvaluacion
                         If MostrarRiesgosNoValuables = False Then
 
                             ' Valor de primas emitidas de R.N.V
-                            xls.CommandText = "UPDATE [" & Hoja & "$C30:C30] SET F1 = ''"
+                            xls.CommandText = "UPDATE [" & Hoja & "$C29:C29] SET F1 = ''"
                             xls.ExecuteNonQuery()
 
                             ' Valor de primas emitidas de R.N.V
-                            xls.CommandText = "UPDATE [" & Hoja & "$D30:D30] SET F1 = ''"
+                            xls.CommandText = "UPDATE [" & Hoja & "$D29:D29] SET F1 = ''"
                             xls.ExecuteNonQuery()
 
-                            xls.CommandText = "UPDATE [" & Hoja & "$F30:F30] SET F1 = ''"
+                            xls.CommandText = "UPDATE [" & Hoja & "$F29:F29] SET F1 = ''"
                             xls.ExecuteNonQuery()
 
                             '_______________________________________________________________________________________________________
@@ -965,15 +965,15 @@ Partial Public Class CResEvaluacion
                             ' SUMA ASEGURADA DE RIESGOS NO VALUABLES
                             '_______________________________________________________________________________________________________
 
-                            xls.CommandText = "UPDATE [" & Hoja & "$C33:C33] SET F1 = ''"
+                            xls.CommandText = "UPDATE [" & Hoja & "$C32:C32] SET F1 = ''"
                             xls.ExecuteNonQuery()
 
                             ' SUMA ASEGURADA DE RIESGOS NO VALUABLES
-                            xls.CommandText = "UPDATE [" & Hoja & "$D33:D33] SET F1 = ''"
+                            xls.CommandText = "UPDATE [" & Hoja & "$D32:D32] SET F1 = ''"
                             xls.ExecuteNonQuery()
 
                             ' SUMA RETENIDA DE RIESGOS NO VALUABLES
-                            xls.CommandText = "UPDATE [" & Hoja & "$F33:F33] SET F1 = ''"
+                            xls.CommandText = "UPDATE [" & Hoja & "$F32:F32] SET F1 = ''"
                             xls.ExecuteNonQuery()
 
                         End If
@@ -1535,6 +1535,9 @@ Partial Public Class CResEvaluacion
                     xls1.CommandText = "UPDATE [" & Hoja & "$G14:G14] SET F1 = ''"
                     xls1.ExecuteNonQuery()
 
+                    xls1.CommandText = "UPDATE [" & Hoja & "$G16:G16] SET F1 = ''"
+                    xls1.ExecuteNonQuery()
+
                     xls1.CommandText = "UPDATE [" & Hoja & "$G17:G17] SET F1 = ''"
                     xls1.ExecuteNonQuery()
 
@@ -1550,10 +1553,16 @@ Partial Public Class CResEvaluacion
                     xls1.CommandText = "UPDATE [" & Hoja & "$G21:G21] SET F1 = ''"
                     xls1.ExecuteNonQuery()
 
+                    xls1.CommandText = "UPDATE [" & Hoja & "$G22:G22] SET F1 = ''"
+                    xls1.ExecuteNonQuery()
+
                     xls1.CommandText = "UPDATE [" & Hoja & "$G23:G23] SET F1 = ''"
                     xls1.ExecuteNonQuery()
 
                     xls1.CommandText = "UPDATE [" & Hoja & "$G24:G24] SET F1 = ''"
+                    xls1.ExecuteNonQuery()
+
+                    xls1.CommandText = "UPDATE [" & Hoja & "$G25:G25] SET F1 = ''"
                     xls1.ExecuteNonQuery()
 
                     xls1.CommandText = "UPDATE [" & Hoja & "$G26:G26] SET F1 = ''"
