@@ -578,7 +578,7 @@ Partial Public Class CResEvaluacion
                         IMSXCmd.CommandText = "UPDATE [" & WBBase & "$C36:C36] SET F1 = '" & String.Format(My.Resources.Idioma.InfoResGra, InfoDispo) & "'"
                         IMSXCmd.ExecuteNonQuery()
 
-                        ' In this branch the cleared rows are 30 and 33, rather than the 29 and 32
+                        ' In this branch the cleared rows are 29 and 32, the same rows that are
                         ' cleared for the short template.
                         If MostrarRiesgosNoValuables = False Then
                             'En caso de que no se muestren los riesgos no valuables se eliminan los renglones
@@ -586,17 +586,17 @@ Partial Public Class CResEvaluacion
                             'va a hacer que dichos datos de la prima no se exporten nuevamente
                             'y mucho menos que cualpudieran servir para otros efectos en la presente
                             'generación del archivo que sirven para dar la semantica del archivo obtenido
-                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$C30:C30] SET F1 = ''"
+                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$C29:C29] SET F1 = ''"
                             IMSXCmd.ExecuteNonQuery()
-                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$D30:D30] SET F1 = ''"
+                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$D29:D29] SET F1 = ''"
                             IMSXCmd.ExecuteNonQuery()
-                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$F30:F30] SET F1 = ''"
+                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$F29:F29] SET F1 = ''"
                             IMSXCmd.ExecuteNonQuery()
-                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$C33:C33] SET F1 = ''"
+                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$C32:C32] SET F1 = ''"
                             IMSXCmd.ExecuteNonQuery()
-                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$D33:D33] SET F1 = ''"
+                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$D32:D32] SET F1 = ''"
                             IMSXCmd.ExecuteNonQuery()
-                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$F33:F33] SET F1 = ''"
+                            IMSXCmd.CommandText = "UPDATE [" & WBBase & "$F32:F32] SET F1 = ''"
                             IMSXCmd.ExecuteNonQuery()
 
                         End If
