@@ -81,8 +81,8 @@ Partial Public Class CResEvaluacion
             ' Parses with the current culture after the replacements above.
             dbld = Convert.ToDecimal(newstr)
         Catch ex As Exception
-            ' On failure dbld holds the exception type name, not a number.
-            dbld = GetExceptionType(ex)
+            ' On failure dbld holds 0.
+            dbld = dblValue
         End Try
         Try
             db = Convert.ToDecimal(newstr, provider)
@@ -517,9 +517,9 @@ Partial Public Class CResEvaluacion
             drwPML.Item("TR") = PeriodosRetornoDefault(i)
             ' Every row gets the same values. Only TR changes with i.
             drwPML.Item("PMLTotal (Moneda)") = FormatCurrency(VaRiesgoNoValuable * 0.09, 2)
-            drwPML.Item("PMLTotal (%)") = FormatNumber(0.09, 2) & "%"
+            drwPML.Item("PMLTotal (%)") = FormatPercent(0.09, 2)
             drwPML.Item("PMLRetenido (Moneda)") = FormatCurrency(0.09 * VarRRiesgoNoValuable, 2)
-            drwPML.Item("PMLRetenido (%)") = FormatNumber(0.09, 2) & "%"
+            drwPML.Item("PMLRetenido (%)") = FormatPercent(0.09, 2)
             drwPML.Item("PMLHumana (Personas)") = FormatNumber(0.0, 2)
             drwPML.Item("PMLHumana (%)") = FormatPercent(0.0, 2)
 
@@ -558,9 +558,8 @@ Partial Public Class CResEvaluacion
             ' 200,000 gives 10,000.
             PMLRiesgNovalua = Me.DivideDouble(PMLTotalBruto((i - 1)), SumasAseguradasTotales)
             drwPML.Item("PMLTotal (Moneda)") = FormatCurrency(PMLRiesgNovalua * ValAsegRiesNoValua, 2)
-            ' FormatNumber does not scale by 100. The sign is appended to the ratio as it stands,
-            ' so 0.05 shows as "0.05%".
-            drwPML.Item("PMLTotal (%)") = FormatNumber(PMLRiesgNovalua, 2) & "%"
+            ' FormatPercent scales by 100, so 0.05 shows as "5.00%".
+            drwPML.Item("PMLTotal (%)") = FormatPercent(PMLRiesgNovalua, 2)
 
             ' Retained PML uses the same ratio as the total, times ValRetRiesNoValua. The human
             ' columns still come from the modelled PML.
@@ -569,9 +568,8 @@ Partial Public Class CResEvaluacion
             dblHumana = Me.DivideDouble(pml(i).Humana, mvarValores.Retenida)
 
             drwPML.Item("PMLRetenido (Moneda)") = FormatCurrency(PMLRiesgNovalua * ValRetRiesNoValua, 2)
-            ' Shows the gross PML entry itself with a sign appended, not its ratio to
-            ' SumasAseguradasTotales.
-            drwPML.Item("PMLRetenido (%)") = FormatNumber(PMLTotalBruto((i - 1)), 2) & "%"
+            ' Shows the ratio of the gross PML entry to SumasAseguradasTotales.
+            drwPML.Item("PMLRetenido (%)") = FormatPercent(PMLRiesgNovalua, 2)
             drwPML.Item("PMLHumana (Personas)") = FormatNumber(pml(i).Humana, 2)
             drwPML.Item("PMLHumana (%)") = FormatPercent(dblHumana, 2)
             dtPML.Rows.Add(drwPML)
@@ -614,7 +612,7 @@ Partial Public Class CResEvaluacion
             dblTotal = ValRetRiesNoValua
             dblHumana = Me.DivideDouble(pml(i).Humana, mvarValores.Retenida)
             drwPML.Item("PMLRetenido (Moneda)") = FormatCurrency(PMLRiesgNovalua * ValRetRiesNoValua, 2)
-            drwPML.Item("PMLRetenido (%)") = FormatNumber(PMLTotalBruto((i - 1)), 2) & "%"
+            drwPML.Item("PMLRetenido (%)") = FormatPercent(PMLRiesgNovalua, 2)
             drwPML.Item("PMLHumana (Personas)") = FormatNumber(pml(i).Humana, 2)
             drwPML.Item("PMLHumana (%)") = FormatPercent(dblHumana, 2)
             dtPML.Rows.Add(drwPML)
