@@ -49,7 +49,7 @@ Partial Public Class CResEvaluacion
 
         Dim rp As Double = BetaAnu(newPerdida, clase, mvarPerdidasPorAmenaza, mvarRho)(0)
 
-        Return rp
+        Return 1 / rp
     End Function
     Public Function generaCurvasEscenariosMaximos(ByVal N As Integer) As MiniGRAPH
 
@@ -604,7 +604,7 @@ Partial Public Class CResEvaluacion
         If Not My.Computer.FileSystem.FileExists(archivoBinario) Then Throw _
                         New System.IO.FileNotFoundException("9004 " + My.Resources.Idioma.ArchivoNoDisponibleParaAcceso)
         Try
-            fs = New FileStream(archivoBinario, FileMode.Open)
+            fs = New FileStream(archivoBinario, FileMode.Open, FileAccess.Read)
             br = New BinaryReader(fs)
 
             'leyendo datos de los resultados
