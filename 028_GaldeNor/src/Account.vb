@@ -611,14 +611,20 @@ Public Class Account
         ' yields "". An empty string and Nothing give the same empty field, so the two cannot be
         ' told apart in the output.
         Dim list As List(Of String) = propertyInfo.
-                                              [Select](Function(i) If((Not i.GetValue(Me) Is Nothing), i.GetValue(Me).ToString(), "")).ToList()
+                                              [Select](Function(i) If((Not i.GetValue(Me) Is Nothing), CsvField(i.GetValue(Me).ToString()), "")).ToList()
 
 
-        ' Values are joined as their ToString text under the current culture, with nothing added
-        ' around them. For example, PortNumber 1 with PortName Nothing yields "1," followed by an
-        ' empty field. AccDed1Building 0.5 prints as "0.5" under a dot-decimal culture and "0,5"
+        ' Values are joined as their ToString text under the current culture; a value holding a
+        ' comma, quote or line break is wrapped in quotes with inner quotes doubled. For example,
+        ' PortNumber 1 with PortName Nothing yields "1," followed by an empty field.
+        ' AccDed1Building 0.5 prints as "0.5" under a dot-decimal culture and as a quoted "0,5"
         ' under a comma-decimal one.
         Return String.Join(",", list)
 
+    End Function
+
+    Private Shared Function CsvField(value As String) As String
+        If value.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return value
+        Return """" & value.Replace("""", """""") & """"
     End Function
 End Class
