@@ -83,7 +83,7 @@ Public Class CAdoNet
                 OCommand.CommandText = "UPDATE [" & My.Resources.Multilenguaje.ResultadosGenerales & "$C37:C37] SET F1 = '" & "" & "'"
                 OCommand.ExecuteNonQuery()
             Else
-                Dim Lector As New StreamReader(obtenerRutaArchivo(2, False))
+                Using Lector As New StreamReader(obtenerRutaArchivo(2, False))
                 For SalvoA = 1 To 7
                     OCommand.CommandText = "UPDATE [" & My.Resources.Multilenguaje.ResultadosGenerales & "$C" & 39 + SalvoA & ":C" & 39 + SalvoA & "] SET F1 = " & TR(SalvoA)
                     OCommand.ExecuteNonQuery()
@@ -133,6 +133,7 @@ Public Class CAdoNet
                 Next
                 OCommand.Parameters.Clear()
                 Lector.Close()
+                End Using
             End If
             ACECabeceras.Close()
 
@@ -140,6 +141,7 @@ Public Class CAdoNet
 
             Exit Sub
         Catch e As Exception
+            If ACECabeceras IsNot Nothing Then ACECabeceras.Close()
             Throw New Exception(e.Message)
         End Try
     End Sub
@@ -216,6 +218,7 @@ Public Class CAdoNet
             OCommandTB.ExecuteNonQuery()
             Conexion.Close()
         Catch e As Exception
+            Conexion.Close()
         End Try
     End Sub
 
@@ -254,6 +257,9 @@ Public Class CAdoNet
             Dim PrimaAnualRes As Double = IIf(Double.IsNaN(Prima.PPAnual.Retenida / Val_Indem_Ret), 0, Prima.PPAnual.Retenida / Val_Indem_Ret)
             Dim ppDevengadaTotal As Double = IIf(Double.IsNaN(Prima.PPDevengada.Retenida / Val_Indem_Ret), 0, Prima.PPDevengada.Retenida / Val_Indem_Ret)
             Dim ppNoDevegadaTotal As Double = IIf(Double.IsNaN(Prima.PPNodevengada.Retenida / Val_Indem_Ret), 0, Prima.PPNodevengada.Retenida / Val_Indem_Ret)
+            If Double.IsInfinity(PrimaAnualRes) Then PrimaAnualRes = 0
+            If Double.IsInfinity(ppDevengadaTotal) Then ppDevengadaTotal = 0
+            If Double.IsInfinity(ppNoDevegadaTotal) Then ppNoDevegadaTotal = 0
             OCommandTB.CommandText = "UPDATE [" & My.Resources.Multilenguaje.ResultadosGenerales & "$D32:D32] SET F1 = " & Prima.PPAnual.Retenida
             OCommandTB.ExecuteNonQuery()
             OCommandTB.CommandText = "UPDATE [" & My.Resources.Multilenguaje.ResultadosGenerales & "$F32:F32] SET F1 = " & PrimaAnualRes * 1000
@@ -338,11 +344,18 @@ Public Class CAdoNet
         Dim OleDBDA As OleDbDataAdapter = New OleDbDataAdapter()
         Dim DSSistema As DataSet = New DataSet()
         ACE.ConnectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & RutaNombreArchivoAccess
-        ACE.Open()
-        OCommand.CommandText = "SELECT * FROM " & NombreTablaAcceess
-        OCommand.Connection = ACE
-        OleDBDA.SelectCommand = OCommand
-        OleDBDA.Fill(DSSistema, NombreTablaAcceess)
+        Try
+            ACE.Open()
+            OCommand.CommandText = "SELECT * FROM " & NombreTablaAcceess
+            OCommand.Connection = ACE
+            OleDBDA.SelectCommand = OCommand
+            OleDBDA.Fill(DSSistema, NombreTablaAcceess)
+        Catch
+            OCommand.Dispose()
+            ACE.Dispose()
+            OleDBDA.Dispose()
+            Throw
+        End Try
         Dim DataT As DataTable = DSSistema.Tables(NombreTablaAcceess)
         OCommand.Dispose()
         ACE.Dispose()
@@ -377,7 +390,7 @@ Public Class CAdoNet
         Dim ACE As New OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;User ID=Admin;Data Source=" & RutaNombreArchivoAccess)
         ACE.Open()
         Dim cmd As New OleDbCommand("SELECT * FROM " & NombreTablaAcceess, ACE)
-        Dim reader As OleDbDataReader = cmd.ExecuteReader()
+        Dim reader As OleDbDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Return reader
     End Function
     Public Function LeerBDAccesDReadSQLCommand(ByVal RutaNombreArchivoAccess As String, ByVal NombreTablaAcceess As String, ByVal SQLCommand As String) As DataTable
@@ -585,8 +598,8 @@ Public Class CAdoNet
         Return DTTablaResult
     End Function
     Public Sub GuardaPolizasIndep(ByVal RutaNombreArchivoAccess As String, ByVal NumPoliza As String, ByVal InmAseg As Double, ByVal ContAseg As Double, ByVal ConseAseg As Double, ByVal ConvAseg As Double)
+        Dim ACE As OleDbConnection = New OleDbConnection()
         Try
-            Dim ACE As OleDbConnection = New OleDbConnection()
             Dim OCommand As OleDbCommand = New OleDbCommand()
             Dim OleDBDA As OleDbDataAdapter = New OleDbDataAdapter()
             Dim DSSistema As DataSet = New DataSet()
@@ -609,7 +622,8 @@ Public Class CAdoNet
             DSSistema.Dispose()
             ACE.Close()
         Catch ex As Exception
-
+            ACE.Close()
+            Throw
         End Try
     End Sub
 
