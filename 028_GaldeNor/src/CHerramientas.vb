@@ -750,7 +750,7 @@ Public Class CHerramientas
             FileOpen(ArchRec, cadNomArch, OpenMode.Random)
         Catch ex As Exception
             FileClose(ArchRec)
-            FileClose(ArchRec - 1)
+            Return Nothing
         End Try
 
         ' numEsc is used directly as the 1-based record number in the index file.
