@@ -229,8 +229,8 @@ Public Class CIngresoDatos
         ReDim Preserve G_CARTERA(G_NUM_EDIFICIOS + TBCartera.Rows.Count)
 
 
-        ' Paired with CierraLocaliza after the loop. The cancel exit inside the loop returns
-        ' before reaching that call.
+        ' Paired with CierraLocaliza after the loop. The cancel exit inside the loop makes the
+        ' same call before it returns.
         OLocaliza.IniciaLocaliza()
 
         OLocaliza.InicializaRugosidad()
@@ -246,6 +246,7 @@ Public Class CIngresoDatos
                 ' Cancelling drops the building count to 0 and leaves the loop. Rows already
                 ' processed are marked deleted, but AcceptChanges is not reached.
                 G_NUM_EDIFICIOS = 0
+                OLocaliza.CierraLocaliza()
                 Funciones_Generales.cancelarEvaluacion()
                 Exit Sub
             End If
