@@ -410,6 +410,8 @@ Public Class CProyecto
                 End If
             End If
 
+            Return True
+
 
         Catch ex As System.Exception
             Throw New System.Exception("13020: " + ex.Message)
@@ -546,12 +548,12 @@ Public Class CProyecto
         Dim byteImagen As Byte()
 
         ' The SQM file is stored only when sERNFTSE_sqm names an existing file; otherwise
-        ' TBArchSqm is left untouched. The buffer is one byte longer than the file.
+        ' TBArchSqm is left untouched. The buffer is exactly as long as the file.
         If (File.Exists(sERNFTSE_sqm)) Then
             nomTablaArch = sTBArchSqm
             nomCampoArch = "ERNFTSE"
             binReader = New BinaryReader(New FileStream(sERNFTSE_sqm, FileMode.Open))
-            ReDim byteImagen(CInt(binReader.BaseStream.Length))
+            ReDim byteImagen(CInt(binReader.BaseStream.Length) - 1)
             binReader.Read(byteImagen, 0, CInt(binReader.BaseStream.Length))
             binReader.Close()
             insertArchivoSqm(byteImagen)
@@ -691,6 +693,8 @@ Public Class CProyecto
             guardarDatos(dataSetArregloRetencionLimites)
 
         End If
+
+        Return True
 
     End Function
 
@@ -996,6 +1000,12 @@ Public Class CProyecto
 
                     insertArchivoBD(ArchivoSeleccionadoByte, i)
 
+                    Try
+                        File.Delete(PathArchBin)
+                        File.Delete(PathArchZip)
+                    Catch ex As Exception
+                    End Try
+
                 Else
                     ' Dim Archivo(1) holds two zero bytes. The loader treats any blob of 2 bytes
                     ' or fewer as "no data" and sets the array to Nothing, so an empty set
@@ -1040,6 +1050,12 @@ Public Class CProyecto
                     binReader.Close()
 
                     updateArchivoBD(ArchivoSeleccionadoByte, i)
+
+                    Try
+                        File.Delete(PathArchBin)
+                        File.Delete(PathArchZip)
+                    Catch ex As Exception
+                    End Try
 
                 Else
                     Dim Archivo(1) As Byte
