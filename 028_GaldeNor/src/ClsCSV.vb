@@ -39,7 +39,7 @@ Public Class ClsCSV
         Mapping(tipo)
         ' Moves onto the first row so getHeader can take it as the header. Without this,
         ' ReadHeader has no row to read.
-        csv.Read()
+        If cfg.HasHeaderRecord Then csv.Read()
     End Sub
 
     Private Sub Mapping(tipoCartera As Integer)
