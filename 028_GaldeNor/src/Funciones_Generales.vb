@@ -284,7 +284,7 @@ L0:
                         nombresArchivos(2) = System.IO.Path.GetTempFileName()
                         strTempRuta = nombresArchivos(2)
                     Else
-                        nombresArchivos(2) = System.IO.Path.Combine(ruta, ernftse)
+                        If Not VersionSistemaAutomatico Then nombresArchivos(2) = System.IO.Path.Combine(ruta, ernftse)
                         strTempRuta = nombresArchivos(2)
                     End If
                 End If
@@ -297,7 +297,7 @@ L0:
                         nombresArchivos(4) = System.IO.Path.GetTempFileName()
                         strTempRuta = nombresArchivos(4)
                     Else
-                        nombresArchivos(4) = System.IO.Path.Combine(ruta, xArchivoResultados)
+                        If Not VersionSistemaAutomatico Then nombresArchivos(4) = System.IO.Path.Combine(ruta, xArchivoResultados)
                         strTempRuta = nombresArchivos(4)
                     End If
                 End If
@@ -310,7 +310,7 @@ L0:
                         nombresArchivos(3) = System.IO.Path.GetTempFileName()
                         strTempRuta = nombresArchivos(3)
                     Else
-                        nombresArchivos(3) = strTempRuta
+                        If Not VersionSistemaAutomatico Then nombresArchivos(3) = strTempRuta
                         strTempRuta = nombresArchivos(3)
                     End If
                 End If
@@ -335,7 +335,7 @@ L0:
                         nombresArchivos(10) = System.IO.Path.GetTempFileName()
                         strTempRuta = nombresArchivos(10)
                     Else
-                        nombresArchivos(10) = strTempRuta
+                        If Not VersionSistemaAutomatico Then nombresArchivos(10) = strTempRuta
                         strTempRuta = nombresArchivos(10)
                     End If
                 End If
@@ -348,7 +348,7 @@ L0:
                         nombresArchivos(11) = System.IO.Path.GetTempFileName()
                         strTempRuta = nombresArchivos(11)
                     Else
-                        nombresArchivos(11) = strTempRuta
+                        If Not VersionSistemaAutomatico Then nombresArchivos(11) = strTempRuta
                         strTempRuta = nombresArchivos(11)
                     End If
                 End If
