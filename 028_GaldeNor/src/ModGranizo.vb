@@ -70,6 +70,7 @@ Module ModGranizo
         Archi = New System.IO.FileStream(CadErr(1), System.IO.FileMode.Open, System.IO.FileAccess.Read,
                                          System.IO.FileShare.Read)
         LectorArchivo = New System.IO.StreamReader(Archi)
+        Try
 
         Dim Frecuencia As Double, NTRIANGULARES As Integer, Ka As String
         Dim NumSismos As Integer, LinSep As String
@@ -189,14 +190,15 @@ Module ModGranizo
                                                CStr(MG_FUENTES(k).CoorCentroide.Y) & ")"
         Next
 
-        LectorArchivo.Close()
-        Archi.Close()
-
         MG_Xante = 0
         MG_Yante = 0
 
 
         Return D_Escenarios
+        Finally
+            LectorArchivo.Close()
+            Archi.Close()
+        End Try
     End Function
 
     Public Function CierraGranizo() As Boolean
@@ -585,7 +587,7 @@ Module ModGranizo
                 If d2r < rsq Then GoTo 150
                 If d2r = rsq Then idel = 2
 10:         Next j
-            idel = 1 ' means Delaunay triangle
+            If idel <> 2 Then idel = 1 ' means Delaunay triangle
             Exit Sub
         End If
 150:
