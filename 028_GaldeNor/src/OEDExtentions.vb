@@ -278,9 +278,9 @@ Public Class ReinsScope
     ''' <summary>
     ''' Writes the record as one comma-separated line holding every public property value, with no
     ''' header row. The CSVHead names in the OEDAttributes are not read here, so the line carries
-    ''' values only. Values are written as they stand, with no quoting or escaping. A string that
-    ''' itself holds a comma, such as a CedantName, therefore spreads over more than one field when
-    ''' the line is split again.
+    ''' values only. A value that holds a comma or a double quote, such as a CedantName with a
+    ''' comma, is enclosed in double quotes with any inner double quote doubled, so it stays one
+    ''' field when the line is split again.
     ''' </summary>
     Public Overrides Function ToString() As String
         ' Uses the runtime type, not ReinsScope itself. A class derived from this one would add
@@ -296,13 +296,20 @@ Public Class ReinsScope
         ' written as an empty field, not as 0. A string left as Nothing and an empty string give
         ' the same empty field, and a reader cannot tell them apart. ReinsNumber is a plain
         ' Integer and is never empty; when it was never set it is written as 0. Number formatting
-        ' uses the current culture, so under a culture whose decimal separator is a comma, a
-        ' CededPercent of 12.5 is written as 12,5. That adds an extra comma and shifts every later
-        ' field by one.
-        Dim out = pInfoList.Select(Function(i) If(i.GetValue(Me) IsNot Nothing, (i.GetValue(Me).ToString()), "")).ToList()
+        ' uses the invariant culture, so a CededPercent of 12.5 is written as 12.5 under any
+        ' culture.
+        Dim out = pInfoList.Select(Function(i) If(i.GetValue(Me) IsNot Nothing, CsvField(i.GetValue(Me)), "")).ToList()
         ' With the properties in declaration order, ReinsNumber 1, CededPercent 100 and every
         ' string unset gives "1,,,,,,,,,,,100,". That is thirteen fields with twelve separators.
         ' The trailing comma comes from the empty OEDVersion.
         Return String.Join(",", out)
+    End Function
+
+    Private Shared Function CsvField(value As Object) As String
+        Dim s As String = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
+        If s.IndexOfAny(New Char() {","c, """"c}) >= 0 Then
+            Return """" & s.Replace("""", """""") & """"
+        End If
+        Return s
     End Function
 End Class
