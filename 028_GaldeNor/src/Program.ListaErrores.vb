@@ -51,7 +51,7 @@ Partial Module Program
         Lista(1, 26) = String.Format(My.Resources.Multilenguaje.CampoEstaVacio, "'LATITUD'")
         Lista(1, 27) = String.Format(My.Resources.Multilenguaje.CampoEstaVacio, "'PRIMERA_LINEA_MAR'")
         Lista(1, 28) = String.Format(My.Resources.Multilenguaje.CampoEstaVacio, "'PRIMERA_LINEA_LAGO'")
-        Lista(1, 29) = String.Format(My.Resources.Multilenguaje.CampoEstaVacio, "'ELEVACION_DESPLANTE'")
+        Lista(1, 29) = String.Format(My.Resources.Multilenguaje.CampoEstaVacio, "'SOBREELEVACION_DESPLANTE'")
         Lista(1, 30) = String.Format(My.Resources.Multilenguaje.CampoEstaVacio, "'RUGOSIDAD'")
         Lista(1, 31) = String.Format(My.Resources.Multilenguaje.CampoEstaVacio, "'USO_INMUEBLE'")
         Lista(1, 32) = String.Format(My.Resources.Multilenguaje.CampoEstaVacio, "'NUM_PISOS'")
