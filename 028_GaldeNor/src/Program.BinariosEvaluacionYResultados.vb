@@ -133,7 +133,7 @@ Partial Module Program
         Array.Resize(BanPel, num_pelig + 1)
 
         'CARGA TODOS LOS ARCHIVOS DE RESULTADOS DE LA EVALUACION PARA MANIPULARLOS
-        For i = 0 To num_pelig - 1
+        For i = 0 To num_pelig
             BanPel(i) = False       'INICIALIZA LA BANDERA
             Select Case i
                 Case Is = 0
@@ -215,7 +215,7 @@ Partial Module Program
 
         'CARGA TODOS LOS ARCHIVOS DE RESULTADOS DE LA EVALUACION PARA MANIPULARLOS
 
-        For i = 0 To num_pelig - 1
+        For i = 0 To num_pelig
             BanPel(i) = False       'INICIALIZA LA BANDERA
 
             Select Case i
@@ -411,6 +411,7 @@ Partial Module Program
 
             End If
         Catch ex As Exception
+            Throw New ComponentModel.Win32Exception("9005: " + ex.Message)
         Finally
             If myProy IsNot Nothing Then
                 myProy.cerrarConexion()
@@ -457,6 +458,7 @@ Partial Module Program
                 Dim c() As String = CSVFile2.getHeader()
             End If
 
+            Try
             Select Case j
                 Case 1  'TB_Resultados
 
@@ -498,9 +500,10 @@ Partial Module Program
                         Next
                     Next
 
-                    CSVFile2.Close()
-
             End Select
+            Finally
+                If j <> 1 Then CSVFile2.Close()
+            End Try
 
         Next
 
