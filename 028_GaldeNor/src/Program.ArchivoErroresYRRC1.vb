@@ -467,7 +467,7 @@ Partial Module Program
                 Return CType(strWELTEZO, Integer)
             End If
         Catch ex As Exception
-            Throw New Exception(String.Format("The Occupancy Code {0} does not relation to WELTEZO", valOED), ex.InnerException)
+            Throw New Exception(String.Format("The Occupancy Code {0} does not relation to WELTEZO", valOED), ex)
         End Try
     End Function
     ''' <summary>
