@@ -292,7 +292,7 @@ Partial Module Program
 													End If
 													CalculoValorInmuebleSumsxDeductiblePciones = ValorAsegurautotalconv * dedConv / 100
 													If CalculoValorInmuebleSumsxDeductiblePciones > LimiteMaximoConvevioBaceEmplazaDra Then
-														Error_Renamed(3) += 2 ^ 57
+														Error_Renamed(3) += CLng(2 ^ 57)
 													End If
 												Case 2
 													' Type 2 adds the consequential value into the
@@ -479,7 +479,7 @@ Partial Module Program
 									ElseIf TipoPoliza = 1 Then
 										'error1 tiene valor numerico vacio
 										If Convert.IsDBNull(Fila.Item(Control)) Then
-											If Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 0 Then
+											If Not Convert.IsDBNull(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO)) AndAlso Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 0 Then
 												Error_Renamed(1) += 2 ^ Control
 											End If
 										End If
@@ -817,8 +817,8 @@ Partial Module Program
 						' with warnings in both groups adds 2.
 						InmConAdvertenciasDif += 1
 					End If
-					' The masks are reset here for the next record. They are not reset if the
-					' record's checks were abandoned by an exception.
+					' The masks are reset here for the next record. If the record's checks were
+					' abandoned by an exception, the handler below resets them.
 					Error_Renamed(Control) = 0
 					Advertencia(Control) = 0
 				Next Control
@@ -839,6 +839,8 @@ Partial Module Program
 				End If
 			Catch ex As Exception
 				ErrorLog(String.Format("RECORD:{0} MESSAGE:{1}", REGISTRONumRegistro, ex.Message))
+				NumRegEliminado += 1
+				Array.Clear(Error_Renamed, 0, Error_Renamed.Length) : Array.Clear(Advertencia, 0, Advertencia.Length)
 			End Try
 		Next Fila
 
