@@ -139,7 +139,7 @@ Public Class claseLocaliza
 				Loc.ClaveEstado = br1.ReadInt16
 				Loc.ClaveMunicipio = br1.ReadInt16
 				Dim A() As Char = br1.ReadChars(40)
-				Nombre = Convert.ToString(A)
+				Nombre = New String(A)
 				Loc.lCPColoniaMin = br1.ReadInt32
 				Loc.lCPColoniaMax = br1.ReadInt32
 				Loc.Longitud = br1.ReadSingle
