@@ -61,10 +61,9 @@ End Class
 Partial Module modComunes
     Private Sub SetValuesInCellNumeric(ByRef worksheetPart As WorksheetPart, ByRef shareStringPart As SharedStringTablePart, columnName As String, rowIndex As UInteger, value As String)
         Try
-            Dim indexStringValue As Integer = InsertSharedStringItem(value, shareStringPart)
             Dim c = InsertCellInWorksheet(columnName, rowIndex, worksheetPart)
-            c.CellValue = new CellValue(indexStringValue.ToString())
-            c.DataType = New EnumValue(Of CellValues)(CellValues.SharedString)
+            c.CellValue = new CellValue(value)
+            c.DataType = New EnumValue(Of CellValues)(CellValues.Number)
             ' Style 111 must exist in the template's stylesheet.
             c.StyleIndex = 111
         Catch ex As Exception
@@ -156,7 +155,7 @@ Private Function FillDocument(file As String) As Boolean
         excelFields.Add(New ExcelField("C", 56, CellValues.String, Multilenguaje.AnalisisRealizadoConElSistema & " " & version & " " & Multilenguaje.DesarrolladoX & " Compañía Ejemplo"))
         ' File layout: one header line, five hazard lines for column D, then five for column F;
         ' field 0 is the hazard number and field 3 the text appended after it.
-        Dim ArchicoFiltroYear As New StreamReader(obtenerRutaArchivo(2, False))
+        Using ArchicoFiltroYear As New StreamReader(obtenerRutaArchivo(2, False))
 
         Dim Header1 As String
         Dim NombrePeligroMD As String = Nothing
@@ -199,6 +198,7 @@ Private Function FillDocument(file As String) As Boolean
             excelFields.Add(New ExcelField("F", 51 + I, CellValues.String, cadena44))
         Next
         ArchicoFiltroYear.Close()
+        End Using
 
             excelFields.Add(New ExcelField("D", 22, CellValues.Number, Val_Aseg_Total))
             excelFields.Add(New ExcelField("D", 23, CellValues.Number, Primas.PPAnual.Total))
@@ -273,8 +273,8 @@ Module FnPoligonos
     ''' Int32 vertex count NV, an Int32 index and NV+1 Single X/Y pairs.
     ''' </summary>
     Sub IniciaVerifica(ByVal Archivo As String)
-        Dim Ar As New IO.FileStream(Archivo, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-        Dim BR As New IO.BinaryReader(Ar)
+        Using Ar As New IO.FileStream(Archivo, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+        Using BR As New IO.BinaryReader(Ar)
         Dim N As Byte = BR.ReadByte()
         ReDim MEX(N)
         Do While Ar.Position < Ar.Length
@@ -302,6 +302,8 @@ Module FnPoligonos
         Loop
         BR.Close()
         Ar.Close()
+        End Using
+        End Using
 
     End Sub
     Public Sub GuardarPoligonoMex(ByVal Archivo As String)
