@@ -180,7 +180,7 @@ Partial Module modComunes
                                 PerdIndPeligroRet.Var = (1 - alfaEstimadores) * PerdIndPeligroRet.Var + alfaEstimadores * (PerdIndPeligroRet.SumaSigma ^ 2)
                             End If
 
-                            Call AplicaLimitePoliza(CE.Tipo, PerdIndPeligroCalc, PerdIndPeligroRet, PerdIndPolizaCalc, PerdIndPolizaRet, CE)
+                            Call AplicaLimitePolizaGUP(CE.Tipo, PerdIndPeligroCalc, PerdIndPeligroRet, PerdIndPolizaCalc, PerdIndPolizaRet, CE, PerdIndPeligroGUP, PerdIndPolizaGUP)
 
                             If CE.Tipo > 1 Then
                                 'Corrige la varianza de la poliza.
