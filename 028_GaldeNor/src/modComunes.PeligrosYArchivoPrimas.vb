@@ -174,7 +174,11 @@ Partial Module modComunes
                 If PrimaRespectoTotal Then
                     writer.Write(CStr(G_PERDIDA(NEdif).PrimaIndPeltodos.Retenida / G_CARTERA(NEdif).Equivalente.Asegurable * 1000) & ",")
                 Else
-                    writer.Write(CStr(G_PERDIDA(NEdif).PrimaIndPeltodos.Retenida / G_CARTERA(NEdif).Equivalente.IndemRet * 1000) & ",")
+                    If G_CARTERA(NEdif).Equivalente.IndemRet > 0 Then
+                        writer.Write(CStr(G_PERDIDA(NEdif).PrimaIndPeltodos.Retenida / G_CARTERA(NEdif).Equivalente.IndemRet * 1000) & ",")
+                    Else
+                        writer.Write(CStr(0) & ",")
+                    End If
                 End If
                 writer.Write(CStr(G_PERDIDA(NEdif).PrimaIndPeltodos.Retenida * G_CARTERA(NEdif).FactorDevengado) & ",")
                 writer.Write(CStr(G_PERDIDA(NEdif).PrimaIndPeltodos.Retenida * G_CARTERA(NEdif).FactorNoDevengado) & ",")
@@ -278,7 +282,11 @@ Partial Module modComunes
                 If PrimaRespectoTotal Then
                     Print(FF, MiFormato(Format(G_PERDIDA(NEdif).PrimaIndPeltodos.Retenida / G_CARTERA(NEdif).Equivalente.Asegurable * 1000, "#0.000"), 12))
                 Else
-                    Print(FF, MiFormato(Format(G_PERDIDA(NEdif).PrimaIndPeltodos.Retenida / G_CARTERA(NEdif).Equivalente.IndemRet * 1000, "#0.000"), 12))
+                    If G_CARTERA(NEdif).Equivalente.IndemRet > 0 Then
+                        Print(FF, MiFormato(Format(G_PERDIDA(NEdif).PrimaIndPeltodos.Retenida / G_CARTERA(NEdif).Equivalente.IndemRet * 1000, "#0.000"), 12))
+                    Else
+                        Print(FF, MiFormato(Format(0, "#0.000"), 12))
+                    End If
                 End If
                 Print(FF, MiFormato(Format(G_PERDIDA(NEdif).PrimaIndPeltodos.Retenida * G_CARTERA(NEdif).FactorDevengado, "C"), 15))
                 Print(FF, MiFormato(Format(G_PERDIDA(NEdif).PrimaIndPeltodos.Retenida * G_CARTERA(NEdif).FactorNoDevengado, "C"), 16))
