@@ -97,8 +97,8 @@ Partial Module modComunes
     ''' scientific format used by the other writers.
     ''' </summary>
     Public Sub EscribeArchivoFuentesTotalesSinTruncar(Archivo As String, ByVal R As RES_PEL, ByVal PeligroNum As Integer)
+        Dim NA As Integer
         Try
-            Dim NA As Integer
             Dim I As Integer
             Dim D As DescripcionEscenario
             D = New DescripcionEscenario
@@ -154,7 +154,12 @@ Partial Module modComunes
                 End If
 
         Catch ex As Exception
-
+            If NA <> 0 Then
+                FileClose(NA)
+                If Not (PeligroNum = 1 Or PeligroNum = 2) Then
+                    FileClose(NA + 1)
+                End If
+            End If
         End Try
 
     End Sub
@@ -164,8 +169,8 @@ Partial Module modComunes
     ''' Comma-separated scenario table for one hazard, appended after the tables of earlier hazards.
     ''' </summary>
     Public Sub EscribeArchivoFuentesTotales(Archivo As String, ByVal R As RES_PEL, ByVal PeligroNum As Integer)
+        Dim NA As Integer
         Try
-            Dim NA As Integer
             Dim I As Integer
             Dim D As DescripcionEscenario
             D = New DescripcionEscenario
@@ -237,7 +242,13 @@ Partial Module modComunes
                 FileClose(NA + 1)
             End If
         Catch ex As Exception
-
+            If NA <> 0 Then
+                FileClose(NA)
+                If Not (PeligroNum = 1 Or PeligroNum = 2) Then
+                    FileClose(NA + 1)
+                End If
+            End If
+            Throw
         End Try
 
     End Sub
@@ -246,8 +257,8 @@ Partial Module modComunes
     ''' EscribeArchivoFuentesTotales.
     ''' </summary>
     Public Sub EscribeArchivoFuentesTotalesOrg(Archivo As String, ByVal R As RES_PEL, ByVal PeligroNum As Integer)
+        Dim NA As Integer
         Try
-            Dim NA As Integer
             Dim I As Integer
             Dim D As DescripcionEscenario
             D = New DescripcionEscenario
@@ -316,7 +327,13 @@ Partial Module modComunes
                 FileClose(NA + 1)
             End If
         Catch ex As Exception
-
+            If NA <> 0 Then
+                FileClose(NA)
+                If Not (PeligroNum = 1 Or PeligroNum = 2) Then
+                    FileClose(NA + 1)
+                End If
+            End If
+            Throw
         End Try
 
     End Sub
@@ -334,6 +351,7 @@ Partial Module modComunes
 
         ' This method always appends and uses no first-call flag, so the caller must create or
         ' clear the file.
+        Try
         FileOpen(NA, Archivo, OpenMode.Append)
 
         Dim firstCol = "frequence"
@@ -369,10 +387,12 @@ Partial Module modComunes
             PrintLine(NA)
         Next I
 
+        Finally
         FileClose(NA)
         If Not (PeligroNum = 1 Or PeligroNum = 2) Then
             FileClose(NA + 1)
         End If
+        End Try
     End Sub
 
 
