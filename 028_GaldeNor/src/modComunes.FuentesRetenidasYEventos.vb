@@ -8,12 +8,11 @@ Partial Module modComunes
     ''' 0 only the header, if due, is written.
     ''' </summary>
     Sub EscribeArchivoFuentesRetenidasSinTruncar(ByVal Archivo As String, ByVal R As RES_PEL, ByVal PeligroNum As Integer)
-        ' Any exception is swallowed, so a failed write leaves a short report and gives the caller
-        ' no signal.
+        ' Any exception closes the files opened here and is passed on to the caller.
+        Dim FNum As Integer
         Try
             Dim Escenario As String
             Dim NumFuente As Integer
-            Dim FNum As Integer
             Dim DescEscenavioTotalReset As DescripcionEscenario = Nothing
             Select Case PeligroNum
                 Case 1
@@ -89,7 +88,13 @@ Partial Module modComunes
                 FileClose(FNum + 1)
             End If
         Catch ex As Exception
-
+            If FNum > 0 Then
+                FileClose(FNum)
+                If PeligroNum <> 1 And PeligroNum <> 2 Then
+                    FileClose(FNum + 1)
+                End If
+            End If
+            Throw
         End Try
     End Sub
 
@@ -98,11 +103,11 @@ Partial Module modComunes
     ''' quotes.
     ''' </summary>
     Sub EscribeArchivoFuentesRetenidas(ByVal Archivo As String, ByVal R As RES_PEL, ByVal PeligroNum As Integer)
+        Dim FNum As Integer
         Try
 
             Dim Escenario As String
             Dim NumFuente As Integer
-            Dim FNum As Integer
             Dim DescEscenavioTotalReset As DescripcionEscenario = Nothing
             Select Case PeligroNum
                 Case 1
@@ -168,7 +173,13 @@ Partial Module modComunes
             End If
 
         Catch ex As Exception
-
+            If FNum > 0 Then
+                FileClose(FNum)
+                If PeligroNum <> 1 And PeligroNum <> 2 Then
+                    FileClose(FNum + 1)
+                End If
+            End If
+            Throw
         End Try
     End Sub
 
@@ -176,10 +187,10 @@ Partial Module modComunes
     ''' Produces the same fixed-width layout as EscribeArchivoFuentesRetenidasSinTruncar.
     ''' </summary>
     Sub EscribeArchivoFuentesRetenidasOrg(ByVal Archivo As String, ByVal R As RES_PEL, ByVal PeligroNum As Integer)
+        Dim FNum As Integer
         Try
             Dim Escenario As String
             Dim NumFuente As Integer
-            Dim FNum As Integer
             Dim DescEscenavioTotalReset As DescripcionEscenario = Nothing
             Select Case PeligroNum
                 Case 1
@@ -243,7 +254,13 @@ Partial Module modComunes
                 FileClose(FNum + 1)
             End If
         Catch ex As Exception
-
+            If FNum > 0 Then
+                FileClose(FNum)
+                If PeligroNum <> 1 And PeligroNum <> 2 Then
+                    FileClose(FNum + 1)
+                End If
+            End If
+            Throw
         End Try
     End Sub
 
@@ -253,12 +270,12 @@ Partial Module modComunes
     ''' perils holds several header lines. EscribeFuentesRetenidasPrimeraVez plays no part here.
     ''' </summary>
     Sub EscribeArchivoFuentesRetenidasReaseguro(ByVal Archivo As String, ByVal R As RES_PEL, ByVal PeligroNum As Integer)
+        Dim FNum As Integer
         Try
 
             Dim NumFuente As Integer
             Dim Freq As String
             Dim EP As String
-            Dim FNum As Integer
             Dim DescEscenavioTotalReset As DescripcionEscenario = Nothing
             Dim freq_log As String
             Dim fgu As String
@@ -294,7 +311,13 @@ Partial Module modComunes
                 FileClose(FNum + 1)
             End If
         Catch ex As Exception
-
+            If FNum > 0 Then
+                FileClose(FNum)
+                If PeligroNum <> 1 And PeligroNum <> 2 Then
+                    FileClose(FNum + 1)
+                End If
+            End If
+            Throw
         End Try
     End Sub
 
@@ -359,7 +382,7 @@ Partial Module modComunes
                         Print(FNum, "," & Escenario.Coordenadas(NumFuenteReal - 1).Y)
                         ' "C" uses the current culture's currency format, so this column depends
                         ' on the machine's regional settings.
-                        Print(FNum, "," & Format(EscenarioXML.EsceTotal(NumFuenteReal).EP, "C"))
+                        Print(FNum, "," & """" & Format(EscenarioXML.EsceTotal(NumFuenteReal).EP, "C") & """")
                         Print(FNum, "," & Format(EscenarioXML.EsceTotal(NumFuenteReal).Var, "E"))
                         Print(FNum, "," & Format(EscenarioXML.EsceTotal(NumFuenteReal).Exp, "E"))
                         Print(FNum, "," & Format(EscenarioXML.EsceTotal(NumFuenteReal).PP0, "E"))
@@ -376,6 +399,7 @@ Partial Module modComunes
             ' Only FNum is opened here, so closing it is enough. The rows written before the
             ' failure stay in the file.
             FileClose(FNum)
+            Throw
         End Try
     End Sub
 
