@@ -15,11 +15,12 @@ Partial Module modComunes
     ''' results. Call it once per hazard so each hazard adds its block to the same file.
     ''' </summary>
     Sub EscribeArchivoFuentesGUP(ByVal Archivo As String, ByVal R As modTiposComunes.RES_PEL, ByVal PeligroNum As Integer)
-        ' Any exception is discarded here, so the caller gets no sign of a failed or partial
-        ' write.
+        ' Any exception is passed on to the caller after the open files are closed.
+        Dim Canal As Integer
+        Dim DescAbierto As Boolean
         Try
 
-            Dim Canal, i As Integer
+            Dim i As Integer
             Dim RegDescripcionEscenario As New DescripcionEscenario
             Dim NombrePeligro As String
 
@@ -70,6 +71,7 @@ Partial Module modComunes
                 ' Canal + 1 is not reserved by FreeFile, so that channel must not be held by
                 ' another open file.
                 FileOpen(Canal + 1, Path.Combine(systemPath, "System", "EscenarioTotal" & PeligroNum & ".bin"), OpenMode.Binary)
+                DescAbierto = True
             End If
 
             ' Scenarios are 1-based up to NESC. EsceGUP and Frec must hold at least NESC + 1
@@ -95,10 +97,9 @@ Partial Module modComunes
                 PrintLine(Canal)
             Next i
 
-            FileClose(Canal)
-            If PeligroNum <> 1 And PeligroNum <> 2 Then FileClose(Canal + 1)
-
-        Catch ex As Exception
+        Finally
+            If Canal > 0 Then FileClose(Canal)
+            If DescAbierto Then FileClose(Canal + 1)
         End Try
     End Sub
     ''' <summary>
@@ -106,9 +107,11 @@ Partial Module modComunes
     ''' portfolio and uses its own first-call flag.
     ''' </summary>
     Sub EscribeArchivoFuentesCesion(ByVal Archivo As String, ByVal R As modTiposComunes.RES_PEL, ByVal PeligroNum As Integer)
+        Dim Canal As Integer
+        Dim DescAbierto As Boolean
         Try
 
-            Dim Canal, i As Integer
+            Dim i As Integer
             Dim RegDescripcionEscenario As New DescripcionEscenario
             Dim NombrePeligro As String
 
@@ -152,6 +155,7 @@ Partial Module modComunes
 
             If PeligroNum <> 1 And PeligroNum <> 2 Then
                 FileOpen(Canal + 1, Path.Combine(systemPath, "System", "EscenarioTotal" & PeligroNum & ".bin"), OpenMode.Binary)
+                DescAbierto = True
             End If
 
             For i = 1 To R.NESC
@@ -171,10 +175,9 @@ Partial Module modComunes
                 PrintLine(Canal)
             Next i
 
-            FileClose(Canal)
-            If PeligroNum <> 1 And PeligroNum <> 2 Then FileClose(Canal + 1)
-
-        Catch ex As Exception
+        Finally
+            If Canal > 0 Then FileClose(Canal)
+            If DescAbierto Then FileClose(Canal + 1)
         End Try
     End Sub
 
@@ -184,9 +187,11 @@ Partial Module modComunes
     ''' run.
     ''' </summary>
     Sub EscribeArchivoFuentesGUPOrg(ByVal Archivo As String, ByVal R As modTiposComunes.RES_PEL, ByVal PeligroNum As Integer)
+        Dim Canal As Integer
+        Dim DescAbierto As Boolean
         Try
 
-            Dim Canal, i As Integer
+            Dim i As Integer
             Dim RegDescripcionEscenario As New DescripcionEscenario
             Dim NombrePeligro As String
 
@@ -232,6 +237,7 @@ Partial Module modComunes
 
             If PeligroNum <> 1 And PeligroNum <> 2 Then
                 FileOpen(Canal + 1, Path.Combine(systemPath, "System", "EscenarioTotal" & PeligroNum & ".bin"), OpenMode.Binary)
+                DescAbierto = True
             End If
 
             For i = 1 To R.NESC
@@ -251,20 +257,21 @@ Partial Module modComunes
                 PrintLine(Canal)
             Next i
 
-            FileClose(Canal)
-            If PeligroNum <> 1 And PeligroNum <> 2 Then FileClose(Canal + 1)
-
-        Catch ex As Exception
+        Finally
+            If Canal > 0 Then FileClose(Canal)
+            If DescAbierto Then FileClose(Canal + 1)
         End Try
     End Sub
     ''' <summary>
-    ''' Fixed-width ceded-portfolio version. It reads and clears EscribeFuentesGUPPrimeraVez, so its
-    ''' call order relative to the GUP writers decides which file gets the header.
+    ''' Fixed-width ceded-portfolio version. It reads and clears EscribeFuentesCesionPrimeraVez, so it
+    ''' shares the ceded first-call flag with EscribeArchivoFuentesCesion.
     ''' </summary>
     Sub EscribeArchivoFuentesCesionOrg(ByVal Archivo As String, ByVal R As modTiposComunes.RES_PEL, ByVal PeligroNum As Integer)
+        Dim Canal As Integer
+        Dim DescAbierto As Boolean
         Try
 
-            Dim Canal, i As Integer
+            Dim i As Integer
             Dim RegDescripcionEscenario As New DescripcionEscenario
             Dim NombrePeligro As String
 
@@ -288,7 +295,7 @@ Partial Module modComunes
             'Se abren los archivos de salida
             Canal = FreeFile()
 
-            If EscribeFuentesGUPPrimeraVez = True Then
+            If EscribeFuentesCesionPrimeraVez = True Then
                 FileOpen(Canal, Archivo, OpenMode.Output)
                 Print(Canal, MiFormato(My.Resources.Multilenguaje.Peligro, 7))
                 Print(Canal, MiFormato(My.Resources.Multilenguaje.Numero, 7))
@@ -301,13 +308,14 @@ Partial Module modComunes
                 Print(Canal, MiFormato(" " & My.Resources.Multilenguaje.Frec, 15))
                 Print(Canal, MiFormato(" " & My.Resources.Multilenguaje.Descripcion, 50))
                 PrintLine(Canal)
-                EscribeFuentesGUPPrimeraVez = False
+                EscribeFuentesCesionPrimeraVez = False
             Else
                 FileOpen(Canal, Archivo, OpenMode.Append)
             End If
 
             If PeligroNum <> 1 And PeligroNum <> 2 Then
                 FileOpen(Canal + 1, Path.Combine(systemPath, "System", "EscenarioTotal" & PeligroNum & ".bin"), OpenMode.Binary)
+                DescAbierto = True
             End If
 
             For i = 1 To R.NESC
@@ -327,10 +335,9 @@ Partial Module modComunes
                 PrintLine(Canal)
             Next i
 
-            FileClose(Canal)
-            If PeligroNum <> 1 And PeligroNum <> 2 Then FileClose(Canal + 1)
-
-        Catch ex As Exception
+        Finally
+            If Canal > 0 Then FileClose(Canal)
+            If DescAbierto Then FileClose(Canal + 1)
         End Try
     End Sub
 
