@@ -278,6 +278,7 @@ Partial Module modComunes
                     S = SR.ReadLine
                 End Try
             Loop While S IsNot Nothing
+            If Renglon <= UBound(PE) Then ReDim Preserve PE(Renglon - 1)
             SR.Close()
             LeerArchivoFuentesTotal = PE
         Catch ex As Exception
@@ -322,6 +323,7 @@ Partial Module modComunes
             SR.Close()
             LeerArchivoFuentesTotalOrg = PE
         Catch ex As Exception
+            If SR IsNot Nothing Then SR.Close()
             LeerArchivoFuentesTotalOrg = Nothing
         End Try
     End Function
@@ -393,6 +395,7 @@ Partial Module modComunes
             SR.Close()
             LeerArchivoFuentesRetenido = PE
         Catch ex As Exception
+            If SR IsNot Nothing Then SR.Close()
             LeerArchivoFuentesRetenido = Nothing
         End Try
     End Function
@@ -431,6 +434,7 @@ Partial Module modComunes
             SR.Close()
             LeerArchivoFuentesRetenidoOrg = PE
         Catch ex As Exception
+            If SR IsNot Nothing Then SR.Close()
             LeerArchivoFuentesRetenidoOrg = Nothing
         End Try
     End Function
