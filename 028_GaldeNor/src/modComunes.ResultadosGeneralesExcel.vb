@@ -87,7 +87,7 @@ Partial Module modComunes
                     ' **** SE INTRODUCEN TAZAS DE RETORNO
 
                     ' Se introducen los múltiplos
-                    Dim leer As New StreamReader(obtenerRutaArchivo(2, False))
+                    Using leer As New StreamReader(obtenerRutaArchivo(2, False))
                     For I = 1 To 7
                         Call SetValuesInCell(worksheetPart, shareStringPart, "C", 39 + I, CStr(TR(I)))
                     Next I
@@ -140,6 +140,7 @@ Partial Module modComunes
                         Call SetValuesInCell(worksheetPart, shareStringPart, "F", I + 51, NombreModelo)
                     Next I
                     leer.Close()
+                    End Using
 
                 End If
 
