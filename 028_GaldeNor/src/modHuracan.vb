@@ -405,6 +405,11 @@ Module modHuracan
             fsM.Close()
         End If
 
+        If (Not (brScenario Is Nothing)) Then
+            brScenario.Close()
+            fsScenario.Close()
+        End If
+
         M_PCalculo = Nothing
         M_MaxH = Nothing
         M_Var = Nothing
@@ -546,9 +551,9 @@ Module modHuracan
             Next
 
 
-            ' 8 + 16*M_NumPC lands just after one height block and one variance block. That
-            ' matches the layout above when M_NumEsc is 1.
-            byt0 = 8 + 8 * M_NumPC + 8 * M_NumPC + 1
+            ' 8 + 8*M_NumPC + 8*M_NumEsc*M_NumPC lands just after all height blocks and all variance
+            ' blocks, following the layout above.
+            byt0 = 8 + 8 * M_NumPC + 8 * M_NumEsc * M_NumPC + 1
             fsScenario.Position = byt0 - 1
 
 
