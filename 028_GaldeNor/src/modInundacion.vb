@@ -573,6 +573,12 @@ Module modInundacion
             idx_fs9 = Nothing
 
         End If
+        If Not brScenario Is Nothing Then
+            brScenario.Close()
+            fsScenario.Close()
+            brScenario = Nothing
+            fsScenario = Nothing
+        End If
     End Sub
 
     ''' <summary>
@@ -914,6 +920,8 @@ Module modInundacion
             M_Cabeza_E_SAB.Cabeza.LimpiaCabeza()
             M_Cabeza_E_LAJ.Cabeza.LimpiaCabeza()
             M_Cabeza_E_CAT.Cabeza.LimpiaCabeza()
+            M_Cabeza_E_HUA.Cabeza.LimpiaCabeza()
+            M_Cabeza_E_CAD.Cabeza.LimpiaCabeza()
         Else
             'Todavía no es posible leer los datos de un Shape cuando es "dinámica" o "en tiempo real"!
         End If
