@@ -192,6 +192,7 @@ Module modPML
             Next
             Tr(7) = 1 / Yobj
             PML(7) = NuaBeta(Yobj, perdida, DExpoMax)
+            PML(7).TR = Tr(7)
 
 
         ElseIf TipoEspecifico = 3 Then
@@ -204,6 +205,7 @@ Module modPML
             Next
             Tr(7) = 1 / Yobj
             PML(7) = NuaBeta(Yobj, perdida, DExpoMax)
+            PML(7).TR = Tr(7)
         End If '   PML ALGUNOS VALORES
     End Sub
 
@@ -376,6 +378,7 @@ Module modPML
             Next
             Tr(7) = 1 / Yobj
             PML(7) = NuaBeta(Yobj, Perdida, DExpoMax)
+            PML(7).TR = Tr(7)
 
         ElseIf TipoEspecifico = 3 Then
             'CALCULA EL TCE usando el contenido de los escenarios totales
@@ -385,6 +388,7 @@ Module modPML
             Next
             Tr(7) = 1 / Yobj
             PML(7) = NuaBeta(Yobj, Perdida, DExpoMax)
+            PML(7).TR = Tr(7)
         End If '   PML ALGUNOS VALORES
 
     End Sub
