@@ -94,6 +94,8 @@ Module modTsunami
         M_NumEsc = brT.ReadInt32
         Escenarios.NESC = M_NumEsc
         M_NumPC = brT.ReadInt32
+        X_ant = Single.NaN
+        Y_ant = Single.NaN
 
         ReDim Preserve M_Frec(M_NumEsc - 1)
         ReDim Preserve M_Mag(M_NumEsc - 1)
