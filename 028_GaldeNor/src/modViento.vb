@@ -117,17 +117,36 @@ Module modViento
             M_Cabeza_E.Dy = (M_Cabeza_E.Cabeza.Yhi - M_Cabeza_E.Cabeza.Ylo) / (M_Cabeza_E.Cabeza.Ny - 1)
             M_Cabeza_E.Archivo = ""
 
-            ' Sizing the array first makes FileGet read exactly Nx*Ny values.
+            ' Sizing the array first lets the loop read exactly Nx*Ny values.
             ReDim M_EV(M_Cabeza_E.Cabeza.Nx - 1, M_Cabeza_E.Cabeza.Ny - 1)
-            FileGet(M_kE, M_EV)
+            LeeMallaV(M_EV)
 
             'Lee desviaciones estándar
-            FileGet(M_kE, M_Cabeza)
+            M_Cabeza.ID1 = brV.ReadByte
+            M_Cabeza.ID2 = brV.ReadByte
+            M_Cabeza.ID3 = brV.ReadByte
+            M_Cabeza.ID4 = brV.ReadByte
+            M_Cabeza.Nx = brV.ReadInt16
+            M_Cabeza.Ny = brV.ReadInt16
+            M_Cabeza.Xlo = brV.ReadDouble
+            M_Cabeza.Xhi = brV.ReadDouble
+            M_Cabeza.Ylo = brV.ReadDouble
+            M_Cabeza.Yhi = brV.ReadDouble
+            M_Cabeza.Zlo = brV.ReadDouble
+            M_Cabeza.Zhi = brV.ReadDouble
             ReDim M_DesvV(M_Cabeza_E.Cabeza.Nx - 1, M_Cabeza_E.Cabeza.Ny - 1)
-            FileGet(M_kE, M_DesvV)
+            LeeMallaV(M_DesvV)
         Else
         End If
 
+    End Sub
+
+    Private Sub LeeMallaV(ByRef Malla(,) As Short)
+        For j As Integer = 0 To Malla.GetUpperBound(1)
+            For i As Integer = 0 To Malla.GetUpperBound(0)
+                Malla(i, j) = brV.ReadInt16
+            Next
+        Next
     End Sub
 
 End Module
