@@ -261,8 +261,11 @@ Partial Public Class Poligono
         Dim drp As System.IO.BinaryReader = New System.IO.BinaryReader(fsp)
         ' Only the header count is read here. The stream must be closed before LeeUnPoligono2D
         ' reopens the file under FileShare.None.
-        Npols = drp.ReadInt32
-        fsp.Close()
+        Try
+            Npols = drp.ReadInt32
+        Finally
+            fsp.Close()
+        End Try
         drp.Close()
         Dim J As Integer
         Dim Polis(Npols) As Poligono
