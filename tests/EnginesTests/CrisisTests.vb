@@ -71,6 +71,13 @@ Public Class CrisisTests
         ' At a node the table value comes back
         Assert.Equal(1000.0, Modelo.Calaca(0.0, 8.0, 10, 0).Central, 6)
         IO.File.Delete(Tabla)
+        ' A table of one period serves the periods above it too
+        Dim Uno As String = Archivo("uno.atn", "4.5, 8.0, 2" & vbCrLf & "10, 100, 2" & vbCrLf & "0.0, 0.5" & vbCrLf & "100, 10" & vbCrLf & "1000, 100" & vbCrLf)
+        Dim Corto As New ModeloAtenuacion
+        Corto.NombreModelo = Uno
+        Corto.LeeTablaAtenuacion(Ord)
+        Assert.Equal(1000.0, Corto.Calaca(1.0, 8.0, 10, 0).Central, 6)
+        IO.File.Delete(Uno)
     End Sub
 
     <Fact>
@@ -83,6 +90,50 @@ Public Class CrisisTests
         Dim A As VariableAleatoria = Modelo.Calaca(0.0, 7.0, 50.0, 30.0)
         Assert.Equal(106.84, A.Central, 1)
         Assert.Equal(1.45 - 0.1 * 7, A.Dispersion, 9)
+    End Sub
+
+    <Fact>
+    Public Sub PoissonRatesOfEachPeriodStandAloneAndKeepTheModelTruncation()
+        ' One focus 40 km from the site and 30 km deep; magnitudes 4 to 8; Youngs cut at 500 gal.
+        ' Both ordinates have the same period, so they must get the same rates.
+        Ordenadas.SetNA(3)
+        Dim Ord(2) As Ordenadas
+        Ord(1).Llena(10, 1000, 0.0, "gal")
+        Ord(2).Llena(10, 1000, 0.0, "gal")
+        Dim Modelo As New ModeloAtenuacion
+        Modelo.Initialize(0, 0, 0)
+        Modelo.TipoBuiltIn = 4
+        Modelo.CoefUnidades = 1
+        Modelo.WAmaxBI = 500
+        Dim Focos As New Crisis.GeneralClasses.SubRecursiva
+        Focos.Focos = {Nothing, New Crisis.GeneralClasses.Clases.ParamJB(New Triangulo, New PointType(0, 0, 30), 40, 50, 0, 1)}
+        Dim Fuente As New Crisis.GeneralClasses.Clases.RegionSismo(1, 0)
+        Fuente.DatPoiss.Lambda0 = 1 : Fuente.DatPoiss.EBeta = 2 : Fuente.DatPoiss.M0 = 4
+        Fuente.DatPoiss.Emu = 8 : Fuente.DatPoiss.M1 = 8 : Fuente.DatPoiss.M2 = 8
+        Fuente.SacaConcentracionesMu(4, 8)
+        Fuente.SacaConcentracionesBeta()
+        Dim Malla As New Crisis.GeneralClasses.Clases.MallaCalculo
+        Malla.LlenaMalla(Enumerations.TipoSitios.Rectangulo, 0, 4, 20, 20, 25, 0.2, "")
+        Dim Sitio As New PointType(40, 0, 0)
+        Dim Solo As Crisis.GeneralClasses.Clases.HazardResults = Fuente.GetPoissonRates(Sitio, Ord, Modelo, Focos, 2, Malla, 0, 0)
+        ' With epsilon output, column 0 keeps the rates of the model as it is
+        Dim ConEps As Crisis.GeneralClasses.Clases.HazardResults = Fuente.GetPoissonRates(Sitio, Ord, Modelo, Focos, 2, Malla, 1, 0)
+        Assert.True(Solo.AnuEsp(2, 1, 0) > 0)
+        For io As Integer = 1 To 3
+            Assert.Equal(Solo.AnuEsp(io, 1, 0), Solo.AnuEsp(io, 2, 0), 12)
+            Assert.Equal(Solo.AnuEsp(io, 1, 0), ConEps.AnuEsp(io, 1, 0), 12)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SiteListFileKeepsCityAndStateApart()
+        Dim Sitios As String = Archivo("sitios.txt", "1" & vbCrLf & """Acapulco"",""Guerrero"",-99.88,16.85" & vbCrLf)
+        Dim L As New Crisis.GeneralClasses.Clases.Lista
+        Assert.True(L.LeeArchSitios(Sitios))
+        Assert.Equal("Acapulco", L(1).Ciudad)
+        Assert.Equal("Guerrero", L(1).Estado)
+        Assert.Equal(16.85, L(1).Posicion.y, 9)
+        IO.File.Delete(Sitios)
     End Sub
 
     <Fact>
