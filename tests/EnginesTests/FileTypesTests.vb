@@ -79,6 +79,30 @@ Public Class FileTypesTests
     End Sub
 
     <Fact>
+    Public Sub AsciiGridWrittenWithADecimalCommaKeepsItsExtents()
+        Dim Cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+        Try
+            Dim arch As String = Path.Combine(Carpeta(), "coma.grd")
+            Dim g As New ModGRN(Enumeraciones.TipoVariable.TipoSingle, 3, 2, 0.5, 20.5, 0.25, 10.25, 1.0E+20, -1.0E+20)
+            For i As Integer = 1 To 3
+                For j As Integer = 1 To 2
+                    g.SetZValue(i, j, i + 10 * j)
+                Next
+            Next
+            g.WriteToFile(arch, VersionesGRNSoportadas.Surfer6ASCII)
+            Dim leida As New ModGRN(Enumeraciones.TipoVariable.TipoVacio)
+            Assert.Equal("", leida.ReadGRNFromFile(arch))
+            Assert.Equal(0.5, leida.Xlo)
+            Assert.Equal(20.5, leida.Xhi)
+            Assert.Equal(10.25, leida.Yhi)
+            Assert.Equal(23.0, CDbl(leida.GetZ(3, 2)))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Cultura
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ShapefileWithDbfIsWrittenAndRead()
         Dim base As String = Path.Combine(Carpeta(), "zonas")
         Dim campos() As DBFFieldDescriptor = {Nothing, New DBFFieldDescriptor("NOMBRE", "C"c, 10, 0), New DBFFieldDescriptor("VALOR", "N"c, 12, 2)}
@@ -106,6 +130,7 @@ Public Class FileTypesTests
         Assert.Equal("B", CStr(leido.GetCurrentValueOfField("NOMBRE")).Trim())
         Assert.Equal(7.25, CDbl(leido.GetCurrentValueOfField("VALOR")))
         Assert.Equal(5, leido.RecordSHP.NumPoints)
+        Assert.Equal(200.0, leido.RecordSHP.Area(), 6)
         Assert.True(leido.InsideShape(New PointType(25, 5, 0)))
         Assert.False(leido.InsideShape(New PointType(35, 5, 0)))
         Assert.Equal("A", CStr(leido.SacaAtributo(New PointType(5, 5, 0))(1)).Trim())
