@@ -21,6 +21,17 @@ Public Class Part017Tests
     End Sub
 
     <Fact>
+    Public Sub QuitaDuplicadosKeepsOneVertexOfEachRun()
+        Dim P As Poligono = Pol(0, 0, 0, 0, 0, 0, 4, 0, 4, 3)
+        P.QuitaDuplicados()
+        Assert.Equal(3, P.Nver)
+        Assert.Equal(4.0, P(2).x)
+        Dim Uno As Poligono = Pol(1, 1)
+        Uno.QuitaDuplicados()
+        Assert.Equal(1, Uno.Nver)
+    End Sub
+
+    <Fact>
     Public Sub TriangulationOfAConcavePolygonCoversItsArea()
         Dim L As Poligono = Pol(0, 0, 4, 0, 4, 1, 1, 1, 1, 3, 0, 3)
         Dim errs As New ArrayList
