@@ -133,6 +133,7 @@ Public Class AMELineal
 			mvarFs.Close()
 		End If
 		mvarFileName = ""
+		mvarCurrentScenarioNumber = 0
 
 		' Arrays are 1-based, so they keep a single unused slot 0 rather than becoming
 		' Nothing.
@@ -160,32 +161,37 @@ Public Class AMELineal
 		'Open file for read
 		mvarFs = New IO.FileStream(Archivo, IO.FileMode.Open, IO.FileAccess.Read)
 
-		' Read metadata
-		Dim br As New IO.BinaryReader(mvarFs)
-		ReadHead(br)
+		Try
+			' Read metadata
+			Dim br As New IO.BinaryReader(mvarFs)
+			ReadHead(br)
 
-		'Proceed to read different scenarios
-		mvarPointers = New Long(mvarNumScenarios + 1) {}
-		' Pointers are 1-based file offsets (offset + 1). The extra last entry holds the end
-		' of the final scenario.
-		mvarNombreEscenarios = New String(mvarNumScenarios) {}
-		mvarFrecuencias = New Double(mvarNumScenarios) {}
-		' If the header ends at byte offset 120, this stores 121 and the loop seeks to 120.
-		mvarPointers(1) = mvarFs.Position + 1
-		For i = 1 To mvarNumScenarios
-			mvarFs.Position = mvarPointers(i) - 1
-			' Scans each record only for its length, name and frequency. mvarEscLin is
-			' replaced by a fresh object every time.
-			mvarEscLin = New EscenarioLineal(NumIntensities, NumMoments)
-			Dim theLenght As Long = mvarEscLin.GetLengthNextScenario(mvarFs)
-			' With records of 500 and 300 bytes: 121, 621, 921.
-			mvarPointers(i + 1) = mvarPointers(i) + theLenght
+			'Proceed to read different scenarios
+			mvarPointers = New Long(mvarNumScenarios + 1) {}
+			' Pointers are 1-based file offsets (offset + 1). The extra last entry holds the end
+			' of the final scenario.
+			mvarNombreEscenarios = New String(mvarNumScenarios) {}
+			mvarFrecuencias = New Double(mvarNumScenarios) {}
+			' If the header ends at byte offset 120, this stores 121 and the loop seeks to 120.
+			mvarPointers(1) = mvarFs.Position + 1
+			For i = 1 To mvarNumScenarios
+				mvarFs.Position = mvarPointers(i) - 1
+				' Scans each record only for its length, name and frequency. mvarEscLin is
+				' replaced by a fresh object every time.
+				mvarEscLin = New EscenarioLineal(NumIntensities, NumMoments)
+				Dim theLenght As Long = mvarEscLin.GetLengthNextScenario(mvarFs)
+				' With records of 500 and 300 bytes: 121, 621, 921.
+				mvarPointers(i + 1) = mvarPointers(i) + theLenght
 
-			mvarNombreEscenarios(i) = mvarEscLin.Name
-			mvarFrecuencias(i) = mvarEscLin.Frecuencia
-		Next
-		' With zero scenarios this does nothing, and the function still returns True.
-		ReadScenario(1)
+				mvarNombreEscenarios(i) = mvarEscLin.Name
+				mvarFrecuencias(i) = mvarEscLin.Frecuencia
+			Next
+			' With zero scenarios this does nothing, and the function still returns True.
+			ReadScenario(1)
+		Catch
+			mvarFs.Close()
+			Throw
+		End Try
 
 		Return True
 	End Function
