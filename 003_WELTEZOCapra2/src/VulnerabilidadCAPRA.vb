@@ -213,7 +213,7 @@ Imports System.IO
 
                 If Path.IsPathRooted(val2) Then
                 Else
-                    val2 = Path.GetDirectoryName(Archivo) + "\" + val2
+                    val2 = Path.Combine(If(Path.GetDirectoryName(Archivo), ""), val2)
                 End If
                 rutafisica1 = val2
 
