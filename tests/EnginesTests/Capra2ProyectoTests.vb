@@ -9,13 +9,17 @@ Imports Xunit
 ''' A project of part 003 read from its file and run as the program runs it: Lee, ComputeRisk, WriteResults.
 Public Class Capra2ProyectoTests
 
-    <Fact>
-    Public Sub ProjectReadFromItsFileComputesTheRiskAndNamesItsResultsByLossClass()
+    ' A probabilistic run adds frequency times loss over the scenarios, also where the hazard has only one
+    <Theory>
+    <InlineData(2)>
+    <InlineData(1)>
+    Public Sub ProjectReadFromItsFileComputesTheRiskAndNamesItsResultsByLossClass(ByVal escenariosViento As Integer)
         Dim d As String = Path.Combine(Path.GetTempPath(), "capra_" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(d)
         Dim viento As String = Path.Combine(d, "viento.ame"), inunda As String = Path.Combine(d, "inunda.ame")
-        ' Two scenarios each, of the same mean intensity everywhere (dispersion 0.5)
-        HazardTests.EscribeAMENormal(viento, TipoAmenaza.Viento, {0.01, 0.002}, 100)
+        ' Scenarios of the same mean intensity everywhere (dispersion 0.5)
+        Dim frecuencias() As Double = {0.01, 0.002}.Take(escenariosViento).ToArray()
+        HazardTests.EscribeAMENormal(viento, TipoAmenaza.Viento, frecuencias, 100)
         HazardTests.EscribeAMENormal(inunda, TipoAmenaza.Inundación, {0.01, 0.002}, 3)
         ' Classes MUR and TEC: physical loss I / 1000 of the value, human loss I / 100000 of the occupants
         File.WriteAllText(Path.Combine(d, "f.fvu"), "F" & vbCrLf & "2" & vbCrLf & "0 0 0 0 0" & vbCrLf & "1000, 1, 0, 0.01, 0" & vbCrLf)
@@ -49,7 +53,7 @@ Public Class Capra2ProyectoTests
             Assert.True(riesgo.OpenRead(expo & "_Riesgo"))
             Assert.Equal(3, riesgo.NumRecords)
             riesgo.LeeRecord(2)
-            Assert.Equal((0.01 + 0.002) * 100 * Math.Cosh(0.5), CDbl(riesgo.GetCurrentValueOfField("PF_T1")), 3)
+            Assert.Equal(frecuencias.Sum() * 100 * Math.Cosh(0.5), CDbl(riesgo.GetCurrentValueOfField("PF_T1")), 3)
             riesgo.Close()
 
             ' The results file of each loss class bears the class's name

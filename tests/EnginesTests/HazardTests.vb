@@ -61,6 +61,10 @@ Public Class HazardTests
         Assert.Equal(152.0, ame.GetIntensidad(1, 1, 1, New PointType(-99.5, 19, 0), Nothing), 9)
         Assert.True(Double.IsNaN(ame.GetIntensidad(1, 1, 1, New PointType(-97, 19, 0), Nothing)))
         ame.Close()
+        ' The same instance opened again reads the file again
+        Assert.True(ame.OpenRead(archivo))
+        Assert.Equal(202.0, ame.GetIntensidad(1, 1, 1, New PointType(-99, 19, 0), Nothing), 9)
+        ame.Close()
 
         Dim desconocido As String = Path.Combine(Path.GetDirectoryName(archivo), "otro.ame")
         File.WriteAllText(desconocido, "Clase.Inexistente" & vbCrLf)
@@ -118,6 +122,9 @@ Public Class HazardTests
         Assert.True(Double.IsNaN(ame.GetIntensidad(1, 1, 1, New PointType(3, 0, 0), Nothing)))
         Assert.Equal(2.0, ame.GetOnlyScenarioGridHeader(2).Xhi)
         ame.Close()
+        Assert.True(ame.OpenRead(archivo))
+        Assert.Equal(10 + 2 * 0.25 + 4 * 0.5, ame.GetIntensidad(1, 1, 1, New PointType(0.25, 0.5, 0), Nothing), 9)
+        ame.Close()
     End Sub
 
     <Fact>
@@ -160,6 +167,38 @@ Public Class HazardTests
         Assert.Equal((modelos(1).Calaca(0.0, 7.0, 50.0, 0).Central + modelos(1).Calaca(1.0, 7.0, 50.0, 0).Central) / 2, mitad.Central, 6)
         Assert.True(Double.IsNaN(leido.GetIntensidad(1, 1, 1, New PointType(-95, 19, 0), Nothing)))
         leido.Close()
+        Assert.True(leido.OpenRead(archivo))
+        Assert.Equal(modelos(1).Calaca(periodos(1), 7.0, 50.0, 0).Central, leido.GetIntensidad(1, 1, 1, origen, Nothing), 6)
+        leido.Close()
+    End Sub
+
+    <Fact>
+    Public Sub OldHazardGridKeepsItsScenarioNamesAndBoundsAndItsCopyReadsTheGrids()
+        Dim archivo As String = Path.Combine(Carpeta(), "antiguo.ame")
+        Dim hg As New HazardGridAntiguo
+        hg.OpenWrite(archivo, Enumeraciones.TipoVariable.TipoDouble, TipoAmenaza.Sismo, TipoDistribucion.LogNormal, 1, 2, 1,
+                     {0, 0.01, 0.002}, {Nothing, "Ciclón", "Sur"}, New WELTEZO.MetadatosCAPRA.MetaDatosCAPRA)
+        For esc As Integer = 1 To 2
+            Dim g As New ModGRN(Enumeraciones.TipoVariable.TipoDouble, 3, 3, -100, -98, 18, 20, 1.0E+20, -1.0E+20)
+            For i As Integer = 1 To 3
+                For j As Integer = 1 To 3
+                    g.SetZValue(i, j, 100 * esc + 10 * i + j)
+                Next
+            Next
+            hg.AddGRN(g)
+        Next
+        hg.UpdateBounds(New BoundingBox(-100, -98, 18, 20))
+        hg.Close()
+
+        Assert.True(hg.OpenRead(archivo))
+        Assert.Equal(2, hg.NumScenarios)
+        Assert.Equal({"Ciclón", "Sur"}, {hg.ScenarioName(1), hg.ScenarioName(2)})
+        Assert.Equal(0.002, hg.Frequency(2))
+        Dim copia As New HazardGridAntiguo
+        copia.IgualaCon(hg)
+        Assert.Equal(122.0, copia.GetIntensidad(1, 1, 1, New PointType(-99, 19, 0), Nothing), 9)
+        Assert.Equal(222.0, hg.GetIntensidad(2, 1, 1, New PointType(-99, 19, 0), Nothing), 9)
+        hg.Close()
     End Sub
 
     <Fact>
