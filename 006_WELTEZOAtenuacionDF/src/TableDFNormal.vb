@@ -410,8 +410,8 @@ Imports System.Drawing
                 For n1 = 1 To mvarNMag
                     For n = 1 To mvarNr
                         Input(fic, i1)
-                        If i1 < 0 Then
-                            ' A negative entry is recorded as an error, and loading continues.
+                        If i1 <= 0 Then
+                            ' A zero or negative entry is recorded as an error, and loading continues.
                             Errores.Add("Null acceleration value found for element " & n2 & "," & n1 & "," & n & "in file " & FileName)
                             mvarAcel(n2).Value(n1, n) = Math.Log(10 ^ -20)
                         Else
