@@ -622,16 +622,16 @@ Public Class PerdidaIndividual
             'permite agregar el extra monto del máximo
             Dim alfa As Double = 0.0#, beta As Double = 0.0#
             Me.ObtenerABFicticia(alfa, beta)
-            ' (0, 0) from ObtenerABFicticia means no continuous part, so the result is a
-            ' certain zero loss.
-            If alfa = 0 And beta = 0 Then 'no necesita las ficticias
+            ' (0, 0) from ObtenerABFicticia means no continuous part, so without a total-loss
+            ' chance the result is a certain zero loss.
+            If alfa = 0 And beta = 0 And P1() = 0 Then 'no necesita las ficticias
                 Return New PerdidaIndividual(0.0#, 0.0#, TempCabeza.ValorIndemnizableARetencionDePoliza(), 1, 0.0#)
             Else
                 'para no tener overflow
-                Dim mediarel As Double = alfa / (alfa + beta)
+                Dim mediarel As Double = If(alfa + beta > 0, alfa / (alfa + beta), 0.0#)
                 ' Mean and sigma are rebuilt from alfa and beta on a unit exposure, so the
                 ' layers can be applied in relative terms.
-                Dim sigmarel As Double = Math.Sqrt(alfa * beta / (alfa + beta) ^ 2 / (alfa + beta + 1))
+                Dim sigmarel As Double = If(alfa + beta > 0, Math.Sqrt(alfa * beta / (alfa + beta) ^ 2 / (alfa + beta + 1)), 0.0#)
 
                 ' P0 and P1 are zero here because they are added back per layer below.
                 Dim FictGeneral As PerdidaIndividual = New PerdidaIndividual(mediarel, sigmarel, 1, 0, 0)
