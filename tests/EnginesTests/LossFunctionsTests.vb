@@ -89,4 +89,34 @@ Public Class LossFunctionsTests
             Thread.CurrentThread.CurrentCulture = cultura
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ALossThatIsEitherNoneOrTotal()
+        ' no loss or the whole 1000, each with probability 1/2: no beta part can be fitted
+        Dim perdida As New PerdidaIndividual(500, 500, 1000, 0.5, 0.5)
+        Assert.Equal(0.5, perdida.ProbExcedencia(300), 9)
+        ' the layers of PolicyLayersOnABuildingLoss pay 0.9 * 500 on a total loss
+        Dim pol As New CabezaPoliza(TiposPoliza.PrimerRiesgo, "P", "R", False)
+        Dim c1 As New Capa, c2 As New Capa
+        c1.Llena(100, 0, 0, 0)
+        c2.Llena(600, 100, 10, 0)
+        pol.AgregaCapa(c1)
+        pol.AgregaCapa(c2)
+        Dim capas() As Double = Nothing
+        Dim neta As PerdidaIndividual = perdida.AplicaCapas(pol, capas)
+        Assert.Equal(225.0, neta.Esperanza, 6)
+        Assert.Equal(225.0, neta.DesviacionEstandar, 6)
+        Assert.Equal(0.5, neta.P1, 9)
+    End Sub
+
+    <Fact>
+    Public Sub ScenarioResultsUnderTheInvariantCulture()
+        Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
+        Try
+            Assert.Equal("S1", New ResultadosEscenario(0.01, "S1", 1).Nombre)
+        Finally
+            Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+    End Sub
 End Class
