@@ -623,9 +623,7 @@ Public Class Utils
         Dim cultAbrev As String
 
         cult = System.Globalization.CultureInfo.CurrentCulture.Name
-        ' The culture name needs at least two characters. An empty name, as with the invariant
-        ' culture, makes Substring throw.
-        cultAbrev = cult.Substring(0, 2)
+        cultAbrev = Strings.Left(cult, 2)
         Return LCase(cultAbrev)
     End Function
 
