@@ -95,7 +95,7 @@ Public Class FabricaDeCampos
 
     Private Sub AsignarCultura()
         Dim lCulture As String = System.Globalization.CultureInfo.CurrentCulture.Name
-        lCulture = lCulture.Substring(0, 2)
+        If lCulture.Length >= 2 Then lCulture = lCulture.Substring(0, 2)
         lCulture = lCulture.ToLower
         Dim culture As New CultureInfo("es")
         ' Only the two-letter language is compared, so "en-GB" and "en-US" both map to "en".
