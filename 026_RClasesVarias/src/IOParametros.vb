@@ -41,7 +41,7 @@ Imports WELTEZO.FileTypes.VBUtils
         Dim Lang As String = CultureInfo.CurrentCulture.Name
         ' Only the two-letter prefix is compared, so any English culture selects English and every
         ' other language falls back to Spanish.
-        Lang = Lang.Substring(0, 2)
+        If Lang.Length >= 2 Then Lang = Lang.Substring(0, 2)
         Lang = Lang.ToLower
         Dim c As New CultureInfo("es")
         If Lang = "en" Then c = New CultureInfo("en")
