@@ -43,9 +43,7 @@ Public Class LeerShapeCs
         'obtenemos los dos primeros dígitos, en minúscula. Esos identificarán  a todo el
         'idioma
         Dim idioma As String = System.Globalization.CultureInfo.CurrentCulture.Name
-        ' CultureInfo.Name is empty for the invariant culture, so Substring(0, 2) throws in
-        ' that case.
-        idioma = idioma.Substring(0, 2)
+        If idioma.Length >= 2 Then idioma = idioma.Substring(0, 2)
         idioma = idioma.ToLower
 
         'buscamos la cultura en español, y luego en inglés. si no, en español
@@ -507,9 +505,8 @@ Public Class Sismo
         'obtenemos los dos primeros dígitos, en minúscula. Esos identificarán  a todo el
         'idioma
         Dim idioma As String = cult.Name
-        ' Same rule as in LeerShapeCs: an empty culture name throws, and only "en" selects
-        ' English.
-        idioma = idioma.Substring(0, 2)
+        ' Same rule as in LeerShapeCs: only "en" selects English.
+        If idioma.Length >= 2 Then idioma = idioma.Substring(0, 2)
         idioma = idioma.ToLower
 
         'buscamos la cultura en español, y luego en inglés. si no, en español
@@ -644,9 +641,8 @@ Public Class Hidro
         'obtenemos los dos primeros dígitos, en minúscula. Esos identificarán  a todo el
         'idioma
         Dim idioma As String = cult.Name
-        ' Same rule as in LeerShapeCs: an empty culture name throws, and only "en" selects
-        ' English.
-        idioma = idioma.Substring(0, 2)
+        ' Same rule as in LeerShapeCs: only "en" selects English.
+        If idioma.Length >= 2 Then idioma = idioma.Substring(0, 2)
         idioma = idioma.ToLower
 
         'buscamos la cultura en español, y luego en inglés. si no, en español
