@@ -1,6 +1,8 @@
 Imports System.Globalization
 Imports System.IO
 Imports System.Threading
+Imports R.ClasesGenerales
+Imports WELTEZO.LossFunctions
 Imports WELTEZO.Seguro
 Imports Xunit
 
@@ -94,6 +96,30 @@ Public Class SeguroTests
             Assert.Equal(2, mensajes.Count)
             Assert.StartsWith("Edificio", CStr(mensajes(0)))
             Assert.Throws(Of Exception)(Function() malo.Seguro(TiposRubro.Humana))
+        Finally
+            Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+    End Sub
+
+    ''' The evaluation applies a building's insurance to its loss per line; a server may run under the
+    ''' invariant culture.
+    <Fact>
+    Public Sub LinesUnderTheCombinedCoverWithZeroRetentionKeepTheirLossBeforeRetention()
+        Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
+        Try
+            ' contents lose 100 of 500 on average, fully insured, and nothing is retained
+            Dim contenidos As New PerdidaIndividual(100, 50, 500, 0, 0)
+            Dim perdida As New PerdidaPorRubro(New PerdidaIndividual, contenidos, New PerdidaIndividual, New PerdidaIndividual, New PerdidaIndividual)
+            Dim nada As New CondicionesDeSeguro
+            Dim propia As New DatosSeguro(nada, New CondicionesDeSeguro(500, 500, 0, 0, 0, False), nada, nada, nada, 0, TiposPoliza.Independiente, 1, "0000")
+            Dim agrupada As New DatosSeguro(nada, New CondicionesDeSeguro(500, 500, 0, 0, 0, True), nada, nada, New CondicionesDeSeguro(500, 500, 0, 0, 0, False), 0, TiposPoliza.Independiente, 1, "0100")
+            ' on its own cover or pooled under the combined one, the loss before retention is the same
+            For Each seguro As DatosSeguro In {propia, agrupada}
+                Dim neta As PerdidaIndividualMultiple = perdida.AplicaSeguroIndividual(seguro)
+                Assert.Equal(100.0, neta.Total.Esperanza, 9)
+                Assert.Equal(0.0, neta.Retenida.Esperanza, 9)
+            Next
         Finally
             Thread.CurrentThread.CurrentCulture = cultura
         End Try
