@@ -171,4 +171,21 @@ Public Class RCoreClasesVariasTests
         Assert.Equal("Z1", mexico.ZonaAgrupacion("SISMO", p).Trim())
         Assert.Equal("B", mexico.ZonaDiseñoPorSismo(p).Trim())
     End Sub
+
+    <Fact>
+    Public Sub CountriesAreLoadedAgainUnderTheInvariantCulture()
+        RCoreDatos.Prepara()
+        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+        Try
+            ' R_Core loads the countries at each start of a step, and a server may run under the invariant culture
+            Dim fp As New FabricaDePaises(RCoreDatos.Carpeta)
+            Dim paises As Hashtable = FabricaDePaises.paisesDisponibles()
+            Assert.Equal(1, paises.Count)
+            Dim mexico As Ipais = paises(52)
+            Assert.Equal("Z1", mexico.ZonaAgrupacion("SISMO", New PointType(-99, 19, 0)).Trim())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+    End Sub
 End Class
