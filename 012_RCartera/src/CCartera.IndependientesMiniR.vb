@@ -237,6 +237,7 @@ Partial Public Class CCartera
                     ' policy and the hazards.
                     If Me.Matar = True Then
                         EscribeErroresAdvertencias(archivoErrores, TipoErrAd, 0)
+                        objBD_NumReg.CerrarConexion()
                         Exit Sub
                     End If
 
