@@ -323,8 +323,8 @@ Partial Public Class CCartera
                             mvarErrores.Add("TB_Incisos*" & My.Resources.Idioma.CarteraColectiva & _
                                             String.Format(My.Resources.Idioma.NoCampoReserva, NumPolizaInciso))
                             mvarErroresColectivas.Add(String.Format(My.Resources.Idioma.NoCampoReserva, NumPolizaInciso))
-                            ' A missing RESERVA column skips the row. Its message is stored, but
-                            ' the error counters are not incremented.
+                            NumErroresGlobal += 1
+                            NumErrColectivas += 1
                             Continue For ' el caso en que no existe la columna
                         End Try
 
