@@ -131,7 +131,7 @@ Partial Public Class CCartera
                                 mvarErroresIndependientes.Add(String.Format(My.Resources.Idioma.NoCampoReserva, NumPoliza))
                                 NumErroresGlobal += 1
                                 NumErrIndependientes += 1
-                                Exit For
+                                Continue For
                             End Try
 
                             ' Scenario evaluation and verification load every record. Otherwise in
