@@ -327,6 +327,7 @@ Partial Public Class CCartera
             Exit Sub
         End If
         Dim edificiosProcesados As Integer = 0
+        Dim registrosTotales As Integer = 0
         Dim reloj As New Relojito(tablaIncisos.Rows.Count, My.Resources.Idioma.CargandoColectivas)
         For p As Integer = 1 To NumPolizas
             edificiosProcesados = 0
@@ -393,6 +394,7 @@ Partial Public Class CCartera
                         NumAdvertenciasGlobal += 1
                     Next
                     edificiosProcesados += 1
+                    registrosTotales += 1
                     NumRevisadasGlobal += 1
                     TieneErrores = False
 
@@ -400,7 +402,7 @@ Partial Public Class CCartera
                     'Verificamos si es momento de actualizar los números de registros procesados, errores y advertencias
                     'en la consola que le sirve de interfaz al usuario
                     If reloj.Dice Then
-                        RaiseEvent Avance(reloj.Mensaje(edificiosProcesados), reloj.AvancePorcentaje(edificiosProcesados))
+                        RaiseEvent Avance(reloj.Mensaje(registrosTotales), reloj.AvancePorcentaje(registrosTotales))
                     End If
                     RaiseEvent NumeroPolizas(String.Format(My.Resources.Idioma.NumPoliza, numPoliza))
                     RaiseEvent AvanceRegistros(String.Format(My.Resources.Idioma.RegistrosNdeM, edificiosProcesados, polizasOrdenadas.LongLength), String.Format(My.Resources.Idioma.RegistrosConErrores, NumErroresGlobal))
