@@ -914,6 +914,8 @@ Partial Public Class CResEvaluacion
                     IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G14:G14] SET F1 = ''"
                     IMSXCmd1.ExecuteNonQuery()
 
+                    IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G16:G16] SET F1 = ''"
+                    IMSXCmd1.ExecuteNonQuery()
                     IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G17:G17] SET F1 = ''"
                     IMSXCmd1.ExecuteNonQuery()
                     IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G18:G18] SET F1 = ''"
@@ -925,11 +927,15 @@ Partial Public Class CResEvaluacion
                     IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G21:G21] SET F1 = ''"
                     IMSXCmd1.ExecuteNonQuery()
 
+                    IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G22:G22] SET F1 = ''"
+                    IMSXCmd1.ExecuteNonQuery()
                     IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G23:G23] SET F1 = ''"
                     IMSXCmd1.ExecuteNonQuery()
                     IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G24:G24] SET F1 = ''"
                     IMSXCmd1.ExecuteNonQuery()
 
+                    IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G25:G25] SET F1 = ''"
+                    IMSXCmd1.ExecuteNonQuery()
                     IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G26:G26] SET F1 = ''"
                     IMSXCmd1.ExecuteNonQuery()
                     IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G27:G27] SET F1 = ''"
