@@ -1,6 +1,7 @@
 Imports System.IO
 Imports R.Evaluacion
 Imports R.ResEvaluacion
+Imports WELTEZO.LossFunctions
 Imports Xunit
 
 Public Class RCoreResEvaluacionTests
@@ -25,5 +26,7 @@ Public Class RCoreResEvaluacionTests
             Assert.Equal(212000.0, CDbl(t.Rows(i)("Tot")), 0)
             Assert.Equal(84800.0, CDbl(t.Rows(i)("Ret")), 0)
         Next
+        ' a loss below the scenario's is exceeded 0.01 times a year: once in 100 years
+        Assert.Equal(100.0, res.generaPeriodoRetorno(100000.0, ClaseDePerdida.Total), 6)
     End Sub
 End Class
