@@ -195,7 +195,7 @@ Partial Public Class CCartera
     If Not My.Computer.FileSystem.FileExists(rutaArchivo) Then _
       Throw New IO.FileNotFoundException("9004: " + My.Resources.Idioma.ArchivoNoExiste)
     Try
-      fs = New System.IO.FileStream(rutaArchivo, IO.FileMode.Open)
+      fs = New System.IO.FileStream(rutaArchivo, IO.FileMode.Open, IO.FileAccess.Read)
       bs = New System.IO.BinaryReader(fs)
 
       Dim longitudDatos As Integer = bs.ReadInt32
@@ -229,7 +229,7 @@ Partial Public Class CCartera
     If Not My.Computer.FileSystem.FileExists(rutaArchivo) Then _
       Throw New IO.FileNotFoundException("9004: " + My.Resources.Idioma.ArchivoNoExiste)
     Try
-      fs = New System.IO.FileStream(rutaArchivo, IO.FileMode.Open)
+      fs = New System.IO.FileStream(rutaArchivo, IO.FileMode.Open, IO.FileAccess.Read)
       bs = New System.IO.BinaryReader(fs)
 
       Dim longitudDatos As Integer = bs.ReadInt32
@@ -259,7 +259,7 @@ Partial Public Class CCartera
     If Not My.Computer.FileSystem.FileExists(rutaArchivo) Then _
       Throw New IO.FileNotFoundException("9004: " + My.Resources.Idioma.ArchivoNoExiste)
     Try
-      fs = New System.IO.FileStream(rutaArchivo, IO.FileMode.Open)
+      fs = New System.IO.FileStream(rutaArchivo, IO.FileMode.Open, IO.FileAccess.Read)
       bs = New System.IO.BinaryReader(fs)
 
       Dim longitudDatos As Integer = bs.ReadInt32
