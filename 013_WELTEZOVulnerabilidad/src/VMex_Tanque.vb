@@ -105,11 +105,11 @@ Imports WELTEZO.HazardGrid
         ' Central value and dispersion get the same factor, so their ratio stays fixed. With
         ' central 0.10 and dispersion 0.05, level 2 gets 0.133/0.0665, level 3 0.154/0.077 and
         ' level 4 0.20/0.10.
-        pr(2).Llena(pr(1).Central * 1.33, pr(1).Dispersion * 1.33, 0, 1, 1, TipoDistribucion.LogNormal, False)
-        pr(3).Llena(pr(1).Central * 1.54, pr(1).Dispersion * 1.54, 0, 1, 1, TipoDistribucion.LogNormal, False)
-        pr(4).Llena(pr(1).Central * 2.0#, pr(1).Dispersion * 2.0#, 0, 1, 1, TipoDistribucion.LogNormal, False)
+        pr(2).Llena(pr(1).Central * 1.33, pr(1).Dispersion * 1.33, 0, 1, 1, TipoDistribucion.Beta, False)
+        pr(3).Llena(pr(1).Central * 1.54, pr(1).Dispersion * 1.54, 0, 1, 1, TipoDistribucion.Beta, False)
+        pr(4).Llena(pr(1).Central * 2.0#, pr(1).Dispersion * 2.0#, 0, 1, 1, TipoDistribucion.Beta, False)
         ' Level 5 has zero central value and zero dispersion at any intensity.
-        pr(5).Llena(0.0#, 0.0#, 0, 1, 1, TipoDistribucion.LogNormal, False)
+        pr(5).Llena(0.0#, 0.0#, 0, 1, 1, TipoDistribucion.Beta, False)
 
         Return pr
 
