@@ -101,17 +101,17 @@ Public Class VMex_SistRiego
         ' 0.30 with dispersion 0.15 gives contents 0.399 and 0.1995.
         V(2).Llena(V(1).Central * 1.33, _
                     V(1).Dispersion * 1.33, _
-                    0, 1, 1, RandomFunctions.TipoDistribucion.LogNormal, 0)  'Contenidos
+                    0, 1, 1, RandomFunctions.TipoDistribucion.Beta, 0)  'Contenidos
         V(3).Llena(V(1).Central * 1.54, _
                     V(1).Dispersion * 1.54, _
-                    0, 1, 1, RandomFunctions.TipoDistribucion.LogNormal, 0)  'Inst. especiales
+                    0, 1, 1, RandomFunctions.TipoDistribucion.Beta, 0)  'Inst. especiales
         ' Phone installations take twice the structure figures, so 0.30 and 0.15 become 0.60 and
         ' 0.30.
         V(4).Llena(V(1).Central * 2.0, _
                    V(1).Dispersion * 2.0, _
-                    0, 1, 1, RandomFunctions.TipoDistribucion.LogNormal, 0)  'Inst. telefónicas
+                    0, 1, 1, RandomFunctions.TipoDistribucion.Beta, 0)  'Inst. telefónicas
         ' Glass gets zero loss under this hazard.
-        V(5).Llena(0, 0, 0, 1, 1, RandomFunctions.TipoDistribucion.LogNormal, 0)  'Vidrios
+        V(5).Llena(0, 0, 0, 1, 1, RandomFunctions.TipoDistribucion.Beta, 0)  'Vidrios
         Return V
     End Function
 
