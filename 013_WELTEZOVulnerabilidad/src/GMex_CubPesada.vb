@@ -91,12 +91,12 @@ Public Class GMex_CubPesada
         V(1) = vulParametrica.DañoGranizo(Intensidad, mvar_NoPisos, EBsol, ERsol, mvar_Ebarra, mvar_Erho, mvar_Vmax)  'Estructura
         ' Central value and dispersion are both multiplied by 1.2, so 0.25 and 0.10 become 0.30
         ' and 0.12.
-        V(2).Llena(V(1).Central * 1.2, V(1).Dispersion * 1.2, 0, 1, 1, RandomFunctions.TipoDistribucion.LogNormal, 0)  'Contenidos
+        V(2).Llena(V(1).Central * 1.2, V(1).Dispersion * 1.2, 0, 1, 1, RandomFunctions.TipoDistribucion.Beta, 0)  'Contenidos
         ' Both installation slots take exactly the structure loss.
         V(3) = V(1) 'Inst. especiales
         V(4) = V(1) 'Inst. telefónicas
         ' Glass gets zero loss under this hazard.
-        V(5).Llena(0, 0, 0, 1, 1, RandomFunctions.TipoDistribucion.LogNormal, 0)  'Vidrios
+        V(5).Llena(0, 0, 0, 1, 1, RandomFunctions.TipoDistribucion.Beta, 0)  'Vidrios
         Return V
     End Function
 
