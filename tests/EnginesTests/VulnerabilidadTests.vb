@@ -154,6 +154,24 @@ Public Class VulnerabilidadTests
         Assert.Equal(6.0F, vul.AlturaEntrepiso)
     End Sub
 
+    ''' <summary>
+    ''' Wind classes that scale the structure loss by up to 2 for their other items: at 120 km/h
+    ''' against GammaBar 155, Ro 3 the doubled loss (0.55, dispersion 0.40) still never passes a
+    ''' total loss.
+    ''' </summary>
+    <Fact>
+    Public Sub WindLossesOfScaledItemsStayWithinATotalLoss()
+        For Each nombre As String In {"VMex_Muros_03", "VMex_Canchas", "VMex_ExtDecorativo", "VMex_Luminarias", "VMex_Tanque", "VMex_Palapas", "VMex_SistRiego"}
+            Dim vul As Object = Cargada(nombre, Edificio(52))
+            vul.GammaBar = 155
+            vul.Ro = 3
+            vul.Vmax = 0.0625
+            Dim perdida As VariableAleatoria() = CType(vul, IVul).PerdidaRelativa(120, {0, 0})
+            Assert.Equal(0.55, perdida(4).Central, 2)
+            Assert.Equal(1.0, perdida(4).ProbNoEx(1.0), 6)
+        Next
+    End Sub
+
     ''' A one-floor house raised 0.25 m, under 1.5 m of water: half its 2.5 m storey is wet.
     <Fact>
     Public Sub FloodClassGivesTheLossOfItsParameters()
