@@ -309,6 +309,8 @@ Module modHuracan
         'Prepara la información de huracanes
         idx_fsH = New Dictionary(Of Integer, Long)
         idx_fsM = New Dictionary(Of Integer, Long)
+        X_ant = Double.NaN
+        Y_ant = Double.NaN
 
         Dim k, Nesc As Integer
 
