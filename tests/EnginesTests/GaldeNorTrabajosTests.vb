@@ -321,4 +321,31 @@ Public Class GaldeNorTrabajosTests
         Assert.Equal(5, File.ReadAllLines(Salida(a, "Resultados por ubicación.res")).Count(Function(l) l.Length > 0))
     End Sub
 
+    <Fact>
+    Public Sub Esc_HurricaneFileWithTwoScenarios_GivesTheLossOfItsFirst()
+        ' The sample's hurricane file with its heights and variances given twice: the wind grids
+        ' follow every height and variance block.
+        Dim esh = File.ReadAllBytes(Ejemplo("escenario.esh"))
+        Dim npc = BitConverter.ToInt32(esh, 4), cabeza = 8 + 8 * npc
+        Dim dos = Path.Combine(Path.GetTempPath(), $"galdenor_{Guid.NewGuid():N}.esh")
+        Using bw As New BinaryWriter(File.Create(dos))
+            bw.Write(2)
+            bw.Write(esh, 4, cabeza - 4)
+            bw.Write(esh, cabeza, 4 * npc)
+            bw.Write(esh, cabeza, 4 * npc)
+            bw.Write(esh, cabeza + 4 * npc, 4 * npc)
+            bw.Write(esh, cabeza + 4 * npc, esh.Length - cabeza - 4 * npc)
+        End Using
+
+        Dim perdida = Function(escenario As String)
+                          Dim a = Ajustes(escenario, (1, "cartera.xml"))
+                          Corre(a, "L")
+                          Corre(a, "esc")
+                          Return CDbl(Trozo(Salida(a, "pRH6_1.rhb")).Res.EsceTotal(1).EP)
+                      End Function
+        Dim una = perdida("escenario.esh")
+        Assert.True(una > 0)
+        Assert.Equal(una, perdida(dos), 6)
+    End Sub
+
 End Class
