@@ -262,6 +262,26 @@ Public Class GaldeNorTrabajosTests
     End Sub
 
     <Fact>
+    Public Sub LC_FullyCededPortfolio_GivesARetainedRateOfZero()
+        ' The sample's individual portfolio with nothing retained.
+        Dim sqlite = Path.Combine(Path.GetTempPath(), $"galdenor_cedida_{Guid.NewGuid():N}.sqlite")
+        File.Copy(Ejemplo("cartera.sqlite"), sqlite)
+        Using con As New SqliteConnection("Data Source=" & sqlite & ";Pooling=False")
+            con.Open()
+            Call New SqliteCommand("UPDATE RRC1 SET PORCENTAJE_RETENCION = 0", con).ExecuteNonQuery()
+        End Using
+        Dim a = Ajustes(Nothing, (1, sqlite))
+        Corre(a, "L")
+        Corre(a, "LC", 1, 1)
+
+        ' Column 10 is the retained premium per thousand of the retained value.
+        Dim filas = File.ReadAllLines(Salida(a, "Resultados por ubicación.res")).Skip(1).
+            Select(Function(l) l.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)).ToList()
+        Assert.NotEmpty(filas)
+        Assert.All(filas, Sub(f) Assert.Equal("0.000", f(10)))
+    End Sub
+
+    <Fact>
     Public Sub LS_AddsTheChunks_AndWritesTheReportsAndTheProject()
         Dim a = Ajustes(Nothing, (1, "cartera.xml"))
         CargaYTrozos(a)
