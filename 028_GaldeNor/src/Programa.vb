@@ -284,7 +284,7 @@ Partial Module Program
 													End If
 													CalculoValorInmuebleSumsxDeductiblePciones = ValorasegurablTotConsec * dedConsevcobert / 100
 													If CalculoValorInmuebleSumsxDeductiblePciones > LimitemaxConsecsuDibleFalta Then
-														Error_Renamed(3) += 2 ^ 55
+														Error_Renamed(3) += CLng(2 ^ 55)
 													End If
 													'condiciones de convenio 
 													If LimiteMaximoConvevioBaceEmplazaDra > ValorAsegurautotalconv Then
@@ -305,7 +305,7 @@ Partial Module Program
 
 													CalculoValorInmuebleSumsxDeductiblePciones = (ValorAsegurinmueble + ValorAseguratotalConti + ValorasegurablTotConsec) * dedIncendio / 100
 													If CalculoValorInmuebleSumsxDeductiblePciones > VPMP Then
-														Error_Renamed(3) += 2 ^ 53
+														Error_Renamed(3) += CLng(2 ^ 53)
 													End If
 
 													If LimiteMaximoConvevioBaceEmplazaDra > ValorAsegurautotalconv Then
@@ -313,7 +313,7 @@ Partial Module Program
 													End If
 													CalculoValorInmuebleSumsxDeductiblePciones = ValorAsegurautotalconv * dedConv / 100
 													If CalculoValorInmuebleSumsxDeductiblePciones > LimiteMaximoConvevioBaceEmplazaDra Then
-														Error_Renamed(3) += 2 ^ 57
+														Error_Renamed(3) += CLng(2 ^ 57)
 													End If
 
 												Case Else
