@@ -153,8 +153,7 @@ Public Class CEvaluacion
         Dim strCulture As String = CultureInfo.CurrentCulture.Name
         Dim newCultureInfo As CultureInfo
 
-        ' A culture name shorter than two characters makes Substring throw.
-        strCulture = strCulture.Substring(0, 2)
+        If strCulture.Length >= 2 Then strCulture = strCulture.Substring(0, 2)
         strCulture = strCulture.ToLower
 
         newCultureInfo = New CultureInfo("es")
