@@ -15,7 +15,7 @@ Public Class FrmSeleccionDeAmenazas
         Cultura = System.Globalization.CultureInfo.CurrentCulture.Name
         ' The first two letters are the language, so "en-US" gives "en". Every other language
         ' falls back to Spanish.
-        aux = Cultura.Substring(0, 2)
+        aux = If(Cultura.Length >= 2, Cultura.Substring(0, 2), Cultura)
         Cultura = aux.ToLower()
         DifCultura = New System.Globalization.CultureInfo("es")
         If Cultura = "en" Then
