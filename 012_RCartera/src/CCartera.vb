@@ -135,7 +135,7 @@ Partial Public Class CCartera
         Dim CultureName As String = Globalization.CultureInfo.CurrentCulture.Name
         ' Only the two-letter language prefix is compared, so every English region selects English
         ' resources. Any other language falls back to Spanish.
-        CultureName = CultureName.Substring(0, 2)
+        If CultureName.Length >= 2 Then CultureName = CultureName.Substring(0, 2)
         CultureName = CultureName.ToLower
 
         Dim cultura As New System.Globalization.CultureInfo("es")
