@@ -192,7 +192,7 @@ Partial Public Class CResEvaluacion
 
         culturaActual = CultureInfo.CurrentCulture.Name
         ' me quedo, con los dos primeros caracteres
-        culturaActual = culturaActual.Substring(0, 2)
+        If culturaActual.Length >= 2 Then culturaActual = culturaActual.Substring(0, 2)
         culturaActual = culturaActual.ToLower()
         culturaAsignar = New CultureInfo("es")  ' por defecto, la cultura es el español
         If culturaActual = "en" Then
