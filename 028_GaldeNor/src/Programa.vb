@@ -342,7 +342,7 @@ Partial Module Program
 											End If
 										Else
 											If Not (Fila.Item(Control) >= 0) Then
-												Error_Renamed(3) += 2 ^ Control
+												Error_Renamed(3) += CLng(2 ^ Control)
 											Else
 												If Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 0 Then
 													If Fila.Item(Control) <> 0 Then
@@ -374,7 +374,7 @@ Partial Module Program
 													End If
 												Case 1
 													If Not Fila.Item(Control) >= 0 Then
-														Error_Renamed(3) += 2 ^ Control
+														Error_Renamed(3) += CLng(2 ^ Control)
 													End If
 												Case 2
 													If Fila.Item(Control) <> 0 Then
@@ -405,7 +405,7 @@ Partial Module Program
 													End If
 												Case 1
 													If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 365) Then
-														Error_Renamed(3) += 2 ^ Control
+														Error_Renamed(3) += CLng(2 ^ Control)
 													End If
 												Case 2
 													If Fila.Item(Control) <> 0 Then
@@ -436,7 +436,7 @@ Partial Module Program
 													End If
 												Case 1, 2
 													If Not Fila.Item(Control) >= 0 Then
-														Error_Renamed(3) += 2 ^ Control
+														Error_Renamed(3) += CLng(2 ^ Control)
 													End If
 												Case Else
 											End Select
@@ -466,7 +466,7 @@ Partial Module Program
 										Error_Renamed(1) += 2 ^ Control
 									Else
 										If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 100) Then
-											Error_Renamed(3) += 2 ^ Control
+											Error_Renamed(3) += CLng(2 ^ Control)
 										End If
 									End If
 								End If
@@ -498,7 +498,7 @@ Partial Module Program
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
 												Case 0
 													If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 100) Then
-														Error_Renamed(3) += 2 ^ Control
+														Error_Renamed(3) += CLng(2 ^ Control)
 													End If
 												Case 1
 													If Fila.Item(Control) <> 0 Then
@@ -535,7 +535,7 @@ Partial Module Program
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
 												Case 0, 1
 													If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 100) Then
-														Error_Renamed(3) += 2 ^ Control
+														Error_Renamed(3) += CLng(2 ^ Control)
 													End If
 												Case 2
 													If Fila.Item(Control) <> 0 Then
@@ -568,7 +568,7 @@ Partial Module Program
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
 												Case 0
 													If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 100) Then
-														Error_Renamed(3) += 2 ^ Control
+														Error_Renamed(3) += CLng(2 ^ Control)
 													End If
 												Case 1
 													If Fila.Item(Control) <> 0 Then
@@ -604,7 +604,7 @@ Partial Module Program
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
 												Case 0, 1
 													If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 100) Then
-														Error_Renamed(3) += 2 ^ Control
+														Error_Renamed(3) += CLng(2 ^ Control)
 													End If
 												Case 2
 													If Fila.Item(Control) <> 0 Then
@@ -632,7 +632,7 @@ Partial Module Program
 
 									'if fila control no (valor entre 1000 and 16910 or entre 20000 and 99999)error.rename3
 									If Not (((Fila.Item(Control) >= 1000 And Fila.Item(Control) <= 16910)) Or ((Fila.Item(Control) >= 20000 And Fila.Item(Control) <= 99999))) Then
-										Error_Renamed(3) += 2 ^ Control
+										Error_Renamed(3) += CLng(2 ^ Control)
 									ElseIf Not Convert.IsDBNull(Fila.Item(Multilenguaje.PRIMERA_LINEA_MAR)) Then
 
 										If (Fila.Item(Control) >= 1000 And Fila.Item(Control) <= 16910) And (Fila.Item(Multilenguaje.PRIMERA_LINEA_MAR) = 1) Then
@@ -659,7 +659,7 @@ Partial Module Program
 									Error_Renamed(1) += 2 ^ Control
 								Else
 									If Not (Fila.Item(Control) >= 1 And Fila.Item(Control) <= 2) Then
-										Error_Renamed(3) += 2 ^ Control
+										Error_Renamed(3) += CLng(2 ^ Control)
 									End If
 								End If
 							Case 27, 36, 37
@@ -691,7 +691,7 @@ Partial Module Program
 									' Any other value outside 1 to 33 is an error.
 									If Fila.Item(Control) = 34 And VersionWELTEZO Then
 									Else
-										Error_Renamed(3) += 2 ^ Control
+										Error_Renamed(3) += CLng(2 ^ Control)
 									End If
 								ElseIf Not Convert.IsDBNull(Fila.Item(Multilenguaje.NUM_PISOS)) Then
 
@@ -706,7 +706,7 @@ Partial Module Program
 								If Convert.IsDBNull(Fila.Item(Control)) Then
 									Error_Renamed(1) += 2 ^ Control
 								ElseIf Not (Fila.Item(Control) >= 1 And Fila.Item(Multilenguaje.NUM_PISOS) <= 57) Then
-									Error_Renamed(3) += 2 ^ Control
+									Error_Renamed(3) += CLng(2 ^ Control)
 								End If
 							Case 32
 								If Not Convert.IsDBNull(Fila.Item(Control)) Then
@@ -728,7 +728,7 @@ Partial Module Program
 								If Convert.IsDBNull(Fila.Item(Control)) Then
 									Error_Renamed(1) += 2 ^ Control
 								ElseIf Not (Fila.Item(Control) >= 1 And Fila.Item(Control) <= 4) Then
-									Error_Renamed(3) += 2 ^ Control
+									Error_Renamed(3) += CLng(2 ^ Control)
 								End If
 							Case 34
 								If Not Convert.IsDBNull(Fila.Item(Control)) Then
