@@ -2010,9 +2010,8 @@ Public Class CProyecto
         Dim Temp As String
         Temp = System.Globalization.CultureInfo.CurrentCulture.Name
         ' First two letters of CurrentCulture.Name, lowercased: "es-MX" gives "es" and "en-US"
-        ' gives "en". The invariant culture has an empty Name, and Substring(0, 2) then raises
-        ' ArgumentOutOfRangeException.
-        Temp = Temp.Substring(0, 2)
+        ' gives "en".
+        If Temp.Length >= 2 Then Temp = Temp.Substring(0, 2)
         Return LCase(Temp)
     End Function
 
