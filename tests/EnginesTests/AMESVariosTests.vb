@@ -32,9 +32,8 @@ Public Class AMESVariosTests
         Assert.InRange(Normal.getAcceleration(0.5, Sitio, Sitio, Foco).Central, 0, 0.000001)
     End Sub
 
-    <Fact>
-    Public Sub HazardFilesOpenAgainOnTheSameObject()
-        Dim d As String = Path.Combine(Path.GetTempPath(), "ames_" & Guid.NewGuid().ToString("N"))
+    ''' The normal hazard file of HazardTests in folder d, converted to a Tortuga index and grids under d\xml
+    Private Shared Function TortugaDeEjemplo(d As String) As String
         Directory.CreateDirectory(d)
         Dim normal As String = Path.Combine(d, "sismo.ame")
         HazardTests.EscribeAMENormal(normal)
@@ -42,7 +41,13 @@ Public Class AMESVariosTests
         origen.OpenRead(normal)
         AMESVarios.AMETortuga.CovertToTortuga(origen, Path.Combine(d, "xml"), "sismo")
         origen.Close()
-        Dim indice As String = Path.Combine(d, "xml", "sismo.AME")
+        Return Path.Combine(d, "xml", "sismo.AME")
+    End Function
+
+    <Fact>
+    Public Sub HazardFilesOpenAgainOnTheSameObject()
+        Dim d As String = Path.Combine(Path.GetTempPath(), "ames_" & Guid.NewGuid().ToString("N"))
+        Dim indice As String = TortugaDeEjemplo(d)
         Dim tortuga As New AMESVarios.AMETortuga
         Assert.True(tortuga.OpenRead(indice))
         tortuga.Close()
@@ -64,14 +69,7 @@ Public Class AMESVariosTests
     <Fact>
     Public Sub TortugaCopyKeepsOtherFilesAndItsOwnGrids()
         Dim d As String = Path.Combine(Path.GetTempPath(), "ames_" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(d)
-        Dim normal As String = Path.Combine(d, "sismo.ame")
-        HazardTests.EscribeAMENormal(normal)
-        Dim origen As IAME = AMEFactory.getAME(normal)
-        origen.OpenRead(normal)
-        AMESVarios.AMETortuga.CovertToTortuga(origen, Path.Combine(d, "xml"), "sismo")
-        origen.Close()
-        Dim indice As String = Path.Combine(d, "xml", "sismo.AME")
+        Dim indice As String = TortugaDeEjemplo(d)
         Dim tortuga As New AMESVarios.AMETortuga
         Assert.True(tortuga.OpenRead(indice))
 

@@ -34,15 +34,20 @@ Public Class LossFunctionsTests
         Assert.InRange(neta.DesviacionEstandar, 1, 100)
     End Sub
 
-    <Fact>
-    Public Sub PolicyLayersOnABuildingLoss()
-        ' a deductible layer up to 100 that the insurer keeps none of, then 100-600 at 10 % coinsurance
+    ''' A deductible layer up to 100 that the insurer keeps none of, then 100-600 at 10 % coinsurance
+    Private Shared Function PolizaDeDosCapas() As CabezaPoliza
         Dim pol As New CabezaPoliza(TiposPoliza.PrimerRiesgo, "P", "R", False)
         Dim c1 As New Capa, c2 As New Capa
         c1.Llena(100, 0, 0, 0)
         c2.Llena(600, 100, 10, 0)
         pol.AgregaCapa(c1)
         pol.AgregaCapa(c2)
+        Return pol
+    End Function
+
+    <Fact>
+    Public Sub PolicyLayersOnABuildingLoss()
+        Dim pol As CabezaPoliza = PolizaDeDosCapas()
         Dim capas() As Double = Nothing
         Dim neta As PerdidaIndividual = New PerdidaIndividual(300, 0, 1000, 0, 0).AplicaCapas(pol, capas)
         Assert.Equal(180.0, neta.Esperanza, 6)
@@ -96,12 +101,7 @@ Public Class LossFunctionsTests
         Dim perdida As New PerdidaIndividual(500, 500, 1000, 0.5, 0.5)
         Assert.Equal(0.5, perdida.ProbExcedencia(300), 9)
         ' the layers of PolicyLayersOnABuildingLoss pay 0.9 * 500 on a total loss
-        Dim pol As New CabezaPoliza(TiposPoliza.PrimerRiesgo, "P", "R", False)
-        Dim c1 As New Capa, c2 As New Capa
-        c1.Llena(100, 0, 0, 0)
-        c2.Llena(600, 100, 10, 0)
-        pol.AgregaCapa(c1)
-        pol.AgregaCapa(c2)
+        Dim pol As CabezaPoliza = PolizaDeDosCapas()
         Dim capas() As Double = Nothing
         Dim neta As PerdidaIndividual = perdida.AplicaCapas(pol, capas)
         Assert.Equal(225.0, neta.Esperanza, 6)
