@@ -390,7 +390,7 @@ Partial Public Class CCartera
                 End Try
 
                 If LimiteMaxEdificio > ValorAsegEdificio Then
-                    mvarErrores.Add("TB_Incisos" & "*" & My.Resources.Idioma.CarteraIndependiente & String.Format(My.Resources.Idioma.SumaAsegMayorValAseg, strNumPoliza))
+                    mvarErrores.Add(nombreTabla & "*" & My.Resources.Idioma.CarteraIndependiente & String.Format(My.Resources.Idioma.SumaAsegMayorValAseg, strNumPoliza))
                     mvarErroresIndependientes.Add(String.Format(My.Resources.Idioma.SumaAsegMayorValAseg, strNumPoliza))
                     NumErroresGlobal += 1
                     NumErrIndependientes += 1
