@@ -211,45 +211,45 @@ Partial Public Class Poligono
         Dim fsp As System.IO.FileStream = New System.IO.FileStream(Archivo, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.None)
         Dim drp As System.IO.BinaryReader = New System.IO.BinaryReader(fsp)
         Try
-        Dim Npols As Integer = drp.ReadInt32()
-        Dim ptrpols(Npols) As Integer
-        ' An out-of-range Kpol returns 0 before Clear, leaving this polygon unchanged.
-        If Kpol <= 0 Or Kpol > Npols Then
+            Dim Npols As Integer = drp.ReadInt32()
+            Dim ptrpols(Npols) As Integer
+            ' An out-of-range Kpol returns 0 before Clear, leaving this polygon unchanged.
+            If Kpol <= 0 Or Kpol > Npols Then
+                fsp.Close()
+                fsp.Dispose()
+                drp.Close()
+                Return 0
+            End If
+            Me.Clear()
+            Dim xmin As Single, xmax As Single, ymax As Single, ymin As Single
+            For J = 1 To Npols
+                ptrpols(J) = drp.ReadInt32
+            Next J
+            ' Offsets in the header are 1-based byte positions.
+            fsp.Position = ptrpols(Kpol) - 1
+            ' The record layout is: Int32 vertex count, 20 characters of name, Int32 attribute, four
+            ' Singles of bounds, then x,y Single pairs.
+            respuesta = drp.ReadInt32()
+            mvarNombrePol = ""
+            nombre = drp.ReadChars(20)
+            For J = 0 To 19
+                ' The name keeps all 20 characters; nothing is trimmed.
+                mvarNombrePol = mvarNombrePol + nombre(J)
+            Next J
+            mvarAtributo = drp.ReadInt32
+            ' The stored bounds are read only to move past them.
+            xmin = drp.ReadSingle
+            xmax = drp.ReadSingle
+            ymax = drp.ReadSingle
+            ymin = drp.ReadSingle
+            ReDim mvarVertice(respuesta)
+            For J = 1 To respuesta
+                mvarVertice(J) = New PointType(drp.ReadSingle, drp.ReadSingle, 0)
+            Next J
             fsp.Close()
-            fsp.Dispose()
             drp.Close()
-            Return 0
-        End If
-        Me.Clear()
-        Dim xmin As Single, xmax As Single, ymax As Single, ymin As Single
-        For J = 1 To Npols
-            ptrpols(J) = drp.ReadInt32
-        Next J
-        ' Offsets in the header are 1-based byte positions.
-        fsp.Position = ptrpols(Kpol) - 1
-        ' The record layout is: Int32 vertex count, 20 characters of name, Int32 attribute, four
-        ' Singles of bounds, then x,y Single pairs.
-        respuesta = drp.ReadInt32()
-        mvarNombrePol = ""
-        nombre = drp.ReadChars(20)
-        For J = 0 To 19
-            ' The name keeps all 20 characters; nothing is trimmed.
-            mvarNombrePol = mvarNombrePol + nombre(J)
-        Next J
-        mvarAtributo = drp.ReadInt32
-        ' The stored bounds are read only to move past them.
-        xmin = drp.ReadSingle
-        xmax = drp.ReadSingle
-        ymax = drp.ReadSingle
-        ymin = drp.ReadSingle
-        ReDim mvarVertice(respuesta)
-        For J = 1 To respuesta
-            mvarVertice(J) = New PointType(drp.ReadSingle, drp.ReadSingle, 0)
-        Next J
-        fsp.Close()
-        drp.Close()
-        fsp.Dispose()
-        Return respuesta
+            fsp.Dispose()
+            Return respuesta
         Finally
             fsp.Close()
         End Try
@@ -285,28 +285,28 @@ Partial Public Class Poligono
         ReDim Polis(0)
         FileOpen(UnidadLibre, Archivo, OpenMode.Input)
         Try
-        Npol = 0
-        Do While Not EOF(UnidadLibre)
-            Npol = Npol + 1
-            ' Each record is a name, an attribute field converted with CInt, a vertex count, then
-            ' NumVert x,y pairs.
-            Input(UnidadLibre, NombrePol)
-            Input(UnidadLibre, Negro)
-            Input(UnidadLibre, NumVert)
-            ReDim Preserve Polis(Npol)
-            Polis(Npol) = New Poligono(0)
-            ReDim Polis(Npol).mvarVertice(NumVert)
-            Polis(Npol).mvarNombrePol = NombrePol
-            Polis(Npol).PonAtributo(CInt(Negro))
-            Dim xmin As Single = 1.0E+20, xmax As Single = -1.0E+20
-            Dim ymin As Single = 1.0E+20, ymax As Single = -1.0E+20
-            For I = 1 To NumVert
-                Dim x As Single, y As Single
-                Input(UnidadLibre, x)
-                Input(UnidadLibre, y)
-                Polis(Npol).mvarVertice(I) = New PointType(x, y, 0)
-            Next I
-        Loop
+            Npol = 0
+            Do While Not EOF(UnidadLibre)
+                Npol = Npol + 1
+                ' Each record is a name, an attribute field converted with CInt, a vertex count, then
+                ' NumVert x,y pairs.
+                Input(UnidadLibre, NombrePol)
+                Input(UnidadLibre, Negro)
+                Input(UnidadLibre, NumVert)
+                ReDim Preserve Polis(Npol)
+                Polis(Npol) = New Poligono(0)
+                ReDim Polis(Npol).mvarVertice(NumVert)
+                Polis(Npol).mvarNombrePol = NombrePol
+                Polis(Npol).PonAtributo(CInt(Negro))
+                Dim xmin As Single = 1.0E+20, xmax As Single = -1.0E+20
+                Dim ymin As Single = 1.0E+20, ymax As Single = -1.0E+20
+                For I = 1 To NumVert
+                    Dim x As Single, y As Single
+                    Input(UnidadLibre, x)
+                    Input(UnidadLibre, y)
+                    Polis(Npol).mvarVertice(I) = New PointType(x, y, 0)
+                Next I
+            Loop
         Finally
             FileClose(UnidadLibre)
         End Try
