@@ -408,12 +408,10 @@ Imports Crisis.GeneralFunctions.Enumerations
                                             ModeloModif = True
                                         End If
                                         Avec = 1.0E-20
-                                        Acel(Nper).Valor(J, K) = Math.Log(Avec)
-                                    Else
-                                        ' Intensities are kept as natural logarithms. Calaca and
-                                        ' WriteTablaBinaria both depend on this.
-                                        Acel(Nper).Valor(J, K) = Math.Log(Avec)
                                     End If
+                                    ' Intensities are kept as natural logarithms. Calaca and
+                                    ' WriteTablaBinaria both depend on this.
+                                    Acel(Nper).Valor(J, K) = Math.Log(Avec)
 
                                 Next K
                             Next J
