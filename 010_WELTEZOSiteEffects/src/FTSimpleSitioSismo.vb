@@ -376,8 +376,8 @@ Public Class FTSitioSismo : Implements IREfectosSitio
 
             ' The number of quake types comes from the largest IDTipoSismo, but level and period
             ' counts are kept from the current mvarFT, or taken from the level and period arrays
-            ' when mvarFT is not yet allocated. An
-            ' empty list leaves no quake types and raises nothing.
+            ' when mvarFT is not yet allocated. An empty list leaves no quake types and raises
+            ' nothing.
             Dim newNumNiveles As Integer = Me.NumNiveles
             Dim newNumPeriodos As Integer = Me.NumPeriodos
             If mvarFT Is Nothing Then
