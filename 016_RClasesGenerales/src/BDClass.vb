@@ -84,9 +84,9 @@ Public Class BDClass
         miDataTable = New DataTable(NombreTablaAcceess)
         Dim Query As String = "SELECT * FROM " & NombreTablaAcceess
         OCmd = New OleDbCommand(Query, OConn)
+        CerrarLector()
         ' The reader is left open on purpose. ObtenerRegistro later reads rows from this same
         ' reader.
-        CerrarLector()
         ODr = OCmd.ExecuteReader()
 
         With ODr
