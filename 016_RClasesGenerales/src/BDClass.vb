@@ -33,7 +33,6 @@ Public Class BDClass
         OConn = Nothing
         ODa = New OleDbDataAdapter
         ODs = New DataSet
-        OConn = Nothing
     End Sub
     Public Sub ObtenerTabla(ByVal NombreTablaAcceess As String, ByRef TablaCartera As DataTable)
         CerrarLector()
@@ -61,12 +60,10 @@ Public Class BDClass
     Public Sub Obtener_NumRegNew(ByVal NombreTablaAcceess As String)
         Dim Query As String = "SELECT COUNT(*) FROM " & NombreTablaAcceess
         OCmd = New OleDbCommand(Query, OConn)
-        Dim Huehuehue As String
         CerrarLector()
-        Huehuehue = OCmd.ExecuteScalar.ToString
         ' Unlike Obtener_NumReg, this replaces NumReg instead of adding to it. CInt throws if
         ' the count is past the Integer range.
-        mvar_Nfilas = CInt(Huehuehue)
+        mvar_Nfilas = CInt(OCmd.ExecuteScalar.ToString)
     End Sub
     Private Sub CerrarLector()
         If ODr IsNot Nothing AndAlso Not ODr.IsClosed Then ODr.Close()
