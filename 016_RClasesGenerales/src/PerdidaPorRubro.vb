@@ -80,10 +80,11 @@ Imports WELTEZO.Seguro
 
         Dim Rubro As TiposRubro
 
-        For Rubro = 1 To 4
+        For Rubro = TiposRubro.Edificio To TiposRubro.Convenio
             pPrBrutaNeta(Rubro) = New PerdidaIndividual
             ' A line in the LUC group gives up its own net loss and is pooled. This way its terms
-            ' come from Seguro(6) once, and the line is not counted twice below.
+            ' come from Seguro(TiposRubro.Combinado) once, and the line is not counted twice
+            ' below.
             If Seguro.Seguro(Rubro).PerteneceLUC Then
                 pPrBrutaNeta(Rubro) = PerdidaIndividual.Nula()
                 pPrBrutaLUC += Me.Perdida(Rubro)
@@ -95,7 +96,7 @@ Imports WELTEZO.Seguro
         pPrBrutaAntesRetencionEconomica = New PerdidaIndividual
         pPrBrutaEconomicaPorProporcion = New PerdidaIndividual
 
-        For Rubro = 1 To 4
+        For Rubro = TiposRubro.Edificio To TiposRubro.Convenio
             If pPrBrutaNeta(Rubro).Esperanza > 0 Then
                 Dim ArgRubro As PerdidaIndividual
                 ArgRubro = pPrBrutaNeta(Rubro).BrutaANeta(Seguro.Seguro(Rubro))
@@ -115,14 +116,14 @@ Imports WELTEZO.Seguro
         Next
 
         ' Runs even when no line is in the LUC group; the pool is then an empty PerdidaIndividual.
-        pPrBrutaPorAntesRetencionLUC = pPrBrutaLUC.BrutaANeta(Seguro.Seguro(6))
+        pPrBrutaPorAntesRetencionLUC = pPrBrutaLUC.BrutaANeta(Seguro.Seguro(TiposRubro.Combinado))
         pPrBrutaEconomicaPorProporcion += pPrBrutaPorAntesRetencionLUC
-        If Seguro.Seguro(6).Retencion = 0 Then
-            Seguro.Seguro(6).SetRetencion(100)
-            pPrBrutaAntesRetencionEconomica += pPrBrutaLUC.BrutaANeta(Seguro.Seguro(6))
-            Seguro.Seguro(6).SetRetencion(0)
+        If Seguro.Seguro(TiposRubro.Combinado).Retencion = 0 Then
+            Seguro.Seguro(TiposRubro.Combinado).SetRetencion(100)
+            pPrBrutaAntesRetencionEconomica += pPrBrutaLUC.BrutaANeta(Seguro.Seguro(TiposRubro.Combinado))
+            Seguro.Seguro(TiposRubro.Combinado).SetRetencion(0)
         Else
-            pPrBrutaAntesRetencionEconomica += pPrBrutaPorAntesRetencionLUC.SacaTotal(Seguro.Seguro(6).Retencion / 100)
+            pPrBrutaAntesRetencionEconomica += pPrBrutaPorAntesRetencionLUC.SacaTotal(Seguro.Seguro(TiposRubro.Combinado).Retencion / 100)
         End If
 
         ' The human loss is returned with no policy terms applied.
