@@ -280,7 +280,7 @@ Partial Public Class Poligono
     Private Function LeeBNA(ByVal Archivo As String, ByRef Polis() As Poligono) As Integer
         Dim UnidadLibre As Integer = FreeFile()
         Dim I As Integer, NumVert As Integer, Npol As Integer
-        Dim Negro As String = ""
+        Dim textoAtributo As String = ""
         Dim NombrePol As String = ""
         ReDim Polis(0)
         FileOpen(UnidadLibre, Archivo, OpenMode.Input)
@@ -291,13 +291,13 @@ Partial Public Class Poligono
                 ' Each record is a name, an attribute field converted with CInt, a vertex count, then
                 ' NumVert x,y pairs.
                 Input(UnidadLibre, NombrePol)
-                Input(UnidadLibre, Negro)
+                Input(UnidadLibre, textoAtributo)
                 Input(UnidadLibre, NumVert)
                 ReDim Preserve Polis(Npol)
                 Polis(Npol) = New Poligono(0)
                 ReDim Polis(Npol).mvarVertice(NumVert)
                 Polis(Npol).mvarNombrePol = NombrePol
-                Polis(Npol).PonAtributo(CInt(Negro))
+                Polis(Npol).PonAtributo(CInt(textoAtributo))
                 Dim xmin As Single = 1.0E+20, xmax As Single = -1.0E+20
                 Dim ymin As Single = 1.0E+20, ymax As Single = -1.0E+20
                 For I = 1 To NumVert

@@ -72,8 +72,8 @@ Partial Public Class Triangulo
     Public Function MinDistToSite(ByVal PSitio As PointType, ByRef Pcloser As PointType) As Double
         '   Return the minimum distance to a site from the triangle as well
         '   as the point inside closer to the site (in Pcloser)
-        Dim Jk As New Triangulo
-        Dim VertsK As New PointType
+        Dim Ejes As New Triangulo
+        Dim Origen As New PointType
         Dim PSitioRot As New PointType
         Dim CloserNew As New PointType
         Dim newV1 As New PointType
@@ -90,19 +90,19 @@ Partial Public Class Triangulo
         Dim PSitioOffset As New PointType
         '   Transform to the local system of the triangle:
         '   origin at the centroid, the third axis along its normal
-        Jk = SacaVectoresUnitarios()
-        VertsK = Centroide
+        Ejes = SacaVectoresUnitarios()
+        Origen = Centroide
         '   Translate and rotate the site and vertices of the triangle
-        PSitioOffset = PSitio - VertsK
-        newV1 = V1 - VertsK
-        newV2 = V2 - VertsK
-        newV3 = V3 - VertsK
+        PSitioOffset = PSitio - Origen
+        newV1 = V1 - Origen
+        newV2 = V2 - Origen
+        newV3 = V3 - Origen
         ' In the local frame the triangle lies in z = 0, so the x and y of the rotated site give
         ' its projection onto the plane.
-        PSitioRot = PSitioOffset.Rota(Jk.V1, Jk.V2, Jk.V3)
-        newV1 = newV1.Rota(Jk.V1, Jk.V2, Jk.V3)
-        newV2 = newV2.Rota(Jk.V1, Jk.V2, Jk.V3)
-        newV3 = newV3.Rota(Jk.V1, Jk.V2, Jk.V3)
+        PSitioRot = PSitioOffset.Rota(Ejes.V1, Ejes.V2, Ejes.V3)
+        newV1 = newV1.Rota(Ejes.V1, Ejes.V2, Ejes.V3)
+        newV2 = newV2.Rota(Ejes.V1, Ejes.V2, Ejes.V3)
+        newV3 = newV3.Rota(Ejes.V1, Ejes.V2, Ejes.V3)
         '   Check that the site projects inside K
         RN = LlenaConVertices(newV1, newV2, newV3)
         If RN.InsideTriangulo(PSitioRot) Then
@@ -110,8 +110,8 @@ Partial Public Class Triangulo
             CloserNew = New PointType(PSitioRot.x, PSitioRot.y, 0.0#)
             ' The inverse steps run in reverse order: the rotation is undone first, then the
             ' translation.
-            Pcloser = CloserNew.AntiRota(Jk.V1, Jk.V2, Jk.V3)
-            Pcloser = Pcloser + VertsK
+            Pcloser = CloserNew.AntiRota(Ejes.V1, Ejes.V2, Ejes.V3)
+            Pcloser = Pcloser + Origen
             ' Minimum distance
             Return (Pcloser - PSitio).Magnitud()
         End If
