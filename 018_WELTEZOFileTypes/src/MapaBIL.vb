@@ -656,15 +656,15 @@ Public Class MapaBIL
     Public Function GetZ(ByVal X As Double, ByVal Y As Double, ByVal Tipo As TipoInterpolacion) As Double
 
         Dim Buffer As Double
-        Dim Pzz As Point = SacaIndices(X, Y, Tipo)
+        Dim indices As Point = SacaIndices(X, Y, Tipo)
 
         ' SacaIndices signals an outside point with (0, 0). Indices inside are always 1 or more.
-        If Pzz.X = 0 Or Pzz.Y = 0 Then Return -100000D
+        If indices.X = 0 Or indices.Y = 0 Then Return -100000D
 
         Select Case Tipo
 
             Case TipoInterpolacion.Closest, TipoInterpolacion.LowerBounds
-                Buffer = CDbl(GetPoint(Pzz.X, Pzz.Y))
+                Buffer = CDbl(GetPoint(indices.X, indices.Y))
 
             Case TipoInterpolacion.BiCuadratic
 
@@ -676,8 +676,8 @@ Public Class MapaBIL
 
                 ' Map coordinate of the base cell, which is the corner the weights are measured
                 ' from.
-                Dim xo As Double = CabezaBLW.X0 + (Pzz.X - 1) * CabezaBLW.DX
-                Dim YO As Double = CabezaBLW.Y0 + (Pzz.Y - 1) * CabezaBLW.DY
+                Dim xo As Double = CabezaBLW.X0 + (indices.X - 1) * CabezaBLW.DX
+                Dim YO As Double = CabezaBLW.Y0 + (indices.Y - 1) * CabezaBLW.DY
 
                 ' Fractions of a cell from the base cell: 0 at the base, 1 at the next column or
                 ' row.
@@ -687,16 +687,16 @@ Public Class MapaBIL
                 dtt = 1.0 - tt
                 duu = 1.0 - uu
 
-                Ptt1.X = Pzz.X + 1
-                Ptt1.Y = Pzz.Y
+                Ptt1.X = indices.X + 1
+                Ptt1.Y = indices.Y
 
-                Ptt2.X = Pzz.X + 1
-                Ptt2.Y = Pzz.Y + 1
+                Ptt2.X = indices.X + 1
+                Ptt2.Y = indices.Y + 1
 
-                Ptt3.X = Pzz.X
-                Ptt3.Y = Pzz.Y + 1
+                Ptt3.X = indices.X
+                Ptt3.Y = indices.Y + 1
 
-                v1 = CDbl(GetPoint(Pzz.X, Pzz.Y))
+                v1 = CDbl(GetPoint(indices.X, indices.Y))
                 v2 = CDbl(GetPoint(Ptt1.X, Ptt1.Y))
                 v3 = CDbl(GetPoint(Ptt2.X, Ptt2.Y))
                 v4 = CDbl(GetPoint(Ptt3.X, Ptt3.Y))

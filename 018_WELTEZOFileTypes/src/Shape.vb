@@ -1336,12 +1336,12 @@ Public Class Shape
         ' Si no lo encuentra en el registro base explora en la vecindad del mimso
         ' acotando entre ...los que tengan indicador 1
         Dim step_ As Integer = 1
-        Dim refegine As Boolean = False
+        Dim quedanPosiciones As Boolean = False
 
         ' Each pass widens the search by one position on both sides of the last hit. The loop
         ' stops once both sides fall outside 1..NumRecords.
         Do
-            refegine = False
+            quedanPosiciones = False
             Dim izq As Integer = currentRecord - step_
             Dim der As Integer = currentRecord + step_
             If izq > 0 And izq <= Me.NumRecords Then
@@ -1355,7 +1355,7 @@ Public Class Shape
                     recordBase.Iguala(Me.RecordSHP)
                     Return RecordDBF
                 End If
-                refegine = True
+                quedanPosiciones = True
             End If
             If der > 0 And der <= Me.NumRecords Then
                 Me.LeeRecordSHP(Indicador(der))
@@ -1366,10 +1366,10 @@ Public Class Shape
                     recordBase.Iguala(Me.RecordSHP)
                     Return RecordDBF
                 End If
-                refegine = True
+                quedanPosiciones = True
             End If
             step_ += 1
-        Loop While refegine
+        Loop While quedanPosiciones
 
         Return Nothing
     End Function
@@ -1591,10 +1591,10 @@ Public Class Shape
 
                 'si el punto está dentro del shape, deposita los valores
                 If shp.InsideShape(Punto) Then
-                    Dim snc As New DBFRecord(True, shp.NumCampos())
-                    snc = shp.SacaAtributo(Punto)
+                    Dim atributos As New DBFRecord(True, shp.NumCampos())
+                    atributos = shp.SacaAtributo(Punto)
                     For n = 1 To numGrids
-                        Dim valorNum As Double = CDbl(snc.Valor(indCampos(n)))
+                        Dim valorNum As Double = CDbl(atributos.Valor(indCampos(n)))
                         aGrids(n).SetZValue(x, y, valorNum)
                     Next
                 End If
