@@ -121,13 +121,13 @@ Partial Public Class CCartera
                 End If
             End If ' tipo
             ErroresEnPoliza_EnCumulos.AddRange(unaCabezaPoliza.Valida(tipo))
-            Dim Anding As String = String.Format(My.Resources.Idioma.PolizaN, unaCabezaPoliza.Clave)
+            Dim prefijoPoliza As String = String.Format(My.Resources.Idioma.PolizaN, unaCabezaPoliza.Clave)
 
             ' A policy with any error is not added. Every message is prefixed with the policy
             ' label.
             If ErroresEnPoliza_EnCumulos.Count > 0 Then
                 For Each Linea As String In ErroresEnPoliza_EnCumulos
-                    CuantosErroresHayEnPoliza.Add(Anding + Linea)
+                    CuantosErroresHayEnPoliza.Add(prefijoPoliza + Linea)
                 Next
 
             Else

@@ -26,16 +26,16 @@ Partial Public Class CCartera
         ' Builds the internal record for one building, adds its values to the per-Ramo totals and
         ' links it to its policy header. Retention for Flotante policies is read from the
         ' PORCENTAJE_RETENCION field.
-        Dim aa As DatosEdificioInterno
-        aa = New DatosEdificioInterno()
-        aa.NumRegistro = newEdificio.NumeroDeRegistro
-        aa.Ramo = newEdificio.Ramo
-        aa.Uso = newEdificio.UsoInmueble
-        aa.ElementosSeguro = newEdificio.ElementosSeguro(cabPol)
-        aa.EsCumulo = cabPol.EsCumulo
+        Dim edificioInterno As DatosEdificioInterno
+        edificioInterno = New DatosEdificioInterno()
+        edificioInterno.NumRegistro = newEdificio.NumeroDeRegistro
+        edificioInterno.Ramo = newEdificio.Ramo
+        edificioInterno.Uso = newEdificio.UsoInmueble
+        edificioInterno.ElementosSeguro = newEdificio.ElementosSeguro(cabPol)
+        edificioInterno.EsCumulo = cabPol.EsCumulo
 
 
-        With aa
+        With edificioInterno
             .Coordenadas = newEdificio.Coordenadas
             .AgregaZonasAgrupacion(newEdificio.ZonasDeAgrupacion)
             .AgregaClasesVul(newEdificio.ClasesVul)
@@ -54,12 +54,12 @@ Partial Public Class CCartera
 
         ' Uses a fixed 365-day year. For example, 73 days since the start date gives 0.2, and a
         ' full 366-day leap year gives about 1.0027.
-        aa.FactorDevengado = difDev.TotalDays / 365
-        aa.FactorNoDevengado = difNoDev.TotalDays / 365
+        edificioInterno.FactorDevengado = difDev.TotalDays / 365
+        edificioInterno.FactorNoDevengado = difNoDev.TotalDays / 365
 
-        mvarLimites.JoinWith(aa.Coordenadas)
+        mvarLimites.JoinWith(edificioInterno.Coordenadas)
 
-        AgregaEnHashTable(mvarAsegurable, aa.Ramo, aa.ElementosSeguro.ValorAsegurable)
+        AgregaEnHashTable(mvarAsegurable, edificioInterno.Ramo, edificioInterno.ElementosSeguro.ValorAsegurable)
 
         Dim porcRet As Double = 0
         ' porcRet is a fraction, not a percent. Policy types not listed here keep 0, so they add
@@ -91,23 +91,23 @@ Partial Public Class CCartera
         End Select
 
 
-        AgregaEnHashTable(mvarAsegurableRetenido, aa.Ramo, aa.ElementosSeguro.ValorAsegurable * porcRet)
+        AgregaEnHashTable(mvarAsegurableRetenido, edificioInterno.Ramo, edificioInterno.ElementosSeguro.ValorAsegurable * porcRet)
 
 
-        AgregaEnHashTable(mvarValorHumano, aa.Ramo, aa.ElementosSeguro.Ocupantes)
+        AgregaEnHashTable(mvarValorHumano, edificioInterno.Ramo, edificioInterno.ElementosSeguro.Ocupantes)
         ' Only Flotante policies add to the independent retained and gross indemnity totals.
         If cabPol.Tipo = TiposPoliza.Flotante Then
-            AgregaEnHashTable(mvarIndemRetIndependientes, aa.Ramo, aa.ElementosSeguro.ValorRetenido)
-            AgregaEnHashTable(mvarIndemBrutoIndependientes, aa.Ramo, aa.ElementosSeguro.ValorIndemnizableBruto)
+            AgregaEnHashTable(mvarIndemRetIndependientes, edificioInterno.Ramo, edificioInterno.ElementosSeguro.ValorRetenido)
+            AgregaEnHashTable(mvarIndemBrutoIndependientes, edificioInterno.Ramo, edificioInterno.ElementosSeguro.ValorIndemnizableBruto)
         End If
 
-        Edificios.Add(aa)
+        Edificios.Add(edificioInterno)
 
         ' Keep this after Edificios.Add, so that NumEdificios is read with this building already
         ' in the list.
-        cabPol.AgregaEdificio(NumEdificios, aa.ElementosSeguro.ValorAsegurable)
+        cabPol.AgregaEdificio(NumEdificios, edificioInterno.ElementosSeguro.ValorAsegurable)
 
-        aa = Nothing
+        edificioInterno = Nothing
         newEdificio = Nothing
 
     End Sub
@@ -124,16 +124,16 @@ Partial Public Class CCartera
         Dim nombres As String() = {"PORCENTAJE_RETENCION", "CP", "X1", "X2", "FAC"}
         Dim nombre As String = nombres(indicePorcentajeRetencion)
 
-        Dim aa As DatosEdificioInterno
-        aa = New DatosEdificioInterno()
-        aa.NumRegistro = newEdificio.NumeroDeRegistro
-        aa.Ramo = newEdificio.Ramo
-        aa.Uso = newEdificio.UsoInmueble
-        aa.ElementosSeguro = newEdificio.ElementosSeguro(cabPol)
-        aa.EsCumulo = cabPol.EsCumulo
+        Dim edificioInterno As DatosEdificioInterno
+        edificioInterno = New DatosEdificioInterno()
+        edificioInterno.NumRegistro = newEdificio.NumeroDeRegistro
+        edificioInterno.Ramo = newEdificio.Ramo
+        edificioInterno.Uso = newEdificio.UsoInmueble
+        edificioInterno.ElementosSeguro = newEdificio.ElementosSeguro(cabPol)
+        edificioInterno.EsCumulo = cabPol.EsCumulo
 
 
-        With aa
+        With edificioInterno
             .Coordenadas = newEdificio.Coordenadas
             .AgregaZonasAgrupacion(newEdificio.ZonasDeAgrupacion)
             .AgregaClasesVul(newEdificio.ClasesVul)
@@ -149,12 +149,12 @@ Partial Public Class CCartera
         difNoDev = newEdificio.FechaFin(cabPol) - fechaCorte.Date
         difTotal = newEdificio.FechaFin(cabPol) - newEdificio.FechaInicio(cabPol)
 
-        aa.FactorDevengado = difDev.TotalDays / 365
-        aa.FactorNoDevengado = difNoDev.TotalDays / 365
+        edificioInterno.FactorDevengado = difDev.TotalDays / 365
+        edificioInterno.FactorNoDevengado = difNoDev.TotalDays / 365
 
-        mvarLimites.JoinWith(aa.Coordenadas)
+        mvarLimites.JoinWith(edificioInterno.Coordenadas)
 
-        AgregaEnHashTable(mvarAsegurable, aa.Ramo, aa.ElementosSeguro.ValorAsegurable)
+        AgregaEnHashTable(mvarAsegurable, edificioInterno.Ramo, edificioInterno.ElementosSeguro.ValorAsegurable)
 
         Dim porcRet As Double = 0
         Select Case cabPol.Tipo
@@ -178,20 +178,20 @@ Partial Public Class CCartera
         End Select
 
 
-        AgregaEnHashTable(mvarAsegurableRetenido, aa.Ramo, aa.ElementosSeguro.ValorAsegurable * porcRet)
+        AgregaEnHashTable(mvarAsegurableRetenido, edificioInterno.Ramo, edificioInterno.ElementosSeguro.ValorAsegurable * porcRet)
 
 
-        AgregaEnHashTable(mvarValorHumano, aa.Ramo, aa.ElementosSeguro.Ocupantes)
+        AgregaEnHashTable(mvarValorHumano, edificioInterno.Ramo, edificioInterno.ElementosSeguro.Ocupantes)
         If cabPol.Tipo = TiposPoliza.Flotante Then
-            AgregaEnHashTable(mvarIndemRetIndependientes, aa.Ramo, aa.ElementosSeguro.ValorRetenido)
-            AgregaEnHashTable(mvarIndemBrutoIndependientes, aa.Ramo, aa.ElementosSeguro.ValorIndemnizableBruto)
+            AgregaEnHashTable(mvarIndemRetIndependientes, edificioInterno.Ramo, edificioInterno.ElementosSeguro.ValorRetenido)
+            AgregaEnHashTable(mvarIndemBrutoIndependientes, edificioInterno.Ramo, edificioInterno.ElementosSeguro.ValorIndemnizableBruto)
         End If
 
-        Edificios.Add(aa)
+        Edificios.Add(edificioInterno)
 
-        cabPol.AgregaEdificio(NumEdificios, aa.ElementosSeguro.ValorAsegurable)
+        cabPol.AgregaEdificio(NumEdificios, edificioInterno.ElementosSeguro.ValorAsegurable)
 
-        aa = Nothing
+        edificioInterno = Nothing
         newEdificio = Nothing
 
     End Sub
