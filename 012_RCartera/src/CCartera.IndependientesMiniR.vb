@@ -158,7 +158,7 @@ Partial Public Class CCartera
                     LimiteMaxEdificio = 0
                     ValorAsegEdificio = 0
 
-                    'Expediente 12586 - Evitar error al convertir valores vacios a Byte
+                    'Evitar error al convertir valores vacios a Byte
                     Dim valorReserva As Byte = 0
                     Try
                         ' A DBNull reserve cannot become a string and throws, so it lands in the
@@ -399,7 +399,7 @@ Partial Public Class CCartera
                     LimiteMaxEdificio = 0
                     ValorAsegEdificio = 0
 
-                    'Expediente 12586 - Evitar error al convertir valores vacios a Byte
+                    'Evitar error al convertir valores vacios a Byte
                     Dim valorReserva As Byte = 0
                     Try
                         Byte.TryParse(drInd.Item(RegresaValorINges_Esp("RESERVA", DtTitulos)), valorReserva)
