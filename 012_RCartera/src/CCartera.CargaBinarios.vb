@@ -294,7 +294,6 @@ Partial Public Class CCartera
 
     Try
       fs = New System.IO.FileStream(rutaArchivo, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-      Dim bf As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
       bs = New System.IO.BinaryReader(fs)
 
       Dim count As Integer = bs.ReadInt32
