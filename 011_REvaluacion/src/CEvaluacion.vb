@@ -43,7 +43,7 @@ Public Class CEvaluacion
     ''' Written only when ProcesaEventosOld is called with perdEscPol and flushed at the end of
     ''' each model.
     ''' </summary>
-    Private sss As StreamWriter
+    Private escritorPerdidas As StreamWriter
     Public EvaluaEscAME As Boolean = False
 
     ''' <summary>
@@ -455,7 +455,7 @@ Public Class CEvaluacion
                     ' therefore write to the same files for the same temporality and part.
                     Dim nombreStream As String = Path.Combine(rutaRes, String.Format("{0}_{1}_{2}", NombreModelo(0), parteInicial, "LossesTmp.lss"))
                     Dim fSS As New FileStream(nombreStream, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite)
-                    sss = New StreamWriter(fSS)
+                    escritorPerdidas = New StreamWriter(fSS)
                 End If
                 ' Each temporality is split on its own with chunksEscenarios, and this process
                 ' takes the range at index parteInicial - 1 (1-based). A temporality with few
@@ -575,7 +575,7 @@ Public Class CEvaluacion
                 Next numTempo
 
                 If perdEscPol = True Then
-                    sss.Flush()
+                    escritorPerdidas.Flush()
                 End If
             Catch ex As Exception
                 Throw New Exception(ex.Message)
@@ -598,7 +598,6 @@ Public Class CEvaluacion
         Dim Ite As System.Collections.IDictionaryEnumerator
         Dim exposurearray As New List(Of ResultadosAmenaza)
         Dim prBrutasTemp As New List(Of PrimaMultiple)
-        Dim sss As StreamWriter = Nothing
 
 
         'Inicializa el contador de comentarios
@@ -654,12 +653,12 @@ Public Class CEvaluacion
                 resTempo = New ResultadosAmenaza(MD.NumEscenariosEnTempo(numTempo), miCartera.NumEdificios) 'Creamos un objeto para guardar temporalmente los resultados de un tempo
                 resTempo.Activa = False
 
-                Dim amm() As WELTEZO.HazardGrid.IAME = MD.AmenazasEnTemporalidad(numTempo)
+                Dim amenazasTempo() As WELTEZO.HazardGrid.IAME = MD.AmenazasEnTemporalidad(numTempo)
 
                 ' Arrays of hazards are 1-based, and every temporality needs at least one
                 ' hazard. The first hazard's type is the key under which OED totals are
                 ' grouped.
-                Dim Imenaza As TipoAmenaza = amm(1).HazardType
+                Dim tipoPrimeraAmenaza As TipoAmenaza = amenazasTempo(1).HazardType
 
                 resTempo.Activa = True
 
@@ -741,16 +740,16 @@ Public Class CEvaluacion
                     End Try
                 Next ip
                 If OED = True Then
-                    If Not AllPerdidasDist.ContainsKey(Imenaza) Then
-                        AllPerdidasDist.Add(Imenaza, resTempo.Prima)
+                    If Not AllPerdidasDist.ContainsKey(tipoPrimeraAmenaza) Then
+                        AllPerdidasDist.Add(tipoPrimeraAmenaza, resTempo.Prima)
                         ' On the first temporality of a hazard type, the prBrutas array itself
                         ' becomes the accumulator. Later temporalities of the same type add
                         ' into it element by element.
-                        AllPerdidasPor.Add(Imenaza, prBrutas)
+                        AllPerdidasPor.Add(tipoPrimeraAmenaza, prBrutas)
                     Else
-                        AllPerdidasDist(Imenaza) += resTempo.Prima
+                        AllPerdidasDist(tipoPrimeraAmenaza) += resTempo.Prima
                         For ip = 1 To miCartera.NumEdificios
-                            AllPerdidasPor(Imenaza)(ip) += prBrutas(ip)
+                            AllPerdidasPor(tipoPrimeraAmenaza)(ip) += prBrutas(ip)
                         Next
                     End If
                 End If
