@@ -226,119 +226,119 @@ Public Class FabricaDeCampos
 
         FileOpen(fic, fileCSV, OpenMode.Input, OpenAccess.Read)
         Try
-        ' The header row is discarded. Since EOF is tested only after the body, the file must
-        ' contain at least one data row.
-        Dim str As String = LineInput(fic)
-        Do
-            str = LineInput(fic)
-            ' This is a plain comma split, so values cannot contain commas and quotes are not
-            ' removed.
-            Dim camposClase As String() = str.Split(CChar(","))
-            ' These reads are outside the Try. A row with fewer than seven columns or a
-            ' non-numeric order ends the whole load with an exception instead of adding to
-            ' Errores.
-            Dim nombreCampoTabla As String = camposClase(0).Trim
-            Dim nombreClase As String = camposClase(1).Trim.ToUpper
-            Dim campoClase As String = camposClase(2).Trim.ToUpper
-            Dim nombreGrupo As String = camposClase(3).Trim.ToUpper
-            Dim tipoCampo As String = camposClase(4).Trim.ToUpper
-            Dim orden As Integer = camposClase(5).Trim
-            ' The default is uppercased, so string defaults are stored in uppercase and NULL
-            ' is recognised in any case.
-            Dim valorDefecto As String = camposClase(6).Trim.ToUpper
+            ' The header row is discarded. Since EOF is tested only after the body, the file must
+            ' contain at least one data row.
+            Dim str As String = LineInput(fic)
+            Do
+                str = LineInput(fic)
+                ' This is a plain comma split, so values cannot contain commas and quotes are not
+                ' removed.
+                Dim camposClase As String() = str.Split(CChar(","))
+                ' These reads are outside the Try. A row with fewer than seven columns or a
+                ' non-numeric order ends the whole load with an exception instead of adding to
+                ' Errores.
+                Dim nombreCampoTabla As String = camposClase(0).Trim
+                Dim nombreClase As String = camposClase(1).Trim.ToUpper
+                Dim campoClase As String = camposClase(2).Trim.ToUpper
+                Dim nombreGrupo As String = camposClase(3).Trim.ToUpper
+                Dim tipoCampo As String = camposClase(4).Trim.ToUpper
+                Dim orden As Integer = camposClase(5).Trim
+                ' The default is uppercased, so string defaults are stored in uppercase and NULL
+                ' is recognised in any case.
+                Dim valorDefecto As String = camposClase(6).Trim.ToUpper
 
-            Try
-                Dim pevento As String = nombreCampoTabla
-                Dim par As IParameter
-                Dim parametro As CampoGeneralAccess
-                Select Case tipoCampo
-                    Case "INTEGER"
-                        ' CDbl reads with the thread's current culture, and AsignarCultura
-                        ' changes only the resource culture. A decimal bound must therefore
-                        ' use the machine's decimal separator.
-                        Dim pinf As Double = CDbl(camposClase(7).Trim)
-                        Dim psup As Double = CDbl(camposClase(8).Trim)
-                        If valorDefecto.Trim.ToUpper = "NULL" Then
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TInteger, pinf, psup)
-                        Else
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TInteger, valorDefecto, pinf, psup)
-                        End If
-                    Case "DOUBLE"
-                        Dim pinf As Double = CDbl(camposClase(7).Trim)
-                        Dim psup As Double = CDbl(camposClase(8).Trim)
-                        If valorDefecto.Trim.ToUpper = "NULL" Then
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TDouble, pinf, psup)
-                        Else
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TDouble, valorDefecto, pinf, psup)
-                        End If
-                    Case "STRING"
-                        If valorDefecto.Trim.ToUpper = "NULL" Then
-                            ' STRING rows take no bounds from the file; every one gets the
-                            ' same fixed ±1.0E+20 pair.
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, -1.0E+20, 1.0E+20)
-                        Else
-                            par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, valorDefecto, -1.0E+20, 1.0E+20)
-                        End If
-                    Case "ENUMERATED"
-                        Dim tabla As New Hashtable
-                        ' The option count is in column 9 and the options follow it; columns 7
-                        ' and 8 are not read for enumerations. For
-                        ' "...,ENUMERATED,3,NULL,,,2,1,5" the table becomes {1: "Opcion 1", 5:
-                        ' "Opcion 5"}. A repeated option makes Add throw, so the row is
-                        ' recorded as an error and skipped.
-                        Dim numopciones As Integer = CInt(camposClase(9).Trim)
-                        For o As Integer = 1 To numopciones
-                            Dim s As String = camposClase(9 + o).Trim
-                            tabla.Add(CInt(s), "Opcion " & s)
-                        Next
-                        If valorDefecto.Trim.ToUpper = "NULL" Then
-                            par = New Crisis2008.NewAttenuation.Parameters.ParEnumerated(pevento, tabla)
-                        Else
-                            par = New Crisis2008.NewAttenuation.Parameters.ParEnumerated(pevento, tabla, CInt(valorDefecto))
-                        End If
-                    Case "STRENUMERATED"
-                        Dim tabla As New Hashtable
-                        Dim numopciones As Integer = CInt(camposClase(9).Trim)
-                        For o As Integer = 1 To numopciones
-                            Dim s As String = camposClase(9 + o).Trim
-                            tabla.Add(s, "Opcion " & s)
-                        Next
-                        If valorDefecto.Trim.ToUpper = "NULL" Then
-                            par = New Crisis2008.NewAttenuation.Parameters.ParStrEnumerated(pevento, tabla)
-                        Else
-                            par = New Crisis2008.NewAttenuation.Parameters.ParStrEnumerated(pevento, tabla, valorDefecto)
-                        End If
-                    Case "BOOLEAN"
-                        If valorDefecto.Trim.ToUpper = "NULL" Then
-                            par = New Crisis2008.NewAttenuation.Parameters.ParBoolean(pevento)
-                        Else
-                            par = New Crisis2008.NewAttenuation.Parameters.ParBoolean(pevento, CBool(valorDefecto))
-                        End If
-                    Case "DATE"
-                        Dim pinf As Date = CHerramientas.StringToDate(camposClase(7).Trim)
-                        Dim psup As Date = CHerramientas.StringToDate(camposClase(8).Trim)
-                        If valorDefecto.Trim.ToUpper = "NULL" Then
-                            par = New Crisis2008.NewAttenuation.Parameters.ParDate(pevento, pinf, psup)
-                        Else
-                            par = New Crisis2008.NewAttenuation.Parameters.ParDate(pevento, CHerramientas.StringToDate(valorDefecto), pinf, psup)
-                        End If
-                    Case Else
-                        par = Nothing
-                        ' An unknown type name is thrown and caught below, so the row is
-                        ' skipped and its message collected.
-                        Throw New Exception(String.Format(My.Resources.Textos.IntentoAgregarParametro_X_QueNoExiste, tipoCampo))
-                End Select
+                Try
+                    Dim pevento As String = nombreCampoTabla
+                    Dim par As IParameter
+                    Dim parametro As CampoGeneralAccess
+                    Select Case tipoCampo
+                        Case "INTEGER"
+                            ' CDbl reads with the thread's current culture, and AsignarCultura
+                            ' changes only the resource culture. A decimal bound must therefore
+                            ' use the machine's decimal separator.
+                            Dim pinf As Double = CDbl(camposClase(7).Trim)
+                            Dim psup As Double = CDbl(camposClase(8).Trim)
+                            If valorDefecto.Trim.ToUpper = "NULL" Then
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TInteger, pinf, psup)
+                            Else
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TInteger, valorDefecto, pinf, psup)
+                            End If
+                        Case "DOUBLE"
+                            Dim pinf As Double = CDbl(camposClase(7).Trim)
+                            Dim psup As Double = CDbl(camposClase(8).Trim)
+                            If valorDefecto.Trim.ToUpper = "NULL" Then
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TDouble, pinf, psup)
+                            Else
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TDouble, valorDefecto, pinf, psup)
+                            End If
+                        Case "STRING"
+                            If valorDefecto.Trim.ToUpper = "NULL" Then
+                                ' STRING rows take no bounds from the file; every one gets the
+                                ' same fixed ±1.0E+20 pair.
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, -1.0E+20, 1.0E+20)
+                            Else
+                                par = New Crisis2008.NewAttenuation.Parameters.ParPrimitive(pevento, TipoParametro.TString, valorDefecto, -1.0E+20, 1.0E+20)
+                            End If
+                        Case "ENUMERATED"
+                            Dim tabla As New Hashtable
+                            ' The option count is in column 9 and the options follow it; columns 7
+                            ' and 8 are not read for enumerations. For
+                            ' "...,ENUMERATED,3,NULL,,,2,1,5" the table becomes {1: "Opcion 1", 5:
+                            ' "Opcion 5"}. A repeated option makes Add throw, so the row is
+                            ' recorded as an error and skipped.
+                            Dim numopciones As Integer = CInt(camposClase(9).Trim)
+                            For o As Integer = 1 To numopciones
+                                Dim s As String = camposClase(9 + o).Trim
+                                tabla.Add(CInt(s), "Opcion " & s)
+                            Next
+                            If valorDefecto.Trim.ToUpper = "NULL" Then
+                                par = New Crisis2008.NewAttenuation.Parameters.ParEnumerated(pevento, tabla)
+                            Else
+                                par = New Crisis2008.NewAttenuation.Parameters.ParEnumerated(pevento, tabla, CInt(valorDefecto))
+                            End If
+                        Case "STRENUMERATED"
+                            Dim tabla As New Hashtable
+                            Dim numopciones As Integer = CInt(camposClase(9).Trim)
+                            For o As Integer = 1 To numopciones
+                                Dim s As String = camposClase(9 + o).Trim
+                                tabla.Add(s, "Opcion " & s)
+                            Next
+                            If valorDefecto.Trim.ToUpper = "NULL" Then
+                                par = New Crisis2008.NewAttenuation.Parameters.ParStrEnumerated(pevento, tabla)
+                            Else
+                                par = New Crisis2008.NewAttenuation.Parameters.ParStrEnumerated(pevento, tabla, valorDefecto)
+                            End If
+                        Case "BOOLEAN"
+                            If valorDefecto.Trim.ToUpper = "NULL" Then
+                                par = New Crisis2008.NewAttenuation.Parameters.ParBoolean(pevento)
+                            Else
+                                par = New Crisis2008.NewAttenuation.Parameters.ParBoolean(pevento, CBool(valorDefecto))
+                            End If
+                        Case "DATE"
+                            Dim pinf As Date = CHerramientas.StringToDate(camposClase(7).Trim)
+                            Dim psup As Date = CHerramientas.StringToDate(camposClase(8).Trim)
+                            If valorDefecto.Trim.ToUpper = "NULL" Then
+                                par = New Crisis2008.NewAttenuation.Parameters.ParDate(pevento, pinf, psup)
+                            Else
+                                par = New Crisis2008.NewAttenuation.Parameters.ParDate(pevento, CHerramientas.StringToDate(valorDefecto), pinf, psup)
+                            End If
+                        Case Else
+                            par = Nothing
+                            ' An unknown type name is thrown and caught below, so the row is
+                            ' skipped and its message collected.
+                            Throw New Exception(String.Format(My.Resources.Textos.IntentoAgregarParametro_X_QueNoExiste, tipoCampo))
+                    End Select
 
-                parametro = New CampoGeneralAccess(nombreClase, campoClase, par, nombreGrupo)
-                parametro.Orden = orden
-                ' A field name that repeats an earlier row throws here. The first definition
-                ' stays and the repeat is reported as an error.
-                tablaCampos.Add(nombreCampoTabla, parametro)
-            Catch ex As Exception
-                ' A failing row is skipped and loading continues with the next one.
-                Errores.Add(ex.Message)
-            End Try
-        Loop Until EOF(fic)
+                    parametro = New CampoGeneralAccess(nombreClase, campoClase, par, nombreGrupo)
+                    parametro.Orden = orden
+                    ' A field name that repeats an earlier row throws here. The first definition
+                    ' stays and the repeat is reported as an error.
+                    tablaCampos.Add(nombreCampoTabla, parametro)
+                Catch ex As Exception
+                    ' A failing row is skipped and loading continues with the next one.
+                    Errores.Add(ex.Message)
+                End Try
+            Loop Until EOF(fic)
         Finally
             FileClose(fic)
         End Try

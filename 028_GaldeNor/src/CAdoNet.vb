@@ -84,55 +84,55 @@ Public Class CAdoNet
                 OCommand.ExecuteNonQuery()
             Else
                 Using Lector As New StreamReader(obtenerRutaArchivo(2, False))
-                For SalvoA = 1 To 7
-                    OCommand.CommandText = "UPDATE [" & My.Resources.Multilenguaje.ResultadosGenerales & "$C" & 39 + SalvoA & ":C" & 39 + SalvoA & "] SET F1 = " & TR(SalvoA)
-                    OCommand.ExecuteNonQuery()
-                Next
-                Dim CostoMaxPossiblestr As String
-                Dim pTemp As String = Nothing
-                Dim LineT As String
-
-                LineT = Lector.ReadLine()
-
-                For SalvoA = 0 To 4
+                    For SalvoA = 1 To 7
+                        OCommand.CommandText = "UPDATE [" & My.Resources.Multilenguaje.ResultadosGenerales & "$C" & 39 + SalvoA & ":C" & 39 + SalvoA & "] SET F1 = " & TR(SalvoA)
+                        OCommand.ExecuteNonQuery()
+                    Next
+                    Dim CostoMaxPossiblestr As String
+                    Dim pTemp As String = Nothing
+                    Dim LineT As String
 
                     LineT = Lector.ReadLine()
-                    Select Case CByte(LineT.Substring(1, 7))
-                        Case 1
-                            pTemp = My.Resources.Multilenguaje.Marea
-                        Case 2
-                            pTemp = My.Resources.Multilenguaje.Viento
-                        Case 3
-                            pTemp = My.Resources.Multilenguaje.Tsunami
-                        Case 4
-                            pTemp = My.Resources.Multilenguaje.Granizo
-                        Case 5
-                            pTemp = My.Resources.Multilenguaje.Inundacion
-                        Case 6
-                            pTemp = My.Resources.Multilenguaje.Huracan
-                    End Select
 
-                    CostoMaxPossiblestr = LineT.Substring(32, 50)
-                    CostoMaxPossiblestr = pTemp & " " & My.Resources.Multilenguaje.Por & " " & Trim(CostoMaxPossiblestr)
+                    For SalvoA = 0 To 4
 
-                    OCommand.CommandText = "UPDATE [" & My.Resources.Multilenguaje.ResultadosGenerales & "$D" & SalvoA + 51 & ":D" & SalvoA + 51 & "] SET F1 = ?"
+                        LineT = Lector.ReadLine()
+                        Select Case CByte(LineT.Substring(1, 7))
+                            Case 1
+                                pTemp = My.Resources.Multilenguaje.Marea
+                            Case 2
+                                pTemp = My.Resources.Multilenguaje.Viento
+                            Case 3
+                                pTemp = My.Resources.Multilenguaje.Tsunami
+                            Case 4
+                                pTemp = My.Resources.Multilenguaje.Granizo
+                            Case 5
+                                pTemp = My.Resources.Multilenguaje.Inundacion
+                            Case 6
+                                pTemp = My.Resources.Multilenguaje.Huracan
+                        End Select
+
+                        CostoMaxPossiblestr = LineT.Substring(32, 50)
+                        CostoMaxPossiblestr = pTemp & " " & My.Resources.Multilenguaje.Por & " " & Trim(CostoMaxPossiblestr)
+
+                        OCommand.CommandText = "UPDATE [" & My.Resources.Multilenguaje.ResultadosGenerales & "$D" & SalvoA + 51 & ":D" & SalvoA + 51 & "] SET F1 = ?"
+                        OCommand.Parameters.Clear()
+                        OCommand.Parameters.AddWithValue("F1", CostoMaxPossiblestr)
+                        OCommand.ExecuteNonQuery()
+                    Next
+                    For SalvoA = 0 To 4
+                        LineT = Lector.ReadLine()
+                        Peligro = CByte(LineT.Substring(1, 7))
+                        pTemp = ObtieneNombrePeligro(Peligro)
+                        CostoMaxPossiblestr = LineT.Substring(32, 50)
+                        CostoMaxPossiblestr = pTemp & " " & My.Resources.Multilenguaje.Por & " " & Trim(CostoMaxPossiblestr)
+                        OCommand.CommandText = "UPDATE [" & My.Resources.Multilenguaje.ResultadosGenerales & "$F" & SalvoA + 51 & ":F" & SalvoA + 51 & "] SET F1 = ?"
+                        OCommand.Parameters.Clear()
+                        OCommand.Parameters.AddWithValue("F1", CostoMaxPossiblestr)
+                        OCommand.ExecuteNonQuery()
+                    Next
                     OCommand.Parameters.Clear()
-                    OCommand.Parameters.AddWithValue("F1", CostoMaxPossiblestr)
-                    OCommand.ExecuteNonQuery()
-                Next
-                For SalvoA = 0 To 4
-                    LineT = Lector.ReadLine()
-                    Peligro = CByte(LineT.Substring(1, 7))
-                    pTemp = ObtieneNombrePeligro(Peligro)
-                    CostoMaxPossiblestr = LineT.Substring(32, 50)
-                    CostoMaxPossiblestr = pTemp & " " & My.Resources.Multilenguaje.Por & " " & Trim(CostoMaxPossiblestr)
-                    OCommand.CommandText = "UPDATE [" & My.Resources.Multilenguaje.ResultadosGenerales & "$F" & SalvoA + 51 & ":F" & SalvoA + 51 & "] SET F1 = ?"
-                    OCommand.Parameters.Clear()
-                    OCommand.Parameters.AddWithValue("F1", CostoMaxPossiblestr)
-                    OCommand.ExecuteNonQuery()
-                Next
-                OCommand.Parameters.Clear()
-                Lector.Close()
+                    Lector.Close()
                 End Using
             End If
             ACECabeceras.Close()

@@ -72,129 +72,129 @@ Module ModGranizo
         LectorArchivo = New System.IO.StreamReader(Archi)
         Try
 
-        Dim Frecuencia As Double, NTRIANGULARES As Integer, Ka As String
-        Dim NumSismos As Integer, LinSep As String
-        Dim I, J, Kesce, i_triangu As Integer, contesc As Integer, kcon As Integer
-        Dim pla, pls, ple, pli As Single
-        Dim Tri3, NConT As Integer, X3, ArmX3 As Single, DelX3 As Single, Area As Single
-        Dim IXY3() As Integer, XY(,) As Single, IXY() As Integer
-        Dim Sum_Area As Single
-        Dim Triang(4) As TIPO_Triangulo
-        Dim NodMic As Integer, maxEsc As Integer
-        Dim DatosFuentesFila As String()
-        Dim kk, kff, k1 As Integer
+            Dim Frecuencia As Double, NTRIANGULARES As Integer, Ka As String
+            Dim NumSismos As Integer, LinSep As String
+            Dim I, J, Kesce, i_triangu As Integer, contesc As Integer, kcon As Integer
+            Dim pla, pls, ple, pli As Single
+            Dim Tri3, NConT As Integer, X3, ArmX3 As Single, DelX3 As Single, Area As Single
+            Dim IXY3() As Integer, XY(,) As Single, IXY() As Integer
+            Dim Sum_Area As Single
+            Dim Triang(4) As TIPO_Triangulo
+            Dim NodMic As Integer, maxEsc As Integer
+            Dim DatosFuentesFila As String()
+            Dim kk, kff, k1 As Integer
 
-        MG_NFuentes = 0
-        contesc = 0
-        ' File layout: one header line, then the number of sources. Each source has a name line, a
-        ' tab-separated line NodMic, Alfa, frec1, magmin, magMax, and NodMic lines of
-        ' tab-separated X and Y.
-        LectorArchivo.ReadLine()
-        NumSismos = Convert.ToInt32(LectorArchivo.ReadLine().Trim())
+            MG_NFuentes = 0
+            contesc = 0
+            ' File layout: one header line, then the number of sources. Each source has a name line, a
+            ' tab-separated line NodMic, Alfa, frec1, magmin, magMax, and NodMic lines of
+            ' tab-separated X and Y.
+            LectorArchivo.ReadLine()
+            NumSismos = Convert.ToInt32(LectorArchivo.ReadLine().Trim())
 
-        For kcon = 1 To NumSismos
-            Ka = (LectorArchivo.ReadLine()).Trim()
+            For kcon = 1 To NumSismos
+                Ka = (LectorArchivo.ReadLine()).Trim()
 
-            DatosFuentesFila = LectorArchivo.ReadLine().Split({Convert.ToChar(9)}, StringSplitOptions.RemoveEmptyEntries)
+                DatosFuentesFila = LectorArchivo.ReadLine().Split({Convert.ToChar(9)}, StringSplitOptions.RemoveEmptyEntries)
 
-            NodMic = DatosFuentesFila(0)
-            Dim Alfa, frec1, magmin, magMax As Single
-            Alfa = DatosFuentesFila(1)
-            frec1 = DatosFuentesFila(2)
-            magmin = DatosFuentesFila(3)
-            magMax = DatosFuentesFila(4)
-            ' The levels are evenly spaced and include both ends. For example, magmin 10 and
-            ' magMax 60 with 6 levels give a step of 10 and levels 10, 20, ..., 60.
-            Dim deltmag As Single = (magMax - magmin) / (MG_NMAGCAL - 1)
-            Dim DeltaLamb As Single = Alfa / frec1
+                NodMic = DatosFuentesFila(0)
+                Dim Alfa, frec1, magmin, magMax As Single
+                Alfa = DatosFuentesFila(1)
+                frec1 = DatosFuentesFila(2)
+                magmin = DatosFuentesFila(3)
+                magMax = DatosFuentesFila(4)
+                ' The levels are evenly spaced and include both ends. For example, magmin 10 and
+                ' magMax 60 with 6 levels give a step of 10 and levels 10, 20, ..., 60.
+                Dim deltmag As Single = (magMax - magmin) / (MG_NMAGCAL - 1)
+                Dim DeltaLamb As Single = Alfa / frec1
 
-            ' Index 0 is not used; NodMic columns are enough for the NodMic-2 triangles.
-            Dim IXY3A(3, NodMic) As Integer, IXYA(NodMic) As Integer, XYA(3, NodMic) As Single
-            Dim iaux As String()
-            For i_triangu = 1 To NodMic
-                iaux = LectorArchivo.ReadLine().Split({Convert.ToChar(9)}, StringSplitOptions.RemoveEmptyEntries)
-                XYA(1, i_triangu) = iaux(0)
-                XYA(2, i_triangu) = iaux(1)
-                ' Source polygons are flat, so AREA3D gives their plan area.
-                XYA(3, i_triangu) = 0
-                IXYA(i_triangu) = i_triangu
-            Next
-            Dim AreaTot As Single = 0
-            Deldivide(NodMic, IXYA, XYA, NTRIANGULARES, IXY3A)
-            ' ReDim Preserve keeps the scenarios of earlier sources, and the new ones start at
-            ' contesc + 1.
-            MG_NFuentes = MG_NFuentes + NTRIANGULARES * MG_NMAGCAL
-            ReDim Preserve MG_FUENTES(MG_NFuentes)
-            Dim contsubI As Integer = 0
-            For Tri3 = 1 To NTRIANGULARES
-                Triang(1).CoorPto1.X = XYA(1, IXY3A(1, Tri3))
-                Triang(1).CoorPto1.Y = XYA(2, IXY3A(1, Tri3))
-                Triang(1).CoorPto1.Z = XYA(3, IXY3A(1, Tri3))
-                Triang(1).CoorPto2.X = XYA(1, IXY3A(2, Tri3))
-                Triang(1).CoorPto2.Y = XYA(2, IXY3A(2, Tri3))
-                Triang(1).CoorPto2.Z = XYA(3, IXY3A(2, Tri3))
-                Triang(1).CoorPto3.X = XYA(1, IXY3A(3, Tri3))
-                Triang(1).CoorPto3.Y = XYA(2, IXY3A(3, Tri3))
-                Triang(1).CoorPto3.Z = XYA(3, IXY3A(3, Tri3))
-                Triang(1).area = AREA3D(Triang(1))
-                AreaTot = AreaTot + Triang(1).area
-
-                Dim CentroTr As Punto
-                CentroTr = CENTROI(Triang(1))
-                For N_Ener = 1 To MG_NMAGCAL
-                    contsubI = contsubI + 1
-                    MG_FUENTES(contesc + contsubI).Nombre =
-                        Trim(Str(contesc + contsubI)) & "  " & Ka
-                    MG_FUENTES(contesc + contsubI).Tf = Triang(1)
-                    MG_FUENTES(contesc + contsubI).CoorCentroide = CentroTr
-                    Dim MagMed As Single = magmin + (N_Ener - 1) * deltmag
-                    MG_FUENTES(contesc + contsubI).Intensidad = MagMed
-                    Select Case N_Ener
-                        Case 1, MG_NMAGCAL
-                            ' Trapezoidal rule over the rate density Alfa/frec1 *
-                            ' exp(-(M-magmin)/frec1), so the two end levels get half weight.
-                            MG_FUENTES(contesc + contsubI).Frec = deltmag * DeltaLamb * Math.Exp(-(MagMed - magmin) / frec1) / 2
-                        Case Else
-                            MG_FUENTES(contesc + contsubI).Frec = deltmag * DeltaLamb * Math.Exp(-(MagMed - magmin) / frec1)
-                    End Select
+                ' Index 0 is not used; NodMic columns are enough for the NodMic-2 triangles.
+                Dim IXY3A(3, NodMic) As Integer, IXYA(NodMic) As Integer, XYA(3, NodMic) As Single
+                Dim iaux As String()
+                For i_triangu = 1 To NodMic
+                    iaux = LectorArchivo.ReadLine().Split({Convert.ToChar(9)}, StringSplitOptions.RemoveEmptyEntries)
+                    XYA(1, i_triangu) = iaux(0)
+                    XYA(2, i_triangu) = iaux(1)
+                    ' Source polygons are flat, so AREA3D gives their plan area.
+                    XYA(3, i_triangu) = 0
+                    IXYA(i_triangu) = i_triangu
                 Next
+                Dim AreaTot As Single = 0
+                Deldivide(NodMic, IXYA, XYA, NTRIANGULARES, IXY3A)
+                ' ReDim Preserve keeps the scenarios of earlier sources, and the new ones start at
+                ' contesc + 1.
+                MG_NFuentes = MG_NFuentes + NTRIANGULARES * MG_NMAGCAL
+                ReDim Preserve MG_FUENTES(MG_NFuentes)
+                Dim contsubI As Integer = 0
+                For Tri3 = 1 To NTRIANGULARES
+                    Triang(1).CoorPto1.X = XYA(1, IXY3A(1, Tri3))
+                    Triang(1).CoorPto1.Y = XYA(2, IXY3A(1, Tri3))
+                    Triang(1).CoorPto1.Z = XYA(3, IXY3A(1, Tri3))
+                    Triang(1).CoorPto2.X = XYA(1, IXY3A(2, Tri3))
+                    Triang(1).CoorPto2.Y = XYA(2, IXY3A(2, Tri3))
+                    Triang(1).CoorPto2.Z = XYA(3, IXY3A(2, Tri3))
+                    Triang(1).CoorPto3.X = XYA(1, IXY3A(3, Tri3))
+                    Triang(1).CoorPto3.Y = XYA(2, IXY3A(3, Tri3))
+                    Triang(1).CoorPto3.Z = XYA(3, IXY3A(3, Tri3))
+                    Triang(1).area = AREA3D(Triang(1))
+                    AreaTot = AreaTot + Triang(1).area
+
+                    Dim CentroTr As Punto
+                    CentroTr = CENTROI(Triang(1))
+                    For N_Ener = 1 To MG_NMAGCAL
+                        contsubI = contsubI + 1
+                        MG_FUENTES(contesc + contsubI).Nombre =
+                            Trim(Str(contesc + contsubI)) & "  " & Ka
+                        MG_FUENTES(contesc + contsubI).Tf = Triang(1)
+                        MG_FUENTES(contesc + contsubI).CoorCentroide = CentroTr
+                        Dim MagMed As Single = magmin + (N_Ener - 1) * deltmag
+                        MG_FUENTES(contesc + contsubI).Intensidad = MagMed
+                        Select Case N_Ener
+                            Case 1, MG_NMAGCAL
+                                ' Trapezoidal rule over the rate density Alfa/frec1 *
+                                ' exp(-(M-magmin)/frec1), so the two end levels get half weight.
+                                MG_FUENTES(contesc + contsubI).Frec = deltmag * DeltaLamb * Math.Exp(-(MagMed - magmin) / frec1) / 2
+                            Case Else
+                                MG_FUENTES(contesc + contsubI).Frec = deltmag * DeltaLamb * Math.Exp(-(MagMed - magmin) / frec1)
+                        End Select
+                    Next
+                Next
+
+                contsubI = 0
+                For Kesce = 1 To NTRIANGULARES * MG_NMAGCAL
+                    contsubI = contsubI + 1
+                    ' Shares each source's frequency among its triangles by area. The total over all
+                    ' of the source's triangles equals the sum over a single set of levels.
+                    MG_FUENTES(contesc + contsubI).Frec = MG_FUENTES(contesc + contsubI).Frec *
+                                                          MG_FUENTES(contesc + contsubI).Tf.area / AreaTot
+                Next
+
+                contesc = contesc + NTRIANGULARES * MG_NMAGCAL
             Next
 
-            contsubI = 0
-            For Kesce = 1 To NTRIANGULARES * MG_NMAGCAL
-                contsubI = contsubI + 1
-                ' Shares each source's frequency among its triangles by area. The total over all
-                ' of the source's triangles equals the sum over a single set of levels.
-                MG_FUENTES(contesc + contsubI).Frec = MG_FUENTES(contesc + contsubI).Frec *
-                                                      MG_FUENTES(contesc + contsubI).Tf.area / AreaTot
+            Pel.Initialize(MG_NFuentes)
+            Pel.NESC = MG_NFuentes
+            ' Guardando los datos de las fuentes en la estructura DatosEscenarios
+            Dim D_Escenarios As DatosEscenarios
+            ReDim D_Escenarios.MagnCatInt(MG_NFuentes - 1), D_Escenarios.Coordenadas(MG_NFuentes - 1),
+                D_Escenarios.NombreFuente(MG_NFuentes - 1)
+
+            ' Pel.Frec is indexed from 1 like MG_FUENTES, while the returned arrays start at 0.
+            For k = 1 To MG_NFuentes
+                Pel.Frec(k) = MG_FUENTES(k).Frec
+                D_Escenarios.MagnCatInt(k - 1) = MG_FUENTES(k).Intensidad
+                D_Escenarios.Coordenadas(k - 1).X = MG_FUENTES(k).CoorCentroide.X
+                D_Escenarios.Coordenadas(k - 1).Y = MG_FUENTES(k).CoorCentroide.Y
+                D_Escenarios.NombreFuente(k - 1) = MG_FUENTES(k).Nombre & " Int=" & CStr(MG_FUENTES(k).Intensidad) & " (" &
+                                                   CStr(MG_FUENTES(k).CoorCentroide.X) & "  " &
+                                                   CStr(MG_FUENTES(k).CoorCentroide.Y) & ")"
             Next
 
-            contesc = contesc + NTRIANGULARES * MG_NMAGCAL
-        Next
-
-        Pel.Initialize(MG_NFuentes)
-        Pel.NESC = MG_NFuentes
-        ' Guardando los datos de las fuentes en la estructura DatosEscenarios
-        Dim D_Escenarios As DatosEscenarios
-        ReDim D_Escenarios.MagnCatInt(MG_NFuentes - 1), D_Escenarios.Coordenadas(MG_NFuentes - 1),
-            D_Escenarios.NombreFuente(MG_NFuentes - 1)
-
-        ' Pel.Frec is indexed from 1 like MG_FUENTES, while the returned arrays start at 0.
-        For k = 1 To MG_NFuentes
-            Pel.Frec(k) = MG_FUENTES(k).Frec
-            D_Escenarios.MagnCatInt(k - 1) = MG_FUENTES(k).Intensidad
-            D_Escenarios.Coordenadas(k - 1).X = MG_FUENTES(k).CoorCentroide.X
-            D_Escenarios.Coordenadas(k - 1).Y = MG_FUENTES(k).CoorCentroide.Y
-            D_Escenarios.NombreFuente(k - 1) = MG_FUENTES(k).Nombre & " Int=" & CStr(MG_FUENTES(k).Intensidad) & " (" &
-                                               CStr(MG_FUENTES(k).CoorCentroide.X) & "  " &
-                                               CStr(MG_FUENTES(k).CoorCentroide.Y) & ")"
-        Next
-
-        MG_Xante = 0
-        MG_Yante = 0
+            MG_Xante = 0
+            MG_Yante = 0
 
 
-        Return D_Escenarios
+            Return D_Escenarios
         Finally
             LectorArchivo.Close()
             Archi.Close()

@@ -459,48 +459,48 @@ Partial Module Program
             End If
 
             Try
-            Select Case j
-                Case 1  'TB_Resultados
+                Select Case j
+                    Case 1  'TB_Resultados
 
-                    TBResRRC1 = CSVFile2.toDataTable(indice(j))
+                        TBResRRC1 = CSVFile2.toDataTable(indice(j))
 
-                Case 2  'Carteras
+                    Case 2  'Carteras
 
-                    Dim ls As New List(Of AccountOld)
-                    Do While CSVFile2.HasRecords
-                        Dim acc As AccountOld = CSVFile2.getAccRecord
-                        ls.Add(acc)
-                    Loop
+                        Dim ls As New List(Of AccountOld)
+                        Do While CSVFile2.HasRecords
+                            Dim acc As AccountOld = CSVFile2.getAccRecord
+                            ls.Add(acc)
+                        Loop
 
-                    Dim z = ls.GroupBy(Function(f) f.NUMEROPOLIZA)
-                    For Each z1 In z
-                        Dim pol As AccountOld = z1.FirstOrDefault()
-                        Dim drPol As DataRow = TBCart.NewRow
-                        drPol("NumeroPoliza") = pol.NUMEROPOLIZA
-                        drPol("TipoPoliza") = pol.TIPOPOLIZA
-                        drPol("FechaInicio") = pol.FECHAINICIO
-                        drPol("FechaFin") = pol.FECHAFIN
-                        TBCart.Rows.Add(drPol)
-                        For Each z2 In z1
-                            Dim drCapa As DataRow = TBCapa.NewRow
-                            drCapa("NumeroPoliza") = z2.NUMEROPOLIZA
-                            drCapa("NumeroCapa") = z2.NUMEROCAPA
-                            If z2.RETENCION.HasValue Then
-                                drCapa("Retencion") = z2.RETENCION
-                            Else
-                                drCapa("Retencion") = DBNull.Value
-                            End If
-                            drCapa("LimiteMaximo") = z2.LIMITEMAXIMO
-                            If z2.COASEGURO.HasValue Then
-                                drCapa("Coaseguro") = z2.COASEGURO
-                            Else
-                                drCapa("Coaseguro") = DBNull.Value
-                            End If
-                            TBCapa.Rows.Add(drCapa)
+                        Dim z = ls.GroupBy(Function(f) f.NUMEROPOLIZA)
+                        For Each z1 In z
+                            Dim pol As AccountOld = z1.FirstOrDefault()
+                            Dim drPol As DataRow = TBCart.NewRow
+                            drPol("NumeroPoliza") = pol.NUMEROPOLIZA
+                            drPol("TipoPoliza") = pol.TIPOPOLIZA
+                            drPol("FechaInicio") = pol.FECHAINICIO
+                            drPol("FechaFin") = pol.FECHAFIN
+                            TBCart.Rows.Add(drPol)
+                            For Each z2 In z1
+                                Dim drCapa As DataRow = TBCapa.NewRow
+                                drCapa("NumeroPoliza") = z2.NUMEROPOLIZA
+                                drCapa("NumeroCapa") = z2.NUMEROCAPA
+                                If z2.RETENCION.HasValue Then
+                                    drCapa("Retencion") = z2.RETENCION
+                                Else
+                                    drCapa("Retencion") = DBNull.Value
+                                End If
+                                drCapa("LimiteMaximo") = z2.LIMITEMAXIMO
+                                If z2.COASEGURO.HasValue Then
+                                    drCapa("Coaseguro") = z2.COASEGURO
+                                Else
+                                    drCapa("Coaseguro") = DBNull.Value
+                                End If
+                                TBCapa.Rows.Add(drCapa)
+                            Next
                         Next
-                    Next
 
-            End Select
+                End Select
             Finally
                 If j <> 1 Then CSVFile2.Close()
             End Try

@@ -157,47 +157,47 @@ Private Function FillDocument(file As String) As Boolean
         ' field 0 is the hazard number and field 3 the text appended after it.
         Using ArchicoFiltroYear As New StreamReader(obtenerRutaArchivo(2, False))
 
-        Dim Header1 As String
-        Dim NombrePeligroMD As String = Nothing
-        ' Rows 40..46 pair TR(1..7) with PML(1..7) below.
-        For I = 1 To 7
-            excelFields.Add(New ExcelField("C", 39 + I, CellValues.String, TR(I).ToString("N0")))
-        Next
+            Dim Header1 As String
+            Dim NombrePeligroMD As String = Nothing
+            ' Rows 40..46 pair TR(1..7) with PML(1..7) below.
+            For I = 1 To 7
+                excelFields.Add(New ExcelField("C", 39 + I, CellValues.String, TR(I).ToString("N0")))
+            Next
 
-            Header1 = ArchicoFiltroYear.ReadLine()
-            For I = 0 To 4
-            Header1 = ArchicoFiltroYear.ReadLine()
+                Header1 = ArchicoFiltroYear.ReadLine()
+                For I = 0 To 4
+                Header1 = ArchicoFiltroYear.ReadLine()
 
-            ' A number outside 1..6 keeps the previous line's hazard name, or Nothing on the first
-            ' line.
-            Select Case CByte(Header1.Split(",")(0))
-                Case 1
-                    NombrePeligroMD = Multilenguaje.Marea
-                Case 2
-                    NombrePeligroMD = Multilenguaje.Viento
-                Case 3
-                    NombrePeligroMD = Multilenguaje.Tsunami
-                Case 4
-                    NombrePeligroMD = Multilenguaje.Granizo
-                Case 5
-                    NombrePeligroMD = Multilenguaje.Inundacion
-                Case 6
-                    NombrePeligroMD = multilenguaje.Huracan
-            End Select
-            Dim cadena44 = Header1.Split(",")(3)
-            cadena44 = NombrePeligroMD & " " & Multilenguaje.Por & " " & Trim(cadena44)
-            excelFields.Add(New ExcelField("D", 51 + I, CellValues.String, cadena44))
-        Next
+                ' A number outside 1..6 keeps the previous line's hazard name, or Nothing on the first
+                ' line.
+                Select Case CByte(Header1.Split(",")(0))
+                    Case 1
+                        NombrePeligroMD = Multilenguaje.Marea
+                    Case 2
+                        NombrePeligroMD = Multilenguaje.Viento
+                    Case 3
+                        NombrePeligroMD = Multilenguaje.Tsunami
+                    Case 4
+                        NombrePeligroMD = Multilenguaje.Granizo
+                    Case 5
+                        NombrePeligroMD = Multilenguaje.Inundacion
+                    Case 6
+                        NombrePeligroMD = multilenguaje.Huracan
+                End Select
+                Dim cadena44 = Header1.Split(",")(3)
+                cadena44 = NombrePeligroMD & " " & Multilenguaje.Por & " " & Trim(cadena44)
+                excelFields.Add(New ExcelField("D", 51 + I, CellValues.String, cadena44))
+            Next
 
-            For I = 0 To 4
-            Header1 = ArchicoFiltroYear.ReadLine()
-            Dim NoPeligro1 = CByte(Header1.Split(",")(0))
-            NombrePeligroMD = ObtieneNombrePeligro(NoPeligro1)
-            Dim cadena44 = Header1.Split(",")(3)
-            cadena44 = NombrePeligroMD & " " & Multilenguaje.Por & " " & Trim(cadena44)
-            excelFields.Add(New ExcelField("F", 51 + I, CellValues.String, cadena44))
-        Next
-        ArchicoFiltroYear.Close()
+                For I = 0 To 4
+                Header1 = ArchicoFiltroYear.ReadLine()
+                Dim NoPeligro1 = CByte(Header1.Split(",")(0))
+                NombrePeligroMD = ObtieneNombrePeligro(NoPeligro1)
+                Dim cadena44 = Header1.Split(",")(3)
+                cadena44 = NombrePeligroMD & " " & Multilenguaje.Por & " " & Trim(cadena44)
+                excelFields.Add(New ExcelField("F", 51 + I, CellValues.String, cadena44))
+            Next
+            ArchicoFiltroYear.Close()
         End Using
 
             excelFields.Add(New ExcelField("D", 22, CellValues.Number, Val_Aseg_Total))
@@ -274,35 +274,35 @@ Module FnPoligonos
     ''' </summary>
     Sub IniciaVerifica(ByVal Archivo As String)
         Using Ar As New IO.FileStream(Archivo, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-        Using BR As New IO.BinaryReader(Ar)
-        Dim N As Byte = BR.ReadByte()
-        ReDim MEX(N)
-        Do While Ar.Position < Ar.Length
-            Dim k As Integer
-            ' A local declared without an initializer inside a loop keeps its value between
-            ' iterations, so k counts records and k-1 is the slot being filled.
-            k += 1
-            Dim NV As Integer = BR.ReadInt32
-            Dim Ndx As Integer = BR.ReadInt32
-            ReDim MEX(k - 1).NP(NV)
-            Dim X As Single, Y As Single
-            For v = 0 To MEX(k - 1).NP.Length - 1
-                X = BR.ReadSingle
-                Y = BR.ReadSingle
-                Dim RV As New PointLoc
-                RV.X = X
-                RV.Y = Y
-                MEX(k - 1).NP(v) = RV
-            Next
-            ' Slot 0 is overwritten with NV and the index, so real vertices sit in slots 1..NV and
-            ' callers must skip slot 0.
-            MEX(k - 1).NP(0).X = NV
-            MEX(k - 1).NP(0).Y = Ndx
+            Using BR As New IO.BinaryReader(Ar)
+                Dim N As Byte = BR.ReadByte()
+                ReDim MEX(N)
+                Do While Ar.Position < Ar.Length
+                    Dim k As Integer
+                    ' A local declared without an initializer inside a loop keeps its value between
+                    ' iterations, so k counts records and k-1 is the slot being filled.
+                    k += 1
+                    Dim NV As Integer = BR.ReadInt32
+                    Dim Ndx As Integer = BR.ReadInt32
+                    ReDim MEX(k - 1).NP(NV)
+                    Dim X As Single, Y As Single
+                    For v = 0 To MEX(k - 1).NP.Length - 1
+                        X = BR.ReadSingle
+                        Y = BR.ReadSingle
+                        Dim RV As New PointLoc
+                        RV.X = X
+                        RV.Y = Y
+                        MEX(k - 1).NP(v) = RV
+                    Next
+                    ' Slot 0 is overwritten with NV and the index, so real vertices sit in slots 1..NV and
+                    ' callers must skip slot 0.
+                    MEX(k - 1).NP(0).X = NV
+                    MEX(k - 1).NP(0).Y = Ndx
 
-        Loop
-        BR.Close()
-        Ar.Close()
-        End Using
+                Loop
+                BR.Close()
+                Ar.Close()
+            End Using
         End Using
 
     End Sub

@@ -352,46 +352,46 @@ Partial Module modComunes
         ' This method always appends and uses no first-call flag, so the caller must create or
         ' clear the file.
         Try
-        FileOpen(NA, Archivo, OpenMode.Append)
+            FileOpen(NA, Archivo, OpenMode.Append)
 
-        Dim firstCol = "frequence"
-        Dim secondCol = "fgu"
+            Dim firstCol = "frequence"
+            Dim secondCol = "fgu"
 
 
-        ' The column header is written on every call, so each hazard's block starts with its own
-        ' header.
-        Print(NA, firstCol + vbTab)
-        Print(NA, secondCol + vbTab)
-
-        PrintLine(NA)
-
-        ' The description file is opened and read in step with the scenarios, just as in the other
-        ' writers.
-        If Not (PeligroNum = 1 Or PeligroNum = 2) Then
-            FileOpen(NA + 1, Path.Combine(systemPath, "System", "EscenarioTotal" + CStr(PeligroNum) + ".bin"), OpenMode.Binary)
-        End If
-
-        Dim freq As String
-        Dim fgu As String
-        For I = 1 To R.NESC
-            If Not (PeligroNum = 1 Or PeligroNum = 2) Then
-                FileGet(NA + 1, D)
-            End If
-            ' Frequency gets ten fixed decimals (0.0001234 prints as 0.0001234000). The loss gets
-            ' two decimals with no group separator.
-            freq = Format(R.Frec(I), "0.0000000000")
-            fgu = Format(R.EsceTotal(I).EP, "##0.00")
-            Print(NA, freq + vbTab)
-            Print(NA, fgu + vbTab)
+            ' The column header is written on every call, so each hazard's block starts with its own
+            ' header.
+            Print(NA, firstCol + vbTab)
+            Print(NA, secondCol + vbTab)
 
             PrintLine(NA)
-        Next I
+
+            ' The description file is opened and read in step with the scenarios, just as in the other
+            ' writers.
+            If Not (PeligroNum = 1 Or PeligroNum = 2) Then
+                FileOpen(NA + 1, Path.Combine(systemPath, "System", "EscenarioTotal" + CStr(PeligroNum) + ".bin"), OpenMode.Binary)
+            End If
+
+            Dim freq As String
+            Dim fgu As String
+            For I = 1 To R.NESC
+                If Not (PeligroNum = 1 Or PeligroNum = 2) Then
+                    FileGet(NA + 1, D)
+                End If
+                ' Frequency gets ten fixed decimals (0.0001234 prints as 0.0001234000). The loss gets
+                ' two decimals with no group separator.
+                freq = Format(R.Frec(I), "0.0000000000")
+                fgu = Format(R.EsceTotal(I).EP, "##0.00")
+                Print(NA, freq + vbTab)
+                Print(NA, fgu + vbTab)
+
+                PrintLine(NA)
+            Next I
 
         Finally
-        FileClose(NA)
-        If Not (PeligroNum = 1 Or PeligroNum = 2) Then
-            FileClose(NA + 1)
-        End If
+            FileClose(NA)
+            If Not (PeligroNum = 1 Or PeligroNum = 2) Then
+                FileClose(NA + 1)
+            End If
         End Try
     End Sub
 

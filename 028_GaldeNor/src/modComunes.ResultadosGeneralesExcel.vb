@@ -88,58 +88,58 @@ Partial Module modComunes
 
                     ' Se introducen los múltiplos
                     Using leer As New StreamReader(obtenerRutaArchivo(2, False))
-                    For I = 1 To 7
-                        Call SetValuesInCell(worksheetPart, shareStringPart, "C", 39 + I, CStr(TR(I)))
-                    Next I
+                        For I = 1 To 7
+                            Call SetValuesInCell(worksheetPart, shareStringPart, "C", 39 + I, CStr(TR(I)))
+                        Next I
 
-                    ' Se salta la primera línea
-                    Data = leer.ReadLine
-
-                    ' proceso para llenado de archivo de salida de excel
-                    Dim tipoPeligro As String = Nothing
-                    ' Reads the five lines after the skipped header. Each line needs a numeric
-                    ' code in characters 1–7 (0–255 for CByte) and at least 82 characters for the
-                    ' 50-character model name at offset 32.
-                    For I = 0 To 4
-                        Data = leer.ReadLine           ' Line(3 + I)
-
-                        ' Se hace el corte de la linea para ubicar el nombre del peligro y sus modelos
-                        Select Case CByte(Data.Substring(1, 7))
-                            ' Codes outside 1–6 keep the hazard name of the previous line, because
-                            ' tipoPeligro is declared outside the loop.
-                            Case 1 : tipoPeligro = My.Resources.Multilenguaje.Marea
-                            Case 2 : tipoPeligro = My.Resources.Multilenguaje.Viento
-                            Case 3 : tipoPeligro = My.Resources.Multilenguaje.Tsunami
-                            Case 4 : tipoPeligro = My.Resources.Multilenguaje.Granizo
-                            Case 5 : tipoPeligro = My.Resources.Multilenguaje.Inundacion
-                            Case 6 : tipoPeligro = My.Resources.Multilenguaje.Huracan
-                        End Select
-
-                        Dim NombreModelo As String = Data.Substring(32, 50)
-
-                        ' se pasa el nombre del modelo y se le inserta antes la preposición por
-                        NombreModelo = tipoPeligro & " " & My.Resources.Multilenguaje.Por & " " & Trim(NombreModelo)
-
-                        ' se mandan escribir en la celda
-                        Call SetValuesInCell(worksheetPart, shareStringPart, "D", I + 51, NombreModelo)
-                    Next I
-
-                    ' proceso para llenado de archivo de salida de excel
-                    For I = 0 To 4
+                        ' Se salta la primera línea
                         Data = leer.ReadLine
-                        K = CByte(Data.Substring(1, 7))
 
-                        tipoPeligro = ObtieneNombrePeligro(K)
+                        ' proceso para llenado de archivo de salida de excel
+                        Dim tipoPeligro As String = Nothing
+                        ' Reads the five lines after the skipped header. Each line needs a numeric
+                        ' code in characters 1–7 (0–255 for CByte) and at least 82 characters for the
+                        ' 50-character model name at offset 32.
+                        For I = 0 To 4
+                            Data = leer.ReadLine           ' Line(3 + I)
 
-                        Dim NombreModelo As String = Data.Substring(32, 50)
+                            ' Se hace el corte de la linea para ubicar el nombre del peligro y sus modelos
+                            Select Case CByte(Data.Substring(1, 7))
+                                ' Codes outside 1–6 keep the hazard name of the previous line, because
+                                ' tipoPeligro is declared outside the loop.
+                                Case 1 : tipoPeligro = My.Resources.Multilenguaje.Marea
+                                Case 2 : tipoPeligro = My.Resources.Multilenguaje.Viento
+                                Case 3 : tipoPeligro = My.Resources.Multilenguaje.Tsunami
+                                Case 4 : tipoPeligro = My.Resources.Multilenguaje.Granizo
+                                Case 5 : tipoPeligro = My.Resources.Multilenguaje.Inundacion
+                                Case 6 : tipoPeligro = My.Resources.Multilenguaje.Huracan
+                            End Select
 
-                        ' se pasa el nombre del modelo y se le inserta antes la preposición por
-                        NombreModelo = tipoPeligro & " " & My.Resources.Multilenguaje.Por & " " & Trim(NombreModelo)
+                            Dim NombreModelo As String = Data.Substring(32, 50)
 
-                        ' se mandan escribir en la celda
-                        Call SetValuesInCell(worksheetPart, shareStringPart, "F", I + 51, NombreModelo)
-                    Next I
-                    leer.Close()
+                            ' se pasa el nombre del modelo y se le inserta antes la preposición por
+                            NombreModelo = tipoPeligro & " " & My.Resources.Multilenguaje.Por & " " & Trim(NombreModelo)
+
+                            ' se mandan escribir en la celda
+                            Call SetValuesInCell(worksheetPart, shareStringPart, "D", I + 51, NombreModelo)
+                        Next I
+
+                        ' proceso para llenado de archivo de salida de excel
+                        For I = 0 To 4
+                            Data = leer.ReadLine
+                            K = CByte(Data.Substring(1, 7))
+
+                            tipoPeligro = ObtieneNombrePeligro(K)
+
+                            Dim NombreModelo As String = Data.Substring(32, 50)
+
+                            ' se pasa el nombre del modelo y se le inserta antes la preposición por
+                            NombreModelo = tipoPeligro & " " & My.Resources.Multilenguaje.Por & " " & Trim(NombreModelo)
+
+                            ' se mandan escribir en la celda
+                            Call SetValuesInCell(worksheetPart, shareStringPart, "F", I + 51, NombreModelo)
+                        Next I
+                        leer.Close()
                     End Using
 
                 End If
