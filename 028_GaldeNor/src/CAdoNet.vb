@@ -132,7 +132,6 @@ Public Class CAdoNet
                         OCommand.ExecuteNonQuery()
                     Next
                     OCommand.Parameters.Clear()
-                    Lector.Close()
                 End Using
             End If
             ACECabeceras.Close()

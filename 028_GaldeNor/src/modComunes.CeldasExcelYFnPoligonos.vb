@@ -197,7 +197,6 @@ Private Function FillDocument(file As String) As Boolean
                 cadena44 = NombrePeligroMD & " " & Multilenguaje.Por & " " & Trim(cadena44)
                 excelFields.Add(New ExcelField("F", 51 + I, CellValues.String, cadena44))
             Next
-            ArchicoFiltroYear.Close()
         End Using
 
             excelFields.Add(New ExcelField("D", 22, CellValues.Number, Val_Aseg_Total))
@@ -300,8 +299,6 @@ Module FnPoligonos
                     MEX(k - 1).NP(0).Y = Ndx
 
                 Loop
-                BR.Close()
-                Ar.Close()
             End Using
         End Using
 

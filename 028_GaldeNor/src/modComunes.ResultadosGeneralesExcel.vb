@@ -139,7 +139,6 @@ Partial Module modComunes
                             ' se mandan escribir en la celda
                             Call SetValuesInCell(worksheetPart, shareStringPart, "F", I + 51, NombreModelo)
                         Next I
-                        leer.Close()
                     End Using
 
                 End If
