@@ -3,8 +3,6 @@ Imports GaldeNor.Funciones_Vulnerabilidad
 Module modViento
 
     'Variables locales
-    Private M_kE As Integer
-
     ' Datos de cada escenario del catálogo
     Private M_Cabeza_E As Tipo_MALLA
 
