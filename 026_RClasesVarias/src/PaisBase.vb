@@ -57,20 +57,17 @@ Public Class PaisBase : Implements IPaisGeneral
     ''' </summary>
     Default ReadOnly Property MallasEfectosSitio(ByVal amenaza As WELTEZO.HazardGrid.TipoAmenaza) As ArrayList
         Get
-            Dim Flag As Boolean = False
             Dim Arr As New ArrayList
             Dim v As Integer = 0
-            While Not Flag
+            While True
                 For Each de As DictionaryEntry In mvarEfectosSitio
                     If de.Key.ToString.Contains(amenaza.ToString + "_" + CStr(v)) Then
                         Arr.Add(de.Value)
-                        Flag = True
                         Exit For
                     End If
                 Next
                 v += 1
                 If v >= mvarEfectosSitio.Count Then Exit While
-                Flag = False
             End While
             Return Arr
         End Get
