@@ -27,7 +27,6 @@ Partial Public Class CResEvaluacion
     ' convierte un string de notacion numerica (N#,##0.00 o C#,##0.00) en un double
     Public Function ConvertToDoubleRegional(ByVal numericStr As String, ByVal provider As IFormatProvider, ByVal signo As Integer) As Double
 
-        Dim dblValue As Double = 0.0
         Dim newstr As String = Nothing
         Dim cadena As String = Nothing
         Dim position As Integer = 0
@@ -82,7 +81,7 @@ Partial Public Class CResEvaluacion
             dbld = Convert.ToDecimal(newstr)
         Catch ex As Exception
             ' On failure dbld holds 0.
-            dbld = dblValue
+            dbld = 0.0
         End Try
         Try
             db = Convert.ToDecimal(newstr, provider)
