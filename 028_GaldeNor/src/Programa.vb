@@ -25,7 +25,7 @@ Partial Module Program
 		' range. Warning group 2 means a value is present where it is not expected, and group 3
 		' means an out-of-range value was cleared. The highest bit used is 60, so every mask fits
 		' in a Long.
-		Dim Error_Renamed(3) As Long
+		Dim ClaveError(3) As Long
 		Dim Advertencia(3) As Long
 
 		Dim TBNewRowERROR As DataRow = Nothing, TBNewRowAdvert As DataRow = Nothing
@@ -76,7 +76,7 @@ Partial Module Program
 						' The flags are added with +=, so each bit must be added at most once per
 						' record. A second addition would carry into the next bit and change the
 						' problem count.
-						Error_Renamed(3) += 2 ^ 47
+						ClaveError(3) += 2 ^ 47
 					End If
 
 				End If
@@ -89,19 +89,19 @@ Partial Module Program
 
 							Case 0
 								If Convert.IsDBNull(Fila.Item(0)) Then
-									Error_Renamed(1) += 2 ^ 0
+									ClaveError(1) += 2 ^ 0
 								Else
 									Dim regNumPoliza As String = Trim(CStr(Fila.Item(0)))
 									If regNumPoliza.Length > 50 Then
-										Error_Renamed(3) += 2 ^ 0
+										ClaveError(3) += 2 ^ 0
 									End If
 								End If
 
 							Case 1
 								If Convert.IsDBNull(Fila.Item(1)) Then
-									Error_Renamed(1) += 2 ^ 1
+									ClaveError(1) += 2 ^ 1
 								ElseIf Not (Fila.Item(1) >= 1 And Fila.Item(1) <= 3000000) Then
-									Error_Renamed(3) += 2 ^ 1
+									ClaveError(3) += 2 ^ 1
 								End If
 							Case 2
 								' In a Colectiva portfolio, columns 2, 3 and 8 to 13 are expected
@@ -113,9 +113,9 @@ Partial Module Program
 									End If
 								Else
 									If Convert.IsDBNull(Fila.Item(2)) Then
-										Error_Renamed(1) += 2 ^ 2
+										ClaveError(1) += 2 ^ 2
 									ElseIf _analysis.CutOffDate.Date < Fila.Item(2) Then
-										Error_Renamed(3) += 2 ^ 2
+										ClaveError(3) += 2 ^ 2
 									End If
 								End If
 							Case 3
@@ -125,16 +125,16 @@ Partial Module Program
 									End If
 								Else
 									If Convert.IsDBNull(Fila.Item(3)) Then
-										Error_Renamed(1) += 2 ^ 3
+										ClaveError(1) += 2 ^ 3
 									ElseIf _analysis.CutOffDate.Date >= Fila.Item(3) Then
-										Error_Renamed(3) += 2 ^ 3
+										ClaveError(3) += 2 ^ 3
 									End If
 								End If
 							Case 4, 5, 6, 7
 								'error1 Tiene Valor vacio
 
 								If Convert.IsDBNull(Fila.Item(Control)) Then
-									Error_Renamed(1) += 2 ^ Control
+									ClaveError(1) += 2 ^ Control
 
 								Else
 									' The value is rewritten as text with two decimals, for
@@ -142,7 +142,7 @@ Partial Module Program
 									' readers see that text, not the original number.
 									Fila.Item(Control) = (Convert.ToDouble(Fila(Control))).ToString("N2")
 									If Not Fila.Item(Control) >= 0 Then
-										Error_Renamed(3) += 2 ^ Control
+										ClaveError(3) += 2 ^ Control
 									End If
 								End If
 							Case 8
@@ -154,10 +154,10 @@ Partial Module Program
 									'error 1 Tiene Valor Vacio
 									'error3 no esta entre 0 y 100
 									If Convert.IsDBNull(Fila.Item(Control)) Then
-										Error_Renamed(1) += 2 ^ Control
+										ClaveError(1) += 2 ^ Control
 									Else
 										If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 100) Then
-											Error_Renamed(3) += 2 ^ Control
+											ClaveError(3) += 2 ^ Control
 										End If
 									End If
 								End If
@@ -170,13 +170,13 @@ Partial Module Program
 									'tiene Valor vacio
 									'not (valor>=0 and valor<=2)
 									If Convert.IsDBNull(Fila.Item(Control)) Then
-										Error_Renamed(1) += 2 ^ Control
+										ClaveError(1) += 2 ^ Control
 									Else
 										' Column 9 must be 0, 1 or 2. The cross-checks between
 										' sums insured, limits and deductibles below run only when
 										' it is not 0. Any empty amount counts as 0 there.
 										If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 2) Then
-											Error_Renamed(3) += 2 ^ Control
+											ClaveError(3) += 2 ^ Control
 										ElseIf Not Fila.Item(Control) = 0 Then
 
 											Dim ValorAsegurinmueble As Double, ValorAseguratotalConti As Double,
@@ -276,7 +276,7 @@ Partial Module Program
 													' error bit 51 is set.
 													CalculoValorInmuebleSumsxDeductiblePciones = (ValorAsegurinmueble + ValorAseguratotalConti) * dedIncendio / 100
 													If CalculoValorInmuebleSumsxDeductiblePciones > VPMP Then
-														Error_Renamed(3) += 2 ^ 51
+														ClaveError(3) += 2 ^ 51
 													End If
 													'condiciones de consecuencix
 													If LimitemaxConsecsuDibleFalta > ValorasegurablTotConsec Then
@@ -284,7 +284,7 @@ Partial Module Program
 													End If
 													CalculoValorInmuebleSumsxDeductiblePciones = ValorasegurablTotConsec * dedConsevcobert / 100
 													If CalculoValorInmuebleSumsxDeductiblePciones > LimitemaxConsecsuDibleFalta Then
-														Error_Renamed(3) += CLng(2 ^ 55)
+														ClaveError(3) += CLng(2 ^ 55)
 													End If
 													'condiciones de convenio 
 													If LimiteMaximoConvevioBaceEmplazaDra > ValorAsegurautotalconv Then
@@ -292,7 +292,7 @@ Partial Module Program
 													End If
 													CalculoValorInmuebleSumsxDeductiblePciones = ValorAsegurautotalconv * dedConv / 100
 													If CalculoValorInmuebleSumsxDeductiblePciones > LimiteMaximoConvevioBaceEmplazaDra Then
-														Error_Renamed(3) += CLng(2 ^ 57)
+														ClaveError(3) += CLng(2 ^ 57)
 													End If
 												Case 2
 													' Type 2 adds the consequential value into the
@@ -305,7 +305,7 @@ Partial Module Program
 
 													CalculoValorInmuebleSumsxDeductiblePciones = (ValorAsegurinmueble + ValorAseguratotalConti + ValorasegurablTotConsec) * dedIncendio / 100
 													If CalculoValorInmuebleSumsxDeductiblePciones > VPMP Then
-														Error_Renamed(3) += CLng(2 ^ 53)
+														ClaveError(3) += CLng(2 ^ 53)
 													End If
 
 													If LimiteMaximoConvevioBaceEmplazaDra > ValorAsegurautotalconv Then
@@ -313,7 +313,7 @@ Partial Module Program
 													End If
 													CalculoValorInmuebleSumsxDeductiblePciones = ValorAsegurautotalconv * dedConv / 100
 													If CalculoValorInmuebleSumsxDeductiblePciones > LimiteMaximoConvevioBaceEmplazaDra Then
-														Error_Renamed(3) += CLng(2 ^ 57)
+														ClaveError(3) += CLng(2 ^ 57)
 													End If
 
 												Case Else
@@ -338,11 +338,11 @@ Partial Module Program
 										'fila control Error.renmed 1 si es vacio
 										If Convert.IsDBNull(Fila.Item(Control)) Then
 											If Not Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 0 Then
-												Error_Renamed(1) += 2 ^ Control
+												ClaveError(1) += 2 ^ Control
 											End If
 										Else
 											If Not (Fila.Item(Control) >= 0) Then
-												Error_Renamed(3) += CLng(2 ^ Control)
+												ClaveError(3) += CLng(2 ^ Control)
 											Else
 												If Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 0 Then
 													If Fila.Item(Control) <> 0 Then
@@ -364,7 +364,7 @@ Partial Module Program
 
 										If Convert.IsDBNull(Fila.Item(Control)) Then
 											If Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 1 Then
-												Error_Renamed(1) += 2 ^ Control
+												ClaveError(1) += 2 ^ Control
 											End If
 										Else
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
@@ -374,7 +374,7 @@ Partial Module Program
 													End If
 												Case 1
 													If Not Fila.Item(Control) >= 0 Then
-														Error_Renamed(3) += CLng(2 ^ Control)
+														ClaveError(3) += CLng(2 ^ Control)
 													End If
 												Case 2
 													If Fila.Item(Control) <> 0 Then
@@ -394,7 +394,7 @@ Partial Module Program
 									If Not Convert.IsDBNull(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO)) Then
 										If Convert.IsDBNull(Fila.Item(Control)) Then
 											If Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 1 Then
-												Error_Renamed(1) += 2 ^ Control
+												ClaveError(1) += 2 ^ Control
 											End If
 										Else
 
@@ -405,7 +405,7 @@ Partial Module Program
 													End If
 												Case 1
 													If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 365) Then
-														Error_Renamed(3) += CLng(2 ^ Control)
+														ClaveError(3) += CLng(2 ^ Control)
 													End If
 												Case 2
 													If Fila.Item(Control) <> 0 Then
@@ -426,7 +426,7 @@ Partial Module Program
 									If Not Convert.IsDBNull(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO)) Then
 										If Convert.IsDBNull(Fila.Item(Control)) Then
 											If Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 1 Or Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 2 Then
-												Error_Renamed(1) += 2 ^ Control
+												ClaveError(1) += 2 ^ Control
 											End If
 										Else
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
@@ -436,7 +436,7 @@ Partial Module Program
 													End If
 												Case 1, 2
 													If Not Fila.Item(Control) >= 0 Then
-														Error_Renamed(3) += CLng(2 ^ Control)
+														ClaveError(3) += CLng(2 ^ Control)
 													End If
 												Case Else
 											End Select
@@ -456,17 +456,17 @@ Partial Module Program
 									ElseIf TipoPoliza = 1 Then
 										'tiene valor numerico vacio
 										If Convert.IsDBNull(Fila.Item(Control)) Then
-											Error_Renamed(1) += 2 ^ Control
+											ClaveError(1) += 2 ^ Control
 										End If
 									End If
 								Else
 									'tiene Valor numerico vacio
 									'no(valor>=0 and <=100)
 									If Convert.IsDBNull(Fila.Item(Control)) Then
-										Error_Renamed(1) += 2 ^ Control
+										ClaveError(1) += 2 ^ Control
 									Else
 										If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 100) Then
-											Error_Renamed(3) += CLng(2 ^ Control)
+											ClaveError(3) += CLng(2 ^ Control)
 										End If
 									End If
 								End If
@@ -480,25 +480,25 @@ Partial Module Program
 										'error1 tiene valor numerico vacio
 										If Convert.IsDBNull(Fila.Item(Control)) Then
 											If Not Convert.IsDBNull(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO)) AndAlso Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 0 Then
-												Error_Renamed(1) += 2 ^ Control
+												ClaveError(1) += 2 ^ Control
 											End If
 										End If
 									End If
 								Else
 									'primer if (fila(multilenguaje.tiporiesgo))no es vacio
 									'segundo if fila control es vqacio
-									' tercer if fila control es vacioError.rename1 fila tiporiesgo=0
-									'		(fila control)no(>0<100)error.rename3=15
+									' tercer if fila control es vacio ClaveError(1) fila tiporiesgo=0
+									'		(fila control)no(>0<100)ClaveError(3)=15
 									If Not Convert.IsDBNull(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO)) Then
 										If Convert.IsDBNull(Fila.Item(Control)) Then
 											If Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 0 Then
-												Error_Renamed(1) += 2 ^ Control
+												ClaveError(1) += 2 ^ Control
 											End If
 										Else
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
 												Case 0
 													If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 100) Then
-														Error_Renamed(3) += CLng(2 ^ Control)
+														ClaveError(3) += CLng(2 ^ Control)
 													End If
 												Case 1
 													If Fila.Item(Control) <> 0 Then
@@ -522,20 +522,20 @@ Partial Module Program
 									ElseIf TipoPoliza = 1 Then
 										'error 1 tiene valor numerico vacio
 										If Convert.IsDBNull(Fila.Item(Control)) Then
-											Error_Renamed(1) += 2 ^ Control
+											ClaveError(1) += 2 ^ Control
 										End If
 									End If
 								Else
 									If Not Convert.IsDBNull(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO)) Then
 										If Convert.IsDBNull(Fila.Item(Control)) Then
 											If Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 0 Or Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 1 Then
-												Error_Renamed(1) += 2 ^ Control
+												ClaveError(1) += 2 ^ Control
 											End If
 										Else
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
 												Case 0, 1
 													If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 100) Then
-														Error_Renamed(3) += CLng(2 ^ Control)
+														ClaveError(3) += CLng(2 ^ Control)
 													End If
 												Case 2
 													If Fila.Item(Control) <> 0 Then
@@ -555,20 +555,20 @@ Partial Module Program
 									ElseIf TipoPoliza = 1 Then
 										'error1 =tiene valor nueimrico vacio
 										If Convert.IsDBNull(Fila.Item(Control)) Then
-											Error_Renamed(1) += 2 ^ Control
+											ClaveError(1) += 2 ^ Control
 										End If
 									End If
 								Else
 									If Not Convert.IsDBNull(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO)) Then
 										If Convert.IsDBNull(Fila.Item(Control)) Then
 											If Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 0 Then
-												Error_Renamed(1) += 2 ^ Control
+												ClaveError(1) += 2 ^ Control
 											End If
 										Else
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
 												Case 0
 													If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 100) Then
-														Error_Renamed(3) += CLng(2 ^ Control)
+														ClaveError(3) += CLng(2 ^ Control)
 													End If
 												Case 1
 													If Fila.Item(Control) <> 0 Then
@@ -591,20 +591,20 @@ Partial Module Program
 										End If
 									ElseIf TipoPoliza = 1 Then
 										If Convert.IsDBNull(Fila.Item(Control)) Then
-											Error_Renamed(1) += 2 ^ Control
+											ClaveError(1) += 2 ^ Control
 										End If
 									End If
 								Else
 									If Not Convert.IsDBNull(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO)) Then
 										If Convert.IsDBNull(Fila.Item(Control)) Then
 											If Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 0 Or Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO) = 1 Then
-												Error_Renamed(1) += 2 ^ Control
+												ClaveError(1) += 2 ^ Control
 											End If
 										Else
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
 												Case 0, 1
 													If Not (Fila.Item(Control) >= 0 And Fila.Item(Control) <= 100) Then
-														Error_Renamed(3) += CLng(2 ^ Control)
+														ClaveError(3) += CLng(2 ^ Control)
 													End If
 												Case 2
 													If Fila.Item(Control) <> 0 Then
@@ -627,12 +627,12 @@ Partial Module Program
 								End If
 							Case 23
 								If Convert.IsDBNull(Fila.Item(Control)) Then
-									Error_Renamed(1) += 2 ^ Control
+									ClaveError(1) += 2 ^ Control
 								Else
 
-									'if fila control no (valor entre 1000 and 16910 or entre 20000 and 99999)error.rename3
+									'if fila control no (valor entre 1000 and 16910 or entre 20000 and 99999) ClaveError(3)
 									If Not (((Fila.Item(Control) >= 1000 And Fila.Item(Control) <= 16910)) Or ((Fila.Item(Control) >= 20000 And Fila.Item(Control) <= 99999))) Then
-										Error_Renamed(3) += CLng(2 ^ Control)
+										ClaveError(3) += CLng(2 ^ Control)
 									ElseIf Not Convert.IsDBNull(Fila.Item(Multilenguaje.PRIMERA_LINEA_MAR)) Then
 
 										If (Fila.Item(Control) >= 1000 And Fila.Item(Control) <= 16910) And (Fila.Item(Multilenguaje.PRIMERA_LINEA_MAR) = 1) Then
@@ -656,10 +656,10 @@ Partial Module Program
 								End If
 							Case 26
 								If Convert.IsDBNull(Fila.Item(Control)) Then
-									Error_Renamed(1) += 2 ^ Control
+									ClaveError(1) += 2 ^ Control
 								Else
 									If Not (Fila.Item(Control) >= 1 And Fila.Item(Control) <= 2) Then
-										Error_Renamed(3) += CLng(2 ^ Control)
+										ClaveError(3) += CLng(2 ^ Control)
 									End If
 								End If
 							Case 27, 36, 37
@@ -685,13 +685,13 @@ Partial Module Program
 								End If
 							Case 30
 								If Convert.IsDBNull(Fila.Item(Control)) Then
-									Error_Renamed(1) += 2 ^ Control
+									ClaveError(1) += 2 ^ Control
 								ElseIf Not (Fila.Item(Control) >= 1 And Fila.Item(Control) <= 33) Then
 									' The value 34 is accepted only when VersionWELTEZO is set.
 									' Any other value outside 1 to 33 is an error.
 									If Fila.Item(Control) = 34 And VersionWELTEZO Then
 									Else
-										Error_Renamed(3) += CLng(2 ^ Control)
+										ClaveError(3) += CLng(2 ^ Control)
 									End If
 								ElseIf Not Convert.IsDBNull(Fila.Item(Multilenguaje.NUM_PISOS)) Then
 
@@ -704,9 +704,9 @@ Partial Module Program
 								End If
 							Case 31
 								If Convert.IsDBNull(Fila.Item(Control)) Then
-									Error_Renamed(1) += 2 ^ Control
+									ClaveError(1) += 2 ^ Control
 								ElseIf Not (Fila.Item(Control) >= 1 And Fila.Item(Multilenguaje.NUM_PISOS) <= 57) Then
-									Error_Renamed(3) += CLng(2 ^ Control)
+									ClaveError(3) += CLng(2 ^ Control)
 								End If
 							Case 32
 								If Not Convert.IsDBNull(Fila.Item(Control)) Then
@@ -726,9 +726,9 @@ Partial Module Program
 								End If
 							Case 33
 								If Convert.IsDBNull(Fila.Item(Control)) Then
-									Error_Renamed(1) += 2 ^ Control
+									ClaveError(1) += 2 ^ Control
 								ElseIf Not (Fila.Item(Control) >= 1 And Fila.Item(Control) <= 4) Then
-									Error_Renamed(3) += CLng(2 ^ Control)
+									ClaveError(3) += CLng(2 ^ Control)
 								End If
 							Case 34
 								If Not Convert.IsDBNull(Fila.Item(Control)) Then
@@ -756,22 +756,22 @@ Partial Module Program
 				' appended to it as comma lists. For example, group 1 value 16 and group 3 value
 				' 128 give TipoError "1,3" and ClaveError "16,128".
 				For Control = 1 To 3
-					If Error_Renamed(Control) <> 0 Then
+					If ClaveError(Control) <> 0 Then
 						If BanderaEsError Then
 							TBNewRowERROR(Multilenguaje.TipoError) += "," & CStr(Control)
-							TBNewRowERROR(Multilenguaje.ClaveError) += "," & CStr(Error_Renamed(Control))
+							TBNewRowERROR(Multilenguaje.ClaveError) += "," & CStr(ClaveError(Control))
 							' The number of problems is the count of 1 digits in the binary mask.
 							' For example, 80 is 1010000 in binary, which counts as 2.
-							NumOcurrenciaError += OCHerramientas.NumCaracteresRepeti2(OCHerramientas.ConversionBaseN(Error_Renamed(Control), 2), "1"c)
+							NumOcurrenciaError += OCHerramientas.NumCaracteresRepeti2(OCHerramientas.ConversionBaseN(ClaveError(Control), 2), "1"c)
 						Else
 							TBNewRowERROR = TBResultados.NewRow
 							TBNewRowERROR.Item(Multilenguaje.NombreTabla) = TBCartera.TableName
 							TBNewRowERROR.Item(Multilenguaje.NUMEROPOLIZA) = NumPoliza
 							TBNewRowERROR.Item(Multilenguaje.NumeroRegistro) = REGISTRONumRegistro
 							TBNewRowERROR.Item(Multilenguaje.TipoError) = Control
-							TBNewRowERROR.Item(Multilenguaje.ClaveError) = Error_Renamed(Control)
+							TBNewRowERROR.Item(Multilenguaje.ClaveError) = ClaveError(Control)
 							TBNewRowERROR.Item(Multilenguaje.NumRegEliminado) = NumRegEliminado
-							NumOcurrenciaError += OCHerramientas.NumCaracteresRepeti2(OCHerramientas.ConversionBaseN(Error_Renamed(Control), 2), "1"c)
+							NumOcurrenciaError += OCHerramientas.NumCaracteresRepeti2(OCHerramientas.ConversionBaseN(ClaveError(Control), 2), "1"c)
 							TBResultados.Rows.Add(TBNewRowERROR)
 							' This counter rises once per record, on the first group that has
 							' errors. Adding more groups to the same record does not change it.
@@ -819,7 +819,7 @@ Partial Module Program
 					End If
 					' The masks are reset here for the next record. If the record's checks were
 					' abandoned by an exception, the handler below resets them.
-					Error_Renamed(Control) = 0
+					ClaveError(Control) = 0
 					Advertencia(Control) = 0
 				Next Control
 
@@ -840,7 +840,7 @@ Partial Module Program
 			Catch ex As Exception
 				ErrorLog(String.Format("RECORD:{0} MESSAGE:{1}", REGISTRONumRegistro, ex.Message))
 				NumRegEliminado += 1
-				Array.Clear(Error_Renamed, 0, Error_Renamed.Length) : Array.Clear(Advertencia, 0, Advertencia.Length)
+				Array.Clear(ClaveError, 0, ClaveError.Length) : Array.Clear(Advertencia, 0, Advertencia.Length)
 			End Try
 		Next Fila
 
