@@ -179,60 +179,60 @@ Partial Module Program
 											ClaveError(3) += 2 ^ Control
 										ElseIf Not Fila.Item(Control) = 0 Then
 
-											Dim ValorAsegurinmueble As Double, ValorAseguratotalConti As Double,
-											ValorasegurablTotConsec As Double, ValorAsegurautotalconv As Double,
-											VPMP As Double, LimitemaxConsecsuDibleFalta As Double,
-											LimiteMaximoConvevioBaceEmplazaDra As Double, SumasXinmueble As Double,
-											CalculoValorInmuebleSumsxDeductiblePciones As Double
+											Dim ValorAsegurableInmueble As Double, ValorAsegurableContenidos As Double,
+											ValorAsegurableConsec As Double, ValorAsegurableConvenio As Double,
+											MontoPrimerRiesgo As Double, LimiteMaximoConsec As Double,
+											LimiteMaximoConvenio As Double, SumasXinmueble As Double,
+											MontoDeducible As Double
 
-											Dim dedIncendio As Double, DedContenidos As Double, dedConsevcobert As Double, dedConv As Double
+											Dim dedIncendio As Double, DedContenidos As Double, dedConsec As Double, dedConv As Double
 
 											If Convert.IsDBNull(Fila.Item(Multilenguaje.INM_VALOR_ASEGURABLE)) Then
-												ValorAsegurinmueble = 0
+												ValorAsegurableInmueble = 0
 											Else
-												ValorAsegurinmueble = CDbl(Fila.Item(Multilenguaje.INM_VALOR_ASEGURABLE))
+												ValorAsegurableInmueble = CDbl(Fila.Item(Multilenguaje.INM_VALOR_ASEGURABLE))
 											End If
 											If Convert.IsDBNull(Fila.Item(Multilenguaje.CONT_VALOR_ASEGURABLE)) Then
-												ValorAseguratotalConti = 0
+												ValorAsegurableContenidos = 0
 											Else
-												ValorAseguratotalConti = CDbl(Fila.Item(Multilenguaje.CONT_VALOR_ASEGURABLE))
+												ValorAsegurableContenidos = CDbl(Fila.Item(Multilenguaje.CONT_VALOR_ASEGURABLE))
 											End If
 											If Convert.IsDBNull(Fila.Item(Multilenguaje.CONSEC_VALOR_ASEGURABLE)) Then
-												ValorasegurablTotConsec = 0
+												ValorAsegurableConsec = 0
 											Else
-												ValorasegurablTotConsec = CDbl(Fila.Item(Multilenguaje.CONSEC_VALOR_ASEGURABLE))
+												ValorAsegurableConsec = CDbl(Fila.Item(Multilenguaje.CONSEC_VALOR_ASEGURABLE))
 											End If
 											If Convert.IsDBNull(Fila.Item(Multilenguaje.CONVENIO_VALOR_ASEGURABLE)) Then
-												ValorAsegurautotalconv = 0
+												ValorAsegurableConvenio = 0
 											Else
-												ValorAsegurautotalconv = CDbl(Fila.Item(Multilenguaje.CONVENIO_VALOR_ASEGURABLE))
+												ValorAsegurableConvenio = CDbl(Fila.Item(Multilenguaje.CONVENIO_VALOR_ASEGURABLE))
 											End If
 
 
 											If Convert.IsDBNull(Fila.Item(Multilenguaje.MONTO_PRIMER_RIESGO)) Then
-												VPMP = 0
+												MontoPrimerRiesgo = 0
 											Else
-												VPMP = CDbl(Fila.Item(Multilenguaje.MONTO_PRIMER_RIESGO))
+												MontoPrimerRiesgo = CDbl(Fila.Item(Multilenguaje.MONTO_PRIMER_RIESGO))
 											End If
 
 											If Convert.IsDBNull(Fila.Item(Multilenguaje.CONSEC_LIMITE_MAXIMO)) Then
-												LimitemaxConsecsuDibleFalta = 0
+												LimiteMaximoConsec = 0
 											Else
 												' When the consequential limit is 0 but the coverage
 												' period and the insurable value are given, the
 												' limit is derived pro rata over 365 days. For
 												' example, 90 × 730,000 / 365 = 180,000.
 												If Fila.Item(Multilenguaje.CONSEC_LIMITE_MAXIMO) = 0 And Not Convert.IsDBNull(Fila.Item(Multilenguaje.CONSEC_PERIODO_COBERTURA)) And Not Convert.IsDBNull(Fila.Item(Multilenguaje.CONSEC_VALOR_ASEGURABLE)) Then
-													LimitemaxConsecsuDibleFalta = (Fila.Item(Multilenguaje.CONSEC_PERIODO_COBERTURA) * Fila.Item(Multilenguaje.CONSEC_VALOR_ASEGURABLE)) / 365
+													LimiteMaximoConsec = (Fila.Item(Multilenguaje.CONSEC_PERIODO_COBERTURA) * Fila.Item(Multilenguaje.CONSEC_VALOR_ASEGURABLE)) / 365
 												Else
-													LimitemaxConsecsuDibleFalta = CDbl(Fila.Item(Multilenguaje.CONSEC_LIMITE_MAXIMO))
+													LimiteMaximoConsec = CDbl(Fila.Item(Multilenguaje.CONSEC_LIMITE_MAXIMO))
 												End If
 											End If
 
 											If Convert.IsDBNull(Fila.Item(Multilenguaje.CONVENIO_LIMITE_MAXIMO)) Then
-												LimiteMaximoConvevioBaceEmplazaDra = 0
+												LimiteMaximoConvenio = 0
 											Else
-												LimiteMaximoConvevioBaceEmplazaDra = CDbl(Fila.Item(Multilenguaje.CONVENIO_LIMITE_MAXIMO))
+												LimiteMaximoConvenio = CDbl(Fila.Item(Multilenguaje.CONVENIO_LIMITE_MAXIMO))
 											End If
 
 											If Convert.IsDBNull(Fila.Item(Multilenguaje.INM_DEDUCIBLE)) Then
@@ -248,9 +248,9 @@ Partial Module Program
 											End If
 
 											If Convert.IsDBNull(Fila.Item(Multilenguaje.CONSEC_DEDUCIBLE)) Then
-												dedConsevcobert = 0
+												dedConsec = 0
 											Else
-												dedConsevcobert = CDbl(Fila.Item(Multilenguaje.CONSEC_DEDUCIBLE))
+												dedConsec = CDbl(Fila.Item(Multilenguaje.CONSEC_DEDUCIBLE))
 											End If
 
 											If Convert.IsDBNull(Fila.Item(Multilenguaje.CONVENIO_DEDUCIBLE)) Then
@@ -266,53 +266,53 @@ Partial Module Program
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
 												Case 0
 												Case 1
-													SumasXinmueble = ValorAsegurinmueble + ValorAseguratotalConti
-													If VPMP > SumasXinmueble Then
+													SumasXinmueble = ValorAsegurableInmueble + ValorAsegurableContenidos
+													If MontoPrimerRiesgo > SumasXinmueble Then
 														Advertencia(3) += 2 ^ 50
 													End If
 													' The deductible is a percentage of the combined
 													' value. For example, (1,000,000 + 200,000) × 5 /
 													' 100 = 60,000. If the first-risk amount is 50,000,
 													' error bit 51 is set.
-													CalculoValorInmuebleSumsxDeductiblePciones = (ValorAsegurinmueble + ValorAseguratotalConti) * dedIncendio / 100
-													If CalculoValorInmuebleSumsxDeductiblePciones > VPMP Then
+													MontoDeducible = (ValorAsegurableInmueble + ValorAsegurableContenidos) * dedIncendio / 100
+													If MontoDeducible > MontoPrimerRiesgo Then
 														ClaveError(3) += 2 ^ 51
 													End If
 													'condiciones de consecuencix
-													If LimitemaxConsecsuDibleFalta > ValorasegurablTotConsec Then
+													If LimiteMaximoConsec > ValorAsegurableConsec Then
 														Advertencia(3) += 2 ^ 54
 													End If
-													CalculoValorInmuebleSumsxDeductiblePciones = ValorasegurablTotConsec * dedConsevcobert / 100
-													If CalculoValorInmuebleSumsxDeductiblePciones > LimitemaxConsecsuDibleFalta Then
+													MontoDeducible = ValorAsegurableConsec * dedConsec / 100
+													If MontoDeducible > LimiteMaximoConsec Then
 														ClaveError(3) += CLng(2 ^ 55)
 													End If
 													'condiciones de convenio 
-													If LimiteMaximoConvevioBaceEmplazaDra > ValorAsegurautotalconv Then
+													If LimiteMaximoConvenio > ValorAsegurableConvenio Then
 														Advertencia(3) += 2 ^ 56
 													End If
-													CalculoValorInmuebleSumsxDeductiblePciones = ValorAsegurautotalconv * dedConv / 100
-													If CalculoValorInmuebleSumsxDeductiblePciones > LimiteMaximoConvevioBaceEmplazaDra Then
+													MontoDeducible = ValorAsegurableConvenio * dedConv / 100
+													If MontoDeducible > LimiteMaximoConvenio Then
 														ClaveError(3) += CLng(2 ^ 57)
 													End If
 												Case 2
 													' Type 2 adds the consequential value into the
 													' first-risk sum and has no separate
 													' consequential-limit checks.
-													SumasXinmueble = ValorAsegurinmueble + ValorAseguratotalConti + ValorasegurablTotConsec
-													If VPMP > SumasXinmueble Then
+													SumasXinmueble = ValorAsegurableInmueble + ValorAsegurableContenidos + ValorAsegurableConsec
+													If MontoPrimerRiesgo > SumasXinmueble Then
 														Advertencia(3) += 2 ^ 52
 													End If
 
-													CalculoValorInmuebleSumsxDeductiblePciones = (ValorAsegurinmueble + ValorAseguratotalConti + ValorasegurablTotConsec) * dedIncendio / 100
-													If CalculoValorInmuebleSumsxDeductiblePciones > VPMP Then
+													MontoDeducible = (ValorAsegurableInmueble + ValorAsegurableContenidos + ValorAsegurableConsec) * dedIncendio / 100
+													If MontoDeducible > MontoPrimerRiesgo Then
 														ClaveError(3) += CLng(2 ^ 53)
 													End If
 
-													If LimiteMaximoConvevioBaceEmplazaDra > ValorAsegurautotalconv Then
+													If LimiteMaximoConvenio > ValorAsegurableConvenio Then
 														Advertencia(3) += 2 ^ 56
 													End If
-													CalculoValorInmuebleSumsxDeductiblePciones = ValorAsegurautotalconv * dedConv / 100
-													If CalculoValorInmuebleSumsxDeductiblePciones > LimiteMaximoConvevioBaceEmplazaDra Then
+													MontoDeducible = ValorAsegurableConvenio * dedConv / 100
+													If MontoDeducible > LimiteMaximoConvenio Then
 														ClaveError(3) += CLng(2 ^ 57)
 													End If
 
