@@ -44,7 +44,7 @@ Partial Module Program
         Dim ValorInm As Double = 0.0
         Dim ValorCont As Double = 0.0
         Dim ValorCons As Double = 0.0
-        Dim ValarConv As Double = 0.0
+        Dim ValorConv As Double = 0.0
         Dim SumaValorAseg As Double = 0.0
         Dim NumRregCartera As Integer
         Dim NumRegCapas As Integer
@@ -103,7 +103,7 @@ Partial Module Program
             ValorInm = 0.0
             ValorCont = 0.0
             ValorCons = 0.0
-            ValarConv = 0.0
+            ValorConv = 0.0
             ' The policy is not skipped here. The sum stays 0, and the layer and field checks
             ' below still run on the empty table. A policy missing both tables gets two result
             ' rows.
@@ -150,11 +150,11 @@ Partial Module Program
                     ValorCons = renglon("CONSEC_VALOR_ASEGURABLE")
                 End If
                 If IsDBNull(renglon("CONVENIO_VALOR_ASEGURABLE")) Then
-                    ValarConv = 0.0
+                    ValorConv = 0.0
                 Else
-                    ValarConv = renglon("CONVENIO_VALOR_ASEGURABLE")
+                    ValorConv = renglon("CONVENIO_VALOR_ASEGURABLE")
                 End If
-                SumaValorAseg += ValorInm + ValorCont + ValorCons + ValarConv
+                SumaValorAseg += ValorInm + ValorCont + ValorCons + ValorConv
             Next
 
 
@@ -248,7 +248,7 @@ Partial Module Program
         Dim ValorInm As Double = 0.0
         Dim ValorCont As Double = 0.0
         Dim ValorCons As Double = 0.0
-        Dim ValarConv As Double = 0.0
+        Dim ValorConv As Double = 0.0
         Dim SumaValorAseg As Double = 0.0
         Dim NumRregCartera As Integer
         Dim NumRegCapas As Integer
@@ -301,7 +301,7 @@ Partial Module Program
             ValorInm = 0.0
             ValorCont = 0.0
             ValorCons = 0.0
-            ValarConv = 0.0
+            ValorConv = 0.0
             If TBCartera.Rows.Count = 0 Then 'No hay datos para la tabla de cartera, por lo tanto no se puede verificar la cabecera
                 NewRow = TBResultados.NewRow
                 NewRow(My.Resources.Multilenguaje.NombreTabla) = "TB_DatosGeneralesCartera"
@@ -340,11 +340,11 @@ Partial Module Program
                     ValorCons = renglon("CONSEC_VALOR_ASEGURABLE")
                 End If
                 If IsDBNull(renglon("CONVENIO_VALOR_ASEGURABLE")) Then
-                    ValarConv = 0.0
+                    ValorConv = 0.0
                 Else
-                    ValarConv = renglon("CONVENIO_VALOR_ASEGURABLE")
+                    ValorConv = renglon("CONVENIO_VALOR_ASEGURABLE")
                 End If
-                SumaValorAseg += ValorInm + ValorCont + ValorCons + ValarConv
+                SumaValorAseg += ValorInm + ValorCont + ValorCons + ValorConv
             Next
 
 
@@ -416,7 +416,7 @@ Partial Module Program
         Dim ValorInm As Double = 0.0
         Dim ValorCont As Double = 0.0
         Dim ValorCons As Double = 0.0
-        Dim ValarConv As Double = 0.0
+        Dim ValorConv As Double = 0.0
         Dim SumaValorAseg As Double = 0.0
         Dim NumRregCartera As Integer
         Dim NumRegCapas As Integer
@@ -467,7 +467,7 @@ Partial Module Program
             ValorInm = 0.0
             ValorCont = 0.0
             ValorCons = 0.0
-            ValarConv = 0.0
+            ValorConv = 0.0
             If TBCartera.Rows.Count = 0 Then 'No hay datos para la tabla de cartera, por lo tanto no se puede verificar la cabecera
                 NewRow = TBResultados.NewRow
                 NewRow(My.Resources.Multilenguaje.NombreTabla) = "TB_DatosGeneralesCartera"
@@ -508,11 +508,11 @@ Partial Module Program
                     ValorCons = renglon(My.Resources.Multilenguaje.CONSEC_VALOR_ASEGURABLE)
                 End If
                 If IsDBNull(renglon(My.Resources.Multilenguaje.CONVENIO_VALOR_ASEGURABLE)) Then
-                    ValarConv = 0.0
+                    ValorConv = 0.0
                 Else
-                    ValarConv = renglon(My.Resources.Multilenguaje.CONVENIO_VALOR_ASEGURABLE)
+                    ValorConv = renglon(My.Resources.Multilenguaje.CONVENIO_VALOR_ASEGURABLE)
                 End If
-                SumaValorAseg += ValorInm + ValorCont + ValorCons + ValarConv
+                SumaValorAseg += ValorInm + ValorCont + ValorCons + ValorConv
             Next
 
             SumaValorAseg = Format(SumaValorAseg, "#0.00")
