@@ -255,8 +255,8 @@ End Class
             Dim paramclass As IParameterClass = Me.mvarParametro.getParameterClass
 
             If paramclass.isPrimitive Then
-                Dim cosa = CType(paramclass, ParPrimitive)
-                Return cosa.ParameterType.ToString
+                Dim primitivo = CType(paramclass, ParPrimitive)
+                Return primitivo.ParameterType.ToString
             Else
                 Return paramclass.ToString
             End If
@@ -286,8 +286,8 @@ End Class
             End If
 
             If paramclass.isPrimitive Then
-                Dim cosa = CType(paramclass, ParPrimitive)
-                Select Case cosa.ParameterType
+                Dim primitivo = CType(paramclass, ParPrimitive)
+                Select Case primitivo.ParameterType
                     Case Crisis2008.NewAttenuation.Parameters.TipoParametro.TString
                         Return New ArrayList
                     Case Crisis2008.NewAttenuation.Parameters.TipoParametro.TDouble

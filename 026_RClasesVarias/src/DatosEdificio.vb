@@ -573,15 +573,15 @@ Public Class DatosEdificio
   End Function
 
   Public Function EstaLleno(ByVal Modelos As Hashtable) As ArrayList
-    Dim mierda As New ArrayList
+    Dim faltantes As New ArrayList
     Dim Par As DictionaryEntry
     For Each Par In Me.mvarCampos
       Dim P As CampoGeneralAccess = CType(Par.Value, CampoGeneralAccess)
       If Not P.hasBeenSet Then
-        mierda.Add(String.Format(My.Resources.Textos.ElParametro_X_NoTieneValor, P.NombreCampo))
+        faltantes.Add(String.Format(My.Resources.Textos.ElParametro_X_NoTieneValor, P.NombreCampo))
       End If
     Next
-    Return mierda
+    Return faltantes
   End Function
 
 #End Region

@@ -50,17 +50,17 @@ Public Class Relojito
     ReadOnly Property TFaltante(ByVal I As Integer) As Double
         Get
             Dim tt As Double = TTranscurrido
-            Dim Tudefault As Double
+            Dim TUnitario As Double
             If I > 0 Then
                 ' Linear estimate: 10 minutes for 200 of 1000 items is 0.05 minutes each, which
                 ' leaves 40 minutes.
-                Tudefault = tt / I
+                TUnitario = tt / I
             Else
                 ' With no items done, the elapsed time is taken as the cost of one item.
-                Tudefault = tt        'valor aproximado
+                TUnitario = tt        'valor aproximado
             End If
             Dim dif As Double = mvarN - I
-            Return dif * Tudefault
+            Return dif * TUnitario
         End Get
     End Property
 End Class
