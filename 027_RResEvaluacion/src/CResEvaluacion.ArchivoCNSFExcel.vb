@@ -878,7 +878,7 @@ Partial Public Class CResEvaluacion
                     ' Escenarios Criticos
                     Dim TablaCarterasCriticas As System.Data.DataTable = Nothing
                     Dim TablaEscenariosCriticos As System.Data.DataTable = Nothing
-                    Dim NombreErcenarioCritico As String = Nothing
+                    Dim NombreEscenarioCritico As String = Nothing
 
                     ' This asks for five scenarios. Both tables are filled through the ByRef
                     ' arguments. Each must return at least five rows with a "Nombre" column,
@@ -888,12 +888,12 @@ Partial Public Class CResEvaluacion
                     ' Escribimos los nombres de los escenarios - cartera
                     IIs = 0
                     For EscenariosCarteras As Integer = 0 To 4
-                        NombreErcenarioCritico = TablaCarterasCriticas.Rows.Item(EscenariosCarteras)("Nombre")
+                        NombreEscenarioCritico = TablaCarterasCriticas.Rows.Item(EscenariosCarteras)("Nombre")
 
                         ' The name is passed as a parameter, so an apostrophe in it does not end
                         ' the quoted text.
                         Command.CommandText = "UPDATE [" & mHojaBase & "$D" & 58 + IIs & ":D" & 58 + IIs & "] SET F1=?"
-                        Command.Parameters.AddWithValue("F1", NombreErcenarioCritico)
+                        Command.Parameters.AddWithValue("F1", NombreEscenarioCritico)
                         Command.ExecuteNonQuery()
                         Command.Parameters.Clear()
 
@@ -903,10 +903,10 @@ Partial Public Class CResEvaluacion
                     ' Escribimos los nombre de los escenarios - acumulacion
                     IIs = 0
                     For EscenariosAcumulacion As Integer = 0 To 4
-                        NombreErcenarioCritico = TablaEscenariosCriticos.Rows.Item(EscenariosAcumulacion)("Nombre")
+                        NombreEscenarioCritico = TablaEscenariosCriticos.Rows.Item(EscenariosAcumulacion)("Nombre")
 
                         Command.CommandText = "UPDATE [" & mHojaBase & "$F" & 58 + IIs & ":F" & 58 + IIs & "] SET F1=?"
-                        Command.Parameters.AddWithValue("F1", NombreErcenarioCritico)
+                        Command.Parameters.AddWithValue("F1", NombreEscenarioCritico)
                         Command.ExecuteNonQuery()
                         Command.Parameters.Clear()
 

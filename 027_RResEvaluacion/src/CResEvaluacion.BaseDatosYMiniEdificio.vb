@@ -180,7 +180,7 @@ Public Class MiniEdificio
     Dim mvarNumReg As Integer
     Dim mvarNumCamposOpc As Integer     'CAMBIO 18-04-2012
     Dim mvarValorRetenido As Double     'CAMBIO 23-10-2012
-    Dim mvarTipoCatera As Integer
+    Dim mvarTipoCartera As Integer
     Dim mvarFactorRetencion As Double
 
     'CAMBIO 23/09/2009
@@ -199,13 +199,13 @@ Public Class MiniEdificio
         mvarZonaAgrupacion = edi.ZonaAgrupacion(res.ModeloAsociado)
         mvarNumCamposOpc = edi.NumCamposOpcVacios   'CAMBIO 18-04-2012 10:46:05 a.m.
         mvarValorRetenido = edi.ValorARetener
-        mvarTipoCatera = edi.ValorTipoCartera
+        mvarTipoCartera = edi.ValorTipoCartera
         mvarFactorRetencion = edi.ValorFactorRetencion
     End Sub
 
     Public ReadOnly Property TipoCartera() As Integer
         Get
-            TipoCartera = mvarTipoCatera
+            TipoCartera = mvarTipoCartera
         End Get
     End Property
 

@@ -59,7 +59,7 @@ Partial Public Class CResEvaluacion
     Public Sub generaPrimasPorCapa(ByRef TablaRetenida As DataTable)
 
 
-        Dim primastotlaes As Double = 0
+        Dim primasTotales As Double = 0
         For p As Integer = 1 To Me.NumPolizas
             Dim primapoliza As Double = 0
             For capas As Integer = 1 To Me(p).NumCapas
@@ -69,7 +69,7 @@ Partial Public Class CResEvaluacion
             Next
             Dim clv = Me(p).Clave
 
-            primastotlaes += primapoliza
+            primasTotales += primapoliza
         Next
 
 

@@ -383,7 +383,7 @@ Partial Public Class CResEvaluacion
 	''' <returns></returns>
 	Public Function generaShapePrimas(ByVal nombreBaseShape As String, ByVal miCartera As CCartera, ByVal nombresCamposExtra As ArrayList, ByVal nombreTablaIncisos As String, Optional ByVal RealizandoEvalUnEsc As Boolean = False) As CResultadosValidacion
 		Dim errores As New CResultadosValidacion
-		Dim clasadoNet As New CAdoNet
+		Dim claseAdoNet As New CAdoNet
 		Dim nombreTablaLeer As String = Nothing
 
 		If Me.ContieneResultadosCorrectos = False Then
@@ -411,7 +411,7 @@ Partial Public Class CResEvaluacion
 			' TB_Incisos is the table read when the caller passes no name.
 			If nombreTablaIncisos IsNot Nothing Then nombreTablaLeer = nombreTablaIncisos Else nombreTablaLeer = "TB_Incisos"
 
-			TablaIndependientes = clasadoNet.LeerBDAccess(miCartera.TablaOriginalIndependientes, nombreTablaLeer)
+			TablaIndependientes = claseAdoNet.LeerBDAccess(miCartera.TablaOriginalIndependientes, nombreTablaLeer)
 			camposTablaIndependientes = TablaIndependientes.Columns
 		Else
 			camposTablaIndependientes = Nothing
@@ -419,9 +419,9 @@ Partial Public Class CResEvaluacion
 
 		'Asigna las tablas (o las crea a partir de la BBDD origen) para poder utlizar los datos despues
 		If miCartera.TablaOriginalColectivas <> "" Then
-			TablaColectivas = clasadoNet.LeerBDAccess(miCartera.TablaOriginalColectivas, "TB_Incisos")
+			TablaColectivas = claseAdoNet.LeerBDAccess(miCartera.TablaOriginalColectivas, "TB_Incisos")
 			camposTablaColectivas = TablaColectivas.Columns
-			TablaDatosGenerales = clasadoNet.LeerBDAccess(miCartera.TablaOriginalColectivas, "TB_DatosGenerales")
+			TablaDatosGenerales = claseAdoNet.LeerBDAccess(miCartera.TablaOriginalColectivas, "TB_DatosGenerales")
 			camposDatosGenerales = TablaDatosGenerales.Columns
 		Else
 			camposTablaColectivas = Nothing
@@ -429,7 +429,7 @@ Partial Public Class CResEvaluacion
 		End If
 
 		If miCartera.TablaOriginalCumulos <> "" Then
-			TablaCumulos = clasadoNet.LeerBDAccess(miCartera.TablaOriginalCumulos, "TB_Cumulos")
+			TablaCumulos = claseAdoNet.LeerBDAccess(miCartera.TablaOriginalCumulos, "TB_Cumulos")
 			camposTablaCumulos = TablaIndependientes.Columns
 		Else
 			camposTablaCumulos = Nothing
