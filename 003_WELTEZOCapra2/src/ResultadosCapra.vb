@@ -109,139 +109,139 @@ Public Class ResultadosCapra
         FileOpen(Archivo, Archivo1, OpenMode.Output, OpenAccess.Write)
         Try
 
-        PrintLine(Archivo, "No. de temporalidades:             " & NumTemporalidades)
-        PrintLine(Archivo, "No. de puntos:               " & NumPuntosDeCurva)
-        PrintLine(Archivo, "Tiempo de cálculo:           " & TiempoCalculo)
-        PrintLine(Archivo, "                             ")
+            PrintLine(Archivo, "No. de temporalidades:             " & NumTemporalidades)
+            PrintLine(Archivo, "No. de puntos:               " & NumPuntosDeCurva)
+            PrintLine(Archivo, "Tiempo de cálculo:           " & TiempoCalculo)
+            PrintLine(Archivo, "                             ")
 
-        '11-abr-2006 agrego todos los lados
-        '05-ago-2005 cambió totalmente el formato
-        'Escenarios.
-        PrintLine(Archivo, "Escenarios de todas las temporalidades. Lás pérdidas incluyen todos los archivos de exposición")
-        PrintLine(Archivo, "Temporalidad            Escenario                           Frecuencia       EP          VarP        a           b          EXP")
-        For numTmp = 1 To NumTemporalidades
-            '**Para cada escenario**
-            For numEsc = 1 To PerdidasPorAmenaza(numTmp).NumEscenarios
-                '*** 10-abr-2006 se hace una para cada tipo de pérdida
-                If PerdidasPorAmenaza(numTmp).Perdida(numEsc).PorClase(clase).Expuesto <= 0 Then Continue For
-
-                'Convierte la pérdida en individual para calcular los parámetros
-                Dim perdidaIndividual As PerdidaIndividual
-                ' A separate individual loss is built for each class, so physical and human lines
-                ' of the same scenario carry different parameters.
-                perdidaIndividual = PerdidasPorAmenaza(numTmp).Perdida(numEsc).PorClase(clase).ConvierteEnIndividual(Rho)
-                Dim a As Double
-                Dim b As Double
-                ' a and b come back through the ByRef arguments.
-                perdidaIndividual.ObtenerABFicticia(a, b)
-
-
-                'Descripción básica del escenario (números y nombre)
-                texto = "   " & Format(numTmp, "00") & "    " _
-                  & Format(numEsc, "00000") & "  " _
-                  & Mid(PerdidasPorAmenaza(numTmp).NombreEscenario(numEsc), 1, 40) _
-                  & " "
-
-                'Parámetros estadísticos de la pérdida
-                Print(Archivo, texto, TAB(60), _
-                    Format(PerdidasPorAmenaza(numTmp).Frecuencia(numEsc), " 0.00000E+00") _
-                    & Format(perdidaIndividual.Esperanza, " 0.00000E+00") _
-                    & Format(perdidaIndividual.DesviacionEstandar ^ 2, " 0.00000E+00") _
-                    & Format(a, " 0.00000E+00") _
-                    & Format(b, " 0.00000E+00") _
-                    & Format(perdidaIndividual.ValorExpuesto, " 0.00000E+00"))
-
-                PrintLine(Archivo, " ")
-
-            Next numEsc
-        Next numTmp
-        PrintLine(Archivo, "  ")
-        PrintLine(Archivo, "  ")
-        PrintLine(Archivo, "Curva de pérdidas globales (todos los archivos de exposición")
-
-        '11-abr-2006 agrego todos los lados
-        '05-ago-2005 manda imprimir los resultados para las pérdidas físicas
-        'Global
-        '**Encabezado**
-        Print(Archivo, "Pérdida        Total    ")
-        ' This test must match the one in the row loop, or the header and data columns stop lining
-        ' up.
-        If PMLPorAmenaza Then
+            '11-abr-2006 agrego todos los lados
+            '05-ago-2005 cambió totalmente el formato
+            'Escenarios.
+            PrintLine(Archivo, "Escenarios de todas las temporalidades. Lás pérdidas incluyen todos los archivos de exposición")
+            PrintLine(Archivo, "Temporalidad            Escenario                           Frecuencia       EP          VarP        a           b          EXP")
             For numTmp = 1 To NumTemporalidades
-                Print(Archivo, "Temporalidad " & numTmp & "  ")
+                '**Para cada escenario**
+                For numEsc = 1 To PerdidasPorAmenaza(numTmp).NumEscenarios
+                    '*** 10-abr-2006 se hace una para cada tipo de pérdida
+                    If PerdidasPorAmenaza(numTmp).Perdida(numEsc).PorClase(clase).Expuesto <= 0 Then Continue For
+
+                    'Convierte la pérdida en individual para calcular los parámetros
+                    Dim perdidaIndividual As PerdidaIndividual
+                    ' A separate individual loss is built for each class, so physical and human lines
+                    ' of the same scenario carry different parameters.
+                    perdidaIndividual = PerdidasPorAmenaza(numTmp).Perdida(numEsc).PorClase(clase).ConvierteEnIndividual(Rho)
+                    Dim a As Double
+                    Dim b As Double
+                    ' a and b come back through the ByRef arguments.
+                    perdidaIndividual.ObtenerABFicticia(a, b)
+
+
+                    'Descripción básica del escenario (números y nombre)
+                    texto = "   " & Format(numTmp, "00") & "    " _
+                      & Format(numEsc, "00000") & "  " _
+                      & Mid(PerdidasPorAmenaza(numTmp).NombreEscenario(numEsc), 1, 40) _
+                      & " "
+
+                    'Parámetros estadísticos de la pérdida
+                    Print(Archivo, texto, TAB(60), _
+                        Format(PerdidasPorAmenaza(numTmp).Frecuencia(numEsc), " 0.00000E+00") _
+                        & Format(perdidaIndividual.Esperanza, " 0.00000E+00") _
+                        & Format(perdidaIndividual.DesviacionEstandar ^ 2, " 0.00000E+00") _
+                        & Format(a, " 0.00000E+00") _
+                        & Format(b, " 0.00000E+00") _
+                        & Format(perdidaIndividual.ValorExpuesto, " 0.00000E+00"))
+
+                    PrintLine(Archivo, " ")
+
+                Next numEsc
             Next numTmp
-        End If
-        PrintLine(Archivo, "  ")
+            PrintLine(Archivo, "  ")
+            PrintLine(Archivo, "  ")
+            PrintLine(Archivo, "Curva de pérdidas globales (todos los archivos de exposición")
 
-        For i = 1 To NumPuntosDeCurva
-
-            '11-abr-2006 hace un ciclo para los tres lados
-            Select Case clase
-                ' Column 0 is the total curve. The per-temporality columns follow only when
-                ' PMLPorAmenaza is set.
-                Case ClaseDePerdida.Total
-                    Print(Archivo, Format(PerdidaAbscisasFis(i), "scientific"), _
-                      Format(PerdidaTasasFis(i, 0), "scientific") & "   ")
-                Case ClaseDePerdida.Humana
-                    Print(Archivo, Format(PerdidaAbscisasHum(i), "scientific"), _
-                       Format(PerdidaTasasHum(i, 0), "scientific") & "   ")
-            End Select
-
+            '11-abr-2006 agrego todos los lados
+            '05-ago-2005 manda imprimir los resultados para las pérdidas físicas
+            'Global
+            '**Encabezado**
+            Print(Archivo, "Pérdida        Total    ")
+            ' This test must match the one in the row loop, or the header and data columns stop lining
+            ' up.
             If PMLPorAmenaza Then
                 For numTmp = 1 To NumTemporalidades
-                    If clase = ClaseDePerdida.Total Then
-                        Print(Archivo, Format(PerdidaTasasFis(i, numTmp), "scientific") & "   ")
-                    ElseIf clase = ClaseDePerdida.Humana Then
-                        Print(Archivo, Format(PerdidaTasasHum(i, numTmp), "scientific") & "   ")
-                    End If
+                    Print(Archivo, "Temporalidad " & numTmp & "  ")
                 Next numTmp
             End If
+            PrintLine(Archivo, "  ")
+
+            For i = 1 To NumPuntosDeCurva
+
+                '11-abr-2006 hace un ciclo para los tres lados
+                Select Case clase
+                    ' Column 0 is the total curve. The per-temporality columns follow only when
+                    ' PMLPorAmenaza is set.
+                    Case ClaseDePerdida.Total
+                        Print(Archivo, Format(PerdidaAbscisasFis(i), "scientific"), _
+                          Format(PerdidaTasasFis(i, 0), "scientific") & "   ")
+                    Case ClaseDePerdida.Humana
+                        Print(Archivo, Format(PerdidaAbscisasHum(i), "scientific"), _
+                           Format(PerdidaTasasHum(i, 0), "scientific") & "   ")
+                End Select
+
+                If PMLPorAmenaza Then
+                    For numTmp = 1 To NumTemporalidades
+                        If clase = ClaseDePerdida.Total Then
+                            Print(Archivo, Format(PerdidaTasasFis(i, numTmp), "scientific") & "   ")
+                        ElseIf clase = ClaseDePerdida.Humana Then
+                            Print(Archivo, Format(PerdidaTasasHum(i, numTmp), "scientific") & "   ")
+                        End If
+                    Next numTmp
+                End If
+
+                PrintLine(Archivo, "  ")
+            Next
+            PrintLine(Archivo, "  ")
+            PrintLine(Archivo, "  ")
+
+            '11-abr-2006 imprime una todos los Archivos de exposición
+            'ahora sí todas las Temporalidades
+            PrintLine(Archivo, "Primas")
+            For numTmp = 1 To NumTemporalidades
+                PrintLine(Archivo, "  ")
+                PrintLine(Archivo, "Amenaza ", numTmp)
+                PrintLine(Archivo, "Prima total  :", Format(PerdidasPorAmenaza(numTmp).Prima.PorClase(clase), "currency"))
+            Next
+            PrintLine(Archivo, "  ")
+            'Imprime la prima total
+            PrintLine(Archivo, "Todas las temporalidades y archivos de exposición")
+            ' PrimaTotal is recomputed on every read by summing all temporalities.
+            PrintLine(Archivo, "Prima total  :", Format(PrimaTotal.PorClase(clase), "currency"))
 
             PrintLine(Archivo, "  ")
-        Next
-        PrintLine(Archivo, "  ")
-        PrintLine(Archivo, "  ")
-
-        '11-abr-2006 imprime una todos los Archivos de exposición
-        'ahora sí todas las Temporalidades
-        PrintLine(Archivo, "Primas")
-        For numTmp = 1 To NumTemporalidades
             PrintLine(Archivo, "  ")
-            PrintLine(Archivo, "Amenaza ", numTmp)
-            PrintLine(Archivo, "Prima total  :", Format(PerdidasPorAmenaza(numTmp).Prima.PorClase(clase), "currency"))
-        Next
-        PrintLine(Archivo, "  ")
-        'Imprime la prima total
-        PrintLine(Archivo, "Todas las temporalidades y archivos de exposición")
-        ' PrimaTotal is recomputed on every read by summing all temporalities.
-        PrintLine(Archivo, "Prima total  :", Format(PrimaTotal.PorClase(clase), "currency"))
+            '5-ago-2005 Agrega escenarios críticos
+            '**Muestra los escenarios críticos**
+            PrintLine(Archivo, "Escenarios críticos")
+            PrintLine(Archivo, " N   Tmp   Esc     Frec      E(P)    Nombre")
+            ' At most five are printed. The count comes from PeoresFisica for both classes, so
+            ' PeoresHumana needs at least as many entries. The lists are 0-based, hence i - 1.
+            Dim numEscenariosCriticosAImprimir = Math.Min(5, PeoresFisica.Count)
+            For i = 1 To numEscenariosCriticosAImprimir
+                Dim critico As New ResultadosEscenarioParciales(New PerdidaColectivaMultiple(), Nothing, "", Nothing, Nothing)
+                Select Case clase
+                    Case ClaseDePerdida.Total
+                        critico = CType(PeoresFisica(i - 1), ResultadosEscenarioParciales)
+                    Case ClaseDePerdida.Humana
+                        critico = CType(PeoresHumana(i - 1), ResultadosEscenarioParciales)
+                End Select
 
-        PrintLine(Archivo, "  ")
-        PrintLine(Archivo, "  ")
-        '5-ago-2005 Agrega escenarios críticos
-        '**Muestra los escenarios críticos**
-        PrintLine(Archivo, "Escenarios críticos")
-        PrintLine(Archivo, " N   Tmp   Esc     Frec      E(P)    Nombre")
-        ' At most five are printed. The count comes from PeoresFisica for both classes, so
-        ' PeoresHumana needs at least as many entries. The lists are 0-based, hence i - 1.
-        Dim numEscenariosCriticosAImprimir = Math.Min(5, PeoresFisica.Count)
-        For i = 1 To numEscenariosCriticosAImprimir
-            Dim critico As New ResultadosEscenarioParciales(New PerdidaColectivaMultiple(), Nothing, "", Nothing, Nothing)
-            Select Case clase
-                Case ClaseDePerdida.Total
-                    critico = CType(PeoresFisica(i - 1), ResultadosEscenarioParciales)
-                Case ClaseDePerdida.Humana
-                    critico = CType(PeoresHumana(i - 1), ResultadosEscenarioParciales)
-            End Select
-
-            PrintLine(Archivo, _
-                      Format(i, "000") & "  " _
-                   & Format(critico.Tempo, "000") & "  " _
-                   & Format(critico.Escenario, "00000") & "  " _
-                   & Format(critico.Frecuencia, "scientific") & "  " _
-                   & Format(critico.Perdida.PorClase(clase).Esperanza, "scientific") & "  " _
-                   & critico.Nombre)
-        Next i
+                PrintLine(Archivo, _
+                          Format(i, "000") & "  " _
+                       & Format(critico.Tempo, "000") & "  " _
+                       & Format(critico.Escenario, "00000") & "  " _
+                       & Format(critico.Frecuencia, "scientific") & "  " _
+                       & Format(critico.Perdida.PorClase(clase).Esperanza, "scientific") & "  " _
+                       & critico.Nombre)
+            Next i
 
         Finally
             FileClose(Archivo)
