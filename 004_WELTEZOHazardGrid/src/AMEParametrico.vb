@@ -333,7 +333,7 @@ Partial Public Class AMEParametrico
             ' zero scenarios this call does nothing.
             ReadScenario(1)
             mvarRandomType = TipoDistribucion.LogNormal
-        Catch ex As Exception
+        Catch
             mvarFs.Close()
             Throw
         End Try

@@ -86,7 +86,6 @@ Public Class AMETortugaRW
         Using SR As StreamReader = New StreamReader(fileName)
             Dim xs As XmlSerializer = New XmlSerializer(GetType(AMETortugaRW))
             Dim t = CType(xs.Deserialize(SR), AMETortugaRW)
-            SR.Close()
 
             Return t
         End Using
