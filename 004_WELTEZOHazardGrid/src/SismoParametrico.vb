@@ -122,36 +122,36 @@ Public Class SismoParametrico
         Dim bw As New BinaryReader(fs)
 
         'Grid Cabeza
-        Dim temp1 As New Crisis.Geometry.PointType    'Coordenas
-        Dim temp2 As New Crisis.Geometry.PointType    'Coordenadas
-        Dim temp3 As New Crisis.Geometry.PointType    'Coordenas
-        Dim temp4 As New Crisis.Geometry.PointType    'Coordenadas
-        Dim triTemp As New Crisis.Geometry.Triangulo
+        Dim centro As New Crisis.Geometry.PointType    'Coordenas
+        Dim vertice1 As New Crisis.Geometry.PointType    'Coordenadas
+        Dim vertice2 As New Crisis.Geometry.PointType    'Coordenas
+        Dim vertice3 As New Crisis.Geometry.PointType    'Coordenadas
+        Dim trianguloFoco As New Crisis.Geometry.Triangulo
         'hay que leer los triángulos
         mvarCabeza = GridHeader.Read(fs)
 
         ' Consumes the size field that Write stores after the header, which keeps the
         ' following fields aligned.
-        Dim tempid As Integer = bw.ReadInt32()
+        Dim tamañoRegistro As Integer = bw.ReadInt32()
         mvarMagnitud = bw.ReadDouble()
 
-        temp1.x = bw.ReadDouble()
-        temp1.y = bw.ReadDouble()
-        temp1.z = bw.ReadDouble()
-        temp2.x = bw.ReadDouble()
-        temp2.y = bw.ReadDouble()
-        temp2.z = bw.ReadDouble()
-        temp3.x = bw.ReadDouble()
-        temp3.y = bw.ReadDouble()
-        temp3.z = bw.ReadDouble()
-        temp4.x = bw.ReadDouble()
-        temp4.y = bw.ReadDouble()
-        temp4.z = bw.ReadDouble()
+        centro.x = bw.ReadDouble()
+        centro.y = bw.ReadDouble()
+        centro.z = bw.ReadDouble()
+        vertice1.x = bw.ReadDouble()
+        vertice1.y = bw.ReadDouble()
+        vertice1.z = bw.ReadDouble()
+        vertice2.x = bw.ReadDouble()
+        vertice2.y = bw.ReadDouble()
+        vertice2.z = bw.ReadDouble()
+        vertice3.x = bw.ReadDouble()
+        vertice3.y = bw.ReadDouble()
+        vertice3.z = bw.ReadDouble()
 
         ' The first point matches the Centro that Write stores, and the next three are used as
         ' the triangle vertices.
-        triTemp = Crisis.Geometry.Triangulo.LlenaConVertices(temp2, temp3, temp4)
-        mvarFoco = New Crisis.GeneralClasses.Clases.ParamJB(triTemp, temp1, 0.0, 0.0, 1.0, 1.0)
+        trianguloFoco = Crisis.Geometry.Triangulo.LlenaConVertices(vertice1, vertice2, vertice3)
+        mvarFoco = New Crisis.GeneralClasses.Clases.ParamJB(trianguloFoco, centro, 0.0, 0.0, 1.0, 1.0)
 
         'el origen del grid
         mvarOrigen.x = bw.ReadDouble()
@@ -311,9 +311,9 @@ Public Class SismoParametrico
 
         'KILOMETROS: Hay que sacar las coordenadas Kilometricas usando el Origen
         Dim posKilometrica As New PointType  'porque para sacar distancia R usamos kilometros
-        Dim mvardistR As Double
-        Dim mvarProf As Double
-        Dim possacarImo As Integer
+        Dim distR As Double
+        Dim prof As Double
+        Dim imoSitio As Integer
 
         ' Sites outside the grid skip all computation and return 0.
         If mvarCabeza.InsideGrid(posicion) Then
@@ -321,18 +321,18 @@ Public Class SismoParametrico
             posKilometrica = New PointType(posicion.KiloNormaliza(mvarOrigen))
             ' A positive result selects that polygon's Imo, and otherwise the global Imo(0)
             ' applies.
-            Dim numpppls As Integer = Poligono.InsideArrayOfPolygons(posicion, mvarPolate, False)
-            If numpppls > 0 Then
-                possacarImo = mvarImo(numpppls)
+            Dim numPoligono As Integer = Poligono.InsideArrayOfPolygons(posicion, mvarPolate, False)
+            If numPoligono > 0 Then
+                imoSitio = mvarImo(numPoligono)
             Else
-                possacarImo = mvarImo(0)    'Valor Global
+                imoSitio = mvarImo(0)    'Valor Global
             End If
             '----hay que calcular la distancia respecto del plano de falla
-            mvardistR = mvarFoco.SacaRDCalaca(mvarTipoFuente, mvarK1, mvarK2, Atmod(possacarImo).TipoDis, posKilometrica, mvarMagnitud, TipoDistancia.Sin_definir, True)
-            mvarProf = mvarFoco.SacaProf(posKilometrica)
+            distR = mvarFoco.SacaRDCalaca(mvarTipoFuente, mvarK1, mvarK2, Atmod(imoSitio).TipoDis, posKilometrica, mvarMagnitud, TipoDistancia.Sin_definir, True)
+            prof = mvarFoco.SacaProf(posKilometrica)
             'ËSTE PERIODO YA ESTA EN NATURALES AL LLEGAR ACÁ
 
-            Dim var As VariableAleatoria = (Atmod(possacarImo).Calaca(Periodos(numint), mvarMagnitud, mvardistR, mvarProf))
+            Dim var As VariableAleatoria = (Atmod(imoSitio).Calaca(Periodos(numint), mvarMagnitud, distR, prof))
 
             ' Forced to lognormal, so Central and Dispersion are returned as lognormal
             ' parameters.
