@@ -430,8 +430,8 @@ Public Class HazardModel
         Dim Pesolimite As Double = 1000000000
         Dim vCMT() As Triangulo ' array de los triángulos que constituyen un CMT
         Dim vertice As PointType
-        Dim cuchar() As PointType
-        Dim cuchar3() As Segmento
+        Dim puntosFoco() As PointType
+        Dim segmentosFoco() As Segmento
         Dim segmentos() As Segmento
         Dim VectAux() As EscenarioSismico = New EscenarioSismico(0) {}
         Dim Magnitudi As Double
@@ -482,7 +482,7 @@ Public Class HazardModel
                 ' Para la region en cuestión, sacamos las tres subregiones (Focos) 
                 ' de dimensiones 4KmX4Km  por Triangulo según sea Caracteristica o Poisson
                 NumTri = 0 : NumTriCMT = 0
-                ReDim triangulos(0), cuchar3(0), cuchar(0), PesoFoco(0)
+                ReDim triangulos(0), segmentosFoco(0), puntosFoco(0), PesoFoco(0)
                 Areai = Reg(j).Area()
                 Select Case Reg(j).TipoFuente
                     Case TipoSource.ZonaAmplia  'Triángulos
@@ -506,14 +506,14 @@ Public Class HazardModel
                     Case TipoSource.ZonaConSismicidadAsociada
                         'Segmentos
                         NumTri = Reg(j).Vertices.Nver - 1
-                        ReDim cuchar3(NumTri * 4), PesoFoco(NumTri * 4)
+                        ReDim segmentosFoco(NumTri * 4), PesoFoco(NumTri * 4)
                         nini = 0
                         nfin = NumTri
                         For k = 1 To nfin
                             segm = New Segmento(Reg(j).Tri(k).Vertice(1), Reg(j).Tri(k).Vertice(2))
                             segmentos = Segmento.DivideEn4(segm)
                             For NumFoc = 1 To 4
-                                cuchar3(nini + NumFoc).Iguala(segmentos(NumFoc))
+                                segmentosFoco(nini + NumFoc).Iguala(segmentos(NumFoc))
                                 PesoFoco(nini + NumFoc) = segmentos(NumFoc).Length(True) / Areai
                             Next NumFoc
                             nini = nini + 4
@@ -524,9 +524,9 @@ Public Class HazardModel
                         'Puntos
                         NumTri = Reg(j).Vertices.Nver
                         ' Each point of a point source gets the same weight, 1 / Area.
-                        ReDim cuchar(NumTri), PesoFoco(NumTri)
+                        ReDim puntosFoco(NumTri), PesoFoco(NumTri)
                         For k = 1 To NumTri
-                            cuchar(k) = Reg(j).TriKN(k).Vertice(1)
+                            puntosFoco(k) = Reg(j).TriKN(k).Vertice(1)
                             PesoFoco(k) = 1 / Areai
                         Next k
                         NumTriCMT = NumTri
@@ -561,13 +561,13 @@ Public Class HazardModel
                                 VectAux(nesc + k).RegTri.Vertices.AddVertice(3, triangulos(NumFoc).Vertice(3))
                             Case TipoSource.ZonaConSismicidadAsociada
                                 'Segmentos
-                                VectAux(nesc + k).Foco.Centroide = cuchar3(NumFoc).Centroide
+                                VectAux(nesc + k).Foco.Centroide = segmentosFoco(NumFoc).Centroide
                                 VectAux(nesc + k).RegTri.Vertices.AddVertice(1, triangulos(NumFoc).Vertice(1))
                                 VectAux(nesc + k).RegTri.Vertices.AddVertice(2, triangulos(NumFoc).Vertice(2))
                             Case TipoSource.ZonaPuntual
                                 'Puntos 
-                                VectAux(nesc + k).Foco.Centroide = cuchar(NumFoc)
-                                VectAux(nesc + k).RegTri.Vertices.AddVertice(1, cuchar(NumFoc))
+                                VectAux(nesc + k).Foco.Centroide = puntosFoco(NumFoc)
+                                VectAux(nesc + k).RegTri.Vertices.AddVertice(1, puntosFoco(NumFoc))
                         End Select
                         VectAux(nesc + k).RegTri.Triangula()
                     Next NM
@@ -600,7 +600,7 @@ Public Class HazardModel
         Dim hacerprod As Boolean = False
         Dim vCMT() As Triangulo = New Triangulo(4) {} ' array de los triángulos que constituyen un CMT
         Dim vertice As PointType
-        Dim cuchar() As PointType
+        Dim puntosFoco() As PointType
         Dim VectAux() As EscenarioSismico
         Dim Magnitudi As Double
         Dim Trianguloi As Triangulo
@@ -775,7 +775,7 @@ Public Class HazardModel
         Dim hacerprod As Boolean = False
         Dim vCMT() As Triangulo = New Triangulo(4) {} ' array de los triángulos que constituyen un CMT
         Dim vertice As PointType
-        Dim cuchar() As PointType
+        Dim puntosFoco() As PointType
         Dim VectAux() As EscenarioSismico
         Dim Magnitudi As Double
         Dim Trianguloi As Triangulo
