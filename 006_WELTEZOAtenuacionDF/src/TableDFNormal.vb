@@ -481,7 +481,7 @@ Imports System.Drawing
         m1 = mvarMagMin + (NM - 1) * mvarDMag
         W1 = (m - m1) / mvarDMag
         W2 = (logr - logr1) / mvarDr
-        Dim veintor As Double
+        Dim terminoProfundidad As Double
 
         ' This is bilinear interpolation of ln(acceleration) in magnitude and ln(distance). For
         ' example, with W1=0.25 and W2=0.5, the corner weights are 0.375, 0.125, 0.125 and 0.375.
@@ -489,9 +489,9 @@ Imports System.Drawing
 
         ' The depth term is added in log space, so it multiplies the acceleration by
         ' exp(CoefH*|depth|).
-        veintor = Me.mvarCoefH(IT) * Math.Abs(Prof)
+        terminoProfundidad = Me.mvarCoefH(IT) * Math.Abs(Prof)
 
-        W3 = W3 + veintor
+        W3 = W3 + terminoProfundidad
         Aceleracion.Central = Math.Exp(W3)
         ' A positive constant sigma overrides the table. Otherwise sigma is interpolated linearly
         ' in magnitude only, with the same W1.

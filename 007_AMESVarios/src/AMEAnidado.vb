@@ -253,7 +253,7 @@ Public Class AMEAnidado
         Ordenadas.Llena(a, b, 1.0#, "Nothing")
         'QWE: Introducido
         Crisis.Attenuation.Attenuation.Ordenadas.SetNA(NumIntensityPoints)
-        Dim Bailar As New BoundingBox(ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf)
+        Dim limitesMalla As New BoundingBox(ComputationGrid.Loi, ComputationGrid.Lof, ComputationGrid.Lai, ComputationGrid.Laf)
         Dim P As New PointType
         Dim NewVar As New WELTEZO.RandomFunctions.VariableAleatoria
         NewVar.Tipo = RandomVariableType
@@ -261,7 +261,7 @@ Public Class AMEAnidado
             ReadScenario(NS)
             ' Scenarios whose primary grid misses the calculation area are skipped. The nested
             ' grids are inside the primary one, so they cannot reach the area either.
-            If (Bailar.Intersects(CurrentScenarioGridHeader(NumIntensity, 1).ToBoundingBox())) Then
+            If (limitesMalla.Intersects(CurrentScenarioGridHeader(NumIntensity, 1).ToBoundingBox())) Then
 
 
                 For i1 As Integer = 1 To ComputationGrid.Nlo
