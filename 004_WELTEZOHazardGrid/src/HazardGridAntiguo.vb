@@ -990,15 +990,15 @@ Partial Public Class HazardGridAntiguo
 
     Dim j As Integer
     Dim k As Integer
-    Dim ByteController() As Byte
+    Dim nombreEnBytes() As Byte
 
     For j = 1 To mvarNumScenarios
       binaryWriter.Write(mvarFrequency(j))
-      ReDim ByteController(NumBytesNombre - 1)
+      ReDim nombreEnBytes(NumBytesNombre - 1)
       For k = 1 To Math.Min(NumBytesNombre, mvarScenarioName(j).Length)
-        ByteController(k - 1) = CByte(Asc(mvarScenarioName(j).Chars(k - 1)))
+        nombreEnBytes(k - 1) = CByte(Asc(mvarScenarioName(j).Chars(k - 1)))
       Next
-      binaryWriter.Write(ByteController)
+      binaryWriter.Write(nombreEnBytes)
     Next 'j
   End Sub
 
