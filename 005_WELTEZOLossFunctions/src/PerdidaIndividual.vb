@@ -570,20 +570,20 @@ Public Class PerdidaIndividual
         Dim VarHU As Double = a2 - perdidahumana ^ 2
         If VarHU < 1E-10 Then VarHU = 1.0E-10
 
-        Dim p034 As Double, p134 As Double
+        Dim probP0 As Double, probP1 As Double
 
         'P0, P1 no va
         If CabPol.Capas(0).Limite = 0.0# Then
-            p034 = mvarP0
-            p134 = (1 - BetaAcumulada(alfa, beta, CabPol.Capas(CabPol.NumCapas).Limite / mvarExpuesto)) * (1 - mvarP0)
+            probP0 = mvarP0
+            probP1 = (1 - BetaAcumulada(alfa, beta, CabPol.Capas(CabPol.NumCapas).Limite / mvarExpuesto)) * (1 - mvarP0)
         Else
-            p034 = BetaAcumulada(alfa, beta, CabPol.Capas(0).Limite / mvarExpuesto)
-            p134 = 1 - BetaAcumulada(alfa, beta, CabPol.Capas(CabPol.NumCapas).Limite / mvarExpuesto)
+            probP0 = BetaAcumulada(alfa, beta, CabPol.Capas(0).Limite / mvarExpuesto)
+            probP1 = 1 - BetaAcumulada(alfa, beta, CabPol.Capas(CabPol.NumCapas).Limite / mvarExpuesto)
         End If
 
         Dim PerdidasOutput As New WELTEZO.LossFunctions.PerdidaIndividualMultiple
-        PerdidasOutput.mvarRetenida = New PerdidaIndividual(perdidaretenida, Math.Sqrt(VarP), esperanzaRetenida, p034, p134)
-        PerdidasOutput.mvarTotal = New PerdidaIndividual(perdidahumana, Math.Sqrt(VarHU), esperanzaHumana, p034, p134)
+        PerdidasOutput.mvarRetenida = New PerdidaIndividual(perdidaretenida, Math.Sqrt(VarP), esperanzaRetenida, probP0, probP1)
+        PerdidasOutput.mvarTotal = New PerdidaIndividual(perdidahumana, Math.Sqrt(VarHU), esperanzaHumana, probP0, probP1)
         ' This path leaves the third part empty.
         PerdidasOutput.mvarHumana = New PerdidaIndividual
         Return PerdidasOutput
