@@ -668,8 +668,8 @@ Public Class PerdidaIndividual
                 Dim probP1 As Double = Me.ProbExcedencia(MontoTope)
 
                 'recordar que el porcentaje de excedente retenido de un total es PBruta, y os porcentajes se hacen en relativo
-                Dim MontoTheEnd As Double = TempCabeza.PBrutaCritica()
-                Dim probP0 As Double = 1 - Me.ProbExcedencia(MontoTheEnd)
+                Dim MontoCritico As Double = TempCabeza.PBrutaCritica()
+                Dim probP0 As Double = 1 - Me.ProbExcedencia(MontoCritico)
 
                 Dim ResPerd As New PerdidaIndividual(Esperanza, Math.Sqrt(varneta), Dman, probP0, probP1)
 
