@@ -634,7 +634,7 @@ Imports System.Drawing.Drawing2D
             Dim n3 As Double
             Dim dv As Double
             Dim dpzv As Double
-            Dim SaZa As Double
+            Dim magnitudNormal As Double
             Dim xj As Double
             Dim yj As Double
             Dim xk As Double
@@ -701,9 +701,9 @@ Imports System.Drawing.Drawing2D
                 n2 = y1 * zdpzvo - y3 * z
                 n1 = -(x1 * zdpzvo - x3 * z)
                 n3 = x1 * y3 - x3 * y1
-                SaZa = System.Math.Sqrt(n2 ^ 2 + n1 ^ 2 + n3 ^ 2)
+                magnitudNormal = System.Math.Sqrt(n2 ^ 2 + n1 ^ 2 + n3 ^ 2)
 
-                If SaZa = 0 Then
+                If magnitudNormal = 0 Then
                     'Puntos colineales
                     xj = Aux.Vertices.Vertice(j).x - Aux.Vertices.Vertice(i).x
                     yj = Aux.Vertices.Vertice(j).y - Aux.Vertices.Vertice(i).y
@@ -726,9 +726,9 @@ Imports System.Drawing.Drawing2D
                         GoTo salto
                     End If
                 Else
-                    n1 = n1 / SaZa
-                    n2 = n2 / SaZa
-                    n3 = n3 / SaZa
+                    n1 = n1 / magnitudNormal
+                    n2 = n2 / magnitudNormal
+                    n3 = n3 / magnitudNormal
                     ' A normal with almost no component along the projection axis rejects the
                     ' plane.
                     If System.Math.Abs(n3) < 0.00001 Then
@@ -1036,7 +1036,7 @@ salto:
         '----------------------------------------------------------------------
         Public Sub DibujoTriangulación(ByRef Pictured As PictureBox, ByVal G_Pictured As Graficas.GRAPH_MOS, ByVal Plan As Short, ByRef Lcolor As System.Drawing.Color)
 
-            Dim prueba As ArrayList
+            Dim erroresTriangulacion As ArrayList
             Dim Coorh(3) As Double
             Dim Coorv(3) As Double
             Dim Negro As System.Drawing.Color
@@ -1046,9 +1046,9 @@ salto:
 
             If mvarTipoFuente <> Enumerations.TipoSource.Area Then Exit Sub
             ' The source is re-triangulated on every draw.
-            prueba = Triangula()
+            erroresTriangulacion = Triangula()
 
-            If Not prueba.Count > 0 Then
+            If Not erroresTriangulacion.Count > 0 Then
 
                 For i = 1 To Vertices.Nver - 2
 
@@ -1098,8 +1098,8 @@ salto:
                 ' nothing.
                 If Plan = 1 Then
                     Mensaje = "Impossible to triangulate source " & NombreReg & vbCrLf
-                    For i = 1 To prueba.Count
-                        Mensaje = Mensaje & prueba(i - 1).ToString() & vbCrLf
+                    For i = 1 To erroresTriangulacion.Count
+                        Mensaje = Mensaje & erroresTriangulacion(i - 1).ToString() & vbCrLf
                     Next
                     MsgBox(Mensaje, MsgBoxStyle.Exclamation, "Error")
                 End If
