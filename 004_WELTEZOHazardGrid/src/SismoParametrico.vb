@@ -286,8 +286,8 @@ Public Class SismoParametrico
         For ip As Integer = 1 To Me.NumPolate
             bw.Write(Me.NumVertices(ip))
             For iv As Integer = 1 To Me.NumVertices(ip)
-                bw.Write(CDbl(mvarPolate(ip).Vertice(iv).x))
-                bw.Write(CDbl(mvarPolate(ip).Vertice(iv).y))
+                bw.Write(mvarPolate(ip).Vertice(iv).x)
+                bw.Write(mvarPolate(ip).Vertice(iv).y)
             Next
             bw.Write(mvarImo(ip))
         Next ip

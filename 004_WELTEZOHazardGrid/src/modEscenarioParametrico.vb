@@ -339,8 +339,8 @@ Public Class EscenarioParametrico
         For j = 1 To NumPolate
             bw.Write(Me(j))
             For V = 1 To Me(j)
-                bw.Write(CDbl(mvarPolate(j).Vertice(V).x))
-                bw.Write(CDbl(mvarPolate(j).Vertice(V).y))
+                bw.Write(mvarPolate(j).Vertice(V).x)
+                bw.Write(mvarPolate(j).Vertice(V).y)
             Next
             bw.Write(CInt(mvarImo(j)))
         Next
