@@ -51,11 +51,11 @@ Public Class AMEFactory
         If kind.Contains("xml") Then kind = "AMESVarios.AMETortuga"
 
         If clasesValidas.Contains(kind) Then
-            Dim kind2 As String = clasesValidas(kind).ToString()
+            Dim rutaDll As String = clasesValidas(kind).ToString()
 
             Dim ensamblado As Assembly
             ' The table value is the DLL path recorded by AgregaAMES.
-            ensamblado = Assembly.LoadFile(kind2)
+            ensamblado = Assembly.LoadFile(rutaDll)
             Dim ame As IAME
             ' If creation through LoadFile throws, the same DLL is loaded again with LoadFrom,
             ' which also resolves dependencies from the DLL's folder.
@@ -69,7 +69,7 @@ Public Class AMEFactory
 
 
 tryagain:
-            ensamblado = Assembly.LoadFrom(kind2)
+            ensamblado = Assembly.LoadFrom(rutaDll)
             ame = ensamblado.CreateInstance(kind)
             Return ame
 
@@ -79,10 +79,10 @@ tryagain:
             kind = If(sr.ReadLine, "")
             sr.Close()
             If (clasesValidas.Contains(kind)) Then
-                Dim kind2 As String = clasesValidas(kind).ToString()
+                Dim rutaDll As String = clasesValidas(kind).ToString()
                 Dim ame As IAME
                 Dim ensamblado As Assembly
-                ensamblado = Assembly.LoadFile(kind2)
+                ensamblado = Assembly.LoadFile(rutaDll)
                 ame = ensamblado.CreateInstance(kind)
                 Return ame
             Else
