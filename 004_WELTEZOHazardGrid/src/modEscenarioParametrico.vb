@@ -522,12 +522,11 @@ Public Class DatosExtraParametrico
             mvarAtMod(i).Parametros(3) = br.ReadDouble
             mvarAtMod(i).WAmaxBI = br.ReadDouble
             mvarAtMod(i).CoefUnidades = br.ReadDouble
-            Dim NombreModelo1 As String = br.ReadString()
-            mvarAtMod(i).NombreModelo = NombreModelo1
-            Dim tablaErrores1 As ArrayList = mvarAtMod(i).LlenaTablaAtenuacionBinaria(br, ordenadasParaLeer)
-            If tablaErrores1.Count > 0 Then
-                For ePrin = 0 To tablaErrores1.Count - 1
-                    TablaErrores.Add(tablaErrores1(ePrin))
+            mvarAtMod(i).NombreModelo = br.ReadString()
+            Dim erroresModelo As ArrayList = mvarAtMod(i).LlenaTablaAtenuacionBinaria(br, ordenadasParaLeer)
+            If erroresModelo.Count > 0 Then
+                For ePrin = 0 To erroresModelo.Count - 1
+                    TablaErrores.Add(erroresModelo(ePrin))
                 Next
             End If
         Next i
