@@ -1430,7 +1430,6 @@ namespace Sistema_R_Core
 
                     using (SqliteDataReader reader = command.ExecuteReader())
                     {
-                        StringBuilder sb = new StringBuilder();
                         DataTable schemaTable = reader.GetSchemaTable();
                         foreach (DataRow row in schemaTable.Rows)
                         {
@@ -1524,7 +1523,6 @@ namespace Sistema_R_Core
 
                     using (SqliteDataReader reader = command.ExecuteReader())
                     {
-                        StringBuilder sb = new StringBuilder();
                         DataTable schemaTable = reader.GetSchemaTable();
                         foreach (DataRow row in schemaTable.Rows)
                         {
@@ -1608,7 +1606,6 @@ namespace Sistema_R_Core
                 command.CommandText = " SELECT * FROM TB_Incisos LIMIT 1";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
                     DataTable schemaTable = reader.GetSchemaTable();
                     foreach (DataRow row in schemaTable.Rows)
                     {
@@ -1660,7 +1657,6 @@ namespace Sistema_R_Core
                 command.CommandText = " SELECT * FROM TB_Capas LIMIT 1";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
                     DataTable schemaTable = reader.GetSchemaTable();
                     foreach (DataRow row in schemaTable.Rows)
                     {
@@ -1681,7 +1677,6 @@ namespace Sistema_R_Core
                 command.CommandText = " SELECT * FROM TB_DatosGenerales LIMIT 1";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
                     DataTable schemaTable = reader.GetSchemaTable();
                     foreach (DataRow row in schemaTable.Rows)
                     {
@@ -1726,7 +1721,6 @@ namespace Sistema_R_Core
                 command.CommandText = " SELECT * FROM TB_Incisos LIMIT 1";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
                     DataTable schemaTable = reader.GetSchemaTable();
                     foreach (DataRow row in schemaTable.Rows)
                     {
@@ -1774,7 +1768,6 @@ namespace Sistema_R_Core
                     command.CommandText = " SELECT * FROM TB_Capas LIMIT 1";
                     using (SqliteDataReader reader = command.ExecuteReader())
                     {
-                        StringBuilder sb = new StringBuilder();
                         DataTable schemaTable = reader.GetSchemaTable();
                         foreach (DataRow row in schemaTable.Rows)
                         {
@@ -1794,7 +1787,6 @@ namespace Sistema_R_Core
                     command.CommandText = " SELECT * FROM TB_DatosGenerales LIMIT 1";
                     using (SqliteDataReader reader = command.ExecuteReader())
                     {
-                        StringBuilder sb = new StringBuilder();
                         DataTable schemaTable = reader.GetSchemaTable();
                         foreach (DataRow row in schemaTable.Rows)
                         {
@@ -1838,7 +1830,6 @@ namespace Sistema_R_Core
                 command.CommandText = "SELECT * FROM TB_Cumulos LIMIT 1";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
                     DataTable schemaTable = reader.GetSchemaTable();
                     foreach (DataRow row in schemaTable.Rows)
                     {
@@ -1890,7 +1881,6 @@ namespace Sistema_R_Core
                 command.CommandText = "SELECT * FROM TB_Capas LIMIT 1";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
                     DataTable schemaTable = reader.GetSchemaTable();
                     foreach (DataRow row in schemaTable.Rows)
                     {
@@ -1911,7 +1901,6 @@ namespace Sistema_R_Core
                 command.CommandText = "SELECT * FROM TB_DatosGenerales LIMIT 1";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
                     DataTable schemaTable = reader.GetSchemaTable();
                     foreach (DataRow row in schemaTable.Rows)
                     {
@@ -2003,7 +1992,6 @@ namespace Sistema_R_Core
                 command.CommandText = " SELECT * FROM TB_Incisos";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
                     DataTable schemaTable = reader.GetSchemaTable();
                     foreach (DataRow row in schemaTable.Rows)
                     {
@@ -2022,8 +2010,6 @@ namespace Sistema_R_Core
                 command.CommandText = " SELECT * FROM TB_Capas";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
-                    DataTable schemaTable = reader.GetSchemaTable();
                     while (reader.Read())
                     {
                         DataRow dr = ds.Tables["TB_Capas"].NewRow();
@@ -2037,8 +2023,6 @@ namespace Sistema_R_Core
                 command.CommandText = " SELECT * FROM TB_DatosGenerales";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
-                    DataTable schemaTable = reader.GetSchemaTable();
                     while (reader.Read())
                     {
                         DataRow dr = ds.Tables["TB_DatosGenerales"].NewRow();
@@ -2113,7 +2097,6 @@ namespace Sistema_R_Core
                 command.CommandText = " SELECT * FROM TB_Cumulos";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
                     DataTable schemaTable = reader.GetSchemaTable();
                     foreach (DataRow row in schemaTable.Rows)
                     {
@@ -2132,8 +2115,6 @@ namespace Sistema_R_Core
                 command.CommandText = " SELECT * FROM TB_Capas";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
-                    DataTable schemaTable = reader.GetSchemaTable();
                     while (reader.Read())
                     {
                         DataRow dr = ds.Tables["TB_Capas"].NewRow();
@@ -2147,8 +2128,6 @@ namespace Sistema_R_Core
                 command.CommandText = " SELECT * FROM TB_DatosGenerales";
                 using (SqliteDataReader reader = command.ExecuteReader())
                 {
-                    StringBuilder sb = new StringBuilder();
-                    DataTable schemaTable = reader.GetSchemaTable();
                     while (reader.Read())
                     {
                         DataRow dr = ds.Tables["TB_DatosGenerales"].NewRow();
