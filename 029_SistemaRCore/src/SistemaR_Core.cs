@@ -1198,10 +1198,9 @@ namespace Sistema_R_Core
                         {
                             RutaCartera[1] = _portfolio.FileName;
                             RutaColectiva = _portfolio.FileName;
-                            var ds = new DataSet("Cartera");
                             // The schema is read first so that fillCol can add typed rows by
                             // position.
-                            ds = getSchemaCol(RutaColectiva);
+                            var ds = getSchemaCol(RutaColectiva);
                             fillCol(RutaColectiva, ds);
                             WriteLog("Loading collective portfolio...");
 
@@ -1221,9 +1220,8 @@ namespace Sistema_R_Core
                         {
                             RutaCartera[2] = _portfolio.FileName;
                             RutaCumulos = _portfolio.FileName;
-                            var ds = new DataSet("Cartera");
                             WriteLog($"Get SQLite Schema from database \"{RutaCumulos}\"");
-                            ds = getSchemaClusters(RutaCumulos);
+                            var ds = getSchemaClusters(RutaCumulos);
                             WriteLog("Reading SQLite database");
                             fillClusters(RutaCumulos, ds);
                             WriteLog("Loading clusters portfolio...");
@@ -1253,10 +1251,9 @@ namespace Sistema_R_Core
 
                             RutaCartera[3] = _portfolio.FileName;
                             RutaRNV = _portfolio.FileName;
-                            var ds = new DataSet("Cartera");
 
                             WriteLog($"Get SQLite Schema from database \"{RutaRNV}\"");
-                            ds = getSchemaRNV(RutaRNV);
+                            var ds = getSchemaRNV(RutaRNV);
                             WriteLog("Reading SQLite database");
                             fillRNV(RutaRNV, ds);
                             WriteLog("Loading NVR portfolio...");
@@ -1308,10 +1305,9 @@ namespace Sistema_R_Core
                         {
                             RutaCartera[0] = _portfolio.FileName;
                             RutaIndependientes = _portfolio.FileName;
-                            var ds = new DataSet("Cartera");
                             WriteLog($"Loading individual portfolio...");
                             WriteLog($"Get SQLite Schema from database \"{RutaIndependientes}\"");
-                            ds = getSchemaIndep(RutaIndependientes);
+                            var ds = getSchemaIndep(RutaIndependientes);
                             WriteLog("Reading SQLite database");
                             fillIndep(RutaIndependientes, ds);
                             WriteLog("Converting to WELTEZO format...");
@@ -1333,8 +1329,7 @@ namespace Sistema_R_Core
                         {
                             RutaCartera[1] = _portfolio.FileName;
                             RutaColectiva = _portfolio.FileName;
-                            var ds = new DataSet("Cartera");
-                            ds = getSchemaCol(RutaColectiva);
+                            var ds = getSchemaCol(RutaColectiva);
                             fillCol(RutaColectiva, ds);
 
                             miCartera.CargaColectivas_miniR_SQLite(
@@ -1353,9 +1348,8 @@ namespace Sistema_R_Core
                         {
                             RutaCartera[2] = _portfolio.FileName;
                             RutaCumulos = _portfolio.FileName;
-                            var ds = new DataSet("Cartera");
                             WriteLog($"Get SQLite Schema from database \"{RutaCumulos}\"");
-                            ds = getSchemaClusters(RutaCumulos);
+                            var ds = getSchemaClusters(RutaCumulos);
                             WriteLog("Reading SQLite database");
                             fillClusters(RutaCumulos, ds);
                             WriteLog("Converting to WELTEZO format...");
@@ -1376,9 +1370,8 @@ namespace Sistema_R_Core
                         {
                             RutaCartera[3] = _portfolio.FileName;
                             RutaRNV = _portfolio.FileName;
-                            var ds = new DataSet("Cartera");
                             WriteLog($"Get SQLite Schema from database \"{RutaRNV}\"");
-                            ds = getSchemaRNV(RutaRNV);
+                            var ds = getSchemaRNV(RutaRNV);
                             WriteLog("Reading SQLite database");
                             fillRNV(RutaRNV, ds);
                             WriteLog("Converting to WELTEZO format...");
