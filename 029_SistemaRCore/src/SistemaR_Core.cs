@@ -97,8 +97,6 @@ namespace Sistema_R_Core
         {
             try
             {
-                var messages = new List<string>();
-
                 if (args.Length == 4)
                 {
                     // checkConfig returns false on any read or parse failure. In that case nothing
@@ -653,7 +651,6 @@ namespace Sistema_R_Core
                 else
                 {
                     Console.WriteLine("The number of parameters is wrong.");
-                    messages.Add("The number of parameters is wrong.");
                     Environment.Exit(-1);
                 }
             }
@@ -835,10 +832,10 @@ namespace Sistema_R_Core
         {
             try
             {
-                Hashtable htblAllClasses = VulFactory.AgregaClases(localPath);
+                VulFactory.AgregaClases(localPath);
                 VulFactory.loadCS(_analysis.SystemPath);
 
-                FabricaDePaises oFactoryDePaises = new FabricaDePaises(_analysis.SystemPath);
+                new FabricaDePaises(_analysis.SystemPath);
                 countriesAvailable = FabricaDePaises.paisesDisponibles();
                 WriteLog($"Vulnerabilty Functions Allowed: [{VulFactory.ClasesAdmitidas.Count}] ");
                 WriteLog($"Countries Loaded: {countriesAvailable.Count}");
@@ -857,12 +854,12 @@ namespace Sistema_R_Core
         private static void initCountriesEsc()
         {
             WriteLog("Loading Countries...");
-            Hashtable htblAllClasses = VulFactory.AgregaClases(localPath);
+            VulFactory.AgregaClases(localPath);
             VulFactory.loadCS(_analysis.SystemPath);
 
             try
             {
-                FabricaDePaises oFactoryDePaises = new FabricaDePaises(_analysis.SystemPath);
+                new FabricaDePaises(_analysis.SystemPath);
                 countriesAvailable = FabricaDePaises.paisesDisponibles();
                 WriteLog($"Vulnerabilty Functions Allowed: [{VulFactory.ClasesAdmitidas.Count}] ");
                 WriteLog($"Countries Loaded: {countriesAvailable.Count}");
@@ -2739,7 +2736,6 @@ namespace Sistema_R_Core
         private static void saveProjectRReg(string fileRes, ref CEvaluacion eval, ref CCartera cartera, bool groundUp = false)
         {
             string pathRes = fileRes;
-            string filenRes = Path.GetFileNameWithoutExtension(fileRes).ToLower();
             // The extension check is case-sensitive, and the zip is written to fileRes even when
             // pathRes was extended.
             if (!pathRes.EndsWith(".resSisR"))
@@ -2838,7 +2834,6 @@ namespace Sistema_R_Core
 
                     s.SetLevel(9);//Nivel de compresion
 
-                    int Indice = 0;
                     foreach (string filename in filenames)//Se agregan todos los archivos al nuevo comprimido
                     {
                         FileStream fs = File.OpenRead(filename);//Se Abre el archivo para leer 
@@ -2863,8 +2858,6 @@ namespace Sistema_R_Core
                         {
                             ErrorLog(eX.Message);
                         }
-
-                        Indice++;
                     }
 
                     s.Finish();//Terminamos la compresion
