@@ -668,7 +668,7 @@ namespace Sistema_R_Core
         /// </summary>
         private static double[] ComputeLossByPortfolio(CCartera miCartera, CResEvaluacion resultados)
         {
-            double[] vr = new double[2];
+            double[] perdidas = new double[2];
             MiniEdificio mini = null;
 
             for (int ip = 1; ip <= miCartera.NumPolizas; ip++)
@@ -678,12 +678,12 @@ namespace Sistema_R_Core
                     // A MiniEdificio is built per building to read the loss values for that
                     // building index from the results.
                     mini = new MiniEdificio(miCartera.get_Edificio(ib), resultados, ib);
-                    vr[0] += mini.EPCriticaTotal;
-                    vr[1] += mini.EPCriticaRetenida;
+                    perdidas[0] += mini.EPCriticaTotal;
+                    perdidas[1] += mini.EPCriticaRetenida;
                 }
             }
 
-            return vr;
+            return perdidas;
         }
 
         /// <summary>
@@ -2756,7 +2756,7 @@ namespace Sistema_R_Core
             // The files are staged in a unique temporary folder, which is deleted after zipping.
             pathRes = Path.Combine(Path.GetTempPath(), Path.GetFileNameWithoutExtension(Path.GetTempFileName()));
             Directory.CreateDirectory(pathRes);
-            CResEvaluacion y = new CResEvaluacion();
+            CResEvaluacion resultados = new CResEvaluacion();
             string[] filesEntradaResultados = new string[4] { "", "", "", "" };
             foreach (Portfolio _portfolio in _analysis.Portfolios)
             {
@@ -2785,20 +2785,20 @@ namespace Sistema_R_Core
                 }
             }
 
-            foreach (DictionaryEntry al in eval.ConjuntoResultados)
+            foreach (DictionaryEntry _resultados in eval.ConjuntoResultados)
             {
-                y = (CResEvaluacion)al.Value;
-                y.guardarProyecto(Path.Combine(pathRes, y.ModeloAsociado + ".datSave"));
+                resultados = (CResEvaluacion)_resultados.Value;
+                resultados.guardarProyecto(Path.Combine(pathRes, resultados.ModeloAsociado + ".datSave"));
                 // The metadata is written to the same path as the saved project for each model.
-                y.generaMetadatosXML(Path.Combine(pathRes, y.ModeloAsociado + ".datSave"), _analysis.CutOffDate, filesEntradaResultados);
+                resultados.generaMetadatosXML(Path.Combine(pathRes, resultados.ModeloAsociado + ".datSave"), _analysis.CutOffDate, filesEntradaResultados);
             }
 
-            Hashtable hashtable3 = cartera.AdvertenciasHashTable;
-            Hashtable hashtable4 = cartera.ErroresHashTable;
+            Hashtable advertencias = cartera.AdvertenciasHashTable;
+            Hashtable errores = cartera.ErroresHashTable;
             // The error and warning lists are merged into their hash tables before saving, so both
             // forms end up in the binaries.
-            cartera.AgregaALEnHashTable(cartera.Advertencias, ref hashtable3);
-            cartera.AgregaALEnHashTable(cartera.Errores, ref hashtable4);
+            cartera.AgregaALEnHashTable(cartera.Advertencias, ref advertencias);
+            cartera.AgregaALEnHashTable(cartera.Errores, ref errores);
 
             cartera.guardarBinario(Path.Combine(pathRes, "Cartera.datCartera"));
             cartera.guardarBinarioAdvertencias(Path.Combine(pathRes, "Advertencias.datAdvertencias"));
