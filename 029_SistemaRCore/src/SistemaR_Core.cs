@@ -949,15 +949,15 @@ namespace Sistema_R_Core
         /// mode. It then appends the portfolio errors to PortfolioErrors.txt, which grows across
         /// passes and runs.
         /// </summary>
-        private static void loadPortolios(int ix, int eval)
+        private static void loadPortolios(int ixPctRet, int eval)
         {
             var ext = checkPortfolios();
 
             switch (ext)
             {
                 case 0: break;
-                case 1: loadPortfoliosSQLite(ix, eval); break;
-                case 2: accessPortfoliosV2(ix, eval); break;
+                case 1: loadPortfoliosSQLite(ixPctRet, eval); break;
+                case 2: accessPortfoliosV2(ixPctRet, eval); break;
                 case 3: break;
                 case 4: break;
             }
