@@ -1065,7 +1065,7 @@ namespace Sistema_R_Core
         /// Access load for the reserve passes. Here eval is forwarded, and cluster and micro paths
         /// are recorded but not loaded.
         /// </summary>
-        private static void accessPortfoliosV2(int ixPct, int eval)
+        private static void accessPortfoliosV2(int ixPctRet, int eval)
         {
             var resultadosPath = _analysis.ResultsPath.EndsWith(Path.DirectorySeparatorChar.ToString()) ? _analysis.ResultsPath : _analysis.ResultsPath + Path.DirectorySeparatorChar;
 
