@@ -2178,7 +2178,6 @@ namespace Sistema_R_Core
         /// </summary>
         private static void EscribeResultadosGeneralesOrg()
         {
-            string DirectorioADepositarArchivos = null;
             string DirDestinoGenerales = null;
             string Modelo = null;
             foreach (DictionaryEntry _resultados in Evaluacion.ConjuntoResultados)
@@ -2193,9 +2192,6 @@ namespace Sistema_R_Core
 
                 if (resultados.ContieneResultadosCorrectos)
                 {
-                    bool primeraVez = true;
-
-                    DirectorioADepositarArchivos = _analysis.ResultsPath;
                     DirDestinoGenerales = System.IO.Path.Combine(_analysis.ResultsPath, String.Format("{0}{1}.xls", Multilenguaje.ResultadosGenerales, Resources.ResourceManager.GetString(resultados.ModeloAsociado, Thread.CurrentThread.CurrentCulture)));
 
                     double ValorAsegurableRiesNoVal1 = 0;
