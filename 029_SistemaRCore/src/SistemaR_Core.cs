@@ -619,9 +619,9 @@ namespace Sistema_R_Core
                                                 // The file name depends only on the peril. With
                                                 // several entries in ConjuntoResultados, each pass
                                                 // overwrites the file and the last result remains.
-                                                string archivoBitacora = Path.Combine(_analysis.ResultsPath, $"ResScenario_{peril}.csv");
+                                                string archivoResultados = Path.Combine(_analysis.ResultsPath, $"ResScenario_{peril}.csv");
 
-                                                StreamWriter writer = new StreamWriter(archivoBitacora);
+                                                StreamWriter writer = new StreamWriter(archivoResultados);
                                                 writer.WriteLine($"Modelo,NombreEscTotal,NombreEscRet,PerdEspTot,PerdEspRet");
                                                 // Index 0 is the total expected loss and index 1 the
                                                 // retained one, as returned by
