@@ -20,6 +20,7 @@ using R.ClasesVarias;
 using Sistema_R_Core.Common;
 using WELTEZO.FileTypes;
 using ICSharpCode.SharpZipLib.Zip;
+using ICSharpCode.SharpZipLib.Zip.Compression;
 using WELTEZO.Seguro;
 
 namespace Sistema_R_Core
@@ -2828,7 +2829,7 @@ namespace Sistema_R_Core
                 {
                     ZipOutputStream s = new ZipOutputStream(File.Create(fileRes));//Creamos el archivo en comprimido
 
-                    s.SetLevel(9);//Nivel de compresion
+                    s.SetLevel(Deflater.BEST_COMPRESSION);//Nivel de compresion
 
                     foreach (string filename in filenames)//Se agregan todos los archivos al nuevo comprimido
                     {
