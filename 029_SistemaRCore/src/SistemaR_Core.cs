@@ -2906,7 +2906,7 @@ namespace Sistema_R_Core
                     //Ponemos el tamaño del buffer (el tamaño que se lee en cada ciclo)
                     int size = 2048;
                     // The entry is copied in 2048-byte blocks until Read returns 0.
-                    byte[] data = new byte[2048];
+                    byte[] data = new byte[size];
 
                     while (true)
                     {
