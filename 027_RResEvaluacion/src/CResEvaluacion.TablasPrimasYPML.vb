@@ -606,7 +606,7 @@ Partial Public Class CResEvaluacion
             Dim PMLRiesgNovalua As Double = 0
             PMLRiesgNovalua = Me.DivideDouble(PMLTotalBruto((i - 1)), SumasAseguradasTotales)
             drwPML.Item("PMLTotal (Moneda)") = FormatCurrency(PMLRiesgNovalua * ValAsegRiesNoValua, 2)
-            drwPML.Item("PMLTotal (%)") = FormatNumber(PMLRiesgNovalua, 2) & "%"
+            drwPML.Item("PMLTotal (%)") = FormatPercent(PMLRiesgNovalua, 2)
             dblRetenido = Me.DivideDouble(pml(i).Retenida, mvarValores.Retenida)
             dblTotal = ValRetRiesNoValua
             dblHumana = Me.DivideDouble(pml(i).Humana, mvarValores.Retenida)
