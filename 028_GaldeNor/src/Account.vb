@@ -623,7 +623,7 @@ Public Class Account
 
     End Function
 
-    Private Shared Function CsvField(value As String) As String
+    Friend Shared Function CsvField(value As String) As String
         If value.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return value
         Return """" & value.Replace("""", """""") & """"
     End Function

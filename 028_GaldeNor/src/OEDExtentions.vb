@@ -298,18 +298,11 @@ Public Class ReinsScope
         ' Integer and is never empty; when it was never set it is written as 0. Number formatting
         ' uses the invariant culture, so a CededPercent of 12.5 is written as 12.5 under any
         ' culture.
-        Dim out = pInfoList.Select(Function(i) If(i.GetValue(Me) IsNot Nothing, CsvField(i.GetValue(Me)), "")).ToList()
+        Dim out = pInfoList.Select(Function(i) If(i.GetValue(Me) IsNot Nothing, Account.CsvField(Convert.ToString(i.GetValue(Me), Globalization.CultureInfo.InvariantCulture)), "")).ToList()
         ' With the properties in declaration order, ReinsNumber 1, CededPercent 100 and every
         ' string unset gives "1,,,,,,,,,,,100,". That is thirteen fields with twelve separators.
         ' The trailing comma comes from the empty OEDVersion.
         Return String.Join(",", out)
     End Function
 
-    Private Shared Function CsvField(value As Object) As String
-        Dim s As String = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
-        If s.IndexOfAny(New Char() {","c, """"c}) >= 0 Then
-            Return """" & s.Replace("""", """""") & """"
-        End If
-        Return s
-    End Function
 End Class
