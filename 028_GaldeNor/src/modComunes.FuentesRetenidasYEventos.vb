@@ -88,12 +88,7 @@ Partial Module modComunes
                 FileClose(FNum + 1)
             End If
         Catch ex As Exception
-            If FNum > 0 Then
-                FileClose(FNum)
-                If PeligroNum <> 1 And PeligroNum <> 2 Then
-                    FileClose(FNum + 1)
-                End If
-            End If
+            CierraArchivosFuentes(FNum, PeligroNum)
             Throw
         End Try
     End Sub
@@ -173,12 +168,7 @@ Partial Module modComunes
             End If
 
         Catch ex As Exception
-            If FNum > 0 Then
-                FileClose(FNum)
-                If PeligroNum <> 1 And PeligroNum <> 2 Then
-                    FileClose(FNum + 1)
-                End If
-            End If
+            CierraArchivosFuentes(FNum, PeligroNum)
             Throw
         End Try
     End Sub
@@ -254,12 +244,7 @@ Partial Module modComunes
                 FileClose(FNum + 1)
             End If
         Catch ex As Exception
-            If FNum > 0 Then
-                FileClose(FNum)
-                If PeligroNum <> 1 And PeligroNum <> 2 Then
-                    FileClose(FNum + 1)
-                End If
-            End If
+            CierraArchivosFuentes(FNum, PeligroNum)
             Throw
         End Try
     End Sub
@@ -311,12 +296,7 @@ Partial Module modComunes
                 FileClose(FNum + 1)
             End If
         Catch ex As Exception
-            If FNum > 0 Then
-                FileClose(FNum)
-                If PeligroNum <> 1 And PeligroNum <> 2 Then
-                    FileClose(FNum + 1)
-                End If
-            End If
+            CierraArchivosFuentes(FNum, PeligroNum)
             Throw
         End Try
     End Sub

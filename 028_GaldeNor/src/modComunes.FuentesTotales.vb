@@ -93,6 +93,16 @@ Partial Module modComunes
     End Sub
 
     ''' <summary>
+    ''' Closes a sources writer's output file and, for hazards other than 1 and 2, the scenario
+    ''' description file opened after it; Canal 0 means nothing was opened yet.
+    ''' </summary>
+    Private Sub CierraArchivosFuentes(ByVal Canal As Integer, ByVal PeligroNum As Integer)
+        If Canal = 0 Then Exit Sub
+        FileClose(Canal)
+        If PeligroNum <> 1 And PeligroNum <> 2 Then FileClose(Canal + 1)
+    End Sub
+
+    ''' <summary>
     ''' Pipe-delimited scenario table for one hazard. CStr keeps the full value instead of the "E"
     ''' scientific format used by the other writers.
     ''' </summary>
@@ -154,12 +164,7 @@ Partial Module modComunes
                 End If
 
         Catch ex As Exception
-            If NA <> 0 Then
-                FileClose(NA)
-                If Not (PeligroNum = 1 Or PeligroNum = 2) Then
-                    FileClose(NA + 1)
-                End If
-            End If
+            CierraArchivosFuentes(NA, PeligroNum)
         End Try
 
     End Sub
@@ -242,12 +247,7 @@ Partial Module modComunes
                 FileClose(NA + 1)
             End If
         Catch ex As Exception
-            If NA <> 0 Then
-                FileClose(NA)
-                If Not (PeligroNum = 1 Or PeligroNum = 2) Then
-                    FileClose(NA + 1)
-                End If
-            End If
+            CierraArchivosFuentes(NA, PeligroNum)
             Throw
         End Try
 
@@ -327,12 +327,7 @@ Partial Module modComunes
                 FileClose(NA + 1)
             End If
         Catch ex As Exception
-            If NA <> 0 Then
-                FileClose(NA)
-                If Not (PeligroNum = 1 Or PeligroNum = 2) Then
-                    FileClose(NA + 1)
-                End If
-            End If
+            CierraArchivosFuentes(NA, PeligroNum)
             Throw
         End Try
 
