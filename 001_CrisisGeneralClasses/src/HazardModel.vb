@@ -562,8 +562,8 @@ Public Class HazardModel
                             Case TipoSource.ZonaConSismicidadAsociada
                                 'Segmentos
                                 VectAux(nesc + k).Foco.Centroide = segmentosFoco(NumFoc).Centroide
-                                VectAux(nesc + k).RegTri.Vertices.AddVertice(1, triangulos(NumFoc).Vertice(1))
-                                VectAux(nesc + k).RegTri.Vertices.AddVertice(2, triangulos(NumFoc).Vertice(2))
+                                VectAux(nesc + k).RegTri.Vertices.AddVertice(1, segmentosFoco(NumFoc).P1)
+                                VectAux(nesc + k).RegTri.Vertices.AddVertice(2, segmentosFoco(NumFoc).P2)
                             Case TipoSource.ZonaPuntual
                                 'Puntos 
                                 VectAux(nesc + k).Foco.Centroide = puntosFoco(NumFoc)

@@ -126,6 +126,30 @@ Public Class CrisisTests
     End Sub
 
     <Fact>
+    Public Sub TriangularRegionsOfEachSourceTypeSplitTheSourceIntoFoci()
+        ' A line source of two vertices gives four segment foci. Magnitudes 5 to 7 in one bin,
+        ' so the source's rates add up to Lambda0.
+        Dim Modelo As New Crisis.GeneralClasses.HazardModel
+        Dim Fuente As New Crisis.GeneralClasses.Clases.RegionSismo(2, 0)
+        Fuente.TipoFuente = Enumerations.TipoSource.Line
+        Fuente.Vertices.AddVertice(1, New PointType(-99, 19, 0))
+        Fuente.Vertices.AddVertice(2, New PointType(-98, 19, 0))
+        Fuente.Model = Enumerations.TipoProceso.Poisson
+        Fuente.DatPoiss.Lambda0 = 1 : Fuente.DatPoiss.EBeta = 2 : Fuente.DatPoiss.M0 = 5 : Fuente.DatPoiss.Emu = 7
+        Fuente.Activa = True
+        Modelo.AddRegion(Fuente)
+        Dim Esc() As Crisis.GeneralClasses.Clases.EscenarioSismico = Modelo.GeneraRegionesTriangularesNuevo(1)
+        Assert.Equal(4, UBound(Esc))
+        ' The line's foci are its quarters, from west to east
+        For k As Integer = 1 To 4
+            Assert.Equal(-99 + 0.25 * (k - 1), Esc(k).RegTri.Vertices.Vertice(1).x, 9)
+            Assert.Equal(-99 + 0.25 * k, Esc(k).RegTri.Vertices.Vertice(2).x, 9)
+            Assert.Equal(-99 + 0.25 * (k - 0.5), Esc(k).Foco.Centroide.x, 9)
+        Next
+        Assert.Equal(1.0, Esc(1).FrecuenciaAnual + Esc(2).FrecuenciaAnual + Esc(3).FrecuenciaAnual + Esc(4).FrecuenciaAnual, 6)
+    End Sub
+
+    <Fact>
     Public Sub SiteListFileKeepsCityAndStateApart()
         Dim Sitios As String = Archivo("sitios.txt", "1" & vbCrLf & """Acapulco"",""Guerrero"",-99.88,16.85" & vbCrLf)
         Dim L As New Crisis.GeneralClasses.Clases.Lista
