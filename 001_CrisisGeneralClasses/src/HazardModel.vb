@@ -551,7 +551,7 @@ Public Class HazardModel
                         VectAux(nesc + k).RegTri = New RegionSismo(3, 0)
                         VectAux(nesc + k).RegTri.Iguala(Reg(j))
                         VectAux(nesc + k).RegTri.Vertices.Clear()
-                        ReDim VectAux(nesc + k).RegTri.Tri(1), VectAux(nesc + k).RegTri.TriKN(1)
+                        ReDim Preserve VectAux(nesc + k).RegTri.Tri(1), VectAux(nesc + k).RegTri.TriKN(1)
                         Select Case Reg(j).TipoFuente
                             Case TipoSource.ZonaAmplia  'Triángulos
                                 'Pasamos los vértices del triángulo

@@ -127,19 +127,22 @@ Public Class CrisisTests
 
     <Fact>
     Public Sub TriangularRegionsOfEachSourceTypeSplitTheSourceIntoFoci()
-        ' A line source of two vertices gives four segment foci. Magnitudes 5 to 7 in one bin,
-        ' so the source's rates add up to Lambda0.
+        ' A line source of two vertices gives four segment foci; an area triangle gives four
+        ' triangles. Magnitudes 5 to 7 in one bin, so each source's rates add up to Lambda0.
         Dim Modelo As New Crisis.GeneralClasses.HazardModel
-        Dim Fuente As New Crisis.GeneralClasses.Clases.RegionSismo(2, 0)
-        Fuente.TipoFuente = Enumerations.TipoSource.Line
-        Fuente.Vertices.AddVertice(1, New PointType(-99, 19, 0))
-        Fuente.Vertices.AddVertice(2, New PointType(-98, 19, 0))
-        Fuente.Model = Enumerations.TipoProceso.Poisson
-        Fuente.DatPoiss.Lambda0 = 1 : Fuente.DatPoiss.EBeta = 2 : Fuente.DatPoiss.M0 = 5 : Fuente.DatPoiss.Emu = 7
-        Fuente.Activa = True
-        Modelo.AddRegion(Fuente)
+        For Each Tipo As Enumerations.TipoSource In {Enumerations.TipoSource.Line, Enumerations.TipoSource.Area}
+            Dim Fuente As New Crisis.GeneralClasses.Clases.RegionSismo(If(Tipo = Enumerations.TipoSource.Area, 3, 2), 0)
+            Fuente.TipoFuente = Tipo
+            Fuente.Vertices.AddVertice(1, New PointType(-99, 19, 0))
+            Fuente.Vertices.AddVertice(2, New PointType(-98, 19, 0))
+            If Tipo = Enumerations.TipoSource.Area Then Fuente.Vertices.AddVertice(3, New PointType(-98, 20, 0))
+            Fuente.Model = Enumerations.TipoProceso.Poisson
+            Fuente.DatPoiss.Lambda0 = 1 : Fuente.DatPoiss.EBeta = 2 : Fuente.DatPoiss.M0 = 5 : Fuente.DatPoiss.Emu = 7
+            Fuente.Activa = True
+            Modelo.AddRegion(Fuente)
+        Next
         Dim Esc() As Crisis.GeneralClasses.Clases.EscenarioSismico = Modelo.GeneraRegionesTriangularesNuevo(1)
-        Assert.Equal(4, UBound(Esc))
+        Assert.Equal(8, UBound(Esc))
         ' The line's foci are its quarters, from west to east
         For k As Integer = 1 To 4
             Assert.Equal(-99 + 0.25 * (k - 1), Esc(k).RegTri.Vertices.Vertice(1).x, 9)
@@ -147,6 +150,10 @@ Public Class CrisisTests
             Assert.Equal(-99 + 0.25 * (k - 0.5), Esc(k).Foco.Centroide.x, 9)
         Next
         Assert.Equal(1.0, Esc(1).FrecuenciaAnual + Esc(2).FrecuenciaAnual + Esc(3).FrecuenciaAnual + Esc(4).FrecuenciaAnual, 6)
+        ' The area's first focus is the corner triangle at its first vertex
+        Assert.Equal(-99.0, Esc(5).RegTri.Tri(1).Vertice(1).x, 9)
+        Assert.Equal(-98.5, Esc(5).RegTri.Tri(1).Vertice(2).x, 9)
+        Assert.Equal(1.0, Esc(5).FrecuenciaAnual + Esc(6).FrecuenciaAnual + Esc(7).FrecuenciaAnual + Esc(8).FrecuenciaAnual, 2)
     End Sub
 
     <Fact>
