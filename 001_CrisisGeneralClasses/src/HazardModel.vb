@@ -526,7 +526,7 @@ Public Class HazardModel
                         ' Each point of a point source gets the same weight, 1 / Area.
                         ReDim puntosFoco(NumTri), PesoFoco(NumTri)
                         For k = 1 To NumTri
-                            puntosFoco(k) = Reg(j).TriKN(k).Vertice(1)
+                            puntosFoco(k) = Reg(j).Tri(k).Vertice(1)
                             PesoFoco(k) = 1 / Areai
                         Next k
                         NumTriCMT = NumTri

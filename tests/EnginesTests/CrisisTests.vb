@@ -127,10 +127,11 @@ Public Class CrisisTests
 
     <Fact>
     Public Sub TriangularRegionsOfEachSourceTypeSplitTheSourceIntoFoci()
-        ' A line source of two vertices gives four segment foci; an area triangle gives four
-        ' triangles. Magnitudes 5 to 7 in one bin, so each source's rates add up to Lambda0.
+        ' A line source of two vertices gives four segment foci, an area triangle four triangles
+        ' and a source of two points one focus at each. Magnitudes 5 to 7 in one bin, so each
+        ' source's rates add up to Lambda0.
         Dim Modelo As New Crisis.GeneralClasses.HazardModel
-        For Each Tipo As Enumerations.TipoSource In {Enumerations.TipoSource.Line, Enumerations.TipoSource.Area}
+        For Each Tipo As Enumerations.TipoSource In {Enumerations.TipoSource.Line, Enumerations.TipoSource.Area, Enumerations.TipoSource.Point}
             Dim Fuente As New Crisis.GeneralClasses.Clases.RegionSismo(If(Tipo = Enumerations.TipoSource.Area, 3, 2), 0)
             Fuente.TipoFuente = Tipo
             Fuente.Vertices.AddVertice(1, New PointType(-99, 19, 0))
@@ -142,7 +143,7 @@ Public Class CrisisTests
             Modelo.AddRegion(Fuente)
         Next
         Dim Esc() As Crisis.GeneralClasses.Clases.EscenarioSismico = Modelo.GeneraRegionesTriangularesNuevo(1)
-        Assert.Equal(8, UBound(Esc))
+        Assert.Equal(10, UBound(Esc))
         ' The line's foci are its quarters, from west to east
         For k As Integer = 1 To 4
             Assert.Equal(-99 + 0.25 * (k - 1), Esc(k).RegTri.Vertices.Vertice(1).x, 9)
@@ -154,6 +155,10 @@ Public Class CrisisTests
         Assert.Equal(-99.0, Esc(5).RegTri.Tri(1).Vertice(1).x, 9)
         Assert.Equal(-98.5, Esc(5).RegTri.Tri(1).Vertice(2).x, 9)
         Assert.Equal(1.0, Esc(5).FrecuenciaAnual + Esc(6).FrecuenciaAnual + Esc(7).FrecuenciaAnual + Esc(8).FrecuenciaAnual, 2)
+        ' The points keep their degrees, as the other foci do
+        Assert.Equal(-98.0, Esc(10).Foco.Centroide.x, 9)
+        Assert.Equal(19.0, Esc(10).RegTri.Vertices.Vertice(1).y, 9)
+        Assert.Equal(0.5, Esc(10).FrecuenciaAnual, 6)
     End Sub
 
     <Fact>
