@@ -462,7 +462,7 @@ Partial Public Class HazardGridAntiguo
     Dim largo As Integer
     Dim ipol, i, j As Integer
 
-    x.Write(ModGRN.getID(VersionesGRNSoportadas.GridV4x))
+    x.Write(ModGRN.getID(VersionesGRNSoportadas.Surfer6Binario))
 
     'informacion del grid sobre el que está el sismo paramétrico
     x.Write(Cabeza.Nx)

@@ -202,6 +202,38 @@ Public Class HazardTests
     End Sub
 
     <Fact>
+    Public Sub OldParametricGridReadsBackTheEarthquakesItWrites()
+        ' Youngs model at one period; a point source 30 km east and 40 km north of the origin
+        Dim modelos(1) As ModeloAtenuacion
+        modelos(1).Initialize(0, 0, 0)
+        modelos(1).TipoBuiltIn = 4
+        modelos(1).CoefUnidades = 1
+        modelos(1).NombreModelo = "Youngs"
+        Dim fuente As New RegionSismo(1, 0)
+        fuente.TipoFuente = Enumerations.TipoSource.Point
+        fuente.Imo(0) = 1
+        Dim foco As New ParamJB(Triangulo.LlenaConVertices(New PointType(1, 0, 0), New PointType(0, 1, 0), New PointType(0, 0, 1)),
+                                New PointType(30, 40, 0), 0, 0, 1, 1)
+        Dim origen As New PointType(-99, 19, 0)
+        Dim d As String = Carpeta()
+        Dim hg As New HazardGridAntiguo
+        hg.OpenWriteParametrico(Path.Combine(d, "prm.ame"), Enumeraciones.TipoVariable.TipoDouble, TipoAmenaza.Sismo, TipoDistribucion.LogNormal,
+                                1, 2, {0, 0.01}, {Nothing, "M7"}, modelos, {0, 0.0}, New WELTEZO.MetadatosCAPRA.MetaDatosCAPRA)
+        hg.AddSismoParFromCRISIS(New GridHeader(11, 11, -100, -98, 18, 20, 0, 0), 7.0, foco, origen, fuente)
+        hg.Close()
+        Assert.True(hg.OpenRead(Path.Combine(d, "prm.ame")))
+        ' The site at the origin is 50 km from the focus
+        Dim esperada As VariableAleatoria = modelos(1).Calaca(0.0, 7.0, 50.0, 0)
+        For Each leido As HazardGridAntiguo In {hg}
+            Assert.Equal(7.0, leido.EscenarioParametrico.Magnitud)
+            Assert.Equal(1.0, leido.EscenarioParametrico.Foco.VectorUnitario(3).z)
+            Assert.Equal(esperada.Central, leido.GetIntensidad(1, 1, 1, origen, Nothing), 6)
+            Assert.Equal(esperada.Dispersion, leido.GetIntensidad(1, 1, 2, origen, Nothing), 9)
+            leido.Close()
+        Next
+    End Sub
+
+    <Fact>
     Public Sub RiskOfEachTemporalityAddsTheLossesOfItsOwnHazards()
         Dim d As String = Carpeta()
         ' Wind in temporality 1, flood in temporality 2, each with two scenarios
