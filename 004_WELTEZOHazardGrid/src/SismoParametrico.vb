@@ -216,7 +216,7 @@ Public Class SismoParametrico
         Dim bw As New BinaryWriter(fs)
 
         'Versión
-        bw.Write(ModGRN.getID(VersionesGRNSoportadas.amePrm1))
+        bw.Write(ModGRN.getID(VersionesGRNSoportadas.Surfer6Binario))
         'Cabecera Grid
         bw.Write(mvarCabeza.Nx)
         bw.Write(mvarCabeza.Ny)

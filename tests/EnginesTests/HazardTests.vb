@@ -222,9 +222,16 @@ Public Class HazardTests
         hg.AddSismoParFromCRISIS(New GridHeader(11, 11, -100, -98, 18, 20, 0, 0), 7.0, foco, origen, fuente)
         hg.Close()
         Assert.True(hg.OpenRead(Path.Combine(d, "prm.ame")))
+        ' The earthquake as read is written again into a second file
+        Dim copia As New HazardGridAntiguo
+        copia.OpenWriteParametrico(Path.Combine(d, "copia.ame"), Enumeraciones.TipoVariable.TipoDouble, TipoAmenaza.Sismo, TipoDistribucion.LogNormal,
+                                   1, 2, {0, 0.01}, {Nothing, "M7"}, modelos, {0, 0.0}, New WELTEZO.MetadatosCAPRA.MetaDatosCAPRA)
+        copia.AddSismoPar(hg.EscenarioParametrico)
+        copia.Close()
+        Assert.True(copia.OpenRead(Path.Combine(d, "copia.ame")))
         ' The site at the origin is 50 km from the focus
         Dim esperada As VariableAleatoria = modelos(1).Calaca(0.0, 7.0, 50.0, 0)
-        For Each leido As HazardGridAntiguo In {hg}
+        For Each leido As HazardGridAntiguo In {hg, copia}
             Assert.Equal(7.0, leido.EscenarioParametrico.Magnitud)
             Assert.Equal(1.0, leido.EscenarioParametrico.Foco.VectorUnitario(3).z)
             Assert.Equal(esperada.Central, leido.GetIntensidad(1, 1, 1, origen, Nothing), 6)
