@@ -286,7 +286,26 @@ Partial Public Class CCartera
     fsCartera = New System.IO.FileStream(rutaArchivo, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
     brCartera = New System.IO.BinaryReader(fsCartera)
     bfCartera = New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+    bfCartera.Binder = New BinderEdificios
   End Sub
+
+  ''' <summary>
+  ''' Admits only the types that guardaEdificios writes: the program's own classes (buildings,
+  ''' insurance, vulnerability and site-effect classes, parameters), whose assemblies carry no
+  ''' public key, and the Hashtables that hold them. Any other type stops the load.
+  ''' </summary>
+  Private Class BinderEdificios
+    Inherits Runtime.Serialization.SerializationBinder
+
+    Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+      Dim tipo As Type = Type.GetType(typeName & ", " & assemblyName)
+      If tipo IsNot Nothing Then
+        Dim clave() As Byte = tipo.Assembly.GetName().GetPublicKeyToken()
+        If tipo Is GetType(Hashtable) OrElse clave Is Nothing OrElse clave.Length = 0 Then Return tipo
+      End If
+      Throw New Runtime.Serialization.SerializationException(typeName & ", " & assemblyName)
+    End Function
+  End Class
 
   Public Sub cargaIDXEdificiosUnix(ByVal rutaArchivo As String)
     Dim fs As System.IO.FileStream = Nothing
