@@ -119,7 +119,7 @@ Partial Public Class CCartera
                     Else
                         sumaLM = 0
                         sumaVA = 0
-                        If NumCorrida = 1 Then
+                        If NumCorrida <> 0 Then
                             Dim Reserva As Byte = 0
                             Try
                                 ' The catch covers the RESERVA column lookup. Text that is not a
@@ -134,9 +134,10 @@ Partial Public Class CCartera
                                 Continue For
                             End Try
 
-                            ' Scenario evaluation and verification load every record. Otherwise in
-                            ' run 1 records with Reserva = 0 are skipped before validation, and
-                            ' they are not counted as reviewed or shown in progress.
+                            ' Scenario evaluation and verification load every record. Otherwise
+                            ' run 2 skips records with Reserva = 1 and run 1 those with Reserva = 0
+                            ' before validation, and they are not counted as reviewed or shown in
+                            ' progress.
                             If RealizandoEvaluacionEsc = False And RealizandoVerificacion = False Then
                                 Select Case NumCorrida
                                     Case 2
