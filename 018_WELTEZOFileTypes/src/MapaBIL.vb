@@ -226,9 +226,8 @@ Public Class MapaBIL
             myWriter.WriteLine(DX)
             myWriter.WriteLine(Rot1)
             myWriter.WriteLine(Rot2)
-            ' The fourth line holds -DY, and Lee negates it again on reading, so DY survives a
-            ' round trip unchanged.
-            myWriter.WriteLine(-DY)
+            ' The fourth line holds the signed row step DY, negative when rows run downward.
+            myWriter.WriteLine(DY)
             myWriter.WriteLine(X0)
             myWriter.WriteLine(Y0)
 
@@ -252,7 +251,7 @@ Public Class MapaBIL
             DX = CDbl(Lineas(0))
             Rot1 = CDbl(Lineas(1))
             Rot2 = CDbl(Lineas(2))
-            DY = -CDbl(Lineas(3))
+            DY = CDbl(Lineas(3))
             X0 = CDbl(Lineas(4))
             Y0 = CDbl(Lineas(5))
 

@@ -103,6 +103,28 @@ Public Class FileTypesTests
     End Sub
 
     <Fact>
+    Public Sub BilGridWithAStandardWorldFileRunsRowsDownward()
+        Dim base As String = Path.Combine(Carpeta(), "dem")
+        File.WriteAllLines(base & ".HDR", {"BYTEORDER I", "NROWS 2", "NCOLS 3", "NBITS 16"})
+        ' world file: cells of 10, first cell centred at (100, 500), rows running south
+        File.WriteAllLines(base & ".BLW", {"10", "0", "0", "-10", "100", "500"})
+        File.WriteAllBytes(base & ".BIL", {1, 0, 2, 0, 3, 0, 4, 0, 5, 0, 6, 0})
+        Dim m As New MapaBIL
+        Assert.True(m.OpenRead(base))
+        m.LeeMalla()
+        Assert.Equal(-10.0, m.DY)
+        Assert.Equal(5.0, m.GetZ(110, 490, TipoInterpolacion.Closest))
+        m.Close()
+        ' a grid written here keeps the same sign on the fourth line
+        Dim nuevo As New MapaBIL
+        nuevo.OpenCreate(base & "2")
+        nuevo.LlenaHeaders("I", 2, 3, 16, 100, 500, 10, -10)
+        nuevo.Escribe()
+        nuevo.Close()
+        Assert.Equal(-10.0, CDbl(File.ReadAllLines(base & "2.BLW")(3)))
+    End Sub
+
+    <Fact>
     Public Sub ShapefileWithDbfIsWrittenAndRead()
         Dim base As String = Path.Combine(Carpeta(), "zonas")
         Dim campos() As DBFFieldDescriptor = {Nothing, New DBFFieldDescriptor("NOMBRE", "C"c, 10, 0), New DBFFieldDescriptor("VALOR", "N"c, 12, 2)}
