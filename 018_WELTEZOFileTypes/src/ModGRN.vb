@@ -983,10 +983,10 @@ Public Class ModGRN
                 ' the highest J down to 1.
                 SetZValue(i, Ny + 1 - j, Double.Parse(valores(ivalor)))
                 ivalor += 1
-                ' A new line is fetched only when the current one runs out of values and i + 1 <
-                ' Nx.
+                ' A new line is fetched only when the current one runs out of values before the
+                ' row's last column.
                 If ivalor = valores.Length Then
-                    If i + 1 < Nx Then
+                    If i < Nx Then
                         ivalor = 0
                         valores = sr.ReadLine.Split(New Char() {CChar(" ")}, StringSplitOptions.RemoveEmptyEntries)
                     End If

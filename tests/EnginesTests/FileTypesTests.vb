@@ -63,6 +63,12 @@ Public Class FileTypesTests
         ' the first text row is the top one
         Assert.Equal(13.0, CDbl(g.GetZ(3, 1)))
         Assert.Equal(21.0, CDbl(g.GetZ(1, 2)))
+        ' a row wrapped over two lines, the second holding only its last value
+        File.WriteAllText(col, "NCOLS 3" & vbLf & "NROWS 2" & vbLf & "XLLCORNER 0" & vbLf & "YLLCORNER 0" & vbLf &
+                          "CELLSIZE 10" & vbLf & "NODATA_VALUE -9999" & vbLf & "21 22" & vbLf & "23" & vbLf & "11 12 13" & vbLf)
+        Assert.Equal("", g.ReadGRNFromFile(col))
+        Assert.Equal(23.0, CDbl(g.GetZ(3, 2)))
+        Assert.Equal(11.0, CDbl(g.GetZ(1, 1)))
 
         Dim asc As String = Path.Combine(d, "a.grd")
         Grilla(Enumeraciones.TipoVariable.TipoSingle).WriteToFile(asc, VersionesGRNSoportadas.Surfer6ASCII)
