@@ -451,10 +451,9 @@ Public Class Shape
         If Not File.Exists(fSHx) Then Return False
         If Not File.Exists(fDBF) Then Return False
 
-        ' Only the DBF stream gets the requested access; the SHP and SHX are always opened
-        ' read-only here.
-        fsSHP = New FileStream(FShp, FileMode.Open, FileAccess.Read)
-        fsSHX = New FileStream(fSHx, FileMode.Open, FileAccess.Read)
+        ' All three streams get the requested access, so AddRecord can write to each of them.
+        fsSHP = New FileStream(FShp, FileMode.Open, Modo)
+        fsSHX = New FileStream(fSHx, FileMode.Open, Modo)
         fsDBF = New FileStream(fDBF, FileMode.Open, Modo)
 
         HeaderDBF.Lee(fsDBF)
@@ -708,6 +707,14 @@ Public Class Shape
             writer.Write(EOF)
             HeaderSHP.Escribe(fsSHP)
             HeaderSHX.Escribe(fsSHX)
+        ElseIf OpenMode = 8 Then
+            ' In read-write mode the field descriptors stay as read; the headers and the end
+            ' marker are rewritten to count the records AddRecord appended.
+            HeaderDBF.Escribe(fsDBF)
+            fsDBF.Position = OffsetRecordDBF(NumRecords + 1)
+            fsDBF.WriteByte(&H1A)
+            HeaderSHP.Escribe(fsSHP)
+            HeaderSHX.Escribe(fsSHX)
         End If
         fsSHP.Close()
         fsSHX.Close()
@@ -741,13 +748,13 @@ Public Class Shape
         Dim OffsetSHX As Long
         Dim Indice As SHPIndexRecord
 
-        ' Only read mode is refused. The record number advances before any write, so the first
-        ' record is number 1.
+        ' Only read mode is refused. The new record follows the last one in the file, so the
+        ' first record is number 1.
         If OpenMode = 1 Then Throw New Exception("Trying to write in a SHP file opened in read mode. No record was added")
 
         Indice = New SHPIndexRecord
         fwSHP = New BinaryWriter(fsDBF)
-        mvarCurrentRecord = mvarCurrentRecord + 1
+        mvarCurrentRecord = NumRecords + 1
         OffsetDBF = OffsetRecordDBF(mvarCurrentRecord)
         fsDBF.Position = OffsetDBF
         WriteRecordDBF(DBFRec)
@@ -775,7 +782,7 @@ Public Class Shape
         End Try
 
 
-        ' These header values stay in memory. Close writes them to disk only in create mode.
+        ' These header values stay in memory. Close writes them to disk.
         HeaderDBF.NumRecords = mvarCurrentRecord
         ' Each record adds its 8-byte record header (4 words) plus its content. Example: a
         ' first record with ContentLength 10 starts at word 50 (byte 100) and leaves

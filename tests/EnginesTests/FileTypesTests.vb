@@ -164,6 +164,23 @@ Public Class FileTypesTests
         Assert.Equal("A", CStr(leido.SacaAtributo(New PointType(5, 5, 0))(1)).Trim())
         Assert.Equal(200.0, leido.Area(2, 0), 6)
         leido.Close()
+
+        ' a record added to a file opened for read-write follows the others and is kept
+        Assert.True(leido.OpenReadWrite(base))
+        Dim extra As New ShapeRecord(TiposShape.Polygon)
+        For Each p In {(30.0, 0.0), (30.0, 10.0), (40.0, 10.0), (40.0, 0.0), (30.0, 0.0)}
+            extra.AddPoint(New PointType(p.Item1, p.Item2, 0))
+        Next
+        Dim fila As New DBFRecord(True, 2)
+        fila(1) = "C" : fila(2) = 3
+        leido.AddRecord(fila, extra)
+        leido.Close()
+        Assert.True(leido.OpenRead(base))
+        Assert.Equal(3, leido.NumRecords)
+        Assert.Equal(40.0, leido.Bounds().Xmax)
+        Assert.Equal("B", CStr(leido.SacaAtributo(New PointType(25, 5, 0))(1)).Trim())
+        Assert.Equal("C", CStr(leido.SacaAtributo(New PointType(35, 5, 0))(1)).Trim())
+        leido.Close()
     End Sub
 
     <Fact>
