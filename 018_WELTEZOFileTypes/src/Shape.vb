@@ -1706,6 +1706,7 @@ Public Class Shape
                     comp = CSng(Mapa.GetPoint(Target.X, Target.Y))
                     Valor = (comp * numPuntos(Target.X, Target.Y) + Valor) / (numPuntos(Target.X, Target.Y) + 1)
                     numPuntos(Target.X, Target.Y) += 1
+                    Mapa.PutPoint(Target.X, Target.Y, Valor)
                 Case Else
             End Select
         Next

@@ -213,4 +213,25 @@ Public Class FileTypesTests
         Assert.Equal(80.0, suma, 3)
         Assert.Equal(0.0, CDbl(g.GetZ(11, 11)))
     End Sub
+
+    <Fact>
+    Public Sub PointValuesAreAveragedIntoABilGrid()
+        Dim base As String = Path.Combine(Carpeta(), "puntos")
+        Dim shp As New Shape
+        shp.OpenCreate(base, TiposShape.Point, {Nothing, New DBFFieldDescriptor("VALOR", "N"c, 12, 2)})
+        For Each e In {(5.0, 5.0, 10), (6.0, 6.0, 20)}
+            Dim punto As New ShapeRecord(TiposShape.Point)
+            punto.AddPoint(New PointType(e.Item1, e.Item2, 0))
+            Dim dbf As New DBFRecord(True, 1)
+            dbf(1) = e.Item3
+            shp.AddRecord(dbf, punto)
+        Next
+        shp.Close()
+        Assert.True(shp.OpenRead(base))
+        ' both points fall in the first cell
+        Dim m As MapaBIL = shp.RasterizaViejo(base, 10, 10, "VALOR", "PROMEDIO", 1)
+        shp.Close()
+        Assert.Equal(15, CInt(m.GetPoint(1, 1)))
+        m.Close()
+    End Sub
 End Class
