@@ -1,5 +1,6 @@
 using Microsoft.AspNetCore.Authorization;
 using Microsoft.AspNetCore.SignalR;
+using Microsoft.EntityFrameworkCore;
 using NorroRo.Common;
 using NorroRo.Common.ViewsModels;
 using NorroRo.Core.Services;
@@ -27,7 +28,8 @@ namespace NorroRo.Core.ServicesHub
         {
             List<NotificationModel> notifications = new List<NotificationModel>();
             int CarteraId;
-            if (int.TryParse(carteraId, out CarteraId))
+            Guid.TryParse(Context.UserIdentifier, out Guid usuario);
+            if (int.TryParse(carteraId, out CarteraId) && await _applicationDbContext.TB_Cartera.AnyAsync(i => i.CarteraId == CarteraId && i.AppUserId == usuario))
             {
                 var response = await _notificacionService.GetNotificacions(CarteraId);
                 if (response.dataBaseState == NorroRo.Common.DataBaseState.OK)
