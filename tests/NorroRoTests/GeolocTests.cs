@@ -186,7 +186,7 @@ namespace NorroRoTests
             }).Build();
             var servicio = new ApiGeoLocService(configuracion, NullLogger<BaseService>.Instance);
             Assert.False(servicio.ConfigGeoloc().Success);
-            var cliente = (HttpClient)typeof(ApiGeoLocService).GetField("client", BindingFlags.Static | BindingFlags.NonPublic).GetValue(null);
+            var cliente = (HttpClient)typeof(ApiGeoLocService).GetField("client", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(servicio);
             cliente.BaseAddress = new Uri(configuracion["GEOLOC:URI"]);
             cliente.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
 
@@ -241,9 +241,11 @@ namespace NorroRoTests
         public async Task AnAddressWithAHashAndAnAmpersandReachesTheServiceWhole()
         {
             var servicio = new ApiGeoLocService(new ConfigurationBuilder().Build(), NullLogger<BaseService>.Instance);
-            var cliente = (HttpClient)typeof(ApiGeoLocService).GetField("client", BindingFlags.Static | BindingFlags.NonPublic).GetValue(null);
+            var cliente = (HttpClient)typeof(ApiGeoLocService).GetField("client", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(servicio);
             cliente.BaseAddress = new Uri(uri);
             cliente.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
+            // Another service made meanwhile leaves this one's client as it was.
+            _ = new ApiGeoLocService(new ConfigurationBuilder().Build(), NullLogger<BaseService>.Instance);
 
             int id = (int)(await servicio.GeoDir("Calle Morelos #120 & Hidalgo, Col. Centro, 64000 Monterrey, N.L.", 2)).RawData;
 

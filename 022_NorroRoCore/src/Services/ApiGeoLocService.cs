@@ -32,14 +32,14 @@ namespace NorroRo.Core.Services
         private string User;
         private string Password;
         /// <summary>
-        /// Static, so every instance shares one client; each constructor replaces it and
-        /// ConfigGeoloc sets its base address and Accept header.
+        /// Each instance has its own client, made by the constructor; ConfigGeoloc sets its base
+        /// address and Accept header.
         /// </summary>
-        static HttpClient client;
+        HttpClient client;
         private readonly ConfigurationService _configuracionService;
         private readonly LocalizacionService _localizacionService;
         /// <summary>
-        /// This constructor leaves configuration, logger and both helper services unset, so
+        /// This constructor leaves configuration, logger, client and both helper services unset, so
         /// ConfigGeoloc and ProcesoResultado would hit null references on an instance built this
         /// way.
         /// </summary>
@@ -412,10 +412,10 @@ namespace NorroRo.Core.Services
             }
             // User and Password are stored but are not sent on any request shown here.
             Password = _configuration["GEOLOC:PASSWORD"];
-            // BaseAddress can only be set before the client sends its first request; a second call
-            // on the same static client after use throws, and the catch in the callers turns that
-            // into a failure.
-            client.BaseAddress = new Uri(UriGeoloc);
+            // BaseAddress can only be set before the client sends its first request, so a second
+            // call keeps the address the first one set.
+            if (client.BaseAddress == null)
+                client.BaseAddress = new Uri(UriGeoloc);
             client.DefaultRequestHeaders.Accept.Clear();
             client.DefaultRequestHeaders.Accept.Add(new MediaTypeWithQualityHeaderValue("application/json"));
             return new GenericResponse()
