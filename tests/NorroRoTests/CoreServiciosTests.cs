@@ -189,6 +189,43 @@ namespace NorroRoTests
         }
 
         [Fact]
+        public async Task BothLinesPolicyIsExportedToAccessWithEachLocation()
+        {
+            var cartera = NuevaCartera(TIPO_CARTERA.REGULATORIA);
+            contexto.TB_Poliza.Add(new TB_Poliza
+            {
+                NumPoliza = "M-1", TipoPoliza = TIPO_POLIZA.INDEPENDIENTE, Ramo = RAMO.AMBOS, AppUserId = usuario.Id, CarteraId = cartera.CarteraId,
+                FechaInicio = new DateTime(2024, 1, 1), FechaFin = new DateTime(2024, 12, 31),
+                Incisos = new List<TB_Inciso> { new TB_Inciso { RAMO = RAMO.SISMO, TIPO_CONSTRUCCION = "C2", INM_VALOR_ASEGURABLE = 1000 }, new TB_Inciso { RAMO = RAMO.HIDRO, TIPO_CONSTRUCCION = "C2", INM_VALOR_ASEGURABLE = 2000 } }
+            });
+            contexto.SaveChanges();
+            // The template the writer copies, as the stand-in provider (stubs/OleDb) reads an Access file.
+            string plantilla = Path.Combine(AppContext.BaseDirectory, "Layout", "Independiente_RH-Mex_R.mdb");
+            Directory.CreateDirectory(Path.GetDirectoryName(plantilla));
+            File.Delete(plantilla);
+            using (var conexion = new SqliteConnection($"Data Source={plantilla}"))
+            {
+                conexion.Open();
+                var crea = conexion.CreateCommand();
+                crea.CommandText = "CREATE TABLE rrc1 (NUM_REGISTRO, IDENTIFICADOR, NUM_POLIZA, FECHA_INICIO, FECHA_FIN, INM_VALOR_ASEGURABLE, CONT_VALOR_ASEGURABLE, CONSEC_VALOR_ASEGURABLE, CONVENIO_VALOR_ASEGURABLE)";
+                crea.ExecuteNonQuery();
+            }
+            SqliteConnection.ClearAllPools();
+
+            var archivos = await new NorroRo.Core.Access.AccessService(NullLogger.Instance, contexto).WriteCartera(cartera, dir, RAMO.AMBOS);
+            File.Delete(plantilla);
+            Assert.NotNull(archivos);
+            using (var conexion = new SqliteConnection($"Data Source={archivos.Path_Independiente}"))
+            {
+                conexion.Open();
+                var lee = conexion.CreateCommand();
+                lee.CommandText = "SELECT group_concat(NUM_POLIZA) FROM (SELECT NUM_POLIZA FROM rrc1 ORDER BY NUM_POLIZA)";
+                Assert.Equal("M-1_H,M-1_S", lee.ExecuteScalar());
+            }
+            SqliteConnection.ClearAllPools();
+        }
+
+        [Fact]
         public async Task EvaluationCoreRunsLoadThenChunksThenJoinBySettingsFile()
         {
             var cartera = NuevaCartera(TIPO_CARTERA.ACTUALIZADA);

@@ -230,7 +230,7 @@ namespace NorroRo.Core.Access
                     // AsNoTracking keeps the change tracker from holding every policy and inciso
                     // read during the export. Include loads each policy's incisos with it.
                     var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.Ramo == ramo && i.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Incisos).AsNoTracking();
-                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.RAMO == ramo && i.Poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
+                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.Poliza.Ramo == ramo && i.Poliza.TipoPoliza == TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
                     // Caps each insert transaction at 100000 incisos; with fewer incisos the whole
                     // file goes in one transaction. When the count is zero there are no incisos to
                     // enumerate, so no batch transaction opens.
@@ -289,7 +289,7 @@ namespace NorroRo.Core.Access
                     writer = GetWriterAccess(cartera.TipoCartera, archivos.Path_Colectiva, ramo);
                     writer.ConfiguraDataBase(true);
                     var polizas = _applicationDbContext.TB_Poliza.Where(i => i.CarteraId == cartera.CarteraId && i.Ramo == ramo && i.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).Include(i => i.Capas).Include(i => i.Incisos).AsNoTracking();
-                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.RAMO == ramo && i.Poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
+                    int total_incisos = await _applicationDbContext.TB_Inciso.Where(i => i.Poliza.CarteraId == cartera.CarteraId && i.Poliza.Ramo == ramo && i.Poliza.TipoPoliza != TIPO_POLIZA.INDEPENDIENTE).AsNoTracking().CountAsync();
                     int steps = total_incisos < 100000 ? total_incisos : 100000;
                     int inicio = 1;
                     int fin = steps;
