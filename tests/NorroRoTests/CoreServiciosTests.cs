@@ -189,14 +189,14 @@ namespace NorroRoTests
         }
 
         [Fact]
-        public async Task BothLinesPolicyIsExportedToAccessWithEachLocation()
+        public async Task BothLinesPolicyIsExportedWithEachLocation()
         {
             var cartera = NuevaCartera(TIPO_CARTERA.REGULATORIA);
             contexto.TB_Poliza.Add(new TB_Poliza
             {
                 NumPoliza = "M-1", TipoPoliza = TIPO_POLIZA.INDEPENDIENTE, Ramo = RAMO.AMBOS, AppUserId = usuario.Id, CarteraId = cartera.CarteraId,
                 FechaInicio = new DateTime(2024, 1, 1), FechaFin = new DateTime(2024, 12, 31),
-                Incisos = new List<TB_Inciso> { new TB_Inciso { RAMO = RAMO.SISMO, TIPO_CONSTRUCCION = "C2", INM_VALOR_ASEGURABLE = 1000 }, new TB_Inciso { RAMO = RAMO.HIDRO, TIPO_CONSTRUCCION = "C2", INM_VALOR_ASEGURABLE = 2000 } }
+                Incisos = new List<TB_Inciso> { new TB_Inciso { RAMO = RAMO.HIDRO, TIPO_CONSTRUCCION = "C2", INM_VALOR_ASEGURABLE = 2000 }, new TB_Inciso { RAMO = RAMO.SISMO, TIPO_CONSTRUCCION = "C2", INM_VALOR_ASEGURABLE = 1000 } }
             });
             contexto.SaveChanges();
             // The template the writer copies, as the stand-in provider (stubs/OleDb) reads an Access file.
@@ -221,6 +221,16 @@ namespace NorroRoTests
                 var lee = conexion.CreateCommand();
                 lee.CommandText = "SELECT group_concat(NUM_POLIZA) FROM (SELECT NUM_POLIZA FROM rrc1 ORDER BY NUM_POLIZA)";
                 Assert.Equal("M-1_H,M-1_S", lee.ExecuteScalar());
+            }
+            // The flood file of the evaluation core (SQLite) holds the flood location alone.
+            archivos = await new NorroRo.Core.SQLite.SQLiteService(NullLogger.Instance, contexto).WriteCartera(cartera, dir, RAMO.HIDRO);
+            Assert.NotNull(archivos);
+            using (var conexion = new SqliteConnection($"Data Source={archivos.Path_Independiente}"))
+            {
+                conexion.Open();
+                var lee = conexion.CreateCommand();
+                lee.CommandText = "SELECT group_concat(NUM_POLIZA) FROM rrc1";
+                Assert.Equal("M-1_H", lee.ExecuteScalar());
             }
             SqliteConnection.ClearAllPools();
         }

@@ -120,6 +120,9 @@ namespace NorroRo.Core.SQLite
                         {
                             foreach (var inciso in poliza.Incisos)
                             {
+                                //Handle AMBOS 
+                                if (poliza.Ramo == RAMO.AMBOS && inciso.RAMO != ramo) continue;
+
                                 // This is the first location after a full batch. The closed batch
                                 // is added to ac, and the final batch is shortened to what
                                 // remains. For example, with 250,000 locations: after two batches
@@ -132,17 +135,14 @@ namespace NorroRo.Core.SQLite
                                     if ((ac + steps) > total_incisos) fin = total_incisos - ac;
                                     transaction_started = false;
                                 }
-                                // The flag stops a second BeginTransaction while inicio is still 1
-                                // and the current location is skipped by the AMBOS filter
-                                // below.
+                                // The flag stops a second BeginTransaction while inicio is still 1.
+                                // Locations skipped by the AMBOS filter above open none, so a batch
+                                // is opened only for a location that is written.
                                 if (inicio == 1 && !transaction_started)
                                 {
                                     writerSQLite.BeginTransaction(sqliteConnection);
                                     transaction_started = true;
                                 }
-                                //Handle AMBOS 
-                                if (poliza.Ramo == RAMO.AMBOS && inciso.RAMO != ramo) continue;
-
                                 // Locations of an AMBOS policy get "_S" for Sismo or "_H"
                                 // otherwise appended to the policy number. This keeps the two
                                 // lines of the same policy apart in the output.
@@ -216,6 +216,9 @@ namespace NorroRo.Core.SQLite
                         {
                             foreach (var inciso in poliza.Incisos)
                             {
+                                //Handle AMBOS 
+                                if (poliza.Ramo == RAMO.AMBOS && inciso.RAMO != ramo) continue;
+
                                 if (inicio > fin)
                                 {
                                     ac += fin;
@@ -228,9 +231,6 @@ namespace NorroRo.Core.SQLite
                                     writerSQLite.BeginTransaction(sqliteConnection);
                                     transaction_started = true;
                                 }
-                                //Handle AMBOS 
-                                if (poliza.Ramo == RAMO.AMBOS && inciso.RAMO != ramo) continue;
-
                                 if (poliza.Ramo == RAMO.AMBOS)
                                     writer.WriteTB_Incisos(poliza, inciso, NumRegistro++, poliza.NumPoliza + (inciso.RAMO == RAMO.SISMO ? "_S" : "_H"), sqliteConnection);
                                 else
