@@ -233,6 +233,10 @@ namespace NorroRoTests
                 Assert.Equal("M-1_H", lee.ExecuteScalar());
             }
             SqliteConnection.ClearAllPools();
+            // The flood workbook holds the values themselves.
+            archivos = await new NorroRo.Core.OpenXML.XLSXService(NullLogger.Instance, contexto).WriteCartera(cartera, dir, RAMO.HIDRO);
+            using (var libro = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Open(archivos.Path_Independiente, false))
+                Assert.Contains("M-1_H", libro.WorkbookPart.WorksheetParts.Single().Worksheet.Descendants<DocumentFormat.OpenXml.Spreadsheet.Cell>().Select(c => c.InnerText));
         }
 
         [Fact]

@@ -78,11 +78,11 @@ namespace NorroRo.Core.OpenXML
         }
 
         /// <summary>
-        /// colu and info grow in step: one header name and one value per call. The value is wrapped
-        /// in literal double quotes unless isdouble is true, so the quotes end up inside the cell
-        /// text. A null value is formatted as "\"\"".
+        /// colu and info grow in step: one header name and one value per call. The cell holds the
+        /// value itself; only a call passing isdouble false wraps it in literal double quotes,
+        /// which end up inside the cell text. A null value is formatted as an empty string.
         /// </summary>
-        void addInfoToList(string key, object value, bool isdouble = false)
+        void addInfoToList(string key, object value, bool isdouble = true)
         {
             colu.Add(key);
 
