@@ -46,5 +46,14 @@ namespace NorroRoTests
             Assert.Equal(6.0, Tarifa("HMex_Casa_Hab", 1).Tarifa);
             Assert.Equal(3.5, Tarifa("HMex_Casa_Hab", 2).Tarifa);
         }
+
+        [Fact]
+        public void ConcurrentLookupsEachFindTheirZone()
+        {
+            // Services of separate requests share the zones file; each lookup still finds its zone.
+            var zonas = new System.Collections.Concurrent.ConcurrentBag<string>();
+            Parallel.For(0, 400, new ParallelOptions { MaxDegreeOfParallelism = 4 }, _ => zonas.Add(Tarifa("HMex_Casa_Hab", 2).Zona));
+            Assert.Equal(400, zonas.Count(z => z == "a1 Peninsula de Yucatan"));
+        }
     }
 }

@@ -93,10 +93,12 @@ namespace NorroRo.Core.Services
         protected GeometryFactory Factory { get; private set; }
         /// <summary>
         /// Both readers are static and shared by every instance. Each is opened lazily on first use
-        /// and rewound with Reset on later calls. Concurrent lookups therefore share one cursor.
+        /// and rewound with Reset on later calls. A lookup holds lockReaders from the open or
+        /// rewind to its match, so concurrent lookups do not move each other's cursor.
         /// </summary>
         public static ShapefileDataReader readerSismo;
         public static ShapefileDataReader readerHidro;
+        private static readonly object lockReaders = new object();
         /// <summary>
         /// Columns are zone name, Vivienda rate, Edificios rate and Nave_Industrial rate. The zone
         /// name must match the shapefile's text exactly, since comparison is ordinal and
@@ -213,19 +215,23 @@ namespace NorroRo.Core.Services
             return !(inciso.ZONA_TARIFA_AMIS == null || inciso.TARIFA_AMIS == 0);
         }
         public InformacionTarifa CalculoTarifasSISMO(Common.Tarifas.Localization localization) {
-            if (readerSismo == null)
+            DataBaseResponse dataBaseResponse;
+            lock (lockReaders)
             {
-                String dir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tarifas");
-                readerSismo = new ShapefileDataReader(Path.Combine(dir, @"TB_TAGSismo.shp"), Factory);
-            }
-            else
-            {
-                // Reset is required because GetZonaSismo stops at the first matching record.
-                // Without it, the next lookup would resume mid-file and miss earlier polygons.
-                readerSismo.Reset();
-            }
+                if (readerSismo == null)
+                {
+                    String dir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tarifas");
+                    readerSismo = new ShapefileDataReader(Path.Combine(dir, @"TB_TAGSismo.shp"), Factory);
+                }
+                else
+                {
+                    // Reset is required because GetZonaSismo stops at the first matching record.
+                    // Without it, the next lookup would resume mid-file and miss earlier polygons.
+                    readerSismo.Reset();
+                }
 
-            DataBaseResponse dataBaseResponse = GetZonaSismo(readerSismo, localization);
+                dataBaseResponse = GetZonaSismo(readerSismo, localization);
+            }
             // "No polygon contains the point" and "the read failed" are kept apart. The first
             // carries the localized "Sin_Zona_AMIS" label as the zone; the second returns an empty
             // result.
@@ -275,19 +281,23 @@ namespace NorroRo.Core.Services
             }
         }
         public InformacionTarifa CalculoTarifasHIDRO(Common.Tarifas.Localization localization) {
-            if (readerHidro == null)
+            DataBaseResponse dataBaseResponse;
+            lock (lockReaders)
             {
-                String dir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tarifas");
-                readerHidro = new ShapefileDataReader(Path.Combine(dir, @"TB_ZonasAlfa.shp"), Factory);
-            }
-            else
-            {
-                // Same rewind as for the earthquake reader. GetZonasAlfa also returns on the first
-                // hit and leaves the cursor partway through the file.
-                readerHidro.Reset();
-            }
+                if (readerHidro == null)
+                {
+                    String dir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tarifas");
+                    readerHidro = new ShapefileDataReader(Path.Combine(dir, @"TB_ZonasAlfa.shp"), Factory);
+                }
+                else
+                {
+                    // Same rewind as for the earthquake reader. GetZonasAlfa also returns on the first
+                    // hit and leaves the cursor partway through the file.
+                    readerHidro.Reset();
+                }
 
-            DataBaseResponse dataBaseResponse = GetZonasAlfa(readerHidro, localization);
+                dataBaseResponse = GetZonasAlfa(readerHidro, localization);
+            }
             // Same split as the earthquake path: a missing zone gets the localized label, an error
             // gets an empty InformacionTarifa.
             if (dataBaseResponse.dataBaseState == DataBaseState.NOT_EXIST)
