@@ -81,5 +81,24 @@ namespace NorroRoTests
             TB_Inciso inciso = contexto.TB_Inciso.AsNoTracking().Single(i => i.Id == guardado.Id);
             Assert.Equal((10.0, 5.0), (inciso.CONSEC_DEDUCIBLE, inciso.CONSEC_COASEGURO));
         }
+
+        [Fact]
+        public async Task PairedLocationsFillTheirPage()
+        {
+            // Two locations, each covered for earthquake and flood (a flood row paired to its
+            // earthquake row): a page of two lists both, as many as CountIncisos counts.
+            TB_Poliza poliza = Poliza(TIPO_CARTERA.REGULATORIA);
+            TB_Inciso Fila(RAMO ramo, string identificador, int keyPair) => new TB_Inciso { PolizaId = poliza.PolizaId, RAMO = ramo, IDENTIFICADOR = identificador, KeyPair = keyPair, CLAVE_PAIS = 52, TIPO_CONSTRUCCION = "C2", USO_INMUEBLE = 1, NUM_PISOS = 3 };
+            contexto.TB_Inciso.Add(Fila(RAMO.HIDRO, "I-1", poliza.Incisos.Single().Id));
+            TB_Inciso segundo = Fila(RAMO.SISMO, "I-2", 0);
+            contexto.TB_Inciso.Add(segundo);
+            contexto.SaveChanges();
+            contexto.TB_Inciso.Add(Fila(RAMO.HIDRO, "I-2", segundo.Id));
+            contexto.SaveChanges();
+            var servicio = new IncisoService(NullLogger.Instance, contexto);
+            var pagina = (List<NorroRo.Common.ViewsModels.IncisoViewModel>)servicio.GetAllIncisos(TIPO_CARTERA.REGULATORIA, poliza.PolizaId, 0, 2).RawData;
+            Assert.Equal(new[] { "I-2", "I-1" }, pagina.Select(i => i.Identificador));
+            Assert.Equal(2, (int)(await servicio.CountIncisos(poliza.PolizaId)).RawData);
+        }
     }
 }

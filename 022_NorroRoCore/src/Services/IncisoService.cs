@@ -69,7 +69,9 @@ namespace NorroRo.Core.Services
         public DataBaseResponse GetAllIncisos(TIPO_CARTERA tipoCartera, int polizaId, int pageNo = 1, int pageSize = 5, string identificador = null)
         {
 
-            IQueryable<TB_Inciso> data = _applicationDbContext.TB_Inciso.Where(i => i.PolizaId == polizaId).AsNoTracking().AsQueryable<TB_Inciso>();
+            // Paired HIDRO rows are dropped before paging, as CountIncisos counts, so a page holds
+            // pageSize locations.
+            IQueryable<TB_Inciso> data = _applicationDbContext.TB_Inciso.Where(i => i.PolizaId == polizaId && i.KeyPair == 0).AsNoTracking().AsQueryable<TB_Inciso>();
 
             if (!string.IsNullOrEmpty(identificador))
                 data = data.Where(i => i.IDENTIFICADOR.Contains(identificador));
@@ -77,8 +79,6 @@ namespace NorroRo.Core.Services
             // Ordering by Id descending before paging keeps pages stable between calls.
             data = data.OrderByDescending(i => i.Id).Skip(pageNo).Take(pageSize);
 
-            // The projection still carries KeyPair so the filter that follows can drop paired
-            // HIDRO rows from the page.
             IQueryable<IncisoViewModelQuery> incisos = data.Select(i => new IncisoViewModelQuery
             {
                 CLAVE_PAIS = i.CLAVE_PAIS,
@@ -95,7 +95,7 @@ namespace NorroRo.Core.Services
                 TIPO_INMUEBLE_AMIS = i.TIPO_INMUEBLE_AMIS,
                 USO_INMUEBLE = i.USO_INMUEBLE,
                 KeyPair = i.KeyPair
-            }).Where(i => i.KeyPair == 0);
+            });
 
             List<IncisoViewModel> incisosViewModels = new List<IncisoViewModel>();
             string usoInmueble = "";
