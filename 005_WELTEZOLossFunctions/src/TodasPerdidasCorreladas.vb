@@ -294,7 +294,7 @@ Public Module PMLFunctions
             ' http://es.wikipedia.org/wiki/Interpolaci%C3%B3n_lineal 
             XK = x0 + (Math.Log(Yobj) - Math.Log(y0)) * (x1 - x0) / (Math.Log(y1) - Math.Log(y0))
 
-            If XK > Lim Then XK = 0.9999999
+            If XK > Lim Then XK = Lim * 0.9999999
 
             y = 0
 

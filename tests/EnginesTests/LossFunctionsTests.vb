@@ -83,6 +83,8 @@ Public Class LossFunctionsTests
             Assert.Equal(0.9, Beta614(pml1000 / 1000), 3)
             ' a return period shorter than the scenario's own never reaches the loss
             Assert.True(PMLFunctions.NuaBeta(1 / 50.0, 1000, ClaseDePerdida.Total, amenazas, 0, 0) < 0.001)
+            ' a limit of 400, exceeded more often than once in 1000 years (0.01 x 0.163), gives the limit
+            Assert.InRange(PMLFunctions.NuaBeta(1 / 1000.0, 400, ClaseDePerdida.Total, amenazas, 0, 0), 399.9, 400)
             ' the results saved and loaded back give the same PML
             Dim ms As New System.IO.MemoryStream
             amenaza.GuardarDatos(New System.IO.BinaryWriter(ms))
