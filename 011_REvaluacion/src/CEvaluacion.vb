@@ -605,12 +605,6 @@ Public Class CEvaluacion
         Matar = False
 
         Dim contTempos As Integer = 0
-        ' PCmax, TempoMax and EscMax are declared outside the model loop, so the critical
-        ' scenario is tracked across all models rather than per model. Starting at -1E20 lets
-        ' the first scenario read become the maximum.
-        Dim PCmax As Double = -10 ^ 20
-        Dim TempoMax As Integer = 0
-        Dim EscMax As Integer = 0
         Dim Key As String = String.Empty
         Dim AllPerdidasDist As New Dictionary(Of TipoAmenaza, PrimaMultiple)
         Dim AllPerdidasPor As New Dictionary(Of TipoAmenaza, PrimaMultiple())
@@ -622,6 +616,12 @@ Public Class CEvaluacion
             Dim MD As CTempo
             Dim NombreModelo As String
             Dim ValorDeMontos As PrimaMultiple
+            ' PCmax, TempoMax and EscMax start again for each model, so each model's critical
+            ' scenario is one of its own. Starting at -1E20 lets the first scenario read become
+            ' the maximum.
+            Dim PCmax As Double = -10 ^ 20
+            Dim TempoMax As Integer = 0
+            Dim EscMax As Integer = 0
 
             TD = Ite.Current
             MD = TD.Value
@@ -797,16 +797,15 @@ Public Class CEvaluacion
         Comentarios.Clear()
         Matar = False
 
-        Dim PCmax As Double = -10 ^ 20
-        Dim TempoMax As Integer = 0
-        Dim EscMax As Integer = 0
-
         Dim Ite As System.Collections.IDictionaryEnumerator = mvarTemporalidadesModelos.GetEnumerator
         While Ite.MoveNext()
             Dim TD As DictionaryEntry
             Dim MD As CTempo
             Dim NombreModelo As String
             Dim ValorDeMontos As PrimaMultiple
+            Dim PCmax As Double = -10 ^ 20
+            Dim TempoMax As Integer = 0
+            Dim EscMax As Integer = 0
 
             TD = Ite.Current
             MD = TD.Value

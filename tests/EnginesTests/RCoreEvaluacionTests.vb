@@ -29,6 +29,58 @@ Public Class RCoreEvaluacionTests
         Assert.Null(ev.CalculaPerdidaUnEscenario("SISMO", 1, 2, cartera, errores))
         Assert.Single(errores)
     End Sub
+
+    ''' A second model for CEvaluacion: a name and one temporality holding a hazard file
+    Private Class ModeloDePrueba
+        Implements R.ClasesVarias.IModeloWELTEZO
+        Public ReadOnly Property Nombre As String Implements R.ClasesVarias.IModParticular.Nombre
+        Public ReadOnly Property Temporalidad As New R.ClasesVarias.CTempo Implements R.ClasesVarias.IModGeneral.Temporalidad
+        Public ReadOnly Property ListaDeAmenazas As ArrayList Implements R.ClasesVarias.IModGeneral.ListaDeAmenazas
+        Public ReadOnly Property ListaDeAmenazasActivas As ArrayList Implements R.ClasesVarias.IModGeneral.ListaDeAmenazasActivas
+        Public Sub Asegunes(ByRef Ed As R.ClasesVarias.DatosEdificio) Implements R.ClasesVarias.IModParticular.Asegunes
+        End Sub
+        Public Sub New(nombre As String, archivo As String)
+            Me.Nombre = nombre
+            Dim ame As WELTEZO.HazardGrid.IAME = WELTEZO.HazardGrid.AMEFactory.getAME(archivo)
+            ame.OpenRead(archivo)
+            Temporalidad.AgregaTempo(New ArrayList From {ame})
+        End Sub
+    End Class
+
+    ''' Parts of two models merged: SISMO's critical scenario is its only one, TSUNAMI's is its second
+    ''' (frequency 0.02 in its hazard file), with the same premium. Each model keeps its own.
+    <Fact>
+    Public Sub MergedPartsKeepTheCriticalScenarioOfEachModel()
+        RCoreDatos.Prepara()
+        Dim d As String = Path.Combine(RCoreDatos.Carpeta, "acumula_" & Guid.NewGuid().ToString("N"))
+        Dim cartera = RCoreCarteraTests.CargaCartera(d, RCoreCarteraTests.Registro(1, 52))
+        HazardTests.EscribeAMENormal(Path.Combine(d, "tsunami.ame"), frecuencias:={0.01, 0.02})
+        Dim ev As New CEvaluacion(New Hashtable From {{"SISMO", RCoreDatos.Modelos("SISMO")},
+            {"TSUNAMI", New ModeloDePrueba("TSUNAMI", Path.Combine(d, "tsunami.ame"))}}, RCoreDatos.FechaCorte, AppDomain.CurrentDomain.BaseDirectory)
+        ' the parts' files: the scenarios' losses (p) and the premiums of the one building (a)
+        For Each m In {("S", {1000.0}), ("T", {10.0, 1000.0})}
+            Using bw As New BinaryWriter(File.Create(Path.Combine(d, "p" & m.Item1 & "1_1.bin")))
+                For i As Integer = 1 To m.Item2.Length
+                    Dim esc As New ResultadosEscenario(0.01, "E" & i, 1) With {.IndexEsc = i}
+                    Dim poliza As New PerdidaColectivaMultiple
+                    Dim perdida As New PerdidaIndividual(m.Item2(i - 1), 0, 10000, 0, 0)
+                    poliza.AgregaIndividualMultiple(New PerdidaIndividualMultiple(perdida, perdida, New PerdidaIndividual))
+                    esc.AgregaPerdidaDePoliza(poliza)
+                    esc.GuardarBinarioV2(bw)
+                Next
+            End Using
+            Using bw As New BinaryWriter(File.Create(Path.Combine(d, "a" & m.Item1 & "1_1.bin")))
+                bw.Write(1)
+                Call New PrimaMultiple(0, 0, 0).GuardarBinario(bw)
+            End Using
+        Next
+        ev.AcumulaResultadosBin(False, 1, cartera, Nothing, Nothing, d)
+
+        ' SISMO's scenario evaluated again gives its building's loss; TSUNAMI's is its scenario 2
+        Assert.Equal(212000.0, ev("SISMO").EPMaxEdificio(1).Total, 3)
+        Dim critico = GetType(R.ResEvaluacion.CResEvaluacion).GetField("mvarEPMax", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Assert.Equal(0.02, CType(critico.GetValue(ev("TSUNAMI")), ResultadosEscenario).Frecuencia)
+    End Sub
 End Class
 
 Public Class RCoreFormularioTests
