@@ -684,9 +684,10 @@ Public Class Shape
         Dim n As Integer
         Dim writer As BinaryWriter
 
-        ' In create mode the headers written at creation still hold zero counts. They are
-        ' rewritten here with the final record count, file lengths and boxes.
-        If OpenMode = 2 Then
+        ' In create mode the headers written at creation still hold zero counts, and in read-write
+        ' mode they count only the records read. They are rewritten here with the final record
+        ' count, file lengths and boxes.
+        If OpenMode = 2 OrElse OpenMode = 8 Then
             EOF = &H1A
             CR = &HD
             writer = New BinaryWriter(fsDBF)
@@ -694,25 +695,20 @@ Public Class Shape
             ' HeaderDBF.Escribe starts at position 0 and leaves the stream just after the
             ' 32-byte header, which is where the field descriptors must follow.
             HeaderDBF.Escribe(fsDBF)
-            NCampos = Me.NumCampos()
-            For n = 1 To NCampos
-                Campos(n).Escribe(fsDBF)
-            Next
+            ' In read-write mode the field descriptors stay as read.
+            If OpenMode = 2 Then
+                NCampos = Me.NumCampos()
+                For n = 1 To NCampos
+                    Campos(n).Escribe(fsDBF)
+                Next
 
-            ' A 0x0D byte ends the descriptor array; it is the extra 1 in the header structure
-            ' length.
-            writer.Write(CR)
+                ' A 0x0D byte ends the descriptor array; it is the extra 1 in the header structure
+                ' length.
+                writer.Write(CR)
+            End If
             ' The 0x1A end-of-file marker goes right after the last record.
             fsDBF.Position = OffsetRecordDBF(NumRecords + 1)
             writer.Write(EOF)
-            HeaderSHP.Escribe(fsSHP)
-            HeaderSHX.Escribe(fsSHX)
-        ElseIf OpenMode = 8 Then
-            ' In read-write mode the field descriptors stay as read; the headers and the end
-            ' marker are rewritten to count the records AddRecord appended.
-            HeaderDBF.Escribe(fsDBF)
-            fsDBF.Position = OffsetRecordDBF(NumRecords + 1)
-            fsDBF.WriteByte(&H1A)
             HeaderSHP.Escribe(fsSHP)
             HeaderSHX.Escribe(fsSHX)
         End If
