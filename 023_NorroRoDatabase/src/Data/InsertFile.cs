@@ -1375,9 +1375,9 @@ namespace NorroRo.Database.Data
                                 {
                                     noticationService.SendNotification($"Revisando integridad de pólizas {notNumReg} de {totalReg} ({int.Parse(Math.Truncate(percent).ToString())}%)");
                                 }
-
-                                notNumReg++;
                             }
+
+                            notNumReg++;
                         }
 
                     }
