@@ -527,6 +527,7 @@ Public Class MapaBIL
         Dim IRow As Integer
         Dim myReader As New System.IO.BinaryReader(fsBIL)
 
+        If CabezaBIL.BYTEORDER = "M" Then Throw New Exception("Not prepared to read BigEndian order")
         ' Reallocating discards any cells held before. Reading always restarts at byte 0, since no
         ' SKIPBYTES offset is applied.
         ReDim ZInt(CabezaBIL.NCOLS, CabezaBIL.NROWS)
@@ -546,6 +547,7 @@ Public Class MapaBIL
         Dim IRow As Integer
         Dim myReader As New System.IO.BinaryReader(fsBIL)
 
+        If CabezaBIL.BYTEORDER = "M" Then Throw New Exception("Not prepared to read BigEndian order")
         ReDim ZShort(CabezaBIL.NCOLS, CabezaBIL.NROWS)
         fsBIL.Position = 0
 

@@ -131,6 +131,18 @@ Public Class FileTypesTests
     End Sub
 
     <Fact>
+    Public Sub BigEndianBilGridIsRefusedNotMisread()
+        Dim base As String = Path.Combine(Carpeta(), "dem")
+        File.WriteAllLines(base & ".HDR", {"BYTEORDER M", "NROWS 1", "NCOLS 2", "NBITS 16"})
+        File.WriteAllLines(base & ".BLW", {"10", "0", "0", "-10", "100", "500"})
+        File.WriteAllBytes(base & ".BIL", {0, 1, 0, 2})
+        Dim m As New MapaBIL
+        Assert.True(m.OpenRead(base))
+        Assert.Throws(Of Exception)(Sub() m.LeeMalla())
+        m.Close()
+    End Sub
+
+    <Fact>
     Public Sub ShapefileWithDbfIsWrittenAndRead()
         Dim base As String = Path.Combine(Carpeta(), "zonas")
         Dim campos() As DBFFieldDescriptor = {Nothing, New DBFFieldDescriptor("NOMBRE", "C"c, 10, 0), New DBFFieldDescriptor("VALOR", "N"c, 12, 2)}
