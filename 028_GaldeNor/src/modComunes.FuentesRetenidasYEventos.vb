@@ -348,7 +348,12 @@ Partial Module modComunes
                         Case 6
                             Escenario = CargaDatosEscenarioInundacionHuracan(EscenarioXML, Peril)
                         Case Else
+                            ' Tide and wind have no scenario table: their rows keep a zero
+                            ' magnitude and place and an empty name, as the sources writers do.
                             Escenario = Nothing
+                            ReDim Escenario.MagnCatInt(EscenarioXML.NESC - 1)
+                            ReDim Escenario.Coordenadas(EscenarioXML.NESC - 1)
+                            ReDim Escenario.NombreFuente(EscenarioXML.NESC - 1)
                     End Select
                     For NumFuenteReal = 1 To EscenarioXML.NESC
                         Print(FNum, Peril.ToString.Trim)

@@ -368,4 +368,18 @@ Public Class GaldeNorTrabajosTests
         Assert.Equal(una, perdida(dos), 6)
     End Sub
 
+    <Fact>
+    Public Sub EventFile_TideAndWindFlags_WriteARowForEachScenario()
+        Dim per(6) As GaldeNor.modTiposComunes.RES_PEL, banderas(6) As Boolean
+        For pel = 1 To 2
+            per(pel).Initialize(2)
+            per(pel).NESC = 2
+            banderas(pel) = True
+        Next
+        Dim archivo = Path.Combine(Path.GetTempPath(), $"galdenor_eventos_{Guid.NewGuid():N}.csv")
+        GaldeNor.modComunes.EscribeArchivoEventos(archivo, per, banderas)
+
+        Assert.Equal({"1", "1", "2", "2"}, File.ReadAllLines(archivo).Skip(1).Where(Function(l) l.Length > 0).Select(Function(l) l.Split(","c)(0)))
+    End Sub
+
 End Class
