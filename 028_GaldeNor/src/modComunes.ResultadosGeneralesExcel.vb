@@ -8,8 +8,8 @@ Partial Module modComunes
 
     ''' <summary>
     ''' Copies the report template over ArchivoExcel, overwriting any existing file, then fills
-    ''' fixed cells of the sheet named "Sheet 1". Any exception is caught and only its message goes
-    ''' to the console, so the caller is not told when the report is incomplete.
+    ''' fixed cells of the sheet named "Sheet 1". Any exception is printed to the console and passed
+    ''' on to the caller.
     ''' </summary>
     Public Sub EscribeArchivoResultadosGeneralesXls(
             ArchivoExcel As String,
@@ -237,6 +237,7 @@ Partial Module modComunes
 
         Catch ex As Exception
             Console.WriteLine(ex.Message)
+            Throw
         End Try
     End Sub
 

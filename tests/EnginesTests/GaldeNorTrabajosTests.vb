@@ -382,4 +382,16 @@ Public Class GaldeNorTrabajosTests
         Assert.Equal({"1", "1", "2", "2"}, File.ReadAllLines(archivo).Skip(1).Where(Function(l) l.Length > 0).Select(Function(l) l.Split(","c)(0)))
     End Sub
 
+    <Fact>
+    Public Sub GeneralResultsXls_MissingTemplate_TellsTheCaller()
+        Dim sistema = GaldeNor.MDeclaracionesGlobales.systemPath
+        GaldeNor.MDeclaracionesGlobales.systemPath = Path.Combine(Path.GetTempPath(), $"galdenor_{Guid.NewGuid():N}")
+        Try
+            Assert.ThrowsAny(Of IOException)(
+                Sub() GaldeNor.modComunes.EscribeArchivoResultadosGeneralesXls(Path.GetTempFileName(), New GaldeNor.modTiposComunes.RES_PEL()))
+        Finally
+            GaldeNor.MDeclaracionesGlobales.systemPath = sistema
+        End Try
+    End Sub
+
 End Class
