@@ -49,8 +49,10 @@ namespace NorroRo.PDF
                 // the largest value, maxmax, not the first one.
                 double PML = Leyenda(maximo, ref leyenda);
                 double MAXPML = Leyenda(maxmax, ref leyenda);
-                // Every point is divided by the unit of the largest value, the one the title names.
+                // Every point, and the first value that sets the step, is divided by the unit of
+                // the largest value, the one the title names.
                 double unidad = MAXPML != 0 ? maxmax / MAXPML : 1;
+                PML = maximo / unidad;
                 // When the scaled range is under 10 units the step is a tenth of the range, e.g.
                 // 2.3 to 8.3 gives 0.6; otherwise it is a tenth of the top value.
                 if (MAXPML - PML < 10)

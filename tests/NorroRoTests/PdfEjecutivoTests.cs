@@ -53,6 +53,21 @@ namespace NorroRoTests
             }
         }
 
+        [Fact]
+        public void PmlChartScalesTheFirstValueInTheAxisUnit()
+        {
+            // A year-0 PML in thousands below a last PML in millions: the curve is drawn on the plot.
+            ReporteModel modelo = Crea();
+            modelo.Pml[0].PML_Total_Real = 400_000;
+            new NorroRo.PDF.GraficaPML(modelo, "MXN").Grafica();
+            using var grafica = new Bitmap(new MemoryStream(((MemoryStream)modelo.GraficaPML).ToArray()));
+            int azules = 0;
+            for (int x = 0; x < grafica.Width / 2; x++)
+                for (int y = 0; y < grafica.Height; y++)
+                    if ((grafica.GetPixel(x, y).ToArgb() & 0xFFFFFF) == 0x0000FF) azules++;
+            Assert.True(azules > 100, azules.ToString());
+        }
+
         private class Ubicaciones : IResultadosUbicacionesHelper
         {
             public IEnumerable<CoordinateResult> GetResultsUbications() => new[] { new CoordinateResult { Latitud = 19.43, Longitud = -99.13 }, new CoordinateResult { Latitud = 20.67, Longitud = -103.35 } };
