@@ -68,6 +68,28 @@ namespace NorroRoTests
             Assert.True(azules > 100, azules.ToString());
         }
 
+        [Fact]
+        public void ScenarioPageGivesTheRetainedValueAndTheRetainedLoss()
+        {
+            ReporteModel modelo = Crea();
+            var png = File.ReadAllBytes(Path.Combine(AppContext.BaseDirectory, "Files_Base", "logo_weltezo.png"));
+            modelo.Grafica_EventoUbicaciones = new MemoryStream(png);
+            modelo.Grafica_EventoEstados = new MemoryStream(png);
+            modelo.Escenario_SISMO = new Escenario_SISMO
+            {
+                Nombre = "SISMO 2017", Magnitud = "7.1", reporteEscenario = new ReporteEscenario
+                {
+                    Total_Incisos = "21", ValorRetenido = "30,123,456.00", ValorPerdidaTotal = "1,500,000.00", ValorPerdidaRetenida = "1,200,000.00",
+                    ResultadoPorEstado = new List<ResultadoEstado> { new ResultadoEstado { Estado = "Jalisco", Porcentaje = "100%" } }, ResultadoTop = new List<ResultadoRegistrosTop>(),
+                },
+            };
+            byte[] bytes = new GenerateDocument(NullLogger.Instance, new Ubicaciones()).GeneraDocumento(ref modelo);
+            using var documento = PdfDocument.Open(bytes);
+            string texto = string.Concat(documento.GetPages().Select(p => p.Text));
+            Assert.Contains("Valor retenido: $30,123,456.00", texto);
+            Assert.Contains("Pérdida retenida: $1,200,000.00", texto);
+        }
+
         private class Ubicaciones : IResultadosUbicacionesHelper
         {
             public IEnumerable<CoordinateResult> GetResultsUbications() => new[] { new CoordinateResult { Latitud = 19.43, Longitud = -99.13 }, new CoordinateResult { Latitud = 20.67, Longitud = -103.35 } };

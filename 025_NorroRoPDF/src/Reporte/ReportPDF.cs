@@ -149,7 +149,7 @@ namespace NorroRo.PDF.Reporte
                 Documento.Add(new Paragraph(new Phrase { new Chunk("Número de ubicaciones: ", pdfContent.Font10Bold), new Chunk(pdfContent.dinamicText.Escenario_SISMO.reporteEscenario.Total_Incisos, pdfContent.Font10) }) { Alignment = Element.ALIGN_LEFT });
                 // Values are printed exactly as supplied, with only a dollar sign prefixed. No
                 // number formatting is applied here.
-                Documento.Add(new Paragraph(new Phrase { new Chunk("Valor retenido: ", pdfContent.Font10Bold), new Chunk("$"+pdfContent.dinamicText.Escenario_SISMO.reporteEscenario.ValorPerdidaRetenida, pdfContent.Font10) }) { Alignment = Element.ALIGN_LEFT });
+                Documento.Add(new Paragraph(new Phrase { new Chunk("Valor retenido: ", pdfContent.Font10Bold), new Chunk("$"+pdfContent.dinamicText.Escenario_SISMO.reporteEscenario.ValorRetenido, pdfContent.Font10) }) { Alignment = Element.ALIGN_LEFT });
                 Documento.Add(new Paragraph(new Phrase { new Chunk("Registros con pérdidas: ", pdfContent.Font10Bold), new Chunk(pdfContent.dinamicText.Escenario_SISMO.reporteEscenario.Total_Incisos_Perdidas, pdfContent.Font10) }) { Alignment = Element.ALIGN_LEFT });
                 Documento.Add(new Paragraph(new Phrase { new Chunk("Pérdida total: ", pdfContent.Font10Bold), new Chunk("$"+pdfContent.dinamicText.Escenario_SISMO.reporteEscenario.ValorPerdidaTotal, pdfContent.Font10) }) { Alignment = Element.ALIGN_LEFT });
                 Documento.Add(new Paragraph(new Phrase { new Chunk("Pérdida retenida: ", pdfContent.Font10Bold), new Chunk("$"+pdfContent.dinamicText.Escenario_SISMO.reporteEscenario.ValorPerdidaRetenida, pdfContent.Font10) }) { Alignment = Element.ALIGN_LEFT });
