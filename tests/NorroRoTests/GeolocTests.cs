@@ -123,9 +123,12 @@ namespace NorroRoTests
                 comando.ExecuteNonQuery();
             }
 
+            var antes = Directory.GetFiles(Path.GetTempPath(), "tmp*.tmp");
             var respuesta = await new GeoLocService(NullLogger<BaseService>.Instance, contexto).ProcessFile(new MemoryStream(File.ReadAllBytes(libro)), "ana");
 
             Assert.True(respuesta.Success, respuesta.Mensaje);
+            // No copy of the workbook stays in the temp folder.
+            Assert.DoesNotContain(Directory.GetFiles(Path.GetTempPath(), "tmp*.tmp").Except(antes), f => File.ReadAllBytes(f).SequenceEqual(File.ReadAllBytes(libro)));
             string archivo = Path.Combine(Path.GetTempPath(), System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(respuesta.Mensaje)));
             string[] lineas = File.ReadAllLines(archivo);
             File.Delete(archivo);

@@ -110,6 +110,7 @@ namespace NorroRo.Core.GeoLOC
             catch (Exception ex)
             {
                 _logger.LogError(ex, "Error al escribir archivo temporal.");
+                File.Delete(file_tmp);
                 // A failure to write the temp file is reported as a DataBaseResponse with an
                 // unknown error state.
                 return new DataBaseResponse()
@@ -120,6 +121,8 @@ namespace NorroRo.Core.GeoLOC
 
             //Se toma el contenido del archivo tmp y se toman los datos necesarios, en este caso se tomán todos los registros.
             using OleDbConnection conn = new OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;data source=" + file_tmp + ";Extended Properties=\"Excel 12.0;HDR=YES\";");
+            // The temporary copy is deleted once the connection is disposed, on every way out.
+            conn.Disposed += (s, e) => File.Delete(file_tmp);
             // With HDR=YES the first sheet row is the header. Column names such as DIRECCION come
             // from it, and the counts below exclude it.
             conn.Open();
