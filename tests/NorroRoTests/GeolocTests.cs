@@ -140,8 +140,11 @@ namespace NorroRoTests
     /// <summary>
     /// 022's ApiGeoLocService against the GEOLOC service stand-in (stubs/GeolocApi), started here on
     /// a free local port. This installation's licence leaves the GEOLOC module out, so ConfigGeoloc
-    /// refuses and the calls begin behind it, on the client it would have set up.
+    /// refuses and the calls begin behind it, on the client it would have set up. They run alone, as
+    /// one of them moves the temp folder.
     /// </summary>
+    [CollectionDefinition(nameof(ApiGeoLocServiceTests), DisableParallelization = true)]
+    [Collection(nameof(ApiGeoLocServiceTests))]
     public class ApiGeoLocServiceTests : IDisposable
     {
         private readonly string dir = Directory.CreateTempSubdirectory("norroro-geoloc").FullName;
@@ -238,6 +241,16 @@ namespace NorroRoTests
             Assert.False((await servicio.GetStatusGeoDir(2, trabajos[0])).Success);
             Assert.Equal("finished", (await servicio.GetStatusGeoDir(3, otro)).RawData);
             Assert.Equal("1", (await servicio.DeleteAllResultGeoDir(3)).RawData);
+        }
+
+        [Fact]
+        public async Task AnUploadedFileLeavesNoTemporaryFileBehind()
+        {
+            string temporal = Environment.GetEnvironmentVariable("TMPDIR");
+            Environment.SetEnvironmentVariable("TMPDIR", dir);
+            try { await new ApiGeoLocService(new ConfigurationBuilder().Build(), NullLogger<BaseService>.Instance).ProcessFile(new MemoryStream(Encoding.UTF8.GetBytes("ID,DIRECCION\n1,Jalisco\n")), "ana"); }
+            finally { Environment.SetEnvironmentVariable("TMPDIR", temporal); }
+            Assert.Empty(Directory.GetFiles(dir));
         }
 
         [Fact]

@@ -352,13 +352,17 @@ namespace NorroRo.Core.Services
             catch (Exception ex)
             {
                 // This catch also covers upload, polling and quota errors, not only the temporary
-                // file write. The temporary input file is never deleted.
+                // file write.
                 _logger.LogError(ex, "Error al escribir archivo temporal.");
                 return new DataBaseResponse()
                 {
                     dataBaseState = DataBaseState.ERROR
                 };
 
+            }
+            finally
+            {
+                File.Delete(file_tmp);
             }
         }
 
