@@ -83,6 +83,34 @@ namespace NorroRoTests
         }
 
         [Fact]
+        public async Task ALocationOfBothLinesIsSavedAsAPairAndEditedWithItsFloodRow()
+        {
+            // Collective regulatory AMBOS policy: a new location gives a SISMO row and its HIDRO partner; an
+            // edit of the SISMO row updates both, the flood fields kept.
+            TB_Poliza poliza = Poliza(TIPO_CARTERA.REGULATORIA);
+            (poliza.Ramo, poliza.TipoPoliza) = (RAMO.AMBOS, TIPO_POLIZA.SEMIAGRUPADA);
+            contexto.SaveChanges();
+            var servicio = new IncisoService(NullLogger.Instance, contexto);
+            var nueva = (NorroRo.Common.Regulatorio.TB_Inciso_Importacion)(await servicio.GetIncisoUI(poliza, poliza.Incisos.Single().Id)).RawData;
+            (nueva.IncisoId, nueva.IDENTIFICADOR, nueva.CLAVE_ESTADO, nueva.CODIGO_POSTAL, nueva.TIPO_CUBIERTA, nueva.SOBREELEVACION_DESPLANTE) = (null, "I-2", 9, 6000, 1, 2);
+            contexto.ChangeTracker.Clear();
+            DataBaseResponse guardada = await servicio.SetIncisoRegulatorio(poliza, nueva);
+            Assert.True(guardada.dataBaseState == DataBaseState.OK, string.Join("; ", (guardada.RawData as List<FieldValidator>)?.Select(f => f.Campo + " " + f.Mensaje) ?? new string[0]));
+            TB_Inciso sismo = contexto.TB_Inciso.AsNoTracking().Single(i => i.IDENTIFICADOR == "I-2" && i.RAMO == RAMO.SISMO);
+            Assert.Equal(sismo.Id, contexto.TB_Inciso.AsNoTracking().Single(i => i.IDENTIFICADOR == "I-2" && i.RAMO == RAMO.HIDRO).KeyPair);
+
+            contexto.ChangeTracker.Clear();
+            var editada = (NorroRo.Common.Regulatorio.TB_Inciso_Importacion)(await servicio.GetIncisoUI(poliza, sismo.Id)).RawData;
+            editada.NUM_PISOS = 5;
+            contexto.ChangeTracker.Clear();
+            guardada = await servicio.SetIncisoRegulatorio(poliza, editada);
+            Assert.Equal(DataBaseState.OK, guardada.dataBaseState);
+            var filas = contexto.TB_Inciso.AsNoTracking().Where(i => i.IDENTIFICADOR == "I-2").OrderBy(i => i.RAMO).ToList();
+            Assert.Equal(new[] { ((short?)5, 0), ((short?)5, sismo.Id) }, filas.Select(i => (i.NUM_PISOS, i.KeyPair)));
+            Assert.Equal((2.0, 6000), (filas[1].SOBREELEVACION_DESPLANTE, filas[1].CODIGO_LOCALIZACION));
+        }
+
+        [Fact]
         public async Task PairedLocationsFillTheirPage()
         {
             // Two locations, each covered for earthquake and flood (a flood row paired to its

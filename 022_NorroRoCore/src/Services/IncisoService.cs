@@ -656,8 +656,8 @@ namespace NorroRo.Core.Services
             return inciso_a;
         }
         /// <summary>
-        /// Converts one row into the regulatory import format. Rows that are neither HIDRO nor
-        /// SISMO return null.
+        /// Converts one row into the regulatory import format, a SISMO row of an AMBOS policy with
+        /// its HIDRO partner. Rows that are neither HIDRO nor SISMO return null.
         /// </summary>
         public tarificacion.Regulatorio.TB_Inciso_Importacion GetIncisoRegulatorio(NorroRo.Database.Models.Entity.TB_Inciso inciso)
         {
@@ -668,6 +668,11 @@ namespace NorroRo.Core.Services
             }
             else if (inciso.RAMO == RAMO.SISMO)
             {
+                // On an AMBOS policy the HIDRO partner (KeyPair = this Id) fills the flood fields
+                // first; the SISMO row's own fields then win.
+                var hidro = inciso.Poliza.Ramo == RAMO.AMBOS ? _applicationDbContext.TB_Inciso.AsNoTracking().FirstOrDefault(i => i.KeyPair == inciso.Id && i.RAMO == RAMO.HIDRO) : null;
+                if (hidro != null)
+                    SetHIDROR(inciso.Poliza, hidro, ref inciso_c);
                 SetSISMOR(inciso.Poliza, inciso, ref inciso_c);
             }
             else
@@ -970,6 +975,16 @@ namespace NorroRo.Core.Services
                 // An Id of 0 (set by GetCommonR when IncisoId is null) is inserted. Any other Id
                 // is updated in place.
                 _applicationDbContext.Entry(item).State = item.Id == 0 ? EntityState.Added : EntityState.Modified;
+            }
+
+            // A new AMBOS location: the first save gives the SISMO row its Id, which is stored as
+            // the HIDRO row's KeyPair by the second.
+            var itemH = incisos.FirstOrDefault(i => i.RAMO == RAMO.HIDRO);
+            if (poliza.Ramo == RAMO.AMBOS && itemH.KeyPair == 0)
+            {
+                if (await _applicationDbContext.SaveChangesAsync() <= 0)
+                    return new DataBaseResponse() { dataBaseState = DataBaseState.ERROR };
+                itemH.KeyPair = incisos.First(i => i.RAMO == RAMO.SISMO).Id;
             }
 
             return (await _applicationDbContext.SaveChangesAsync() <= 0) ? new DataBaseResponse() { dataBaseState = DataBaseState.ERROR } : new DataBaseResponse() { dataBaseState = DataBaseState.OK };
@@ -1499,6 +1514,14 @@ namespace NorroRo.Core.Services
         {
             var hidro = new TB_Inciso();
             GetCommonR(ref hidro, inciso, poliza.TipoPoliza);
+            // On an AMBOS policy IncisoId is the SISMO row's Id: the HIDRO row is its partner, the
+            // row whose KeyPair holds that Id (Id 0, a new partner, when there is none yet).
+            if (poliza.Ramo == RAMO.AMBOS && hidro.Id != 0)
+            {
+                int sismoId = hidro.Id;
+                hidro.KeyPair = sismoId;
+                hidro.Id = await _applicationDbContext.TB_Inciso.Where(i => i.KeyPair == sismoId && i.RAMO == RAMO.HIDRO && i.PolizaId == poliza.PolizaId).Select(i => i.Id).FirstOrDefaultAsync();
+            }
             if (poliza.TipoPoliza != TIPO_POLIZA.AGRUPADA)
             {
                 hidro.INM_DEDUCIBLE = (inciso.INM_DEDUCIBLE);
