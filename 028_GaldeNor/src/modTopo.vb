@@ -254,11 +254,11 @@ Module modTopo
                     If uxi <= 0.5 Then
                         Return z1
                     Else
-                        Return z4
+                        Return z2
                     End If
                 Else
                     If uxi <= 0.5 Then
-                        Return z2
+                        Return z4
                     Else
                         Return z3
                     End If

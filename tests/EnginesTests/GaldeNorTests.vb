@@ -48,4 +48,20 @@ Public Class GaldeNorTests
         Assert.Equal({Tuple.Create(1, 15)}, GaldeNor.modComunes.chunksEscenarios(1, 15, 2))
     End Sub
 
+    <Fact>
+    Public Sub SacaAltitud_WithoutInterpolation_ReturnsTheNearestNode()
+        ' A 2 x 2 byte grid over [0,1]²: 1 at the origin, 2 to its right, 4 above it, 3 at the far corner.
+        Dim carpeta = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), $"galdenor_topo_{Guid.NewGuid():N}")).FullName
+        Using w As New BinaryWriter(File.Create(Path.Combine(carpeta, "malla.grd")))
+            w.Write(New Byte(3) {}) : w.Write(2S) : w.Write(2S)
+            For Each d In {0.0, 1.0, 0.0, 1.0, 1.0, 4.0} : w.Write(d) : Next
+            w.Write(New Byte() {1, 2, 4, 3})
+        End Using
+        File.WriteAllText(Path.Combine(carpeta, "indice.dat"), "1" & vbLf & "0,1,1" & vbLf & "0,1,1" & vbLf & "malla.grd" & vbLf)
+        Dim mapa As New GaldeNor.modTopo.Mapa_Topo()
+        mapa.IniciaTopo(Path.Combine(carpeta, "indice.dat"), 1)
+        Assert.Equal({1.0F, 2.0F, 4.0F, 3.0F}, {mapa.SacaAltitud(0.1, 0.1, False), mapa.SacaAltitud(0.9, 0.1, False),
+                                                mapa.SacaAltitud(0.1, 0.9, False), mapa.SacaAltitud(0.9, 0.9, False)})
+    End Sub
+
 End Class
