@@ -662,7 +662,7 @@ Partial Module modComunes
 
                             ' The Total is written before any Tipo > 1 scaling, so the unscaled
                             ' value is recorded.
-                            If banescmax Then G_PERDIDA(k1).PerdidasInd.Total = TipoPrimasInd(k1).Total
+                            If banescmax Then G_PERDIDA(NumEdifCart).PerdidasInd.Total = TipoPrimasInd(k1).Total
                             'si la poliza es reaseguro se deberá calcular la prima individual
                             If (DatPol.Tipo > 1) Then
                                 TipoPrimasInd(k1).Retenida = TipoPrimasInd(k1).Retenida * FactorPerLimRetXEv
@@ -825,8 +825,8 @@ Partial Module modComunes
                             If banescmaxRet Then
                                 ' G_PERDIDA is not reset here, so each slot keeps the largest
                                 ' retained value seen across calls.
-                                If TipoPrimasInd(k1).Retenida > G_PERDIDA(k1).PerdidasInd.Retenida Then
-                                    G_PERDIDA(k1).PerdidasInd.Retenida = TipoPrimasInd(k1).Retenida
+                                If TipoPrimasInd(k1).Retenida > G_PERDIDA(NumEdifCart).PerdidasInd.Retenida Then
+                                    G_PERDIDA(NumEdifCart).PerdidasInd.Retenida = TipoPrimasInd(k1).Retenida
                                 End If
                             End If
                         Next k1

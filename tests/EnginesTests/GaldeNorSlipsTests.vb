@@ -109,4 +109,26 @@ Public Class GaldeNorSlipsTests
         Assert.Equal(aal(4), aal.Take(4).Sum(), 6)
     End Sub
 
+    <Fact>
+    Public Sub EvalPerdidaEscEspecifico_KeepsEachBuildingsLossUnderItsPortfolioNumber()
+        Dim a = T.Ajustes(Nothing, (2, "cartera_colectiva.sqlite"))
+        T.Corre(a, "L")
+        ' This domain, set up as the jobs set it: POL-C02 holds buildings 4 and 5, with the largest losses.
+        GaldeNorEjecutor.Programa("checkConfig", a)
+        GaldeNor.MDeclaracionesGlobales.systemPath = GaldeNor.Program._analysis.SystemPath
+        GaldeNorEjecutor.Programa("loadHazard")
+        GaldeNorEjecutor.Programa("loadPoliciesBin")
+        GaldeNorEjecutor.Programa("loadPortfolioBin")
+        ReDim GaldeNor.MDeclaracionesGlobales.G_PERDIDA(GaldeNor.MDeclaracionesGlobales.G_NUM_EDIFICIOS)
+        Dim perdida(6) As RES_PEL, banPel(6) As Boolean
+        banPel(4) = True
+        For esc = 1 To 24
+            GaldeNor.modComunes.EvalPerdidaEscEspecificoTot(4, esc, Nothing, perdida, 0, banPel, 0, 0)
+            GaldeNor.modComunes.EvalPerdidaEscEspecificoRet(4, esc, Nothing, perdida, 0, banPel, 0, 0)
+        Next
+        Dim g = GaldeNor.MDeclaracionesGlobales.G_PERDIDA
+        Assert.True(g(4).PerdidasInd.Total > 0 AndAlso g(5).PerdidasInd.Total > 0)
+        Assert.True(g(4).PerdidasInd.Retenida > 0 AndAlso g(5).PerdidasInd.Retenida > 0)
+    End Sub
+
 End Class
