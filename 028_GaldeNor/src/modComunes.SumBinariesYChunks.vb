@@ -121,7 +121,9 @@ Partial Module modComunes
                         aEdifMaxTR = edifMax2
                     End If
                     For Ed = 0 To numElem - 1
-                        DatosEdificioSst(Ed).PerdidasInd = DatosEdificioBin(Ed).PerdidasInd
+                        ' Each chunk file holds the building losses of its own scenarios: the largest stays.
+                        If DatosEdificioBin(Ed).PerdidasInd.Total > DatosEdificioSst(Ed).PerdidasInd.Total Then DatosEdificioSst(Ed).PerdidasInd.Total = DatosEdificioBin(Ed).PerdidasInd.Total
+                        If DatosEdificioBin(Ed).PerdidasInd.Retenida > DatosEdificioSst(Ed).PerdidasInd.Retenida Then DatosEdificioSst(Ed).PerdidasInd.Retenida = DatosEdificioBin(Ed).PerdidasInd.Retenida
                         DatosEdificioSst(Ed).PrimaIndPeltodos.AgregaPrima(DatosEdificioBin(Ed).PrimaIndPeltodos)
                         DatosEdificioSst(Ed).PrimaInd.AgregaPrima(DatosEdificioBin(Ed).PrimaInd)
                     Next

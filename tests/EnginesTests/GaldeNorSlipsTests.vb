@@ -131,4 +131,30 @@ Public Class GaldeNorSlipsTests
         Assert.True(g(4).PerdidasInd.Retenida > 0 AndAlso g(5).PerdidasInd.Retenida > 0)
     End Sub
 
+    <Fact>
+    Public Sub LS_TwoChunks_GiveEachBuildingTheMaximumLossOfOneChunk()
+        ' A second policy: building 1 of the sample at three times its values, not the largest loss of
+        ' the largest scenario, so LS keeps the maximum losses that the chunk files hold for it.
+        Dim doc = XDocument.Load(T.Ejemplo("cartera.xml"))
+        doc.Root.Elements("RRC1").Where(Function(f) f.Element("NUM_REGISTRO").Value <> "1").Remove()
+        doc.Root.Element("RRC1").Element("NUM_POLIZA").Value = "POL-002"
+        For Each valor In doc.Root.Element("RRC1").Elements().Where(Function(e) e.Name.LocalName.EndsWith("VALOR_ASEGURABLE"))
+            valor.Value = (3 * Double.Parse(valor.Value, CultureInfo.InvariantCulture)).ToString(CultureInfo.InvariantCulture)
+        Next
+        Dim segunda = Path.Combine(Path.GetTempPath(), $"galdenor_cartera2_{Guid.NewGuid():N}.xml")
+        doc.Save(segunda)
+        Dim perdidas = Function(trozos As Integer)
+                           Dim a = T.Ajustes(Nothing, (1, "cartera.xml"), (1, segunda))
+                           T.Corre(a, "L")
+                           For i = 1 To trozos
+                               T.Corre(a, "LC", i, trozos)
+                           Next
+                           T.Corre(a, "LS")
+                           Return Ubicaciones(a).Select(Function(f) (Moneda(f(13)), Moneda(f(15)))).ToList()
+                       End Function
+        Dim uno = perdidas(1)
+        Assert.True(uno(4).Item1 > 0)
+        Assert.Equal(uno, perdidas(2))
+    End Sub
+
 End Class
