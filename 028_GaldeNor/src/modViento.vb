@@ -21,7 +21,7 @@ Module modViento
         Sigma_R = 0.05 'Los 4 cuartiles deben sumar mas/menos 5% de la suma total
 
         'Revisa que el edificio esté en el área de la malla
-        If Edificio.Posicion.X < M_Cabeza_E.Cabeza.Xlo Or Edificio.Posicion.X > M_Cabeza_E.Cabeza.Xhi Or Edificio.Posicion.Y < M_Cabeza_E.Cabeza.Ylo Or Edificio.Posicion.Y > M_Cabeza_E.Cabeza.Yhi Or Edificio.UsoInmueble = 26 Then
+        If Edificio.Posicion.X < M_Cabeza_E.Cabeza.Xlo Or Edificio.Posicion.X > M_Cabeza_E.Cabeza.Xhi Or Edificio.Posicion.Y < M_Cabeza_E.Cabeza.Ylo Or Edificio.Posicion.Y > M_Cabeza_E.Cabeza.Yhi Or Edificio.UsoInmueble = 26 Or Edificio.UsoInmueble = 34 Then
             perbruta.Llena(0, 0, 0, 0, 1, 0)
             Return
         End If

@@ -64,4 +64,25 @@ Public Class GaldeNorTests
                                                 mapa.SacaAltitud(0.1, 0.9, False), mapa.SacaAltitud(0.9, 0.9, False)})
     End Sub
 
+    <Fact>
+    Public Sub CalPerViento_UsesWithoutAWindCurve_TakeNoWindLoss()
+        ' Uses 26 and 34 have no wind curve: as in CalPerHuracan, a wind of 30 gives them no loss.
+        Dim viento As Type = GetType(GaldeNor.modTopo).Assembly.GetType("GaldeNor.modViento")
+        Dim privado = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+        Dim malla As New GaldeNor.modTopo.Tipo_MALLA With {.Dx = 1, .Dy = 1}
+        malla.Cabeza.Xhi = 1 : malla.Cabeza.Yhi = 1
+        viento.GetField("M_Cabeza_E", privado).SetValue(Nothing, malla)
+        viento.GetField("M_EV", privado).SetValue(Nothing, New Short(1, 1) {{30, 30}, {30, 30}})
+        viento.GetField("M_DesvV", privado).SetValue(Nothing, New Short(1, 1) {{5, 5}, {5, 5}})
+        For Each uso As Byte In {26, 34}
+            Dim edificio As New GaldeNor.modTiposComunes.DATOS_EDIFICIO With {.UsoInmueble = uso, .NoPisos = 1, .PesoInm = 1}
+            edificio.Equivalente.Asegurable = 1000
+            edificio.Posicion.FE = 10
+            Dim argumentos As Object() = {edificio, 1, New GaldeNor.modTiposComunes.DIST_RUBRO With {.rubro = New GaldeNor.modTiposComunes.DIST_PERDIDA(4) {}},
+                                          New GaldeNor.modTiposComunes.DIST_PERDIDA, CShort(1)}
+            viento.GetMethod("CalPerViento").Invoke(Nothing, argumentos)
+            Assert.Equal(0.0, CDbl(CType(argumentos(3), GaldeNor.modTiposComunes.DIST_PERDIDA).EP))
+        Next
+    End Sub
+
 End Class
