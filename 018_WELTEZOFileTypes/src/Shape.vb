@@ -864,9 +864,9 @@ Public Class Shape
         fsSHP.Position = off
         mvarCurrentRecord = index
         Select Case HeaderSHP.ShapeType
-            Case TiposShape.Point
+            Case TiposShape.Point, TiposShape.PointM
                 mvarRecordSHP.LeePoint(fsSHP)
-            Case TiposShape.PolyLine, TiposShape.Polygon
+            Case TiposShape.PolyLine, TiposShape.Polygon, TiposShape.PolyLineM, TiposShape.PolygonM
                 mvarRecordSHP.LeePolygonPolyLine(fsSHP)
             Case TiposShape.MultiPoint
                 mvarRecordSHP.LeeMultiPoint(fsSHP)

@@ -193,6 +193,17 @@ Public Class FileTypesTests
         Assert.Equal("B", CStr(leido.SacaAtributo(New PointType(25, 5, 0))(1)).Trim())
         Assert.Equal("C", CStr(leido.SacaAtributo(New PointType(35, 5, 0))(1)).Trim())
         leido.Close()
+
+        ' the same file typed PolygonM (its records leave the measures out) gives the same shapes
+        Dim b As Byte() = File.ReadAllBytes(base & ".shp")
+        For Each i In {32, 108, 244, 380}
+            b(i) = TiposShape.PolygonM
+        Next
+        File.WriteAllBytes(base & ".shp", b)
+        Assert.True(leido.OpenRead(base))
+        Assert.True(leido.InsideShape(New PointType(35, 5, 0)))
+        Assert.Equal(200.0, leido.Area(2, 0), 6)
+        leido.Close()
     End Sub
 
     <Fact>
