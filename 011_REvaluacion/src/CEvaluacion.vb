@@ -284,7 +284,7 @@ Public Class CEvaluacion
                         Dim RES As ResultadosEscenario = EvaluaPerdidaUnEscenario(NombreModelo, j, i, miCartera, False)
                         resTempo.AgregaEscenario(i, RES)
                         If RealizandoEvaluacionEsc Then
-                            ReDim Preserve NombresEscenarios(NombresEscenarios.Count + 1)
+                            ReDim Preserve NombresEscenarios(NombresEscenarios.Count)
                             NombresEscenarios(NombresEscenarios.Count - 1) = RES.Nombre.Trim
 
                         End If

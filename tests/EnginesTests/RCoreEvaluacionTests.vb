@@ -28,6 +28,10 @@ Public Class RCoreEvaluacionTests
         ' a scenario the temporality does not hold is refused with its message
         Assert.Null(ev.CalculaPerdidaUnEscenario("SISMO", 1, 2, cartera, errores))
         Assert.Single(errores)
+
+        ' the whole evaluation, for scenario results, adds the name of each scenario after the last
+        ev.CalculaPerdidaTotal(cartera, True)
+        Assert.Equal({Nothing, Nothing, "Costa"}, ev.NombresEscenarios)
     End Sub
 
     ''' A second model for CEvaluacion: a name and one temporality holding a hazard file
