@@ -131,6 +131,8 @@ Partial Module modComunes
         Dim Numpeligro As Byte, EscKey As Short
         Dim EscenarioMayor(4) As Short
 
+        ' An unreadable sources file or one without rows gives nothing to rank: the report keeps its headers.
+        If PEE Is Nothing Then Return New PerdidaEsperadaXEscenario() {}
         ReDim PE2(0)
 
         ' EscenarioMayor holds the indices already picked, so each of the five passes skips them.
@@ -190,6 +192,7 @@ Partial Module modComunes
         Dim Numpeligro As Byte, EscKey As Short
         Dim EscenarioMayor(4) As Short
 
+        If PEE Is Nothing Then Return New PerdidaEsperadaXEscenario() {}
         ReDim PE2(0)
 
         For Hijo = 0 To 4

@@ -85,4 +85,14 @@ Public Class GaldeNorTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub CincoEscenarios_SourcesFilesWithoutRows_GiveAReportOfHeadersOnly()
+        For Each tipo In {3, 4}
+            File.WriteAllText(GaldeNor.Funciones_Generales.obtenerRutaArchivo(tipo, False), "Peligro" & vbLf)
+        Next
+        Dim reporte = Path.GetTempFileName()
+        GaldeNor.modComunes.EscribeArchivoCincoEscenarios(reporte)
+        Assert.Single(File.ReadAllLines(reporte).Where(Function(l) l.Length > 0))
+    End Sub
+
 End Class
