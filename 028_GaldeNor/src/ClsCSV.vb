@@ -188,11 +188,12 @@ Public Class ClsCSV
                                 End If
                             End If
                         Next
-                        ' When any field of a row throws, the row never reaches this line. It is
-                        ' dropped, and only its message goes to the console.
+                        ' When any field of a row throws, the row never reaches this line: its
+                        ' message goes to the console and the error on to the caller.
                         dt2.Rows.Add(dr)
                     Catch ex As Exception
                         Console.WriteLine(ex.Message)
+                        Throw
                     End Try
                 End While
             End Using

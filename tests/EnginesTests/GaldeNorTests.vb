@@ -95,4 +95,12 @@ Public Class GaldeNorTests
         Assert.Single(File.ReadAllLines(reporte).Where(Function(l) l.Length > 0))
     End Sub
 
+    <Fact>
+    Public Sub ClsCSV_ToDataTable_AFieldOfTheWrongType_FailsTheRead()
+        Dim csv = Path.Combine(Path.GetTempPath(), $"galdenor_{Guid.NewGuid():N}.csv")
+        File.WriteAllText(csv, "NUM_POLIZA,NUM_REGISTRO" & vbLf & "POL-001,1" & vbLf & "POL-001,2.5" & vbLf)
+        Dim lector As New GaldeNor.ClsCSV(Globalization.CultureInfo.InvariantCulture, True, Text.Encoding.UTF8)
+        Assert.ThrowsAny(Of CsvHelper.CsvHelperException)(Function() lector.toDataTable(csv))
+    End Sub
+
 End Class
