@@ -2245,20 +2245,24 @@ namespace Sistema_R_Core
                                 SumaAseguradaIndependientesPrimaNeta = SumaAseguradaIndependientesPrimaNeta + resultados.get_PrimaEdificio(j).Total;
                                 SumaAseguradaIndependientesPrimaNetaRetenida = SumaAseguradaIndependientesPrimaNetaRetenida + resultados.get_PrimaEdificio(j).Retenida;
 
-                                // At the last building of an individual policy, the indemnifiable
-                                // value at retention is scaled back to a full value by the
-                                // retention share. For example, 60 retained of 100 insured gives
-                                // 60 %, and an indemnifiable 30 gives 30 / 0.6 = 50. Zero insured
-                                // makes the share NaN.
+                                // At the last building of an individual policy, the model's
+                                // indemnifiable value at retention over all individual policies is
+                                // scaled back to a full value by the retention share. For example,
+                                // 60 retained of 100 insured gives 60 %, and an indemnifiable 30
+                                // gives 30 / 0.6 = 50. Zero insured makes the share NaN.
                                 if (j == miCartera.Polizas[i].EdificioFinal && miCartera.Polizas[i].Tipo == TiposPoliza.Individual)
                                 {
 
                                     double porcConRet = 0;
                                     // These sums run across all policies so far, not only the
-                                    // current one. The share is therefore the cumulative ratio.
+                                    // current one. The share is therefore the cumulative ratio,
+                                    // and the values are set, not added once per policy: the last
+                                    // individual policy leaves them over all of them (the
+                                    // collective values added so far are those of
+                                    // sumaValorIndemnizablePorDebajoDeRetencion).
                                     porcConRet = (SumaAseguradaIndependientesRetenida * 100) / SumaAseguradaIndependientes;
-                                    sumaAsegurableDeObjetosIndependientesPrimerRiesgo = sumaAsegurableDeObjetosIndependientesPrimerRiesgo + (miCartera.get_ValorIndemnizableRetencionIndependientes(resultados.ModeloAsociado) / (porcConRet / 100));
-                                    auxSumaIndemRetenidoPorDebajoDeRetencion = auxSumaIndemRetenidoPorDebajoDeRetencion + miCartera.get_ValorIndemnizableRetencionIndependientes(resultados.ModeloAsociado);
+                                    sumaAsegurableDeObjetosIndependientesPrimerRiesgo = miCartera.get_ValorIndemnizableRetencionIndependientes(resultados.ModeloAsociado) / (porcConRet / 100);
+                                    auxSumaIndemRetenidoPorDebajoDeRetencion = sumaValorIndemnizablePorDebajoDeRetencion + miCartera.get_ValorIndemnizableRetencionIndependientes(resultados.ModeloAsociado);
                                     porcConRet = 0;
                                 }
 
