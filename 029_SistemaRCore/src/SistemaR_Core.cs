@@ -221,7 +221,7 @@ namespace Sistema_R_Core
                                             miCartera.openEdis(Path.Combine(_analysis.ResultsPath, "buildings.bin"));
                                             miCartera.cargaIDXEdificiosUnix(Path.Combine(_analysis.ResultsPath, "buildings.idx"));
                                             WriteLog($"Portfolio Loaded: Policies: {miCartera.NumPolizas:N0} | Buildings {miCartera.NumEdificios + miCartera.HashRiesgosNoValuables.Count:N0} | Errors: {errorsPortolio.Sum():N0} | Warnings: {warningsPortolio.Sum():N0}");
-                                            Evaluacion.ProcesaEventosOld(_analysis.pIni, _analysis.pTot, miCartera, _analysis.ResultsPath, false, _analysis.lossEscDetail, _analysis.pmlZAGR, false, _analysis.lossEscPol, true);
+                                            Evaluacion.ProcesaEventosOld(_analysis.pIni, _analysis.pTot, miCartera, _analysis.ResultsPath, false, _analysis.lossEscDetail, _analysis.pmlZAGR, false, _analysis.lossEscPol, false);
                                         }
                                         else
                                         {

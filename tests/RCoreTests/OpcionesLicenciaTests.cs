@@ -8,7 +8,7 @@ namespace RCoreTests
 {
     /// <summary>
     /// R_Core's jobs on settings of the tests' own, behind the tests' licence
-    /// (Lanzador.Licencia: no per-policy scenario losses).
+    /// (Lanzador.Licencia: no per-policy scenario losses; reserves unless "sinreserva").
     /// </summary>
     public class OpcionesLicenciaTests : IDisposable
     {
@@ -34,6 +34,18 @@ namespace RCoreTests
             }
             Assert.True(File.Exists(Path.Combine(resultados, "pS1_1.bin")));
             Assert.Empty(Directory.GetFiles(resultados, "*LossesTmp.lss"));
+        }
+
+        [Fact]
+        public void WithoutReservesTheJoinReadsTheChunksWithoutTheirSuffix()
+        {
+            string ajustes = Muestra.Ajustes(resultados, new[] { (1, Path.Combine(Muestra.Programa, "Ejemplo", "cartera_individual.sqlite")) });
+            foreach (string trabajo in new[] { "L 1 1", "LC 1 1", "LS 1 1" })
+            {
+                var (codigo, salida) = Muestra.Ejecuta($"sinreserva {ajustes} {trabajo}");
+                Assert.True(codigo == 0, salida);
+            }
+            Assert.True(File.Exists(Path.Combine(resultados, "res_SISMO_TOTAL.FUE")));
         }
     }
 }
