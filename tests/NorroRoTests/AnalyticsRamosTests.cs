@@ -19,8 +19,8 @@ namespace NorroRoTests
                 NumPoliza = "P-1", TipoPoliza = TIPO_POLIZA.INDEPENDIENTE, Ramo = RAMO.AMBOS, AppUserId = usuario.Id, Cartera = cartera,
                 Incisos = new List<TB_Inciso>
                 {
-                    new TB_Inciso { RAMO = RAMO.SISMO, IDENTIFICADOR = "1", TIPO_CONSTRUCCION = "C2" },
-                    new TB_Inciso { RAMO = RAMO.SISMO, IDENTIFICADOR = "2", TIPO_CONSTRUCCION = "C2" },
+                    new TB_Inciso { RAMO = RAMO.SISMO, IDENTIFICADOR = "1", TIPO_CONSTRUCCION = "C2", CODIGO_LOCALIZACION = 64000 },
+                    new TB_Inciso { RAMO = RAMO.SISMO, IDENTIFICADOR = "2", TIPO_CONSTRUCCION = "C2", CODIGO_LOCALIZACION = 64000 },
                     new TB_Inciso { RAMO = RAMO.HIDRO, IDENTIFICADOR = "2", TIPO_CONSTRUCCION = "HMex_Casa_Hab" },
                 },
             });
@@ -29,6 +29,8 @@ namespace NorroRoTests
             GraficaBarra grafica = await new AnalyticsService(NullLogger.Instance, contexto).GetIncisosPorRamo(cartera.CarteraId);
             Assert.Equal(new[] { CultureHelper.GetValue("Sismo"), CultureHelper.GetValue("Hidro") }, grafica.Labels);
             Assert.Equal(new[] { 2.0, 1.0 }, grafica.Datasets);
+            // Items per location: by location code, not by construction.
+            Assert.Equal(new[] { "64000" }, (await new AnalyticsService(NullLogger.Instance, contexto).GetIncisosPorUbicacion(cartera.CarteraId, RAMO.SISMO)).Labels);
         }
     }
 }

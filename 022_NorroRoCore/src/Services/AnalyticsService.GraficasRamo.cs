@@ -81,14 +81,13 @@ namespace NorroRo.Core.Services
 
         public async Task<GraficaBarra> GetIncisosPorUbicacion(int carteraId, RAMO ramo)
         {
-            // Same grouping as GetConstruccionPorInciso, but labels stay as raw construction
-            // codes.
+            // Items counted by their location code (CODIGO_LOCALIZACION), which labels each bar.
             var query = _applicationDbContext.TB_Inciso
                 .Where(i => i.Poliza.CarteraId == carteraId && (int)i.RAMO == (int)ramo)
-                .GroupBy(i => i.TIPO_CONSTRUCCION, i => 1)
+                .GroupBy(i => i.CODIGO_LOCALIZACION, i => 1)
                 .Select(i => new Item
                 {
-                    Key_String = i.Key,
+                    Key_String = i.Key + "",
                     Value = i.Sum()
                 })
                 .OrderByDescending(i => i.Value);
