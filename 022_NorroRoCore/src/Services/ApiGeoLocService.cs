@@ -182,9 +182,9 @@ namespace NorroRo.Core.Services
                             // Counts one query against the quota even when the result list was
                             // empty.
                             await _configuracionService.AddItemInfoGeoLoc();
-                            // Clears every result in partition 2, not only this job's, so
-                            // concurrent jobs in the same partition lose their results.
-                            await DeleteAllResultGeoDir(2);
+                            // Clears this job's result only; other jobs in partition 2 keep
+                            // theirs.
+                            await DeleteResultGeoDir(2, id);
                             return new ResponseGeoLoc()
                             {
                                 TotalResultados = (response.RawData as List<ResponseItemGeoResult>).Count,
