@@ -350,7 +350,7 @@ namespace NorroRo.Database.Models
                         // "E_" plus the evaluation id. For example, evaluation 42 gives key
                         // "E_42". There is no relationship here for a cascade to follow, so these
                         // rows must be removed by hand.
-                        await Database.ExecuteSqlRawAsync(string.Format("DELETE FROM \"TB_Configuracion\" WHERE \"Key\" = '{0}';", "E_"+item.EvaluacionId));
+                        await Database.ExecuteSqlRawAsync(string.Format("DELETE FROM \"TB_Configuracion\" WHERE \"Key\" = '{0}'", "E_"+item.EvaluacionId));
                     }
                 }
                 // The timeout is raised only after the settings deletes, so it covers the bulk
@@ -359,15 +359,15 @@ namespace NorroRo.Database.Models
                 // Policies go first. Their items are removed through the cascade configured from
                 // TB_Poliza to Incisos, which keeps the later delete of the portfolio row from
                 // being blocked by child rows.
-                await Database.ExecuteSqlRawAsync(string.Format("DELETE FROM \"TB_Poliza\" WHERE \"CarteraId\" = {0};", carteraId));
-                await Database.ExecuteSqlRawAsync(string.Format("DELETE FROM \"TB_Campania\" WHERE \"CarteraId\" = {0};", carteraId));
+                await Database.ExecuteSqlRawAsync(string.Format("DELETE FROM \"TB_Poliza\" WHERE \"CarteraId\" = {0}", carteraId));
+                await Database.ExecuteSqlRawAsync(string.Format("DELETE FROM \"TB_Campania\" WHERE \"CarteraId\" = {0}", carteraId));
                 // Evaluations are deleted explicitly before the portfolio. Results go with them
                 // through the cascade configured from TB_Evaluacion to ResultadosItems.
-                await Database.ExecuteSqlRawAsync(string.Format("DELETE FROM \"TB_Evaluacion\" WHERE \"CarteraId\" = {0};", carteraId));
+                await Database.ExecuteSqlRawAsync(string.Format("DELETE FROM \"TB_Evaluacion\" WHERE \"CarteraId\" = {0}", carteraId));
                 // Only the count from this last statement is returned: 1 when the portfolio
                 // existed and 0 when it did not. Rows removed from the other tables are not
                 // counted.
-                return await Database.ExecuteSqlRawAsync(string.Format("DELETE FROM \"TB_Cartera\" WHERE \"CarteraId\" = {0};", carteraId));
+                return await Database.ExecuteSqlRawAsync(string.Format("DELETE FROM \"TB_Cartera\" WHERE \"CarteraId\" = {0}", carteraId));
             }
             else
             {
