@@ -686,13 +686,15 @@ namespace NorroRo.Input
                     int sismoTotal = 0; 
                     Dictionary<string,int> dctRamo=new Dictionary<string, int>();
                     // Gives one row per distinct RAMO value with its record count. Only the values
-                    // HIDRO and SISMO affect the result, and any other value is ignored.
+                    // HIDRO and SISMO affect the result, and any other value is ignored, as is the
+                    // null group that blank rows give.
                     query=string.Format((typeDB.TypeFile==TYPE_FILE.EXCEL?@"SELECT RAMO,Count(*) as Total FROM [{0}] Group By RAMO":@"SELECT RAMO,Count(*) as Total FROM {0} Group By RAMO"), tb_cumulos);
                     using(var reader=GetCommand(query,connection,typeDB).ExecuteReader())
                     {
                         while (reader.Read())
                         {
-                            dctRamo.Add(reader.GetString(0),reader.GetInt32(1));
+                            if (!reader.IsDBNull(0))
+                                dctRamo.Add(reader.GetString(0),reader.GetInt32(1));
                         }
                     }
                     // An absent value counts as zero.
@@ -768,7 +770,8 @@ namespace NorroRo.Input
                         {
                             while (reader.Read())
                             {
-                                dctRamo.Add(reader.GetString(0),reader.GetInt32(1));
+                                if (!reader.IsDBNull(0))
+                                    dctRamo.Add(reader.GetString(0),reader.GetInt32(1));
                             }
                         }
                         hidroTotal = dctRamo.ContainsKey("HIDRO") ? dctRamo["HIDRO"] : 0;
