@@ -210,6 +210,21 @@ namespace NorroRoTests
             Assert.Equal(new[] { "Coaseguro" }, valida.GetFields().Where(f => f.Tipo == RVALIDACION.ERROR).Select(f => f.Campo));
         }
 
+        [Fact]
+        public void DisasterCashTakesTheWordsItsMessageNames()
+        {
+            var tabla = new System.Data.DataTable();
+            tabla.Columns.Add("DISASTER_CASH");
+            foreach (string valor in new[] { "Verdadero", "Falso", "Yes", "No", "quizá" })
+                tabla.Rows.Add(valor);
+            var valida = new ValidacionActualizado(NullLogger.Instance, new TypeImportDB());
+            using var lee = tabla.CreateDataReader();
+            for (int registro = 1; lee.Read(); registro++)
+                valida.ValidaEspeciales(lee, registro);
+
+            Assert.Equal(new[] { 5 }, valida.GetFields().Select(f => f.Registro));
+        }
+
         /// <summary>
         /// Writes a workbook with one sheet per entry: a header row, then the rows; text goes to
         /// the shared strings, numbers stay numeric cells.

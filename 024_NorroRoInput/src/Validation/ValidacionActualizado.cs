@@ -117,7 +117,7 @@ namespace NorroRo.Input.Validation
             if (CamposEspeciales.Contains("DISASTER_CASH") &&!data["DISASTER_CASH"].Equals(DBNull.Value) &&   !data["DISASTER_CASH"].Equals(""))
             {
                 var valor = data["DISASTER_CASH"].ToString();
-                if (!valor.ToLower().Contains("verdadero") && !valor.ToLower().Contains("false") && !valor.ToLower().Contains("no") && !valor.ToLower().Contains("es"))
+                if (!valor.ToLower().Contains("verdadero") && !valor.ToLower().Contains("false") && !valor.ToLower().Contains("falso") && !valor.ToLower().Contains("no") && !valor.ToLower().Contains("es"))
                 {
                     fields.Add(new FieldValidator("DISASTER_CASH", "El valor del campo debe ser Verdadero/Falso o Yes/No.", numReg, RVALIDACION.ERROR));
                 }
