@@ -1,4 +1,7 @@
+using Microsoft.EntityFrameworkCore;
+using Microsoft.Extensions.Logging.Abstractions;
 using NorroRo.Common;
+using NorroRo.Core.Services;
 using NorroRo.Core.Validator;
 using NorroRo.Database.Models.Entity;
 using Xunit;
@@ -34,6 +37,33 @@ namespace NorroRoTests
                 });
                 Assert.Equal("CONSEC_LIMITE_MAXIMO", Assert.Single(validador.fields).Campo);
             }
+        }
+
+        /// <summary>
+        /// An AGRUPADA policy with these layer limits, validated in its portfolio and then alone:
+        /// whether the portfolio run leaves it valid, and what the single run answers.
+        /// </summary>
+        private async Task<(bool, DataBaseState)> ValidaAgrupada(params double?[] limites)
+        {
+            var poliza = new TB_Poliza
+            {
+                NumPoliza = "C-1", TipoPoliza = TIPO_POLIZA.AGRUPADA, Ramo = RAMO.SISMO, IsValid = true, AppUserId = usuario.Id,
+                Incisos = new List<TB_Inciso> { new TB_Inciso { RAMO = RAMO.SISMO, LATITUD = 19.4, LONGITUD = -99.1, USO_INMUEBLE = 1, TIPO_CONSTRUCCION = "C2", NUM_PISOS = 3, INM_VALOR_ASEGURABLE = 1000 } },
+                Capas = limites.Select((limite, i) => new TB_Capa { NumeroCapa = $"{i}", LimiteMaximo = limite, Retencion = 100, Coaseguro = 0 }).ToList(),
+            };
+            var cartera = new TB_Cartera { Cartera = "C", TipoCartera = TIPO_CARTERA.ACTUALIZADA, Estatus = ESTATUS.ACTIVO, AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Polizas = new List<TB_Poliza> { poliza } };
+            contexto.TB_Cartera.Add(cartera);
+            contexto.SaveChanges();
+            var servicio = new ValidacionService(NullLogger.Instance, contexto);
+            await servicio.ValidaCartera(cartera);
+            bool valida = contexto.TB_Poliza.AsNoTracking().Single().IsValid;
+            return (valida, (await servicio.ValidaPolizaActualizada(poliza)).dataBaseState);
+        }
+
+        [Fact]
+        public async Task PortfolioRejectsAGroupedPolicyWithOnlyItsDeductibleLayer()
+        {
+            Assert.Equal((false, DataBaseState.VALIDATION_CAPAS_ERROR), await ValidaAgrupada(100));
         }
     }
 }

@@ -107,9 +107,10 @@ public class ValidacionService : BaseService
                 if (poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA || poliza.TipoPoliza == TIPO_POLIZA.SEMIAGRUPADA)
                 {
                     // No existen capas en póliza colectiva
-                    if (poliza.Capas == null || poliza.Capas.Count == 0)
+                    if (poliza.Capas == null || poliza.Capas.Count == 0 || poliza.TipoPoliza == TIPO_POLIZA.AGRUPADA && poliza.Capas.Count == 1)
                     {
-                        // A collective policy needs at least one layer to be valid.
+                        // A collective policy needs at least one layer to be valid, and AGRUPADA
+                        // two, because its first layer is the deductible.
                         validador.ResetErrors();
                         poliza.IsValid = false;
                         _applicationDbContext.Entry(poliza).State = EntityState.Modified;
