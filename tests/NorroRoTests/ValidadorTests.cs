@@ -65,5 +65,11 @@ namespace NorroRoTests
         {
             Assert.Equal((false, DataBaseState.VALIDATION_CAPAS_ERROR), await ValidaAgrupada(100));
         }
+
+        [Fact]
+        public async Task DeductibleLayerWithoutALimitCountsAsZero()
+        {
+            Assert.Equal((true, DataBaseState.OK), await ValidaAgrupada(null, 500));
+        }
     }
 }

@@ -156,8 +156,9 @@ public class ValidacionService : BaseService
                             continue;
                         }
 
-                        // Se extrae la primera capa si es de tipo colectiva
-                        deducible = (double)capa1.LimiteMaximo!;
+                        // Se extrae la primera capa si es de tipo colectiva. A layer without a
+                        // limit sorts first and counts as a deductible of 0, as on import.
+                        deducible = capa1.LimiteMaximo ?? 0;
                         // The deductible layer is removed before the loop, so the loop index 0
                         // refers to the first real coverage layer. Example: limits 50, 200 and 500
                         // leave 200 and 500, with a deductible of 50.
@@ -412,7 +413,7 @@ public class ValidacionService : BaseService
                     // When the deductible exceeds the insured value, deducible stays 0. The first
                     // coverage layer is then only required to be above 0.
                     if (capa1.LimiteMaximo > ValorAsegurable) { validadorRetail.fields.Add(new FieldValidator("Capa0", $"El deducible no puede ser mayor al Valor Asegurable de la {TipoPoliza.ToUpper()}.", RVALIDACION.ERROR)); }
-                    else deducible = (double)capa1.LimiteMaximo!;
+                    else deducible = capa1.LimiteMaximo ?? 0;
                     // Removed even when the deductible check failed, so the loop always sees only
                     // the coverage layers.
                     capas.Remove(capa1);
@@ -552,7 +553,7 @@ public class ValidacionService : BaseService
                     // If this check fails, deducible remains 0 for the first-layer comparison
                     // below.
                     if (capa1.LimiteMaximo > ValorAsegurable) { validadorCumulos.fields.Add(new FieldValidator("Capa0", "El deducible no puede ser mayor al Valor Asegurable de la Póliza.", RVALIDACION.ERROR)); }
-                    else deducible = (double)capa1.LimiteMaximo!;
+                    else deducible = capa1.LimiteMaximo ?? 0;
                     // The deductible layer is always removed, whether or not its own checks
                     // passed.
                     capas.Remove(capa1);
@@ -748,7 +749,7 @@ public class ValidacionService : BaseService
                     // On failure the deductible stays 0, so the first coverage layer is only
                     // required to be above 0.
                     if (capa1.LimiteMaximo > ValorAsegurable) { validadorRegulatorio.fields.Add(new FieldValidator("Capa0", $"El deducible no puede ser mayor al Valor Asegurable de la {TipoPoliza.ToUpper()}.", RVALIDACION.ERROR)); }
-                    else deducible = (double)capa1.LimiteMaximo!;
+                    else deducible = capa1.LimiteMaximo ?? 0;
                     // The deductible layer is removed in every case, so index 0 below is the first
                     // coverage layer.
                     capas.Remove(capa1);
