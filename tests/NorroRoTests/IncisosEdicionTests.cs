@@ -111,6 +111,29 @@ namespace NorroRoTests
         }
 
         [Fact]
+        public async Task ACumuloLocationOfBothLinesIsEditedInItsOwnRows()
+        {
+            // Cumulo AMBOS policy of two locations, each a SISMO row with its HIDRO partner: an edit of
+            // the second writes its own two rows, each keeping its line, and leaves the first alone.
+            TB_Poliza poliza = Poliza(TIPO_CARTERA.CUMULOS);
+            poliza.Ramo = RAMO.AMBOS;
+            int primero = poliza.Incisos.Single().Id;
+            TB_Inciso Fila(RAMO ramo, int keyPair) => new TB_Inciso { PolizaId = poliza.PolizaId, RAMO = ramo, IDENTIFICADOR = "I-2", KeyPair = keyPair, CLAVE_PAIS = 52, LATITUD = 19.4, LONGITUD = -99.1, TIPO_CONSTRUCCION = "G", TIPO_INMUEBLE_AMIS = "1" };
+            TB_Inciso segundo = Fila(RAMO.SISMO, 0);
+            contexto.TB_Inciso.AddRange(Fila(RAMO.HIDRO, primero), segundo);
+            contexto.SaveChanges();
+            contexto.TB_Inciso.Add(Fila(RAMO.HIDRO, segundo.Id));
+            contexto.SaveChanges();
+            var servicio = new IncisoService(NullLogger.Instance, contexto);
+            var editada = (NorroRo.Common.Cumulos.TB_Cumulo_Importacion)(await servicio.GetIncisoUI(poliza, segundo.Id)).RawData;
+            editada.NUM_CUMULO = "7";
+            contexto.ChangeTracker.Clear();
+            Assert.Equal(DataBaseState.OK, (await servicio.SetIncisoCumulo(poliza, editada)).dataBaseState);
+            Assert.Equal(new[] { (RAMO.SISMO, 0, (string)null), (RAMO.HIDRO, primero, "1"), (RAMO.SISMO, 0, "7"), (RAMO.HIDRO, segundo.Id, "7") },
+                contexto.TB_Inciso.AsNoTracking().OrderBy(i => i.Id).ToList().Select(i => (i.RAMO, i.KeyPair, i.TIPO_INMUEBLE_AMIS)));
+        }
+
+        [Fact]
         public async Task PairedLocationsFillTheirPage()
         {
             // Two locations, each covered for earthquake and flood (a flood row paired to its

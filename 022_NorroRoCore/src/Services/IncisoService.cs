@@ -1195,11 +1195,12 @@ namespace NorroRo.Core.Services
             }
             else
             {
-                // For AMBOS, the existing cumulo row is found by KeyPair and SISMO ramo. For other
-                // policies it is found by Id within the policy.
+                // For AMBOS, the SISMO pass loads the SISMO row by Id (IncisoId) and the HIDRO pass
+                // its partner, the HIDRO row whose KeyPair is that Id. For other policies the row
+                // is found by Id within the policy.
                 if (poliza.Ramo == RAMO.AMBOS)
                 {
-                    sismo = await _applicationDbContext.TB_Inciso.Where(i => i.KeyPair == ((tarificacion.Interfaces.ITB_Inciso_Importacion)inciso).KeyPair && i.RAMO == RAMO.SISMO && i.PolizaId == poliza.PolizaId).FirstOrDefaultAsync();
+                    sismo = await _applicationDbContext.TB_Inciso.Where(i => (((tarificacion.Interfaces.ITB_Inciso_Importacion)inciso).RAMO == RAMO.SISMO ? i.Id : i.KeyPair) == ((tarificacion.Interfaces.ITB_Inciso_Importacion)inciso).IncisoId && i.RAMO == ((tarificacion.Interfaces.ITB_Inciso_Importacion)inciso).RAMO && i.PolizaId == poliza.PolizaId).FirstOrDefaultAsync();
                 }
                 else
                 {
