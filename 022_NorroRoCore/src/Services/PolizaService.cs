@@ -307,9 +307,9 @@ namespace NorroRo.Core.Services
             }
 
 
-            // The result reflects only this second save, the deletion of the old portfolio; the
-            // move itself was already saved above.
-            return await _applicationDbContext.SaveChangesAsync() > 0 ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
+            // The move itself was already saved above; this second save deletes the old portfolio,
+            // and a policy that had none (CarteraId 0) has nothing left to save.
+            return await _applicationDbContext.SaveChangesAsync() > 0 || CarteraId == 0 ? new DataBaseResponse(DataBaseState.OK) : new DataBaseResponse(DataBaseState.ERROR);
         }
 
         public async Task<DataBaseResponse> UpdatePoliza(TB_Poliza poliza)
