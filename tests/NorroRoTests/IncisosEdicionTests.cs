@@ -111,7 +111,7 @@ namespace NorroRoTests
         }
 
         [Fact]
-        public async Task ACumuloLocationOfBothLinesIsEditedInItsOwnRows()
+        public async Task ACumuloLocationIsSavedInTheRowsOfItsPolicysLines()
         {
             // Cumulo AMBOS policy of two locations, each a SISMO row with its HIDRO partner: an edit of
             // the second writes its own two rows, each keeping its line, and leaves the first alone.
@@ -131,6 +131,11 @@ namespace NorroRoTests
             Assert.Equal(DataBaseState.OK, (await servicio.SetIncisoCumulo(poliza, editada)).dataBaseState);
             Assert.Equal(new[] { (RAMO.SISMO, 0, (string)null), (RAMO.HIDRO, primero, "1"), (RAMO.SISMO, 0, "7"), (RAMO.HIDRO, segundo.Id, "7") },
                 contexto.TB_Inciso.AsNoTracking().OrderBy(i => i.Id).ToList().Select(i => (i.RAMO, i.KeyPair, i.TIPO_INMUEBLE_AMIS)));
+
+            // The policy as a flood one: a new location is one HIDRO row.
+            (poliza.Ramo, editada.IDENTIFICADOR, editada.ACTION_INCISO) = (RAMO.HIDRO, "I-3", 1);
+            Assert.Equal(DataBaseState.OK, (await servicio.SetIncisoCumulo(poliza, editada)).dataBaseState);
+            Assert.Equal(new[] { RAMO.HIDRO }, contexto.TB_Inciso.AsNoTracking().Where(i => i.IDENTIFICADOR == "I-3").Select(i => i.RAMO));
         }
 
         [Fact]

@@ -992,13 +992,13 @@ namespace NorroRo.Core.Services
 
         /// <summary>
         /// Builds cumulo rows. SISMO and AMBOS policies get a SISMO row, HIDRO and AMBOS policies
-        /// get a HIDRO row, so a HIDRO policy produces both.
+        /// get a HIDRO row.
         /// </summary>
         private async Task<List<TB_Inciso>> ProcesaCumulo(NorroRo.Database.Models.Entity.TB_Poliza poliza, tarificacion.Cumulos.TB_Cumulo_Importacion inciso)
         {
             List<TB_Inciso> incisos = new List<TB_Inciso>();
 
-            if (poliza.Ramo == RAMO.SISMO || poliza.Ramo == RAMO.AMBOS || poliza.Ramo == RAMO.HIDRO)
+            if (poliza.Ramo == RAMO.SISMO || poliza.Ramo == RAMO.AMBOS)
             { //Agrega Inciso para Sismo, siempre y cuando la poliza contenga cobertura
                 ((tarificacion.Interfaces.ITB_Inciso_Importacion)inciso).RAMO = RAMO.SISMO;
                 incisos.Add(await GetSISMOC(poliza, inciso));
