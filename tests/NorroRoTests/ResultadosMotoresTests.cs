@@ -144,6 +144,23 @@ namespace NorroRoTests
             Assert.Equal((13_961_962.36264007, 13_588_997.918607993), (hidro.PML_Total, hidro.PML_Retenido));
         }
 
+        [Theory]
+        [InlineData(TIPO_QUEUE.ANALISIS)]
+        [InlineData(TIPO_QUEUE.CALCULO)]
+        public async Task FloodPassOfARunOfBothLinesStoresWhatItRead(TIPO_QUEUE tipo)
+        {
+            Evaluacion(RAMO.SISMO, tipo);
+            var (evaluacion, cola) = Evaluacion(RAMO.HIDRO, tipo);
+            evaluacion.Ramos = RAMO.AMBOS;
+            var servicio = new ResultadoService(configuracion, registro, contexto);
+
+            await (tipo == TIPO_QUEUE.ANALISIS ? servicio.ProcesaAnalisis(cola, evaluacion) : servicio.ProcesaResultados(cola, evaluacion));
+
+            var resultado = Guardada(evaluacion.EvaluacionId).Item2;
+            Assert.True(resultado != null, string.Join("\n", registro.Errores));
+            Assert.Equal(tipo == TIPO_QUEUE.ANALISIS ? 0 : 1_615_393.90508581, resultado.HIDRO?.Prima_Total ?? 0);
+        }
+
         [Fact]
         public async Task AnalysisOfARegulatoryRunIsFoundAsItsArchive()
         {

@@ -270,7 +270,8 @@ namespace NorroRo.Core.Services
                         ProcesaArchivosAnalisis(evaluacion, path_resultados, path_resultados2);
                         if (evaluacion.Ramos == RAMO.AMBOS)
                         {
-
+                            _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
+                            await _applicationDbContext.SaveChangesAsync();
                         }
                         else
                         { evaluacion.Estatus = ESTATUS_EVALUACION.ANALIZADO;
@@ -520,7 +521,8 @@ namespace NorroRo.Core.Services
                         ProcesaArchivos(evaluacion, path_resultados, path_resultados2);
                         if (evaluacion.Ramos == RAMO.AMBOS)
                         {
-
+                            _applicationDbContext.Entry(evaluacion).State = EntityState.Modified;
+                            await _applicationDbContext.SaveChangesAsync();
                         }
                         else
                         { evaluacion.Estatus = ESTATUS_EVALUACION.EVALUADO;
