@@ -1,3 +1,6 @@
+using System.IO.Compression;
+using DocumentFormat.OpenXml.Packaging;
+using DocumentFormat.OpenXml.Spreadsheet;
 using Microsoft.Extensions.Logging.Abstractions;
 using NorroRo.Common;
 using NorroRo.Common.Evaluacion;
@@ -53,6 +56,32 @@ namespace NorroRoTests
             contexto.ChangeTracker.Clear();
             Assert.NotEqual(ESTATUS_EVALUACION.EVALUANDO, contexto.TB_Evaluacion.Single().Estatus);
             Assert.False(File.Exists(Path.Combine(dir, "PATM", "1", PATM.ArchivoBloqueo)));
+        }
+
+        [Fact]
+        public async Task ExportOfSelectedPoliciesOfBothLinesHoldsThoseAlone()
+        {
+            var cartera = new TB_Cartera
+            {
+                Cartera = "Cartera", TipoCartera = TIPO_CARTERA.REGULATORIA, AppUserId = usuario.Id, FechaCreacion = DateTime.Now, Moneda = TIPO_MONEDA.PESOS, Estatus = ESTATUS.ACTIVO,
+                Polizas = new[] { RAMO.SISMO, RAMO.HIDRO, RAMO.HIDRO }.Select((r, i) => new TB_Poliza { NumPoliza = "P-" + i, TipoPoliza = TIPO_POLIZA.INDEPENDIENTE, Ramo = r, AppUserId = usuario.Id,
+                    FechaInicio = new DateTime(2024, 1, 1), FechaFin = new DateTime(2024, 12, 31), Incisos = new List<TB_Inciso> { new TB_Inciso { RAMO = r, IDENTIFICADOR = "I-" + i, TIPO_CONSTRUCCION = "C2" } } }).ToList()
+            };
+            contexto.TB_Cartera.Add(cartera);
+            contexto.SaveChanges();
+
+            GenericResponse exportada = await new EvaluacionService(configuracion, NullLogger.Instance, contexto).ExportaInformacion(cartera, cartera.Polizas.Take(2).Select(p => p.PolizaId).ToArray());
+
+            using var zip = new ZipArchive((Stream)exportada.RawData);
+            string celdas = string.Join("|", zip.Entries.Select(e =>
+            {
+                using var libro = new MemoryStream();
+                using (var entrada = e.Open()) entrada.CopyTo(libro);
+                using var documento = SpreadsheetDocument.Open(libro, false);
+                return string.Join("|", documento.WorkbookPart.WorksheetParts.SelectMany(w => w.Worksheet.Descendants<Cell>()).Select(c => c.InnerText));
+            }));
+            Assert.Contains("P-1", celdas);
+            Assert.DoesNotContain("P-2", celdas);
         }
     }
 }

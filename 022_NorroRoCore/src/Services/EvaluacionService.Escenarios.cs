@@ -69,12 +69,11 @@ namespace NorroRo.Core.Services
                     // Only the selected policies decide the ramos here, so a selection that falls
                     // within one ramo is exported by WritePoliza even if the cartera mixes ramos.
                     ramos = cartera.Polizas.Where(i => polizas.Contains(i.PolizaId)).GroupBy(i => i.Ramo).Select(i => i.Key).ToList();
-                    // With more than one ramo, the whole cartera is written through WriteCartera,
-                    // not only the selected policies.
+                    // With more than one ramo, the selected policies are written once per ramo.
                     if (ramos.Count() > 1)
                     {
-                        archivosProceso = await xlsxService.WriteCartera(cartera, tempDir, RAMO.SISMO);
-                        archivosProcesoRegulatorias = await xlsxService.WriteCartera(cartera, tempDir, RAMO.HIDRO);
+                        archivosProceso = await xlsxService.WritePoliza(cartera, polizas, tempDir, RAMO.SISMO);
+                        archivosProcesoRegulatorias = await xlsxService.WritePoliza(cartera, polizas, tempDir, RAMO.HIDRO);
                     }
                     else
                     {
