@@ -80,6 +80,9 @@ namespace NorroRoTests
                 using var documento = SpreadsheetDocument.Open(libro, false);
                 return string.Join("|", documento.WorkbookPart.WorksheetParts.SelectMany(w => w.Worksheet.Descendants<Cell>()).Select(c => c.InnerText));
             }));
+            // Each ramo's workbook, under a name of its own.
+            Assert.Contains("P-0", celdas);
+            Assert.Equal(2, zip.Entries.Select(e => e.FullName).Distinct().Count());
             Assert.Contains("P-1", celdas);
             Assert.DoesNotContain("P-2", celdas);
         }

@@ -52,7 +52,7 @@ namespace NorroRo.Core.Services
                     if (ramos.Count() > 1)
                     {
                         archivosProceso = await xlsxService.WriteCartera(cartera, tempDir, RAMO.SISMO);
-                        archivosProcesoRegulatorias = await xlsxService.WriteCartera(cartera, tempDir, RAMO.HIDRO);
+                        archivosProcesoRegulatorias = await xlsxService.WriteCartera(cartera, Path.Combine(tempDir, RAMO.HIDRO.ToString()), RAMO.HIDRO);
                     }
                     else
                     {
@@ -73,7 +73,7 @@ namespace NorroRo.Core.Services
                     if (ramos.Count() > 1)
                     {
                         archivosProceso = await xlsxService.WritePoliza(cartera, polizas, tempDir, RAMO.SISMO);
-                        archivosProcesoRegulatorias = await xlsxService.WritePoliza(cartera, polizas, tempDir, RAMO.HIDRO);
+                        archivosProcesoRegulatorias = await xlsxService.WritePoliza(cartera, polizas, Path.Combine(tempDir, RAMO.HIDRO.ToString()), RAMO.HIDRO);
                     }
                     else
                     {
@@ -108,8 +108,8 @@ namespace NorroRo.Core.Services
             string tempZipFile = Path.GetTempFileName();
             using (ZipArchive zip = ZipFile.Open(tempZipFile, ZipArchiveMode.Update))
             {
-                // Each entry is named after its file, so two generated files with the same file
-                // name would produce two entries with the same name in the zip.
+                // Each entry is named after its file. The flood files of a two-ramo export bear
+                // the earthquake files' names, so they are written and zipped in a HIDRO folder.
                 if (!string.IsNullOrEmpty(archivosProceso.Path_Independiente))
                     zip.CreateEntryFromFile(archivosProceso.Path_Independiente, Path.GetFileName(archivosProceso.Path_Independiente), CompressionLevel.Optimal);
                 if (!string.IsNullOrEmpty(archivosProceso.Path_Colectiva))
@@ -118,9 +118,9 @@ namespace NorroRo.Core.Services
                 if (archivosProcesoRegulatorias != null)
                 {
                     if (!string.IsNullOrEmpty(archivosProcesoRegulatorias.Path_Independiente))
-                        zip.CreateEntryFromFile(archivosProcesoRegulatorias.Path_Independiente, Path.GetFileName(archivosProcesoRegulatorias.Path_Independiente), CompressionLevel.Optimal);
+                        zip.CreateEntryFromFile(archivosProcesoRegulatorias.Path_Independiente, RAMO.HIDRO + "/" + Path.GetFileName(archivosProcesoRegulatorias.Path_Independiente), CompressionLevel.Optimal);
                     if (!string.IsNullOrEmpty(archivosProcesoRegulatorias.Path_Colectiva))
-                        zip.CreateEntryFromFile(archivosProcesoRegulatorias.Path_Colectiva, Path.GetFileName(archivosProcesoRegulatorias.Path_Colectiva), CompressionLevel.Optimal);
+                        zip.CreateEntryFromFile(archivosProcesoRegulatorias.Path_Colectiva, RAMO.HIDRO + "/" + Path.GetFileName(archivosProcesoRegulatorias.Path_Colectiva), CompressionLevel.Optimal);
                 }
             }
 
