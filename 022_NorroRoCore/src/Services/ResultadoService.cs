@@ -913,7 +913,7 @@ namespace NorroRo.Core.Services
             if (ConfigManager.GetConfig().TypeServerDataBase == Common.Config.TypeServerDataBase.MYSQL)
                 await _applicationDbContext.Database.ExecuteSqlRawAsync($"DELETE FROM TB_Resultado WHERE EvaluacionId = {EvaluacionId};");
             else
-                await _applicationDbContext.Database.ExecuteSqlRawAsync($"DELETE FROM \"TB_Resultado\" WHERE \"EvaluacionId\" = {EvaluacionId};");
+                await _applicationDbContext.Database.ExecuteSqlRawAsync($"DELETE FROM \"TB_Resultado\" WHERE \"EvaluacionId\" = {EvaluacionId}");
         }
 
         /// <summary>
@@ -924,7 +924,7 @@ namespace NorroRo.Core.Services
             if (ConfigManager.GetConfig().TypeServerDataBase == Common.Config.TypeServerDataBase.MYSQL)
                 await _applicationDbContext.Database.ExecuteSqlRawAsync($"DELETE FROM TB_Resultado WHERE EvaluacionId = {EvaluacionId} AND Ramo = {(int)ramo};");
             else
-                await _applicationDbContext.Database.ExecuteSqlRawAsync($"DELETE FROM \"TB_Resultado\" WHERE \"EvaluacionId\" = {EvaluacionId} AND \"Ramo\" = {(int)ramo};");
+                await _applicationDbContext.Database.ExecuteSqlRawAsync($"DELETE FROM \"TB_Resultado\" WHERE \"EvaluacionId\" = {EvaluacionId} AND \"Ramo\" = {(int)ramo}");
         }
 
         /// <summary>
