@@ -70,6 +70,7 @@ namespace NorroRoTests
                 new TB_Inciso { RAMO = RAMO.SISMO, IDENTIFICADOR = "1", TIPO_CONSTRUCCION = "C2", USO_INMUEBLE = 1, NUM_PISOS = 3 },
                 new TB_Inciso { RAMO = RAMO.SISMO, IDENTIFICADOR = "2", TIPO_CONSTRUCCION = "M1", USO_INMUEBLE = 2, NUM_PISOS = 1 },
                 new TB_Inciso { RAMO = RAMO.HIDRO, IDENTIFICADOR = "3", TIPO_CONSTRUCCION = "HMex_Casa_Hab", USO_INMUEBLE = 1, NUM_PISOS = 2 },
+                new TB_Inciso { RAMO = RAMO.HIDRO, IDENTIFICADOR = "4", TIPO_CONSTRUCCION = "HMex_Casa_Hab", USO_INMUEBLE = 1, NUM_PISOS = 1 },
             };
             contexto.TB_Poliza.Add(new TB_Poliza { NumPoliza = "POL-EJ-1", TipoPoliza = TIPO_POLIZA.INDEPENDIENTE, Ramo = RAMO.AMBOS, AppUser = usuario, Cartera = cartera, Incisos = incisos });
             var evaluacion = new TB_Evaluacion
@@ -80,8 +81,9 @@ namespace NorroRoTests
             contexto.TB_Evaluacion.Add(evaluacion);
             contexto.SaveChanges();
             // The locations' results as the results step stores them: earthquake zones 12 and 17
-            // (Mexico City, Guanajuato), flood zone 1 (Aguascalientes).
-            (TB_Inciso Inciso, string Zagr, double Valor)[] filas = { (incisos[0], "Z_12", 2_000_000), (incisos[1], "Z_17", 1_000_000), (incisos[2], "1", 1_000_000) };
+            // (Mexico City, Guanajuato), flood zone 1 (Aguascalientes) and the Alfa 1 zone of the
+            // Yucatán peninsula, which is no state's and ranks first.
+            (TB_Inciso Inciso, string Zagr, double Valor)[] filas = { (incisos[0], "Z_12", 2_000_000), (incisos[1], "Z_17", 1_000_000), (incisos[2], "1", 1_000_000), (incisos[3], "A1 Pen Yuc", 1_500_000) };
             foreach (var (inciso, zagr, valor) in filas)
                 contexto.TB_Resultado.Add(new TB_Resultado
                 {
@@ -106,7 +108,7 @@ namespace NorroRoTests
             Assert.Contains("ASEGURADORA DEL NORTE", sismo);
             // What the report's queries read from the results: the earthquake zones by state
             // (Mexico City first, 1 record, $2,000,000), by structure type, the largest policies; the
-            // flood zone's state and its largest locations.
+            // flood zone's state, though a zone of no state ranks before it, and its largest locations.
             Assert.Contains("09CDMX1$2,000,000", sismo);
             Assert.Contains("C21$2,000,000", sismo);
             Assert.Contains("POL-EJ-1Z_123C21$4,000.00$3,200.00", sismo);

@@ -798,9 +798,9 @@ namespace NorroRo.Core.Services
             var _ZAGR_Items = _applicationDbContext.ExecuteQuery<ZAGR_Item>(sql);
 
             List<SumasAsegurables> sumasAsegurables = new List<SumasAsegurables>();
-            try
+            foreach (var i in _ZAGR_Items)
             {
-                foreach (var i in _ZAGR_Items)
+                try
                 {
                   
                     string cve = "";
@@ -839,10 +839,12 @@ namespace NorroRo.Core.Services
                     suma.PR_T_Real += i.PR_T;
 
                 }
-            }
-            catch (Exception ex)
-            {
-                Console.WriteLine(ex.Message);
+                catch (Exception ex)
+                {
+                    // A zone of no state (one that does not parse, as "A1 Pen Yuc" or "", or has
+                    // no entry) is left out; the zones after it are still counted.
+                    Console.WriteLine(ex.Message);
+                }
             }
             // States are sorted before the missing ones are added. States with no records are
             // therefore appended after all the ranked states, with zero totals.
