@@ -307,27 +307,33 @@ namespace NorroRo.Core.Services
                                     }
                                     if (tasksIds.Count == 0)
                                         break;
-                                    // On timeout the download is still attempted, with jobs
-                                    // possibly unfinished.
+                                    // On timeout some jobs are still unfinished.
                                     if (second == timeout)
                                         break;
                                     // Blocks the thread for each second of waiting.
                                     Thread.Sleep(1000);
                                     second++;
                                 }
+                                // The rows of unfinished jobs would be missing from the download:
+                                // the partition is cleared, as a download clears it, and the upload
+                                // fails without counting its rows.
+                                if (tasksIds.Count > 0)
+                                {
+                                    await DeleteAllResultGeoDir(2);
+                                    return new DataBaseResponse() { dataBaseState = DataBaseState.ERROR };
+                                }
                                 // Downloads by user only, not by job id, so it returns whatever
                                 // partition 2 holds at that point.
                                 response = await DownloadFileGeoDir(2);
                                 if (response.Success)
                                 {
-                                    // Counts data rows only; the header line is subtracted. A
-                                    // timeout is counted the same as a full success.
+                                    // Counts data rows only; the header line is subtracted.
                                     await _configuracionService.AddItemInfoGeoLoc(totalRegistros - 1);
                                     return response;
                                 }
                             }
                             // Reached when the upload or the download fails; this returns
-                            // ERROR with no message.
+                            // ERROR with no message, as a timeout does.
                             return new DataBaseResponse()
                             {
                                 dataBaseState = DataBaseState.ERROR
