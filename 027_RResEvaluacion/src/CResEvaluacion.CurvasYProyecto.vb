@@ -691,6 +691,7 @@ Partial Public Class CResEvaluacion
 
     Private Sub VerificarConexion()
         If objConn Is Nothing Then
+            InitBD()
             abrirConexion()
         ElseIf objConn.State = ConnectionState.Closed Then
             abrirConexion()

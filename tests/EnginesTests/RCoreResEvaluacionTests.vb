@@ -1,4 +1,6 @@
 Imports System.IO
+Imports Microsoft.Data.Sqlite
+Imports R.ClasesVarias
 Imports R.Evaluacion
 Imports R.ResEvaluacion
 Imports WELTEZO.LossFunctions
@@ -28,5 +30,56 @@ Public Class RCoreResEvaluacionTests
         Next
         ' a loss below the scenario's is exceeded 0.01 times a year: once in 100 years
         Assert.Equal(100.0, res.generaPeriodoRetorno(100000.0, ClaseDePerdida.Total), 6)
+    End Sub
+
+    ''' The full general results of the OLE DB writer with the non-valuable risks hidden: no G cell keeps a non-valuable figure
+    <Fact>
+    Public Sub FullResultsWithHiddenNonValuableRisksBlankTheirCells()
+        RCoreDatos.Prepara()
+        Dim d As String = Path.Combine(RCoreDatos.Carpeta, "cnsf_" & Guid.NewGuid().ToString("N"))
+        Dim cartera = RCoreCarteraTests.CargaCartera(d, RCoreCarteraTests.Registro(1, 52))
+        Dim ev As New CEvaluacion(RCoreDatos.Modelos, RCoreDatos.FechaCorte, AppDomain.CurrentDomain.BaseDirectory)
+        ev.CalculaPerdidaTotal(cartera)
+        Dim primas As New DatosRiesgosNoValuables.PrimaRiesgoNovaluables With {.mvarPrimaEmitidaTotal = 300.0, .mvarPrimaEmitidaRetenida = 75.0}
+        Dim valores(13) As Double, cuentas() As Integer = {0, 1, 1, 1, 1}
+        valores(0) = 1500000.0 : valores(1) = 1500000.0 : valores(2) = 600000.0 : valores(11) = 600000.0
+        ' the template the writer copies from the program's folder: two sheets of 45 blank rows
+        Dim bin As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "System", "ERNCVASEGCOMP.bin")
+        Directory.CreateDirectory(Path.GetDirectoryName(bin))
+        Using con As New SqliteConnection("Data Source=" & bin & ";Pooling=False")
+            con.Open()
+            Dim cmd = con.CreateCommand()
+            For Each hoja In {"Resultados Generales", "Resultados Generales Completo"}
+                cmd.CommandText = "DROP TABLE IF EXISTS """ & hoja & """; CREATE TABLE """ & hoja & """ (A TEXT, B TEXT, C TEXT, D TEXT, E TEXT, F TEXT, G TEXT); " &
+                    "WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 45) INSERT INTO """ & hoja & """ (A) SELECT NULL FROM n"
+                cmd.ExecuteNonQuery()
+            Next
+        End Using
+        ' and its database, whose PML and premium tables it fills
+        Using con As New SqliteConnection("Data Source=" & Path.Combine(Path.GetDirectoryName(bin), "DefTb.accdb") & ";Pooling=False")
+            con.Open()
+            Dim cmd = con.CreateCommand()
+            cmd.CommandText = "DROP TABLE IF EXISTS TBPML; DROP TABLE IF EXISTS TBPrimas; " &
+                "CREATE TABLE TBPML (TR INTEGER, ""PMLTotal (Moneda)"" TEXT, ""PMLTotal (%)"" TEXT, ""PMLRetenido (Moneda)"" TEXT, ""PMLRetenido (%)"" TEXT, ""PMLHumana (Personas)"" TEXT, ""PMLHumana (%)"" TEXT); " &
+                "CREATE TABLE TBPrimas (Primas TEXT, ""Total (Moneda)"" TEXT, ""Total (Millar)"" TEXT, ""Retenida (Moneda)"" TEXT, ""Retenida (Millar)"" TEXT)"
+            cmd.ExecuteNonQuery()
+        End Using
+
+        ev("SISMO").generaArchivoCNSF(Path.Combine(d, "oledb.xls"), Nothing, Nothing, Nothing, Nothing, True, 200000.0, 50000.0, primas,
+                                      600000.0, 1500000.0, cuentas, cuentas, cuentas, valores, False)
+        For Each libro In {"oledb.xls"}
+            Using con As New SqliteConnection("Data Source=" & Path.Combine(d, libro) & ";Pooling=False")
+                con.Open()
+                Dim cmd = con.CreateCommand()
+                ' sheet row n is the (n - 1)-th row of its table; E16, the total insured sum, keeps the non-valuable one
+                cmd.CommandText = "SELECT rowid + 1, E, G FROM ""Resultados Generales Completo"" WHERE rowid < 32 ORDER BY rowid"
+                Using r = cmd.ExecuteReader()
+                    While r.Read()
+                        Assert.True(r.IsDBNull(2) OrElse r.GetString(2) = "", libro & " G" & r.GetInt64(0) & ": " & r.GetValue(2).ToString())
+                        If r.GetInt64(0) = 16 Then Assert.Contains("1,700,000", r.GetString(1))
+                    End While
+                End Using
+            End Using
+        Next
     End Sub
 End Class
