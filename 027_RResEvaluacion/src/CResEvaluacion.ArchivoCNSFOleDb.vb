@@ -1586,7 +1586,13 @@ Partial Public Class CResEvaluacion
                     xls1.CommandText = "UPDATE [" & Hoja & "$G32:G32] SET F1 = ''"
                     xls1.ExecuteNonQuery()
 
+                    xls1.CommandText = "UPDATE [" & Hoja & "$G36:G36] SET F1 = ''"
+                    xls1.ExecuteNonQuery()
+
                     xls1.CommandText = "UPDATE [" & Hoja & "$G37:G37] SET F1 = ''"
+                    xls1.ExecuteNonQuery()
+
+                    xls1.CommandText = "UPDATE [" & Hoja & "$G39:G39] SET F1 = ''"
                     xls1.ExecuteNonQuery()
 
                     xls1.CommandText = "UPDATE [" & Hoja & "$G40:G40] SET F1 = ''"

@@ -951,7 +951,11 @@ Partial Public Class CResEvaluacion
                     IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G32:G32] SET F1 = ''"
                     IMSXCmd1.ExecuteNonQuery()
 
+                    IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G36:G36] SET F1 = ''"
+                    IMSXCmd1.ExecuteNonQuery()
                     IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G37:G37] SET F1 = ''"
+                    IMSXCmd1.ExecuteNonQuery()
+                    IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G39:G39] SET F1 = ''"
                     IMSXCmd1.ExecuteNonQuery()
                     IMSXCmd1.CommandText = "UPDATE [" & WBBase & "$G40:G40] SET F1 = ''"
                     IMSXCmd1.ExecuteNonQuery()

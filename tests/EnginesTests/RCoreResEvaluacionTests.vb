@@ -32,7 +32,7 @@ Public Class RCoreResEvaluacionTests
         Assert.Equal(100.0, res.generaPeriodoRetorno(100000.0, ClaseDePerdida.Total), 6)
     End Sub
 
-    ''' The full general results of the OLE DB writer with the non-valuable risks hidden: no G cell keeps a non-valuable figure
+    ''' The full general results of both writers with the non-valuable risks hidden: no G cell keeps a non-valuable figure
     <Fact>
     Public Sub FullResultsWithHiddenNonValuableRisksBlankTheirCells()
         RCoreDatos.Prepara()
@@ -43,7 +43,7 @@ Public Class RCoreResEvaluacionTests
         Dim primas As New DatosRiesgosNoValuables.PrimaRiesgoNovaluables With {.mvarPrimaEmitidaTotal = 300.0, .mvarPrimaEmitidaRetenida = 75.0}
         Dim valores(13) As Double, cuentas() As Integer = {0, 1, 1, 1, 1}
         valores(0) = 1500000.0 : valores(1) = 1500000.0 : valores(2) = 600000.0 : valores(11) = 600000.0
-        ' the template the writer copies from the program's folder: two sheets of 45 blank rows
+        ' the template both writers copy (the OLE DB one from the program's folder): two sheets of 45 blank rows
         Dim bin As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "System", "ERNCVASEGCOMP.bin")
         Directory.CreateDirectory(Path.GetDirectoryName(bin))
         Using con As New SqliteConnection("Data Source=" & bin & ";Pooling=False")
@@ -55,7 +55,7 @@ Public Class RCoreResEvaluacionTests
                 cmd.ExecuteNonQuery()
             Next
         End Using
-        ' and its database, whose PML and premium tables it fills
+        ' and the OLE DB one's database, whose PML and premium tables it fills
         Using con As New SqliteConnection("Data Source=" & Path.Combine(Path.GetDirectoryName(bin), "DefTb.accdb") & ";Pooling=False")
             con.Open()
             Dim cmd = con.CreateCommand()
@@ -64,15 +64,19 @@ Public Class RCoreResEvaluacionTests
                 "CREATE TABLE TBPrimas (Primas TEXT, ""Total (Moneda)"" TEXT, ""Total (Millar)"" TEXT, ""Retenida (Moneda)"" TEXT, ""Retenida (Millar)"" TEXT)"
             cmd.ExecuteNonQuery()
         End Using
+        Directory.CreateDirectory(Path.Combine(d, "System"))
+        File.Copy(bin, Path.Combine(d, "System", "ERNCVASEGCOMP.bin"), True)
 
+        ev("SISMO").generaArchivoCNSF_Reg(d, Path.Combine(d, "reg.xls"), Nothing, Nothing, Nothing, Nothing, True, 200000.0, 50000.0, primas,
+                                          600000.0, 1500000.0, cuentas, cuentas, cuentas, valores, False)
         ev("SISMO").generaArchivoCNSF(Path.Combine(d, "oledb.xls"), Nothing, Nothing, Nothing, Nothing, True, 200000.0, 50000.0, primas,
                                       600000.0, 1500000.0, cuentas, cuentas, cuentas, valores, False)
-        For Each libro In {"oledb.xls"}
+        For Each libro In {"reg.xls", "oledb.xls"}
             Using con As New SqliteConnection("Data Source=" & Path.Combine(d, libro) & ";Pooling=False")
                 con.Open()
                 Dim cmd = con.CreateCommand()
                 ' sheet row n is the (n - 1)-th row of its table; E16, the total insured sum, keeps the non-valuable one
-                cmd.CommandText = "SELECT rowid + 1, E, G FROM ""Resultados Generales Completo"" WHERE rowid < 32 ORDER BY rowid"
+                cmd.CommandText = "SELECT rowid + 1, E, G FROM ""Resultados Generales Completo"" WHERE rowid < 40 ORDER BY rowid"
                 Using r = cmd.ExecuteReader()
                     While r.Read()
                         Assert.True(r.IsDBNull(2) OrElse r.GetString(2) = "", libro & " G" & r.GetInt64(0) & ": " & r.GetValue(2).ToString())
