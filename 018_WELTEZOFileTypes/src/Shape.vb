@@ -436,7 +436,7 @@ Public Class Shape
         ' Only .dbf and .shp are stripped. Any other extension stays part of the base name,
         ' and all three extensions are appended to it.
         If ext = ".dbf" Or ext = ".shp" Then
-            ArchBase = Path.GetDirectoryName(Archivo) & "\" & Path.GetFileNameWithoutExtension(Archivo)
+            ArchBase = Path.Combine(Path.GetDirectoryName(Archivo), Path.GetFileNameWithoutExtension(Archivo))
         Else
             ArchBase = Archivo
         End If
@@ -1614,9 +1614,9 @@ Public Class Shape
             ' Single grids get .grd and other types get .grn, but both are written in the
             ' Surfer 6 binary version.
             If tipoVar = Enumeraciones.TipoVariable.TipoSingle Then
-                expSt = StDIR & "\" & Trim(nombreCampos.Item(x - 1).ToString) & ".grd"
+                expSt = Path.Combine(StDIR, Trim(nombreCampos.Item(x - 1).ToString) & ".grd")
             Else
-                expSt = StDIR & "\" & Trim(nombreCampos.Item(x - 1).ToString) & ".grn"
+                expSt = Path.Combine(StDIR, Trim(nombreCampos.Item(x - 1).ToString) & ".grn")
             End If
             aGrids(x).WriteToFile(expSt, VersionesGRNSoportadas.Surfer6Binario)
         Next

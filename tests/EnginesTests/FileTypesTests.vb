@@ -235,6 +235,16 @@ Public Class FileTypesTests
         Next
         Assert.Equal(80.0, suma, 3)
         Assert.Equal(0.0, CDbl(g.GetZ(11, 11)))
+
+        ' a bare file name is opened in the current folder, and the grid of each field is written beside it
+        Dim actual As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = d
+        Try
+            Assert.Empty(Shape.RasterizaShape("expo.shp", New ArrayList From {"VALFIS"}, 1, 1, Enumeraciones.TipoVariable.TipoSingle))
+        Finally
+            Environment.CurrentDirectory = actual
+        End Try
+        Assert.True(File.Exists(Path.Combine(d, "VALFIS.grd")))
     End Sub
 
     <Fact>
