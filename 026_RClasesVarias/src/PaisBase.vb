@@ -281,7 +281,11 @@ Public Class PaisBase : Implements IPaisGeneral
             Selecc(j).Item("NUM_POLIZA") = poliza.Clave
             Dim Edif As New DatosEdificio(Ramo)
             Dim r As R.ClasesGenerales.CResultadosValidacion = Edif.LlenaEdificioAccess(Selecc(j), fechaDeCorte, poliza, paisesAutorizados, modelosAutorizados)
-            Arrret.Add(Edif)
+            If r.Errores.Count = 0 Then
+                Arrret.Add(Edif)
+            Else
+                Errores.AddRange(r.Errores)
+            End If
         Next
         ' Dropping the cache makes the next call reread the file. The rows above were scaled in
         ' place, so reusing them would apply the factors a second time.

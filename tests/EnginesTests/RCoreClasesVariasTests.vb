@@ -1,5 +1,6 @@
 Imports System.IO
 Imports Crisis.Geometry
+Imports Microsoft.Data.Sqlite
 Imports R.ClasesVarias
 Imports WELTEZO.FileTypes
 Imports WELTEZO.HazardGrid
@@ -170,6 +171,34 @@ Public Class RCoreClasesVariasTests
         Assert.Same(p, mexico.Localiza(p, Nothing, Nothing, Nothing, "SISMO", errores, advertencias))
         Assert.Equal("Z1", mexico.ZonaAgrupacion("SISMO", p).Trim())
         Assert.Equal("B", mexico.ZonaDiseñoPorSismo(p).Trim())
+    End Sub
+
+    <Fact>
+    Public Sub CumulusKeepsItsValidBuildingsAndReportsTheOthers()
+        ' the residential master table holds two buildings of zone CU1, the second in a country that is not authorised
+        RCoreDatos.Prepara()
+        Dim archivo As String = Path.Combine(RCoreDatos.Carpeta, "System", "System52", "TMSismoResidencial.mdb")
+        File.Delete(archivo)
+        RCoreCarteraTests.EscribeCartera(archivo, RCoreCarteraTests.Registro(1, 52), RCoreCarteraTests.Registro(2, 99))
+        Using con As New SqliteConnection("Data Source=" & archivo & ";Pooling=False")
+            con.Open()
+            Dim cmd = con.CreateCommand()
+            cmd.CommandText = "ALTER TABLE TB_INCISOS ADD COLUMN ZONA TEXT DEFAULT 'CU1'; ALTER TABLE TB_INCISOS RENAME COLUMN A_O_CONSTRUCCION TO AÑO_CONSTRUCCION; " &
+                "ALTER TABLE TB_INCISOS RENAME COLUMN A_O_REFUERZO TO AÑO_REFUERZO; ALTER TABLE TB_INCISOS RENAME COLUMN DA_OS_PREVIOS TO DAÑOS_PREVIOS"
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim c As New DatosCumulo
+        For Each v In {("NUM_REGISTRO", "1"), ("NUM_CUMULO", "CU1"), ("RAMO", "SISMO"), ("GIRO", "Residencial"), ("CLAVE_PAIS", "52"), ("INM_VALOR_ASEGURABLE", "1"),
+                       ("CONT_VALOR_ASEGURABLE", "1"), ("CONSEC_VALOR_ASEGURABLE", "0"), ("CONVENIO_VALOR_ASEGURABLE", "0"), ("DEDUCIBLE", "2"), ("COASEGURO", "10")}
+            c(v.Item1) = v.Item2
+        Next
+        Dim errores As New ArrayList
+        Dim poliza As New WELTEZO.Seguro.CabezaPoliza(WELTEZO.Seguro.TiposPoliza.Agrupada, "C-1", "SISMO", True)
+        poliza.SetFechas(New Date(2026, 1, 1), New Date(2026, 12, 31))
+        Dim edificios As ArrayList = CType(RCoreDatos.Paises(52), Ipais).SacaEdificiosDeCumulo(c, RCoreDatos.Paises, RCoreDatos.Modelos, RCoreDatos.FechaCorte, poliza, "SISMO", errores)
+        Assert.True(edificios.Count = 1, String.Join(vbLf, errores.ToArray()))
+        Assert.Equal(1, CType(edificios(0), DatosEdificio).NumeroDeRegistro)
+        Assert.Contains("99", String.Join(vbLf, errores.ToArray()))
     End Sub
 
     <Fact>
