@@ -101,7 +101,8 @@ Partial Module Program
                 Case "L" 'save location file
                     WriteLog("Reading portfolio...")
 
-                    LoadPortfolio()
+                    ' A loader that stops on errors returns False: nothing is saved then.
+                    If Not LoadPortfolio() Then Throw New Exception("The portfolio was not loaded, nothing was saved")
                     ' The policy count subtracts one from the array length, so element 0 is not
                     ' counted.
                     WriteLog($"Buildings: {MDeclaracionesGlobales.G_NUM_EDIFICIOS} Policies: {G_CABEZA_POLIZA.Length - 1} Errors: {TBResultados.Rows.Count} Warnings: {InmConAdvertenciasDif}")
@@ -361,23 +362,25 @@ Partial Module Program
     End Function
 
     ''' <summary>
-    ''' A result of -1 matches no case, so nothing is loaded and no error is raised.
+    ''' Returns what the loader returns. A result of -1 matches no case, so nothing is loaded and
+    ''' False is returned.
     ''' </summary>
-    Public Sub LoadPortfolio()
+    Public Function LoadPortfolio() As Boolean
         Dim schemaState = checkPortfolios()
 
         Select Case schemaState
             Case 0
-                loadPortfoliosXML()
+                Return loadPortfoliosXML()
             Case 1
-                loadPortfoliosV2()
+                Return loadPortfoliosV2()
             Case 2
-                loadPortfoliosAccess()
+                Return loadPortfoliosAccess()
             Case 3
-                loadOED()
+                Return loadOED()
 
         End Select
-    End Sub
+        Return False
+    End Function
 
     Private Function loadPortfolios() As Boolean
 
@@ -625,6 +628,7 @@ Partial Module Program
             End If
 
             EscribeValoresAsegIndem()
+            loadOED = True
         Catch ex As Exception
             Throw ex
         End Try

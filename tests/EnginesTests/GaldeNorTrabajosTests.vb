@@ -56,7 +56,8 @@ Public Class GaldeNorEjecutor
             GaldeNor.MDeclaracionesGlobales.bArchivoResultadosUbicacion = True
             Select Case tipo
                 Case "L"
-                    Programa("LoadPortfolio")
+                    ' As Main does, a load that returns False stops the job before anything is saved.
+                    If False.Equals(Programa("LoadPortfolio")) Then Throw New InvalidDataException("LoadPortfolio")
                     Programa("savePolicies")
                     Programa("savePortfolio")
                     Programa("EscribeArchivoErrores")
@@ -188,6 +189,20 @@ Public Class GaldeNorTrabajosTests
         Assert.Contains("El código postal pertenece a un estado diferente al especificado", reporte)
         ' Four buildings of 1,000,000 + 500,000 + 200,000 each.
         Assert.Equal(6800000.0, ValorXml(Salida(a, "Valores.xml"), 1))
+    End Sub
+
+    <Fact>
+    Public Sub L_XmlPortfolioWithARecordInError_StopsWithoutSavingThePortfolio()
+        ' The XML loader stops at a record in error (here an unknown use): the job saves no portfolio.
+        Dim doc = XDocument.Load(Ejemplo("cartera.xml"))
+        doc.Root.Element("RRC1").Element("USO_INMUEBLE").Value = "99"
+        Dim xml = Path.Combine(Path.GetTempPath(), $"galdenor_{Guid.NewGuid():N}.xml")
+        doc.Save(xml)
+        Dim a = Ajustes(Nothing, (1, xml))
+
+        Assert.ThrowsAny(Of Exception)(Sub() Corre(a, "L"))
+        Assert.Contains("El valor de 'USO_INMUEBLE' está fuera de límites", File.ReadAllText(Salida(a, "Archivo de Errores.txt")))
+        Assert.False(File.Exists(Salida(a, "buildings.bin")))
     End Sub
 
     <Fact>
