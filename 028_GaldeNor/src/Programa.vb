@@ -260,8 +260,8 @@ Partial Module Program
 											End If
 
 											' A null in TIPO_PRIMER_RIESGO makes CInt throw here.
-											' The column loop then stops and the record is only
-											' logged. Type 0 and any other unlisted type skip
+											' The column loop then stops and the record is listed
+											' in error. Type 0 and any other unlisted type skip
 											' these checks.
 											Select Case CInt(Fila.Item(Multilenguaje.TIPO_PRIMER_RIESGO))
 												Case 0
@@ -746,10 +746,13 @@ Partial Module Program
 								End If
 						End Select
 					Catch ex As Exception
-						' Any failure in a column ends the checks for the whole record. The
-						' message keeps only the column index, and the outer handler logs it with
-						' the record number.
-						Throw New Exception($"Error loading record, in column index {Control}")
+						' Any failure in a column ends the checks for the whole record. The value
+						' that could not be checked (for example a CODIGO_POSTAL that is not a
+						' number) counts as out of range, so the record is listed in error and
+						' deleted with the others.
+						ErrorLog($"RECORD:{REGISTRONumRegistro} MESSAGE:Error loading record, in column index {Control}")
+						ClaveError(3) = ClaveError(3) Or CLng(2 ^ Control)
+						Exit For
 					End Try
 				Next Control
 				' Each record gets at most one error row and one warning row. Later groups are

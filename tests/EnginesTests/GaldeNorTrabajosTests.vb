@@ -205,6 +205,25 @@ Public Class GaldeNorTrabajosTests
         Assert.False(File.Exists(Salida(a, "buildings.bin")))
     End Sub
 
+    <Theory>
+    <InlineData("CODIGO_POSTAL = ''", "El valor de 'CODIGO_POSTAL' está fuera de límites")>
+    Public Sub L_SQLiteRecordWithAnEmptyField_IsListedInError_AndTheOthersLoad(cambio As String, mensaje As String)
+        ' The SQLite sample (record 5 in error) with record 1 changed.
+        Dim sqlite = Path.Combine(Path.GetTempPath(), $"galdenor_{Guid.NewGuid():N}.sqlite")
+        File.Copy(Ejemplo("cartera.sqlite"), sqlite)
+        Using con As New SqliteConnection("Data Source=" & sqlite & ";Pooling=False")
+            con.Open()
+            Call New SqliteCommand($"UPDATE RRC1 SET {cambio} WHERE NUM_REGISTRO = 1", con).ExecuteNonQuery()
+        End Using
+        Dim a = Ajustes(Nothing, (1, sqlite))
+        Corre(a, "L")
+
+        Dim reporte = File.ReadAllText(Salida(a, "Archivo de Errores.txt"))
+        Assert.Contains("Ubicaciones no evaluadas por errores:2", reporte)
+        Assert.Contains(mensaje, reporte)
+        Assert.Equal(3 * 1700000.0, ValorXml(Salida(a, "Valores.xml"), 1))
+    End Sub
+
     <Fact>
     Public Sub L_CollectiveSQLite_LoadsBothPolicies()
         ' Declared types VARCHAR(50) and DATETIME, layers stored highest first.
