@@ -192,9 +192,9 @@ Partial Module Program
                             ' must be at least as many.
                             For column As Integer = 0 To ds.Tables(NombreTabla).Columns.Count - 1
                                 If ds.Tables(NombreTabla).Columns(column).ColumnName = "FECHA_INICIO" Or ds.Tables(NombreTabla).Columns(column).ColumnName = "FECHA_FIN" Then
-                                    ' Empty start or end dates are stored as DBNull, so they are
-                                    ' treated as missing rather than as empty text.
-                                    If String.IsNullOrEmpty(CStr(r.GetFieldValue(Of Object)(column))) Then
+                                    ' NULL or empty start or end dates are stored as DBNull, so
+                                    ' they are treated as missing rather than as empty text.
+                                    If r.IsDBNull(column) OrElse String.IsNullOrEmpty(CStr(r.GetFieldValue(Of Object)(column))) Then
                                         drow(column) = DBNull.Value
                                     Else
                                         drow(column) = r.GetFieldValue(Of Object)(column)
@@ -245,7 +245,7 @@ Partial Module Program
                             Dim drow As DataRow = myDataTable.NewRow
                             For column As Integer = 0 To myDataTable.Columns.Count - 1
                                 If myDataTable.Columns(column).ColumnName = "FECHA_INICIO" Or myDataTable.Columns(column).ColumnName = "FECHA_FIN" Then
-                                    If String.IsNullOrEmpty(CStr(r.GetFieldValue(Of Object)(column))) Then
+                                    If r.IsDBNull(column) OrElse String.IsNullOrEmpty(CStr(r.GetFieldValue(Of Object)(column))) Then
                                         drow(column) = DBNull.Value
                                     Else
                                         drow(column) = r.GetFieldValue(Of Object)(column)

@@ -207,6 +207,7 @@ Public Class GaldeNorTrabajosTests
 
     <Theory>
     <InlineData("CODIGO_POSTAL = ''", "El valor de 'CODIGO_POSTAL' está fuera de límites")>
+    <InlineData("FECHA_INICIO = NULL", "El campo 'FECHA_INICIO' está vacío")>
     Public Sub L_SQLiteRecordWithAnEmptyField_IsListedInError_AndTheOthersLoad(cambio As String, mensaje As String)
         ' The SQLite sample (record 5 in error) with record 1 changed.
         Dim sqlite = Path.Combine(Path.GetTempPath(), $"galdenor_{Guid.NewGuid():N}.sqlite")
