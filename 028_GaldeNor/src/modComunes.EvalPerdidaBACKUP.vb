@@ -52,7 +52,7 @@ Partial Module modComunes
         ReDim Preserve G_PERDIDA(G_NUM_EDIFICIOS)
 
         Dim PDev, PNoDev, PI As TIPO_PRIMAS
-        Dim NuevoMaxGUP, NuevoMaxTotal, NuevoMaxRetenido As Single
+        Dim NuevoMaxGUP(G_NUM_POLIZAS), NuevoMaxTotal(G_NUM_POLIZAS), NuevoMaxRetenido(G_NUM_POLIZAS) As Single
         Dim ExisteMaxGUP, ExisteMaxTotal, ExisteMaxRetenido As Boolean
         Dim NEScIgualPerdida() As Integer
         Dim NumErrores_EvalEfectosEdif As Integer
@@ -212,24 +212,24 @@ Partial Module modComunes
                             Call AplicaLimitePolizaGUP(CE.Tipo, PerdIndPeligroCalc, PerdIndPeligroRet, PerdIndPolizaCalc, PerdIndPolizaRet, CE, PerdIndPeligroGUP, PerdIndPolizaGUP)
                         End If
 
-                        ' The three maxima start at zero and are never reset in this sub, so a
-                        ' policy counts as a new maximum only against every policy, scenario and
-                        ' hazard seen before.
-                        If PerdIndPolizaCalc.EP > NuevoMaxTotal Then
+                        ' The three maxima start at zero for each policy and are never reset in
+                        ' this sub, so a policy counts as a new maximum against its own losses in
+                        ' every scenario and hazard seen before.
+                        If PerdIndPolizaCalc.EP > NuevoMaxTotal(ipol) Then
                             ExisteMaxTotal = True
-                            NuevoMaxTotal = PerdIndPolizaCalc.EP
+                            NuevoMaxTotal(ipol) = PerdIndPolizaCalc.EP
                         Else
                             ExisteMaxTotal = False
                         End If
-                        If PerdIndPolizaRet.EP > NuevoMaxRetenido Then
+                        If PerdIndPolizaRet.EP > NuevoMaxRetenido(ipol) Then
                             ExisteMaxRetenido = True
-                            NuevoMaxRetenido = PerdIndPolizaRet.EP
+                            NuevoMaxRetenido(ipol) = PerdIndPolizaRet.EP
                         Else
                             ExisteMaxRetenido = False
                         End If
-                        If PerdIndPolizaGUP.EP > NuevoMaxGUP Then
+                        If PerdIndPolizaGUP.EP > NuevoMaxGUP(ipol) Then
                             ExisteMaxGUP = True
-                            NuevoMaxGUP = PerdIndPolizaGUP.EP
+                            NuevoMaxGUP(ipol) = PerdIndPolizaGUP.EP
                         Else
                             ExisteMaxGUP = False
                         End If

@@ -47,6 +47,7 @@ Partial Module modComunes
         ReDim Preserve G_PERDIDA(G_NUM_EDIFICIOS)
         Dim PPInd, PPDevengada, PPNodevengada As TIPO_PRIMAS
         Dim maxMAPERD, maxMIPERD, maxMAPERDret, maxMIPERDret As Single
+        Dim maxMAPERDPol(G_NUM_POLIZAS), maxMIPERDPol(G_NUM_POLIZAS) As Single
         Dim banescmax, banescmaxRet, banPrimas, banPrimasRetenidas As Boolean
         Dim herr As New CHerramientas
         Dim cadena As String
@@ -205,25 +206,33 @@ Partial Module modComunes
                         ' the ground-up loss takes no policy limit.
                         AplicaLimitePolizaGUPyCesion(DatPol.Tipo, PerdidaTotAg, PerdidaRetAg, MALimPerd, MILimPerd, DatPol, PerdidaTotAggroundUp, Dummy3, PerdidaTotAgcesion, PerdidaCesionLim)
 
-                        ' maxMAPERD starts at 0 and is never reset between policies, scenarios or
-                        ' hazards. The flag is True only when this policy beats every earlier one
-                        ' in the run. Ties keep the earlier one, and zero losses never set it.
-                        If MALimPerd.EP > maxMAPERD Then
+                        ' maxMAPERDPol starts at 0 for each policy and is never reset between
+                        ' scenarios or hazards. The flag is True only when this policy beats its
+                        ' own earlier losses in the run. Ties keep the earlier one, and zero
+                        ' losses never set it. maxMAPERD keeps the largest of every policy, with
+                        ' its hazard and scenario.
+                        If MALimPerd.EP > maxMAPERDPol(NumPoliza) Then
                             banescmax = True
-                            maxMAPERD = MALimPerd.EP
-                            posMaxPelTot = k
-                            posMaxEscTot = kEsc
+                            maxMAPERDPol(NumPoliza) = MALimPerd.EP
+                            If MALimPerd.EP > maxMAPERD Then
+                                maxMAPERD = MALimPerd.EP
+                                posMaxPelTot = k
+                                posMaxEscTot = kEsc
+                            End If
                         Else
                             banescmax = False
                         End If
 
                         ' Same tracking for the retained limited loss, with its own hazard and
                         ' scenario position.
-                        If MILimPerd.EP > maxMIPERD Then
+                        If MILimPerd.EP > maxMIPERDPol(NumPoliza) Then
                             banescmaxRet = True
-                            maxMIPERD = MILimPerd.EP
-                            posMaxPelRet = k
-                            posMaxEscRet = kEsc
+                            maxMIPERDPol(NumPoliza) = MILimPerd.EP
+                            If MILimPerd.EP > maxMIPERD Then
+                                maxMIPERD = MILimPerd.EP
+                                posMaxPelRet = k
+                                posMaxEscRet = kEsc
+                            End If
                         Else
                             banescmaxRet = False
                         End If
@@ -253,8 +262,8 @@ Partial Module modComunes
                         For k1 = 1 To DatPol.NumEdificios
                             NumEdifCart = EdifIni + k1 - 1
 
-                            ' Records the unscaled building values only for the policy that just
-                            ' set a new maximum.
+                            ' Records the unscaled building values only when the policy has just
+                            ' set its own new maximum.
                             If banescmax Then
                                 If TipoCorrida = -1 Then G_PERDIDA(NumEdifCart).PerdidasInd.Total = TipoPrimasInd(k1).Total
                                 PerdidaPromDesv(NumEdifCart).PerdidasInd.Total = TipoPrimasInd(k1).Total
@@ -331,8 +340,8 @@ Partial Module modComunes
                 ' because they are never reset.
                 MAXesc = New Integer() {posMaxPelTot, posMaxEscTot, posMaxPelRet, posMaxEscRet}
                 ' para grabar la  información de la cartera
-                ' The file takes this hazard's premiums, with the building losses of the largest
-                ' scenario found so far.
+                ' The file takes this hazard's premiums, with the building losses of each
+                ' policy's largest scenario found so far.
                 For j As Integer = 0 To G_NUM_EDIFICIOS
                     PrimasPeligro(j).PerdidasInd = PerdidaPromDesv(j).PerdidasInd
                 Next

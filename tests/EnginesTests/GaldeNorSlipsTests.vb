@@ -34,7 +34,10 @@ Public Class GaldeNorSlipsTests
         T.Corre(a, "L")
         T.Corre(a, "LC")
 
-        Assert.Equal(Enumerable.Repeat("POL-001", 4).Concat(Enumerable.Repeat("POL-002", 4)), Ubicaciones(a).Select(Function(f) f(1)))
+        Dim filas = Ubicaciones(a)
+        Assert.Equal(Enumerable.Repeat("POL-001", 4).Concat(Enumerable.Repeat("POL-002", 4)), filas.Select(Function(f) f(1)))
+        ' The two policies hold the same buildings, so each keeps the same total and retained losses.
+        Assert.Equal(filas.Take(4).Select(Function(f) (f(13), f(15))), filas.Skip(4).Select(Function(f) (f(13), f(15))))
     End Sub
 
     <Fact>
