@@ -103,15 +103,28 @@ Partial Public Class CCartera
                                     Dim Ipais As Ipais = paisesAutorizados(datosCumulo.Pais)
 
                                     Dim Edificios As New ArrayList
+                                    Dim ErroresEdificios As New ArrayList
 
                                     Edificios = Ipais.SacaEdificiosDeCumulo(datosCumulo,
                                                                              paisesAutorizados,
                                                                              modelosAutorizados,
                                                                              fechaDeCorte,
                                                                              mvarPolizas(nPoliza),
-                                                                             datosCumulo.Ramo)
+                                                                             datosCumulo.Ramo,
+                                                                             ErroresEdificios)
+                                    For Each err As String In ErroresEdificios
+                                        mvarErrores.Add("TB_Cumulos" & "*" & My.Resources.Idioma.CarteraCumulos _
+                                                        & My.Resources.Idioma.ErrorEnElCumulo &
+                                                        Poliza(nPoliza).Clave _
+                                                        & ", Zona " & datosCumulo.Zona & ": " & err)
+                                        mvarErroresCumulos.Add(My.Resources.Idioma.ErrorEnElCumulo &
+                                                        Poliza(nPoliza).Clave _
+                                                        & ", Zona " & datosCumulo.Zona & ": " & err)
+                                        NumErroresGlobal += 1
+                                        TieneErrores = True
+                                    Next
 
-                                    ' A valid record that yields no buildings is counted as one
+                                    ' A valid record that yields no buildings adds one more
                                     ' error for its policy, zone and line of business.
                                     If Edificios.Count = 0 Then
                                         mvarErrores.Add("TB_Cumulos" & "*" & My.Resources.Idioma.NoEsPosibleGenerarEdificiosCumulo _

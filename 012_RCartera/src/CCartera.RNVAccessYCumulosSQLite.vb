@@ -201,6 +201,12 @@ Partial Public Class CCartera
                         Dim paisCumulo As Ipais = paisesAutorizados.Item(cumulo.Pais)
                         Dim edificiosZona As ArrayList = New ArrayList()
                         edificiosZona = paisCumulo.SacaEdificiosDeCumulo(cumulo, paisesAutorizados, modelosAutorizados, fechaDeCorte, Me.mvarPolizas(polizaCum), cumulo.Ramo, edificiosInvalidos)
+                        For Each Error_ As String In edificiosInvalidos
+                            mvarErrores.Add("TB_Cumulos*" & My.Resources.Idioma.CarteraCumulos & My.Resources.Idioma.ErrorEnElCumulo & Poliza(polizaCum).Clave & ", Zona " & cumulo.Zona & ": " & Error_)
+                            mvarErroresCumulos.Add(My.Resources.Idioma.ErrorEnElCumulo & Poliza(polizaCum).Clave & ", Zona " & cumulo.Zona & ": " & Error_)
+                            NumErroresGlobal += 1
+                            TieneErrores = True
+                        Next
 
                         ' Each building adds building, contents, consequential and agreed
                         ' values. For example 100 + 20 + 5 + 0 gives 125.

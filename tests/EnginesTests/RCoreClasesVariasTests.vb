@@ -173,9 +173,8 @@ Public Class RCoreClasesVariasTests
         Assert.Equal("B", mexico.ZonaDiseñoPorSismo(p).Trim())
     End Sub
 
-    <Fact>
-    Public Sub CumulusKeepsItsValidBuildingsAndReportsTheOthers()
-        ' the residential master table holds two buildings of zone CU1, the second in a country that is not authorised
+    ''' The residential master table holds two buildings of zone CU1, the second in a country that is not authorised
+    Friend Shared Sub EscribeTablaMaestraCU1()
         RCoreDatos.Prepara()
         Dim archivo As String = Path.Combine(RCoreDatos.Carpeta, "System", "System52", "TMSismoResidencial.mdb")
         File.Delete(archivo)
@@ -187,6 +186,11 @@ Public Class RCoreClasesVariasTests
                 "ALTER TABLE TB_INCISOS RENAME COLUMN A_O_REFUERZO TO AÑO_REFUERZO; ALTER TABLE TB_INCISOS RENAME COLUMN DA_OS_PREVIOS TO DAÑOS_PREVIOS"
             cmd.ExecuteNonQuery()
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub CumulusKeepsItsValidBuildingsAndReportsTheOthers()
+        EscribeTablaMaestraCU1()
         Dim c As New DatosCumulo
         For Each v In {("NUM_REGISTRO", "1"), ("NUM_CUMULO", "CU1"), ("RAMO", "SISMO"), ("GIRO", "Residencial"), ("CLAVE_PAIS", "52"), ("INM_VALOR_ASEGURABLE", "1"),
                        ("CONT_VALOR_ASEGURABLE", "1"), ("CONSEC_VALOR_ASEGURABLE", "0"), ("CONVENIO_VALOR_ASEGURABLE", "0"), ("DEDUCIBLE", "2"), ("COASEGURO", "10")}
